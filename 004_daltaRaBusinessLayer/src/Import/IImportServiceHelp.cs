@@ -1,0 +1,10 @@
+namespace daltaRa.BusinessLayer.Import
+{
+    /// <summary>
+    /// Loads help content into the database.
+    /// </summary>
+    public interface IImportServiceHelp
+    {
+        void ImportHelpData();
+    }
+}

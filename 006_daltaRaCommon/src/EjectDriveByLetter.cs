@@ -1,0 +1,6 @@
+namespace daltaRa.Common
+{
+    class EjectDriveByLetter
+    {
+    }
+}

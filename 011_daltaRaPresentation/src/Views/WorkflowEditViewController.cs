@@ -1,0 +1,22 @@
+using System.Runtime.CompilerServices;
+
+using daltaRa.BusinessLayer.Amhs.TestHarness;
+using daltaRa.Database;
+using daltaRa.Database.DbAccess;
+using daltaRa.Presentation.DataModels;
+using daltaRa.Tasks.Common;
+using daltaRa.Workflow;
+
+namespace daltaRa.Presentation.Views
+{
+    /// <summary>
+    /// Adds nothing to WorkflowDataModel; the constructor only passes the data context on to the
+    /// base.
+    /// </summary>
+    public class WorkflowEditViewController : WorkflowDataModel
+    {
+        public WorkflowEditViewController(DbDataContext dataContext) : base(dataContext)
+        {
+        }
+    }
+}

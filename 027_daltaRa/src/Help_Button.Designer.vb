@@ -1,0 +1,19 @@
+Partial Public Class Help_Button
+
+    Private components As System.ComponentModel.IContainer
+    Friend WithEvents Timer1 As System.Windows.Forms.Timer
+
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
+        Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
+        Me.SuspendLayout()
+        '
+        'Timer1
+        '
+        '
+        'Help_Button
+        '
+        Me.ResumeLayout(False)
+
+    End Sub
+End Class

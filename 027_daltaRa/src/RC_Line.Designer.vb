@@ -1,0 +1,12 @@
+Partial Public Class RC_Line
+
+  Private components As System.ComponentModel.IContainer
+
+  Private Sub InitializeComponent()
+    Me.components = New System.ComponentModel.Container
+    Me.SuspendLayout()
+    Me.ResumeLayout(False)
+
+  End Sub
+
+End Class

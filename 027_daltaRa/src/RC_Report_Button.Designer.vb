@@ -1,0 +1,21 @@
+Partial Class RC_Report_Button
+    Inherits System.Windows.Forms.Control
+
+    Private components As System.ComponentModel.IContainer
+    Friend WithEvents Timer1 As System.Windows.Forms.Timer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
+        Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
+        Me.SuspendLayout()
+        '
+        'RC_Report_Button
+        '
+        Me.ResumeLayout(False)
+
+    End Sub
+End Class

@@ -1,0 +1,4 @@
+Partial Class frmUpgrades
+
+
+End Class

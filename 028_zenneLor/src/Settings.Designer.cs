@@ -1,0 +1,25 @@
+namespace zenneLor
+{
+    namespace Properties
+    {
+        [global::System.Runtime.CompilerServices.CompilerGeneratedAttribute()]
+        [global::System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "11.0.0.0")]
+        internal sealed class Settings : global::System.Configuration.ApplicationSettingsBase
+        {
+
+            private static Settings defaultInstance = ((Settings)(global::System.Configuration.ApplicationSettingsBase.Synchronized(new Settings())));
+
+#region Singleton Constructor
+
+#endregion
+
+            public static Settings Default
+            {
+                get
+                {
+                    return Settings.defaultInstance;
+                }
+            }
+        }
+    }
+}
