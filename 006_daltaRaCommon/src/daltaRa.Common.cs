@@ -8,13 +8,6 @@ using Newtonsoft.Json;
 using System.IO.Compression;
 
 
-using TelroLix.Diagnostics;
-using StarTRAC.Collections;
-using StarTRAC.Com;
-using StarTRAC.Instrument;
-using StarTRAC.Network;
-using StarTRAC.SM;
-using static StarTRAC.Tool_Dimensions_List;
 
 #nullable enable
 namespace daltaRa.Common

@@ -420,7 +420,7 @@ namespace TelroLix.Core
         private void RecordDatabaseLogInCSV(string tableName, string changeType, string changes)
         {
             //CSV Variables
-            string myFolderName = @"C:\ProgramData\daltaRa\DatabaseChanges";
+            string myFolderName = Path.Combine(TelroLix.Helpers.SpecialFolderHelper.GetProgramDataFolder("daltaRa"), "DatabaseChanges");
             string myCSVFile = "daltaRaDatabaseLogs";
             string myFileType = ".csv";
             // 200 × 1024 × 1024 bytes. The size is checked before a row is appended, so the file

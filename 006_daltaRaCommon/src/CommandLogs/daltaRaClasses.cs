@@ -546,7 +546,7 @@ namespace daltaRa.Common.CommandLogs
                     // and then the header row is written exactly once.
                     bool append = !File.Exists(commandLogFile);
 
-                    CsvConfiguration config = new CsvConfiguration()
+                    CsvHelper.Configuration.Configuration config = new CsvHelper.Configuration.Configuration()
                     {
                         HasHeaderRecord = append,
                     };

@@ -1,0 +1,9 @@
+namespace daltaRa.Common
+{
+    /// <summary>
+    /// What an interaction hands to its IInteractionHandler.
+    /// </summary>
+    public class InteractionOutput
+    {
+    }
+}
