@@ -46,7 +46,31 @@ namespace daltaRa.Common
             ACC_INVALID_RESPONSE = 97,
             ACC_UNKNOWN_ERROR = 98,
             ACC_NOT_IN_CORRECT_STATE = 99,
-            ACC_SAMPLER_RESPONSE_NULL = 100
+            ACC_SAMPLER_RESPONSE_NULL = 100,
+            // Names the callers use
+            _CS_NULL,
+            _RESPONSE,
+            ACC_ERROR_RESPONSE_INVALID,
+            ACC_ERROR_RESPONSE_NULL,
+            CC_ACC_INVALID_RESPONSE_FROM_ACC,
+            CC_ACC_RESPONSE_DATA_OUT_OF_RANGE,
+            CC_ACC_UNEXPECTED_RESPONSE_FROM_ACC,
+            CC_ACC_UNKNOWN_RESPONSE_FROM_ACC,
+            CC_COMMAND_FAILED,
+            CC_SUCCESS,
+            COM_PORT,
+            COMMS_ERR,
+            COMPLETION_INVALID_ACCESSORY_RESPONSE,
+            COMPLETION_NO_ACCESSORY_RESPONSE,
+            COMPLETION_NONE_INIT,
+            COMPLETION_SUCCESSFUL,
+            COMPLETION_UNKNOWN,
+            NO_INIT,
+            OK,
+            RET_MISC_ERROR,
+            RUN_SUCCESSFUL,
+            SPEED_OUT_OF_RANGE,
+            SUCCESS
         }
 
         /// <summary>
@@ -65,14 +89,34 @@ namespace daltaRa.Common
             /// 0x63 is 99, the same number as COMPLETION_CODE.ACC_NOT_IN_CORRECT_STATE, though in a
             /// different enum.
             /// </summary>
-            UNKNOWN = 0x63          // restful API timed out during axs_SendCommand
+            UNKNOWN = 0x63,          // restful API timed out during axs_SendCommand
                                         // Use this to avoid false positives
                                         // E.g. abort command that resets the ACC from busy to idle
+                                        // Names the callers use
+                                        COMMS_ERROR,
+                                        ERROR,
+                                        INVALID_STATE,
+                                        READY,
+                                        WAITING_FOR_INIT
         }
 
         #endregion
 
         public static bool AccessoriesScanned = false;
+
+        /// <summary>
+        /// The command letters under the names the accessory code sends them by.
+        /// </summary>
+        public const char CLEAR_FAULT = COMMANDS.CLEAR_CURRENT_FAULT;
+        public const char EEPROM = COMMANDS.READ_WRITE_EEPROM;
+        public const char GET_FIRMWARE_VERSION = COMMANDS.GET_FIRMWARE_VERSION;
+        public const char INITIALISE = COMMANDS.INITIALISE;
+        public const char PING = COMMANDS.PING;
+        public const char GET_STATUS = COMMANDS.GET_STATUS;
+        public const char SOFT_RESET = COMMANDS.SOFT_RESET;
+        public const char GET_CLASS_ID = COMMANDS.GET_CLASS;
+        public const char ABORT = COMMANDS.ABORT;
+        public const char LED_BLINK = COMMANDS.IDENTIFY;
 
         public static int READ_EEPROM  = 0;
         public static int WRITE_EEPROM = 1;
@@ -100,7 +144,15 @@ namespace daltaRa.Common
                 No,
                 Temp,
                 Status,
-                TempAndStatus
+                TempAndStatus,
+                // Names the callers use
+                Both,
+                END_TEMPERATURE,
+                Inactive,
+                Inactive_Hold,
+                None,
+                REPORT_TEMPERATURE,
+                Temperature
             }
 
             public static System.Collections.Generic.List<AccData.HeaterCooler.Comms> AccComms = new System.Collections.Generic.List<AccData.HeaterCooler.Comms>();
@@ -167,6 +219,13 @@ namespace daltaRa.Common
                 SetFastmode = 11,
                 Start = 12,                  //Start the temp control TEMPSCGO
                 Abort = 13,                  //Abort the temp control OFF
+                // Names the callers use
+                Batch,
+                InitTempController,
+                SetDualTempProfile,
+                SetSingleTemperature,
+                SetTempProbeError,
+                TemperatureOFF
             }
             #endregion
 
@@ -199,7 +258,15 @@ namespace daltaRa.Common
                 IsocraticTemp = 4,
                 GradientTemp = 5,
                 EndTemp = 6,
-                ReadOnly = 7
+                ReadOnly = 7,
+                // Names the callers use
+                End_Hold_Temp,
+                End_Room_Temp,
+                Hold_Temp,
+                Hold_Temp_With_Wait,
+                Manual,
+                Set_End_Mode,
+                TwoStage
             }
 
             public enum RunStatusMode
@@ -222,7 +289,12 @@ namespace daltaRa.Common
                 /// <summary>
                 /// Takes the value 1 implicitly.
                 /// </summary>
-                Hold
+                Hold,
+                // Names the callers use
+                End_Temp,
+                EndToHold,
+                None,
+                Stop_at_End_Temp
             }
 
             #endregion
@@ -238,7 +310,12 @@ namespace daltaRa.Common
                 Timer = 0, 
                 SetTemp = 1, //SET_TEMP
                 Text = 2, //SET_TEXT
-                Manual = 3 //SET_MANUAL
+                Manual = 3, //SET_MANUAL
+                // Names the callers use
+                Default,
+                Rack,
+                TempHolding,
+                TempStable
             }
             #endregion
 

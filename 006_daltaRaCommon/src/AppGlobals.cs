@@ -349,7 +349,8 @@ namespace daltaRa.Common
                 {
                     Rack,
                     Parameter,
-                    Height
+                    Height,
+                    IncompatibleTools
                 }
 
                 /// <summary>
@@ -358,6 +359,12 @@ namespace daltaRa.Common
                 /// </summary>
                 public static string msg___parameter_missing = string.Empty;
                 public static string msg___default_obj_height_incorrect = string.Empty;
+
+                /// <summary>
+                /// Tools the workflow needs that do not fit its racks; a workflow with these does
+                /// not run.
+                /// </summary>
+                public static string msg___incompatible_tools = string.Empty;
 
                 /// <summary>
                 /// Where the workflow is being started from; it chooses the advice in the message.
@@ -370,26 +377,31 @@ namespace daltaRa.Common
                     {
                         case WarningType.Parameter: return msg___parameter_missing != string.Empty;
                         case WarningType.Height: return msg___default_obj_height_incorrect != string.Empty;
+                        case WarningType.IncompatibleTools: return msg___incompatible_tools != string.Empty;
                         default: return HasWarning(WarningType.Parameter) || HasWarning(WarningType.Height);
                     }
                 }
 
                 public static void Reset(WarningType type)
                 {
-                    if (type != WarningType.Height) msg___parameter_missing = string.Empty;
-                    if (type != WarningType.Parameter) msg___default_obj_height_incorrect = string.Empty;
+                    if (type == WarningType.Rack || type == WarningType.Parameter) msg___parameter_missing = string.Empty;
+                    if (type == WarningType.Rack || type == WarningType.Height) msg___default_obj_height_incorrect = string.Empty;
+                    if (type == WarningType.IncompatibleTools) msg___incompatible_tools = string.Empty;
                 }
 
                 public static string MakeMessage(WarningType type)
                 {
                     string nl = Environment.NewLine;
                     string msg = string.Empty;
-                    if (type != WarningType.Height && HasWarning(WarningType.Parameter))
+                    if ((type == WarningType.Rack || type == WarningType.Parameter) && HasWarning(WarningType.Parameter))
                         msg += "The following racks need a parameter that this workflow does not set:" + nl
                             + string.Join(nl, msg___parameter_missing.Split(new[] { '█' }, StringSplitOptions.RemoveEmptyEntries)) + nl + nl;
-                    if (type != WarningType.Parameter && HasWarning(WarningType.Height))
+                    if ((type == WarningType.Rack || type == WarningType.Height) && HasWarning(WarningType.Height))
                         msg += "The object height of the following racks did not match their rack class and was corrected:" + nl
                             + string.Join(nl, msg___default_obj_height_incorrect.Split(new[] { '█' }, StringSplitOptions.RemoveEmptyEntries)) + nl + nl;
+                    if (type == WarningType.IncompatibleTools && HasWarning(WarningType.IncompatibleTools))
+                        msg += "The following tools do not fit the racks of this workflow:" + nl
+                            + string.Join(nl, msg___incompatible_tools.Split(new[] { '█' }, StringSplitOptions.RemoveEmptyEntries)) + nl + nl;
                     if (msg != string.Empty && runState != string.Empty)
                         msg += "Open the workflow in the editor and check these racks before running it.";
                     return msg;

@@ -31,7 +31,14 @@ namespace daltaRa.Common
             Vortexing,
             VacManifold,
             HeaterCooler,
-            DemoAspDisp
+            DemoAspDisp,
+            // Names the callers use
+            Accessories,
+            DemoAspDisp_Arg_Method,
+            TempController7720,
+            THREAD_7717_TIMER_STOP_VAC,
+            VacMan_Extraction_Method,
+            WaitForHeaterCooler
         }
     }
 }

@@ -7,7 +7,9 @@ namespace daltaRa.Common
 {
     public class Comms
     {
-        public enum EnumCommsType { None, USB, Bluetooth, Auto, Reconnecting}
+        public enum EnumCommsType { None, USB, Bluetooth, Auto, Reconnecting,
+            // Names the callers use
+            ALL, daltaRa200Wired, daltaRa200Wireless, NONE = None, BLUETOOTH = Bluetooth }
         private static EnumCommsType m_comms_Type;
         private static EnumCommsType m_defaultCommsType;
         public static EnumCommsType CommsType

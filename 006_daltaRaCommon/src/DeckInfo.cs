@@ -138,7 +138,16 @@ namespace daltaRa.Common
       Green,
       Orange,
       Red,
-      Same
+      Same,
+      // Names the callers use
+      Blank,
+      LightBlue,
+      Off,
+      Purple,
+      Ready,
+      Stored,
+      Yellow,
+      GREEN = Green
     }
 
     #endregion
@@ -281,6 +290,12 @@ namespace daltaRa.Common
   public class Speed
   {
     private static double m_speedFactor = 1;
+
+    /// <summary>
+    /// Passed for a position or a speed of a move: this axis does not move. It is the -1000 the
+    /// program uses for "not set" (WF_RUN_TIME.AddTime reads it as the usual time).
+    /// </summary>
+    public const float MOVE = -1000F;
 
     public static float maxX = 700F;
     public static float minX = 0.150F;
@@ -441,7 +456,23 @@ namespace daltaRa.Common
       /// </summary>
       StartOutputSkipped = -1,
       OutputSkipped = -2,
-      EndOutputSkipped = -3
+      EndOutputSkipped = -3,
+      // Names the callers use
+      AllowUncommonTool,
+      CanInput,
+      CanOutput,
+      CommonTool_NotAvaiable,
+      InputOrOutput,
+      IsFirst,
+      IsLast,
+      NoCommon,
+      None,
+      NotDefined,
+      ReqCommonBasic,
+      ReqCommonGroupOnSensor,
+      ReqdGroupOnSensor,
+      ReqdRepl,
+      ReqdReplBasic
     }
 
     public enum EnumInheritToolData
@@ -450,7 +481,32 @@ namespace daltaRa.Common
       PRE = 1,
       POST = 2,
       BATCH = 3,
-      POST_PENDING = 4
+      POST_PENDING = 4,
+      // Names the callers use
+      ConsumerOnly,
+      Designate,
+      FirstInheritTaskToUseTool,
+      Inherit,
+      InheritNextTools,
+      InheritTool,
+      IntermediateInherittoolData,
+      LastInheritTaskToUseTool,
+      LastUsingExternalTool,
+      Machine,
+      MachineOverride,
+      NoInherit,
+      NotApplicable,
+      ProvideOnly,
+      ReplaceTool,
+      SameForSource,
+      SpeedAssayBuilder,
+      SupplierWithConsumer,
+      Undefined,
+      UseDeckGroupTool,
+      UseDefaultTool,
+      UseNewTool,
+      UseSameTool,
+      UseTaskTool
     }
 
     public enum EnumSubToolType
@@ -462,13 +518,17 @@ namespace daltaRa.Common
       FL_FILTER = 4,
 
       LH_SYNGLES = 5,
-      SP_SWIDDS = 6
+      SP_SWIDDS = 6,
+      // Names the callers use
+      None = NONE
     }
 
     public enum EnumToolCustomType
     {
       NORMAL = 0,
-      PTFE = 1
+      PTFE = 1,
+      // Names the callers use
+      ProVolumeFreeSyringilet
     }
 
 
@@ -489,7 +549,139 @@ namespace daltaRa.Common
       LH_Probe,
       LH_LuerConnect,
 			LH_Luer,
-			TM_Gripper
+			TM_Gripper,
+			// Names the callers use
+			Air_SPEed,
+			ASPIRATOR,
+			BARCODE,
+			Cannula,
+			Common,
+			Deep,
+			Dispenser,
+			DISPOSABLE_SAMPLE_TIP,
+			DISPOSABLE_TIP,
+			DLI_PORT,
+			DNI_PORT,
+			ElectronicSyringe,
+			Empty,
+			EndTask,
+			ExchangeSyringe,
+			ExchangeTool,
+			Filtering8,
+			FINE_FIXED_TIP,
+			Fixed,
+			General,
+			Gripper,
+			GripperTool,
+			HDS,
+			HighResSyringe,
+			Holder,
+			HYPODERMIC,
+			LCAP_PORT,
+			LH96,
+			LH_1MLCHANNEL,
+			LH_300UL96TIP,
+			LH_384_PIN,
+			LH_LUER_775,
+			LH_Luer_Rinse,
+			LH_MULTIBLOK,
+			LH_SD,
+			LH_SPEedMetal_Syringe,
+			LH_TELVIMEX_Syringe,
+			LiquidHandlingHFSyringe,
+			LiquidHandlingLuerConnectTool,
+			LiquidHandlingLuerFilterSyringe,
+			LiquidHandlingLuerSyringe,
+			LiquidHandlingPipetteSyringe,
+			LiquidHandlingProbeTool,
+			LiquidHandlingSPEedSyringe,
+			LiquidHandlingSyringe,
+			LowResSyringeAuto,
+			LowVolume,
+			LTUBE,
+			Luer,
+			Luer_Connect,
+			Luer_Lock,
+			LUER_SYRINGE,
+			LuerConnect,
+			LuerConnector,
+			LuerPipetteTip12,
+			LuerPipetteTip6,
+			LuerProbe,
+			LuerSyringe,
+			MC384_150ul,
+			MC384_50ul,
+			Metal,
+			Mixer,
+			MULTI,
+			MultiChannel,
+			MULTISAMPLER,
+			NanoliterDispensePump,
+			NEEDLE,
+			NeedleStation,
+			NoToolSelected,
+			PartHandler,
+			PD_Luer,
+			PhysicalTool,
+			Piercer,
+			PiercerWithNeedle,
+			PinTool,
+			PIPET,
+			Pipette_Tip,
+			Plastic,
+			Probe,
+			PROBE_PORT,
+			ProbeDispenserLuerInner,
+			ProbeDispenserLuerOuter,
+			ProbeDispenserLuerTool,
+			ProbeDispenserTool,
+			RackHolder_BC,
+			Repipette_On_Span16,
+			Script,
+			Server,
+			Siphron,
+			SPE_MX,
+			SPEed,
+			SPEedSyringe,
+			ST_TOOL,
+			STANDALONE,
+			STANDARD,
+			STIFTURE,
+			SYRINGE,
+			SYRINGE_INJECTOR,
+			SYRINGE_READER,
+			SYRINGE_USPEED,
+			SyringePump,
+			SYRINGESAMPLER_UNIWELL_PLATE_ELUTION,
+			ToolNone,
+			TOUCH_OFF_PROBE,
+			TouchTip,
+			Transfer_Channel,
+			Transfer_Head,
+			VirtualSerialTool,
+			VirtualSolutionTool,
+			VistaGuardOutlet,
+			Volume4_5mL,
+			Volume9mL,
+			WelLabInlet,
+			WelLabOutlet,
+			XChangeLuer,
+			XT_ASPIRATOR,
+			XT_Dispenser_24v,
+			XT_Pipette,
+			XT_Rack,
+			XT_SPE_CARTRIDGE,
+			XT_Washer,
+			Xtender,
+			XTPost,
+			XTPre,
+			XXNozzle,
+			XyzTipSampler_XT,
+			XyzTipSampler_XT_Wash,
+			Z_LH,
+			SPEED = SPEed,
+			Standard = STANDARD,
+			Syringe = SYRINGE
 		}
 
     public enum EnumToolWash
@@ -503,7 +695,31 @@ namespace daltaRa.Common
       Post_Aspiration,  //2
       Pre_Park,         //3
       Post_Dispense,    //4	
-      Not_Set           //5
+      Not_Set,           //5
+      // Names the callers use
+      Always,
+      AutoWash,
+      Controller,
+      Default,
+      DIP,
+      EndOfArm,
+      EternalTool,
+      None,
+      Out,
+      Piercer,
+      PostAspiration,
+      PostDispense,
+      PostPickup,
+      PostWash,
+      PreAspiration,
+      PreAuxillery,
+      PreParkWash,
+      PreStow,
+      Tool,
+      tw_SHORT_WASH,
+      WASH_NOW,
+      WASH_TO_PARK,
+      WashPierce_OnceOnly
     }
 
     public enum LockStatus
@@ -511,7 +727,9 @@ namespace daltaRa.Common
       None,
       Cannot_Lock,
       Locked,
-      Can_Lock
+      Can_Lock,
+      // Names the callers use
+      ToolCanLockAndLock
     }
 
     public enum eCalib

@@ -108,6 +108,17 @@ namespace daltaRa.Common
     /// </summary>
     public static class _STR
     {
+        /// <summary>
+        /// Object type codes and units used when building type lists.
+        /// </summary>
+        public const string TUBE = "TUBE";
+        public const string RACK = OBJTYPE.RACK;
+        public const string ACC = OBJTYPE.ACC;
+        public const string INTERFACE = OBJTYPE.MS_INTERFACE;
+        public const string SI_PORT = "SI_PORT";
+        public const string SIO_PORT = "SIO_PORT";
+        public const string uL = "uL";
+
         public static string Cat(string str1, string str2, 
                                  string str3 = "", string str4 = "",
                                  string str5 = "", string str6 = "", 

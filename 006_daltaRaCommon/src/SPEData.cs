@@ -20,7 +20,9 @@ namespace daltaRa.Common
 		//=====================
 		public static class VacManifold
 		{
-			public enum enumVacStatus { Off,On,Extraction,Venting }
+			public enum enumVacStatus { Off,On,Extraction,Venting,
+				// Names the callers use
+				ExtractionStarted, Stabilising }
 
 			// ---------------------
 			// daltaRa XML Serial Port Configuration file

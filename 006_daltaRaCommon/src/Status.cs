@@ -23,7 +23,9 @@ namespace daltaRa.Common
             SYS_PROGRAM_PAUSED,
             Stop,
             STOPPED,
-            ECFGenie_TOOL_PICKUPING
+            ECFGenie_TOOL_PICKUPING,
+            Run,
+            Paused = Pause
         }
 
         public enum enumPreRunState

@@ -288,7 +288,23 @@ namespace daltaRa.Common
         {
             NotEngaged,
             Engaged,
-            PartiallyEngaged
+            PartiallyEngaged,
+            // Names the callers use
+            ENGAGED_PENDING_COUPLING_LOCKED,
+            Engaging,
+            ENGAGING_TOOL,
+            Disengaged = NotEngaged,
+            DISENGAGED = NotEngaged,
+            DISENGAGED_TOOL = NotEngaged,
+            ENGAGED = Engaged,
+            ENGAGED_TOOL = Engaged,
+            FALSE = NotEngaged,
+            Not_Engaged = NotEngaged,
+            Released = NotEngaged,
+            TOOL_FULLY_ENGAGED = Engaged,
+            TOOL_NOT_ENGAGED = NotEngaged,
+            TOOL_PARTIALLY_ENGAGED = PartiallyEngaged,
+            TRUE = Engaged
         }
 
         public static float ReturnAutoPosValue(object val)

@@ -146,6 +146,7 @@ namespace daltaRa.Common
             VOLUME,
             Wash,
             WindowsEditor,
+            GroupSetting,
             Volume = VOLUME
         }
 
@@ -211,6 +212,43 @@ namespace daltaRa.Common
         {
             public float Aspirate;
             public float Dispense;
+        }
+
+        /// <summary>
+        /// Magnetic stirrer settings of a syringe-mix step: times in seconds, speeds in rpm.
+        /// </summary>
+        public class MagStir_SyrMix_Settings
+        {
+            public int stir_time;
+            public int stir_rpm;
+            public int stir_pulse_on_time;
+            public int stir_pulse_rpm;
+            public int stir_pulse_off_time;
+            public int stir_pulse_off_rpm;
+            public int stir_pulse_total_time;
+            public int stir_until_at_speed;
+            public bool stir_wfc;
+
+            public MagStir_SyrMix_Settings(int stirTime, int stirRpm, int pulseOnTime, int pulseRpm, int pulseOffTime, int pulseOffRpm,
+                int pulseTotalTime, int untilAtSpeed, bool waitForCompletion)
+            {
+                stir_time = stirTime;
+                stir_rpm = stirRpm;
+                stir_pulse_on_time = pulseOnTime;
+                stir_pulse_rpm = pulseRpm;
+                stir_pulse_off_time = pulseOffTime;
+                stir_pulse_off_rpm = pulseOffRpm;
+                stir_pulse_total_time = pulseTotalTime;
+                stir_until_at_speed = untilAtSpeed;
+                stir_wfc = waitForCompletion;
+            }
+        }
+
+        /// <summary>
+        /// How many objects a deck group can still take (wfDeckGroup.TargetCapacityData).
+        /// </summary>
+        public class GroupListData
+        {
         }
 
         /// <summary>

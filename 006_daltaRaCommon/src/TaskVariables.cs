@@ -567,7 +567,16 @@ namespace daltaRa.Common
             PrimeDispense = 6,
             PiercerWash = 7,
             PiercerDry = 8,
-            Custom = 9
+            Custom = 9,
+            // Names the callers use
+            Default,
+            e_Wash,
+            e_WashSource,
+            NeedleRinsePos,
+            PostWashWaste,
+            ResidualVolume,
+            SPED,
+            Wash
         }
 
         /// <summary>

@@ -262,7 +262,7 @@ namespace daltaRa.Common
 
             private readonly string m_name;
             private readonly bool m_alwaysLog;
-            private readonly Stopwatch m_watch = new Stopwatch();
+            private Stopwatch m_watch = new Stopwatch();
 
             public object m_extraInfo;
 
@@ -310,12 +310,21 @@ namespace daltaRa.Common
             }
 
             /// <summary>
-            /// Stops the watch and logs it against the usual time of a process step.
+            /// Times with a stopwatch the caller already runs.
             /// </summary>
-            public void Manage_RealVsEstimate_Comparison(string what, EnumWFRunTime process)
+            public void SetInternalStopWatch(ref Stopwatch watch)
+            {
+                m_watch = watch;
+            }
+
+            /// <summary>
+            /// Stops the watch and logs it against the usual time of a process step, or against
+            /// the estimate given.
+            /// </summary>
+            public void Manage_RealVsEstimate_Comparison(string what, EnumWFRunTime process, double estimateSeconds = -1000)
             {
                 m_watch.Stop();
-                Stop(Make_RealVsEstimate_ComparisonString(what, GetProcessTime(process), m_watch.Elapsed.TotalSeconds));
+                Stop(Make_RealVsEstimate_ComparisonString(what, estimateSeconds == -1000 ? GetProcessTime(process) : estimateSeconds, m_watch.Elapsed.TotalSeconds));
             }
 
             /// <summary>

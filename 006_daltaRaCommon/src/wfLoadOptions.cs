@@ -5,6 +5,10 @@ namespace daltaRa.Common
     /// </summary>
     public enum wfLoadOptions
     {
-        FullLoad, HeaderOnly, HeaderAndTool
+        FullLoad, HeaderOnly, HeaderAndTool,
+        // Names the callers use
+        GetWfData,
+        All = FullLoad,
+        NoStepsGroups = HeaderAndTool
     }
 }

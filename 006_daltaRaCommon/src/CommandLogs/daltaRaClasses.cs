@@ -1069,7 +1069,14 @@ namespace daltaRa.Common
         // <summary>Failed to read calibration data from eeprom</summary>
         FAILED,
         // <summary>Calibration read back succesfully but indicates a recalibration</summary>
-        RECALIBRATE
+        RECALIBRATE,
+        // Names the callers use
+        CommsError,
+        FileError,
+        ERR_LOAD_NOT_OK = FAILED,
+        Fault = FAILED,
+        LOADED = SUCCESS,
+        OK = SUCCESS
     }
 
     public enum CompletionCode
@@ -1114,6 +1121,78 @@ namespace daltaRa.Common
         UNEXPECTED_RESPONSE = 114,
         TOUCH_OFF_PROBE_FAILED = 200,
         ACCESSORY_ACTIVE = 250,
+        // Names the callers use
+        ABORT,
+        ANALYZER_FRAMING_ERROR,
+        AXIS_STOP_COMMAND,
+        COMMS_MAG_Unexpected_Reply,
+        Default,
+        Dispenser_BufferMT,
+        Dispenser_Error,
+        Dispenser_Failed_To_Respond,
+        EIMStatusNotReady,
+        Empty_DeckGroup,
+        ERR_COMMAND_ARGUMENT,
+        ERR_SYSTEM_UNKNOWN_ERROR,
+        ERR_TOOL_ERROR,
+        Error_BadProcedureCall,
+        Error_Hardware_System_Init,
+        Error_OutputWaste,
+        ERROR_SORT_FAIL,
+        Error_SystemError_Severe,
+        Error_ToolManipFailed,
+        Error_ToolMisconfiguration,
+        FAULT_DETECTED,
+        FilterNotPickedUpSuccessfully,
+        GenericFailure,
+        Goto_TubeIndex,
+        HardwareError,
+        ID_Barcode_Mismatch,
+        ID_No_Record_Found,
+        INSTRUMENT_COM_ERROR,
+        INTERNAL_ERROR,
+        INVALID_AUX_RESPONSE,
+        INVALID_COMMAND_OPTION,
+        INVALID_STATUS,
+        MAG_Error,
+        MAG_Not_In_Correct_Mode,
+        MISSING_TUBE,
+        ModuleNotResponding,
+        MOVE_EXTRACT_FAILED,
+        MTP_SPE_ERROR_NEEDLE_NOT_FOUND,
+        NeedleTouchOffFailed,
+        NotOK,
+        PlungerSkipSteps,
+        ReachingMaxLimit,
+        Res_3,
+        ReturnWarning,
+        ROBOT_WAS_OFF_DECK,
+        SENSORS_ARE_TOUCHING,
+        SMConnectPortNotAvailable,
+        ToolConnectMispositionedOnMachine,
+        ToolPrimingMandatory,
+        ToolPrimingNotRequired,
+        TUBE_HEIGHT_ERROR,
+        TUBE_NOT_DETECTED,
+        UNKNOWN,
+        UnknownFault,
+        Warning_DeviceNotSelected,
+        Aborted = ABORT,
+        CANCEL_COMMAND = CANCELLED,
+        CC_ERR_INVALID_CMD = INVALID_COMMAND,
+        CMD_SUCCESS = SUCCESS,
+        COMMAND_FAILED = FAILED,
+        Good = SUCCESS,
+        ID_Successful = SUCCESS,
+        NO_ERROR = SUCCESS,
+        NoError = SUCCESS,
+        Normal = SUCCESS,
+        OK = SUCCESS,
+        OPERATION_TIMED_OUT = TIMED_OUT,
+        Succeed = SUCCESS,
+        Success = SUCCESS,
+        TIMEOUT = TIMED_OUT,
+        VALIDATED = SUCCESS
     }
 
     public static class DatabaseFileNames
@@ -1131,19 +1210,32 @@ namespace daltaRa.Common
         public enum ObjPos
         {
             AtEnd,
-            PastEnd
+            PastEnd,
+            // Names the callers use
+            End
         };
         public enum EnumObjDiscarded
         {
             Yes,
-            No
+            No,
+            // Names the callers use
+            EjectSuccessful,
+            Unchecked
         };
         public enum EnumObjUsed
         {
             unset,
             used,
             notUsed,
-            skip
+            skip,
+            // Names the callers use
+            Empty,
+            NA = unset,
+            No = notUsed,
+            Skipped = skip,
+            Unknown = unset,
+            Used = used,
+            Yes = used
         };
     }
 
@@ -1187,8 +1279,26 @@ namespace daltaRa.Common
         NotApplicable,
         Yes,
         Yes_NoOffset,
-        No
-
+        No,
+        // Names the callers use
+        Cap_Septum,
+        Capped2,
+        enCapped,
+        NoYes_No,
+        OpenYes,
+        ScanForced,
+        SCREW_CAPPED,
+        Skip,
+        TRS,
+        Uncap,
+        Capped = Yes,
+        CappedYes = Yes,
+        Decapped = No,
+        NA = NotApplicable,
+        NotCapped = No,
+        NotSet = UnSet,
+        Uncapped = No,
+        Unknown = UnSet
     }
 
     public enum EnumDataType
@@ -1212,7 +1322,89 @@ namespace daltaRa.Common
         Notes,
         ShortNotes,
         Test,
-        Time
+        Time,
+        // Names the callers use
+        AccVortexMixer,
+        Assembly,
+        Button,
+        Byte,
+        Category,
+        DECK_STRING,
+        DeckGroupCombo,
+        DeckGroupList,
+        dtFLOAT_RANGE,
+        dtINTEGER_RANGE,
+        dtMINMAX_FLOAT_RANGE,
+        dtSELECT_FROM_LIST_OR_STR,
+        eWFstringdd,
+        Group,
+        Image,
+        IntegerDelayField,
+        Label,
+        LookUp,
+        NoOp,
+        OnOff,
+        PopUpSubgroup,
+        REFERENCE,
+        Subgroup,
+        TaskLocation,
+        text,
+        TubeGroup,
+        VAR_EMAIL,
+        Vargroup,
+        VOLUMELINE,
+        Widget,
+        BOOL = Boolean,
+        Bool = Boolean,
+        CHOICE = List,
+        COMBOSTRING = List,
+        Dbl = Numeric_Single,
+        DECIMAL = Numeric_Single,
+        DECKGROUP = DeckGroup,
+        Double = Numeric_Single,
+        Dropdown = List,
+        dtHEADER = Header,
+        dtSELECT_FROM_LIST = List,
+        ENUM = List,
+        Enumerator = List,
+        eWFint = Numeric_Integer,
+        FLOAT = Numeric_Single,
+        Float = Numeric_Single,
+        FloatNum = Numeric_Single,
+        Heading = Header,
+        Int = Numeric_Integer,
+        INT = Numeric_Integer,
+        INT32 = Numeric_Integer,
+        Integer = Numeric_Integer,
+        INTEGER = Numeric_Integer,
+        IntegerNum = Numeric_Integer,
+        IntegerNumber = Numeric_Integer,
+        ListBox = List,
+        ListSelect = List,
+        NUM = Numeric_Single,
+        Number = Numeric_Single,
+        Numeric = Numeric_Single,
+        Option = List,
+        OPTIONS = List,
+        REAL = Numeric_Single,
+        Single = Numeric_Single,
+        SINGLE = Numeric_Single,
+        sn = Numeric_Single,
+        SngDat = Numeric_Single,
+        STR = String,
+        STRING = String,
+        STRING_LIST = List,
+        StringList = List,
+        Text = String,
+        TextList = List,
+        TypeFloat = Numeric_Single,
+        VAR_SINGLE = Numeric_Single,
+        VAR_STRING = String,
+        VAR_TIME = Time,
+        VAR_YESNO = Boolean,
+        Varchar = String,
+        WholeNumber = Numeric_Integer,
+        YN = Boolean
     }
 
     /// <summary>
@@ -1229,7 +1421,17 @@ namespace daltaRa.Common
     {
         NotApplicable,
         Yes,
-        No
+        No,
+        // Names the callers use
+        Disable = No,
+        Disabled = No,
+        Enable = Yes,
+        Enabled = Yes,
+        False = No,
+        IgnoreValidation = No,
+        NO = No,
+        None = NotApplicable,
+        NotSet = NotApplicable
     }
 
     /// <summary>
@@ -1243,6 +1445,26 @@ namespace daltaRa.Common
         None,                // 0
         SafeToMoveAligned,   // 1
         SafeToMove,          // 2
-        DefaultSafetyMode    // 3
+        DefaultSafetyMode,    // 3
+        // Names the callers use
+        Aligned,
+        Aspirate,
+        AspirateDispense,
+        Find,
+        Foot_G_Safe,
+        NeedleFilterSheetPull,
+        NeedleStripAlign,
+        Normal_Safe,
+        NotAssigned,
+        Pickup,
+        RackScan,
+        SAFE_FOR_CARRY_EXTRACT,
+        SAFE_FOR_MOVE,
+        SPEED_SAFE,
+        TipCleanPos,
+        TipFilterSheetPull,
+        Transfer,
+        up,
+        Wash
     };
 }

@@ -8,6 +8,13 @@ namespace daltaRa.Common.SettingsDependencies
     {
         TO_YES,
         TO_NO,
-        DONOT_CHANGE
+        DONOT_CHANGE,
+        // Names the callers use
+        InvertCurrent,
+        CLEAR = TO_NO,
+        NONE = DONOT_CHANGE,
+        SET = TO_YES,
+        Set_False = TO_NO,
+        Set_True = TO_YES
     }
 }
