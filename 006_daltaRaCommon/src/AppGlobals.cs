@@ -260,12 +260,16 @@ namespace daltaRa.Common
         public static bool RAN_FROM_RECOVERY = false;
 
         /// <summary>
-        /// The run-time record of the workflow being run: the same object as
-        /// WF_RUN_TIME.WorkflowRunTimeData.
+        /// The run-time record of the workflow being run, WF_RUN_TIME.WorkflowRunTimeData, under
+        /// the name the tasks use.
         /// </summary>
-        public static WF_RUN_TIME.RunTimeData WorkflowRunTimeData
+        public static class WorkflowRunTimeData
         {
-            get { return WF_RUN_TIME.WorkflowRunTimeData; }
+            public static string TaskProcedure
+            {
+                get { return WF_RUN_TIME.WorkflowRunTimeData.TaskProcedure; }
+                set { WF_RUN_TIME.WorkflowRunTimeData.TaskProcedure = value; }
+            }
         }
 
         /// <summary>

@@ -19,22 +19,20 @@ namespace daltaRa.Common
         /// Where the running workflow is; the command log and the report events read it.
         /// Indexes are -1 outside a task.
         /// </summary>
-        public class RunTimeData
+        public static class WorkflowRunTimeData
         {
-            public string WorkflowRunID = string.Empty;
-            public string UnitTestValidationWorkflowRunID = string.Empty;
-            public string WorkflowStatus = string.Empty;
-            public string WorkflowProcess = string.Empty;
-            public int TaskGroupIndex = -1;
-            public int TaskIndexInTaskGroup = -1;
-            public string TaskName = string.Empty;
-            public string TaskProcedure = string.Empty;
-            public string TaskProcedureAction = string.Empty;
-            public string TaskProcedureActionElement = string.Empty;
-            public string WorkflowReportEventDetails = string.Empty;
+            public static string WorkflowRunID = string.Empty;
+            public static string UnitTestValidationWorkflowRunID = string.Empty;
+            public static string WorkflowStatus = string.Empty;
+            public static string WorkflowProcess = string.Empty;
+            public static int TaskGroupIndex = -1;
+            public static int TaskIndexInTaskGroup = -1;
+            public static string TaskName = string.Empty;
+            public static string TaskProcedure = string.Empty;
+            public static string TaskProcedureAction = string.Empty;
+            public static string TaskProcedureActionElement = string.Empty;
+            public static string WorkflowReportEventDetails = string.Empty;
         }
-
-        public static RunTimeData WorkflowRunTimeData = new RunTimeData();
 
         #endregion
 
