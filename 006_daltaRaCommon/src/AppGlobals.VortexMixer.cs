@@ -111,6 +111,11 @@ namespace daltaRa.Common
                 m_deckPositions = deckPositions == null ? new List<int>() : new List<int>(deckPositions);
             }
 
+            public static int[] GetInstalledDeckPositions()
+            {
+                return m_deckPositions.ToArray();
+            }
+
             public static bool IsInstalledAtBay(int bay)
             {
                 return m_deckPositions.Contains(bay);
@@ -250,6 +255,14 @@ namespace daltaRa.Common
             public static void AddStdRack(int bay, int matSpan)
             {
                 if (IsBay(bay)) m_stdRacks[bay] = matSpan;
+            }
+
+            /// <summary>
+            /// Span (in bays) of the mixer at a bay.
+            /// </summary>
+            public static int GetVortexMatSpanFromPosition_AsInt(int bay)
+            {
+                return IsBay(bay) ? MixerSpan(bay) : 0;
             }
 
             private static int MixerSpan(int bay)

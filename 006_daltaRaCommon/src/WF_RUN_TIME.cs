@@ -179,6 +179,14 @@ namespace daltaRa.Common
                 public float startTime;
                 public float runTime;
                 public float endTime;
+
+                /// <summary>
+                /// A Pause task, which can hold the run until a scheduled time.
+                /// </summary>
+                public bool isSheduleTask
+                {
+                    get { return baseName == gTaskNames.PAUSE; }
+                }
             }
 
             public static List<Entry> entries = new List<Entry>();
