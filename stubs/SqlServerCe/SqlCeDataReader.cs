@@ -55,9 +55,16 @@ namespace System.Data.SqlServerCe
         public override Type GetFieldType(int ordinal) { return m_inner.GetFieldType(ordinal); }
         public override bool IsDBNull(int ordinal) { return m_inner.IsDBNull(ordinal); }
 
+        /// <summary>
+        /// A whole number computed by the query (no declared column type), such as COUNT(1), is
+        /// an int, as SQL Server Compact gives it, while it fits one.
+        /// </summary>
         public override object GetValue(int ordinal)
         {
-            return m_inner.GetValue(ordinal);
+            var value = m_inner.GetValue(ordinal);
+            if (value is long && (long)value >= int.MinValue && (long)value <= int.MaxValue && string.IsNullOrEmpty(m_inner.GetDataTypeName(ordinal)))
+                return (int)(long)value;
+            return value;
         }
 
         public override int GetValues(object[] values)
