@@ -1,0 +1,362 @@
+// Stand-in for the instrument: the sampler's firmware and its bootloader on a serial line, which
+// can't be had here. It opens a pseudo-terminal, links its slave side where the program looks for
+// its port, and answers what the program sends as the code reads the replies:
+//   application: frames STX ',' <letter>[,args] ',' ETX, answered STX ',' <letter> ',' <cc>[,fields] ETX
+//                (cc 0 success, 1 invalid command, 3 range error), with the EEPROM kept in memory;
+//   bootloader:  raw bytes (ping, version, connect, erase, block writes with their check bytes),
+//                the received blocks written to the --firmware file.
+// Nothing moves: the instrument is IDLE with no axis moving and no fault.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Text;
+using System.Threading;
+
+namespace InstrumentStub
+{
+    public static class Program
+    {
+        private const string Usage =
+            "usage: InstrumentStub --link <path> [--offline 0|1] [--serial <n>] [--main-version <text>]\n" +
+            "       [--p-version <text>] [--bootloader-version <major.minor>] [--eeprom <address>=<value>]...\n" +
+            "       [--firmware <file>] [--verbose]\n" +
+            "  --link       where the serial line is linked, e.g. <program folder>/COM7 for the program's COM7\n" +
+            "  --offline    EEPROM 21, the offline flag (1 = demo dongle); default 0\n" +
+            "  --eeprom 403=0  starts in the bootloader (no application firmware)\n" +
+            "  --firmware   file the bootloader appends the erases and written blocks to";
+
+        public static int Main(string[] args)
+        {
+            var options = new Dictionary<string, string>();
+            var eeprom = new List<string>();
+            for (int i = 0; i < args.Length; i++)
+            {
+                string name = args[i].TrimStart('-');
+                if (name == "verbose") { options[name] = "1"; continue; }
+                if (!args[i].StartsWith("--") || i + 1 >= args.Length) { Console.Error.WriteLine(Usage); return 2; }
+                if (name == "eeprom") eeprom.Add(args[++i]); else options[name] = args[++i];
+            }
+            if (!options.ContainsKey("link")) { Console.Error.WriteLine(Usage); return 2; }
+
+            var device = new Instrument(options, eeprom);
+            var pty = new Pty();
+            pty.Link(options["link"]);
+            Console.WriteLine("Instrument stand-in on {0}, linked as {1}", pty.SlavePath, Path.GetFullPath(options["link"]));
+            device.Run(pty);
+            return 0;
+        }
+    }
+
+    internal sealed class Instrument
+    {
+        private const byte STX = 2, ETX = 3;
+        // Command letters the firmware knows (the sampler's command table); others are INVALID_COMMAND.
+        private const string Commands = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcefghijklmnopqrstuvwxyz";
+        private const int StateIdle = 1;
+        private const int SensorMainsPower = 8;
+        // EEPROM addresses the stand-in reads itself.
+        private const int SerialNumberAddress = 18, PBootstrapAddress = 403, FInitAddress = 436, OfflineAddress = 21;
+        private const int CalibrationValues = 18;   // calibration sits at EEPROM 0..17
+        // Flash of the processors: 512 KB with a 16 KB bootloader, erased in 4 KB pages.
+        private const int FlashSize = 524288, BootloaderSize = 16384, PageSize = 4096;
+
+        private readonly Dictionary<int, float> m_eeprom = new Dictionary<int, float>();
+        private readonly float[] m_position = new float[7];   // steps: X, Y, Z, F, G, R, P
+        private readonly string m_mainVersion, m_pVersion, m_firmwareFile;
+        private readonly byte m_bootMajor, m_bootMinor;
+        private readonly bool m_verbose;
+        private Pty m_pty;
+
+        // Bootloader state: which processor it programs ('M' main, 'P' secondary), or none.
+        private char m_bootTarget;
+        private bool m_erased;
+        private int m_blocksWritten;
+        private readonly List<byte> m_pending = new List<byte>();
+
+        public Instrument(Dictionary<string, string> options, List<string> eeprom)
+        {
+            m_mainVersion = Option(options, "main-version", "1-60");
+            m_pVersion = Option(options, "p-version", "1-20");
+            string[] boot = Option(options, "bootloader-version", "1.6").Split('.');
+            m_bootMajor = byte.Parse(boot[0]);
+            m_bootMinor = byte.Parse(boot.Length > 1 ? boot[1] : "0");
+            m_firmwareFile = Option(options, "firmware", null);
+            m_verbose = options.ContainsKey("verbose");
+
+            m_eeprom[PBootstrapAddress] = 1;   // application firmware present
+            m_eeprom[FInitAddress] = 1700;     // F axis initialisation value set
+            m_eeprom[SerialNumberAddress] = Parse(Option(options, "serial", "1001"));
+            m_eeprom[OfflineAddress] = Parse(Option(options, "offline", "0"));
+            foreach (string setting in eeprom)
+            {
+                string[] pair = setting.Split('=');
+                m_eeprom[int.Parse(pair[0])] = Parse(pair[1]);
+            }
+            if (Read(PBootstrapAddress) == 0) EnterBootloader('M');
+        }
+
+        private static string Option(Dictionary<string, string> options, string name, string fallback)
+        {
+            return options.TryGetValue(name, out string value) ? value : fallback;
+        }
+
+        private static float Parse(string text)
+        {
+            return float.Parse(text, NumberStyles.Float, CultureInfo.InvariantCulture);
+        }
+
+        private static string Text(float value)
+        {
+            return value.ToString("R", CultureInfo.InvariantCulture);
+        }
+
+        private float Read(int address)
+        {
+            return m_eeprom.TryGetValue(address, out float value) ? value : 0f;
+        }
+
+        public void Run(Pty pty)
+        {
+            m_pty = pty;
+            var frame = new List<byte>();
+            bool inFrame = false;
+            byte[] buffer = new byte[4096];
+            while (true)
+            {
+                int n = pty.Read(buffer, 1000);
+                if (m_bootTarget != '\0')
+                {
+                    // The bootloader starts the application once a programmed flash has had a quiet
+                    // second after its last block.
+                    if (n == 0 && m_erased && m_blocksWritten > 0) LeaveBootloader();
+                    for (int i = 0; i < n; i++) m_pending.Add(buffer[i]);
+                    if (n > 0) Bootloader();
+                    continue;
+                }
+                for (int i = 0; i < n; i++)
+                {
+                    byte b = buffer[i];
+                    if (b == STX) { frame.Clear(); inFrame = true; }
+                    else if (b == ETX && inFrame) { inFrame = false; Command(Encoding.GetEncoding(28591).GetString(frame.ToArray())); }
+                    else if (inFrame) frame.Add(b);
+                    // Bytes outside a frame (e.g. a bootloader ping) get no answer from the application.
+                }
+            }
+        }
+
+        #region Application
+
+        private void Command(string content)
+        {
+            // The frame holds ',' body ','.
+            string body = content.StartsWith(",") ? content.Substring(1) : content;
+            if (body.EndsWith(",")) body = body.Substring(0, body.Length - 1);
+            string[] f = body.Split(',');
+            string letter = f[0];
+            Log("<- " + body);
+
+            if (letter.Length != 1 || Commands.IndexOf(letter[0]) < 0)
+            {
+                Reply(letter, 1);
+                return;
+            }
+
+            switch (letter[0])
+            {
+                case 'S':   // memory data: 1 main firmware version, 2 secondary processor version, 3 serial number
+                    string which = Arg(f, 1);
+                    if (which == "1") Reply("S", 0, m_mainVersion);
+                    else if (which == "2") Reply("S", 0, m_pVersion);
+                    else if (which == "3") Reply("S", 0, ((int)Read(SerialNumberAddress)).ToString(CultureInfo.InvariantCulture));
+                    else Reply("S", 3);
+                    break;
+
+                case 'W':   // EEPROM: W,0,address reads, W,1,address,value writes
+                    if (!int.TryParse(Arg(f, 2), out int address) || address < 0) { Reply("W", 3); break; }
+                    if (Arg(f, 1) == "0") Reply("W", 0, Text(Read(address)));
+                    else if (Arg(f, 1) == "1" && float.TryParse(Arg(f, 3), NumberStyles.Float, CultureInfo.InvariantCulture, out float value))
+                    {
+                        m_eeprom[address] = value;
+                        Reply("W", 0);
+                    }
+                    else Reply("W", 3);
+                    break;
+
+                case 'U':   // status
+                    Status("U");
+                    break;
+
+                case 'Y':   // positions in steps
+                    Reply("Y", 0, m_position.Select(Text).ToArray());
+                    break;
+
+                case 'g':   // read calibration
+                    Reply("g", 0, Enumerable.Range(0, CalibrationValues).Select(a => Text(Read(a))).ToArray());
+                    break;
+
+                case 'f':   // write calibration: the values in EEPROM order
+                    for (int i = 1; i < f.Length && i <= CalibrationValues; i++)
+                    {
+                        if (float.TryParse(f[i], NumberStyles.Float, CultureInfo.InvariantCulture, out float cal)) m_eeprom[i - 1] = cal;
+                    }
+                    Reply("f", 0);
+                    break;
+
+                case 'x':   // wait for done: the ack now, the status frame once idle (it is)
+                    Reply("x", 0);
+                    new Thread(() => { Thread.Sleep(50); Status("x"); }) { IsBackground = true }.Start();
+                    break;
+
+                case 'T':   // hardware: X/Y/Z opto, D1-D4, vial, battery and bumper voltage, power source (1 mains), humidity, temperature
+                    Reply("T", 0, "0", "0", "0", "0", "0", "0", "0", "0", "0", "0", "1", "0", "0");
+                    break;
+
+                case 'O':   // plunger home / tool encoder reading
+                    Reply("O", 0, "0");
+                    break;
+
+                case 'N':   // soft reset: restarts into the bootloader while the bootstrap flag is 0
+                    Reply("N", 0);
+                    if (Read(PBootstrapAddress) == 0) EnterBootloader('M');
+                    break;
+
+                case 'w':   // download mode: w,1 hands the line to the secondary processor's bootloader
+                    Reply("w", 0);
+                    if (Arg(f, 1) == "1") EnterBootloader('P');
+                    break;
+
+                default:    // moves, pumps, switches, LEDs, accessories...: accepted
+                    Reply(letter, 0);
+                    break;
+            }
+        }
+
+        private static string Arg(string[] fields, int index)
+        {
+            return index < fields.Length ? fields[index].Trim() : string.Empty;
+        }
+
+        /// <summary>Status layout: state, axes moving, failure fault, sensors, spare, one character each.</summary>
+        private void Status(string letter)
+        {
+            Reply(letter, 0, ((char)('0' + StateIdle)).ToString(), "0", "0", ((char)('0' + SensorMainsPower)).ToString(), "@");
+        }
+
+        private void Reply(string letter, int cc, params string[] fields)
+        {
+            var sb = new StringBuilder();
+            sb.Append((char)STX).Append(',').Append(letter).Append(',').Append(cc);
+            foreach (string field in fields) sb.Append(',').Append(field);
+            sb.Append((char)ETX);
+            Log("-> " + sb.ToString(1, sb.Length - 2));
+            m_pty.Write(Encoding.ASCII.GetBytes(sb.ToString()));
+        }
+
+        #endregion
+
+        #region Bootloader
+
+        private void EnterBootloader(char target)
+        {
+            m_bootTarget = target;
+            m_erased = false;
+            m_blocksWritten = 0;
+            m_pending.Clear();
+            Log(string.Format("bootloader {0}.{1} for processor {2}", m_bootMajor, m_bootMinor, target));
+        }
+
+        private void LeaveBootloader()
+        {
+            Log("bootloader done: " + m_blocksWritten + " blocks written to processor " + m_bootTarget + ", application started");
+            m_bootTarget = '\0';
+        }
+
+        private bool NewProtocol
+        {
+            // From bootloader 1.6 each block ends with two check bytes and is answered with them.
+            get { return m_bootMajor > 1 || (m_bootMajor == 1 && m_bootMinor >= 6); }
+        }
+
+        private void Bootloader()
+        {
+            while (m_pending.Count > 0)
+            {
+                byte command = m_pending[0];
+                if (command == 0xC3)            // ping
+                {
+                    Send(0xC3, (byte)'K');
+                    m_pending.RemoveAt(0);
+                }
+                else if (command == 0xC4)       // version
+                {
+                    Send(0xC4, m_bootMajor, m_bootMinor);
+                    m_pending.RemoveAt(0);
+                }
+                else if (command == 0xC1)       // connect
+                {
+                    Send(m_bootMajor, (byte)'K');
+                    m_pending.RemoveAt(0);
+                }
+                else if (command == 'E' || command == 'C')   // erase the application (or config) flash
+                {
+                    int pages = (FlashSize - BootloaderSize) / PageSize;
+                    var reply = new List<byte> { (byte)pages };
+                    reply.AddRange(Enumerable.Repeat((byte)'.', pages));   // one byte per erased page
+                    reply.Add((byte)'K');
+                    Send(reply.ToArray());
+                    m_erased = true;
+                    m_blocksWritten = 0;
+                    Record(m_bootTarget + " erase");
+                    m_pending.RemoveAt(0);
+                }
+                else                            // block: length, option, address (3 bytes), data, check
+                {
+                    int length = command, tail = NewProtocol ? 2 : 1;
+                    if (m_pending.Count < 5 + length + tail) return;
+                    byte[] block = m_pending.Skip(5).Take(length).ToArray();
+                    int address = (m_pending[2] << 16) | (m_pending[3] << 8) | m_pending[4];
+                    bool ok = true;
+                    if (NewProtocol)
+                    {
+                        // Running sum over the block, every third byte subtracted, sent negated.
+                        int crc = 0;
+                        for (int i = 0; i < block.Length; i++) crc += (i % 3 == 0) ? -block[i] : block[i];
+                        byte low = (byte)(-crc & 0xFF), high = (byte)(-((crc >> 8) & 0xFF) & 0xFF);
+                        ok = m_pending[5 + length] == low && m_pending[6 + length] == high;
+                        Send(low, high, (byte)(ok ? 'K' : 'N'));
+                    }
+                    else
+                    {
+                        Send((byte)'K');
+                    }
+                    if (ok)
+                    {
+                        m_blocksWritten++;
+                        Record(string.Format("{0} {1:X6} {2}", m_bootTarget, address, BitConverter.ToString(block).Replace("-", "")));
+                    }
+                    m_pending.RemoveRange(0, 5 + length + tail);
+                }
+            }
+        }
+
+        private void Send(params byte[] bytes)
+        {
+            m_pty.Write(bytes);
+        }
+
+        private void Record(string line)
+        {
+            Log("flash " + (line.Length > 40 ? line.Substring(0, 40) + "..." : line));
+            if (m_firmwareFile != null) File.AppendAllText(m_firmwareFile, line + Environment.NewLine);
+        }
+
+        #endregion
+
+        private void Log(string text)
+        {
+            if (m_verbose) Console.WriteLine(text.Replace("\x04", "<EOT>").Replace("\r", "<CR>"));
+        }
+    }
+}
