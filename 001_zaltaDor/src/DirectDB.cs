@@ -10,7 +10,7 @@ namespace zaltaDor
     public static class DirectDB
     {
         public static string err_str = "";
-        private static string SQL_CONNECTION_STR = @"Data Source=C:\ProgramData\daltaRa\Database\daltaRa.sdf;Max Database Size=4091;LCID=1033;Encrypt=False;Password=""#""";
+        private static string SQL_CONNECTION_STR = "Data Source=" + System.IO.Path.Combine(daltaRa.Common.daltaRaSpecialFolders.DatabaseFolder, "daltaRa.sdf") + @";Max Database Size=4091;LCID=1033;Encrypt=False;Password=""#""";
         private static SqlCeConnection m_dbConnection = null;
 
         /// <summary>

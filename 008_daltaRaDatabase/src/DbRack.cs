@@ -7,7 +7,7 @@ using System.Linq;
 using daltaRa.Common;
 using Newtonsoft.Json;
 using TelroLix.Core;
-using UofW;
+using static daltaRa.Database.UofW;
 
 
 

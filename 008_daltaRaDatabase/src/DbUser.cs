@@ -5,6 +5,7 @@ using System.Xml.Serialization;
 using TelroLix.Security;
 using daltaRa.Common;
 using Newtonsoft.Json;
+using EnumUserStatus = daltaRa.Database.DbUser.EnumStatus;
 
 namespace daltaRa.Database
 {
@@ -14,6 +15,20 @@ namespace daltaRa.Database
         #region Public Constants
 
         public const string PK_USER_NAME = "Username";
+
+        /// <summary>
+        /// Values of Status; a new account starts as Created.
+        /// </summary>
+        public enum EnumStatus
+        {
+            Active = 1,
+            Expired = 2,
+            Created = 3,
+            PasswordReset = 4,
+            Suspended = 5,
+            Deactivated = 6,
+            Creating = 7
+        }
 
         #endregion
 

@@ -4,7 +4,7 @@ using System.Data.Linq;
 using System.Linq;
 using daltaRa.Common;
 using TelroLix.Core;
-using UofW;
+using static daltaRa.Database.UofW;
 namespace daltaRa.Database
 {
 	public class DbWorkflowRunRepository : RepositoryBase<DbWorkflowRun>
@@ -186,7 +186,7 @@ namespace daltaRa.Database
 			byte[] result;
 			try
 			{
-				string filePath = string.Format("C:\\ProgramData\\daltaRa\\Workflows\\{0}.Xml", workflowName);
+				string filePath = System.IO.Path.Combine(daltaRaSpecialFolders.WorkflowsFolder, string.Format("{0}.Xml", workflowName));
 				// The flag is cleared before the file is opened, so it affects only this one call,
 				// even if the read then fails.
 				if (AppGlobals.runWorkFlowWithoutSaving)

@@ -20,8 +20,8 @@ namespace daltaRa.Database
         {
             // The argument is a bare name; "Run1" maps to
             // C:\ProgramData\daltaRa\Workflows\Run1.Xml.
-            string szFilename = String.Format(@"C:\ProgramData\daltaRa\Workflows\{0}.Xml", XMLFilename);
-            string szDatabasePath = @"C:\ProgramData\daltaRa\Database\daltaRa.sdf";
+            string szFilename = Path.Combine(daltaRa.Common.daltaRaSpecialFolders.WorkflowsFolder, String.Format("{0}.Xml", XMLFilename));
+            string szDatabasePath = Path.Combine(daltaRa.Common.daltaRaSpecialFolders.DatabaseFolder, "daltaRa.sdf");
 
             // Open the file for reading.
             FileStream fsread = new FileStream(szFilename, System.IO.FileMode.Open, System.IO.FileAccess.Read);
@@ -74,7 +74,7 @@ namespace daltaRa.Database
             try
             {
 
-                string szDatabasePath = @"C:\ProgramData\daltaRa\Reports\WFRunDataBase.sdf";
+                string szDatabasePath = Path.Combine(daltaRa.Common.daltaRaSpecialFolders.ProgramDataFolder, "Reports", "WFRunDataBase.sdf");
                 string szXmlFilenameWithPath = filepath;
 
                 // delete file if exists
@@ -184,7 +184,7 @@ namespace daltaRa.Database
         {
             try
             {
-                string szDatabasePath = @"C:\ProgramData\daltaRa\Database\daltaRa.sdf";
+                string szDatabasePath = Path.Combine(daltaRa.Common.daltaRaSpecialFolders.DatabaseFolder, "daltaRa.sdf");
 
                 string szXmlFilenameWithPath = filepath;
 

@@ -16,19 +16,19 @@ namespace daltaRa.Database
         /// <summary>
         /// The main, reports and audit connection strings differ only in the database file path.
         /// </summary>
-        static string SQL_CONNECTION_STR = "Data Source=C:\\ProgramData\\daltaRa\\Database\\daltaRa.sdf;" +
+        static string SQL_CONNECTION_STR = "Data Source=" + System.IO.Path.Combine(Common.daltaRaSpecialFolders.DatabaseFolder, "daltaRa.sdf") + ";" +
                                            "Max Database Size=" + 4091 + ";" +
                                            "LCID=1033;" +
                                            "Encrypt=False;" +
                                            "Password=\"#\"";
 
-        public static string SQL_REPORTS_CONNECTION_STR = "Data Source=C:\\ProgramData\\daltaRa\\Reports\\WFRunDataBase.sdf;" +
+        public static string SQL_REPORTS_CONNECTION_STR = "Data Source=" + System.IO.Path.Combine(Common.daltaRaSpecialFolders.ProgramDataFolder, "Reports", "WFRunDataBase.sdf") + ";" +
                                            "Max Database Size=" + 4091 + ";" +
                                            "LCID=1033;" +
                                            "Encrypt=False;" +
                                            "Password=\"#\"";
 
-        static string SQL_AUDIT_CONNECTION_STR = "Data Source=C:\\ProgramData\\daltaRa\\AuditTrails\\daltaRaAuditTrails.sdf;" +
+        static string SQL_AUDIT_CONNECTION_STR = "Data Source=" + System.IO.Path.Combine(Common.daltaRaSpecialFolders.AuditTrailsDatabaseFolder, "daltaRaAuditTrails.sdf") + ";" +
                                                 "Max Database Size=" + 4091 + ";" +
                                                 "LCID=1033;" +
                                                 "Encrypt=False;" +

@@ -44,7 +44,7 @@ namespace daltaRa.ElectronicSignatures
             // database.
             try
             {
-                this.usersFullName = daltaRa.Database.DirectAccess.RunQuery("SELECT FullName from [User] WHERE Username = '" + SigningManager.EscapeSqlLiteral(_userName) + "';");
+                this.usersFullName = (string)daltaRa.Database.DirectAccess.RunQuery("SELECT FullName from [User] WHERE Username = '" + SigningManager.EscapeSqlLiteral(_userName) + "';");
             }
             catch
             {

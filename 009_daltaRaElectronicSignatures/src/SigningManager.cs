@@ -102,7 +102,7 @@ namespace daltaRa.ElectronicSignatures
         /// </summary>
         public static int GetNextID()
         {
-            int rowCount = DirectAccess.GetTableCount("ElectronicSignatures", false) + 1;
+            int rowCount = (int)DirectAccess.GetTableCount("ElectronicSignatures", false) + 1;
             return rowCount;
         }
 
