@@ -524,7 +524,7 @@ namespace daltaRa.BusinessLayer
 
                 Font titleFont = FontFactory.GetFont("Times-Roman", 12f, new BaseColor(Color.Blue));
                 Font tableHeaderFont = FontFactory.GetFont("Times-Roman", 7f, new BaseColor(Color.Blue));
-                Font tableFont = FontFactory.GetFont("Times-Roman", 7f, BaseColor.BLACK);
+                Font tableFont = FontFactory.GetFont("Times-Roman", 7f, BaseColor.Black);
 
                 // The id is added in brackets only when it is non-empty.
                 Paragraph paragraph = new Paragraph(new Chunk(header + ((id.Length > 0) ? (" (" + id + ")" + Environment.NewLine) : ""), titleFont));
@@ -602,7 +602,7 @@ namespace daltaRa.BusinessLayer
 
             for (var i = 0; i < items.Length; i++)
             {
-                paragraph.Add(items[i] + Environment.NewLine);
+                paragraph.Add(new Chunk(items[i] + Environment.NewLine, paragraph.Font));
             }
 
             table.AddCell(paragraph);
@@ -672,7 +672,7 @@ namespace daltaRa.BusinessLayer
                 string[] lines = (m_finalSummary.Length > 0) ? m_finalSummary.Split('\n') : m_summary.Split('\n');
 
                 var chunk = new Chunk();
-                chunk.Font = FontFactory.GetFont("Times-Roman", 9, BaseColor.BLUE);
+                chunk.Font = FontFactory.GetFont("Times-Roman", 9, BaseColor.Blue);
 
                 for (var k = 0; k < (lines).Count(); k++)
                 {
@@ -690,7 +690,7 @@ namespace daltaRa.BusinessLayer
                 cell.Padding                   = 4f;
                 // All four borders are drawn in white, so no frame shows on a white page.
                 cell.Border                    = PdfPCell.BOTTOM_BORDER | PdfPCell.TOP_BORDER | PdfPCell.LEFT_BORDER | PdfPCell.RIGHT_BORDER;
-                cell.BorderColor               = BaseColor.WHITE;
+                cell.BorderColor               = BaseColor.White;
                 cell.HorizontalAlignment       = iTextSharp.text.Element.ALIGN_LEFT;
 
                 var table                      = new PdfPTable(1);

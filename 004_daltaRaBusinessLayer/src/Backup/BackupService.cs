@@ -23,13 +23,13 @@ public class BackupService : IBackupService
 	/// Also the starting folder for the save and open dialogs, and the output folder for silent
 	/// backups.
 	/// </summary>
-	public string m_packagedContentsPath = "C:/daltaRa";
+	public string m_packagedContentsPath = daltaRaSpecialFolders.BaseRootFolder;
 
-	const string DATA_DIR = "C:/ProgramData/daltaRa";
-	const string DALTARA_DIR = "C:/Program Files (x86)/daltaRa";
+	static string DATA_DIR => daltaRaSpecialFolders.ProgramDataFolder;
+	static string DALTARA_DIR => daltaRaSpecialFolders.BaseDirectory;
 	const string BACKUP_LOG_NAME = "BACKUP_LOG.txt";
 	const string MANIFEST_FILENAME = "daltaRaApp.exe.manifest";
-	const string MSI_VERSION_FILE = @"C:\daltaRa\Current\MsiVersion.txt";
+	static string MSI_VERSION_FILE => System.IO.Path.Combine(daltaRaSpecialFolders.BaseRootFolder, "Current", "MsiVersion.txt");
 	public string m_log_file = "";
 	public string m_destinationFolder = "";
 	/// <summary>
@@ -155,7 +155,7 @@ public class BackupService : IBackupService
 				// The silent backup name is "<full packaged
 				// path>\daltaRa-BACKUP-v<version>-<date>.ebackup", with '/', ' ' and ':' in the date
 				// replaced by '-' so the name is a valid file name.
-				string selectedFilename = $"{backupPath}\\daltaRa-BACKUP-{typeVersion}{new daltaRaDateTime().GetDateString(true).Replace("/", "-").Replace(" ", "-").Replace(":", "-")}{EXTENSION}";
+				string selectedFilename = $"{backupPath}/daltaRa-BACKUP-{typeVersion}{new daltaRaDateTime().GetDateString(true).Replace("/", "-").Replace(" ", "-").Replace(":", "-")}{EXTENSION}";
 
 				// The working folder is the archive path without ".ebackup", using forward
 				// slashes. CreateFullSystemBackup fills this folder and then compresses it to the
@@ -452,7 +452,7 @@ public class BackupService : IBackupService
 
 			// The manifest path is built with a backslash here, while the checks in
 			// PrepareForRestore use forward slashes. Windows accepts both separators.
-			version = new System.Version(GetVersionFromManifest(unzippedBackupLocation + "\\DALTARA", MANIFEST_FILENAME));
+			version = new System.Version(GetVersionFromManifest(unzippedBackupLocation + "/DALTARA", MANIFEST_FILENAME));
 		}
 		catch (System.Exception e)
 		{
@@ -483,7 +483,7 @@ public class BackupService : IBackupService
 				return;
 			}
 
-			string ok = ShowPrologMessage(unzipName + "\\DALTARA");
+			string ok = ShowPrologMessage(unzipName + "/DALTARA");
 			if (ok == "Cancel")
 			{
 				Rollback(unzipName);
@@ -679,7 +679,7 @@ public class BackupService : IBackupService
 		char cQuote = '"';
 		try
 		{
-			var lines = System.IO.File.ReadAllLines(manifestLocation + '\\' + manifestName);
+			var lines = System.IO.File.ReadAllLines(System.IO.Path.Combine(manifestLocation, manifestName));
 			for (int i = 0; i < lines.Length; i++)
 			{
 				if (lines[i].Contains("<entryPoint>"))
@@ -696,7 +696,7 @@ public class BackupService : IBackupService
 
 	private string RunRestore(string unzippedRestoreFilesLocation, bool runningFromVisualStudio)
 	{
-		string filename = @"C:\daltaRa\Current\priveTor.exe".Replace("\\", "/");
+		string filename = System.IO.Path.Combine(daltaRaSpecialFolders.BaseRootFolder, "Current", "priveTor.exe");
 		System.Diagnostics.ProcessStartInfo si = new System.Diagnostics.ProcessStartInfo();
 		// The extracted folder path is quoted so that spaces survive. The second argument is the
 		// literal "true" or "false".
@@ -733,8 +733,8 @@ public class BackupService : IBackupService
 		{ return "Failed to Create Directory: " + destinationFolder + "/INSTALLER"; }
 		try
 		{
-			System.IO.File.Copy(@"C:\daltaRa\Current\Setup.msi", destinationFolder + "/INSTALLER/Setup.msi");
-			System.IO.File.Copy(@"C:\daltaRa\Current\setup.exe", destinationFolder + "/INSTALLER/setup.exe");
+			System.IO.File.Copy(System.IO.Path.Combine(daltaRaSpecialFolders.BaseRootFolder, "Current", "Setup.msi"), destinationFolder + "/INSTALLER/Setup.msi");
+			System.IO.File.Copy(System.IO.Path.Combine(daltaRaSpecialFolders.BaseRootFolder, "Current", "setup.exe"), destinationFolder + "/INSTALLER/setup.exe");
 		}
 		catch
 		{

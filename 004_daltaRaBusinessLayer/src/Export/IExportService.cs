@@ -1,4 +1,4 @@
-using CsvHelper.Configuration;
+using CsvConfiguration = CsvHelper.Configuration.Configuration;
 using System.Windows.Forms;
 
 namespace daltaRa.BusinessLayer.Export

@@ -6,9 +6,9 @@ namespace daltaRa.BusinessLayer.Import
     /// <summary>
     /// Column names match property names; Label is the key that import matching and deletion go by.
     /// </summary>
-    public class DbAuditTrailDescriptionMap : CsvClassMap<DbAuditTrailDescription>
+    public class DbAuditTrailDescriptionMap : ClassMap<DbAuditTrailDescription>
     {
-        public override void CreateMap()
+        public DbAuditTrailDescriptionMap()
         {
             Map(m => m.Label);
             Map(m => m.Description);

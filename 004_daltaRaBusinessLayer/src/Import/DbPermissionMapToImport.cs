@@ -6,7 +6,7 @@ namespace daltaRa.BusinessLayer.Import
     /// <summary>
     /// CSV mapping for importing permissions; HasChanges is change-tracking state, not a column.
     /// </summary>
-    public class DbPermissionMapToImport : CsvClassMap<DbPermission>
+    public class DbPermissionMapToImport : ClassMap<DbPermission>
     {
         public DbPermissionMapToImport()
         {

@@ -6,9 +6,9 @@ namespace daltaRa.BusinessLayer.Import
     /// <summary>
     /// CSV mapping for importing settings. Only the stored value text is mapped.
     /// </summary>
-    public class DbSettingsMap : CsvClassMap<DbSetting>
+    public class DbSettingsMap : ClassMap<DbSetting>
     {
-        public override void CreateMap()
+        public DbSettingsMap()
         {
             Map(m => m.SettingID);
             Map(m => m.Category);

@@ -8,9 +8,9 @@ namespace daltaRa.BusinessLayer.Import
     /// Maps each listed property to the CSV column of the same name, so the file header must use
     /// these property names.
     /// </summary>
-    public class DbSubToolClassMap : CsvClassMap<DbSubToolClass>
+    public class DbSubToolClassMap : ClassMap<DbSubToolClass>
     {
-        public override void CreateMap()
+        public DbSubToolClassMap()
         {
             Map(m => m.SubToolClassID);
             Map(m => m.CanAspirate);

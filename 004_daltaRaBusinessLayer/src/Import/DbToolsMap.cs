@@ -7,9 +7,9 @@ namespace daltaRa.BusinessLayer.Import
     /// CSV mapping for importing tools. Members mapped here become columns; the ignored ones are
     /// left out of the file.
     /// </summary>
-    public class DbToolsMap :CsvClassMap<DbTool>
+    public class DbToolsMap : ClassMap<DbTool>
     {
-        public override void CreateMap()
+        public DbToolsMap()
         {
                         Map(m =>m.ToolID); 
             Map(m => m.SerialNo);

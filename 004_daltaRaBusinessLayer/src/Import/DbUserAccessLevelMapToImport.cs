@@ -7,7 +7,7 @@ namespace daltaRa.BusinessLayer.Import
     /// CSV mapping for importing user access levels; HasChanges is excluded because it is not a
     /// data column.
     /// </summary>
-    public class DbUserAccessLevelMapToImport : CsvClassMap<DbUserAccessLevel>
+    public class DbUserAccessLevelMapToImport : ClassMap<DbUserAccessLevel>
     {
         public DbUserAccessLevelMapToImport()
         {

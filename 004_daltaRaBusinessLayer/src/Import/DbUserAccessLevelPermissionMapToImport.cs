@@ -8,7 +8,7 @@ namespace daltaRa.BusinessLayer.Import
     /// CSV mapping for access-level-permission links, keyed by access level and permission ID;
     /// HasChanges is not imported.
     /// </summary>
-    public class DbUserAccessLevelPermissionMapToImport : CsvClassMap<DbUserAccessLevelPermission>
+    public class DbUserAccessLevelPermissionMapToImport : ClassMap<DbUserAccessLevelPermission>
     {
         public DbUserAccessLevelPermissionMapToImport()
         {

@@ -1,13 +1,10 @@
 using daltaRa.BusinessLayer.AuditTrails;
 using daltaRa.BusinessLayer.Debug;
-using daltaRa.BusinessLayer.Electronic_Signatures;
-using daltaRa.BusinessLayer.FileOperationsManager;
 using daltaRa.BusinessLayer.User;
 using daltaRa.Common;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Database;
 using daltaRa.Database.Permissions;
-using daltaRa.Database.FileOperationsManager;
 using TelroLix.Extensions;
 using TelroLix.Helpers;
 using System;
@@ -21,7 +18,7 @@ using System.Linq;
 using System.Windows.Forms;
 using System.Xml;
 using CsvHelper;
-using CsvHelper.Configuration;
+using CsvConfiguration = CsvHelper.Configuration.Configuration;
 
 namespace daltaRa.BusinessLayer.Import
 {
@@ -1242,7 +1239,7 @@ namespace daltaRa.BusinessLayer.Import
 			bool updateExists = false;
 			try
 			{
-				updateExists = File.Exists("C:\\ProgramData\\daltaRa\\Data\\udtRC.txt");
+				updateExists = File.Exists(Path.Combine(daltaRaSpecialFolders.DataFolder, "udtRC.txt"));
 
 				FileInfo[] fileList = folderInfo.GetFiles("*.rcls");
 
@@ -1266,7 +1263,7 @@ namespace daltaRa.BusinessLayer.Import
 			finally
 			{
 				if (updateExists)
-					File.Delete("C:\\ProgramData\\daltaRa\\Data\\udtRC.txt");
+					File.Delete(Path.Combine(daltaRaSpecialFolders.DataFolder, "udtRC.txt"));
 			}
 			return wasUpdated;
 		}
@@ -1546,7 +1543,7 @@ namespace daltaRa.BusinessLayer.Import
 			bool updateExists = false;
 			try
 			{
-				updateExists = File.Exists("C:\\ProgramData\\daltaRa\\Data\\udtTC.txt");
+				updateExists = File.Exists(Path.Combine(daltaRaSpecialFolders.DataFolder, "udtTC.txt"));
 				FileInfo[] fileList = folderInfo.GetFiles("*.tcls");
 
 				for (int fileIndex = 0; fileIndex < fileList.Length; fileIndex++)
@@ -1568,7 +1565,7 @@ namespace daltaRa.BusinessLayer.Import
 			finally
 			{
 				if (updateExists)
-					File.Delete("C:\\ProgramData\\daltaRa\\Data\\udtTC.txt");
+					File.Delete(Path.Combine(daltaRaSpecialFolders.DataFolder, "udtTC.txt"));
 			}
 			return wasUpdated;
 		}
@@ -1586,14 +1583,14 @@ namespace daltaRa.BusinessLayer.Import
 			bool updateExists = false;
 			try
 			{
-				updateExists = File.Exists("C:\\ProgramData\\daltaRa\\Data\\udtSTC.txt");
+				updateExists = File.Exists(Path.Combine(daltaRaSpecialFolders.DataFolder, "udtSTC.txt"));
 
-				ImportSubToolClassesFromCSV(path + "\\SubToolClasses.csv");
+				ImportSubToolClassesFromCSV(Path.Combine(path, "SubToolClasses.csv"));
 			}
 			finally
 			{
 				if (updateExists)
-					File.Delete("C:\\ProgramData\\daltaRa\\Data\\udtSTC.txt");
+					File.Delete(Path.Combine(daltaRaSpecialFolders.DataFolder, "udtSTC.txt"));
 			}
 		}
 
@@ -2199,7 +2196,7 @@ namespace daltaRa.BusinessLayer.Import
 		/// </remarks>
 		public void ImportSettings(bool cutoffEnabled)
 		{
-			string filePath = daltaRaSpecialFolders.SettingsFolder + @"\" + "Settings.csv";
+			string filePath = Path.Combine(daltaRaSpecialFolders.SettingsFolder, "Settings.csv");
 			this.ImportSettingsFromCSV(filePath, cutoffEnabled);
 		}
 
@@ -2918,7 +2915,7 @@ namespace daltaRa.BusinessLayer.Import
 		/// <param name="folderPath">The folder path.</param>
 		public void ImportPermissions(string folderPath)
 		{
-            using (StreamReader sr = new StreamReader(folderPath + "\\Permission.csv"))
+            using (StreamReader sr = new StreamReader(Path.Combine(folderPath, "Permission.csv")))
 			{
 				using (CsvReader csvReader = new CsvReader(sr, new CsvConfiguration()))
 				{
@@ -2988,7 +2985,7 @@ namespace daltaRa.BusinessLayer.Import
 		public void ImportUserAccessLevels(string folderPath)
 		{
 
-			using (StreamReader sr = new StreamReader(folderPath + "\\UserAccessLevel.csv"))
+			using (StreamReader sr = new StreamReader(Path.Combine(folderPath, "UserAccessLevel.csv")))
 			{
 				using (CsvReader csvReader = new CsvReader(sr, new CsvConfiguration()))
 				{
@@ -3020,7 +3017,7 @@ namespace daltaRa.BusinessLayer.Import
 		/// <param name="folderPath">The folder path.</param>
 		public void ImportUserAccessLevelPermissions(string folderPath)
 		{
-			using (StreamReader sr = new StreamReader(folderPath + "\\UserAccessLevelPermission.csv"))
+			using (StreamReader sr = new StreamReader(Path.Combine(folderPath, "UserAccessLevelPermission.csv")))
 			{
 				using (CsvReader csvReader = new CsvReader(sr, new CsvConfiguration()))
 				{
@@ -3059,7 +3056,7 @@ namespace daltaRa.BusinessLayer.Import
 			List<string> toolIDsFromCSV = new List<string>();
 
 
-			using (StreamReader sr = new StreamReader(folderPath + "\\DefaultSystemTools.csv"))
+			using (StreamReader sr = new StreamReader(Path.Combine(folderPath, "DefaultSystemTools.csv")))
 			{
 				using (CsvReader csvReader = new CsvReader(sr, new CsvConfiguration()))
 				{

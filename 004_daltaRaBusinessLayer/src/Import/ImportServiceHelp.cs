@@ -67,7 +67,7 @@ namespace daltaRa.BusinessLayer.Import
             AddHelp(notAvailable);
             // The template is also written to the help folder, where the next ImportHelp reads it
             // and may delete it.
-            File.WriteAllBytes(daltaRaSpecialFolders.HelpFolder + "\\Not Available.rtf", notAvailable.HelpData);
+            File.WriteAllBytes(Path.Combine(daltaRaSpecialFolders.HelpFolder, "Not Available.rtf"), notAvailable.HelpData);
             notAvailable = null;
 
             // Always returns an empty string.

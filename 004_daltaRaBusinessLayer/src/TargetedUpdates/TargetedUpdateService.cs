@@ -33,12 +33,13 @@ namespace daltaRa.BusinessLayer.TargetedUpdates
         public enum UpdateStatus
         {
             Success = 0,
+            Successfull = Success,
             Failed = 1,
             NotRequired = 2,
         }
         #endregion
 
-        static String updateFolderPath = @"C:\ProgramData\daltaRa\Data\Updates";
+        static String updateFolderPath => Path.Combine(daltaRaSpecialFolders.DataFolder, "Updates");
 
         private bool CheckUpdateIntegrity(string subDirectory, string fileExtension)
         {
@@ -123,7 +124,7 @@ namespace daltaRa.BusinessLayer.TargetedUpdates
                 {
                     // Update Settings
                     String settingsPath = Path.Combine(updateFolderPath, settingsUpdateDirectory);
-                    importService.ImportSettingsFromCSV(settingsPath + "\\Settings.csv",false);
+                    importService.ImportSettingsFromCSV(Path.Combine(settingsPath, "Settings.csv"),false);
 
                     // Check for the setting that got changed
                     Tuple<string, DataTable> t = importService.CheckForSettingsChanges();
@@ -194,7 +195,7 @@ namespace daltaRa.BusinessLayer.TargetedUpdates
                 if (Directory.Exists(Path.Combine(updateFolderPath, subToolClassUpdateDirectory)))
                 {
                     var subToolClassUpdatePath = Path.Combine(updateFolderPath, subToolClassUpdateDirectory);
-                    importService.ImportSubToolClassesFromCSV(subToolClassUpdatePath + "\\SubToolClasses.csv");
+                    importService.ImportSubToolClassesFromCSV(Path.Combine(subToolClassUpdatePath, "SubToolClasses.csv"));
                     response.Status = UpdateStatus.Success;
                     response.ChangeSet = null; // if no file changes are done just return null
                     auditTrailsService.ReportAction("SoftwareUpdate", "Targeted Updates", EnumAuditEventLabel.MINOR_SOFTWARE_UPDATE.ToString(), new string[] { subToolClassUpdateDirectory });
@@ -285,7 +286,7 @@ namespace daltaRa.BusinessLayer.TargetedUpdates
             string[] fileNameSplit = updateFileName.Split('.');
             string encryptedUpdateFile = fileNameSplit[0] + ".zip";
 
-            string encrypedUpdateFilePath = @"C:\ProgramData\daltaRa\Data\Updates";
+            string encrypedUpdateFilePath = updateFolderPath;
 
             try
             {
