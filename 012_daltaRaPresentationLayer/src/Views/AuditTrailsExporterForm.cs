@@ -7,6 +7,7 @@ using System.Runtime.InteropServices;
 using System.Windows.Forms;
 
 using daltaRa.BusinessLayer;
+using EnumAuditEventLabel = daltaRa.BusinessLayer.AuditTrails.EnumAuditEventLabel;
 using daltaRa.CSPopup;
 using daltaRa.Commands;
 using daltaRa.Common;

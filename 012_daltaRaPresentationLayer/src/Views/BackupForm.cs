@@ -91,7 +91,7 @@ namespace daltaRa.PresentationLayer.Views
             PresentationLayer.Models.AuditTrailsModel.ReportAction(
                 "System",
                 "Backup And Restore",
-                PresentationLayer.Models.EnumAuditEventLabel.START_BACKUP_OR_RESTORE.ToString(),
+                EnumAuditEventLabel.START_BACKUP_OR_RESTORE.ToString(),
                 info);
         }
 
@@ -323,7 +323,7 @@ namespace daltaRa.PresentationLayer.Views
                 Models.AuditTrailsModel.ReportAction(
                             "Navigate",
                             "Backup And Restore Log",
-                            Models.EnumAuditEventLabel.BACKUP_AND_RESTORE_CLICK.ToString(),
+                            EnumAuditEventLabel.BACKUP_AND_RESTORE_CLICK.ToString(),
                             "Backup");
 
                 // BackupService.ShowMessage is static. The handler is attached only when none is
@@ -351,7 +351,7 @@ namespace daltaRa.PresentationLayer.Views
                 Models.AuditTrailsModel.ReportAction(
                             "Navigate",
                             "Backup And Restore Log",
-                            Models.EnumAuditEventLabel.BACKUP_AND_RESTORE_CLICK.ToString(),
+                            EnumAuditEventLabel.BACKUP_AND_RESTORE_CLICK.ToString(),
                             "Restore");
 
                 if (BackupService.ShowMessage == null)
@@ -378,7 +378,7 @@ namespace daltaRa.PresentationLayer.Views
                 Models.AuditTrailsModel.ReportAction(
                             "Navigate",
                             "Backup And Restore Log",
-                            Models.EnumAuditEventLabel.BACKUP_AND_RESTORE_CLICK.ToString(),
+                            EnumAuditEventLabel.BACKUP_AND_RESTORE_CLICK.ToString(),
                             "Archive");
 
                 // Only the Workflow Reports and Audit Trails selections lead to an archive.
