@@ -5,16 +5,17 @@ using System.Threading;
 using daltaRa.Common;
 using daltaRa.Common.CfgData;
 using daltaRa.Common.ResultsData;
-using daltaRa.Common.SPEData;
-using daltaRa.Common.BackgroundProcesses;
+using static daltaRa.Common.SPEData;
+using static daltaRa.Common.BackgroundProcesses;
 using TelroLix.Messaging.daltaRaActivex.Client.ActivexObj;
 using daltaRa.Common.wf;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Database.WorkflowReports;
 using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.Data.WFData.UofW;
 using daltaRa.Database.Accessories;
-using daltaRa.Common.AccData;
+using static daltaRa.Common.AccData;
+using VacManifold = daltaRa.Common.SPEData.VacManifold;
 
 namespace daltaRa.Sampler
 {

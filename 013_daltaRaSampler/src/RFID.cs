@@ -5,6 +5,7 @@ using System.Text;
 using daltaRa.Common;
 using System.Threading;
 using daltaRa.Common.WF_RUN_TIME;
+using Ascii = daltaRa.Sampler.MyConstants;
 
 namespace daltaRa.Sampler
 {

@@ -768,7 +768,7 @@ namespace daltaRa.Sampler
                             for (var currentState = daltaRaSampler.Instance.GetStatus(daltaRaSampler.enumStatusDetection.None, false, true); currentState != EnumStateMachine.IDLE;
                                  currentState = daltaRaSampler.Instance.GetStatus(daltaRaSampler.enumStatusDetection.None, false, true))
                             {
-                                if (currentState == EnumStateMachine.FAULT || daltaRaSampler.Instance.FailureFault != EnumInstrumentFaultDetails.None)
+                                if (currentState == EnumStateMachine.FAULT || daltaRaSampler.Instance.FailureFault != EnumFailureFault.FF_NONE)
                                 {
                                     daltaRaSampler.Instance.Abort();
 

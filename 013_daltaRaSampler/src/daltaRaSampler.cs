@@ -14,10 +14,11 @@ using daltaRa.BusinessLayer.AuditTrails;
 using daltaRa.BusinessLayer.Debug;
 using daltaRa.CSPopup;
 using daltaRa.Common;
-using daltaRa.Common.AccData;
+using static daltaRa.Common.AccData;
 using daltaRa.Common.CommandLogs;
 using daltaRa.Common.Interfaces_C;
-using daltaRa.Common.SPEData;
+using static daltaRa.Common.SPEData;
+using VacManifold = daltaRa.Common.SPEData.VacManifold;
 using daltaRa.Data;
 using daltaRa.Database;
 
@@ -143,6 +144,8 @@ namespace daltaRa.Sampler
 
         #region -- Properties,  Variables, Statics, etc --
         public const string DALTARA_VR = "daltaRa VR";
+        /// <summary>Passes commands through to the RFID reader (CMDID.READWRITE_RFID).</summary>
+        public const string PASSTHROUGH_COMMAND = "v";
 
         public static class ConnectionStatus {
             private static string m_firstConnectionSerial = "";
@@ -233,7 +236,7 @@ namespace daltaRa.Sampler
         private float m_plungerHomePos;
         private bool m_reconnecting;
         private bool m_IsConnected;
-        public Comms.EnumCommsType m_commsType = Comms.EnumCommsType.NONE;
+        public Comms.EnumCommsType m_commsType = Comms.EnumCommsType.None;
         private bool m_doingFZMove;
         private string m_version = string.Empty;
         private Stopwatch Stopwatch_recordTemp = new Stopwatch();
@@ -346,7 +349,7 @@ namespace daltaRa.Sampler
         public void ReleaseSerialPort() {
             m_serialPort = null;
             m_IsConnected = false;
-            m_commsType = Comms.EnumCommsType.NONE;
+            m_commsType = Comms.EnumCommsType.None;
         }
 
         #region -- Status/General --
@@ -377,7 +380,7 @@ namespace daltaRa.Sampler
                 {
                     m_serialPort.Close();
                     m_IsConnected = false;
-                    m_commsType = Comms.EnumCommsType.NONE;
+                    m_commsType = Comms.EnumCommsType.None;
                 }
             }
             catch { }
@@ -392,7 +395,7 @@ namespace daltaRa.Sampler
                     m_serialPort.Close();
                     m_serialPort = null;
                     m_IsConnected = false;
-                    m_commsType = Comms.EnumCommsType.NONE;
+                    m_commsType = Comms.EnumCommsType.None;
                 }
             }
             catch { }
@@ -4144,7 +4147,7 @@ namespace daltaRa.Sampler
                         return -2;
                     else if (lastPortUsed > 0 && !Instance.ValidPort(lastPortUsed)) //this means something wrong with the USB connection
                         return -1;
-                    Instance.m_commsType = Comms.EnumCommsType.NONE;
+                    Instance.m_commsType = Comms.EnumCommsType.None;
                     wfGraphicRouter.FireCommand(EnumGraphicCommandID.RECONNECT_form);
                     return -1;
                 }
@@ -4172,6 +4175,11 @@ namespace daltaRa.Sampler
         {
 
             Comms.ResetCommstype();
+            // Until a connection has chosen its type, the port is looked for over USB.
+            if (Comms.CommsType == Comms.EnumCommsType.None)
+            {
+                Comms.CommsType = Comms.EnumCommsType.USB;
+            }
 
             // Unless forced, an existing connection is reused and its port returned.
             if (!forceReconnect && IsConnected)
@@ -4198,7 +4206,7 @@ namespace daltaRa.Sampler
                     communicationPortID = Convert.ToInt16(dbOption.Value);
                 }
             }
-            else if (Comms.CommsType == Comms.EnumCommsType.BLUETOOTH) {
+            else if (Comms.CommsType == Comms.EnumCommsType.Bluetooth) {
                 dbOption = sRepo.GetSingle("DefaultBluetoothPort", true);
                 if (dbOption.Value == String.Empty)
                 {
@@ -4214,7 +4222,7 @@ namespace daltaRa.Sampler
             ___retVal = InitConnect(communicationPortID, showMsg, skipBootloaderSleep); // calls DoConnect(communicationPortID, showMsg)
             // A newly found port is saved as the default, except in ALL mode. Save errors are
             // ignored.
-            if (Comms.CommsType != Comms.EnumCommsType.ALL && ___retVal != -1 && ___retVal != m_connectedPortNumber)
+            if (Comms.CommsType != Comms.EnumCommsType.Auto && ___retVal != -1 && ___retVal != m_connectedPortNumber)
             {
                 Reset_SetPositions();
                 try
@@ -4347,7 +4355,7 @@ namespace daltaRa.Sampler
                     Base_Form.Show_ConnectMsg(string.Format("Connecting to daltaRa{0}Detecting suitable USB ports", Environment.NewLine), 5000);
                 }
             }
-            else if (Comms.CommsType == Comms.EnumCommsType.BLUETOOTH)
+            else if (Comms.CommsType == Comms.EnumCommsType.Bluetooth)
             {
                 if (showMsg)
                 {
@@ -4369,14 +4377,14 @@ namespace daltaRa.Sampler
             {
                 portName = String.Empty;
                 //check if it is already in the PortNames of the SerialPort, compare with the choosing connection methods
-                if (((Comms.CommsType == Comms.EnumCommsType.USB) && (!ports_existing[k].ToUpper().Contains("BLUETOOTH"))) || (Comms.CommsType == Comms.EnumCommsType.ALL))
+                if (((Comms.CommsType == Comms.EnumCommsType.USB) && (!ports_existing[k].ToUpper().Contains("BLUETOOTH"))) || (Comms.CommsType == Comms.EnumCommsType.Auto))
                 {
                     Comms.CommsType = Comms.EnumCommsType.USB;
                     portName = ports_existing[k].Split('-')[0].Trim();
                 }
-                else if (((Comms.CommsType == Comms.EnumCommsType.BLUETOOTH) && (ports_existing[k].ToUpper().Contains("BLUETOOTH"))) || (Comms.CommsType == Comms.EnumCommsType.ALL))
+                else if (((Comms.CommsType == Comms.EnumCommsType.Bluetooth) && (ports_existing[k].ToUpper().Contains("BLUETOOTH"))) || (Comms.CommsType == Comms.EnumCommsType.Auto))
                 {
-                    Comms.CommsType = Comms.EnumCommsType.BLUETOOTH;
+                    Comms.CommsType = Comms.EnumCommsType.Bluetooth;
                     portName = ports_existing[k].Split('-')[0].Trim();
                 }
 
@@ -4593,7 +4601,7 @@ namespace daltaRa.Sampler
 
                 DbSetting sDb = null;
 
-                if (m_commsType == Comms.EnumCommsType.BLUETOOTH) { 
+                if (m_commsType == Comms.EnumCommsType.Bluetooth) { 
                     sDb = SysData.UofW.Settings.GetSingle("DefaultBluetoothPort");
                 }
                 else if (m_commsType == Comms.EnumCommsType.USB) {
