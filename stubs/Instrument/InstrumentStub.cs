@@ -59,6 +59,7 @@ namespace InstrumentStub
         // EEPROM addresses the stand-in reads itself.
         private const int SerialNumberAddress = 18, PBootstrapAddress = 403, FInitAddress = 436, OfflineAddress = 21;
         private const int CalibrationValues = 18;   // calibration sits at EEPROM 0..17
+        private const int CalToolRackY = 10, CalToolRackZ = 11, CalDate = 15;
         // Flash of the processors: 512 KB with a 16 KB bootloader, erased in 4 KB pages.
         private const int FlashSize = 524288, BootloaderSize = 16384, PageSize = 4096;
 
@@ -87,6 +88,10 @@ namespace InstrumentStub
 
             m_eeprom[PBootstrapAddress] = 1;   // application firmware present
             m_eeprom[FInitAddress] = 1700;     // F axis initialisation value set
+            // Calibrated (YYMMDD), with the tool rack where demo mode puts it; no deck corrections.
+            m_eeprom[CalDate] = 240101;
+            m_eeprom[CalToolRackY] = -32;
+            m_eeprom[CalToolRackZ] = 33;
             m_eeprom[SerialNumberAddress] = Parse(Option(options, "serial", "1001"));
             m_eeprom[OfflineAddress] = Parse(Option(options, "offline", "0"));
             foreach (string setting in eeprom)
