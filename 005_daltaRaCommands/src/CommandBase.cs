@@ -36,6 +36,24 @@ namespace daltaRa.Commands
         public const int K_XCHANGE_TO_DECK = 350;
         public const float NEEDLE_VARIATION_COMPENSATION = 2f;
         public const float DEFAULT_NEEDLE_TIP_RINSE_TIME = 5f;
+
+        // Other names the commands give the MoveCommands sentinels: a position or speed that
+        // leaves its axis as it is, and a pot (motor current) that is left as it is.
+        public const float Dont_Set = MoveCommands.NoMove;
+        public const float NOT_MOVING = MoveCommands.NoMove;
+        public const float SPEED_NOT_SPECIFIED = MoveCommands.NoSpeed;
+        public const int DEFAULT_X_BRAKE = MoveCommands.NoPort;
+        public const int DEFAULT_Y_BRAKE = MoveCommands.NoPort;
+        public const int DEFAULT_R_BRAKE = MoveCommands.NoPort;
+        public const int DEFAULT_B_BRAKE = MoveCommands.NoPort;
+        public const int pickup_siring_pickup_xstepper_guardVLevelNum = MoveCommands.NoPort;
+        public const int pickup_siring_pickup_rstepper_guardVLevelNum = MoveCommands.NoPort;
+        public const int pickup_siring_pickup_pstepper_guardVLevelNum = MoveCommands.NoPort;
+        public const int pickup_siring_park_xstepper_guardVLevelNum = MoveCommands.NoPort;
+        // What a move waits for: all axes.
+        public const string FEET_TYPE_TO_MOVE = "All";
+        // A rack height or needle extend that is not set (the database default).
+        public const float DONT_MODIFY = -1f;
         private wfRacks m_racks;
 
         private static readonly IWorkflowReportsService _workflowReportsService = new WorkflowReportsService();
