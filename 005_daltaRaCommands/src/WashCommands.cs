@@ -1284,7 +1284,6 @@ namespace daltaRa.Commands
                     moveF, Speed.FZ, -1,
                     -1000, -1000, -1,
                     -1000, -1000, -1,
-                    -1000, -1000, -1,
                     -1000, 0, -1000, 0);
             }
             else
