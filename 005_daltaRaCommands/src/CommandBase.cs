@@ -54,6 +54,12 @@ namespace daltaRa.Commands
         public const string FEET_TYPE_TO_MOVE = "All";
         // A rack height or needle extend that is not set (the database default).
         public const float DONT_MODIFY = -1f;
+
+        /// <summary>
+        /// When the LH task closes the Eppendorf lids: "AFTER DISPENSE", "AT TASK COMPLETION" or
+        /// empty (never).
+        /// </summary>
+        public static string CloseEppendorfLid = string.Empty;
         private wfRacks m_racks;
 
         private static readonly IWorkflowReportsService _workflowReportsService = new WorkflowReportsService();
