@@ -5,9 +5,9 @@ using System.Collections.Generic;
 using System.Windows.Forms;
 
 using daltaRa.Common;
-using daltaRa.Common.AccData;
-using daltaRa.Common.BackgroundProcesses;
-using daltaRa.Common.SPEData;
+using static daltaRa.Common.AccData;
+using static daltaRa.Common.BackgroundProcesses;
+using static daltaRa.Common.SPEData;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.PresentationLayer.Debug;

@@ -10,7 +10,7 @@ using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.Commands;
 using daltaRa.Commands.Common;
 using daltaRa.Common;
-using daltaRa.Common.AccData;
+using static daltaRa.Common.AccData;
 using daltaRa.Common.Accessory;
 using daltaRa.Common.Audit;
 using daltaRa.CSPopup;

@@ -6,8 +6,8 @@ using System.Windows.Forms;
 
 using daltaRa.Database;
 using daltaRa.Common;
-using daltaRa.Common.DeckGroups;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.DeckGroups;
+using static daltaRa.Common.ToolData;
 using daltaRa.Sampler;
 using daltaRa.Data;
 using daltaRa.BusinessLayer.WorkflowReports;

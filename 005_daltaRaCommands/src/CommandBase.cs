@@ -16,12 +16,12 @@ namespace daltaRa.Commands
     using System.Windows.Forms;
     using daltaRa.Data;
     using static daltaRa.Common.WF_RUN_TIME;
-    using daltaRa.Common.DeckGroups;
+    using static daltaRa.Common.DeckGroups;
     using daltaRa.BusinessLayer.Debug;
     using daltaRa.BusinessLayer.WorkflowReports;
     using daltaRa.Database;
     using System.Reflection;
-    using daltaRa.Sampler.AccessoryRead;
+    using static daltaRa.Sampler.AccessoryRead;
     using daltaRa.Database.WorkflowReports;
     
 

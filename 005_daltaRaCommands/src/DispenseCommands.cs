@@ -4,10 +4,10 @@ using daltaRa.Sampler;
 using daltaRa.Common;
 using daltaRa.Database;
 using daltaRa.Data;
-using daltaRa.Common.BackgroundProcesses;
-using daltaRa.Common.DeckGroups;
+using static daltaRa.Common.BackgroundProcesses;
+using static daltaRa.Common.DeckGroups;
 using System.Linq;
-using daltaRa.Sampler.AccessoryRead;
+using static daltaRa.Sampler.AccessoryRead;
 using daltaRa.BusinessLayer.WorkflowReports;
 
 namespace daltaRa.Commands

@@ -3,8 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading;
 using daltaRa.Common;
-using daltaRa.Common.BackgroundProcesses;
-using daltaRa.Sampler.AccessoryRead;
+using static daltaRa.Common.BackgroundProcesses;
+using static daltaRa.Sampler.AccessoryRead;
 using daltaRa.Sampler;
 
 namespace daltaRa.Commands

@@ -6,7 +6,7 @@ using daltaRa.BusinessLayer.Tools;
 using daltaRa.Common;
 using daltaRa.Common.Location;
 using daltaRa.Common.TaskData;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Sampler;

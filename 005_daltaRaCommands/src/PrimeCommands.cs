@@ -2,13 +2,13 @@ using System;
 
 using daltaRa.Common;
 using daltaRa.Common.Status;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Common.TaskData;
 using daltaRa.Common.WF_RUN_TIME;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Sampler;
-using daltaRa.Sampler.AccessoryRead;
+using static daltaRa.Sampler.AccessoryRead;
 
 namespace daltaRa.Commands
 {

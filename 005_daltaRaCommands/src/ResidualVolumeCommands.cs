@@ -1,7 +1,7 @@
 using System;
 using System.Runtime.CompilerServices;
 using daltaRa.Common;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Common.WF_RUN_TIME;
 using daltaRa.Common.WfInterface;
 using daltaRa.Sampler;

@@ -7,7 +7,7 @@ using TelroLix.Core;
 using daltaRa.Database;
 using daltaRa.Sampler;
 using daltaRa.Common;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.BusinessLayer.AuditTrails;
 using daltaRa.CSPopup;
 using daltaRa.Data;

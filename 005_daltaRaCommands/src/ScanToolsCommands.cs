@@ -9,8 +9,8 @@ using daltaRa.Database;
 using daltaRa.Sampler;
 using System.Runtime.CompilerServices;
 using TelroLix.Core;
-using daltaRa.Common.ToolData;
-using daltaRa.Database.UofW;
+using static daltaRa.Common.ToolData;
+using static daltaRa.Database.UofW;
 using daltaRa.BusinessLayer.AuditTrails;
 
 namespace daltaRa.Commands

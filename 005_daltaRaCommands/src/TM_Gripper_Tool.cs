@@ -8,6 +8,7 @@ using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.Common;
 
 using daltaRa.Sampler;
+using static daltaRa.Sampler.daltaRaSampler;
 using daltaRa.Database;
 using daltaRa.Data;
 

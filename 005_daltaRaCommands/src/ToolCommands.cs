@@ -5,7 +5,7 @@ using daltaRa.Sampler;
 using daltaRa.Data;
 using System.Threading;
 using System.Diagnostics;
-using daltaRa.Sampler.AccessoryRead;
+using static daltaRa.Sampler.AccessoryRead;
 using System.Runtime.CompilerServices;
 
 namespace daltaRa.Commands

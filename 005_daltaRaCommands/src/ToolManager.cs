@@ -2,7 +2,7 @@ using System;
 using System.Runtime.CompilerServices;
 using daltaRa.BusinessLayer;
 using daltaRa.Common;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.CSPopup;
 using daltaRa.Data;
 using daltaRa.Database;

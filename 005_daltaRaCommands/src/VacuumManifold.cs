@@ -1,7 +1,7 @@
 using System;
 using System.Runtime.CompilerServices;
 using daltaRa.Common;
-using daltaRa.Common.AccData;
+using static daltaRa.Common.AccData;
 using daltaRa.Sampler;
 using System.Timers;
 
