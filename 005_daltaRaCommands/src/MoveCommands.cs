@@ -165,10 +165,10 @@ namespace daltaRa.Commands
                 return response.CompletionCode;
 
             CompletionCode cc = TheSampler.WaitForCompletion(K_MOVE_TIMEOUT);
-            if (TheSampler.FailureFault == EnumFailureFault.FF_STEPLOSS_P)
-                cc = CompletionCode.PlungerSkipSteps;
             TheSampler.GetPosition(true);
-            return cc;
+            if (TheSampler.FailureFault == EnumFailureFault.FF_STEPLOSS_P)
+                return CompletionCode.PlungerSkipSteps;
+            return CheckDone(cc);
         }
 
         /// <summary>
@@ -227,7 +227,7 @@ namespace daltaRa.Commands
             if (response.CompletionCode != CompletionCode.SUCCESS)
                 return response.CompletionCode;
 
-            CompletionCode cc = TheSampler.WaitForCompletion_Multi(waitFor, K_MOVE_TIMEOUT);
+            CompletionCode cc = CheckDone(TheSampler.WaitForCompletion_Multi(waitFor, K_MOVE_TIMEOUT));
             if (cc == CompletionCode.SUCCESS)
                 TheSampler.SetPositions(X, Y, Z, F, G, R, P, NoMove, 0, 0, FootMode);
             return cc;
@@ -245,7 +245,7 @@ namespace daltaRa.Commands
                 if (response.CompletionCode != CompletionCode.SUCCESS)
                     return response.CompletionCode;
 
-                CompletionCode cc = TheSampler.WaitForCompletion_Multi(waitFor, K_MOVE_TIMEOUT);
+                CompletionCode cc = CheckDone(TheSampler.WaitForCompletion_Multi(waitFor, K_MOVE_TIMEOUT));
                 if (cc == CompletionCode.SUCCESS)
                     TheSampler.SetPositions(NoMove, NoMove, NoMove, NoMove, NoMove, NoMove, NoMove, FZ, FZG, Skim, FootMode);
                 return cc;
@@ -254,6 +254,20 @@ namespace daltaRa.Commands
             {
                 TheSampler.DoingFZMove = false;
             }
+        }
+
+        /// <summary>
+        /// A move that does not finish in time throws the move timeout, and one that ends in a
+        /// fault throws it too, so the caller can read the fault; a bumper touch that tube
+        /// detection has let through is left to the caller.
+        /// </summary>
+        private CompletionCode CheckDone(CompletionCode cc)
+        {
+            if (cc == CompletionCode.TIMEOUT)
+                throw new Exception(string.Format("[SAMPLER:]{0}", AppGlobals.MOVE_TIMEOUT));
+            if (cc == CompletionCode.FAILED && !TheSampler.BumperFaultBypassed)
+                throw new Exception(string.Format("[SAMPLER:]Move failed - {0}", TheSampler.MakeEasyToUnderstandErrorStatusString(TheSampler.FailureFault)));
+            return cc;
         }
 
         /// <summary>
