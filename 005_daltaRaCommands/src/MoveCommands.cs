@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Globalization;
 using System.Runtime.CompilerServices;
 using daltaRa.Common;
@@ -17,6 +18,8 @@ namespace daltaRa.Commands
     ///   G,X,Y,Z,F,G,R,P                    default speeds (SET_SPEED_ALL); -1000 keeps a speed
     ///   F,mode,X,Xs,Y,Ys,Z,Zs,F,Fs,G,Gs,R,Rs,P,Ps   move (MOVE_ALL); -1000 keeps an axis
     ///   t,mode,FZ,FZG,FZs,skim             foot/Z move (MOVE_FZ); FZ below 0 moves up
+    /// X, Y and Z in the F frame are axis positions (calibrated from deck positions while
+    /// Calibration.ApplyCalibration is on).
     ///   L,0,steps,speed,pmode,aspInc,dispDist,dispSpeed   plunger to an absolute step (MOVE_P)
     /// mode is the FootMoveMode as its number. A move is then waited for as the waitFor text asks
     /// ("All" until the instrument is IDLE, "None" not at all; see WaitForCompletion_Multi).
@@ -218,9 +221,22 @@ namespace daltaRa.Commands
             }
         }
 
+        /// <summary>
+        /// X, Y and Z are deck positions: while calibration applies they are turned into axis
+        /// positions first (an axis left where it is counts at its current deck position).
+        /// </summary>
         private CompletionCode Move(float X, float Xspeed, float Y, float Yspeed, float Z, float Zspeed, float F, float Fspeed,
             float G, float Gspeed, float R, float Rspeed, float P, float Pspeed, string waitFor, daltaRaSampler.FootMoveMode FootMode)
         {
+            if (X != NoMove || Y != NoMove || Z != NoMove)
+            {
+                List<float> axis = Calibration.Instance.Cal_XYZ(X != NoMove ? X : TheSampler.mm_XSet, Y != NoMove ? Y : TheSampler.mm_YSet,
+                    Z != NoMove ? Z : TheSampler.mm_ZSet, F != NoMove ? F : TheSampler.mm_F, 1, false, true);
+                if (X != NoMove) X = axis[0];
+                if (Y != NoMove) Y = axis[1];
+                if (Z != NoMove) Z = axis[2];
+            }
+
             SamplerResponse response = Send(CMDID.MOVE_ALL, (int)FootMode, X, Xspeed, Y, Yspeed, Z, Zspeed, F, Fspeed, G, Gspeed, R, Rspeed, P, Pspeed);
             if (response == null)
                 return CompletionCode.ModuleNotResponding;
