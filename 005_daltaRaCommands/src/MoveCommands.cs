@@ -91,7 +91,7 @@ namespace daltaRa.Commands
             if (Z != NoMove && others && !UseSynchronisedZ)
             {
                 // Unsynchronised Z: the head rises before the other axes travel and descends after.
-                bool rising = Z < TheSampler.mm_Z;
+                bool rising = Z < TheSampler.mm_ZSet;
                 cc = rising ? Move(NoMove, NoSpeed, NoMove, NoSpeed, Z, Zspeed, NoMove, NoSpeed, NoMove, NoSpeed, NoMove, NoSpeed, NoMove, NoSpeed, "All", FootMode)
                             : Move(X, Xspeed, Y, Yspeed, NoMove, NoSpeed, F, Fspeed, G, Gspeed, R, Rspeed, P, Pspeed, "All", FootMode);
                 if (cc != CompletionCode.SUCCESS)
