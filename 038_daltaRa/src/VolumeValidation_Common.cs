@@ -3,6 +3,7 @@ using daltaRa.Commands;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 using System;
+using PiercerPoints = System.Single;
 
 namespace daltaRa
 {
