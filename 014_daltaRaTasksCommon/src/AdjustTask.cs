@@ -7,7 +7,7 @@ using daltaRa.Database;
 using daltaRa.Data;
 using daltaRa.Sampler;
 using System.Linq;
-using daltaRa.Sampler.AccessoryRead;
+using static daltaRa.Sampler.AccessoryRead;
 
 namespace daltaRa.Tasks.Common
 {

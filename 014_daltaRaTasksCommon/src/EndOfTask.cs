@@ -17,7 +17,7 @@ namespace daltaRa.Tasks.Common
         /// Only answers whether the task ended and moves no hardware. An extra-wash result takes
         /// precedence over the deck-group check.
         /// </summary>
-        public static bool IsEndOfTask(wfTaskBase task, wfDeckGroup EndingGroup, bool forcedEnd)
+        public static bool IsEndOfTask(wfTaskBase task, wfDeckGroup EndingGroup, bool forcedEnd = false)
         {
             if (task.ProcessMode != EnumProcessMode.Multi && task.ProcessMode != EnumProcessMode.Transfer)
                 return false;
@@ -99,7 +99,7 @@ namespace daltaRa.Tasks.Common
             return TaskCompletion.NotCurrentCommand;
         }
 
-        public static TaskCompletion ProcessEndOfTask(wfTaskBase task, wfDeckGroup EndingGroup, wfDeckGroup DispensedGroup, string washType, bool forcedEnd, bool asSPE = false)
+        public static TaskCompletion ProcessEndOfTask(wfTaskBase task, wfDeckGroup EndingGroup, wfDeckGroup DispensedGroup = null, string washType = "", bool forcedEnd = false, bool asSPE = false)
         {
             if (task.ProcessMode != EnumProcessMode.Multi && task.ProcessMode != EnumProcessMode.Transfer)
                 return TaskCompletion.NoEndOfTask;
@@ -143,7 +143,7 @@ namespace daltaRa.Tasks.Common
         /// Same as ProcessEndOfTask without the SPE extraction and without setting the group-used
         /// flags.
         /// </summary>
-        public static TaskCompletion ProcessEndOfTask_SetSampleVolume(wfTaskBase task, wfDeckGroup EndingGroup, bool forcedEnd)
+        public static TaskCompletion ProcessEndOfTask_SetSampleVolume(wfTaskBase task, wfDeckGroup EndingGroup, bool forcedEnd = false)
         {
             if (task.ProcessMode != EnumProcessMode.Multi && task.ProcessMode != EnumProcessMode.Transfer)
                 return TaskCompletion.NoEndOfTask;
@@ -288,7 +288,7 @@ namespace daltaRa.Tasks.Common
         /// Ends only when the outputs are done or the end is forced, and the inputs are also at
         /// their end object.
         /// </summary>
-        public static bool IsEndOfTask_BMTM(wfTaskBase task, wfDeckGroup InputSources, wfDeckGroup OutputTargets, bool forcedEnd)
+        public static bool IsEndOfTask_BMTM(wfTaskBase task, wfDeckGroup InputSources, wfDeckGroup OutputTargets, bool forcedEnd = false)
         {
             if (task.ProcessMode != EnumProcessMode.Multi && task.ProcessMode != EnumProcessMode.Transfer)
                 return false;
@@ -305,7 +305,7 @@ namespace daltaRa.Tasks.Common
             return false;
         }
 
-        public static TaskCompletion ProcessEndOfTask_BMTM(wfTaskBase task, wfDeckGroup InputSources, wfDeckGroup OutputTargets, string washType, bool forcedEnd)
+        public static TaskCompletion ProcessEndOfTask_BMTM(wfTaskBase task, wfDeckGroup InputSources, wfDeckGroup OutputTargets, string washType, bool forcedEnd = false)
         {
             if (task.ProcessMode != EnumProcessMode.Multi && task.ProcessMode != EnumProcessMode.Transfer)
                 return TaskCompletion.NoEndOfTask;
@@ -395,7 +395,7 @@ namespace daltaRa.Tasks.Common
             return TaskCompletion.NoEndOfTask;
         }
 
-        public static TaskCompletion ProcessEndOfTask_Filter(wfTaskBase task, wfDeckGroup EndingGroup, bool forcedEnd)
+        public static TaskCompletion ProcessEndOfTask_Filter(wfTaskBase task, wfDeckGroup EndingGroup, bool forcedEnd = false)
         {
             if (task.ProcessMode != EnumProcessMode.Multi && task.ProcessMode != EnumProcessMode.Transfer)
                 return TaskCompletion.NoEndOfTask;

@@ -775,16 +775,29 @@ namespace daltaRa.Tasks.Common
         }
 
         /// <summary>
-        /// Points the wash at the groups chosen in the task's wash settings (the wash method and
-        /// wash waste of the task variables that the commands use).
+        /// Points the wash at the deck groups chosen in the task's wash settings (the wash tool
+        /// source and the wash waste); a source that is no deck group falls back to the task's
+        /// own group for washing (WashGroup).
         /// </summary>
         public void SetWashLiquids(bool showDescription = true)
         {
-            TaskVariables taskVariables = CommandBase.taskVariables;
-            CommandBase.WashSource = DeckGroupFromValue(taskVariables.WashMethod) ?? DeckGroupAt(GroupIndexOf(WashGroup));
-            CommandBase.WashWaste = DeckGroupFromValue(taskVariables.WashWaste);
+            CommandBase.WashSource = FirstTaskDeckGroup(EnumVarName.WashSource, EnumVarName.WashMethod, EnumVarName.ToolWash_DeckGroupID)
+                ?? DeckGroupFromValue(CommandBase.taskVariables.WashMethod) ?? DeckGroupAt(GroupIndexOf(WashGroup));
+            CommandBase.WashWaste = FirstTaskDeckGroup(EnumVarName.WashWasteLocation, EnumVarName.WashWaste, EnumVarName.ToolWash_TargetDeckGroupID)
+                ?? DeckGroupFromValue(CommandBase.taskVariables.WashWaste);
             if (showDescription && CommandBase.WashSource != null)
                 Description(string.Format("Wash the tool with liquid from Group {0}", CommandBase.WashSource.StrGroupIndex));
+        }
+
+        private wfDeckGroup FirstTaskDeckGroup(params EnumVarName[] variableNames)
+        {
+            foreach (EnumVarName name in variableNames)
+            {
+                wfDeckGroup group = GetTaskDeckGroup(name);
+                if (group != null)
+                    return group;
+            }
+            return null;
         }
 
         public void ResetWashLiquids()
@@ -849,7 +862,6 @@ namespace daltaRa.Tasks.Common
         public int LastUsedSample { get; set; } = -1;
         public int UsedProbeDispenserIndex { get; set; } = -1;
         public bool ZeroVolumeAllowed { get; set; }
-        public string CloseEppendorfLid { get; set; } = string.Empty;
         public int SweepCycles { get; set; }
         public float SweepVolume { get; set; }
 
@@ -888,6 +900,7 @@ namespace daltaRa.Tasks.Common
         public TaskVariables taskVariables { get { return CommandBase.taskVariables; } set { CommandBase.taskVariables = value; } }
         public wfDeckGroup PrimeTo_DeckGroup { get { return CommandBase.PrimeTo_DeckGroup; } set { CommandBase.PrimeTo_DeckGroup = value; } }
         public int InterPrimeCycles { get { return CommandBase.InterPrimeCycles; } set { CommandBase.InterPrimeCycles = value; } }
+        public string CloseEppendorfLid { get { return CommandBase.CloseEppendorfLid; } set { CommandBase.CloseEppendorfLid = value; } }
 
         #endregion
 

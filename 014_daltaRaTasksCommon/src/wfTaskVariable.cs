@@ -32,9 +32,10 @@ namespace daltaRa.Tasks.Common
         /// <summary>
         /// A choice from the '|'-separated options, for example "Yes|No".
         /// </summary>
-        public wfTaskVariable(object name, EnumDataType dataType, string caption, string options, string defaultValue, string units = "", decimal height = 0, bool withLogic = false)
+        public wfTaskVariable(object name, EnumDataType dataType, string caption, string options, string defaultValue, string units = "", decimal height = 0, bool withLogic = false, bool isLocked = false)
         {
             Init(name, dataType, caption, units, height, withLogic, -1);
+            IsDisabled = isLocked;
             ListData = options;
             DefaultValue = defaultValue ?? string.Empty;
             Value = DefaultValue;
@@ -42,11 +43,12 @@ namespace daltaRa.Tasks.Common
 
         /// <summary>
         /// A value between minvalue and maxvalue. The default may be a number or a text such as
-        /// "Auto Low".
+        /// "Auto Low". A locked setting is shown but cannot be edited.
         /// </summary>
-        public wfTaskVariable(object name, EnumDataType dataType, string caption, object minvalue, object maxvalue, object defaultValue, string units = "", decimal height = 0, bool withLogic = false, int decimals = -1)
+        public wfTaskVariable(object name, EnumDataType dataType, string caption, object minvalue, object maxvalue, object defaultValue, string units = "", decimal height = 0, bool withLogic = false, int decimals = -1, bool isLocked = false)
         {
             Init(name, dataType, caption, units, height, withLogic, decimals);
+            IsDisabled = isLocked;
             LowRange = ToText(minvalue);
             HighRange = ToText(maxvalue);
             DefaultValue = ToText(defaultValue);

@@ -5,7 +5,7 @@ using daltaRa.Accessories;
 using daltaRa.BusinessLayer;
 using daltaRa.Commands;
 using daltaRa.Common;
-using daltaRa.Common.DeckGroups;
+using static daltaRa.Common.DeckGroups;
 using daltaRa.Database;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
@@ -109,8 +109,8 @@ public class Disk_Filtering : wfTaskBase, IDbXmlPersist {
                 //-- Common Tool Variables
                 Variables.Add(new wfTaskVariable(EnumVarName.WashSettings, EnumDataType.Heading, "Tool Wash Settings", EnumVarName.WashMethod, Convert.ToDecimal(3)));
                 Variables.Add(new wfTaskVariable(EnumVarName.WashMethod, EnumDataType.YN, "Tool Wash Method", "AUTO|ALWAYS|NEVER", "AUTO", "", Convert.ToDecimal(3.1), false));
-                Variables.Add(new wfTaskVariable(EnumVarName.WashSource, EnumDataType.TaskLocation, "Wash tool using", "WASH STATION|RINSE NEEDLE|" + CommandBase.GetDeckGroupListByObjectType("TUBE".Cat(EnumDeckRegion.LI_PORT),null,false), "WASH STATION", "", Convert.ToDecimal(3.1), true));
-                Variables.Add(new wfTaskVariable(EnumVarName.WashWasteLocation, EnumDataType.TaskLocation, "Wash waste to", "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType("TUBE".Cat(EnumDeckRegion.LO_PORT)), "WASTE STATION", "", Convert.ToDecimal(3.1), true));
+                Variables.Add(new wfTaskVariable(EnumVarName.WashSource, EnumDataType.TaskLocation, "Wash tool using", "WASH STATION|RINSE NEEDLE|" + CommandBase.GetDeckGroupListByObjectType(_STR.Cat("TUBE", "LI_PORT"),null,false), "WASH STATION", "", Convert.ToDecimal(3.1), true));
+                Variables.Add(new wfTaskVariable(EnumVarName.WashWasteLocation, EnumDataType.TaskLocation, "Wash waste to", "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(_STR.Cat("TUBE", "LO_PORT")), "WASTE STATION", "", Convert.ToDecimal(3.1), true));
                 Variables.Add(new wfTaskVariable(EnumVarName.WashPrerinseTime, EnumDataType.Integer, "Needle pre-rinse time in Wash Station", 0, 360, 0, "", Convert.ToDecimal(3.3), false));
                 Variables.Add(new wfTaskVariable(EnumVarName.WashTime, EnumDataType.Integer, "Needle Rinse Time", 0, 360, 0, "Sec", Convert.ToDecimal(3.3), false));
                 Variables.Add(new wfTaskVariable(EnumVarName.WashVolume, EnumDataType.Single, "Tool Wash Volume", 0, volRange, ToolVariables[EnumVarName.WashVolume].IntegerValue, "µL" , Convert.ToDecimal(3.2), false));
@@ -522,7 +522,7 @@ public class Disk_Filtering : wfTaskBase, IDbXmlPersist {
                     //-- Handle wash process
                     if (CommandBase.WashMethod == "WASH STATION" ||
                         CommandBase.WashMethod == "RINSE NEEDLE" ||
-                        (CommandBase.WashSource != null && CommandBase.WashSource.IsType(EnumObjectType.TUBE.Cat(EnumDeckRegion.LI_PORT), CommandBase.WashSource.StartPos, true)))
+                        (CommandBase.WashSource != null && CommandBase.WashSource.IsType(_STR.Cat("TUBE", "LI_PORT"), CommandBase.WashSource.StartPos, true)))
                     {
                         WashCommands.Instance.WashController(ToolData.EnumToolWash.EternalTool,
                             AuxDeckGroup, false, false, false, null);

@@ -1,5 +1,5 @@
 using System;
-using daltaRa.Data.SysData;
+using static daltaRa.Data.SysData;
 
 namespace daltaRa.Tasks.Shake
 {

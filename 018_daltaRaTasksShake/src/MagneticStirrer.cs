@@ -2,13 +2,13 @@ using System;
 using System.Collections.Generic; 
 
 using daltaRa.Common; 
-using daltaRa.Common.TaskData; 
+using static daltaRa.Common.TaskData; 
 using daltaRa.Common.TaskData.HardwareDiagnostics; 
 using daltaRa.Database; 
 using daltaRa.Data;
 using daltaRa.DataLayer;
 using daltaRa.Sampler;
-using daltaRa.Sampler.AccessoryRead;
+using static daltaRa.Sampler.AccessoryRead;
 using daltaRa.Accessories;
 using daltaRa.Commands; 
 using daltaRa.BusinessLayer.WorkflowReports;

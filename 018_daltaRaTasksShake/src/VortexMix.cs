@@ -7,9 +7,9 @@ using TelroLix.Core;
 //------------------------------
 using daltaRa.Commands;
 using daltaRa.Common;
-using daltaRa.Common.TaskData;
+using static daltaRa.Common.TaskData;
 using daltaRa.Accessories;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Database;
 using daltaRa.Data;
 using daltaRa.Tasks.Common;

@@ -2,7 +2,7 @@ using System;
 using System.Threading;
 
 using daltaRa.Tasks.Common;
-using daltaRa.Sampler.AccessoryRead;
+using static daltaRa.Sampler.AccessoryRead;
 using daltaRa.Commands;
 using daltaRa.Common;
 

@@ -3,7 +3,7 @@ using System.Linq;
 using daltaRa.Common;
 using daltaRa.Commands;
 using daltaRa.Common.Devices;
-using daltaRa.Data.SysData;
+using static daltaRa.Data.SysData;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.SPEed.Common;
 
@@ -27,21 +27,21 @@ namespace daltaRa.Tasks.SPE_Base
             InputGroupID = "SPEmx Cartridge";
             InputGroupDesc = "SPEmx cartridges";
             InputObjectType = "SPE_MX";
-            InputRackFunction = _STR.RACK;
+            InputRackFunction = "RACK";
             InputIsType = EnumGroupIs.NON_ACC_RACK;
 
                 HasAuxGroup = EnumHasGroup.AUX;
-                AuxObjectType = _STR.Cat(_STR.TUBE, _STR.SI_PORT, _STR.SIO_PORT);
-                AuxRackFunction = _STR.Cat(_STR.RACK, _STR.ACC);
+                AuxObjectType = _STR.Cat("TUBE", "SI_PORT", "SIO_PORT");
+                AuxRackFunction = _STR.Cat("RACK", "ACC");
                 AuxIsType = EnumGroupIs.ACCESSORY;
-                AuxAccessories = _STR.Cat(_ACC.MICRO_SPE_1_PORT, _ACC.MICRO_SPE_4_PORT);
+                AuxAccessories = _STR.Cat("7713", "7723");
 
             HasOutputGroup = EnumHasGroup.DISPENSE;
             OutputGroupID = "Dispense To Tube";
-            OutputObjectType = _STR.Cat(_STR.TUBE, _STR.INTERFACE);
-            OutputRackFunction = _STR.Cat(_STR.RACK, _STR.ACC);
+            OutputObjectType = _STR.Cat("TUBE", "INTERFACE");
+            OutputRackFunction = _STR.Cat("RACK", "ACC");
             OutputIsType = EnumGroupIs.BOTH;
-            OutputAccessories = _ACC.INTERFACE_PLATE;
+            OutputAccessories = "7712";
         }
 
         /// <summary>
@@ -117,7 +117,7 @@ namespace daltaRa.Tasks.SPE_Base
                 else if (IsLastCommonToolTask)
                 {
                     InputGroupID = "Used SPEmx Cartridge";
-                    InputAccessories = _ACC.SPEED_BOX;
+                    InputAccessories = "7719";
                 }
 
                 // The indexer is used without a Contains check, so a missing "DispenseOptions"

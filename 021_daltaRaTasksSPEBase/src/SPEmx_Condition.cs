@@ -1,10 +1,11 @@
 using daltaRa.Common;
 using daltaRa.Commands;
 using daltaRa.Common.Devices;
-using daltaRa.Data.SysData;
+using static daltaRa.Data.SysData;
 using daltaRa.Database;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.SPEed.Common;
+using daltaRa.Data;
 
 namespace daltaRa.Tasks.SPE_Base
 {
@@ -42,7 +43,7 @@ namespace daltaRa.Tasks.SPE_Base
             {
 
                 SPEStep = "Conditioning";
-                DispenseOptions = "TO WASH STATION" + gVariable.SEPARATOR + "TO WASTE TUBE" + gVariable.SEPARATOR + "IN RACK";
+                DispenseOptions = "TO WASH STATION" + "|" + "TO WASTE TUBE" + "|" + "IN RACK";
 
                 CheckTool();
 
@@ -58,7 +59,7 @@ namespace daltaRa.Tasks.SPE_Base
                 LoadToolVariables();
                 // Bidirectional flow defaults to "OFF", so the display starts in unidirectional
                 // mode to match.
-                Variables.Add(new wfTaskVariable(EnumVarName.SPE_MX_Bidirectional_Cartridge_Flow, EnumDataType.BOOL, "SPEmx Bidirectional", "ON" + gVariable.SEPARATOR + "OFF", "OFF", "", 3.2M));
+                Variables.Add(new wfTaskVariable(EnumVarName.SPE_MX_Bidirectional_Cartridge_Flow, EnumDataType.BOOL, "SPEmx Bidirectional", "ON" + "|" + "OFF", "OFF", "", 3.2M));
 
                 base.DisplayVariableValue2 = AppGlobals.MICRO_SPE_FLOW_MODE_UNIDIRECTIONAL;
 

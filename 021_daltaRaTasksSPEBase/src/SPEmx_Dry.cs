@@ -1,7 +1,7 @@
 using System;
 using daltaRa.Common;
 using daltaRa.Database;
-using daltaRa.Data.SysData;
+using static daltaRa.Data.SysData;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.SPEed.Common;
 using daltaRa.Commands;
@@ -31,7 +31,7 @@ namespace daltaRa.Tasks.SPE_Base
             InputGroupID = "SPEmx Cartridge";
             InputGroupDesc = "SPEmx cartridges";
             InputObjectType = "SPE_MX";
-            InputRackFunction = _STR.RACK;
+            InputRackFunction = "RACK";
             InputIsType = EnumGroupIs.NON_ACC_RACK;
          
                 HasAuxGroup = EnumHasGroup.NONE;
@@ -40,7 +40,7 @@ namespace daltaRa.Tasks.SPE_Base
             OutputGroupID = "Dispense To Tube";
             OutputGroupDesc = "Air-Dry dispense group";
             OutputObjectType = "TUBE";
-            OutputRackFunction = _STR.RACK;
+            OutputRackFunction = "RACK";
             OutputIsType = EnumGroupIs.NON_ACC_RACK;
             OutputAccessories = "";
 
@@ -108,7 +108,7 @@ namespace daltaRa.Tasks.SPE_Base
                 else if (IsLastCommonToolTask)
                 {
                     InputGroupID = "Used SPEmx Cartridge";
-                    InputAccessories = _ACC.SPEED_BOX;
+                    InputAccessories = "7719";
                 }
             }
             catch (Exception ex)

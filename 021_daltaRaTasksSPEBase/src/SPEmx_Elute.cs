@@ -2,10 +2,11 @@ using System;
 using daltaRa.Common;
 using daltaRa.Commands;
 using daltaRa.Common.Devices;
-using daltaRa.Data.SysData;
+using static daltaRa.Data.SysData;
 using daltaRa.Database;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.SPEed.Common;
+using daltaRa.Data;
 
 namespace daltaRa.Tasks.SPE_Base
 {
@@ -33,24 +34,24 @@ namespace daltaRa.Tasks.SPE_Base
                 InputGroupID = "SPEmx Cartridge";
                 InputGroupDesc = "SPEmx cartridges";
                 InputObjectType = "SPE_MX";
-                InputRackFunction = _STR.RACK;
-                InputAccessories = _ACC.SPEED_BOX;
+                InputRackFunction = "RACK";
+                InputAccessories = "7719";
                 InputIsType = EnumGroupIs.NON_ACC_RACK;
 
                 HasAuxGroup = EnumHasGroup.AUX;
                 AuxGroupID = "Eluent Source";
-                AuxObjectType = _STR.Cat(_STR.TUBE, _STR.SI_PORT, _STR.SIO_PORT);
-                AuxRackFunction = _STR.RACK;
+                AuxObjectType = _STR.Cat("TUBE", "SI_PORT", "SIO_PORT");
+                AuxRackFunction = "RACK";
                 AuxIsType = EnumGroupIs.ACCESSORY;
-                AuxAccessories = _STR.Cat(_ACC.MICRO_SPE_1_PORT, _ACC.MICRO_SPE_4_PORT);
+                AuxAccessories = _STR.Cat("7713", "7723");
 
             HasOutputGroup = EnumHasGroup.DISPENSE;
             OutputGroupID = "Eluted Sample Tube";
             OutputGroupDesc = "Eluted sample group";
-            OutputObjectType =_STR.Cat(_STR.TUBE, _STR.INTERFACE);
-            OutputRackFunction = _STR.Cat(_STR.RACK, _STR.INTERFACE); 
+            OutputObjectType =_STR.Cat("TUBE", "INTERFACE");
+            OutputRackFunction = _STR.Cat("RACK", "INTERFACE"); 
             OutputIsType = EnumGroupIs.BOTH;
-            OutputAccessories = _ACC.INTERFACE_PLATE;
+            OutputAccessories = "7712";
 
             // The validation code pairs collect-tube output with a source-equals-output rule.
             TaskQtyValidation = "O=CI:S=O";
@@ -78,7 +79,7 @@ namespace daltaRa.Tasks.SPE_Base
                 CommandBase.TaskSubToolClass = SysData.UofW.SubToolClasses.GetSingle("0801");
 
                 LoadToolVariables();
-                Variables.Add(new wfTaskVariable(EnumVarName.SPE_MX_Bidirectional_Cartridge_Flow, EnumDataType.BOOL, "SPEmx Bidirectional", "ON" + gVariable.SEPARATOR + "OFF", "OFF", "", 3.2M));
+                Variables.Add(new wfTaskVariable(EnumVarName.SPE_MX_Bidirectional_Cartridge_Flow, EnumDataType.BOOL, "SPEmx Bidirectional", "ON" + "|" + "OFF", "OFF", "", 3.2M));
                 DisplayVariableValue2 = AppGlobals.MICRO_SPE_FLOW_MODE_UNIDIRECTIONAL;
 
 
@@ -90,7 +91,7 @@ namespace daltaRa.Tasks.SPE_Base
                 LoadTaskAdvancedVariables(6.0M);
 
                 // Pre-dispense can go to the wash station, back to the source tube, or in rack.
-                LoadTaskPreDispenseVariables(6.0M, "TO WASH STATION" + gVariable.SEPARATOR + "TO SOURCE TUBE" + gVariable.SEPARATOR + "IN RACK");
+                LoadTaskPreDispenseVariables(6.0M, "TO WASH STATION" + "|" + "TO SOURCE TUBE" + "|" + "IN RACK");
 
                 m_sourceVerbPast = "Eluted";
 
@@ -135,7 +136,7 @@ namespace daltaRa.Tasks.SPE_Base
                     else if (IsLastCommonToolTask)
                     {
                         InputGroupID = "Used SPEmx Cartridge";
-                        InputAccessories = _ACC.SPEED_BOX;
+                        InputAccessories = "7719";
                     }
 
                     if (Variables.Contains(EnumVarName.KEEP_SOURCE_ON_GRAVITY))

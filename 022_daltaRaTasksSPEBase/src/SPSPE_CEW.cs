@@ -11,6 +11,8 @@ using daltaRa.Tasks.SPSPE;
 
 using _Room = daltaRa.Common.Room;
 using _STR = daltaRa.Common._STR;
+using VarName = daltaRa.Common.EnumVarName;
+using static daltaRa.Common.TaskData;
 
 namespace daltaRa.Tasks.SPE_Base
 {
@@ -44,18 +46,18 @@ namespace daltaRa.Tasks.SPE_Base
 
             // Aux Group
             HasAuxGroup = EnumHasGroup.Optional;
-            AuxObjectType = _STR.Cat(GroupObjectType.Tube, GroupObjectType.LiquidPort);
-            AuxRackFunction = _STR.Cat(GroupObjectFunction.SPE_RACK, GroupObjectFunction.Accessory);
+            AuxObjectType = _STR.Cat("TUBE", "LI_PORT");
+            AuxRackFunction = _STR.Cat("RACK", "ACC");
             AuxIsType = EnumGroupIs.Tube;
-            AuxAccessories = _STR.Cat(GroupObjectType.NeedleStation, GroupObjectType.ReagentTray);
+            AuxAccessories = _STR.Cat("7723", "7713");
 
             // Output Group
             HasOutputGroup = EnumHasGroup.OS;
             OutputGroupID = "Dispense To Tube";
-            OutputObjectType = _STR.Cat(GroupObjectType.Tube, "LO_PORT", GroupObjectType.Interface);
-            OutputRackFunction = _STR.Cat(GroupObjectFunction.SPE_RACK, GroupObjectFunction.Accessory);
+            OutputObjectType = _STR.Cat("TUBE", "LO_PORT", "INTERFACE");
+            OutputRackFunction = _STR.Cat("RACK", "ACC");
             OutputIsType = EnumGroupIs.TubeOrRack;
-            OutputAccessories = GroupObjectType.EluentRouter;
+            OutputAccessories = "7712";
         }
         #endregion Constructor
 
@@ -67,8 +69,8 @@ namespace daltaRa.Tasks.SPE_Base
         /// </summary>
         public override void SetUpTaskSpecificVars()
         {
-            SubtoolClassID_Aspirate = SubToolID.Tubing250SPE;
-            SubtoolClassID_Dispense = SubToolID.Dispenser1000SPE;
+            SubtoolClassID_Aspirate = "0701";
+            SubtoolClassID_Dispense = "0909";
             AspirateDispenseType = AspDispType.FromSPE;
         }
 
@@ -125,7 +127,7 @@ namespace daltaRa.Tasks.SPE_Base
                 else if (IsLastCommonToolTask)
                 {
                     InputGroupID = "Used spSPE Cartridge";
-                    InputAccessories = GroupObjectType.WasteSPEAcc;
+                    InputAccessories = "7719";
                 }
 
                 // The dispense option decides whether an output group is required. Waste and
@@ -163,7 +165,7 @@ namespace daltaRa.Tasks.SPE_Base
                 	Variables[VarName.PutOnEppendorf].IsHidden = true;    
                     if (OutputDeckGroup != null)
                     {
-                        if (OutputDeckGroup.CurrentRack.IsType(ObjType.Rack.Eppendorf, -1, true)) Variables[VarName.PutOnEppendorf].IsHidden = false;
+                        if (OutputDeckGroup.CurrentRack.IsType("EPPENDORF", -1, true)) Variables[VarName.PutOnEppendorf].IsHidden = false;
                         else Variables[VarName.PutOnEppendorf].Value = "NEVER";
                     }
                 }
@@ -193,7 +195,7 @@ namespace daltaRa.Tasks.SPE_Base
         /// </summary>
         public override TaskCompletion SetDeckGroupTubeTops()
         {
-            Rack_Info.AccNeedleStation = Accessories.Instance.GetInstalledAcc_ByType(ObjType.Accessory.NeedleStation);
+            Rack_Info.AccNeedleStation = Accessories.Instance.GetInstalledAcc_ByType(OBJTYPE.NEEDLE_STATION);
             if (Rack_Info.AccNeedleStation == string.Empty) return TaskCompletion.AccNeedleStation;
 
             if (InputDeckGroup != null) TubeCommands.Instance.SetTubeTop(InputDeckGroup, false);
@@ -282,7 +284,7 @@ namespace daltaRa.Tasks.SPE_Base
         /// </summary>
         public override void HandleException(Exception ex)
         {
-            if (ex.Message.Contains(ComErrorCode.NeedleBlockage))
+            if (ex.Message.Contains("Possible needle blockage"))
             {
                 throw ex;
             }

@@ -7,6 +7,7 @@ using daltaRa.Tasks.Common;
 using daltaRa.Tasks.LH;
 using daltaRa.Tasks.SPE_Base;
 using daltaRa.Tasks.SPSPE;
+using VarName = daltaRa.Common.EnumVarName;
 
 namespace daltaRa.Tasks.SPE_Base
 {

@@ -8,6 +8,8 @@ using daltaRa.Tasks.LH;
 using daltaRa.Tasks.SPSPE;
 
 using _Math = daltaRa.Common._Math;
+using VarName = daltaRa.Common.EnumVarName;
+using static daltaRa.Common.TaskData;
 
 namespace daltaRa.Tasks.SPE_Base
 {
@@ -124,7 +126,7 @@ namespace daltaRa.Tasks.SPE_Base
                 else if (IsLastCommonToolTask)
                 {
                     InputGroupID = "Used spSPE Cartridge";
-                    InputAccessories = GroupObjectType.WasteSPEAcc;
+                    InputAccessories = "7719";
                 }
 
                 // The waste-tube position is hidden when the output is an accessory, because the
@@ -153,7 +155,7 @@ namespace daltaRa.Tasks.SPE_Base
             // "0000" is used as the aspirate sub-tool ID because air is drawn and no tubing
             // sub-tool applies.
             SubtoolClassID_Aspirate = "0000";
-            SubtoolClassID_Dispense = SubToolID.Dispenser1000SPE;
+            SubtoolClassID_Dispense = "0909";
             AspirateDispenseType = AspDispType.FromAir;
         }
 
@@ -211,7 +213,7 @@ namespace daltaRa.Tasks.SPE_Base
         /// </summary>
         public override void HandleException(Exception ex)
         {
-            if (ex.Message.Contains(ComErrorCode.NeedleBlockage))
+            if (ex.Message.Contains("Possible needle blockage"))
             {
                 throw ex;
             }

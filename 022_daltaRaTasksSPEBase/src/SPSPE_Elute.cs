@@ -6,6 +6,8 @@ using daltaRa.Tasks.LH;
 using daltaRa.Tasks.SPE_Base;
 using daltaRa.Tasks.SPSPE;
 using System;
+using VarName = daltaRa.Common.EnumVarName;
+using static daltaRa.Common.TaskData;
 
 namespace daltaRa.Tasks.SPE_Base
 {
@@ -40,25 +42,25 @@ namespace daltaRa.Tasks.SPE_Base
             InputRackFunction = "RACK";
             // This starts as the used-cartridge waste accessory. AdjustVariables clears it when
             // this is the first common-tool task.
-            InputAccessories = GroupObjectType.WasteSPEAcc;
+            InputAccessories = "7719";
             InputIsType = EnumGroupIs.Rack;
 
             // Aux Group
             HasAuxGroup = EnumHasGroup.Optional;
             AuxGroupID = "Eluent Source";
-            AuxObjectType = _STR.Cat(GroupObjectType.Tube, GroupObjectType.LiquidPort);
-            AuxRackFunction = GroupObjectFunction.Rack;
+            AuxObjectType = _STR.Cat("TUBE", "LI_PORT");
+            AuxRackFunction = "RACK";
             AuxIsType = EnumGroupIs.Tube;
-            AuxAccessories = GroupObjectType.NeedleStation;
+            AuxAccessories = "7723";
 
             // Output Group
             HasOutputGroup = EnumHasGroup.Optional;
             OutputGroupID = "Eluted Sample Tube";
             OutputGroupDesc = "Eluted sample group";
-            OutputObjectType = _STR.Cat(GroupObjectType.Tube, GroupObjectType.Interface);
-            OutputRackFunction = _STR.Cat(GroupObjectFunction.Rack, GroupObjectFunction.Interface);
+            OutputObjectType = _STR.Cat("TUBE", "INTERFACE");
+            OutputRackFunction = _STR.Cat("RACK", "INTERFACE");
             OutputIsType = EnumGroupIs.TubeOrRack;
-            OutputAccessories = GroupObjectType.EluentRouter;
+            OutputAccessories = "7712";
 
             // The quantity rule is fixed at construction. This step does not change it in
             // AdjustVariables.
@@ -142,7 +144,7 @@ namespace daltaRa.Tasks.SPE_Base
                 else if (IsLastCommonToolTask)
                 {
                     InputGroupID = "Used spSPE Cartridge";
-                    InputAccessories = GroupObjectType.WasteSPEAcc;
+                    InputAccessories = "7719";
                 }
 
                 if (Variables.Contains(VarName.WasteTubeDispensePos))  // spSPE Elute
@@ -158,7 +160,7 @@ namespace daltaRa.Tasks.SPE_Base
                 	Variables[VarName.PutOnEppendorf].IsHidden = true;    
                     if (OutputDeckGroup != null)
                     {
-                        if (OutputDeckGroup.IsType(ObjType.Rack.Eppendorf, -1, true)) Variables[VarName.PutOnEppendorf].IsHidden = false;
+                        if (OutputDeckGroup.IsType("EPPENDORF", -1, true)) Variables[VarName.PutOnEppendorf].IsHidden = false;
                         else Variables[VarName.PutOnEppendorf].Value = "NEVER";
                     }
                 }
@@ -177,8 +179,8 @@ namespace daltaRa.Tasks.SPE_Base
 
         public override void SetUpTaskSpecificVars()
         {
-            SubtoolClassID_Aspirate = SubToolID.Tubing250SPE;
-            SubtoolClassID_Dispense = SubToolID.Dispenser1000SPE;
+            SubtoolClassID_Aspirate = "0701";
+            SubtoolClassID_Dispense = "0909";
 
             // The liquid label is set here, so it is in place whenever the specific variables are
             // set up.
@@ -255,7 +257,7 @@ namespace daltaRa.Tasks.SPE_Base
 
         public override void HandleException(Exception ex)
         {
-            if (ex.Message.Contains(ComErrorCode.NeedleBlockage))
+            if (ex.Message.Contains("Possible needle blockage"))
             {
                 throw ex;
             }

@@ -7,6 +7,7 @@ using daltaRa.Commands;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.LH;
 using daltaRa.Tasks.SPSPE;
+using static daltaRa.Common.ToolData;
 
 namespace daltaRa.Tasks.SPE_Base
 {
@@ -87,7 +88,7 @@ namespace daltaRa.Tasks.SPE_Base
                 }
                 else
                 {
-                    LoadTaskGeneralVariables(isSPE: true);
+                    LoadTaskGeneralVariables(true);
 
                     SPSPE_Common.LoadTaskWashAndRinseVariables(this);
                     SPSPE_Common.LoadTaskPiercerWashVariables(this);

@@ -5,8 +5,8 @@ using daltaRa.Common;
 using daltaRa.Commands;
 using daltaRa.Tasks.Common;
 using daltaRa.Database;
-using daltaRa.Common.ToolData;
-using daltaRa.Common.TaskData;
+using static daltaRa.Common.ToolData;
+using static daltaRa.Common.TaskData;
 using daltaRa.Connectivity;
 using daltaRa.BusinessLayer.WorkflowReports;
 

@@ -6,7 +6,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows.Forms;
 using daltaRa.Database;
-using daltaRa.Database.UofW;
+using static daltaRa.Database.UofW;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.LH;

@@ -3,8 +3,8 @@ using System.Collections.Generic;
 
 //Application NameSpace
 using daltaRa.Common;
-using daltaRa.Common.TaskData;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.TaskData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Common.WorkListData;
 using daltaRa.Database;
 using daltaRa.Database.ToolDB;
@@ -35,14 +35,14 @@ namespace daltaRa.Tasks.Wash
             AuxGroupID = "Wash Solution";
             // The wash source may be a tube or a port that takes liquid in; the waste target below
             // swaps the inbound-only port for an outbound-only one.
-            AuxObjectType = _STR.Cat(gWorkListPlaceType.TUBE, gWorkListPlaceType.NIO_PORT, gWorkListPlaceType.NI_PORT);
-            AuxRackFunction = gWorkListFormElementTypeRackFunction.RACK;
+            AuxObjectType = _STR.Cat("TUBE", "NIO_PORT", "NI_PORT");
+            AuxRackFunction = "RACK";
             AuxIsType = EnumGroupIs.WASH;
             AuxAccessories = _STR.Cat("7713", "7723");
             HasOutputGroup = EnumHasGroup.SELECT;
             OutputGroupID = "Wash Waste";
-            OutputObjectType = _STR.Cat(gWorkListPlaceType.TUBE, gWorkListPlaceType.NIO_PORT, gWorkListPlaceType.NO_PORT);
-            OutputRackFunction = gWorkListFormElementTypeRackFunction.RACK;
+            OutputObjectType = _STR.Cat("TUBE", "NIO_PORT", "NO_PORT");
+            OutputRackFunction = "RACK";
             OutputIsType = EnumGroupIs.WASTE;
             OutputAccessories = _STR.Cat("7713", "7723");
             SecPerSample = 30;

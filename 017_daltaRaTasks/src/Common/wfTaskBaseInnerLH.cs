@@ -5,7 +5,7 @@ using daltaRa.Common;
 using daltaRa.Database;
 using daltaRa.Sampler;
 using daltaRa.Accessories;
-using daltaRa.Common.Status;
+using static daltaRa.Common.Status;
 using daltaRa.Commands;
 using TelroLix.Framework.Acc;
 using daltaRa.VolumeValidation;
@@ -14,6 +14,7 @@ using TelroLix.Framework.Data;
 using TelroLix.Framework.Core;
 using TelroLix.Framework.Com;
 using daltaRa.CSPopupForm;
+using static daltaRa.Common.ToolData;
 
 namespace daltaRa.Tasks.Common
 {

@@ -2,7 +2,7 @@ using System;
 using daltaRa.Accessories;
 using daltaRa.Commands;
 using daltaRa.Common;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Data;
 using TelroLix.Core;
 using daltaRa.Database;

@@ -1,6 +1,6 @@
 using System;
 using daltaRa.Common;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Database;
 using daltaRa.Sampler.LiquidHandler_OEM;
 using daltaRa.Tasks.Common;

@@ -9,6 +9,7 @@ using daltaRa.Data;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.Shake;
 using TelroLix.Core;
+using static daltaRa.Common.TaskData;
 
 namespace daltaRa.Tasks.LH
 {
@@ -52,47 +53,47 @@ namespace daltaRa.Tasks.LH
 
             // The decimal on each variable appears to group and order it in the settings view: 2.x
             // basic, 3.x wash, 4.x prime, 5.x advanced, 6.x mixing and residual.
-            task.Variables.Add(new wfTaskVariable("Parameters", TaskVariable.DataType.Label, "Basic Settings", TaskVariable.Name.Default, 2.0M));
+            task.Variables.Add(new wfTaskVariable("Parameters", EnumDataType.Label, "Basic Settings", EnumVarName.Default, 2.0M));
 
             // Aspirate flowrate range and default come from the tool's standard flowrate, so this
             // indexer requires the tool variables to be loaded first.
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.AspirateFlowrate, TaskVariable.DataType.Single, "Aspirate Flowrate", task.ToolVariables[TaskVariable.Name.StandardFlowrate].SingleLow, task.ToolVariables[TaskVariable.Name.StandardFlowrate].SingleHigh, task.ToolVariables[TaskVariable.Name.StandardFlowrate].SingleValue, "µL/sec", 2.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.AspirateFlowrate, EnumDataType.Single, "Aspirate Flowrate", task.ToolVariables[EnumVarName.StandardFlowrate].SingleLow, task.ToolVariables[EnumVarName.StandardFlowrate].SingleHigh, task.ToolVariables[EnumVarName.StandardFlowrate].SingleValue, "µL/sec", 2.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.AspiratePause, TaskVariable.DataType.Single, "Aspirate Pause", 0, 360, task.ToolVariables[TaskVariable.Name.StandardPause].SingleValue, "Sec", 2.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.AspiratePause, EnumDataType.Single, "Aspirate Pause", 0, 360, task.ToolVariables[EnumVarName.StandardPause].SingleValue, "Sec", 2.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.DispenseFlowrate, TaskVariable.DataType.Single, "Dispense Flowrate", task.ToolVariables[TaskVariable.Name.StandardDispenseFlowrate].SingleLow, task.ToolVariables[TaskVariable.Name.StandardDispenseFlowrate].SingleHigh, task.ToolVariables[TaskVariable.Name.StandardDispenseFlowrate].SingleValue, "µL/sec", 2.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.DispenseFlowrate, EnumDataType.Single, "Dispense Flowrate", task.ToolVariables[EnumVarName.StandardDispenseFlowrate].SingleLow, task.ToolVariables[EnumVarName.StandardDispenseFlowrate].SingleHigh, task.ToolVariables[EnumVarName.StandardDispenseFlowrate].SingleValue, "µL/sec", 2.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.DispensePause, TaskVariable.DataType.Single, "Dispense Pause", 0, 360, task.ToolVariables[TaskVariable.Name.StandardDispensePause].SingleValue, "Sec", 2.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.DispensePause, EnumDataType.Single, "Dispense Pause", 0, 360, task.ToolVariables[EnumVarName.StandardDispensePause].SingleValue, "Sec", 2.2M, false));
 
             #endregion
 
             #region Tool Wash Options....
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.ToolWash, TaskVariable.DataType.Label, "Tool Wash Settings", TaskVariable.Name.ToolWashMode, 3.0M));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWash, EnumDataType.Label, "Tool Wash Settings", EnumVarName.ToolWashMode, 3.0M));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.ToolWashMode, TaskVariable.DataType.RadioButtonGroup, "Tool Wash mode", "AUTO|ALWAYS|NEVER", "AUTO", "", 3.1M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWashMode, EnumDataType.RadioButtonGroup, "Tool Wash mode", "AUTO|ALWAYS|NEVER", "AUTO", "", 3.1M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.ToolWashLocation, TaskVariable.DataType.ComboBox, "Wash tool using", "WASH STATION|RINSE NEEDLE|" + CommandBase.GetDeckGroupListByObjectType("TUBE"), "WASH STATION", "", 3.1M, true));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWashLocation, EnumDataType.ComboBox, "Wash tool using", "WASH STATION|RINSE NEEDLE|" + CommandBase.GetDeckGroupListByObjectType("TUBE"), "WASH STATION", "", 3.1M, true));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.WashWasteStation, TaskVariable.DataType.ComboBox, "Wash waste to", "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(""), "WASTE STATION", "", 3.1M, true));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.WashWasteStation, EnumDataType.ComboBox, "Wash waste to", "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(""), "WASTE STATION", "", 3.1M, true));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PreRinseTime, TaskVariable.DataType.Integer, "Needle pre-rinse time in Wash Station", 0, 360, 0, "", 3.3M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PreRinseTime, EnumDataType.Integer, "Needle pre-rinse time in Wash Station", 0, 360, 0, "", 3.3M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.NeedleRinseTime, TaskVariable.DataType.Integer, "Needle Rinse Time", 0, 360, 0, "Sec", 3.3M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.NeedleRinseTime, EnumDataType.Integer, "Needle Rinse Time", 0, 360, 0, "Sec", 3.3M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.ToolWashVolume, TaskVariable.DataType.Single, "Tool Wash Volume", 0, maxSyringeVol, task.ToolVariables[TaskVariable.Name.WashVolume].IntegerValue, "µL", 3.4M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWashVolume, EnumDataType.Single, "Tool Wash Volume", 0, maxSyringeVol, task.ToolVariables[EnumVarName.WashVolume].IntegerValue, "µL", 3.4M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.ToolWashAspirateFlowrate, TaskVariable.DataType.Single, 2, "Tool Wash Aspirate Flowrate", task.DefaultSingle("WashAspirateFlowrate", DefaultValue.Low), task.DefaultSingle("WashAspirateFlowrate", DefaultValue.High), task.DefaultSingle("WashAspirateFlowrate", DefaultValue.Default), "µL/sec", 3.4M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWashAspirateFlowrate, EnumDataType.Single, 2, "Tool Wash Aspirate Flowrate", task.DefaultSingle("WashAspirateFlowrate", DefaultValue.Low), task.DefaultSingle("WashAspirateFlowrate", DefaultValue.High), task.DefaultSingle("WashAspirateFlowrate", DefaultValue.Default), "µL/sec", 3.4M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.WashAspiratePause, TaskVariable.DataType.Single, "Wash Aspirate Pause", task.DefaultSingle("WashAspiratePause", DefaultValue.Low), task.DefaultSingle("WashAspiratePause", DefaultValue.High), task.DefaultSingle("WashAspiratePause"), "Sec", 3.4M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.WashAspiratePause, EnumDataType.Single, "Wash Aspirate Pause", task.DefaultSingle("WashAspiratePause", DefaultValue.Low), task.DefaultSingle("WashAspiratePause", DefaultValue.High), task.DefaultSingle("WashAspiratePause"), "Sec", 3.4M, false));
 
             // The high limit here is read from the aspirate wash default, not the dispense one, so
             // the dispense range follows the aspirate maximum.
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.ToolWashDispenseFlowrate, TaskVariable.DataType.Single, 1, "Tool Wash Dispense Flowrate", task.DefaultSingle("WashDispenseFlowrate", DefaultValue.Low), task.DefaultSingle("WashAspirateFlowrate", DefaultValue.High), task.DefaultSingle("WashDispenseFlowrate", DefaultValue.Default), "µL/sec", 3.4M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWashDispenseFlowrate, EnumDataType.Single, 1, "Tool Wash Dispense Flowrate", task.DefaultSingle("WashDispenseFlowrate", DefaultValue.Low), task.DefaultSingle("WashAspirateFlowrate", DefaultValue.High), task.DefaultSingle("WashDispenseFlowrate", DefaultValue.Default), "µL/sec", 3.4M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.WashDispensePause, TaskVariable.DataType.Single, "Wash Dispense Pause", task.DefaultSingle("WashDispensePause", DefaultValue.Low), task.DefaultSingle("WashDispensePause", DefaultValue.High), task.DefaultSingle("WashDispensePause", DefaultValue.Default), "Sec", 3.4M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.WashDispensePause, EnumDataType.Single, "Wash Dispense Pause", task.DefaultSingle("WashDispensePause", DefaultValue.Low), task.DefaultSingle("WashDispensePause", DefaultValue.High), task.DefaultSingle("WashDispensePause", DefaultValue.Default), "Sec", 3.4M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.ToolWashCycles, TaskVariable.DataType.Integer, "Tool Wash Cycles", 0, 50, task.DefaultInt(TaskVariable.Name.WashCycles), "", 3.4M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWashCycles, EnumDataType.Integer, "Tool Wash Cycles", 0, 50, task.DefaultInt(EnumVarName.WashCycles), "", 3.4M, false));
 
             // Piercer wash options exist only for tools other than electronic syringe,
             // multichannel and script.
@@ -104,87 +105,87 @@ namespace daltaRa.Tasks.LH
                 float piercerSyringeVolume = maxSyringeVol * 3;
                 if (piercerSyringeVolume > 5000) piercerSyringeVolume = 5000;
 
-                task.Variables.Add(new wfTaskVariable(TaskVariable.Name.WashPiercer, TaskVariable.DataType.ComboBox, "Wash piercer after tool wash", "YES|NO", "NO", "", 3.5M, true));
+                task.Variables.Add(new wfTaskVariable(EnumVarName.WashPiercer, EnumDataType.ComboBox, "Wash piercer after tool wash", "YES|NO", "NO", "", 3.5M, true));
 
-                task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PiercerWashVolume, TaskVariable.DataType.Single, "Piercer wash volume", 0, maxSyringeVol, task.DefaultSingle("PiercerWashVolume", DefaultValue.Default), "µL", 3.5M, false));
+                task.Variables.Add(new wfTaskVariable(EnumVarName.PiercerWashVolume, EnumDataType.Single, "Piercer wash volume", 0, maxSyringeVol, task.DefaultSingle("PiercerWashVolume", DefaultValue.Default), "µL", 3.5M, false));
 
-                task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PiercerWashCycles, TaskVariable.DataType.Integer, "Piercer Wash Cycles", 0, 50, task.DefaultSingle("PiercerWashCycles", DefaultValue.Default), "", 3.5M, false));
+                task.Variables.Add(new wfTaskVariable(EnumVarName.PiercerWashCycles, EnumDataType.Integer, "Piercer Wash Cycles", 0, 50, task.DefaultSingle("PiercerWashCycles", DefaultValue.Default), "", 3.5M, false));
 
-                task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PiercerDryVolume, TaskVariable.DataType.Single, "Piercer air dry volume", 0, piercerSyringeVolume, task.DefaultSingle("PiercerDryVolume", DefaultValue.Default), "µL", 3.5M, false));
+                task.Variables.Add(new wfTaskVariable(EnumVarName.PiercerDryVolume, EnumDataType.Single, "Piercer air dry volume", 0, piercerSyringeVolume, task.DefaultSingle("PiercerDryVolume", DefaultValue.Default), "µL", 3.5M, false));
             }
 
             #endregion
 
             #region Prime Parameters....
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeOption, TaskVariable.DataType.Label, "Prime Settings", TaskVariable.Name.PrimeType, 4.0M));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeOption, EnumDataType.Label, "Prime Settings", EnumVarName.PrimeType, 4.0M));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeType, TaskVariable.DataType.RadioButtonGroup, "Prime Type", "AUTO|ALWAYS|NEVER", "AUTO", "", 4.1M, true));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeType, EnumDataType.RadioButtonGroup, "Prime Type", "AUTO|ALWAYS|NEVER", "AUTO", "", 4.1M, true));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeMethod, TaskVariable.DataType.RadioButtonGroup, "Prime Method", wfTaskBase.GetDefaultPrimeMethodOptions(""), "TO TUBE", "", 4.1M, true));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeMethod, EnumDataType.RadioButtonGroup, "Prime Method", wfTaskBase.GetDefaultPrimeMethodOptions(""), "TO TUBE", "", 4.1M, true));
 
             // The label wording depends on the prime method value at build time; it is read from
             // the variable just added above, so the default "TO TUBE" gives the "first Prime
             // volume" text unless the method returns "TO WASTE".
             string primeDescr = "Dispense first Prime volume to";
-            if (task.Variables[TaskVariable.Name.PrimeMethod].Value == "TO WASTE") primeDescr = "Dispense Prime volume to";
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeWaste, TaskVariable.DataType.ComboBox, primeDescr, "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(""), "WASTE STATION", "", 4.1M, false));
+            if (task.Variables[EnumVarName.PrimeMethod].Value == "TO WASTE") primeDescr = "Dispense Prime volume to";
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeWaste, EnumDataType.ComboBox, primeDescr, "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(""), "WASTE STATION", "", 4.1M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeVolume, TaskVariable.DataType.Single, "Prime Volume", 0, maxSyringeVol, task.DefaultSingle("PrimeVolume"), "µL", 4.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeVolume, EnumDataType.Single, "Prime Volume", 0, maxSyringeVol, task.DefaultSingle("PrimeVolume"), "µL", 4.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeAspirateFlowrate, TaskVariable.DataType.Single, "Prime Aspirate Flowrate", 1, task.DefaultSingle("PrimeAspirateFlowrate", DefaultValue.High), task.DefaultSingle("PrimeAspirateFlowrate", DefaultValue.Default), "µL/sec", 4.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeAspirateFlowrate, EnumDataType.Single, "Prime Aspirate Flowrate", 1, task.DefaultSingle("PrimeAspirateFlowrate", DefaultValue.High), task.DefaultSingle("PrimeAspirateFlowrate", DefaultValue.Default), "µL/sec", 4.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeAspiratePause, TaskVariable.DataType.Single, "Prime Aspirate Pause", 0, 360, task.DefaultSingle("PrimeAspiratePause"), "Sec", 4.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeAspiratePause, EnumDataType.Single, "Prime Aspirate Pause", 0, 360, task.DefaultSingle("PrimeAspiratePause"), "Sec", 4.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeDispenseFlowrate, TaskVariable.DataType.Single, "Prime Dispense Flowrate", 1, task.DefaultSingle("PrimeDispenseFlowrate", DefaultValue.High), task.DefaultSingle("PrimeDispenseFlowrate"), "µL/sec", 4.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeDispenseFlowrate, EnumDataType.Single, "Prime Dispense Flowrate", 1, task.DefaultSingle("PrimeDispenseFlowrate", DefaultValue.High), task.DefaultSingle("PrimeDispenseFlowrate"), "µL/sec", 4.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeDispensePause, TaskVariable.DataType.Single, "Prime Dispense Pause", 0, 360, task.DefaultSingle("PrimeDispensePause"), "Sec", 4.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeDispensePause, EnumDataType.Single, "Prime Dispense Pause", 0, 360, task.DefaultSingle("PrimeDispensePause"), "Sec", 4.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeCycles, TaskVariable.DataType.Integer, "Prime Cycles", 0, 50, task.DefaultInt("PrimeCycles"), "", 4.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeCycles, EnumDataType.Integer, "Prime Cycles", 0, 50, task.DefaultInt("PrimeCycles"), "", 4.2M, false));
 
             // Refill prime cycles only apply when residual volume is refilled automatically; range
             // 0 to 5, default from the system settings.
             if (task.ResidualVolumeMode == ResidualVolumeMode.AutoRefill)
             {
-                task.Variables.Add(new wfTaskVariable(TaskVariable.Name.PrimeIntermediateCycles, TaskVariable.DataType.Integer, "Prime Cycles for refills", 0, 5, SysData.UofW.Settings.GetSingle("Intermediate_PrimeCycles").IntegerValue, "", 4.2M, true));
+                task.Variables.Add(new wfTaskVariable(EnumVarName.PrimeIntermediateCycles, EnumDataType.Integer, "Prime Cycles for refills", 0, 5, SysData.UofW.Settings.GetSingle("Intermediate_PrimeCycles").IntegerValue, "", 4.2M, true));
             }
 
             #endregion
 
             #region Advanced Settings....
 
-            task.Variables.Add(new wfTaskVariable("ParametersAdv", TaskVariable.DataType.Label, "Advanced Settings", TaskVariable.Name.Default, 5.0M));
+            task.Variables.Add(new wfTaskVariable("ParametersAdv", EnumDataType.Label, "Advanced Settings", EnumVarName.Default, 5.0M));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.DefaultSingleAspirateOption, TaskVariable.DataType.RadioButtonGroup, "Aspirate only single aliquots", "Yes|No", "No", "", 5.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.DefaultSingleAspirateOption, EnumDataType.RadioButtonGroup, "Aspirate only single aliquots", "Yes|No", "No", "", 5.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.Prev_Dispensed, TaskVariable.DataType.RadioButtonGroup, "Dispense only to previously dispensed tubes", "Yes|No", "Yes", "", 5.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.Prev_Dispensed, EnumDataType.RadioButtonGroup, "Dispense only to previously dispensed tubes", "Yes|No", "Yes", "", 5.2M, false));
 
             // Over-aspirate is entered as a fraction from 0 to 1 of tool volume despite the %
             // label.
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.OverAspirateVolume, TaskVariable.DataType.Single, string.Format("% Tool volume to over aspirate"), 0.00F, 1F, SysData.UofW.Settings.GetSingle("DefaultOverAspiratePercent").SingleValue, "%", 5.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.OverAspirateVolume, EnumDataType.Single, string.Format("% Tool volume to over aspirate"), 0.00F, 1F, SysData.UofW.Settings.GetSingle("DefaultOverAspiratePercent").SingleValue, "%", 5.2M, false));
 
             // Residual buffer option is offered only when a residual volume mode is in use; the
             // default string holds the system buffer percent twice, "x|>x".
             if (task.ResidualVolumeMode != ResidualVolumeMode.NoResidualVolume)
             {
                 float defaultResidualValue = SysData.UofW.Settings.GetSingle("Tool_BufferPercent").SingleValue;
-                task.Variables.Add(new wfTaskVariable(TaskVariable.Name.ResidualVolumeBuffer, TaskVariable.DataType.Single, "% Tool residual volume as buffer", 0.00F, 4.00F, string.Format("{0}|>{0}", defaultResidualValue), "%", 5.2M, false));
+                task.Variables.Add(new wfTaskVariable(EnumVarName.ResidualVolumeBuffer, EnumDataType.Single, "% Tool residual volume as buffer", 0.00F, 4.00F, string.Format("{0}|>{0}", defaultResidualValue), "%", 5.2M, false));
             }
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.DispensePiercerMode, TaskVariable.DataType.RadioButtonGroup, "Septum Piercer Mode", string.Format("{0}|{1}|{2}|{3}", TaskVariables.Piercer_Modes[0], TaskVariables.Piercer_Modes[1], TaskVariables.Piercer_Modes[2], TaskVariables.Piercer_Modes[3]), TaskVariables.Piercer_Modes[0], "", 5.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.DispensePiercerMode, EnumDataType.RadioButtonGroup, "Septum Piercer Mode", string.Format("{0}|{1}|{2}|{3}", TaskVariables.Piercer_Modes[0], TaskVariables.Piercer_Modes[1], TaskVariables.Piercer_Modes[2], TaskVariables.Piercer_Modes[3]), TaskVariables.Piercer_Modes[0], "", 5.2M, false));
 
             // Depth defaults are text markers ("Auto Low" and a system setting) rather than
             // numbers; the run reads them as SingleValue with -1000 meaning not set.
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.DefaultSingleAspirateDepth, TaskVariable.DataType.Single, 2, "Aspirate Needle Position <AutoL>", 1, maxNeedlePos, "Auto Low", "mm below cap", 5.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.DefaultSingleAspirateDepth, EnumDataType.Single, 2, "Aspirate Needle Position <AutoL>", 1, maxNeedlePos, "Auto Low", "mm below cap", 5.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.DefaultSingleDispenseDepth, TaskVariable.DataType.Single, 2, "Dispense Needle Position <AutoB>", 1, maxNeedlePos, SysData.UofW.Settings.GetSingle("Default_AutoDispensePos").Value, "mm below cap", 5.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.DefaultSingleDispenseDepth, EnumDataType.Single, 2, "Dispense Needle Position <AutoB>", 1, maxNeedlePos, SysData.UofW.Settings.GetSingle("Default_AutoDispensePos").Value, "mm below cap", 5.2M, false));
 
-            task.Variables.Add(new wfTaskVariable(TaskVariable.Name.RinseTime, TaskVariable.DataType.Integer, "Needle Rinse Time between dispenses", 0, 360, 0, "Sec", 5.2M, false));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.RinseTime, EnumDataType.Integer, "Needle Rinse Time between dispenses", 0, 360, 0, "Sec", 5.2M, false));
 
             #endregion
 
             #region Tool Mix Options....
 
-            task.Variables.Add(new wfTaskVariable("MixParameters", TaskVariable.DataType.Label, "Mix Settings", TaskVariable.Name.MixType, 6.0M));
+            task.Variables.Add(new wfTaskVariable("MixParameters", EnumDataType.Label, "Mix Settings", EnumVarName.MixType, 6.0M));
 
             // Mix variables are built by shared helpers; the run later reads MixType, MixMethod,
             // vortex, syringe mix and stirrer names, each guarded by Contains.
@@ -202,7 +203,7 @@ namespace daltaRa.Tasks.LH
             {
                 // Residual discard target defaults to empty, unlike the other destination lists
                 // which default to the waste station.
-                task.Variables.Add(new wfTaskVariable(TaskVariable.Name.DisposeResidualTo, TaskVariable.DataType.ComboBox, "Discard residual volume to:", "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(""), "", "", 6.2M, false));
+                task.Variables.Add(new wfTaskVariable(EnumVarName.DisposeResidualTo, EnumDataType.ComboBox, "Discard residual volume to:", "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(""), "", "", 6.2M, false));
             }
             #endregion
 
@@ -237,20 +238,20 @@ namespace daltaRa.Tasks.LH
                 // The Eppendorf lid option is hidden unless the output group is Eppendorf tubes;
                 // for any other known output group it is forced to NEVER so a stale choice cannot
                 // close lids.
-                if (task.Variables.Contains(TaskVariable.Name.CloseEppendorfLid))
+                if (task.Variables.Contains(EnumVarName.CloseEppendorfLid))
                 {
-                    task.Variables[TaskVariable.Name.CloseEppendorfLid].IsHidden = true;
+                    task.Variables[EnumVarName.CloseEppendorfLid].IsHidden = true;
 
                     // With no output group the option stays hidden but keeps its value.
                     if (task.OutputDeckGroup != null)
                     {
                         if (task.OutputDeckGroup.IsType("EPPENDORF", -1, true))
                         {
-                            task.Variables[TaskVariable.Name.CloseEppendorfLid].IsHidden = false;
+                            task.Variables[EnumVarName.CloseEppendorfLid].IsHidden = false;
                         }
                         else
                         {
-                            task.Variables[TaskVariable.Name.CloseEppendorfLid].Value = "NEVER";
+                            task.Variables[EnumVarName.CloseEppendorfLid].Value = "NEVER";
                         }
                     }
                 }
@@ -349,13 +350,13 @@ namespace daltaRa.Tasks.LH
                     task.SubtoolClassID_Dispense = "0000";
                 }
                 float overAspirateVolume = 0;
-                if (task.Variables.Contains(TaskVariable.Name.OverAspirateVolume))
+                if (task.Variables.Contains(EnumVarName.OverAspirateVolume))
                 {
-                    overAspirateVolume = task.Variables[TaskVariable.Name.OverAspirateVolume].SingleValue;
+                    overAspirateVolume = task.Variables[EnumVarName.OverAspirateVolume].SingleValue;
                 }
 
-                float defaultPauseAfterAspirate = task.Variables[TaskVariable.Name.AspiratePause].SingleValue;
-                float defaultAspirateFlowrate = task.Variables[TaskVariable.Name.AspirateFlowrate].SingleValue;
+                float defaultPauseAfterAspirate = task.Variables[EnumVarName.AspiratePause].SingleValue;
+                float defaultAspirateFlowrate = task.Variables[EnumVarName.AspirateFlowrate].SingleValue;
                 float[] aspVolumes = null;
                 // Without explicit volumes every output tube gets the same AspVolume. Example: 8
                 // output tubes and 50 µL gives eight entries of 50. In Validate mode the array is
@@ -363,7 +364,7 @@ namespace daltaRa.Tasks.LH
                 if (aspVol == null && task.OutputDeckGroup != null && task.OutputDeckGroup.DeckObjects.Count() > 0)
                 {
                     aspVolumes = new float[task.OutputDeckGroup.DeckObjects.Count()];
-                    for (int i = 0; i < task.OutputDeckGroup.DeckObjects.Count(); i++) aspVolumes[i] = task.Variables[TaskVariable.Name.AspVolume].SingleValue;
+                    for (int i = 0; i < task.OutputDeckGroup.DeckObjects.Count(); i++) aspVolumes[i] = task.Variables[EnumVarName.AspVolume].SingleValue;
                     if (CommandBase.ProcessMode == EnumProcessMode.Validate) task.AspirateVolumes = aspVolumes;
                 }
                 else
@@ -377,15 +378,15 @@ namespace daltaRa.Tasks.LH
                 // Both options default off when the variable is absent; BoolValue maps the Yes/No
                 // radio value.
                 bool lastUsedOption = false;
-                if (task.Variables.Contains(TaskVariable.Name.Prev_Dispensed))
-                    lastUsedOption = task.Variables[TaskVariable.Name.Prev_Dispensed].BoolValue;
+                if (task.Variables.Contains(EnumVarName.Prev_Dispensed))
+                    lastUsedOption = task.Variables[EnumVarName.Prev_Dispensed].BoolValue;
 
                 bool oneToMany = false;
-                if (task.Variables.Contains(TaskVariable.Name.DefaultSingleAspirateOption))
-                    oneToMany = task.Variables[TaskVariable.Name.DefaultSingleAspirateOption].BoolValue;
+                if (task.Variables.Contains(EnumVarName.DefaultSingleAspirateOption))
+                    oneToMany = task.Variables[EnumVarName.DefaultSingleAspirateOption].BoolValue;
 
-                float defaultPauseAfterDispense = task.Variables[TaskVariable.Name.DispensePause].SingleValue;
-                float defaultDispenseFlowrate = task.Variables[TaskVariable.Name.DispenseFlowrate].SingleValue;
+                float defaultPauseAfterDispense = task.Variables[EnumVarName.DispensePause].SingleValue;
+                float defaultDispenseFlowrate = task.Variables[EnumVarName.DispenseFlowrate].SingleValue;
 
                 task.SetPiercerMode();
                 task.SetFlowRateAdjustments();
@@ -393,104 +394,104 @@ namespace daltaRa.Tasks.LH
                 // Reset first so a previous task's refill cycles do not carry over when this task
                 // has none.
                 CommandBase.InterPrimeCycles = 0;
-                if (task.Variables.Contains(TaskVariable.Name.PrimeIntermediateCycles))
+                if (task.Variables.Contains(EnumVarName.PrimeIntermediateCycles))
                 {
-                    CommandBase.InterPrimeCycles = task.Variables[TaskVariable.Name.PrimeIntermediateCycles].IntegerValue;
+                    CommandBase.InterPrimeCycles = task.Variables[EnumVarName.PrimeIntermediateCycles].IntegerValue;
                 }
 
                 //Get Aspirate Needle position...
                 float defaultSingleAspirateDepth = -1000;
-                if (task.Variables.Contains(TaskVariable.Name.DefaultSingleAspirateDepth))
+                if (task.Variables.Contains(EnumVarName.DefaultSingleAspirateDepth))
                 {
-                    defaultSingleAspirateDepth = task.Variables[TaskVariable.Name.DefaultSingleAspirateDepth].SingleValue;
+                    defaultSingleAspirateDepth = task.Variables[EnumVarName.DefaultSingleAspirateDepth].SingleValue;
                 }
 
                 //Get dispense needle position...
                 float defaultSingleDispenseDepth = -1000;
-                if (task.Variables.Contains(TaskVariable.Name.DefaultSingleDispenseDepth))
+                if (task.Variables.Contains(EnumVarName.DefaultSingleDispenseDepth))
                 {
-                    defaultSingleDispenseDepth = task.Variables[TaskVariable.Name.DefaultSingleDispenseDepth].SingleValue;
+                    defaultSingleDispenseDepth = task.Variables[EnumVarName.DefaultSingleDispenseDepth].SingleValue;
                 }
 
                 //Get Rinse Time...
                 float rinseTime = 0;
-                if (task.Variables.Contains(TaskVariable.Name.RinseTime))
+                if (task.Variables.Contains(EnumVarName.RinseTime))
                 {
-                    rinseTime = task.Variables[TaskVariable.Name.RinseTime].SingleValue;
+                    rinseTime = task.Variables[EnumVarName.RinseTime].SingleValue;
                 }
 
                 //Get Tool Wash options.....
                 string washMode = "";
-                if (task.Variables.Contains(TaskVariable.Name.ToolWashMode))
+                if (task.Variables.Contains(EnumVarName.ToolWashMode))
                 {
-                    washMode = task.Variables[TaskVariable.Name.ToolWashMode].Value.Trim().ToUpper();
+                    washMode = task.Variables[EnumVarName.ToolWashMode].Value.Trim().ToUpper();
                 }
                 // Wash liquids must be set before washing and priming commands run later in this
                 // call.
                 task.SetWashLiquids(false);
 
                 //Set Prime destination....
-                CommandBase.PrimeTo_DeckGroup = task.GetTaskDeckGroup(TaskVariable.Name.PrimeWaste);
+                CommandBase.PrimeTo_DeckGroup = task.GetTaskDeckGroup(EnumVarName.PrimeWaste);
 
                 // Mix settings live in shared static TaskData, so each is reset to a default
                 // before reading to avoid carrying over another task's values.
                 TaskData.mixType = "OFF";
-                if (task.Variables.Contains(TaskVariable.Name.MixType))
+                if (task.Variables.Contains(EnumVarName.MixType))
                 {
-                    TaskData.mixType = task.Variables[TaskVariable.Name.MixType].Value;
+                    TaskData.mixType = task.Variables[EnumVarName.MixType].Value;
                 }
                 TaskData.mixMethod = "Each Dispense";
                 // The mix method is read only for vortex and stirrer; for syringe mix it stays
                 // "Each Dispense".
                 if (TaskData.mixType == "Vortex Mix" || TaskData.mixType == "Magnetic Stirrer")
                 {
-                    if (task.Variables.Contains(TaskVariable.Name.MixMethod))
+                    if (task.Variables.Contains(EnumVarName.MixMethod))
                     {
-                        TaskData.mixMethod = task.Variables[TaskVariable.Name.MixMethod].Value;
+                        TaskData.mixMethod = task.Variables[EnumVarName.MixMethod].Value;
                     }
                 }
 
                 // This check uses the instance's own Variables, not task.Variables, unlike the
                 // lines around it.
                 TaskData.VortexMixer.matSpan = "";
-                if (Variables.Contains(TaskVariable.Name.VortexMixType))
+                if (Variables.Contains(EnumVarName.VortexMixType))
                 {
-                    TaskData.VortexMixer.matSpan = Variables[TaskVariable.Name.VortexMixType].Value;
+                    TaskData.VortexMixer.matSpan = Variables[EnumVarName.VortexMixType].Value;
                 }
                 TaskData.VortexMixer.acceleration = 0;
-                if (task.Variables.Contains(TaskVariable.Name.VortexMix_Acceleration))
+                if (task.Variables.Contains(EnumVarName.VortexMix_Acceleration))
                 {
-                    TaskData.VortexMixer.acceleration = task.Variables[TaskVariable.Name.VortexMix_Acceleration].IntegerValue;
+                    TaskData.VortexMixer.acceleration = task.Variables[EnumVarName.VortexMix_Acceleration].IntegerValue;
                 }
                 TaskData.VortexMixer.speed = 0;
-                if (task.Variables.Contains(TaskVariable.Name.VortexMix_Speed))
+                if (task.Variables.Contains(EnumVarName.VortexMix_Speed))
                 {
-                    TaskData.VortexMixer.speed = task.Variables[TaskVariable.Name.VortexMix_Speed].IntegerValue;
+                    TaskData.VortexMixer.speed = task.Variables[EnumVarName.VortexMix_Speed].IntegerValue;
                 }
                 TaskData.VortexMixer.time = 0;
-                if (task.Variables.Contains(TaskVariable.Name.VortexMix_Time))
+                if (task.Variables.Contains(EnumVarName.VortexMix_Time))
                 {
-                    TaskData.VortexMixer.time = task.Variables[TaskVariable.Name.VortexMix_Time].IntegerValue;
+                    TaskData.VortexMixer.time = task.Variables[EnumVarName.VortexMix_Time].IntegerValue;
                 }
                 TaskData.VortexMixer.waitForCompletion = false;
-                if (task.Variables.Contains(TaskVariable.Name.VortexMix_Complete))
+                if (task.Variables.Contains(EnumVarName.VortexMix_Complete))
                 {
-                    TaskData.VortexMixer.waitForCompletion = task.Variables[TaskVariable.Name.VortexMix_Complete].BoolValue;
+                    TaskData.VortexMixer.waitForCompletion = task.Variables[EnumVarName.VortexMix_Complete].BoolValue;
                 }
 
                 //Set mix values for sync call.....
                 float syrmix_repeatTime = 0;
-                if (task.Variables.Contains(TaskVariable.Name.SyrineMix_Rpttime))
+                if (task.Variables.Contains(EnumVarName.SyrineMix_Rpttime))
                 {
-                    syrmix_repeatTime = task.Variables[TaskVariable.Name.SyrineMix_Rpttime].SingleValue;
+                    syrmix_repeatTime = task.Variables[EnumVarName.SyrineMix_Rpttime].SingleValue;
                 }
 
                 // -1001 marks the syringe mix insert position as unset; a stored -1000 is mapped
                 // to -1001 as well so the two sentinels do not clash.
                 float syrmix_insertPosn = -1001;
-                if (task.Variables.Contains(TaskVariable.Name.SyrineMix_InsertPosition))
+                if (task.Variables.Contains(EnumVarName.SyrineMix_InsertPosition))
                 {
-                    syrmix_insertPosn = task.Variables[TaskVariable.Name.SyrineMix_InsertPosition].SingleValue;
+                    syrmix_insertPosn = task.Variables[EnumVarName.SyrineMix_InsertPosition].SingleValue;
                     if (syrmix_insertPosn == -1000)
                         syrmix_insertPosn = -1001;
                 }
@@ -498,15 +499,15 @@ namespace daltaRa.Tasks.LH
                 // Missing stirrer variables default to 0 or false; wait-for-completion is true
                 // only when its text contains "Yes".
                 TaskData.MagStir_SyrMix_Settings stirSettings = new TaskData.MagStir_SyrMix_Settings(
-                      task.Variables.Contains(TaskVariable.Name.StirTime) ? task.Variables[TaskVariable.Name.StirTime].IntegerValue : 0,
-                      task.Variables.Contains(TaskVariable.Name.StirSpeed) ? task.Variables[TaskVariable.Name.StirSpeed].IntegerValue : 0,
-                      task.Variables.Contains(TaskVariable.Name.StirPulseOnTime) ? task.Variables[TaskVariable.Name.StirPulseOnTime].IntegerValue : 0,
-                      task.Variables.Contains(TaskVariable.Name.StirPulseOnSpeed) ? task.Variables[TaskVariable.Name.StirPulseOnSpeed].IntegerValue : 0,
-                      task.Variables.Contains(TaskVariable.Name.StirPulseOffTime) ? task.Variables[TaskVariable.Name.StirPulseOffTime].IntegerValue : 0,
-                      task.Variables.Contains(TaskVariable.Name.StirPulseOffSpeed) ? task.Variables[TaskVariable.Name.StirPulseOffSpeed].IntegerValue : 0,
-                      task.Variables.Contains(TaskVariable.Name.StirPulseTotalTime) ? task.Variables[TaskVariable.Name.StirPulseTotalTime].IntegerValue : 0,
-                      task.Variables.Contains(TaskVariable.Name.StirUntilAtSpeed) ? task.Variables[TaskVariable.Name.StirUntilAtSpeed].IntegerValue : 0,
-                      task.Variables.Contains(TaskVariable.Name.StirWaitForCompletion) ? (task.Variables[TaskVariable.Name.StirWaitForCompletion].StringValue.Contains("Yes") ? true : false) : false);
+                      task.Variables.Contains(EnumVarName.StirTime) ? task.Variables[EnumVarName.StirTime].IntegerValue : 0,
+                      task.Variables.Contains(EnumVarName.StirSpeed) ? task.Variables[EnumVarName.StirSpeed].IntegerValue : 0,
+                      task.Variables.Contains(EnumVarName.StirPulseOnTime) ? task.Variables[EnumVarName.StirPulseOnTime].IntegerValue : 0,
+                      task.Variables.Contains(EnumVarName.StirPulseOnSpeed) ? task.Variables[EnumVarName.StirPulseOnSpeed].IntegerValue : 0,
+                      task.Variables.Contains(EnumVarName.StirPulseOffTime) ? task.Variables[EnumVarName.StirPulseOffTime].IntegerValue : 0,
+                      task.Variables.Contains(EnumVarName.StirPulseOffSpeed) ? task.Variables[EnumVarName.StirPulseOffSpeed].IntegerValue : 0,
+                      task.Variables.Contains(EnumVarName.StirPulseTotalTime) ? task.Variables[EnumVarName.StirPulseTotalTime].IntegerValue : 0,
+                      task.Variables.Contains(EnumVarName.StirUntilAtSpeed) ? task.Variables[EnumVarName.StirUntilAtSpeed].IntegerValue : 0,
+                      task.Variables.Contains(EnumVarName.StirWaitForCompletion) ? (task.Variables[EnumVarName.StirWaitForCompletion].StringValue.Contains("Yes") ? true : false) : false);
 
                 // A stirrer is created only if a stir time or pulse total time is set. Stir calls
                 // later assume it exists whenever the stirrer mix type is chosen.
@@ -517,20 +518,20 @@ namespace daltaRa.Tasks.LH
                     string smode = MagneticStirrer.StirMode.TimeBased.ToString().ToUpper();
                     // Time-based mode is chosen when the end mode text matches the enum name
                     // case-insensitively; any other text gives MagStir.
-                    stirrer.stir_mode = (smode == task.Variables[TaskVariable.Name.StirEndMode].Value.ToUpper()) ? MagneticStirrer.StirMode.TimeBased : MagneticStirrer.StirMode.MagStir;
+                    stirrer.stir_mode = (smode == task.Variables[EnumVarName.StirEndMode].Value.ToUpper()) ? MagneticStirrer.StirMode.TimeBased : MagneticStirrer.StirMode.MagStir;
                 }
 
                 CommandBase.CloseEppendorfLid = string.Empty;
-                if (task.Variables.Contains(TaskVariable.Name.CloseEppendorfLid))
+                if (task.Variables.Contains(EnumVarName.CloseEppendorfLid))
                 {
-                    CommandBase.CloseEppendorfLid = task.Variables[TaskVariable.Name.CloseEppendorfLid].Value;
+                    CommandBase.CloseEppendorfLid = task.Variables[EnumVarName.CloseEppendorfLid].Value;
                 }
 
                 if (task.ResidualVolumeMode == ResidualVolumeMode.AutoRefill)
                 {
-                    if (task.Variables.Contains(TaskVariable.Name.PrimeIntermediateCycles))
+                    if (task.Variables.Contains(EnumVarName.PrimeIntermediateCycles))
                     {
-                        CommandBase.InterPrimeCycles = task.Variables[TaskVariable.Name.PrimeIntermediateCycles].IntegerValue;
+                        CommandBase.InterPrimeCycles = task.Variables[EnumVarName.PrimeIntermediateCycles].IntegerValue;
                     }
                 }
 
@@ -540,10 +541,10 @@ namespace daltaRa.Tasks.LH
                 if (task.ResidualVolumeMode != ResidualVolumeMode.NoResidualVolume)
                 {
                     float bufferPc = 0;
-                    if (task.Variables.Contains(TaskVariable.Name.ResidualVolumeBuffer))
+                    if (task.Variables.Contains(EnumVarName.ResidualVolumeBuffer))
                     {
                         CommandBase.ResidualVolumeMode = task.ResidualVolumeMode;
-                        bufferPc = task.Variables[TaskVariable.Name.ResidualVolumeBuffer].SingleValue / 100;
+                        bufferPc = task.Variables[EnumVarName.ResidualVolumeBuffer].SingleValue / 100;
                     }
                     else
                     {
@@ -560,7 +561,7 @@ namespace daltaRa.Tasks.LH
                 // Set before taskVariables is replaced on the next line, so this value applies to
                 // the old object.
                 CommandBase.taskVariables.SetReactionAfter = TaskData.React.NoReactionAfter;
-                if (task.Variables.Contains(TaskVariable.Name.PostReactionTime))
+                if (task.Variables.Contains(EnumVarName.PostReactionTime))
                 {
                     CommandBase.taskVariables.SetReactionAfter = TaskData.React.SetReactionAfter;
                 }

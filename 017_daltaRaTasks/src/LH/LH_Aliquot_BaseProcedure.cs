@@ -12,6 +12,7 @@ using daltaRa.Sampler;
 using daltaRa.Commands;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.Shake;
+using static daltaRa.Common.WF_RUN_TIME;
 
 namespace daltaRa.Tasks.LH
 {

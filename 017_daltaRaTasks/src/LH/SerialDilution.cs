@@ -4,19 +4,20 @@ using System.Linq;
 
 using daltaRa.Common;
 using daltaRa.Common.WF_RUN_TIME;
-using daltaRa.Common.Status;
+using static daltaRa.Common.Status;
 
 using daltaRa.Sampler;
 
 using daltaRa.Commands;
 
 using daltaRa.Tasks.Common;
-using daltaRa.Tasks.Common.Task_Interface;
+using static daltaRa.Tasks.Common.Task_Interface;
 using daltaRa.Tasks.Shake;
 
 using daltaRa.Database;
 using daltaRa.Data;
 using TelroLix.Core;
+using static daltaRa.Common.WF_RUN_TIME;
 
 namespace daltaRa.Tasks.LH
 {

@@ -4,11 +4,12 @@ using System.Collections.Generic;
 using daltaRa.Accessories;
 using daltaRa.Common;
 using daltaRa.Commands;
-using daltaRa.Common.TaskData;
+using static daltaRa.Common.TaskData;
 using daltaRa.Database;
 using daltaRa.Tasks.Common;
-using daltaRa.Tasks.Common.Task_Interface;
-using daltaRa.Common.ToolData;
+using static daltaRa.Tasks.Common.Task_Interface;
+using static daltaRa.Common.ToolData;
+using daltaRa.Data;
 
 namespace daltaRa.Tasks.LH
 {
@@ -40,15 +41,15 @@ namespace daltaRa.Tasks.LH
       this.HasInputGroup            = EnumHasGroup.No;
       this.HasAuxGroup              = EnumHasGroup.Yes;
       this.AuxGroupID               = "Source Tube";
-      this.AuxObjectType            = _STR.Cat( EP.OBJECT_NAME.TUBE, EP.OBJECT_NAME.NIO_PORT, EP.OBJECT_NAME.NI_PORT, EP.OBJECT_NAME.LI_PORT );
-      this.AuxRackFunction          = EP.RACK_FUNCTION.RACK ;
+      this.AuxObjectType            = _STR.Cat( "TUBE", "NIO_PORT", "NI_PORT", "LI_PORT" );
+      this.AuxRackFunction          = "RACK" ;
       this.AuxIsType                = EnumGroupIs.None;
-      this.AuxAccessories           = _STR.Cat( ACCESSORIES.ADPTR_5ML_TUBEHOLDER, ACCESSORIES.ADPTR_15ML_TUBEHOLDER, ACCESSORIES.ADPTR_50ML_TUBEHOLDER);
+      this.AuxAccessories           = _STR.Cat( "7713", "7724", "7723");
 
       this.HasOutputGroup           = EnumHasGroup.Yes;
       this.OutputGroupID            = "Output Tube";
-      this.OutputObjectType         = EP.OBJECT_NAME.TUBE;
-      this.OutputRackFunction       = EP.RACK_FUNCTION.RACK;
+      this.OutputObjectType         = "TUBE";
+      this.OutputRackFunction       = "RACK";
       this.OutputIsType             = EnumGroupIs.Different;
 
       this.SecPerSample             = 30;

@@ -9,7 +9,8 @@ using daltaRa.Database;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 using daltaRa.Common.WF_RUN_TIME;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
+using static daltaRa.Common.WF_RUN_TIME;
 
 
 namespace daltaRa.Tasks.LH

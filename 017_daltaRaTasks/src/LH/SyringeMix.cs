@@ -256,13 +256,13 @@ namespace daltaRa.Tasks.LH
                 {
                     // Siphron tools use subtool 0701 for both aspirate and dispense. Every other
                     // allowed tool uses 0000.
-                    SubtoolClassID_Aspirate = wf.SUBTOOL_ID_0701;
-                    SubtoolClassID_Dispense = wf.SUBTOOL_ID_0701;
+                    SubtoolClassID_Aspirate = "0701";
+                    SubtoolClassID_Dispense = "0701";
                 }
                 else
                 {
-                    SubtoolClassID_Aspirate = wf.SUBTOOL_ID_0000;
-                    SubtoolClassID_Dispense = wf.SUBTOOL_ID_0000;
+                    SubtoolClassID_Aspirate = "0000";
+                    SubtoolClassID_Dispense = "0000";
                 }
                 float fAspPistonPos = -1000;
                 if (Variables.Contains(EnumVarName.NeedlePosition_Prime))

@@ -5,8 +5,8 @@ using System.Linq;
 using daltaRa.Accessories;
 using daltaRa.Commands;
 using daltaRa.Common;
-using daltaRa.Common.TaskData;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.TaskData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Database;
 using daltaRa.Data;
 using daltaRa.Tasks.Common;
@@ -219,7 +219,7 @@ namespace daltaRa.Tasks.LH
                     Variables[strVariableName].Value = Variables.LoadFromVariablesBank(strVariableName);
                     Variables[strVariableName].UndoValue = Variables[strVariableName].Value;
                     Variables.RemoveFromVariablesBank(strVariableName);
-                    Variables[strVariableName].EditGroup = (int)EnumCtrlEdit.VAR_INPUT;
+                    Variables[strVariableName].EditGroup = 1;
                 }
             }
         }

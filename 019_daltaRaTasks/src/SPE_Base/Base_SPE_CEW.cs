@@ -7,6 +7,7 @@ using daltaRa.Sampler;
 using daltaRa.Accessories;
 using daltaRa.Database;
 using TelroLix.Core;
+using static daltaRa.Common.ToolData;
 
 namespace  daltaRa.Tasks.SPE_Base
 {

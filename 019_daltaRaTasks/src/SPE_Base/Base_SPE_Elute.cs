@@ -16,6 +16,7 @@ using daltaRa.Accessories;
 using daltaRa.Exceptions;
 using daltaRa.Messages;
 using daltaRa.Database;
+using static daltaRa.Common.TaskData;
 #endregion
 
 namespace daltaRa.Tasks.SPE_Base

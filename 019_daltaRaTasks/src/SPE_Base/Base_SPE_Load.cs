@@ -28,6 +28,7 @@ using daltaRa.Hardware;
 using daltaRa.Messages;
 
 using daltaRa.Database;
+using static daltaRa.Common.TaskData;
 
 #endregion
 

@@ -10,6 +10,7 @@ using daltaRa.Tasks.LH;
 using daltaRa.Data;
 using daltaRa.Database;
 using System.Data.OleDb;
+using static daltaRa.Common.ToolData;
 
 
 namespace daltaRa.Tasks.SPE_Base

@@ -7,7 +7,7 @@ namespace daltaRa.Tasks.SPSPE
     using daltaRa.Data;
     using daltaRa.Tasks.Common;
 			using daltaRa.Common;
-			using daltaRa.Common.ToolData;
+			using static daltaRa.Common.ToolData;
 			using daltaRa.Sampler;
 			using daltaRa.Commands;
 			using daltaRa.Tasks.SPE_Base;
@@ -42,29 +42,29 @@ namespace daltaRa.Tasks.SPSPE
                                                   "Tool Wash Method",
                                                   "AUTO|ALWAYS|NEVER",
                                                   "AUTO",
-                                                  screenResource: 4.1m));
+                                                  height: 4.1m));
             // The wash source list starts with the fixed wash station and rinse needle, followed
             // by the tube and port deck groups found on the deck.
             task.Variables.Add(new wfTaskVariable(EnumVarName.WASH_STATION,
                                                   EnumDataType.Dropdown,
                                                   "Wash tool using",
-                                                  "WASH STATION|RINSE NEEDLE|" + CommandBase.GetDeckGroupListByObjectType(_STR.Cat(_OBJ.TUBE, _OBJ.LI_PORT), null, false),
+                                                  "WASH STATION|RINSE NEEDLE|" + CommandBase.GetDeckGroupListByObjectType(_STR.Cat("TUBE", "LI_PORT"), null, false),
                                                   "WASH STATION",
-                                                  screenResource: 4.1m,
-                                                  isScreenDisplayConditional: true));
+                                                  height: 4.1m,
+                                                  withLogic: true));
             // The waste list starts with the fixed waste station, followed by the tube and port
             // output deck groups.
             task.Variables.Add(new wfTaskVariable(EnumVarName.WASTE_STATION,
                                                   EnumDataType.Dropdown,
                                                   "Wash waste to",
-                                                  "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(_STR.Cat(_OBJ.TUBE, _OBJ.LO_PORT), null, false),
+                                                  "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(_STR.Cat("TUBE", "LO_PORT"), null, false),
                                                   "WASTE STATION",
-                                                  screenResource: 4.1m,
-                                                  isScreenDisplayConditional: true));
+                                                  height: 4.1m,
+                                                  withLogic: true));
             task.Variables.Add(new wfTaskVariable(EnumVarName.NEEDLE_PRE_RINSE_TIME, EnumDataType.Integer, "Needle pre-rinse time in Wash Station", 0f, 360f, 0,
-                screenResource: 4.3m));
+                height: 4.3m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.NEEDLE_RINSE_TIME, EnumDataType.Integer, "Needle Rinse Time", 0f, 360f, 0, "Sec",
-                screenResource: 4.3m));
+                height: 4.3m));
 
             // Tool wash volume may be up to the tool's maximum, and its default is the tool volume
             // value read from the tool variables.
@@ -75,42 +75,42 @@ namespace daltaRa.Tasks.SPSPE
                                                   CommandBase.TaskTool.ToolClass.MaxVolume,
                                                   task.ToolVariables[EnumVarName.TOOL_VOLUME].IntegerValue,
                                                   "µL",
-                                                  screenResource: 4.2m));
+                                                  height: 4.2m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.TOOL_WASH_ASPIRATE_FLOWRATE,
                                                   EnumDataType.Number,
                                                   "Tool Wash Aspirate Flowrate",
-                                                  task.DefaultSingle(_DEFAULT.WashAspirateFlowrate, wfTaskBase.DefaultValue.MIN),
-                                                  task.DefaultSingle(_DEFAULT.WashAspirateFlowrate, wfTaskBase.DefaultValue.MAX),
-                                                  task.DefaultSingle(_DEFAULT.WashAspirateFlowrate, wfTaskBase.DefaultValue.VALUE),
+                                                  task.DefaultSingle("WashAspirateFlowrate", wfTaskBase.DefaultValue.MIN),
+                                                  task.DefaultSingle("WashAspirateFlowrate", wfTaskBase.DefaultValue.MAX),
+                                                  task.DefaultSingle("WashAspirateFlowrate", wfTaskBase.DefaultValue.VALUE),
                                                   "µL/sec",
-                                                  screenResource: 4.2m));
+                                                  height: 4.2m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.WASH_ASPIRATE_PAUSE,
                                                   EnumDataType.Number,
                                                   "Wash Aspirate Pause",
-                                                  task.DefaultSingle(_DEFAULT.WashAspiratePause, wfTaskBase.DefaultValue.MIN),
-                                                  task.DefaultSingle(_DEFAULT.WashAspiratePause, wfTaskBase.DefaultValue.MAX),
-                                                  task.DefaultSingle(_DEFAULT.WashAspiratePause),
+                                                  task.DefaultSingle("WashAspiratePause", wfTaskBase.DefaultValue.MIN),
+                                                  task.DefaultSingle("WashAspiratePause", wfTaskBase.DefaultValue.MAX),
+                                                  task.DefaultSingle("WashAspiratePause"),
                                                   "Sec",
-                                                  screenResource: 4.4m));
+                                                  height: 4.4m));
             // Note that the upper bound is read from the aspirate flowrate default, not the
             // dispense one.
             task.Variables.Add(new wfTaskVariable(EnumVarName.TOOL_WASH_DISPENSE_FLOWRATE,
                                                   EnumDataType.Number,
                                                   1, // Must be greater than zero to prevent division by zero
                                                   "Tool Wash Dispense Flowrate",
-                                                  task.DefaultSingle(_DEFAULT.WashDispenseFlowrate, wfTaskBase.DefaultValue.MIN),
-                                                  task.DefaultSingle(_DEFAULT.WashAspirateFlowrate, wfTaskBase.DefaultValue.MAX),
-                                                  task.DefaultSingle(_DEFAULT.WashDispenseFlowrate, wfTaskBase.DefaultValue.VALUE),
+                                                  task.DefaultSingle("WashDispenseFlowrate", wfTaskBase.DefaultValue.MIN),
+                                                  task.DefaultSingle("WashAspirateFlowrate", wfTaskBase.DefaultValue.MAX),
+                                                  task.DefaultSingle("WashDispenseFlowrate", wfTaskBase.DefaultValue.VALUE),
                                                   "µL/sec",
-                                                  screenResource: 4.4m));
+                                                  height: 4.4m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.WASH_DISPENSE_PAUSE,
                                                   EnumDataType.Number,
                                                   "Wash Dispense Pause",
-                                                  task.DefaultSingle(_DEFAULT.WashDispensePause, wfTaskBase.DefaultValue.MIN),
-                                                  task.DefaultSingle(_DEFAULT.WashDispensePause, wfTaskBase.DefaultValue.MAX),
-                                                  task.DefaultSingle(_DEFAULT.WashDispensePause, wfTaskBase.DefaultValue.VALUE),
+                                                  task.DefaultSingle("WashDispensePause", wfTaskBase.DefaultValue.MIN),
+                                                  task.DefaultSingle("WashDispensePause", wfTaskBase.DefaultValue.MAX),
+                                                  task.DefaultSingle("WashDispensePause", wfTaskBase.DefaultValue.VALUE),
                                                   "Sec",
-                                                  screenResource: 4.4m));
+                                                  height: 4.4m));
             // Wash cycles range from 0 to 50.
             task.Variables.Add(new wfTaskVariable(EnumVarName.TOOL_WASH_CYCLES,
                                                   EnumDataType.Integer,
@@ -119,7 +119,7 @@ namespace daltaRa.Tasks.SPSPE
                                                   50,
                                                   task.DefaultInt(EnumVarName.MaxTOOL_WASH_CYCLES),
                                                   string.Empty,
-                                                  screenResource: 4.2m));
+                                                  height: 4.2m));
 
         }
 
@@ -152,8 +152,8 @@ namespace daltaRa.Tasks.SPSPE
                                                           "Wash piercer after tool wash",
                                                           "YES|NO",
                                                           "NO",
-                                                          screenResource: 4.5m,
-                                                          isScreenDisplayConditional: true));
+                                                          height: 4.5m,
+                                                          withLogic: true));
                     task.Variables.Add(new wfTaskVariable(EnumVarName.PIERCER_WASH_VOLUME,
                                                           EnumDataType.Number,
                                                           "Piercer wash volume",
@@ -161,9 +161,9 @@ namespace daltaRa.Tasks.SPSPE
                                                           CommandBase.TaskTool.ToolClass.MaxVolume,
                                                           task.DefaultSingle("PiercerWashVolume", wfTaskBase.DefaultValue.VALUE),
                                                           "µL",
-                                                          screenResource: 4.5m));
+                                                          height: 4.5m));
                     task.Variables.Add(new wfTaskVariable(EnumVarName.PIERCER_WASH_CYCLES, EnumDataType.Integer, "Piercer Wash Cycles", 0, 50, task.DefaultSingle("PiercerWashCycles", wfTaskBase.DefaultValue.VALUE),
-                                                          screenResource: 4.5m));
+                                                          height: 4.5m));
                     task.Variables.Add(new wfTaskVariable(EnumVarName.PIERCER_DRY_VOLUME,
                                                           EnumDataType.Number,
                                                           "Piercer air dry volume",
@@ -171,7 +171,7 @@ namespace daltaRa.Tasks.SPSPE
                                                           maxDryVolume,
                                                           task.DefaultSingle("PiercerDryVolume", wfTaskBase.DefaultValue.VALUE),
                                                           "µL",
-                                                          screenResource: 4.5m));
+                                                          height: 4.5m));
                     break;
             }
         }
@@ -192,13 +192,13 @@ namespace daltaRa.Tasks.SPSPE
                                                   "Prime Type",
                                                   "AUTO|ALWAYS|NEVER",
                                                   "AUTO",
-                                                  screenResource: 5.1m));
+                                                  height: 5.1m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.PRIME_METHOD,
                                                   EnumDataType.String,
                                                   "Prime Method",
                                                   wfTaskBase.GetDefaultPrimeMethodOptions(),
                                                   "TO TUBE",
-                                                  screenResource: 5.1m));
+                                                  height: 5.1m));
 
             string primeDest = "Dispense first Prime volume to";
             // The label depends on the prime method already added above, so PRIME_METHOD must be
@@ -212,62 +212,62 @@ namespace daltaRa.Tasks.SPSPE
             task.Variables.Add(new wfTaskVariable(EnumVarName.PRIME_TO_STATION,
                                                   EnumDataType.Dropdown,
                                                   primeDest,
-                                                  "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(_STR.Cat(_OBJ.TUBE, _OBJ.LO_PORT), null, false),
+                                                  "WASTE STATION|" + CommandBase.GetDeckGroupListByObjectType(_STR.Cat("TUBE", "LO_PORT"), null, false),
                                                   "WASTE STATION",
-                                                  screenResource: 5.1m));
+                                                  height: 5.1m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.PRIME_VOLUME,
                                                   EnumDataType.Number,
                                                   "Prime Volume",
                                                   0,
                                                   CommandBase.TaskTool.ToolClass.MaxVolume,
-                                                  task.DefaultSingle(_DEFAULT.PrimeVolume),
+                                                  task.DefaultSingle("PrimeVolume"),
                                                   "µL",
-                                                  screenResource: 5.2m));
+                                                  height: 5.2m));
             // The prime flowrates have a lower limit of 1, so a rate of zero can never be set.
             task.Variables.Add(new wfTaskVariable(EnumVarName.PRIME_ASPIRATE_FLOWRATE,
                                                   EnumDataType.Number,
                                                   "Prime Aspirate Flowrate",
                                                   1f,
-                                                  task.DefaultSingle(_DEFAULT.PrimeAspirateFlowrate, wfTaskBase.DefaultValue.MAX),
-                                                  task.DefaultSingle(_DEFAULT.PrimeAspirateFlowrate, wfTaskBase.DefaultValue.VALUE),
+                                                  task.DefaultSingle("PrimeAspirateFlowrate", wfTaskBase.DefaultValue.MAX),
+                                                  task.DefaultSingle("PrimeAspirateFlowrate", wfTaskBase.DefaultValue.VALUE),
                                                   "µL/sec",
-                                                  screenResource: 5.2m));
+                                                  height: 5.2m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.PRIME_ASPIRATE_PAUSE,
                                                   EnumDataType.Number,
                                                   "Prime Aspirate Pause",
                                                   0,
                                                   360,
-                                                  task.DefaultSingle(_DEFAULT.PrimeAspiratePause),
+                                                  task.DefaultSingle("PrimeAspiratePause"),
                                                   "Sec",
-                                                  screenResource: 5.2m));
+                                                  height: 5.2m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.PRIME_DISPENSE_FLOWRATE,
                                                   EnumDataType.Number,
                                                   "Prime Dispense Flowrate",
                                                   1f,
-                                                  task.DefaultSingle(_DEFAULT.PrimeDispenseFlowrate, wfTaskBase.DefaultValue.MAX),
-                                                  task.DefaultSingle(_DEFAULT.PrimeDispenseFlowrate),
+                                                  task.DefaultSingle("PrimeDispenseFlowrate", wfTaskBase.DefaultValue.MAX),
+                                                  task.DefaultSingle("PrimeDispenseFlowrate"),
                                                   "µL/sec",
-                                                  screenResource: 5.2m));
+                                                  height: 5.2m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.PRIME_DISPENSE_PAUSE,
                                                   EnumDataType.Number,
                                                   "Prime Dispense Pause",
                                                   0,
                                                   360,
-                                                  task.DefaultInt(_DEFAULT.PrimeDispensePause),
+                                                  task.DefaultInt("PrimeDispensePause"),
                                                   "Sec",
-                                                  screenResource: 5.2m));
+                                                  height: 5.2m));
             task.Variables.Add(new wfTaskVariable(EnumVarName.PRIME_CYCLES,
                                                   EnumDataType.Integer,
                                                   "Prime Cycles",
                                                   0,
                                                   50,
-                                                  task.DefaultInt(_DEFAULT.PrimeCycles),
+                                                  task.DefaultInt("PrimeCycles"),
                                                   string.Empty,
-                                                  screenResource: 5.2m));
+                                                  height: 5.2m));
             // The re-fill prime cycle default comes from system settings and the allowed range is
             // 0 to 5.
             task.Variables.Add(new wfTaskVariable(EnumVarName.INTERMEDIATE_PRIME_CYCLES, EnumDataType.Integer, "Prime Cycles when re-filling",
-                0, 5, (int)SysData.UofW.Settings.GetSingle("Intermediate_PrimeCycles").IntegerValue, screenResource: 5.2m, isScreenDisplayConditional: true));
+                0, 5, (int)SysData.UofW.Settings.GetSingle("Intermediate_PrimeCycles").IntegerValue, height: 5.2m, withLogic: true));
         }
 
         /// <summary>

@@ -48,7 +48,7 @@ namespace daltaRa.Tasks.SPEed.Common
                                                         "WASTE STATION",
                                                         string.Empty,
                                                         4.1M,
-                                                        optionalVar: true));
+                                                        withLogic: true));
                 task.Variables.Add(new wfTaskVariable(EnumVarName.WashVolume,
                                                        EnumDataType.SINGLE,
                                                        "Tool Wash Volume",
@@ -117,7 +117,7 @@ namespace daltaRa.Tasks.SPEed.Common
                                                         "WASH STATION",
                                                         string.Empty,
                                                         4.1M,
-                                                        optionalVar: true));
+                                                        withLogic: true));
             task.Variables.Add(new wfTaskVariable(EnumVarName.WasteStation,
                                                    EnumDataType.DECK_STRING,
                                                    "Wash waste to",
@@ -125,7 +125,7 @@ namespace daltaRa.Tasks.SPEed.Common
                                                     "WASTE STATION",
                                                     string.Empty,
                                                     4.1M,
-                                                        optionalVar: true));
+                                                        withLogic: true));
             // Both needle rinse times are limited to 0 to 360 and default to 0.
             task.Variables.Add(new wfTaskVariable(EnumVarName.WashPreRinseNeedleTime,
                                                        EnumDataType.INTEGER,
@@ -211,7 +211,7 @@ namespace daltaRa.Tasks.SPEed.Common
                                                            "NO",
                                                            string.Empty,
                                                            4.5M,
-                                                           optionalVar: true));
+                                                           withLogic: true));
                     task.Variables.Add(new wfTaskVariable(EnumVarName.WashPiercerVolume,
                                                            EnumDataType.SINGLE,
                                                            "Piercer wash volume",
@@ -314,7 +314,7 @@ namespace daltaRa.Tasks.SPEed.Common
                                                    0, 5,
                                                    SysData.UofW.Settings.GetSingle("Intermediate_PrimeCycles").IntegerValue,
                                                    string.Empty, 5.2M,
-                                                        optionalVar: true));
+                                                        withLogic: true));
         }
 
         public static CompletionCode ReplaceSPEed(wfDeckGroup sg)
