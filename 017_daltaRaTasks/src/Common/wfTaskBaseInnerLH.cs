@@ -4,6 +4,7 @@ using System.ComponentModel;
 using daltaRa.Common;
 using daltaRa.Database;
 using daltaRa.Sampler;
+using static daltaRa.Common.ToolData;
 using daltaRa.Accessories;
 using static daltaRa.Common.Status;
 using daltaRa.Commands;
@@ -14,7 +15,6 @@ using TelroLix.Framework.Data;
 using TelroLix.Framework.Core;
 using TelroLix.Framework.Com;
 using daltaRa.CSPopupForm;
-using static daltaRa.Common.ToolData;
 
 namespace daltaRa.Tasks.Common
 {
