@@ -148,7 +148,7 @@ Public Class Comms
         Try
             ' The value is the fourth field of the reply; a Nothing reply, a missing field or
             ' unparsable text all give 0.
-            Data = Convert.ToSingle(samplerResp.Values.Item(3))
+            Data = Convert.ToSingle(samplerResp.Values(3))
         Catch
             Return Data
         End Try
@@ -161,7 +161,8 @@ Public Class Comms
         Dim COM_id As Integer = -1
         Dim myCom As String = String.Empty
         Dim FoundDaltaraUsingComPort As Boolean = False
-        Dim PortsList As List(Of String) = SamplerSerialPort.ExistingPortsList
+        ' A DefaultSerialPort setting names the one port to try (a COM name or a device path).
+        Dim PortsList As List(Of String) = If(My.Settings.DefaultSerialPort = "", SamplerSerialPort.ExistingPortsList, New List(Of String) From {My.Settings.DefaultSerialPort})
         Try
 
             For Count As Integer = 0 To PortsList.Count - 1
@@ -171,9 +172,9 @@ Public Class Comms
                 ' tried.
                 If (Not PortsList(Count).ToUpper.Contains("BLUETOOTH")) Then
                     CommsType = EnumCommsType.USB
-                    ' Takes the text before the first "-", e.g. "COM6 - USB Serial Port (COM6)"
+                    ' Takes the text before the first " - ", e.g. "COM6 - USB Serial Port (COM6)"
                     ' gives "COM6".
-                    myCom = PortsList(Count).Split("-")(0).Trim
+                    myCom = Split(PortsList(Count), " - ")(0).Trim
                     Comms.closeSerial()
                     Try
 
@@ -190,9 +191,9 @@ Public Class Comms
 
                         If samplerResp.CompletionCode = daltaRaCommon.CompletionCode.SUCCESS And samplerResp.Message <> String.Empty Then
 
-                            ' "COM6" becomes 6; -1 is returned when no port answered SUCCESS with
-                            ' a message.
-                            COM_id = CInt(myCom.Replace("COM", ""))
+                            ' "COM6" becomes 6 (a device path gives 0); -1 is returned when no port
+                            ' answered SUCCESS with a message.
+                            COM_id = Val(myCom.Replace("COM", ""))
                             Exit For
                         End If
                     Catch

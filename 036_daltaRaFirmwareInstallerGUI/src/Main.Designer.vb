@@ -35,6 +35,7 @@ Partial Class Main
         Me.MinimizeBox = False
         Me.Name = "Main"
         Me.Text = "Updates Manager"
+        Me.WindowState = System.Windows.Forms.FormWindowState.Maximized
         Me.ResumeLayout(False)
 
     End Sub

@@ -399,7 +399,7 @@ Public Class Main
                             installDir = "RackClasses"
                             graphicsDir = "RackImages"
                         Case UpdateClasses.Software
-                            installDir = "Software\" & Update_Data(UClass)(UItem).InstallDir
+                            installDir = Path.Combine("Software", Update_Data(UClass)(UItem).InstallDir)
                         Case UpdateClasses.SubToolClasses
                             installDir = "SubToolClasses"
                             graphicsDir = "SubToolImages"
@@ -414,7 +414,7 @@ Public Class Main
 
 
                     UpdateDir = Path.Combine(UpdatesFolder_Available, installDir)
-                    filePath = $"{UpdateDir}\{Path.GetFileName(Update_Data(UClass)(UItem).DownloadURL)}"
+                    filePath = Path.Combine(UpdateDir, Path.GetFileName(Update_Data(UClass)(UItem).DownloadURL))
 
                     ' do the actual download and hashcheck sequence
                     Dim attempt As Integer = 0
@@ -471,7 +471,7 @@ Public Class Main
                                 End If
                             End If
                             If orientationName > String.Empty Then
-                                Dim graphicFileName = $"{graphicFNDir}\{extname}_{orientationName}.bmp"
+                                Dim graphicFileName = Path.Combine(graphicFNDir, $"{extname}_{orientationName}.bmp")
                                 CheckFolderExists(graphicFNDir, False)
 
                                 Try
@@ -743,7 +743,7 @@ Public Class Main
             For Each sourceFile In sourcefiles
                 Try
                     FromFilePath = sourceFile
-                    ToFilePath = updatesPath & "\" & Path.GetFileName(sourceFile)
+                    ToFilePath = Path.Combine(updatesPath, Path.GetFileName(sourceFile))
 
                     ' review the subdir foldername for certain system updates and do work related to the particular type if needed
 
@@ -785,11 +785,13 @@ Public Class Main
 
         ' check to see if an daltaRa System update exists and update if necessary
         If SoftwareFound Then
-            DoSoftwareUpdate(FromFilePath)
+            DoSoftwareUpdate(updatesPath)
         End If
 
         If FirmwareFound Then
+            LoadPath = updatesPath
             frmFirmwareUpdate.LoadForm(True)
+            frmFirmwareUpdate.ShowDialog(Me)
         End If
 
         FrmDialog.DisplayMessage("Press OK to Exit and Restart DALTARA AXIS software now", "Cancel|OK", Nothing, "")
@@ -821,15 +823,15 @@ Public Class Main
         Dim updateFiles As List(Of String)
 
         Dim localFolder As String = BaseDirectory
-        tempFiles = System.IO.Directory.GetFiles(localFolder).ToList()
-        updateFiles = System.IO.Directory.GetFiles(updatePath).ToList()
+        tempFiles = System.IO.Directory.GetFiles(localFolder).Select(AddressOf Path.GetFileName).ToList()
+        updateFiles = System.IO.Directory.GetFiles(updatePath).Select(AddressOf Path.GetFileName).ToList()
         If (Not updateFiles.Contains("setup.exe")) Then
             For Each fileName In updateFiles
                 If tempFiles.Contains(fileName) Then
-                    System.IO.File.Delete(String.Format("{0}\{1}", localFolder, fileName))
+                    System.IO.File.Delete(Path.Combine(localFolder, fileName))
                 End If
 
-                System.IO.File.Copy(String.Format("{0}\{1}", updatePath, fileName), String.Format("{0}\{1}", localFolder, fileName))
+                System.IO.File.Copy(Path.Combine(updatePath, fileName), Path.Combine(localFolder, fileName))
             Next
         End If
 
@@ -849,7 +851,7 @@ Public Class Main
     Public Function CheckForInternetConnection() As Boolean
         Try
             Dim webClient As System.Net.WebClient = New System.Net.WebClient()
-            webClient.OpenRead("https://www.vendor.example/")
+            webClient.OpenRead(My.Settings.UpdateServer)
             Return True
         Catch
             Return False

@@ -582,16 +582,16 @@ Module SysTools
         ' Timer counts seconds since midnight. If the wait crosses midnight, the expiry is counted
         ' from midnight and the loop first waits for Timer to wrap below the start. At 86390 with
         ' a wait of 30, Mysecs is 10 and the expiry is 20 after midnight.
-        Mysecs = 86400 - Timer
-        Mystart = Timer
+        Mysecs = 86400 - DateAndTime.Timer
+        Mystart = DateAndTime.Timer
         If MySeconds > Mysecs Then
             itsTomorrow = False : Myexpire = MySeconds - Mysecs
         Else : Myexpire = Mystart + MySeconds : itsTomorrow = True
         End If
         ' This busy-waits without yielding the thread.
         Do
-            If itsTomorrow = False Then If Timer < Mystart Then itsTomorrow = True
-            If itsTomorrow And Timer >= Myexpire Then
+            If itsTomorrow = False Then If DateAndTime.Timer < Mystart Then itsTomorrow = True
+            If itsTomorrow And DateAndTime.Timer >= Myexpire Then
                 Exit Do
             End If
         Loop

@@ -106,7 +106,7 @@ Module Update_Module
     Function DriveType(DriveLetter As String) As DriveType
         Dim DType As DriveType = IO.DriveType.Unknown
         Try
-            DType = My.Computer.FileSystem.GetDriveInfo(Microsoft.VisualBasic.Left(DriveLetter, 1) & ":\").DriveType
+            DType = My.Computer.FileSystem.GetDriveInfo(IO.Path.GetPathRoot(DriveLetter)).DriveType
         Catch ex As Exception
             DType = IO.DriveType.Unknown
         End Try
@@ -143,7 +143,7 @@ Module Update_Module
         Dim cont As New WebClient
 
         '=============================================================================
-        Dim strm As Stream = cont.OpenRead(String.Format("https://support.vendor.example/s/{0}", resource))
+        Dim strm As Stream = cont.OpenRead(String.Format("{0}s/{1}", My.Settings.UpdateServer, resource))
         Dim Response As String = New IO.StreamReader(strm).ReadLine()
         '*******************************************************
         'Reads the text file present in the folder
@@ -198,7 +198,7 @@ Module Update_Module
         Dim FilesDownloaded As New DownloadDetails
         Dim cont As New WebClient
 
-        Dim strm As Stream = cont.OpenRead(String.Format("https://support.vendor.example/s/{0}", resource))
+        Dim strm As Stream = cont.OpenRead(String.Format("{0}s/{1}", My.Settings.UpdateServer, resource))
         Dim Response As String = New IO.StreamReader(strm).ReadLine()
         '=============================================================================
         If Response Is Nothing Then
@@ -269,7 +269,7 @@ Module Update_Module
 
                                 If FileType.ToUpper.Contains(".BMP") Then
                                     Local_Path_DEST = IO.Path.Combine(daltaRaSpecialFolders.UpdatesFolder_Graphics)
-                                    Local_Path_File = String.Format("{0}\{1}", Local_Path_DEST, FileType)
+                                    Local_Path_File = IO.Path.Combine(Local_Path_DEST, FileType)
                                     '=============================
                                     If Not File.Exists(Local_Path_File) Then
                                         If checkOnly Then
@@ -328,7 +328,7 @@ Again:
                                         UpdateReadData.Add(data1)
                                     ElseIf UpdateType = eUpdateType.All Then
                                         directoryToCreate = IO.Path.Combine(daltaRaSpecialFolders.UpdatesFolder_Available, resource)
-                                        FullPath = String.Format("{0}\{1}", directoryToCreate, FileType)
+                                        FullPath = IO.Path.Combine(directoryToCreate, FileType)
 
                                         '========================= 
                                         If Not File.Exists(FullPath) Then
@@ -367,6 +367,9 @@ Again:
         If checkOnly Then
             FilesDownloaded.Count = counter
             FilesDownloaded.DownloadSize = fileSize
+        ElseIf UpdateType = eUpdateType.Selected Then
+            ' Selected mode lists the updates found for the user to choose from.
+            FilesDownloaded.Count = counter
         Else
             FilesDownloaded.Count = counter2
         End If

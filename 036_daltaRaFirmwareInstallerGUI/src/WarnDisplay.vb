@@ -7,10 +7,10 @@ Public Class WarnDisplay
         Dim wp As New WarnPos
         ' Centres a line whose length is lineLengthPercent of the width; width 200 and 0.5 give p1
         ' 50 and p2 150.
-        p1 = obj.Width / 2 - ((obj.Width * Skin.Skin.ButAuthority.lineLengthPercent) / 2)
+        p1 = obj.Width / 2 - ((obj.Width * Skin.ButAuthority.lineLengthPercent) / 2)
         ' obj is late-bound, so any object with a Width member works.
-        p2 = p1 + (obj.Width * Skin.Skin.ButAuthority.lineLengthPercent)
-        Ypos = Skin.Skin.ButAuthority.Ypos
+        p2 = p1 + (obj.Width * Skin.ButAuthority.lineLengthPercent)
+        Ypos = Skin.ButAuthority.Ypos
         wp.p1 = New Point(p1, Ypos)
         wp.p2 = New Point(p2, Ypos)
         Return wp

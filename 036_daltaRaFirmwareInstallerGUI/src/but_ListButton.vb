@@ -310,6 +310,16 @@ Imports System.Drawing.Drawing2D
         End Set
     End Property
 
+    ''' <summary>Main's name for ExtraTag.</summary>
+    Public Property Item(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(value As Object)
+            ExtraTag(index) = value
+        End Set
+    End Property
+
     Public Property Locked As Boolean
         Get
             Return _Locked

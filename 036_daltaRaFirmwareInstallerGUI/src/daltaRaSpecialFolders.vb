@@ -130,15 +130,15 @@ Module daltaRaSpecialFolders
     Public ReadOnly Property Drive() As String
         Get
             'C:\
-            Dim splits() As String = System.AppDomain.CurrentDomain.BaseDirectory.Split("\")
+            Dim splits() As String = System.AppDomain.CurrentDomain.BaseDirectory.Split(System.IO.Path.DirectorySeparatorChar)
             'doesnt seem this is ever hit. But just in case
             If splits.Count = 0 Then
-                splits = System.AppDomain.CurrentDomain.BaseDirectory.Split("\")
+                splits = System.AppDomain.CurrentDomain.BaseDirectory.Split(System.IO.Path.DirectorySeparatorChar)
             End If
 
             ' "C:\Apps\bin\" gives "C:\". A UNC base such as "\\server\share\" has an empty first
             ' part and gives "\".
-            Return splits(0) & "\"
+            Return splits(0) & System.IO.Path.DirectorySeparatorChar
         End Get
     End Property
     ''' <summary>

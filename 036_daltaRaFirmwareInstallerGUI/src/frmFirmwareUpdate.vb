@@ -117,8 +117,8 @@ Public Class frmFirmwareUpdate
             End If
 
             Try
-                File_M = String.Format("{0}\{1}", LoadPath, MPic_file)
-                File_P = String.Format("{0}\{1}", LoadPath, PPic_file)
+                File_M = Path.Combine(LoadPath, MPic_file)
+                File_P = Path.Combine(LoadPath, PPic_file)
             Catch
                 FrmDialog.DisplayMessage("Could not find files", "OK", Nothing, "")
                 FrmDialog.ShowDialog(Me)
@@ -168,8 +168,8 @@ Public Class frmFirmwareUpdate
         Dim bootFound As Boolean = False
 
         ' The result is a COM port number when the application firmware answers, -1 when it does
-        ' not (tried twice), and -2 when no connection can be made. A result of 5 gives "COM5" for
-        ' the bootloader.
+        ' not (tried twice), and -2 when no connection can be made. The bootloader then uses the
+        ' port that answered.
         Dim retValue As Integer = Comms.ConnectToDaltara()
 
         If retValue = -1 Then
@@ -177,7 +177,7 @@ Public Class frmFirmwareUpdate
         End If
 
         If retValue > -1 Then
-            daltaRa.Sampler.picboot_config.COMPortName = String.Format("COM{0}", retValue)
+            daltaRa.Sampler.picboot_config.COMPortName = Comms.serialPort.PortName
             UnLockSystem(False)
             SetSoftReset()
         Else
@@ -332,6 +332,7 @@ Public Class frmFirmwareUpdate
         selectedPicInfos.startPosEEPROM = 0
         selectedPicInfos.bootloaderSize = 16384
         selectedPicInfos.blockSize = 128
+        daltaRa.Sampler.picboot_n.selectedPicInfos = selectedPicInfos
 
         Try
 
@@ -610,11 +611,11 @@ Public Class frmFirmwareUpdate
 
 
         ' Runs to completion synchronously. End then stops the application whether the update
-        ' succeeded or not.
+        ' succeeded or not, except in Install mode, which goes on to restart the main program.
         DoFirmwareUpdate()
         Me.Close()
         Me.Dispose()
-        End
+        If run_Mode <> RunMode.Install Then End
     End Sub
 
     Public Shared Sub DeleteHexFiles()

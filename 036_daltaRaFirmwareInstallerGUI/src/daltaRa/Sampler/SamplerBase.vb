@@ -31,7 +31,7 @@ Namespace daltaRa.Sampler
 
         Private Shared aborted As Boolean = False
 
-        Private Shared selectedPicInfos As New picInfos
+        Public Shared selectedPicInfos As New picInfos
 
         Private Shared minaddress As Long = 10000000
         Private Shared maxaddress As Long = 0

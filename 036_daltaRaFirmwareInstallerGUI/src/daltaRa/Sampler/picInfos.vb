@@ -1,8 +1,8 @@
 Namespace daltaRa.Sampler
 
     ''' <summary>
-    ''' The defaults describe a 512 KB PIC32 part. Update_firmware overwrites idCode with &amp;HD6
-    ''' and bootloaderSize with 16384 on its own instance.
+    ''' The defaults describe a 512 KB PIC32 part. Update_firmware sets idCode &amp;HD6 and
+    ''' bootloaderSize 16384 on its own instance and hands it to picboot_n.
     ''' </summary>
     Public Class picInfos
         Public idCode As Byte = &HD
