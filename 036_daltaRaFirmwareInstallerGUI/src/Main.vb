@@ -1014,9 +1014,10 @@ Public Class Main
             .AuxTextMargin = New Padding(0, sn(5), sn(10), 0)
             .AuxForeColor = Skin.LightestWhite
 
-            .Top = ClassList_Holder.Top + ClassList_Holder.Corners.UpperLeft + 1
+            ' Install mode has no class list; it centres the panel below.
+            If type <> UpdatesPanelType.Install Then .Top = ClassList_Holder.Top + ClassList_Holder.Corners.UpperLeft + 1
             .Height = sn(100)
-            .Left = ClassList_Holder.Left + ClassList_Holder.Width
+            If type <> UpdatesPanelType.Install Then .Left = ClassList_Holder.Left + ClassList_Holder.Width
             .Width = sn(400)
             .Visible = False
 
