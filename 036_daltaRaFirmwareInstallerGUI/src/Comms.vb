@@ -2,6 +2,8 @@ Imports System.IO
 Imports System.IO.Ports
 Imports Newtonsoft.Json
 Imports System.Threading
+Imports System.Reflection
+Imports System.Runtime.Serialization
 
 
 Public Class Comms
@@ -38,13 +40,39 @@ Public Class Comms
         serialPort.DataBits = 8
         serialPort.StopBits = StopBits.One
         Try
-            serialPort.Open()
+            OpenPort()
             Return True
         Catch ex As Exception
             Console.WriteLine(String.Format("Error: !!Can't Open Serial Port: {0}", serialPort.PortName))
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' Mono's Open builds a SerialPortStream that sets up the line and then sets the DTR and RTS
+    ''' lines, which a pseudo-terminal (the instrument stand-in's line) does not have, so it fails
+    ''' there. Off Windows the stream is built by the same constructor and kept once the line is set up.
+    ''' </summary>
+    Private Shared Sub OpenPort()
+        If Path.DirectorySeparatorChar = "\"c Then
+            serialPort.Open()
+            Return
+        End If
+        Const fields As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+        Dim streamType As Type = GetType(SerialPort).Assembly.GetType("System.IO.Ports.SerialPortStream")
+        Dim stream As Object = FormatterServices.GetUninitializedObject(streamType)
+        Dim writeTimeout As FieldInfo = streamType.GetField("write_timeout", fields)
+        writeTimeout.SetValue(stream, Integer.MinValue)
+        Try
+            streamType.GetConstructors(fields)(0).Invoke(stream, New Object() {serialPort.PortName, serialPort.BaudRate, serialPort.DataBits, serialPort.Parity, serialPort.StopBits,
+                serialPort.DtrEnable, serialPort.RtsEnable, serialPort.Handshake, serialPort.ReadTimeout, serialPort.WriteTimeout, serialPort.ReadBufferSize, serialPort.WriteBufferSize})
+        Catch ex As TargetInvocationException
+            ' The timeouts are set after the line is set up and before the modem lines.
+            If CInt(writeTimeout.GetValue(stream)) = Integer.MinValue Then Throw ex.InnerException
+        End Try
+        GetType(SerialPort).GetField("stream", fields).SetValue(serialPort, stream)
+        GetType(SerialPort).GetField("is_open", fields).SetValue(serialPort, True)
+    End Sub
 
     ''' <summary>
     ''' Send Command to Sampler

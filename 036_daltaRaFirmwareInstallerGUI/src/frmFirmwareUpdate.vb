@@ -614,8 +614,9 @@ Public Class frmFirmwareUpdate
         ' succeeded or not, except in Install mode, which goes on to restart the main program.
         DoFirmwareUpdate()
         Me.Close()
+        If run_Mode = RunMode.Install Then Return
         Me.Dispose()
-        If run_Mode <> RunMode.Install Then End
+        End
     End Sub
 
     Public Shared Sub DeleteHexFiles()
