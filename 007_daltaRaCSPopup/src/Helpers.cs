@@ -12,7 +12,7 @@ using daltaRa.Common.CommandLogs;
 using Microsoft.VisualBasic;
 using daltaRa.Database;
 using daltaRa.Database.WorkflowReports;
-using daltaRa.Data.WFData.UofW;
+using daltaRa.Data;
 
 namespace daltaRa.CSPopup
 {
@@ -228,7 +228,7 @@ namespace daltaRa.CSPopup
         }
 
 
-        public static string ShowPopup(string msg, string buttons, bool isTopMost = false, double offsetYPercentage = 0)
+        public static string ShowPopup(string msg, string buttons = "OK", bool isTopMost = false, double offsetYPercentage = 0)
         {
             FrmDialog frm = null;
             Msg.dialogReply = DialogResult.None;
@@ -304,7 +304,7 @@ namespace daltaRa.CSPopup
             _workflowReportsService.AddWFReportEvent(c);
             _workflowReportsService.SaveWFReportEvents();
 
-            WfRun.UpdateWFRunFailureReason(WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID, true);
+            WFData.UofW.WfRun.UpdateWFRunFailureReason(WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID, true);
             _commandLogsService.WriteToCommandLogsCSVFile(false);
 
             Environment.Exit(0);

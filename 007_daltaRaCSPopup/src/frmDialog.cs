@@ -323,7 +323,7 @@ namespace daltaRa.CSPopup
 
             if (hideWaitDisp)
             {
-                SysTools.WaitDisplay();
+                SysTools.WaitDisplay(null, false);
             }
 
 

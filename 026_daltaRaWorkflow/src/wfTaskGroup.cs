@@ -24,7 +24,6 @@ using daltaRa.Commands;
 using daltaRa.Commands.DigSud;
 
 using daltaRa.CSPopup;
-using daltaRa.CSPopup.CSPopup;
 
 namespace daltaRa.Workflow
 {

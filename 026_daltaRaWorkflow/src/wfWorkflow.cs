@@ -20,7 +20,6 @@ using daltaRa.Common;
 using daltaRa.Tasks.Common;
 using daltaRa.CSPopup;
 
-using CD = daltaRa.CSPopup.Data;
 using System.Security;
 
 

@@ -23,6 +23,19 @@ Public Module Interfaces_VB
         Sub Back_Click(sender As but_IndentedRound, e As EventArgs)
 
     End Interface
+
+    ''' <summary>
+    ''' A control whose auxiliary text a keyboard entry can set.
+    ''' </summary>
+    Public Interface iKBText
+        Property AuxText As String
+    End Interface
+
+    ''' <summary>
+    ''' Implemented by but_Button; no caller uses a member of it.
+    ''' </summary>
+    Public Interface iFontToFit
+    End Interface
 #End Region
 
 End Module

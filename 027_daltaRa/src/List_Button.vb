@@ -522,7 +522,7 @@ Partial Public Class List_Button
         End Set
     End Property
     Dim _AuxText As String = ""
-    Property AuxText() As String
+    Property AuxText() As String Implements Interfaces_VB.iKBText.AuxText
         Get
             Return _AuxText
         End Get

@@ -432,7 +432,7 @@ Partial Public Class RC_Simple_Button
         End Set
     End Property
 
-    Property AuxText() As String
+    Property AuxText() As String Implements Interfaces_VB.iKBText.AuxText
         Get
             Return _AuxText
         End Get

@@ -421,7 +421,7 @@ Partial Public Class but_ArrowButton
         End Set
     End Property
 
-    Public Property AuxText() As String
+    Public Property AuxText() As String Implements Interfaces_VB.iKBText.AuxText
         Get
             Return _AuxText
         End Get

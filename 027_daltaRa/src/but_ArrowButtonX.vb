@@ -357,7 +357,7 @@ Public Class but_ArrowButtonX
             Me.Invalidate()
         End Set
     End Property
-    Public Property AuxText() As String      ' Auxiliary Text at the bottom of the button
+    Public Property AuxText() As String Implements Interfaces_VB.iKBText.AuxText      ' Auxiliary Text at the bottom of the button
         Get
             Return _AuxText
         End Get

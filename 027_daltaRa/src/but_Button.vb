@@ -470,7 +470,7 @@ Public Class but_Button
     End Property
     Private _Text As String = ""
 
-    Public Property AuxText() As String
+    Public Property AuxText() As String Implements Interfaces_VB.iKBText.AuxText
         Get
             Return _AuxText
         End Get

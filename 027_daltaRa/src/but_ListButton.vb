@@ -631,7 +631,7 @@ Partial Public Class but_ListButton
     Private _aux2TextChanged As Boolean = False
 
     Private _AuxText As String = ""
-    Public Property AuxText() As String
+    Public Property AuxText() As String Implements Interfaces_VB.iKBText.AuxText
         Get
             Return _AuxText
         End Get

@@ -1,7 +1,7 @@
 using daltaRa.ApplicationLayer;
 using daltaRa.BusinessLayer.Backup;
 using daltaRa.CSPopup;
-using daltaRa.CSPopup.Skin_1;
+using static daltaRa.CSPopup.Skin_1;
 using daltaRa.Common;
 using daltaRa.Export;
 using System;

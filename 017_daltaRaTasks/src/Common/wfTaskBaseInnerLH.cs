@@ -13,7 +13,6 @@ using daltaRa.Data;
 using TelroLix.Framework.Data;
 using TelroLix.Framework.Core;
 using TelroLix.Framework.Com;
-using daltaRa.CSPopupForm;
 
 namespace daltaRa.Tasks.Common
 {
