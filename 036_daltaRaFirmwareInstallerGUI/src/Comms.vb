@@ -2,6 +2,8 @@ Imports System.IO
 Imports System.IO.Ports
 Imports Newtonsoft.Json
 Imports System.Threading
+Imports System.Reflection
+Imports System.Runtime.Serialization
 
 
 Public Class Comms
@@ -38,13 +40,39 @@ Public Class Comms
         serialPort.DataBits = 8
         serialPort.StopBits = StopBits.One
         Try
-            serialPort.Open()
+            OpenPort()
             Return True
         Catch ex As Exception
             Console.WriteLine(String.Format("Error: !!Can't Open Serial Port: {0}", serialPort.PortName))
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' Mono's Open builds a SerialPortStream that sets up the line and then sets the DTR and RTS
+    ''' lines, which a pseudo-terminal (the instrument stand-in's line) does not have, so it fails
+    ''' there. Off Windows the stream is built by the same constructor and kept once the line is set up.
+    ''' </summary>
+    Private Shared Sub OpenPort()
+        If Path.DirectorySeparatorChar = "\"c Then
+            serialPort.Open()
+            Return
+        End If
+        Const fields As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+        Dim streamType As Type = GetType(SerialPort).Assembly.GetType("System.IO.Ports.SerialPortStream")
+        Dim stream As Object = FormatterServices.GetUninitializedObject(streamType)
+        Dim writeTimeout As FieldInfo = streamType.GetField("write_timeout", fields)
+        writeTimeout.SetValue(stream, Integer.MinValue)
+        Try
+            streamType.GetConstructors(fields)(0).Invoke(stream, New Object() {serialPort.PortName, serialPort.BaudRate, serialPort.DataBits, serialPort.Parity, serialPort.StopBits,
+                serialPort.DtrEnable, serialPort.RtsEnable, serialPort.Handshake, serialPort.ReadTimeout, serialPort.WriteTimeout, serialPort.ReadBufferSize, serialPort.WriteBufferSize})
+        Catch ex As TargetInvocationException
+            ' The timeouts are set after the line is set up and before the modem lines.
+            If CInt(writeTimeout.GetValue(stream)) = Integer.MinValue Then Throw ex.InnerException
+        End Try
+        GetType(SerialPort).GetField("stream", fields).SetValue(serialPort, stream)
+        GetType(SerialPort).GetField("is_open", fields).SetValue(serialPort, True)
+    End Sub
 
     ''' <summary>
     ''' Send Command to Sampler
@@ -148,7 +176,7 @@ Public Class Comms
         Try
             ' The value is the fourth field of the reply; a Nothing reply, a missing field or
             ' unparsable text all give 0.
-            Data = Convert.ToSingle(samplerResp.Values.Item(3))
+            Data = Convert.ToSingle(samplerResp.Values(3))
         Catch
             Return Data
         End Try
@@ -161,7 +189,8 @@ Public Class Comms
         Dim COM_id As Integer = -1
         Dim myCom As String = String.Empty
         Dim FoundDaltaraUsingComPort As Boolean = False
-        Dim PortsList As List(Of String) = SamplerSerialPort.ExistingPortsList
+        ' A DefaultSerialPort setting names the one port to try (a COM name or a device path).
+        Dim PortsList As List(Of String) = If(My.Settings.DefaultSerialPort = "", SamplerSerialPort.ExistingPortsList, New List(Of String) From {My.Settings.DefaultSerialPort})
         Try
 
             For Count As Integer = 0 To PortsList.Count - 1
@@ -171,9 +200,9 @@ Public Class Comms
                 ' tried.
                 If (Not PortsList(Count).ToUpper.Contains("BLUETOOTH")) Then
                     CommsType = EnumCommsType.USB
-                    ' Takes the text before the first "-", e.g. "COM6 - USB Serial Port (COM6)"
+                    ' Takes the text before the first " - ", e.g. "COM6 - USB Serial Port (COM6)"
                     ' gives "COM6".
-                    myCom = PortsList(Count).Split("-")(0).Trim
+                    myCom = Split(PortsList(Count), " - ")(0).Trim
                     Comms.closeSerial()
                     Try
 
@@ -190,9 +219,9 @@ Public Class Comms
 
                         If samplerResp.CompletionCode = daltaRaCommon.CompletionCode.SUCCESS And samplerResp.Message <> String.Empty Then
 
-                            ' "COM6" becomes 6; -1 is returned when no port answered SUCCESS with
-                            ' a message.
-                            COM_id = CInt(myCom.Replace("COM", ""))
+                            ' "COM6" becomes 6 (a device path gives 0); -1 is returned when no port
+                            ' answered SUCCESS with a message.
+                            COM_id = Val(myCom.Replace("COM", ""))
                             Exit For
                         End If
                     Catch
