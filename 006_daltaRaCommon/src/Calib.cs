@@ -10,17 +10,17 @@ namespace daltaRa.Common
            Back_Right = 4, Foot_Rotation = 5, Tool_Rack = 6, Tool_Check_Back = 7,
            Tool_Check_Front =8, Bumper = 9, Cal_Post = 10, Update_Buttons = -1,
            // Names the callers use
-           Pos1,
-           Pos10,
-           Pos2,
-           Pos3,
-           Pos4,
-           Pos5,
-           Pos6,
-           Pos7,
-           Pos8,
-           Pos9,
-           Start
+           Start = 11,
+           Pos1 = Back_Left,
+           Pos2 = Front_Left,
+           Pos3 = Front_Right,
+           Pos4 = Back_Right,
+           Pos5 = Foot_Rotation,
+           Pos6 = Tool_Rack,
+           Pos7 = Tool_Check_Back,
+           Pos8 = Tool_Check_Front,
+           Pos9 = Bumper,
+           Pos10 = Cal_Post
     }
     }
 }

@@ -458,7 +458,7 @@ namespace daltaRa.Common
       OutputSkipped = -2,
       EndOutputSkipped = -3,
       // Names the callers use
-      AllowUncommonTool,
+      AllowUncommonTool = 5,
       CanInput,
       CanOutput,
       CommonTool_NotAvaiable,
@@ -679,9 +679,14 @@ namespace daltaRa.Common
 			XyzTipSampler_XT,
 			XyzTipSampler_XT_Wash,
 			Z_LH,
+			LHDMPipet,
+			SPIPETTORNG,
+			VERSETTE2,
+			XPipetteXT,
 			SPEED = SPEed,
 			Standard = STANDARD,
-			Syringe = SYRINGE
+			Syringe = SYRINGE,
+			probe = Probe
 		}
 
     public enum EnumToolWash

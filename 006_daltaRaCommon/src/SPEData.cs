@@ -22,7 +22,7 @@ namespace daltaRa.Common
 		{
 			public enum enumVacStatus { Off,On,Extraction,Venting,
 				// Names the callers use
-				ExtractionStarted, Stabilising }
+				ExtractionStarted, Stabilising, Idle, Manifold_Val_Bleed, Manifold_Val_Closed, Manifold_Val_Open, Monitor, Running }
 
 			// ---------------------
 			// daltaRa XML Serial Port Configuration file

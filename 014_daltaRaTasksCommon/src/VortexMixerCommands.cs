@@ -8,6 +8,7 @@ namespace daltaRa.Common
     {
         CHECK_CONNECTION,
         COM_OPEN,
+        START_A_SESSION,
         SetActiveBay,
         SET_BAY_LED_LOCATION,
         VortexMix,

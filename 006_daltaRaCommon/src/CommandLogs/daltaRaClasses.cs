@@ -1348,12 +1348,12 @@ namespace daltaRa.Common
         REFERENCE,
         Subgroup,
         TaskLocation,
-        text,
         TubeGroup,
         VAR_EMAIL,
         Vargroup,
         VOLUMELINE,
         Widget,
+        text = String,
         BOOL = Boolean,
         Bool = Boolean,
         CHOICE = List,
@@ -1404,7 +1404,9 @@ namespace daltaRa.Common
         VAR_YESNO = Boolean,
         Varchar = String,
         WholeNumber = Numeric_Integer,
-        YN = Boolean
+        YN = Boolean,
+        ComboBox = List,
+        RadioButtonGroup = List
     }
 
     /// <summary>
