@@ -19,6 +19,14 @@ namespace TelroLix.Extensions
         }
 
         /// <summary>
+        /// The first length characters, or the whole text when it is shorter.
+        /// </summary>
+        public static string Left(this string value, int length)
+        {
+            return value.Length <= length ? value : value.Substring(0, length);
+        }
+
+        /// <summary>
         /// Removes all white space; with keepSingleSpaces each run of white space inside the text
         /// becomes one space and the ends are trimmed. Null stays null.
         /// </summary>
@@ -60,7 +68,7 @@ namespace TelroLix.Extensions
         }
     }
 
-    public static class FileSystemExtensions
+    public static class FileInfoExtensions
     {
         /// <summary>
         /// Whether the folder exists after the check; with andCreate a missing folder is created.
