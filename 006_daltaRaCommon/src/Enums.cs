@@ -29,7 +29,8 @@ namespace daltaRa.Common
 
     /// <summary>
     /// Graphic commands sent through wfGraphicRouter to the screens. None (0) is no command:
-    /// the main program's interpreter ignores it.
+    /// the main program's interpreter ignores it. Names the libraries send for a command the
+    /// interpreter handles under another name (same arguments) are aliases of that name.
     /// </summary>
     public enum EnumGraphicCommandID
     {
@@ -62,7 +63,6 @@ namespace daltaRa.Common
         cWF_GR_CheckShakerComboBox,
         cWF_GR_ConnectFailed,
         cWF_GR_DeckGroupHightLight,
-        cWF_GR_DialogShowMessageBox,
         cWF_GR_Disconnected,
         cWF_GR_GenCMDWITHREPLY,
         cWF_GR_MessageBox,
@@ -87,7 +87,6 @@ namespace daltaRa.Common
         DisplayPauseTimer,
         DisplayRackTemp,
         DisplayTempData,
-        DisplayVacReading,
         DisplayVacuum,
         divert,
         DrawCalibDataPanel,
@@ -125,7 +124,6 @@ namespace daltaRa.Common
         MessageBoxTransition,
         MessageShow_DialogueYesNo,
         MixerBypass,
-        ModalMessageCommand,
         MotorSpeed_Updates,
         MoveBySteps,
         MoveFZ,
@@ -182,7 +180,6 @@ namespace daltaRa.Common
         ShakerCountDown,
         show_eP_EXE_psimg,
         SHOW_INFO_MESSAGE,
-        SHOW_PROMPT,
         ShowAccessories,
         ShowActiveTool,
         ShowConnect,
@@ -190,8 +187,7 @@ namespace daltaRa.Common
         ShowDialog,
         ShowFaultChecking,
         ShowLedColor,
-        ShowMessage,
-        ShowMSG,
+        ShowMsg,
         ShowMsgDialogQuery,
         ShowNvramDlg,
         ShowPause,
@@ -238,8 +234,6 @@ namespace daltaRa.Common
         UpdateWfTime,
         UroTestProcessing_58,
         WaitMessage,
-        Wash_Pump,
-        Wash_Timer,
         WfActivity,
         WfMessage,
         wfMESSAGEBOX,
@@ -247,14 +241,21 @@ namespace daltaRa.Common
         WFStatusString,
         Workflow,
         WorkFlowEnd,
-        WorkflowPause,
         WorkFlowState,
         WorkflowStopContinue,
         WriteCalData,
         WriteText,
         XChangePosition,
-        YesNoQuestion,
-        ShowMsg = ShowMSG
+        cWF_GR_DialogShowMessageBox = ShowMsg,
+        DisplayVacReading = DisplayVacuum,
+        ModalMessageCommand = ShowMsg,
+        SHOW_PROMPT = PromptMessage,
+        ShowMessage = ShowMsg,
+        ShowMSG = ShowMsg,
+        Wash_Pump = UpdateWashPumpON,
+        Wash_Timer = UpdateWashPumpTimer,
+        WorkflowPause = ShowPause,
+        YesNoQuestion = ShowMsg
     }
 
     /// <summary>
