@@ -1177,6 +1177,7 @@ namespace daltaRa.Common
         UNKNOWN,
         UnknownFault,
         Warning_DeviceNotSelected,
+        TIMEOUT,
         Aborted = ABORT,
         CANCEL_COMMAND = CANCELLED,
         CC_ERR_INVALID_CMD = INVALID_COMMAND,
@@ -1191,7 +1192,6 @@ namespace daltaRa.Common
         OPERATION_TIMED_OUT = TIMED_OUT,
         Succeed = SUCCESS,
         Success = SUCCESS,
-        TIMEOUT = TIMED_OUT,
         VALIDATED = SUCCESS
     }
 
