@@ -163,7 +163,10 @@ namespace daltaRa.Common
         public static string MyActiveForm = string.Empty;
         public static string MyActiveTask = string.Empty;
         public static string MyActiveCommand = string.Empty;
-        public static Cursor CursorType = Cursors.Default;
+        public static Cursor CursorType
+        {
+            get { return Cursors.Default; }
+        }
 
         public static bool splashScreenShowing = false;
         public static bool fullScreenNotAvailable = false;

@@ -389,7 +389,7 @@ namespace daltaRa.Common
         public static string RootFolderOverride
         {
             get { return m_rootFolderOverride; }
-            set { m_rootFolderOverride = value; SpecialFolderHelper.ProgramDataFolderOverride = value; }
+            set { m_rootFolderOverride = value; SpecialFolderHelper.ProgramDataFolderOverride = value; CheckSpecialFoldersExist(); }
         }
 		
         /// <summary>

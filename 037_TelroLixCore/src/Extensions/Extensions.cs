@@ -72,13 +72,23 @@ namespace TelroLix.Extensions
     {
         /// <summary>
         /// Whether the folder exists after the check; with andCreate a missing folder is created.
+        /// A folder that cannot be created (no right to, read-only place) gives false.
         /// </summary>
         public static bool CheckDirectoryExists(this DirectoryInfo directory, bool andCreate = true)
         {
             directory.Refresh();
             if (!directory.Exists && andCreate)
             {
-                directory.Create();
+                try
+                {
+                    directory.Create();
+                }
+                catch (IOException)
+                {
+                }
+                catch (UnauthorizedAccessException)
+                {
+                }
                 directory.Refresh();
             }
             return directory.Exists;
