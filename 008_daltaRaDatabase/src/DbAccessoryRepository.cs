@@ -3,9 +3,7 @@ using daltaRa.Common;
 using TelroLix.Core;
 using System.Linq;
 using System.Collections.Generic;
-using daltaRa.Common.Classes;
 using System.Data.Linq;
-using daltaRa.Common.Comm;
 
 namespace daltaRa.Database
 {

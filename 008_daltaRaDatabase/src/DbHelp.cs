@@ -1,7 +1,6 @@
 using System;
 using System.Data.Linq.Mapping;
 using Newtonsoft.Json;
-using daltaRa.Common.Http;
 using System.Data.Linq;
 using System.Runtime.CompilerServices;
 

@@ -2,7 +2,6 @@ using System.Data.Linq.Mapping;
 using System.Data.Linq;
 using Newtonsoft.Json;
 
-using daltaRa.Common.Http;
 
 namespace daltaRa.Database
 {

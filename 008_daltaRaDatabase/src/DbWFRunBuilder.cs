@@ -1,5 +1,4 @@
 using daltaRa.Common;
-using daltaRa.Common.WorkflowReports;
 using TelroLix.Core;
 using System;
 using System.Data.Common;

@@ -1,7 +1,5 @@
 using System.Data.Linq.Mapping;
 using daltaRa.Common;
-using daltaRa.Database.WorkflowRuns;
-using daltaRa.Database.Workflows;
 using Newtonsoft.Json;
 using TelroLix.Core;
 
