@@ -4,8 +4,9 @@ using System.ComponentModel;
 using daltaRa.Common;
 using daltaRa.Database;
 using daltaRa.Sampler;
+using static daltaRa.Common.ToolData;
 using daltaRa.Accessories;
-using daltaRa.Common.Status;
+using static daltaRa.Common.Status;
 using daltaRa.Commands;
 using TelroLix.Framework.Acc;
 using daltaRa.VolumeValidation;
@@ -13,7 +14,6 @@ using daltaRa.Data;
 using TelroLix.Framework.Data;
 using TelroLix.Framework.Core;
 using TelroLix.Framework.Com;
-using daltaRa.CSPopupForm;
 
 namespace daltaRa.Tasks.Common
 {
