@@ -755,4 +755,13 @@ namespace daltaRa.Common
         SAMPLE = Sample,
         Single = SINGLE
     }
+
+    /// <summary>
+    /// Kind of a deck group; DbRack.IsCompatibleRack limits "Set Sample Volume" on a TYPE_Normal
+    /// group to the allowed rack classes.
+    /// </summary>
+    public enum EnumGroupType
+    {
+        TYPE_Normal
+    }
 }

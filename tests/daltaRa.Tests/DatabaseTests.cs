@@ -1,0 +1,92 @@
+using System;
+using System.IO;
+using System.Linq;
+using daltaRa.Common;
+using daltaRa.Database;
+using Xunit;
+
+namespace daltaRa.Tests
+{
+    /// <summary>
+    /// The program's databases on the SQL Server Compact stand-in, from an empty data folder.
+    /// </summary>
+    [Collection("ProgramDataFolder")]
+    public class DatabaseTests : IDisposable
+    {
+        public DatabaseTests()
+        {
+            daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
+            daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.DatabaseFolder);
+            daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.wfReportsFolder);
+        }
+
+        public void Dispose()
+        {
+            Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true);
+        }
+
+        private static DbBuilder Builder(daltaRaDatabase db)
+        {
+            return new DbBuilder(db.GetConnection());
+        }
+
+        [Fact]
+        public void MainDatabaseIsCreatedOnFirstStartAndKeepsItsRows()
+        {
+            var db = new daltaRaDatabase();
+            Assert.False(File.Exists(db.FilePath));
+
+            using (var builder = Builder(db))
+                Assert.True(builder.CreateTheDatabase());
+            Assert.True(File.Exists(db.FilePath));
+
+            using (var uofw = new DbUnitOfWork(db))
+            {
+                uofw.Settings.Add(new DbSetting { SettingID = "WFRHighestRecordNo", Name = "Highest record", Value = "41" });
+                Assert.True(uofw.Settings.SaveChanges());
+            }
+
+            // A second start opens the database as it is.
+            using (var builder = Builder(db))
+            {
+                Assert.False(builder.CreateTheDatabase());
+                Assert.False(builder.IsNewDatabase);
+            }
+            using (var uofw = new DbUnitOfWork(db))
+                Assert.Equal("41", uofw.Settings.GetSingle("WFRHighestRecordNo").Value);
+        }
+
+        [Fact]
+        public void IdentityRowsGetTheirNumbersAndTheLastRunIsFound()
+        {
+            var db = new daltaRaDatabase();
+            using (var builder = Builder(db))
+                builder.CreateTheDatabase();
+
+            using (var uofw = new DbUnitOfWork(db))
+            {
+                var first = new DbToolCalibrationHistory { ToolID = "T0001", TimeStamp = 1 };
+                var second = new DbToolCalibrationHistory { ToolID = "T0001", TimeStamp = 2 };
+                uofw.ToolCalibrationHistory.Add(first);
+                uofw.ToolCalibrationHistory.Add(second);
+                Assert.True(uofw.ToolCalibrationHistory.SaveChanges());
+                Assert.Equal(new[] { 1, 2 }, new[] { first.CalibrationID, second.CalibrationID });
+            }
+            using (var uofw = new DbUnitOfWork(db))
+                Assert.Equal(2, uofw.ToolCalibrationHistory.GetCalibrationHistoryPerTool("T0001").Single(c => c.TimeStamp == 2).CalibrationID);
+
+            var runs = new daltaRaWFRunDatabase { Name = "WFRunDataBase" };
+            using (var builder = new DbWFRunBuilder(runs.GetConnection()))
+                Assert.True(builder.CreateTheDatabase());
+            using (var uofw = new DbUnitOfWorkWFRun(runs, "WFRunDataBase"))
+            {
+                uofw.WfRun.Add(new DbWorkflowRun { WorkflowRunID = "WFR0001", WorkflowName = "Older", StartTime = 100 });
+                uofw.WfRun.Add(new DbWorkflowRun { WorkflowRunID = "WFR0002", WorkflowName = "Newer", StartTime = 200 });
+                uofw.WfRun.Add(new DbWorkflowRun { WorkflowRunID = "WFR0003", WorkflowName = "Oldest", StartTime = 50 });
+                Assert.True(uofw.WfRun.SaveChanges());
+            }
+            using (var uofw = new DbUnitOfWorkWFRun(runs, "WFRunDataBase"))
+                Assert.Equal("WFR0002", uofw.WfRun.GetLastWFRun().WorkflowRunID);
+        }
+    }
+}
