@@ -57,6 +57,28 @@ namespace daltaRa.Tests
         }
 
         [Fact]
+        public void AMissingAccessoryClassesTableIsRebuiltOnStart()
+        {
+            var db = new daltaRaDatabase();
+            using (var builder = Builder(db))
+            {
+                builder.CreateTheDatabase();
+                builder.ExecuteCommand("DROP TABLE [AccessoryClasses];");
+            }
+            DbBuilder.accessoryUpdateRequiredInDB = false;
+
+            using (var builder = Builder(db))
+                Assert.False(builder.CreateTheDatabase());
+
+            Assert.True(DbBuilder.accessoryUpdateRequiredInDB);
+            using (var uofw = new DbUnitOfWork(db))
+            {
+                Assert.Equal(0, uofw.AccessoryClass.Count());
+                Assert.Equal(0, uofw.Accessories.Count());
+            }
+        }
+
+        [Fact]
         public void IdentityRowsGetTheirNumbersAndTheLastRunIsFound()
         {
             var db = new daltaRaDatabase();
