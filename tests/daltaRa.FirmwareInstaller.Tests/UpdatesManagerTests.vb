@@ -1,0 +1,97 @@
+Imports System.Net
+Imports System.Security.Cryptography
+Imports daltaRa.FirmwareInstaller_GUI
+
+''' <summary>
+''' Download mode as Main.DoUpdates_Check runs it (Update_Module.DownloadFiles_JSON for one update
+''' class), against the update-server stand-in serving a folder of lists and files.
+''' </summary>
+Public Class UpdatesManagerTests
+    Implements IDisposable
+
+    Private ReadOnly site As String = Path.Combine(Path.GetTempPath(), "updates-" & Guid.NewGuid().ToString("N"))
+    ' A class name of its own, so that the Updates folders of other runs stay apart.
+    Private ReadOnly resource As String = "testclasses" & Guid.NewGuid().ToString("N")
+    Private ReadOnly port As Integer = StandIns.FreePort()
+    Private ReadOnly server As Process
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(site, "s"))
+        Directory.CreateDirectory(Path.Combine(site, "files"))
+        server = StandIns.Start("UpdateServer.exe", $"""{site}"" {port}")
+        Global.daltaRa.FirmwareInstaller_GUI.My.MySettings.Default("UpdateServer") = $"http://127.0.0.1:{port}/"
+        ServicePointManager.DefaultConnectionLimit = 32     ' as the program's App.config
+        ' The panels Main.DrawUpdatesPanels makes, which the download reports to.
+        Main.DownloadDetails_Holder = New pnl_SimplePanel
+        Main.pnlDownloadDetails = New pnl_SimplePanel
+        Main.progressBar_Holder = New pnl_SimplePanel
+        Main.progressBar = New pnl_SimplePanel
+        Directory.CreateDirectory(UpdatesFolder_Installed)
+        File.WriteAllLines(InstalledList, {"Tool-Installed"})
+    End Sub
+
+    Private ReadOnly Property InstalledList As String
+        Get
+            Return Path.Combine(UpdatesFolder_Installed, resource & ".txt")
+        End Get
+    End Property
+
+    Private Function Serve(fileName As String, content As String) As String
+        File.WriteAllText(Path.Combine(site, "files", fileName), content)
+        Return $"http://127.0.0.1:{port}/files/{fileName}"
+    End Function
+
+    Private Shared Function HashOf(content As String) As String
+        Return BitConverter.ToString(SHA256.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(content))).Replace("-", "")
+    End Function
+
+    Private Shared Function Entry(title As String, detail As String, archived As Boolean, ParamArray files As String()) As String
+        Return $"{{""title"":""{title}"",""detail"":""{detail}"",""archived"":{archived.ToString().ToLower()},""files"":[{String.Join(",", files)}]}}"
+    End Function
+
+    Private Shared Function FileEntry(fileName As String, url As String, hash As String) As String
+        Return $"{{""fileName"":""{fileName}"",""downloadUrl"":""{url}"",""hash"":""{hash}""}}"
+    End Function
+
+    Private Sub List(ParamArray entries As String())
+        File.WriteAllText(Path.Combine(site, "s", resource), "[" & String.Join(",", entries) & "]" & vbLf)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadAll_KeepsTheFileWhoseHashMatchesAndCountsNoOther()
+        Dim good As String = Serve("Tool-Good.tcls", "[TOOLCLASS]" & vbLf & "ID=7" & vbLf)
+        Dim corrupt As String = Serve("Tool-Corrupt.tcls", "[TOOLCLASS]" & vbLf & "ID=8" & vbLf)
+        List(Entry("Tools", "Two tools", False,
+                   FileEntry("Tool-Good.tcls", good, HashOf("[TOOLCLASS]" & vbLf & "ID=7" & vbLf)),
+                   FileEntry("Tool-Corrupt.tcls", corrupt, HashOf("something else"))))
+        Update_Module.UpdateType = Update_Module.eUpdateType.All
+
+        Dim result As DownloadDetails = DownloadFiles_JSON(resource, UpdatesFolder_Available, 2)
+
+        Assert.Equal(1, result.Count)
+        Assert.Equal("[TOOLCLASS]" & vbLf & "ID=7" & vbLf, File.ReadAllText(Path.Combine(UpdatesFolder_Available, resource, "Tool-Good.tcls")))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadSelected_ListsTheUpdatesNeitherArchivedNorInstalledWithoutDownloading()
+        List(Entry("Old", "Archived", True, FileEntry("Tool-Old.tcls", Serve("Tool-Old.tcls", "old"), HashOf("old"))),
+             Entry("Installed", "Installed", False, FileEntry("Tool-Installed.tcls", Serve("Tool-Installed.tcls", "in"), HashOf("in"))),
+             Entry("New tool", "[//Tools//]A new tool", False, FileEntry("Tool-New.tcls", Serve("Tool-New.tcls", "new"), HashOf("new"))))
+        Update_Module.UpdateType = Update_Module.eUpdateType.Selected
+
+        Dim result As DownloadDetails = DownloadFiles_JSON(resource, UpdatesFolder_Available, 2)
+
+        Assert.Equal(1, result.Count)
+        Dim update As UpdateData = Assert.Single(UpdateReadData)
+        Assert.Equal({"New tool", "A new tool", "Tools", HashOf("new"), $"http://127.0.0.1:{port}/files/Tool-New.tcls"},
+                     {update.Title, update.Detail, update.InstallDir, update.HashString, update.DownloadURL})
+        Assert.False(Directory.Exists(Path.Combine(UpdatesFolder_Available, resource)))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StandIns.Finish(server)
+        File.Delete(InstalledList)
+        If Directory.Exists(Path.Combine(UpdatesFolder_Available, resource)) Then Directory.Delete(Path.Combine(UpdatesFolder_Available, resource), True)
+        Directory.Delete(site, True)
+    End Sub
+End Class
