@@ -30,6 +30,7 @@ namespace daltaRa.Database
         public const string PK_WORKFLOW_ID = "WorkflowID";
         public const string K_WORKFLOW_FILE_EXT = "Xml";
         public const int WORKFLOW_NAME_MAX_LENGTH = 90;
+        public const int NameMaxLength = WORKFLOW_NAME_MAX_LENGTH;
 
         private string m_createdBy;
         private Int64 m_createdDate;

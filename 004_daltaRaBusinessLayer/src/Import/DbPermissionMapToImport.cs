@@ -13,6 +13,7 @@ namespace daltaRa.BusinessLayer.Import
             Map(m => m.PermissionID);
             Map(m => m.PermissionName);
             Map(m => m.PermissionDescription);
+            Map(m => m.Visible);
             Map(m => m.HasChanges).Ignore();
         }
     }
