@@ -1558,7 +1558,7 @@ namespace daltaRa.Commands
             CanPauseAfterThis(Status.Sys_Mode.SYS_IDLE);
         }
 
-        public static void CanPauseAfterThis(Status.Sys_Mode status)
+        public static void CanPauseAfterThis(Status.Sys_Mode status = Status.Sys_Mode.NORMAL)
         {
             PauseSystem(status, "", true);
         }
@@ -2369,7 +2369,7 @@ namespace daltaRa.Commands
             return m_maxHeight;
         }
 
-        public static float Optimized_Zpos(int rackIndex, bool tubeFound, bool detectTube, float fPos = -1)
+        public static float Optimized_Zpos(int rackIndex, bool tubeFound = true, bool detectTube = false, float fPos = -1)
         {
             // During Resume no motion is planned, so 0 is returned without reading the sampler
             // position.

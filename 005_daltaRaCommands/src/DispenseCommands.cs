@@ -483,7 +483,7 @@ namespace daltaRa.Commands
             }
             catch (Exception e)
             {
-                if (e.Message.IsSamplerException())
+                if (ExceptionHandler.IsSamplerException(e.Message))
                     return CompletionCode.ModuleNotResponding;
 
                 throw new Exception(ExceptionHandler.AddException(e.Message, "[COMMAND:] Dispense Command failed"));

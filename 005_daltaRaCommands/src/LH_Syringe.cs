@@ -500,7 +500,7 @@ namespace daltaRa.Commands
                         CanPauseHere();
                         WashCommands.Instance.WashController(ToolData.EnumToolWash.None, null, false, false, false, null);
                         string typDesNam = "ToolName: " + ActiveTool.Name + ", ToolSerialNumber: " + ActiveTool.SerialNo;
-                        AddWFReportEvent(WorkflowReports.TaskProcedureAction.PickupTool, typDesNam, "");
+                        AddWFReportEvent(BusinessLayer.WorkflowReports.TaskProcedureAction.PickupTool, typDesNam, "");
 
                         return CompletionCode.CMD_SUCCESS;
                     }
@@ -842,7 +842,7 @@ namespace daltaRa.Commands
                     }
 
                     CanPauseHere();
-                    AddWFReportEvent(WorkflowReports.TaskProcedureAction.ParkTool, typDesNam, "");
+                    AddWFReportEvent(BusinessLayer.WorkflowReports.TaskProcedureAction.ParkTool, typDesNam, "");
                     return returnCode;
                 }
                 else
@@ -1921,7 +1921,7 @@ namespace daltaRa.Commands
             }
         }
 
-        public daltaRa.Common.ToolData.FootPositions GetFootPositions(daltaRa.Common.EnumFootPosition footMode, float rotationPos = -1, DbTool tool = null)
+        public daltaRa.Common.ToolData.FootPositions GetFootPositions(daltaRa.Common.EnumFootPosition footMode = daltaRa.Common.EnumFootPosition.NotAssigned, float rotationPos = -1, DbTool tool = null)
         {
             try
             {

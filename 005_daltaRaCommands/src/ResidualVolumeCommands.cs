@@ -106,7 +106,7 @@ namespace daltaRa.Commands
 					throw new Exception("The syringe type is not compatible with the Residual Volume dispensing.");
 				}
 				//dispense the tool to the Tool Wash Station in the WASH_WASTE Deck Group. 
-				DispenseCommands.Instance.DispenseToWasteGroup(washWateDeckGroup, ActiveTool.ToolVolume, needleTipRinseInsert: DEFAULT_NEEDLE_TIP_RINSE_INSERT, typeOfDisp: TaskData.AspDispType.Dispense_to_Empty, washTime: rinseSeconds);
+				DispenseCommands.Instance.DispenseToWasteGroup(washWateDeckGroup, ActiveTool.ToolVolume, rinseNeedleInsertLength: DEFAULT_NEEDLE_TIP_RINSE_INSERT, type: TaskData.AspDispType.Dispense_to_Empty, rinseSeconds: rinseSeconds);
 			}
 			catch (Exception ex)
 			{

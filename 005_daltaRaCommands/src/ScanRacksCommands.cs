@@ -53,6 +53,8 @@ namespace daltaRa.Commands
         private static RFID thisRFID = new RFID();
         private static float scanSpeed = 0;
         private static bool aborted = false;
+        /// <summary>The abort button stops the sweep through this name.</summary>
+        public static bool abortedByUser { get { return aborted; } set { aborted = value; } }
         private int[] VortexMixerDeckIndexes;
         private string[] VortexMixerOverRackIds;
 

@@ -831,7 +831,7 @@ namespace daltaRa.Commands
         /// The zPos plus the size of the structure must reach at least the tube depth for X/Y
         /// movement to work properly.
         /// </summary>
-        public CompletionCode GotoCommand(DbRack rack, int physicalTubeNumber, float zPos, bool forTubeDetect, daltaRaSampler.MoveMode moveMode = daltaRaSampler.MoveMode.NoPreSelect)
+        public CompletionCode GotoCommand(DbRack rack, int physicalTubeNumber, float zPos, bool forTubeDetect = false, daltaRaSampler.MoveMode moveMode = daltaRaSampler.MoveMode.NoPreSelect)
         {   // -- zPos is the safety Z position of Z.  Z pos plus size of the structure should be
             // -- longer than or equal of the depth of the tube for X/Y movement to work properly.
 

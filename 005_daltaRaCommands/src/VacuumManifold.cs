@@ -82,8 +82,7 @@ namespace daltaRa.Commands
 				r = AccessoryComms.SendAccessoryCommand(accessoryAddress,
 													digitalPortOut,
 													digitalPortIn,
-													"M" + String.Format("1{0}", dutyCycle),
-													keepConnectionOpen: false); 
+													"M" + String.Format("1{0}", dutyCycle)); 
 				// Any non-null response counts as success, so the branches after this one are
 				// never reached.
 				if (r != null)
@@ -128,8 +127,7 @@ namespace daltaRa.Commands
 				SamplerResponse r = AccessoryComms.SendAccessoryCommand(accessoryAddress,
 													digitalPortOut,
 													digitalPortIn,
-													"T" + String.Format("{0}", timer_sec),
-													keepConnectionOpen: false); 
+													"T" + String.Format("{0}", timer_sec)); 
 				// A response with text leaves cc at NONE_INIT on real hardware, and that is the
 				// value returned.
 				if (r == null)

@@ -70,7 +70,7 @@ namespace daltaRa.Commands
         /// type of "NEVER" or a wash volume of zero. An unknown stage returns
         /// Error_BadProcedureCall. The task procedure name is restored on every exit path.
         /// </summary>
-        public CompletionCode WashController(ToolData.EnumToolWash stage, wfDeckGroup dg, bool forceWash, bool washCommon = false, bool GetWashStatusOnly = false, wfDeckGroup toDG = null)
+        public CompletionCode WashController(ToolData.EnumToolWash stage, wfDeckGroup dg, bool forceWash = false, bool washCommon = false, bool GetWashStatusOnly = false, wfDeckGroup toDG = null)
         {
             CompletionCode CC = CompletionCode.Success;
             // Saved before it is replaced with "Wash Tool", so the caller's procedure name comes
@@ -596,7 +596,7 @@ namespace daltaRa.Commands
         /// its message unchanged, so callers can still recognise it by text. Any other failure is
         /// logged and rethrown with an "[PROCEDURE:] Empty Tool|" prefix.
         /// </summary>
-        public CompletionCode EmptyTool_Wash(bool andInsert,
+        public CompletionCode EmptyTool_Wash(bool andInsert = true,
                             float needleWasteInsert = -1,
                             float rinseSeconds = 0,
                             float needleRinseInsert = -1,
@@ -1369,7 +1369,7 @@ namespace daltaRa.Commands
         /// Builds the status text for a wash. A null source gives an empty string. The source is
         /// named as a reagent port or tube, using a 1-based index.
         /// </summary>
-        public string CreateStatusDescription(TaskVariables tv, wfDeckGroup washSource, wfDeckGroup washWaste, bool CheckPiercerWash)
+        public string CreateStatusDescription(TaskVariables tv, wfDeckGroup washSource, wfDeckGroup washWaste, bool CheckPiercerWash = false)
         {
             if (washSource == null)
             {

@@ -1160,7 +1160,7 @@ namespace daltaRa.Commands
                 // Done, pull out
                 result = DisconnectTarget();
                 ToolCommands.Instance.MoveFromWashToDeck();
-                result = ToolCommands.Instance.MoveFootToSafety(FootMode: EnumFootPosition.Aspirate);
+                result = ToolCommands.Instance.MoveFootToSafety(footMove: EnumFootPosition.Aspirate);
                 WashCommands.Instance.SetWashedState(EnumWashState.Rinsed);
 
                 if (CommandBase.ProcessMode == EnumProcessMode.NORMAL)
