@@ -9,7 +9,7 @@ namespace daltaRa.Commands
     using System.Threading;
     using System.Runtime.CompilerServices;
     using daltaRa.Common;
-    using daltaRa.Common.TaskData;
+    using static daltaRa.Common.TaskData;
     using daltaRa.BusinessLayer.AuditTrails;
     using daltaRa.Sampler;
     using daltaRa.Sampler.DigitalOutput;

@@ -5,7 +5,7 @@ using daltaRa.BusinessLayer.Objects;
 using daltaRa.BusinessLayer.Tools;
 using daltaRa.Common;
 using daltaRa.Common.Location;
-using daltaRa.Common.TaskData;
+using static daltaRa.Common.TaskData;
 using static daltaRa.Common.ToolData;
 using daltaRa.Data;
 using daltaRa.Database;

@@ -1,8 +1,8 @@
 using System;
 using daltaRa.Common;
 using static daltaRa.Common.ToolData;
-using daltaRa.Common.TaskData;
-using daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.TaskData;
+using static daltaRa.Common.WF_RUN_TIME;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Sampler;

@@ -2,7 +2,7 @@ using System;
 using System.Runtime.CompilerServices;
 using daltaRa.Common;
 using static daltaRa.Common.ToolData;
-using daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.WF_RUN_TIME;
 using daltaRa.Common.WfInterface;
 using daltaRa.Sampler;
 using daltaRa.Data;

@@ -2,13 +2,13 @@ using System;
 using System.Windows.Forms;
 using TelroLix.Core;
 using daltaRa.Common;
-using daltaRa.Common.Status;
+using static daltaRa.Common.Status;
 using daltaRa.Database;
 using daltaRa.CSPopup;
 using daltaRa.Data;
 using daltaRa.Sampler;
-using daltaRa.Common.WF_RUN_TIME;
-using daltaRa.Common.TaskData;
+using static daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.TaskData;
 using System.Threading;
 using daltaRa.BusinessLayer;
 

@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 
-using daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.WF_RUN_TIME;
 using daltaRa.Common;
 using daltaRa.Sampler;
 
