@@ -818,7 +818,9 @@ namespace daltaRa.Sampler
                 NoResponse = -2,
                 None = -1,
                 Busy = 0,
-                Idle = 1
+                Idle = 1,
+                NotConnected = NoResponse,
+                NotInitialized = 2
             };
 
             public enum enumError
@@ -832,7 +834,9 @@ namespace daltaRa.Sampler
                 Valve_Overload = 10,
                 Move_NotAllowed = 11,
                 Command_Overflow = 15,
-                None = 20
+                None = 20,
+                InitialisationError = Init_Error,
+                HomeSwitchError = 21
             };
 
             #endregion

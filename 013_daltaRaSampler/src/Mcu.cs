@@ -26,6 +26,16 @@ namespace daltaRa.Sampler
         FF_INIT_FAILURE = 13,
         FF_INIT_TOUCH_FAIL = 14,
         FF_POSSIBLY_NO_COMMS = 20,
+        // Names the commands use
+        NoFault = FF_NONE,
+        BUMPER = FF_BUMPER,
+        Bumper = FF_BUMPER,
+        ROBOT_BUMPER_TOUCH = FF_BUMPER,
+        BUMPER_OR_DRIVE_LIMIT = FF_BUMPER,
+        ErrorBumperLimitSwitch = FF_BUMPER,
+        // The plunger stalled against a force it could not push through.
+        StepLoss = FF_STEPLOSS_P,
+        CollaborativeForce = FF_STEPLOSS_P,
     }
 
     /// <summary>
@@ -67,5 +77,9 @@ namespace daltaRa.Sampler
         /// ANY is a wildcard used only in comparisons, never a real state.
         /// </summary>
         ANY = 99,          // any state - used for conditional state1==state2... (state2==ANY)
+        // Names the commands use
+        INITIALISED = 26,
+        ERROR = FAULT,
+        TOOLSREADY = TOOLFOUND,
     }
 }

@@ -37,7 +37,19 @@ namespace daltaRa.Sampler
         {
             None,
             Tube_Detect,
-            Auto
+            Auto,
+            // Names the commands use
+            Preselect,
+            NoPreSelect,
+            FullScan,
+            ignore,
+            Normal,
+            NonBlocking,
+            Absolute,
+            Clamp,
+            MoveSafe,
+            Safe,
+            Single
         }
 
         public enum enumStatusDetection
@@ -46,6 +58,11 @@ namespace daltaRa.Sampler
             TubeDectect,
             ToolDetect,
             RackDetect,
+            // Names the commands use
+            INITIALISED,
+            LIQUID_JET,
+            Polled,
+            TIP_COVER,
         }
 
         public enum AxisInit
@@ -61,7 +78,20 @@ namespace daltaRa.Sampler
             Main,
             WashPump,
             Demo,
-            Auto
+            Auto,
+            // Names the commands and screens use
+            Piercer,
+            RackDeckAdapter,
+            HomeChassisTT,
+            AllAxes = All,
+            All_Axis = All,
+            Home = All,
+            HomeAll = All,
+            Default = All,
+            XAxisInit = X,
+            FootInit = Feet,
+            TurnTableInit = Rotate,
+            FootRotFindarm = Rotate
         }
 
         public enum Calib
@@ -101,7 +131,25 @@ namespace daltaRa.Sampler
             Guide,
             Feet,
             Independent,
-            None
+            None,
+            // Move modes the commands name
+            Smart,
+            nonlinear,
+            MoveTouch,
+            ConstrainedHoriz,
+            NORMALSPEEDONBEAR,
+            SetPos,
+            Normal,
+            Wait,
+            MOVEONLYZ_FAST,
+            Absolute,
+            Optimized,
+            Zonly,
+            IgnoreProbesProhibits,
+            InFocusholder,
+            Auto,
+            CentreOfRotate,
+            NORMAL = Normal
         }
 
         public enum PowerType
@@ -136,7 +184,12 @@ namespace daltaRa.Sampler
             Humidty,
             Temperature,
             All,
-            None
+            None,
+            Scanner,
+            // The digital input the touch-off probe answers on
+            TouchOffProbe = D1,
+            Instrument_Voltage = BatteryVoltage,
+            BlockTemp = Temperature
         }
 
         #endregion

@@ -23,6 +23,15 @@ namespace daltaRa.Sampler
             No = 1,
             Yes = 2,
             Unset = 3,
+            // Names the commands use
+            NaN = Unknown,
+            NotFound = No,
+            Missing = No,
+            Fail = No,
+            Found = Yes,
+            YES = Yes,
+            Pass = Yes,
+            F_OK = Yes,
         }
         #endregion enum
 
