@@ -51,20 +51,31 @@ namespace daltaRa.Commands
         /// </summary>
         public string GetInstalledAcc_ByType(string type)
         {
-            foreach (DbAccessory acc in SysData.UofW.Accessories.GetAll())
-            {
-                DbAccessoryClass accClass = SysData.UofW.AccessoryClass.GetSingle(acc.ClassID, false);
-                if (accClass != null && accClass.RackClass != null && accClass.RackClass.IsType(type))
-                {
-                    return string.Format("{0}:{1}", acc.ClassID, acc.Position);
-                }
-            }
-            return string.Empty;
+            DbAccessory acc = GetInstalledAccessory(type);
+            return acc == null ? string.Empty : string.Format("{0}:{1}", acc.ClassID, acc.Position);
         }
 
         public string Get_ClassID_Where_Touch_Off_Probe_Is_Installed()
         {
             return GetInstalledAcc_ByType(K_TOUCH_OFF_PROBE).Split(':')[0];
+        }
+
+        internal DbAccessory GetTouchOffProbe()
+        {
+            return GetInstalledAccessory(K_TOUCH_OFF_PROBE);
+        }
+
+        private DbAccessory GetInstalledAccessory(string type)
+        {
+            foreach (DbAccessory acc in SysData.UofW.Accessories.GetAll())
+            {
+                DbAccessoryClass accClass = SysData.UofW.AccessoryClass.GetSingle(acc.ClassID, false);
+                if (accClass != null && accClass.RackClass != null && accClass.RackClass.IsType(type))
+                {
+                    return acc;
+                }
+            }
+            return null;
         }
 
         /// <summary>

@@ -367,14 +367,13 @@ namespace daltaRa.Commands
         #region Touch-off probe
 
         /// <summary>
-        /// The digital input the touch-off probe answers on: TouchOffProbe while a touch-off probe
-        /// accessory is installed, None otherwise.
+        /// The digital input the installed touch-off probe accessory is configured on (its input
+        /// port), None when there is none.
         /// </summary>
         public daltaRaSampler.EnumHardware GetTouchOffProbePortAsEnumHardwareConstant()
         {
-            if (string.IsNullOrEmpty(Accessories.Instance.Get_ClassID_Where_Touch_Off_Probe_Is_Installed()))
-                return daltaRaSampler.EnumHardware.None;
-            return daltaRaSampler.EnumHardware.TouchOffProbe;
+            DbAccessory probe = Accessories.Instance.GetTouchOffProbe();
+            return probe == null ? daltaRaSampler.EnumHardware.None : TheSampler.GetDigitalIOPort(probe.InputPort);
         }
 
         /// <summary>
