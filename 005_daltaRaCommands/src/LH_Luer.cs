@@ -288,7 +288,7 @@ namespace daltaRa.Commands
             float compression = SysData.UofW.Settings.GetSingle("Default_Luer_Compression").SingleValue;
             CompletionCode cc = PushOn(subtoolTop, engagement + compression);
             if (cc == CompletionCode.SUCCESS)
-                UpdateActiveSubToolData(subToolClassID, dg, rackPos.Position, SubToolStatus.Engaged);
+                UpdateActiveSubToolData(subToolClassID, dg, rackPos.Position, SubToolStatus.EngagedInRack);
             return cc;
         }
 
@@ -309,7 +309,7 @@ namespace daltaRa.Commands
 
             cc = MoveCommands.Instance.MultiMove(Z: m_Tool_PrePickup_Z, Zspeed: Speed.Z * 0.5f);
             if (cc == CompletionCode.SUCCESS)
-                dg.DeckObjects[dg.CurrentObjIndex].SubToolStatus = SubToolStatus.Removed;
+                dg.DeckObjects[dg.CurrentObjIndex].SubToolStatus = SubToolStatus.PickedUp;
             return cc;
         }
 
