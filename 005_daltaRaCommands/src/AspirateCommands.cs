@@ -12,7 +12,6 @@ using daltaRa.Sampler;
 using daltaRa.Data;
 using daltaRa.BusinessLayer.WorkflowReports;
 
-using TelroLix.Utility;
 
 namespace daltaRa.Commands
 {

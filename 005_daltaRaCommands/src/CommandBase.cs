@@ -12,7 +12,6 @@ namespace daltaRa.Commands
     using static daltaRa.Common.TaskData;
     using daltaRa.BusinessLayer.AuditTrails;
     using daltaRa.Sampler;
-    using daltaRa.Sampler.DigitalOutput;
     using System.Windows.Forms;
     using daltaRa.Data;
     using static daltaRa.Common.WF_RUN_TIME;

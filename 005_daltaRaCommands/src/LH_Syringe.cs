@@ -1,18 +1,12 @@
 using System;
 using daltaRa.BusinessLayer;
-using daltaRa.BusinessLayer.Data;
-using daltaRa.BusinessLayer.Objects;
-using daltaRa.BusinessLayer.Tools;
 using daltaRa.Common;
-using daltaRa.Common.Location;
 using static daltaRa.Common.TaskData;
 using static daltaRa.Common.ToolData;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Sampler;
-using TelroLix.Drivers.Navigator.Deck;
 using System.Runtime.CompilerServices;
-using daltaRa.Utilities;
 
 namespace daltaRa.Commands
 {

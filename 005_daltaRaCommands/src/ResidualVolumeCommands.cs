@@ -3,7 +3,6 @@ using System.Runtime.CompilerServices;
 using daltaRa.Common;
 using static daltaRa.Common.ToolData;
 using static daltaRa.Common.WF_RUN_TIME;
-using daltaRa.Common.WfInterface;
 using daltaRa.Sampler;
 using daltaRa.Data;
 
