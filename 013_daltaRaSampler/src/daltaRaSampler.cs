@@ -104,6 +104,14 @@ namespace daltaRa.Sampler
             R
         }
 
+        /// <summary>
+        /// Buzzer sounds, as the time SoundBuzzer takes.
+        /// </summary>
+        public enum BuzzerFrequency
+        {
+            Frequency1200 = 1200
+        }
+
         public enum EnumWait
         {
             WaitForCompletion,
@@ -1504,7 +1512,7 @@ namespace daltaRa.Sampler
         /// non-success code or any parse exception gives false, and the stored positions stay
         /// unchanged.
         /// </summary>
-        public bool GetPosition(bool withMessaging)
+        public bool GetPosition(bool withMessaging = true)
         {
             try
             {
@@ -2750,7 +2758,7 @@ namespace daltaRa.Sampler
             return Initialize((AxisInit)axis, waitForCompletion, false);
         }
 
-        public bool Initialize(AxisInit axis, bool waitForCompletion = true, bool areCalibrating = false)
+        public bool Initialize(AxisInit axis = AxisInit.All, bool waitForCompletion = true, bool areCalibrating = false)
         {
 
             WF_RUN_TIME.eStopWatch wf_stpw = new WF_RUN_TIME.eStopWatch("Initialize()");
@@ -4221,7 +4229,7 @@ namespace daltaRa.Sampler
         /// <param name="skipBootloaderSleep"></param>
         /// <param name="forceReconnect"></param>
         /// <returns></returns>
-        public int Connect(bool showMsg, bool skipBootloaderSleep = false, bool forceReconnect = false)
+        public int Connect(bool showMsg = false, bool skipBootloaderSleep = false, bool forceReconnect = false)
         {
 
             Comms.ResetCommstype();
