@@ -5,6 +5,7 @@ using daltaRa.Common;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Sampler;
+using static daltaRa.Sampler.daltaRaSampler;
 
 namespace daltaRa.Commands
 {
