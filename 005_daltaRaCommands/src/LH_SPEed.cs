@@ -7,6 +7,7 @@ using System.Text.RegularExpressions;
 
 // daltaRa 2K
 using daltaRa.Common;
+using static daltaRa.Common.TaskData;
 using daltaRa.Sampler;
 using daltaRa.Data;
 using daltaRa.BusinessLayer;

@@ -275,7 +275,7 @@ namespace daltaRa.Commands
 
                         }
 
-                        state = daltaRaSampler.Instance.GetStatus(daltaRaSampler.enumStatusDetection.INITIALISED, RackDetectSensorOffsetInUse, updatesr: true);
+                        state = daltaRaSampler.Instance.GetStatus(daltaRaSampler.enumStatusDetection.INITIALISED, RackDetectSensorOffsetInUse, withMessaging: true);
                     }
 
                     while (

@@ -475,7 +475,7 @@ namespace daltaRa.Commands
         /// A single volume is wrapped into a one-element array, which NextVolumes and MaxAliquots
         /// treat as the same volume for every aliquot.
         /// </summary>
-        public VolData GotoReagentTube(EnumTaskType taskType, int targetAliquots, wfDeckGroup reagentGroup, wfDeckGroup dispenseToGroup, float reagentVolume, double needleInsert, PrimeVolumes pv, int cycle = 1, int startIndex = -1, bool SingleTube = false, bool showStatus = true)
+        public VolData GotoReagentTube(EnumTaskType taskType, int targetAliquots, wfDeckGroup reagentGroup, wfDeckGroup dispenseToGroup, float reagentVolume, double needleInsert, PrimeVolumes pv = null, int cycle = 1, int startIndex = -1, bool SingleTube = false, bool showStatus = true)
         {
             float[] vols = {reagentVolume};
             if (pv == null)

@@ -984,7 +984,7 @@ namespace daltaRa.Commands
             ToolCommands.Instance.ExtractNeedle();
 
             // move 
-            if (TubeCommands.Instance.GotoSetup(washWaste, washWaste.CurrentPosIndex, daltaRaSampler.MoveMode.Normal, true, true) != CompletionCode.Success)
+            if (TubeCommands.Instance.GotoSetup(washWaste, washWaste.CurrentPosIndex, daltaRaSampler.MoveMode.Normal, optionalSafetyMove: true, showDescription: true) != CompletionCode.Success)
             {
                 Error(string.Format("Error moving to reagent port {0}", washWaste.CurrentPosIndex));
                 return CompletionCode.Error_Hardware_System_Init;

@@ -837,7 +837,10 @@ namespace daltaRa.Sampler
                 Command_Overflow = 15,
                 None = 20,
                 InitialisationError = Init_Error,
-                HomeSwitchError = 21
+                HomeSwitchError = 21,
+                Tool_needle_is_correctly_installed = 22,
+                MISSING_HOME_SENSOR = 23,
+                NO_TIP_COUPLED_TO_WORKBASE = 24
             };
 
             #endregion
