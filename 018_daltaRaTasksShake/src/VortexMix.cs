@@ -32,7 +32,7 @@ namespace daltaRa.Tasks.Shake
             
             EditTaskType = EnumTaskType.NONTOOL;
             TaskFunction = daltaRa.Common.TaskData.LHFunction.VortexMix;
-            EditControl_Options = new List<EditControl>(new[] { EditControl.DO_NOT_ADD_EDIT_GRP });
+            EditControl_Options = new List<EditControl>(new[] { TaskData.EditControl.DO_NOT_ADD_EDIT_GRP });
             
             HasInputGroup = EnumHasGroup.NONE;
             HasAuxGroup = EnumHasGroup.NONE;

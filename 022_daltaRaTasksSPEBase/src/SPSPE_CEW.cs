@@ -42,7 +42,7 @@ namespace daltaRa.Tasks.SPE_Base
             InputIsType = EnumGroupIs.Rack;
 
             // Edit Control Options
-            EditControl_Options = new List<EditControl> { EditControl.Volume, EditControl.Syringe };
+            EditControl_Options = new List<EditControl> { TaskData.EditControl.Volume, TaskData.EditControl.Syringe };
 
             // Aux Group
             HasAuxGroup = EnumHasGroup.Optional;

@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 using TelroLix.Core;
 using daltaRa.Accessories;
 using daltaRa.Common;
-using daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.WF_RUN_TIME;
 using daltaRa.CSPopup;
 using daltaRa.Data;
 using daltaRa.Database;
@@ -12,7 +12,6 @@ using daltaRa.Sampler;
 using daltaRa.Commands;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.Shake;
-using static daltaRa.Common.WF_RUN_TIME;
 
 namespace daltaRa.Tasks.LH
 {

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 
 using daltaRa.Common;
-using daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.WF_RUN_TIME;
 using static daltaRa.Common.Status;
 
 using daltaRa.Sampler;
@@ -17,7 +17,6 @@ using daltaRa.Tasks.Shake;
 using daltaRa.Database;
 using daltaRa.Data;
 using TelroLix.Core;
-using static daltaRa.Common.WF_RUN_TIME;
 
 namespace daltaRa.Tasks.LH
 {

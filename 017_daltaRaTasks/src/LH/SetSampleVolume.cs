@@ -8,9 +8,8 @@ using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
-using daltaRa.Common.WF_RUN_TIME;
-using static daltaRa.Common.ToolData;
 using static daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.ToolData;
 
 
 namespace daltaRa.Tasks.LH
@@ -846,7 +845,7 @@ namespace daltaRa.Tasks.LH
                 // added, in case the pause time or primevol >1
                 TubeCommands.Instance.DisconnectFromObject(AuxDeckGroup);
 
-                PerformDispense(ref pvAspVol, index_c);
+                PerformDispense(ref pvAspVol, index_c, 0);
             }
             if (Variables[EnumVarName.wvnDispenseOptions].Value == "TO WASH STATION")
                 daltaRaSampler.Instance.TrayPump_AutoShutdown(CommandBase.ActiveTool, ProcessMode == EnumProcessMode.ACTUAL_RUN);

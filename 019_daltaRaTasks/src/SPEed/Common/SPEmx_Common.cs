@@ -10,6 +10,7 @@ using TelroLix.Core;
 using daltaRa.Sampler;
 using daltaRa.Accessories;
 using daltaRa.Database;
+using CompCode = daltaRa.Common.CompletionCode;
 
 namespace daltaRa.Tasks.SPEed.Common
 {
