@@ -13,6 +13,18 @@ namespace daltaRa.Tasks.Common
     {
         private Dictionary<string, string> m_variablesBank = new Dictionary<string, string>();
 
+        public wfTaskVariables()
+        {
+        }
+
+        /// <summary>
+        /// A list holding the settings the task has now.
+        /// </summary>
+        public wfTaskVariables(wfTaskBase task)
+        {
+            AddRange(task.Variables);
+        }
+
         public wfTaskVariable this[string name]
         {
             get
