@@ -723,7 +723,7 @@ namespace daltaRa.Tasks.Common
             DbTool tool = string.IsNullOrEmpty(ToolSerialNo) ? null : SysData.UofW.Tools.GetSingle(ToolSerialNo, false);
             if (tool == null && !string.IsNullOrEmpty(ToolClassID))
             {
-                DbTool replacement = SysData.UofW.Tools.SelectByExp(t => t.ToolClassID == ToolClassID && t.isGeneric).ToList().FirstOrDefault();
+                DbTool replacement = SysData.UofW.Tools.SelectByExp(t => t.ToolClassID == ToolClassID).ToList().FirstOrDefault(t => t.isGeneric);
                 string entry = string.Format("{0}|{1}|{2}", ToolName, ToolClassID, ToolSerialNo);
                 if (m_loading && !string.IsNullOrEmpty(ToolSerialNo))
                 {
