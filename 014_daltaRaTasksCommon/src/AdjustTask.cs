@@ -192,8 +192,8 @@ namespace daltaRa.Tasks.Common
 			#region Variable Variable's ListData/Value Changes
 
 			var deckGroups_rackMatchingTaskToolType = CommandBase.GetDeckGroupListByTool(task.DeckGroups, task.ToolClassID);
-			var allTaskOutTubeDeckGroups	= CommandBase.GetDeckGroupListByObjectType(_STR.Cat("TUBE", SMPORT.GetAllOutputPorts()), deckGroups_rackMatchingTaskToolType, exactMatch: false);
-			var allTaskInObjs				= CommandBase.GetDeckGroupListByObjectType(ObjectHelper.GetAllInputObjects(), deckGroups_rackMatchingTaskToolType, exactMatch: false);
+			var allTaskOutTubeDeckGroups	= CommandBase.GetDeckGroupListByObjectType(_STR.Cat("TUBE", SMPORT.GetAllOutputPorts()), deckGroups_rackMatchingTaskToolType);
+			var allTaskInObjs				= CommandBase.GetDeckGroupListByObjectType(ObjectHelper.GetAllInputObjects(), deckGroups_rackMatchingTaskToolType);
 
 			if (task.BaseClass == "XT_Dispenser_BaseProcedure")
 			{
@@ -274,7 +274,7 @@ namespace daltaRa.Tasks.Common
 
 										if (task.Variables.Contains(EnumVarName.gPrimeDestStationGroup))
 										{
-											primeDestGroups_ = CommandBase.GetDeckGroupListByObjectType(SMPORT.GetAllOutputPorts(), deckGroups_rackMatchingTaskToolType, exactMatch: false);
+											primeDestGroups_ = CommandBase.GetDeckGroupListByObjectType(SMPORT.GetAllOutputPorts(), deckGroups_rackMatchingTaskToolType);
 											task.Variables[EnumVarName.gPrimeDestStationGroup].ListData = primeDestGroups_;
 
 											var currentValue = task.Variables[EnumVarName.gPrimeDestStationGroup].Value;
@@ -555,7 +555,7 @@ namespace daltaRa.Tasks.Common
 										{
 											if (wfDeckGrp.CurrentRack.IsType(SMPORT.GetInputPorts()))
 											{
-												task.Variables[EnumVarName.gWashWasteGroup].ListData = CommandBase.GetDeckGroupListByObjectType(SMPORT.GetAllOutputPorts(), deckGroups_rackMatchingTaskToolType, exactMatch: false);
+												task.Variables[EnumVarName.gWashWasteGroup].ListData = CommandBase.GetDeckGroupListByObjectType(SMPORT.GetAllOutputPorts(), deckGroups_rackMatchingTaskToolType);
 												var currentValue = task.Variables[EnumVarName.gWashWasteGroup].Value;
 												if (deckGroups_rackMatchingTaskToolType.Count > 0 &&
 													task.Variables[EnumVarName.gWashWasteGroup].Data.Contains(currentValue) == false &&

@@ -1,5 +1,4 @@
 using System;
-using TelroLix.LabAutomation;
 using daltaRa.Common;
 using daltaRa.Sampler;
 using daltaRa.Commands;

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using TelroLix.Core;
-using TelroLix.Core.Helpers;
 using System.Windows.Forms;
 using daltaRa.Data;
 using daltaRa.Common;

@@ -1,6 +1,5 @@
 using System;
 using TelroLix.Core;
-using TelroLix.Core.Helpers;
 using System.Windows.Forms;
 using daltaRa.Data;
 using daltaRa.Common;

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using TelroLix.Core.Helpers;
 using System.Reflection;
 using System.IO;
 using System.Windows.Forms;
