@@ -4,13 +4,10 @@ using TelroLix;
 using TelroLix.Core;
 using daltaRa.Common;
 using daltaRa.Sampler;
-using daltaRa.Sampler.Common;
 using daltaRa.BusinessLayer;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Commands;
-using daltaRa.BusinessLayer.Common;
-using daltaRa.BusinessLayer.QC;
 using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.Accessories;
 

@@ -3,23 +3,18 @@ using System.Collections.Generic;
 
 using daltaRa.Common; 
 using static daltaRa.Common.TaskData; 
-using daltaRa.Common.TaskData.HardwareDiagnostics; 
 using daltaRa.Database; 
 using daltaRa.Data;
-using daltaRa.DataLayer;
 using daltaRa.Sampler;
 using static daltaRa.Sampler.AccessoryRead;
 using daltaRa.Accessories;
 using daltaRa.Commands; 
 using daltaRa.BusinessLayer.WorkflowReports;
-using daltaRa.BusinessLayer.TaskData; 
-using daltaRa.BusinessLayer.HardwareDiagnostics; 
 
 using daltaRa.Tasks.Common;
 using EOT = daltaRa.Tasks.Common.EndOfTask;
 
 using TelroLix;
-using TelroLix.Database;
 
 
 

@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using daltaRa.Common;
 using daltaRa.Commands;
-using daltaRa.Common.Devices;
 using static daltaRa.Data.SysData;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.SPEed.Common;

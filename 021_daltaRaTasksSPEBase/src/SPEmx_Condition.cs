@@ -1,6 +1,5 @@
 using daltaRa.Common;
 using daltaRa.Commands;
-using daltaRa.Common.Devices;
 using static daltaRa.Data.SysData;
 using daltaRa.Database;
 using daltaRa.Tasks.Common;

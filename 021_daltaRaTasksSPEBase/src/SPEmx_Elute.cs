@@ -1,7 +1,6 @@
 using System;
 using daltaRa.Common;
 using daltaRa.Commands;
-using daltaRa.Common.Devices;
 using static daltaRa.Data.SysData;
 using daltaRa.Database;
 using daltaRa.Tasks.Common;

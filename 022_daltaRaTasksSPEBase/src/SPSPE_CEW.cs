@@ -9,7 +9,6 @@ using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.SPSPE;
 
-using _Room = daltaRa.Common.Room;
 using _STR = daltaRa.Common._STR;
 using VarName = daltaRa.Common.EnumVarName;
 using static daltaRa.Common.TaskData;

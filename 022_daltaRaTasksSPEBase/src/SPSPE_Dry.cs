@@ -7,7 +7,6 @@ using daltaRa.Tasks.Common;
 using daltaRa.Tasks.LH;
 using daltaRa.Tasks.SPSPE;
 
-using _Math = daltaRa.Common._Math;
 using VarName = daltaRa.Common.EnumVarName;
 using static daltaRa.Common.TaskData;
 

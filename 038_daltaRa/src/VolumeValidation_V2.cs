@@ -1,16 +1,9 @@
 using System;
 
 using daltaRa.Common;
-using daltaRa.Common.Parameters;
 using daltaRa.Commands;
-using daltaRa.Commands.Pipettor;
-using daltaRa.Context;
 using daltaRa.Database;
 using daltaRa.Tasks.Common;
-using daltaRa.Devices;
-using daltaRa.Plates;
-using daltaRa.Racks;
-using daltaRa.Runs;
 using daltaRa.Sampler;
 
 namespace daltaRa

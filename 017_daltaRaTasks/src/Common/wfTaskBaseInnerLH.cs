@@ -8,12 +8,8 @@ using static daltaRa.Common.ToolData;
 using daltaRa.Accessories;
 using static daltaRa.Common.Status;
 using daltaRa.Commands;
-using TelroLix.Framework.Acc;
 using daltaRa.VolumeValidation;
 using daltaRa.Data;
-using TelroLix.Framework.Data;
-using TelroLix.Framework.Core;
-using TelroLix.Framework.Com;
 
 namespace daltaRa.Tasks.Common
 {

@@ -6,9 +6,7 @@ using static daltaRa.Common.ToolData;
 using daltaRa.Data;
 using TelroLix.Core;
 using daltaRa.Database;
-using daltaRa.Sampler.LiquidHandler_OEM;
 using daltaRa.Tasks.Common;
-using LiquidID = daltaRa.Common.LiquidHandlerOEM.LiquidID;
 
 namespace daltaRa.Tasks.LH
 {

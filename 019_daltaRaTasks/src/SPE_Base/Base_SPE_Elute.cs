@@ -3,18 +3,11 @@
 using System;
 using System.Windows.Forms;
 using System.Security.Cryptography;
-using TelroLix.Workflow;
-using TelroLix.Hardware;
-using TelroLix.Workflow.Data;
-using TelroLix.Workflow.Model;
-using daltaRa.Hardware;
 using daltaRa.Commands;
 using daltaRa.Data;
 using daltaRa.Common;
 using daltaRa.Sampler;
 using daltaRa.Accessories;
-using daltaRa.Exceptions;
-using daltaRa.Messages;
 using daltaRa.Database;
 using static daltaRa.Common.TaskData;
 #endregion

@@ -21,11 +21,8 @@ using daltaRa.Data;
 
 using daltaRa.Sampler;
 
-using daltaRa.Exceptions;
 
-using daltaRa.Hardware;
 
-using daltaRa.Messages;
 
 using daltaRa.Database;
 using static daltaRa.Common.TaskData;

@@ -4,7 +4,6 @@ using daltaRa.Common;
 using daltaRa.Database;
 using daltaRa.Sampler;
 using daltaRa.Commands;
-using daltaRa.Tasks.Common.Agitate;
 using daltaRa.Tasks.SPEed.Common;
 
 namespace daltaRa.Tasks.SPE_Base

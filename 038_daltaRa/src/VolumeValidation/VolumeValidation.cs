@@ -1,19 +1,8 @@
 using System.Runtime.CompilerServices;
 
 using daltaRa.Commands;
-using daltaRa.Commands.Pipettor;
-using daltaRa.Commands.Plates;
-using daltaRa.Commands.Racks;
-using daltaRa.Commands.Tips;
-using daltaRa.Commands.Tubes;
 using daltaRa.Common;
-using daltaRa.Context;
-using daltaRa.Devices;
-using daltaRa.Runs;
-using daltaRa.Montages;
-using daltaRa.Plates;
 using daltaRa.Sampler;
-using daltaRa.Racks;
 using daltaRa.Database;
 using daltaRa.Tasks.Common;
 
