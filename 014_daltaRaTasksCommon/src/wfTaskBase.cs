@@ -686,11 +686,12 @@ namespace daltaRa.Tasks.Common
         public bool ReplacementFound { get; set; }
 
         /// <summary>
-        /// A task whose tool types hold only Empty needs no tool.
+        /// A task needs a tool when one has been chosen for it (tasks such as Prompt, IO Control or
+        /// Vortex Mix have none).
         /// </summary>
         public bool Tool_IsRequired
         {
-            get { return !(ToolType_Options.Count == 0 || ToolType_Options.All(t => t == ToolData.EnumToolType.Empty)); }
+            get { return !string.IsNullOrEmpty(ToolSerialNo); }
         }
 
         public bool IsNormalTask { get { return CommonToolStatus == ToolData.EnumCommonToolStatus.Normal; } }

@@ -51,7 +51,14 @@ namespace daltaRa.Tasks.Shake
         public enum StirMode
         {
             standard = 1,
-            pulse = 2
+            pulse = 2,
+            // Names the mixing options of the liquid-handling tasks use for the same two modes.
+            Continuous = standard,
+            TimeBased = standard,
+            Left = standard,
+            Pulsed = pulse,
+            MagStir = pulse,
+            Right = pulse
         }
 
         #endregion
