@@ -1,18 +1,12 @@
 using System;
 using daltaRa.BusinessLayer;
-using daltaRa.BusinessLayer.Data;
-using daltaRa.BusinessLayer.Objects;
-using daltaRa.BusinessLayer.Tools;
 using daltaRa.Common;
-using daltaRa.Common.Location;
-using daltaRa.Common.TaskData;
+using static daltaRa.Common.TaskData;
 using static daltaRa.Common.ToolData;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Sampler;
-using TelroLix.Drivers.Navigator.Deck;
 using System.Runtime.CompilerServices;
-using daltaRa.Utilities;
 
 namespace daltaRa.Commands
 {
@@ -500,7 +494,7 @@ namespace daltaRa.Commands
                         CanPauseHere();
                         WashCommands.Instance.WashController(ToolData.EnumToolWash.None, null, false, false, false, null);
                         string typDesNam = "ToolName: " + ActiveTool.Name + ", ToolSerialNumber: " + ActiveTool.SerialNo;
-                        AddWFReportEvent(WorkflowReports.TaskProcedureAction.PickupTool, typDesNam, "");
+                        AddWFReportEvent(BusinessLayer.WorkflowReports.TaskProcedureAction.PickupTool, typDesNam, "");
 
                         return CompletionCode.CMD_SUCCESS;
                     }
@@ -842,7 +836,7 @@ namespace daltaRa.Commands
                     }
 
                     CanPauseHere();
-                    AddWFReportEvent(WorkflowReports.TaskProcedureAction.ParkTool, typDesNam, "");
+                    AddWFReportEvent(BusinessLayer.WorkflowReports.TaskProcedureAction.ParkTool, typDesNam, "");
                     return returnCode;
                 }
                 else
@@ -1921,7 +1915,7 @@ namespace daltaRa.Commands
             }
         }
 
-        public daltaRa.Common.ToolData.FootPositions GetFootPositions(daltaRa.Common.EnumFootPosition footMode, float rotationPos = -1, DbTool tool = null)
+        public daltaRa.Common.ToolData.FootPositions GetFootPositions(daltaRa.Common.EnumFootPosition footMode = daltaRa.Common.EnumFootPosition.NotAssigned, float rotationPos = -1, DbTool tool = null)
         {
             try
             {

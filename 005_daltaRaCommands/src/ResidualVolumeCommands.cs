@@ -2,8 +2,7 @@ using System;
 using System.Runtime.CompilerServices;
 using daltaRa.Common;
 using static daltaRa.Common.ToolData;
-using daltaRa.Common.WF_RUN_TIME;
-using daltaRa.Common.WfInterface;
+using static daltaRa.Common.WF_RUN_TIME;
 using daltaRa.Sampler;
 using daltaRa.Data;
 
@@ -106,7 +105,7 @@ namespace daltaRa.Commands
 					throw new Exception("The syringe type is not compatible with the Residual Volume dispensing.");
 				}
 				//dispense the tool to the Tool Wash Station in the WASH_WASTE Deck Group. 
-				DispenseCommands.Instance.DispenseToWasteGroup(washWateDeckGroup, ActiveTool.ToolVolume, needleTipRinseInsert: DEFAULT_NEEDLE_TIP_RINSE_INSERT, typeOfDisp: TaskData.AspDispType.Dispense_to_Empty, washTime: rinseSeconds);
+				DispenseCommands.Instance.DispenseToWasteGroup(washWateDeckGroup, ActiveTool.ToolVolume, rinseNeedleInsertLength: DEFAULT_NEEDLE_TIP_RINSE_INSERT, type: TaskData.AspDispType.Dispense_to_Empty, rinseSeconds: rinseSeconds);
 			}
 			catch (Exception ex)
 			{

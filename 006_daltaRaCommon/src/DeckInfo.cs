@@ -683,6 +683,7 @@ namespace daltaRa.Common
 			SPIPETTORNG,
 			VERSETTE2,
 			XPipetteXT,
+			µSPEed,
 			SPEED = SPEed,
 			Standard = STANDARD,
 			Syringe = SYRINGE,

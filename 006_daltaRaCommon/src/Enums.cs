@@ -392,6 +392,126 @@ namespace daltaRa.Common
     }
 
     /// <summary>
+    /// The one process mode of the program (CommandBase.ProcessMode). The screens set it and the run
+    /// core, tasks and commands test it, under several names; the names of one mode are aliases:
+    /// eUnAttended is a real run (RUN, run, Normal, Execute, ...), eValidation a validation run
+    /// (VALIDATE, Validate, ...), eDefinition the description pass (Desc, Description),
+    /// CRASH_RECOVERY_MODE restoring after a crash (Resume), Edit the workflow editor and
+    /// Simulation the simulated modes. Names differing only in case are one mode.
+    /// </summary>
+    public enum EnumProcessMode
+    {
+        Unknown,
+        eUnAttended,
+        eValidation,
+        eDefinition,
+        eGetCommsXML,
+        __SimulateGoToNextTask__,
+        __SimulateSingleTask__,
+        Active,
+        ACTUAL_FULL_VERIFY,
+        AutoSave,
+        BATCH_MODE,
+        CalMode,
+        CRASH_RECOVERY_MODE,
+        CRITICAL_SECTION,
+        CYCLE_TEST,
+        DecisionTree,
+        DemoCompress,
+        DESIGN,
+        DryRun,
+        Edit,
+        EMT,
+        END,
+        EXPORT,
+        FAKE_RUN,
+        FAST_SIM,
+        Fastprocessing,
+        FILTERTEST,
+        FIRST_SAMPLE,
+        HexBarcodeRun,
+        InRack,
+        INVALID,
+        MANUAL,
+        MANUALMODE,
+        Multi,
+        NonVerbose,
+        NORMAL_PIXL,
+        NoTransfer,
+        Operation,
+        PIXL_PRIME_TEST,
+        POSTRUN,
+        Predict,
+        Preview,
+        PROCEDURES,
+        PRODUCTIONDemo,
+        Real_Simulate,
+        Reversetracking,
+        REWORK,
+        RFID_Scan,
+        Runtime,
+        Scanning,
+        Shutdown,
+        SIMULATE_AND_RUN,
+        Simulation,
+        SimulationLevel1,
+        SimulationLevel2,
+        SingleStep,
+        SmartMethod,
+        SUMMARY,
+        TASKPROC,
+        Trajectory,
+        Transfer,
+        Verbose,
+        VirtualRun,
+        WasherDirector,
+        wfProcDefault,
+        wfProcSample,
+        __Validation__ = eValidation,
+        ACTUAL_RUN = eUnAttended,
+        daltaRa = eUnAttended,
+        Desc = eDefinition,
+        Description = eDefinition,
+        Dryrun = DryRun,
+        EditWorkflow = Edit,
+        ESTIMATE = eValidation,
+        Estimation = eValidation,
+        EXECUTE = eUnAttended,
+        Execute = eUnAttended,
+        EXECUTION = eUnAttended,
+        FullSimulation = Simulation,
+        NORMAL = eUnAttended,
+        Normal = eUnAttended,
+        NormalProcessing = eUnAttended,
+        Precheck = eValidation,
+        Process = eUnAttended,
+        Processing = eUnAttended,
+        PRODUCTIONReal = eUnAttended,
+        Real = eUnAttended,
+        Resume = CRASH_RECOVERY_MODE,
+        RULE_CHECK = eValidation,
+        RUN = eUnAttended,
+        Run = eUnAttended,
+        run = eUnAttended,
+        RunMode = eUnAttended,
+        Running = eUnAttended,
+        RUNONLINE = eUnAttended,
+        Simulate = Simulation,
+        SIMULATION = Simulation,
+        SIMULATOR = Simulation,
+        Simulator = Simulation,
+        STANDARD = eUnAttended,
+        Standard = eUnAttended,
+        TASKVALIDATION = eValidation,
+        VALIDATE = eValidation,
+        Validate = eValidation,
+        VALIDATE_ALL = eValidation,
+        VALIDATION = eValidation,
+        Validation = eValidation,
+        Workflow_Validation_Mode = eValidation
+    }
+
+    /// <summary>
     /// User permissions, looked up by name for the user's access level (Authority.IsAuthorised).
     /// The firmware installer's names come first, in its order. Unknown is always allowed; the
     /// names callers use for "no permission needed" are aliases of it, and the other names of
@@ -524,6 +644,120 @@ namespace daltaRa.Common
     }
 
     /// <summary>
+    /// State of the instrument and of a workflow run.
+    /// </summary>
+    public enum EnumRunState
+    {
+        None,
+        Aborted,
+        AbortImmediately,
+        Broken,
+        Complete,
+        CompletedBackgroundProcessStillRunning,
+        Disconnected,
+        Error_Pause,
+        ErrorState,
+        Homed,
+        Idle,
+        Initial,
+        Initializing,
+        NoComms,
+        Paused,
+        Pausing,
+        Reacting,
+        Resumed,
+        Resuming,
+        Running,
+        Started,
+        Starting,
+        StartUpPrep,
+        Stopped,
+        SystemFault,
+        Undefined,
+        WaitingForStartSync,
+        Completed = Complete
+    }
+
+    /// <summary>
+    /// How a task runs within its task group and which tool it needs (TaskData.TaskType).
+    /// </summary>
+    public enum EnumTaskType
+    {
+        Undefined,
+        Accessory,
+        Aspirate,
+        Batch,
+        Block,
+        COMMAND,
+        Common,
+        CommonSubTask,
+        CommonTool,
+        Dispense,
+        eDispenseOnly,
+        END_LOOP,
+        ENDING,
+        Execute,
+        First,
+        Fixed,
+        FIXED_SETTINGS,
+        General,
+        GROUP,
+        GroupTask,
+        GroupToTaskSequence,
+        IB,
+        Icelink,
+        Last,
+        LHAspirateDispenseVolume,
+        LHDispenseVolumeValidation,
+        Lhsecondary,
+        LiquidTransferType,
+        LOOP,
+        LoopTubes,
+        MandatedInput,
+        ManyToMany,
+        Mix,
+        MultiCycle,
+        MultiTool,
+        None,
+        NONTOOL,
+        NoTool,
+        OneOnly,
+        OneToMany,
+        Option,
+        Parallel,
+        PARAMETRIC,
+        PipetteTransfer,
+        PostFracTask,
+        PRIMARY,
+        Repeat,
+        SAMPLE,
+        Separate,
+        Sequential,
+        Serial,
+        SINGLE,
+        SingleTask,
+        SingleTool,
+        Standard,
+        TASK_COMMON,
+        TaskGroupIncomplete,
+        TaskGroupPart,
+        TaskUnassigned,
+        tbSequential,
+        tbSolvent,
+        Transfer,
+        USER_SELECT,
+        VALIDATION,
+        Variable,
+        VOLUME,
+        Wash,
+        WorkFlowStep,
+        Write,
+        Group = GROUP,
+        Sample = SAMPLE,
+        Single = SINGLE
+    }
+
+    /// <summary>
     /// Kind of deck group a task works with (DbRack.IsCompatibleRack, the tasks' group lists).
     /// </summary>
     public enum EnumGroupType
@@ -601,5 +835,20 @@ namespace daltaRa.Common
         NONE = None,
         Output = OUTPUT,
         Source = SOURCE
+    }
+
+    /// <summary>
+    /// Vortex mixer accessory commands; AccessoryBase.AccCommand calls the accessory's method of
+    /// the same name.
+    /// </summary>
+    public enum VortexMixerCommands
+    {
+        CHECK_CONNECTION,
+        COM_OPEN,
+        START_A_SESSION,
+        SET_BAY_LED_LOCATION,
+        SetActiveBay,
+        SHAKER,
+        VortexMix
     }
 }

@@ -1178,6 +1178,7 @@ namespace daltaRa.Common
         UnknownFault,
         Warning_DeviceNotSelected,
         TIMEOUT,
+        NeedleTouchDetected,
         Aborted = ABORT,
         CANCEL_COMMAND = CANCELLED,
         CC_ERR_INVALID_CMD = INVALID_COMMAND,
