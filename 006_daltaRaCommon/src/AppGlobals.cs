@@ -263,16 +263,12 @@ namespace daltaRa.Common
         public static bool RAN_FROM_RECOVERY = false;
 
         /// <summary>
-        /// The run-time record of the workflow being run, WF_RUN_TIME.WorkflowRunTimeData, under
+        /// The run-time record of the workflow being run: WF_RUN_TIME.WorkflowRunTimeData under
         /// the name the tasks use.
         /// </summary>
-        public static class WorkflowRunTimeData
+        public static WF_RUN_TIME.RunTimeData WorkflowRunTimeData
         {
-            public static string TaskProcedure
-            {
-                get { return WF_RUN_TIME.WorkflowRunTimeData.TaskProcedure; }
-                set { WF_RUN_TIME.WorkflowRunTimeData.TaskProcedure = value; }
-            }
+            get { return WF_RUN_TIME.WorkflowRunTimeData; }
         }
 
         /// <summary>

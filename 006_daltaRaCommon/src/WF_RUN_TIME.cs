@@ -19,19 +19,31 @@ namespace daltaRa.Common
         /// Where the running workflow is; the command log and the report events read it.
         /// Indexes are -1 outside a task.
         /// </summary>
-        public static class WorkflowRunTimeData
+        public class RunTimeData
         {
-            public static string WorkflowRunID = string.Empty;
-            public static string UnitTestValidationWorkflowRunID = string.Empty;
-            public static string WorkflowStatus = string.Empty;
-            public static string WorkflowProcess = string.Empty;
-            public static int TaskGroupIndex = -1;
-            public static int TaskIndexInTaskGroup = -1;
-            public static string TaskName = string.Empty;
-            public static string TaskProcedure = string.Empty;
-            public static string TaskProcedureAction = string.Empty;
-            public static string TaskProcedureActionElement = string.Empty;
-            public static string WorkflowReportEventDetails = string.Empty;
+            public string WorkflowRunID = string.Empty;
+            public string UnitTestValidationWorkflowRunID = string.Empty;
+            public string WorkflowStatus = string.Empty;
+            public string WorkflowProcess = string.Empty;
+            public int TaskGroupIndex = -1;
+            public int TaskIndexInTaskGroup = -1;
+            public string TaskName = string.Empty;
+            public string TaskProcedure = string.Empty;
+            public string TaskProcedureAction = string.Empty;
+            public string TaskProcedureActionElement = string.Empty;
+            public string WorkflowReportEventDetails = string.Empty;
+        }
+
+        private static RunTimeData m_workflowRunTimeData;
+
+        /// <summary>
+        /// The record of the run. Setting it to null (as a workflow reset does) starts a fresh
+        /// record on the next use.
+        /// </summary>
+        public static RunTimeData WorkflowRunTimeData
+        {
+            get { return m_workflowRunTimeData ?? (m_workflowRunTimeData = new RunTimeData()); }
+            set { m_workflowRunTimeData = value; }
         }
 
         #endregion

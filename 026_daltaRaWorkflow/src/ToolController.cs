@@ -17,7 +17,7 @@ using TelroLix;
 using TelroLix.Helpers;
 
 using ToolData = daltaRa.Common.ToolData;
-using WorkflowRunTimeData = daltaRa.Common.WF_RUN_TIME.WorkflowRunTimeData;
+using static daltaRa.Common.WF_RUN_TIME;
 
 #endregion
 
