@@ -851,4 +851,22 @@ namespace daltaRa.Common
         SHAKER,
         VortexMix
     }
+
+    /// <summary>
+    /// Where a user stands at log-in. The stored states have the values of DbUser.EnumStatus, so
+    /// a user's Status compares with them; the others are states of the log-in screen only.
+    /// </summary>
+    public enum EnumUserStatus
+    {
+        ActiveUser = 1,
+        Expired = 2,
+        NewUserNoTmpPassword = 3,
+        ResetPassword = 4,
+        Suspended = 5,
+        Archived = 6,
+        NewUserTmpPassword = 8,
+        ActiveTemporary,
+        ResetPasswordForce,
+        ResetPasswordWithTmpPassword
+    }
 }
