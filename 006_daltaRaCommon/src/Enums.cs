@@ -758,6 +758,21 @@ namespace daltaRa.Common
     }
 
     /// <summary>
+    /// How the workflow editor saves a workflow (SaveWorkflow).
+    /// </summary>
+    public enum eSaveType
+    {
+        Safe,
+        ChangeTubes,
+        CreateRunFile,
+        MakeTempCopy,
+        QuickSave,
+        SaveAs,
+        Undo,
+        WorkFlowOnly
+    }
+
+    /// <summary>
     /// Kind of deck group a task works with (DbRack.IsCompatibleRack, the tasks' group lists).
     /// </summary>
     public enum EnumGroupType
