@@ -22,7 +22,14 @@ namespace daltaRa.Common
 		{
 			public enum enumVacStatus { Off,On,Extraction,Venting,
 				// Names the callers use
-				ExtractionStarted, Stabilising }
+				ExtractionStarted, Stabilising,
+				// Names the instrument's vacuum reading (013 AccessoryRead) uses for the same states
+				Idle = Off,
+				Running = On,
+				Monitor = Stabilising,
+				Manifold_Val_Open = Extraction,
+				Manifold_Val_Closed = On,
+				Manifold_Val_Bleed = Venting }
 
 			// ---------------------
 			// daltaRa XML Serial Port Configuration file

@@ -3,17 +3,12 @@ using System.Collections.Generic;
 using System.Windows.Forms;
 using System.Threading;
 using daltaRa.Common;
-using daltaRa.Common.CfgData;
-using daltaRa.Common.ResultsData;
 using static daltaRa.Common.SPEData;
 using static daltaRa.Common.BackgroundProcesses;
-using TelroLix.Messaging.daltaRaActivex.Client.ActivexObj;
-using daltaRa.Common.wf;
 using static daltaRa.Common.ToolData;
 using daltaRa.Database.WorkflowReports;
 using daltaRa.BusinessLayer.WorkflowReports;
-using daltaRa.Data.WFData.UofW;
-using daltaRa.Database.Accessories;
+using daltaRa.Data;
 using static daltaRa.Common.AccData;
 using VacManifold = daltaRa.Common.SPEData.VacManifold;
 

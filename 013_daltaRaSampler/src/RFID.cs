@@ -4,7 +4,7 @@ using System.Timers;
 using System.Text;
 using daltaRa.Common;
 using System.Threading;
-using daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.WF_RUN_TIME;
 using Ascii = daltaRa.Sampler.MyConstants;
 
 namespace daltaRa.Sampler

@@ -9,14 +9,12 @@ using System.Windows.Forms;
 
 // Custom namespaces
 using daltaRa.Common;
-using daltaRa.Common.WF_RUN_TIME;
-using daltaRa.Common.Themes;
+using static daltaRa.Common.WF_RUN_TIME;
 using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.CSPopup;
 using daltaRa.Common.CommandLogs;
-using daltaRa.Database.Containers;
 using daltaRa.Database.WorkflowReports;
-using daltaRa.Data.WFData.UofW;
+using daltaRa.Data;
 
 namespace daltaRa.Sampler
 {
@@ -932,7 +930,7 @@ namespace daltaRa.Sampler
             };
             _workflowReportsService.AddWFReportEvent(wfReportEvent);
             _workflowReportsService.SaveWFReportEvents();
-            WfRun.UpdateWFRunFailureReason(WorkflowRunTimeData.WorkflowRunID, true);
+            WFData.UofW.WfRun.UpdateWFRunFailureReason(WorkflowRunTimeData.WorkflowRunID, true);
 
             // Commas in the command are shown as colons, e.g. "J,100" appears as "J:100".
             string errorMessage = string.Format("{0}\n\n COMMAND SENT: {1}" +

@@ -1191,7 +1191,7 @@ namespace daltaRa.Common
         OPERATION_TIMED_OUT = TIMED_OUT,
         Succeed = SUCCESS,
         Success = SUCCESS,
-        TIMEOUT = TIMED_OUT,
+        TIMEOUT = WAIT_TIMEOUT,
         VALIDATED = SUCCESS
     }
 
