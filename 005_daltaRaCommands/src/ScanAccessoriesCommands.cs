@@ -5,6 +5,7 @@ using daltaRa.Common;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Sampler;
+using static daltaRa.Sampler.daltaRaSampler;
 
 namespace daltaRa.Commands
 {
@@ -274,7 +275,7 @@ namespace daltaRa.Commands
 
                         }
 
-                        state = daltaRaSampler.Instance.GetStatus(daltaRaSampler.enumStatusDetection.INITIALISED, RackDetectSensorOffsetInUse, updatesr: true);
+                        state = daltaRaSampler.Instance.GetStatus(daltaRaSampler.enumStatusDetection.INITIALISED, RackDetectSensorOffsetInUse, withMessaging: true);
                     }
 
                     while (

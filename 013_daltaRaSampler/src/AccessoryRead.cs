@@ -814,7 +814,9 @@ namespace daltaRa.Sampler
                 NoResponse = -2,
                 None = -1,
                 Busy = 0,
-                Idle = 1
+                Idle = 1,
+                NotConnected = NoResponse,
+                NotInitialized = 2
             };
 
             public enum enumError
@@ -828,7 +830,12 @@ namespace daltaRa.Sampler
                 Valve_Overload = 10,
                 Move_NotAllowed = 11,
                 Command_Overflow = 15,
-                None = 20
+                None = 20,
+                InitialisationError = Init_Error,
+                HomeSwitchError = 21,
+                Tool_needle_is_correctly_installed = 22,
+                MISSING_HOME_SENSOR = 23,
+                NO_TIP_COUPLED_TO_WORKBASE = 24
             };
 
             #endregion

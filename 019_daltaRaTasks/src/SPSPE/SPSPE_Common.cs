@@ -12,6 +12,7 @@ namespace daltaRa.Tasks.SPSPE
 			using daltaRa.Commands;
 			using daltaRa.Tasks.SPE_Base;
 			using daltaRa.Tasks.LH;
+    using Ac_ASPNeedle = daltaRa.Accessories.AccessoryBase;
     public static class SPSPE_Common
     {
         #region variables
