@@ -15,6 +15,7 @@ using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.PresentationLayer.Debug;
 using daltaRa.PresentationLayer.Models;
+using EnumAuditEventLabel = daltaRa.BusinessLayer.AuditTrails.EnumAuditEventLabel;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 
@@ -716,7 +717,7 @@ namespace daltaRa.Accessories
                         if (Msg.GetStringReply() == "Cancel")
                         {
                             Msg.dialogMessage = "";
-                            CommandBase.IsCancelledMsg = "Cause: Vortex Mixer is not Initialising.".Format();
+                            CommandBase.IsCancelledMsg = "Cause: Vortex Mixer is not Initialising.";
 
                             return false; //user wants to cancel
                         }
@@ -775,7 +776,7 @@ namespace daltaRa.Accessories
                             if (Msg.GetStringReply() == "Cancel")
                             {
                                 Msg.dialogMessage = "";
-                                CommandBase.IsCancelledMsg = "Cause: Vortex Mixer is not Initialising.".Format();
+                                CommandBase.IsCancelledMsg = "Cause: Vortex Mixer is not Initialising.";
 
                                 return false;
                             }
