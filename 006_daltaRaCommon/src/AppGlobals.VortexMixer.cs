@@ -101,9 +101,9 @@ namespace daltaRa.Common
 
             #region Mixers on the deck
 
-            public static List<int> GetDeckPositions()
+            public static int[] GetDeckPositions()
             {
-                return new List<int>(m_deckPositions);
+                return m_deckPositions.ToArray();
             }
 
             public static void SetDeckPositions(IEnumerable<int> deckPositions)
