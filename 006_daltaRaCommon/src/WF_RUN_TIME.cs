@@ -143,11 +143,11 @@ namespace daltaRa.Common
             return seconds;
         }
 
-        public static void GetSecondsToWaitBeforeStartingWorkflow(string startTime, ref double secondsLeft)
+        public static double GetSecondsToWaitBeforeStartingWorkflow(string startTime, ref double secondsLeft)
         {
             secondsLeft = 0;
             DateTime start;
-            if (string.IsNullOrEmpty(startTime) || !DateTime.TryParse(startTime, out start)) return;
+            if (string.IsNullOrEmpty(startTime) || !DateTime.TryParse(startTime, out start)) return secondsLeft;
             DateTime now = DateTime.Now;
             bool timeOnly = !startTime.Contains("/") && !startTime.Contains("-");
             if (timeOnly)
@@ -156,6 +156,7 @@ namespace daltaRa.Common
                 if (start < now) start = start.AddDays(1);
             }
             secondsLeft = Math.Max(0, (start - now).TotalSeconds);
+            return secondsLeft;
         }
 
         /// <summary>

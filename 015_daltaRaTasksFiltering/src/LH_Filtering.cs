@@ -281,7 +281,7 @@ namespace daltaRa.Tasks.Filtering
 
                 ActiveTool_DeckPos = dg.CurrentRack.Position;
                 // The report uses a 1-based filter number, so index 0 is reported as "Filter #1".
-                CommandBase.AddWFReportEvent(TaskProcedureAction.PickupSubTool, "Filter #" + (dg.CurrentObjIndex + 1).ToString());
+                CommandBase.AddWFReportEvent(TaskProcedureAction.PickupSubTool, "Filter #" + (dg.CurrentObjIndex + 1).ToString(), string.Empty);
                 sw2.m_extraInfo = sw2.ForceStopInternal();
 
                 sw1.Stop(sw1.Make_RealVsEstimate_ComparisonString("PickupFilter() in LH_Luer.cs [1]",

@@ -197,7 +197,7 @@ namespace daltaRa.Tasks.SPE_Base
         /// </summary>
         public override TaskCompletion SetDeckGroupTubeTops()
         {
-            Rack_Info.AccNeedleStation = Accessories.Instance.GetInstalledAcc_ByType("NEEDLESTATION");
+            Rack_Info.AccNeedleStation = Commands.Accessories.Instance.GetInstalledAcc_ByType("NEEDLESTATION");
             if (Rack_Info.AccNeedleStation == string.Empty)
             {
                 return TaskCompletion.Cancel_LHTypeError;

@@ -194,7 +194,7 @@ namespace daltaRa.Tasks.SPE_Base
         /// </summary>
         public override TaskCompletion SetDeckGroupTubeTops()
         {
-            Rack_Info.AccNeedleStation = Accessories.Instance.GetInstalledAcc_ByType(OBJTYPE.NEEDLE_STATION);
+            Rack_Info.AccNeedleStation = Commands.Accessories.Instance.GetInstalledAcc_ByType(OBJTYPE.NEEDLE_STATION);
             if (Rack_Info.AccNeedleStation == string.Empty) return TaskCompletion.AccNeedleStation;
 
             if (InputDeckGroup != null) TubeCommands.Instance.SetTubeTop(InputDeckGroup, false);

@@ -623,7 +623,7 @@ namespace daltaRa.Tasks.Support
                             if (execSwElapsedSec < waitTimeSec)
                             {
                                 WF_RUN_TIME.SubtractFromRemainingTime(
-                                    Convert.ToInt32(waitTimeSec) - execSwElapsedSec);
+                                    Convert.ToInt32(waitTimeSec - execSwElapsedSec));
                             }
 
                         }

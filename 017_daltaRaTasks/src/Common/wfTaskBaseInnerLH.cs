@@ -488,8 +488,7 @@ namespace daltaRa.Tasks.Common
                                 TubeCommands.Instance.GotoNextObject(OutputDeckGroup, daltaRaSampler.MoveMode.Safe, false, true, false, true, true, -1);
                             }
                             ToolCommands.Instance.MoveToolTo(EnumToolPosition.Dispense, OutputDeckGroup, -1000f, DispensePos);
-                            DispenseCommands.Instance.Dispense(AspirateDispenseType, OutputDeckGroup, dispVol, DispenseFlowrate, DispensePause,
-                                                               LiquidWashVolume: true, NeedleCrossContamination: true);
+                            DispenseCommands.Instance.Dispense(AspirateDispenseType, OutputDeckGroup, dispVol, DispenseFlowrate, DispensePause);
                             TubeCommands.Instance.DisconnectFromObject(OutputDeckGroup);
                             if (RinseTime > 0)
                             {
@@ -520,7 +519,7 @@ namespace daltaRa.Tasks.Common
                             DispenseCommands.Instance.GoToPortAndDispense(OutputDeckGroup
                                                                         , dispVol
                                                                         , varType: TaskVariables.VarTypes.SPED
-                                                                        , dispenseType: TaskData.AspDispType.PortWasteDisp);
+                                                                        , aspDispType: TaskData.AspDispType.PortWasteDisp);
 
                             #endregion
 
@@ -559,7 +558,7 @@ namespace daltaRa.Tasks.Common
                                 if (aliquot > 0)
                                     OutputDeckGroup.AllowSetNextObject = true;
 
-                                TubeCommands.Instance.GotoNextObject(OutputDeckGroup, useFIA: true);
+                                TubeCommands.Instance.GotoNextObject(OutputDeckGroup);
                             }
                             else
                                 TubeCommands.Instance.GotoCurrentObject(OutputDeckGroup, true);
@@ -567,8 +566,7 @@ namespace daltaRa.Tasks.Common
                             ToolCommands.Instance.MoveToolTo(EnumToolPosition.Dispense, OutputDeckGroup, -1000f, DispensePos);
                             GraphicStatus("Dispensing " + dispVolume + " µL of " + CommandBase.LiquidID +
                                                  " to " + OutputDeckGroup.TubeID() + "");
-                            DispenseCommands.Instance.Dispense(AspirateDispenseType, OutputDeckGroup, dispVol, DispenseFlowrate, DispensePause, 
-                                LiquidWashVolume: true, NeedleCrossContamination: true);
+                            DispenseCommands.Instance.Dispense(AspirateDispenseType, OutputDeckGroup, dispVol, DispenseFlowrate, DispensePause);
                             TubeCommands.Instance.DisconnectFromObject(OutputDeckGroup);
                             
                             if (RinseTime > 0)
@@ -815,8 +813,7 @@ namespace daltaRa.Tasks.Common
                     {
                         DispenseCommands.Instance.Dispense(TaskData.AspDispType.RepDestTip, SPECartridgeGroup, dispenseVolume
                                                          , DispenseFlowrate, DispensePause
-                                                         , origSPECartridgeIndex, LiquidWashVolume: true, NeedleCrossContamination: true,
-                                                         AliquotInsertInRack: true);
+                                                         , origSPECartridgeIndex);
 
                     }
 
@@ -824,8 +821,7 @@ namespace daltaRa.Tasks.Common
                 else
                 {
                     DispenseCommands.Instance.Dispense(AspirateDispenseType, SPECartridgeGroup
-                                                    , dispenseVolume, DispenseFlowrate, DispensePause
-                                                    , LiquidWashVolume: true, NeedleCrossContamination: true);
+                                                    , dispenseVolume, DispenseFlowrate, DispensePause);
                 }
 
             }
@@ -869,7 +865,7 @@ namespace daltaRa.Tasks.Common
             {
                 //this requires a ValveVolume method exist for LHVolumenValidation tasks that uses the Valve to aspirate
                 int nextInputFoundIndex = TubeCommands.Instance.GetNextFoundIndex(EndingGroup, EndingGroup.CurrentObjIndex, EndingGroupType, false, true);
-                bool refillCheck = PrimeCommands.Instance.SyringeIsRefilling(TaskFunction, nextInputFoundIndex);
+                bool refillCheck = PrimeCommands.Instance.SyringeIsRefilling(TaskFunction, nextInputFoundIndex, DEFAULT_CYCLES);
                 PrimeVolumes PrimeVols = null;
 
                 // Prime volumes are computed only when there is an aux source group. Otherwise
@@ -935,7 +931,7 @@ namespace daltaRa.Tasks.Common
                 " in Group " + AuxDeckGroup.GroupIndex);
 
             AspirateCommands.Instance.Aspirate(AspirateDispenseType, AuxDeckGroup, volume
-                                             , 0, AspirateFlowrate, AspiratePause, valvePrimeVol: ValvePrimeVol);
+                                             , 0, AspirateFlowrate, AspiratePause, additionalVol: ValvePrimeVol);
         }
         #endregion
     }

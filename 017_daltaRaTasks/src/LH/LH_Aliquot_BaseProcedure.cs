@@ -783,7 +783,7 @@ namespace daltaRa.Tasks.LH
                     if (CommandBase.ActiveTool.ToolVolume > 0)
                     {
                         task.Description("Empty tool");
-                        LH_Syringe.Instance.EmptyTool_Syringe();
+                        LH_Syringe.Instance.EmptyTool_Syringe(true);
                     }
 
                     //'---------- Manage SubTool ----------

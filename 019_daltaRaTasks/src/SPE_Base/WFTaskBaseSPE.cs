@@ -1187,7 +1187,7 @@ namespace daltaRa.Tasks.SPE_Base
                 }
                 else if(Variables[EnumVarName.DrainRackUsing].Value == "EXTERNAL DEVICE")
                 {
-                    daltaRaSampler.Instance.ExternalDrainDevice_AutoShutdown();
+                    daltaRaSampler.Instance.ExternalDrainDevice_AutoShutdown(0, 5000);
                 }
                 else
                 {
@@ -1479,7 +1479,7 @@ namespace daltaRa.Tasks.SPE_Base
                         throw new Exception("No Cartridge attached to the tool.");
                     }
 
-                    LH_Syringe.Instance.RinseCommand(m_rinseTime);
+                    LH_Syringe.Instance.RinseCommand(m_rinseTime, true);
                 }
                 else
                 {

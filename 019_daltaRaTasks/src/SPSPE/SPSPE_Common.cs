@@ -394,14 +394,14 @@ namespace daltaRa.Tasks.SPSPE
         {
             // First call only asks whether a wash is due; any result other than SUCCESS means no
             // wash is needed and the method ends quietly.
-            if (WashCommands.Instance.WashController(EnumToolWash.WASH_NOW, task.AuxDeckGroup, _returnPosition: true, getWashStatusOnly: true) != CompletionCode.SUCCESS)
+            if (WashCommands.Instance.WashController(EnumToolWash.WASH_NOW, task.AuxDeckGroup, GetWashStatusOnly: true) != CompletionCode.SUCCESS)
             {
                 return;
             }
 
             // The real wash runs only after the status check; a failure now stops the step,
             // because the tool would stay unwashed.
-            if (WashCommands.Instance.WashController(EnumToolWash.WASH_NOW, task.AuxDeckGroup, _returnPosition: true) != CompletionCode.SUCCESS)
+            if (WashCommands.Instance.WashController(EnumToolWash.WASH_NOW, task.AuxDeckGroup) != CompletionCode.SUCCESS)
             {
                 throw new Exception("Error while trying to wash the tool.");
             }
