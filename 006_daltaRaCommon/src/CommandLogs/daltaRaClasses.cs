@@ -1355,8 +1355,6 @@ namespace daltaRa.Common
         Vargroup,
         VOLUMELINE,
         Widget,
-        ComboBox,
-        RadioButtonGroup,
         BOOL = Boolean,
         Bool = Boolean,
         CHOICE = List,
