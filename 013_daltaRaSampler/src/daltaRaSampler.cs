@@ -38,7 +38,19 @@ namespace daltaRa.Sampler
         {
             None,
             Tube_Detect,
-            Auto
+            Auto,
+            // Names the commands use
+            Preselect,
+            NoPreSelect,
+            FullScan,
+            ignore,
+            Normal,
+            NonBlocking,
+            Absolute,
+            Clamp,
+            MoveSafe,
+            Safe,
+            Single
         }
 
         public enum enumStatusDetection
@@ -47,6 +59,11 @@ namespace daltaRa.Sampler
             TubeDectect,
             ToolDetect,
             RackDetect,
+            // Names the commands use
+            INITIALISED,
+            LIQUID_JET,
+            Polled,
+            TIP_COVER,
         }
 
         public enum AxisInit
@@ -62,7 +79,20 @@ namespace daltaRa.Sampler
             Main,
             WashPump,
             Demo,
-            Auto
+            Auto,
+            // Names the commands and screens use
+            Piercer,
+            RackDeckAdapter,
+            HomeChassisTT,
+            AllAxes = All,
+            All_Axis = All,
+            Home = All,
+            HomeAll = All,
+            Default = All,
+            XAxisInit = X,
+            FootInit = Feet,
+            TurnTableInit = Rotate,
+            FootRotFindarm = Rotate
         }
 
         public enum Calib
@@ -73,6 +103,14 @@ namespace daltaRa.Sampler
             Z,
             F,
             R
+        }
+
+        /// <summary>
+        /// Buzzer sounds, as the time SoundBuzzer takes.
+        /// </summary>
+        public enum BuzzerFrequency
+        {
+            Frequency1200 = 1200
         }
 
         public enum EnumWait
@@ -102,7 +140,25 @@ namespace daltaRa.Sampler
             Guide,
             Feet,
             Independent,
-            None
+            None,
+            // Move modes the commands name
+            Smart,
+            nonlinear,
+            MoveTouch,
+            ConstrainedHoriz,
+            NORMALSPEEDONBEAR,
+            SetPos,
+            Normal,
+            Wait,
+            MOVEONLYZ_FAST,
+            Absolute,
+            Optimized,
+            Zonly,
+            IgnoreProbesProhibits,
+            InFocusholder,
+            Auto,
+            CentreOfRotate,
+            NORMAL = Normal
         }
 
         public enum PowerType
@@ -137,7 +193,12 @@ namespace daltaRa.Sampler
             Humidty,
             Temperature,
             All,
-            None
+            None,
+            Scanner,
+            // The digital input the touch-off probe answers on
+            TouchOffProbe = D1,
+            Instrument_Voltage = BatteryVoltage,
+            BlockTemp = Temperature
         }
 
         #endregion
@@ -1454,7 +1515,7 @@ namespace daltaRa.Sampler
         /// non-success code or any parse exception gives false, and the stored positions stay
         /// unchanged.
         /// </summary>
-        public bool GetPosition(bool withMessaging)
+        public bool GetPosition(bool withMessaging = true)
         {
             try
             {
@@ -2700,7 +2761,7 @@ namespace daltaRa.Sampler
             return Initialize((AxisInit)axis, waitForCompletion, false);
         }
 
-        public bool Initialize(AxisInit axis, bool waitForCompletion = true, bool areCalibrating = false)
+        public bool Initialize(AxisInit axis = AxisInit.All, bool waitForCompletion = true, bool areCalibrating = false)
         {
 
             WF_RUN_TIME.eStopWatch wf_stpw = new WF_RUN_TIME.eStopWatch("Initialize()");
@@ -4171,7 +4232,7 @@ namespace daltaRa.Sampler
         /// <param name="skipBootloaderSleep"></param>
         /// <param name="forceReconnect"></param>
         /// <returns></returns>
-        public int Connect(bool showMsg, bool skipBootloaderSleep = false, bool forceReconnect = false)
+        public int Connect(bool showMsg = false, bool skipBootloaderSleep = false, bool forceReconnect = false)
         {
 
             Comms.ResetCommstype();
