@@ -679,12 +679,6 @@ namespace daltaRa.Common
 			XyzTipSampler_XT,
 			XyzTipSampler_XT_Wash,
 			Z_LH,
-			LHDMPipet,
-			SPIPETTORNG,
-			VERSETTE2,
-			XPipetteXT,
-			probe,
-			µSPEed,
 			SPEED = SPEed,
 			Standard = STANDARD,
 			Syringe = SYRINGE
