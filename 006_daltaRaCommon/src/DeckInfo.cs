@@ -680,6 +680,7 @@ namespace daltaRa.Common
 			XyzTipSampler_XT_Wash,
 			Z_LH,
 			SPEED = SPEed,
+			µSPEed = SPEed,
 			Standard = STANDARD,
 			Syringe = SYRINGE
 		}
