@@ -11,7 +11,7 @@ namespace daltaRa.Tasks.Common
     /// </summary>
     public class wfTaskVariables : List<wfTaskVariable>
     {
-        private Dictionary<string, string> m_variablesBank = new Dictionary<string, string>();
+        private Dictionary<string, string> m_variablesBank = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
         public wfTaskVariables()
         {
@@ -41,9 +41,13 @@ namespace daltaRa.Tasks.Common
             get { return this[name.ToString()]; }
         }
 
+        /// <summary>
+        /// Names compare without case: the tasks and the tool classes write some names in more
+        /// than one case (VOLUME, Volume).
+        /// </summary>
         public int IndexOf(string name)
         {
-            return FindIndex(v => v.Name == name);
+            return FindIndex(v => string.Equals(v.Name, name, StringComparison.OrdinalIgnoreCase));
         }
 
         public bool Contains(string name)
@@ -152,7 +156,7 @@ namespace daltaRa.Tasks.Common
             wfTaskVariables copy = new wfTaskVariables();
             foreach (wfTaskVariable variable in this)
                 copy.Add(variable.ShallowCopy());
-            copy.m_variablesBank = new Dictionary<string, string>(m_variablesBank);
+            copy.m_variablesBank = new Dictionary<string, string>(m_variablesBank, StringComparer.OrdinalIgnoreCase);
             return copy;
         }
     }
