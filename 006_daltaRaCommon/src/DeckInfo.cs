@@ -679,8 +679,13 @@ namespace daltaRa.Common
 			XyzTipSampler_XT,
 			XyzTipSampler_XT_Wash,
 			Z_LH,
+			LHDMPipet,
+			SPIPETTORNG,
+			VERSETTE2,
+			XPipetteXT,
+			probe,
+			µSPEed,
 			SPEED = SPEed,
-			µSPEed = SPEed,
 			Standard = STANDARD,
 			Syringe = SYRINGE
 		}

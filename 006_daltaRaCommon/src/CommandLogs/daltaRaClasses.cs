@@ -1355,6 +1355,8 @@ namespace daltaRa.Common
         Vargroup,
         VOLUMELINE,
         Widget,
+        ComboBox,
+        RadioButtonGroup,
         BOOL = Boolean,
         Bool = Boolean,
         CHOICE = List,
