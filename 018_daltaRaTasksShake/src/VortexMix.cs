@@ -520,13 +520,13 @@ namespace daltaRa.Tasks.Shake
                         // The first status read decides whether to poll at all; an idle mixer
                         // skips both the polling loop and the settle delay.
                         _7505.VORTEX_MIXER_STATE currentVMState = tmpAccInstance.VortexMixerStatus(iSerialPortOfVortexMixerWithSensors, 1, 1, true, true);
-                        if (currentVMState == _7505.VORTEX_MIXER_STATE.SHAKING || currentVMState == _7505.VORTEX_MIXER_STATE.SHAKING_MOTOR_1_ONLY)
+                        if (currentVMState == _7505.VORTEX_MIXER_STATE.RUN_VORTEX_MIXER || currentVMState == _7505.VORTEX_MIXER_STATE.BUSY)
                         {
                             do
                             {
                                 System.Threading.Thread.Sleep(30);
                                 currentVMState = tmpAccInstance.VortexMixerStatus(iSerialPortOfVortexMixerWithSensors, 1, 1, true, true);
-                            } while (currentVMState == _7505.VORTEX_MIXER_STATE.SHAKING || currentVMState == _7505.VORTEX_MIXER_STATE.SHAKING_MOTOR_1_ONLY);
+                            } while (currentVMState == _7505.VORTEX_MIXER_STATE.RUN_VORTEX_MIXER || currentVMState == _7505.VORTEX_MIXER_STATE.BUSY);
 
                             // After the mixer reports it has stopped shaking, wait a further
                             // second before sending new commands.
