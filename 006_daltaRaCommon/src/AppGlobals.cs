@@ -521,21 +521,21 @@ namespace daltaRa.Common
         /// Delay of the backup progress animation, in milliseconds per step, growing with the size
         /// of the program data folder.
         /// </summary>
-        public static float GetProgressBarAnimationDelayForSystemBackup()
+        public static int GetProgressBarAnimationDelayForSystemBackup()
         {
             return DelayForBytes(FolderSize(daltaRaSpecialFolders.ProgramDataFolder));
         }
 
-        public static float GetProgressBarAnimationDelayForTargetedUpdate(string updateFile, bool isFolder)
+        public static int GetProgressBarAnimationDelayForTargetedUpdate(string updateFile, bool isFolder)
         {
             long size = isFolder ? FolderSize(updateFile) : new FileInfo(updateFile).Length;
             return DelayForBytes(size);
         }
 
-        private static float DelayForBytes(long bytes)
+        private static int DelayForBytes(long bytes)
         {
             // About one step per 2 MB, between 5 and 500 ms.
-            return Math.Max(5f, Math.Min(500f, bytes / 2097152f));
+            return (int)Math.Max(5f, Math.Min(500f, bytes / 2097152f));
         }
 
         private static long FolderSize(string folder)
