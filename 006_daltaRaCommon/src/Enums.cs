@@ -601,6 +601,8 @@ namespace daltaRa.Common
         WorkflowApprove,
         WorkflowReapprove,
         WRV_View,
+        Tool_CFM_Expiry,
+        CanRegisterScannedResources,
         AdvancedSettings = Edit_Advanced_Settings,
         AllowRunWorkflow = Run_WF,
         Always = Unknown,
@@ -640,6 +642,21 @@ namespace daltaRa.Common
         ViewReports = Review_Reports,
         ViewWorkflowReport = Review_Reports,
         ViewWorkflowReports = Review_Reports
+    }
+
+    /// <summary>
+    /// Permissions the workflow checks by these group names; callers cast them through int to
+    /// the EnumPermission of the same name.
+    /// </summary>
+    public enum EnumSpecialPermission
+    {
+        Tool_CFM_Expiry = EnumPermission.Tool_CFM_Expiry,
+        CanRegisterScannedResources = EnumPermission.CanRegisterScannedResources
+    }
+
+    public enum EnumBasicPermission
+    {
+        ConfigureAccessories = EnumPermission.ConfigureAccessories
     }
 
     /// <summary>

@@ -1670,7 +1670,7 @@ namespace daltaRa.Database
             }
         }
 
-        public enum pos { left, right };
+        public enum pos { left, right, LEFT = left, RIGHT = right };
         [JsonIgnore]
         public float LeftCenter
         {

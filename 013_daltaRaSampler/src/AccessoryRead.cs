@@ -1413,7 +1413,8 @@ namespace daltaRa.Sampler
                 Unknown = 0,
                 Idle = 1,
                 Remote = 2,
-                Manual = 3
+                Manual = 3,
+                TIMER_ON_MODE = Remote
             }
 
             public enum enumErrorCode

@@ -87,8 +87,8 @@ namespace daltaRa.Workflow
 
         private static Paragraph CreateParagraphTitle(string title, string createDate)
         {
-            Font fontTitle = new Font(Font.FontFamily.HELVETICA, 14, Font.BOLD, BaseColor.BLACK);
-            Font fontDate = new Font(Font.FontFamily.HELVETICA, 12, Font.BOLD, BaseColor.BLACK);
+            Font fontTitle = new Font(Font.HELVETICA, 14, Font.BOLD, BaseColor.Black);
+            Font fontDate = new Font(Font.HELVETICA, 12, Font.BOLD, BaseColor.Black);
             Chunk chunkTitle = new Chunk(title + "\n", fontTitle);
             Chunk chunkDate = new Chunk("Created Date: " + createDate + "\n", fontDate);
         
@@ -101,7 +101,7 @@ namespace daltaRa.Workflow
 
         private static Paragraph CreateParagraphSummary(IEnumerable<string> summarys)
         {
-            Font fontItem = new Font(Font.FontFamily.HELVETICA, 12, Font.NORMAL, BaseColor.BLACK);
+            Font fontItem = new Font(Font.HELVETICA, 12, Font.NORMAL, BaseColor.Black);
 
             Chunk chunkTitle = new Chunk("Summary\n");
             chunkTitle.Font = _fontParagraphTitle;
@@ -186,9 +186,9 @@ namespace daltaRa.Workflow
 
         #region private fields
 
-        private static Font _fontParagraphTitle = new Font(Font.FontFamily.HELVETICA, 14, Font.NORMAL, BaseColor.ORANGE);
-        private static Font _fontChunk1 = new Font(Font.FontFamily.HELVETICA, 11, Font.NORMAL, BaseColor.BLACK);
-        private static Font _fontChunk2 = new Font(Font.FontFamily.HELVETICA, 9, Font.NORMAL, BaseColor.BLACK);
+        private static Font _fontParagraphTitle = new Font(Font.HELVETICA, 14, Font.NORMAL, BaseColor.Orange);
+        private static Font _fontChunk1 = new Font(Font.HELVETICA, 11, Font.NORMAL, BaseColor.Black);
+        private static Font _fontChunk2 = new Font(Font.HELVETICA, 9, Font.NORMAL, BaseColor.Black);
 
         #endregion
     }

@@ -1,7 +1,7 @@
 using daltaRa.Accessories;
 using daltaRa.Commands;
 using daltaRa.Common;
-using daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.WF_RUN_TIME;
 using daltaRa.Database;
 using daltaRa.PresentationLayer;
 using System.Collections.Generic;

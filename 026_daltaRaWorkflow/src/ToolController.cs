@@ -6,7 +6,6 @@ using System.Linq;
 
 using daltaRa.Common;
 using daltaRa.Commands;
-using daltaRa.Commands.DigSud;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 using daltaRa.Database;
@@ -176,7 +175,7 @@ namespace daltaRa.Workflow
                                 {
                                     return TaskCompletion.ToolError;
                                 }
-                                cc = AccessoryBase.AccCommand(null, "ParkAspirationNeedle", Rack_Info.AccBin.Split(new char[] { ':' })[0]);
+                                cc = (CompletionCode)AccessoryBase.AccCommand(null, "ParkAspirationNeedle", Rack_Info.AccBin.Split(new char[] { ':' })[0]);
                                 if (cc != CompletionCode.Success)
                                 {
                                     status = TaskCompletion.PeripheralError;
@@ -388,7 +387,7 @@ namespace daltaRa.Workflow
                         return CompletionCode.NotOK;
                     }
 
-                    retCode = AccessoryBase.AccCommand(null, "PickupAspirationNeedle", Rack_Info.AccNeedleStation.Split(new char[] { ':' })[0]);
+                    retCode = (CompletionCode)AccessoryBase.AccCommand(null, "PickupAspirationNeedle", Rack_Info.AccNeedleStation.Split(new char[] { ':' })[0]);
                     if (retCode != CompletionCode.Success)
                     {
                         return CompletionCode.NotOK;
@@ -397,7 +396,7 @@ namespace daltaRa.Workflow
 
                 wfTaskManager.previousToolTask.SetWashLiquids(false);
 
-                WashCommands.Instance.WashController(ToolData.EnumToolWash.PreParkWash);
+                WashCommands.Instance.WashController(ToolData.EnumToolWash.PreParkWash, null);
 
                 if (wfTaskManager.previousToolTask.ToolType == ToolData.EnumToolType.NeedleStation)
                 {
@@ -407,7 +406,7 @@ namespace daltaRa.Workflow
                         return CompletionCode.NotOK;
                     }
 
-                    retCode = AccessoryBase.AccCommand(null, "ParkAspirationNeedle", Rack_Info.AccNeedleStation.Split(new char[] { ':' })[0]);
+                    retCode = (CompletionCode)AccessoryBase.AccCommand(null, "ParkAspirationNeedle", Rack_Info.AccNeedleStation.Split(new char[] { ':' })[0]);
                     if (retCode != CompletionCode.Success)
                     {
                         return CompletionCode.NotOK;

@@ -6,6 +6,7 @@ using System.Collections.Generic;
 using daltaRa.Common;
 using daltaRa.Data;
 using daltaRa.Database;
+using daltaRa.Tasks.Common;
 
 #endregion
 

@@ -4,8 +4,8 @@ using System.Xml;
 using System.IO;
 using System.Diagnostics;
 using daltaRa.Commands;
-using daltaRa.Common.WF_RUN_TIME;
-using daltaRa.Common.DeckGroups;
+using static daltaRa.Common.WF_RUN_TIME;
+using static daltaRa.Common.DeckGroups;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.Shake;
 using daltaRa.Sampler;
@@ -13,7 +13,6 @@ using daltaRa.Sampler;
 using TelroLix.Extensions;
 using TelroLix.Helpers;
 using daltaRa.Common;
-using daltaRa.Workflow.Tasks;
 
 namespace daltaRa.Workflow
 {

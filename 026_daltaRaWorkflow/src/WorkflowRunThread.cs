@@ -11,14 +11,14 @@ using daltaRa.Accessories;
 using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.Commands;
 using daltaRa.Common;
-using daltaRa.Common.DeckGroups;
+using static daltaRa.Common.DeckGroups;
 using daltaRa.Common.Interfaces_C;
-using daltaRa.Common.ToolData;
+using static daltaRa.Common.ToolData;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.PresentationLayer.Debug;
 using daltaRa.Sampler;
-using daltaRa.Sampler.AccessoryRead;
+using static daltaRa.Sampler.AccessoryRead;
 using daltaRa.Tasks.BCReader;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.Shake;
@@ -297,7 +297,7 @@ namespace daltaRa.Workflow
             // If the EEPROM value at address 404 is already zero, nothing is written. Otherwise up
             // to three writes are tried, 50 ms apart. If all three fail, a StoppedException is
             // thrown and the run ends before RunWorkflow starts.
-            short readEEPROM_asInt = daltaRaSampler.Instance.ReadEEPROM_asInt(404);
+            int readEEPROM_asInt = daltaRaSampler.Instance.ReadEEPROM_asInt(404);
             if (readEEPROM_asInt == 0)
                 return;
 
@@ -683,7 +683,7 @@ namespace daltaRa.Workflow
             // Find if Probe Dispenser exists and of what type
             foreach (var dbAccessory in SysData.UofW.Accessories.GetAllProbeDispensers().ToList())
             {
-                XT_Dispenser.Instance.ACCs.Add(new ProbeDispenser((int)dbAccessory.ClassID, dbAccessory.Position, dbAccessory.SerialPort));
+                XT_Dispenser.Instance.ACCs.Add(new ProbeDispenser(dbAccessory.ClassID, dbAccessory.Position, dbAccessory.SerialPort));
             }
 
             List<ProbeDispenser> usedProbeDispensers = CheckProbeDispenserExists(m_workflow.GetTaskList(), XT_Dispenser.Instance.ACCs);
@@ -3258,7 +3258,7 @@ namespace daltaRa.Workflow
                 this.m_workflow.activeTask = 0;
             }
 
-            WF_RUN_TIME.WorkflowRunTimeData = null;
+            WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID = string.Empty;
 
             foreach (wfDeckGroup dg in workflow.DeckGroups)
             {

@@ -6,7 +6,8 @@ using System.Windows;
 using System.Windows.Forms;
 
 using TelroLix;
-using TelroLix.Data;
+using TelroLix.Core;
+using TelroLix.Extensions;
 using TelroLix.Helpers;
 
 using daltaRa.Common;
@@ -21,7 +22,6 @@ using daltaRa.Tasks.Shake;
 using daltaRa.Tasks.BCReader;
 
 using daltaRa.Commands;
-using daltaRa.Commands.DigSud;
 
 using daltaRa.CSPopup;
 

@@ -7,13 +7,11 @@ using System.Windows;
 using System.Windows.Forms;
 
 using TelroLix;
-using TelroLix.Data;
 using TelroLix.Helpers;
 
 using daltaRa.Common;
 using daltaRa.Data;
 using daltaRa.Commands;
-using daltaRa.CustomControls.JagList;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.Shake;
 using daltaRa.Tasks.BCReader;

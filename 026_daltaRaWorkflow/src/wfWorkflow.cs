@@ -327,7 +327,7 @@ namespace daltaRa.Workflow
         /// <summary>
         /// Load the stored wf file data into this wf
         /// </summary>
-        public void LoadFromXMLFile(string fileName, wfLoadOptions options)
+        public void LoadFromXMLFile(string fileName, wfLoadOptions options = wfLoadOptions.All)
         {
             FileInfo fileInfo = new FileInfo(fileName);
             LoadFromXMLFile(fileInfo, options);

@@ -1,8 +1,6 @@
 using System;
 using daltaRa.Database;
-using daltaRa.Database.DbAccess;
 using daltaRa.Data;
-using daltaRa.Data.SystemRepositories;
 
 namespace daltaRa.Presentation.DataModels
 {

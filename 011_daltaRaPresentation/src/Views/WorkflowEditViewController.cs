@@ -1,8 +1,6 @@
 using System.Runtime.CompilerServices;
 
-using daltaRa.BusinessLayer.Amhs.TestHarness;
 using daltaRa.Database;
-using daltaRa.Database.DbAccess;
 using daltaRa.Presentation.DataModels;
 using daltaRa.Tasks.Common;
 using daltaRa.Workflow;

@@ -3,19 +3,15 @@ using System.Runtime.CompilerServices;
 using System.Threading;
 
 using daltaRa.BusinessLayer.AuditTrails;
-using daltaRa.BusinessLayer.Labware;
 using daltaRa.CSPopup;
 using daltaRa.Commands;
 using daltaRa.Common;
 using daltaRa.Data;
-using daltaRa.Data.SystemRepositories;
 using daltaRa.Database;
 using daltaRa.Sampler;
 using daltaRa.PresentationLayer.Debug;
 using daltaRa.Presentation.DataModels;
 using daltaRa.Workflow;
-
-using TelroLix.Core.Interfaces;
 
 namespace daltaRa.Presentation.Views
 {
