@@ -23,10 +23,7 @@ namespace daltaRa.Workflow
             if (header == null)
                 return;
 
-            XmlElement description = header["Description"];
-            if (description == null)
-                description = (XmlElement)header.AppendChild(doc.CreateElement("Description"));
-            description.InnerText = text;
+            header.SetAttribute("Description", text);
             doc.Save(fileInfo.FullName);
         }
     }

@@ -7,8 +7,10 @@ using System.Xml;
 namespace TelroLix.Helpers
 {
     /// <summary>
-    /// XmlTextWriter that writes a named value as a child element, in the invariant culture, so
-    /// that T4XmlTextReader reads it back on any machine.
+    /// XmlTextWriter that writes a named value as an attribute of the open element, in the
+    /// invariant culture, so that T4XmlTextReader reads it back on any machine. Workflow files
+    /// hold their values this way (e.g. &lt;Rack ObjHeight="32" Index="0" ClassID="0010" ... /&gt;,
+    /// which the import's WorkflowUpdates edits line by line).
     /// </summary>
     public class T4XmlTextWriter : XmlTextWriter
     {
@@ -18,20 +20,19 @@ namespace TelroLix.Helpers
 
         public void Write(string name, object value)
         {
-            WriteElementString(name, value == null ? string.Empty : Convert.ToString(value, CultureInfo.InvariantCulture));
+            WriteAttributeString(name, value == null ? string.Empty : Convert.ToString(value, CultureInfo.InvariantCulture));
         }
     }
 
     /// <summary>
-    /// Reads the named child element values that T4XmlTextWriter writes. A missing element, or a
+    /// Reads the named attribute values that T4XmlTextWriter writes. A missing attribute, or a
     /// value that does not parse, gives the default.
     /// </summary>
     public static class T4XmlTextReader
     {
         public static string GetString(XmlElement element, string name, string defaultValue = "")
         {
-            XmlElement child = element == null ? null : element[name];
-            return child == null ? defaultValue : child.InnerText;
+            return element == null || !element.HasAttribute(name) ? defaultValue : element.GetAttribute(name);
         }
 
         public static int GetInt(XmlElement element, string name, int defaultValue = 0)
