@@ -513,7 +513,7 @@ namespace daltaRa.Workflow
                         bool all_stopped = false;
                         int stopped_cnt = 0;
                         _7505 cls_7505 = new _7505();
-                        _7505.VORTEX_MIXER_STATE sta = _7505.VORTEX_MIXER_STATE.NONE;
+                        _7505.VORTEX_MIXER_STATE sta = _7505.VORTEX_MIXER_STATE.UNKNOWN;
 
                         List<Int16> bays = AppGlobals.VortexMixer.GetWorkflowVortexMixers();
 
@@ -523,11 +523,12 @@ namespace daltaRa.Workflow
                             {
                                 sta = cls_7505.VortexMixerStatus(bays[i], 1, 1, true, true); //speed and moving checks
 
-                                if (sta != _7505.VORTEX_MIXER_STATE.VORTEX_MIXER_READY && sta != _7505.VORTEX_MIXER_STATE.STATION_OPEN)
+                                if (sta != _7505.VORTEX_MIXER_STATE.RUN_VORTEX_MIXER && sta != _7505.VORTEX_MIXER_STATE.BUSY)
                                     stopped_cnt++;
 
                                 // stopped_cnt counts bays whose state is neither
-                                // VORTEX_MIXER_READY nor STATION_OPEN. The wait ends only when
+                                // RUN_VORTEX_MIXER nor BUSY (the states the accessory's own
+                                // wait for the end of shaking loops on). The wait ends only when
                                 // that count equals the number of configured vortex mixers. The
                                 // count restarts at zero on every 30 ms pass.
                                 if (stopped_cnt == AppGlobals.VortexMixer.Count())
