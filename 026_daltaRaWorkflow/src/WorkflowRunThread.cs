@@ -2865,6 +2865,11 @@ namespace daltaRa.Workflow
                 // group id data..
                 wfValidator.Instance.AdjustGroupQty(this.m_workflow);
 
+                // The per-task timers (RunTime.TimerData) that the tasks' run timing reads, built
+                // from the group sizes just set; EndTime below gives the run's seconds.
+                RunTimeManager.StartTime = DateTime.Now;
+                RunTimeManager.Set_RunTimeData(this.m_workflow);
+
                 if (ProcessMode == EnumProcessMode.eUnAttended)
                 {
                     SysOutput.runMode.ClearList();
