@@ -21,12 +21,17 @@ namespace daltaRa.Common
         Executed = Success,
         Complete = Success,
         Completed = Success,
-        COMPLETED = Success,
         TO_Completed = Success,
         Continue = Success,
-        CONTINUE = Success,
         TO_Continue = Success,
         SAMPLES_FOUND = Success,
+
+        /// <summary>
+        /// A task that runs once (IO control, prompt) has done its work: the run ends the task
+        /// and goes on with the next one, as with any value other than Success.
+        /// </summary>
+        CONTINUE,
+        COMPLETED = CONTINUE,
 
         /// <summary>No result yet, or nothing done.</summary>
         None,
