@@ -1,0 +1,216 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using System.Xml;
+using daltaRa.BusinessLayer.Debug;
+using daltaRa.BusinessLayer.Import;
+using daltaRa.BusinessLayer.WorkflowReports;
+using daltaRa.Common;
+using daltaRa.Data;
+using daltaRa.Database;
+using daltaRa.Presentation.Views;
+using daltaRa.Sampler;
+using daltaRa.Tasks.Common;
+using daltaRa.Workflow;
+using Xunit;
+
+namespace daltaRa.Tests
+{
+    /// <summary>
+    /// The program's databases filled from the seed data in an empty data folder, as a first
+    /// start leaves them, with the task libraries registered by the workflow data model.
+    /// </summary>
+    public sealed class WorkflowDatabase : IDisposable
+    {
+        public WorkflowDatabase()
+        {
+            daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
+            CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride);
+            Assert.True(AuditTrailsData.OpenAuditTrailsDatabase());
+            Assert.True(SysData.OpenDatabase());
+            WFData.OpenDatabase("WFRunDataBase");
+            new ImportService().ImportAll(false);
+            SysData.SetUnitOfWork();
+            daltaRa.Database.UofW.UofWork = SysData.UofW;
+            // As the program's start stamps it; saved workflows carry it.
+            AppGlobals.softwareVersionNumber = "1.0.0.0";
+            using (new WorkflowEditViewController(SysData.DataContext)) { }
+        }
+
+        private static void CopyFolder(string from, string to)
+        {
+            Directory.CreateDirectory(to);
+            foreach (string file in Directory.GetFiles(from))
+                File.Copy(file, Path.Combine(to, Path.GetFileName(file)), true);
+            foreach (string folder in Directory.GetDirectories(from))
+                CopyFolder(folder, Path.Combine(to, Path.GetFileName(folder)));
+        }
+
+        public void Dispose()
+        {
+            SysData.Dispose();
+            AuditTrailsData.CleanUpAfterTesting();
+            WFData.CleanUpAfterTesting();
+            SysData.debugService = new DebugService();
+            Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true);
+        }
+    }
+
+    [Collection("ProgramDataFolder")]
+    public class WorkflowTests : IClassFixture<WorkflowDatabase>, IDisposable
+    {
+        // The instrument stand-in as the program's COM7, with the serial number the sampler tests
+        // give it (the program exits when the serial number changes).
+        private const int Port = 7;
+        private Process m_instrument;
+
+        private void ConnectInstrument()
+        {
+            string folder = AppDomain.CurrentDomain.BaseDirectory;
+            string link = Path.Combine(folder, "COM" + Port);
+            m_instrument = Process.Start(new ProcessStartInfo("mono", string.Format("\"{0}\" --link \"{1}\" --serial 4321",
+                Path.Combine(folder, "InstrumentStub.exe"), link))
+            {
+                UseShellExecute = false,
+                RedirectStandardOutput = true,
+            });
+            Assert.Contains(link, m_instrument.StandardOutput.ReadLine());
+            Assert.Equal(Port, daltaRaSampler.Instance.Connect(false, true, true));
+        }
+
+        public void Dispose()
+        {
+            if (m_instrument != null && !m_instrument.HasExited)
+            {
+                m_instrument.Kill();
+                m_instrument.WaitForExit();
+            }
+            daltaRaSampler.Instance.SerialPortClose();
+        }
+
+        /// <summary>
+        /// A workflow as the editor makes it: one group per task, each task with its settings,
+        /// saved to the database and loaded back as the editor and the run load it.
+        /// </summary>
+        private static wfWorkflow SaveAndLoad(string name, params Action<wfTaskBase>[] tasks)
+        {
+            using (var controller = new WorkflowEditViewController(SysData.DataContext))
+            {
+                var workflow = new wfWorkflow();
+                workflow.Name = name;
+                foreach (var setUp in tasks)
+                {
+                    wfTaskGroup group = controller.AddTaskGroup(workflow, EnumTaskType.Separate);
+                    wfTaskBase task = controller.AddTask(group, "TKD017", "IO Control");
+                    task.LoadVariables();
+                    setUp(task);
+                }
+                wfValidator.Instance.Fixtask_GroupNo_TaskNo(workflow);
+                // As the editor saves it after its validation found no errors.
+                workflow.HasErrors = false;
+                controller.Save(workflow, false);
+                wfWorkflow loaded = controller.Load(controller.Workflows.GetSingleByName(name).WorkflowID);
+                Assert.False(loaded.HasLoadErrors, loaded.LoadError);
+                return loaded;
+            }
+        }
+
+        private static Action<wfTaskBase> Relay(int relay)
+        {
+            return task =>
+            {
+                task.Variables["IO_Option"].Value = "Send via Relay";
+                task.Variables["SendRelaySignal"].Value = relay.ToString();
+                task.Variables["SendRelaySignalTime"].Value = "0";
+            };
+        }
+
+        [Fact]
+        public void TheTaskLibrariesBesideTheProgramAreRegistered()
+        {
+            DbTask io = SysData.UofW.Tasks.GetSingle("TKD017");
+            Assert.Equal("IO Control", io.BaseName);
+            Assert.Equal("daltaRa.Tasks.IO.dll", io.FileName);
+        }
+
+        [Fact]
+        public void AShippedWorkflowLoadsAndSavesBackTheSame()
+        {
+            DbWorkflow dbWorkflow = SysData.UofW.Workflows.GetSingleByName("Example - Vial Rack");
+            wfWorkflow workflow;
+            using (var controller = new WorkflowEditViewController(SysData.DataContext))
+                workflow = controller.Load(dbWorkflow.WorkflowID);
+            Assert.False(workflow.HasLoadErrors, workflow.LoadError);
+
+            var saved = new XmlDocument();
+            saved.Load(new MemoryStream(workflow.GetWorkflowInByteArray()));
+            var shipped = new XmlDocument();
+            shipped.Load(new MemoryStream(dbWorkflow.Data));
+
+            XmlElement rack = (XmlElement)saved.SelectSingleNode("/Workflow/Racks/Rack");
+            XmlElement shippedRack = (XmlElement)shipped.SelectSingleNode("/Workflow/Racks/Rack");
+            foreach (XmlAttribute attribute in shippedRack.Attributes)
+                Assert.Equal(float.Parse(attribute.Value), float.Parse(rack.GetAttribute(attribute.Name)));
+            Assert.Equal(shipped.SelectSingleNode("/Workflow/Header/@Description").Value, saved.SelectSingleNode("/Workflow/Header/@Description").Value);
+        }
+
+        [Fact]
+        public void TheValidatorReportsATaskWhoseInputGroupIsNotSelected()
+        {
+            using (var controller = new WorkflowEditViewController(SysData.DataContext))
+            {
+                var workflow = new wfWorkflow();
+                wfTaskGroup group = controller.AddTaskGroup(workflow, EnumTaskType.Separate);
+                controller.AddTask(group, "TKD002", "Aliquot Sample");
+                wfValidator.Instance.InitValidationMessages(workflow);
+
+                Assert.False(wfValidator.Instance.CheckGroup(workflow, 0, 0, EnumGroupType.Input));
+                Assert.Equal("<point> The Sample Tubes are not selected for this task.\u0002", wfValidator.Validation_Status[0][0].ErrorText);
+            }
+        }
+
+        [Fact]
+        public void AValidationRunGoesThroughEveryTask()
+        {
+            ConnectInstrument();
+            wfWorkflow workflow = SaveAndLoad("Validate IO", Relay(1), Relay(2));
+            using (var run = new WorkflowRunViewController(SysData.DataContext))
+            {
+                run.Workflow = workflow;
+                run.StartValidation();
+            }
+
+            Assert.All(workflow.GetTaskList(), task => Assert.True(task.Completed));
+        }
+
+        [Fact]
+        public void ARunAgainstTheInstrumentCompletesAndWritesItsRecordAndReport()
+        {
+            ConnectInstrument();
+            wfWorkflow workflow = SaveAndLoad("Run IO", Relay(1));
+            using (var run = new WorkflowRunViewController(SysData.DataContext))
+            using (var ended = new ManualResetEventSlim())
+            {
+                run.RunStateChanged += (sender, e) =>
+                {
+                    if (run.State != EnumRunState.Starting) ended.Set();
+                };
+                // As the run screen sets it before it starts the run.
+                workflow.EnableWorkflowData = true;
+                run.Workflow = workflow;
+                run.Start(EnumProcessMode.RUN);
+
+                Assert.True(ended.Wait(TimeSpan.FromMinutes(2)));
+                Assert.True(run.State == EnumRunState.Completed, run.State + ": " + run.CompletionMessage);
+            }
+
+            DbWorkflowRun record = WFData.UofW.WfRun.GetLastWFRun();
+            Assert.Equal(workflow.WorkflowID, record.WorkflowID);
+            Assert.True(record.EndTime > 0);
+            var events = new WorkflowReportsService().GetWorkflowReportEvents(record.WorkflowRunID).ToList();
+            Assert.Contains(events, e => e.TaskName == "IO Control" && e.TaskProcedureAction == TaskProcedureAction.SendRelaySignal);
+        }
+    }
+}
