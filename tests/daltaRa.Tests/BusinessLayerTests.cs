@@ -1,0 +1,210 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.IO.Compression;
+using System.Linq;
+using System.Text;
+using daltaRa.ApplicationLayer.Export;
+using daltaRa.ApplicationLayer.Import;
+using daltaRa.ApplicationLayer.WorkflowReports;
+using daltaRa.BusinessLayer;
+using daltaRa.BusinessLayer.AuditTrails;
+using daltaRa.BusinessLayer.Backup;
+using daltaRa.BusinessLayer.Import;
+using daltaRa.BusinessLayer.WorkflowReports;
+using daltaRa.Common;
+using daltaRa.Data;
+using daltaRa.Database;
+using daltaRa.Database.WorkflowReports;
+using Xunit;
+
+namespace daltaRa.Tests
+{
+    /// <summary>
+    /// The business layer's jobs on a data folder laid out from the shipped seed data, as the
+    /// program opens it at start.
+    /// </summary>
+    [Collection("ProgramDataFolder")]
+    public class BusinessLayerTests : IDisposable
+    {
+        public BusinessLayerTests()
+        {
+            UnhookDebugAudits();
+            daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
+            CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride);
+            daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.DatabaseFolder);
+            daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.AuditTrailsDatabaseFolder);
+
+            // As the program's start: the audit trail database and its descriptions, then the main
+            // database.
+            AuditTrailsData.OpenAuditTrailsDatabase();
+            new ImportServiceAuditTrails().ImportAuditTrailDescriptions();
+            Assert.True(SysData.OpenDatabase());
+        }
+
+        public void Dispose()
+        {
+            UnhookDebugAudits();
+            SysData.Dispose();
+            SysData.debugService = new BusinessLayer.Debug.DebugService();
+            AuditTrailsData.CleanUpAfterTesting();
+            WFData.CleanUpAfterTesting();
+            if (Environment.GetEnvironmentVariable("KEEP_TEST_DATA") == null) try { Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true); } catch (IOException) { }
+        }
+
+        /// <summary>
+        /// Debug lines go to the audit trail database of the first AuditTrailsService made in the
+        /// process; each test's data folder gets its own.
+        /// </summary>
+        private static void UnhookDebugAudits()
+        {
+            typeof(SysDebug).GetField("ReportAuditEventDebug", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, null);
+            SysDebug.methodPointerAdded = false;
+        }
+
+        private static void CopyFolder(string from, string to)
+        {
+            foreach (string dir in Directory.GetDirectories(from, "*", SearchOption.AllDirectories))
+                Directory.CreateDirectory(dir.Replace(from, to));
+            foreach (string file in Directory.GetFiles(from, "*", SearchOption.AllDirectories))
+                File.Copy(file, file.Replace(from, to));
+        }
+
+        [Fact]
+        public void ImportAllFillsAnEmptyDatabaseFromTheShippedData()
+        {
+            new ImportController(new ImportService()).ImportAll(false);
+
+            using (var uofw = new DbUnitOfWork())
+            {
+                int settingRows = File.ReadAllLines(Path.Combine(daltaRaSpecialFolders.SettingsFolder, "Settings.csv")).Length - 1;
+                Assert.Equal(settingRows, uofw.Settings.Count());
+                Assert.Equal("8-aA0", uofw.Settings.GetSingle("UPWFormat").Value);
+
+                Assert.Equal(BusinessLayer.User.UserAccessLevelConstants.AccessLevel_Admin, uofw.UserRepository.GetSingle("Admin").AccessLevelID);
+                Assert.Equal("Administrator", uofw.UserAccessLevels.GetSingleByID(uofw.UserRepository.GetSingle("Admin").AccessLevelID, false).AccessLevelTitle);
+                Assert.NotNull(uofw.UserRepository.GetSingle("daltaRaSupport"));
+                Assert.NotNull(uofw.UserRepository.GetSingle("DefaultUser"));
+                Assert.True(uofw.UserAccessLevelPermissions.GetUserAccessLevelPermissionValue(2, EnumPermission.Edit_Settings.ToString()));
+                Assert.False(uofw.UserAccessLevelPermissions.GetUserAccessLevelPermissionValue(1, EnumPermission.Edit_Settings.ToString()));
+
+                DbToolClass syringe = uofw.ToolClasses.GetSingle("0050");
+                Assert.Equal(1000, syringe.MaxVolume);
+                Assert.Equal("50", syringe.GetParameterValue("DefaultAspirateFlowrate"));
+                Assert.Equal(24, uofw.RackClasses.GetSingle("0010").Objects.Count);
+                Assert.Equal(2, uofw.AccessoryClass.Count());
+                Assert.Equal(45f, uofw.SubToolClasses.GetSingle("0800").SubToolLength);
+                Assert.Equal("0050", uofw.Tools.GetSingle("#0050").ToolClassID);
+                Assert.True(uofw.Workflows.ContainsByName("Example - Vial Rack"));
+                Assert.Equal(2, uofw.Workflows.Count());
+            }
+        }
+
+        [Fact]
+        public void AnAuditActionIsWrittenAndReadBackByItsDate()
+        {
+            var audits = new ApplicationLayer.AuditTrails.AuditTrailsController(new AuditTrailsService());
+            audits.ReportAction(AuditAction.Navigate, "Main Menu", EnumAuditEventLabel.Menu_Navigation.ToString(), "Reports");
+            // An action that is no AuditAction is stored as an error of the audit trail.
+            audits.ReportAction("Wander", "Main Menu", EnumAuditEventLabel.Menu_Navigation.ToString(), "Reports");
+
+            long today = DateTime.Today.ToUniversalTime().Ticks, tomorrow = DateTime.Today.AddDays(1).ToUniversalTime().Ticks;
+            List<DbAuditTrails> read = audits.GetFilteredAudits(today, tomorrow).Where(a => a.ElectronicRecord == "Main Menu" || a.Action == "Wander").ToList();
+            Assert.Equal(2, read.Count);
+            Assert.Equal("Menu Navigation: Reports", read.Single(a => a.Action == AuditAction.Navigate).Description);
+            Assert.Equal("Audit Trail", read.Single(a => a.Action == "Wander").ElectronicRecord);
+            Assert.StartsWith("Error in reporting Audit Event", read.Single(a => a.Action == "Wander").Description);
+
+            Assert.Empty(audits.GetFilteredAudits(DateTime.Today.AddDays(-1).ToUniversalTime().Ticks, today));
+        }
+
+        [Fact]
+        public void AWorkflowReportExportsToCsvAndPdfFilesThatHoldItsEvents()
+        {
+            WFData.OpenDatabase("WFRunDataBase");
+            var reports = new WorkflowReportsService();
+            reports.AddWFReportEvent(new DbWorkflowReportEvent
+            {
+                TimeStamp = DateTime.UtcNow.Ticks, WorkflowRunId = "WFR0007", WorkflowStatus = "Running", WorkflowProcess = "Run",
+                TaskGroupIndex = 1, TaskIndex = 2, TaskName = "Aliquot", TaskProcedure = "Aspirate", TaskProcedureAction = "Move",
+                TaskProcedureActionElement = "Rack 1,Vial 3", WorkflowReportEventDetails = "Aspirated 250uL from vial 3"
+            });
+            reports.SaveWFReportEvents();
+
+            // As the workflow report viewer exports a run.
+            var controller = new WorkflowReportsController(new WorkflowReportsService());
+            var export = new ExportController(new ExportService(false, ""));
+            string folder = daltaRaSpecialFolders.OutputFolder;
+            Directory.CreateDirectory(folder);
+            string csv = Path.Combine(folder, "WFR0007.csv");
+            export.ExportRecordsToCSV(controller.GetWorkflowReportEvents("WFR0007"), csv);
+            export.WriteReportEventsToPDF("WFR0007", folder, "WFR0007.pdf");
+
+            string[] lines = File.ReadAllLines(csv);
+            Assert.Equal(2, lines.Length);
+            Assert.Contains("TaskProcedureActionElement", lines[0]);
+            Assert.Contains("Aspirated 250uL from vial 3", lines[1]);
+            Assert.Contains("\"Rack 1,Vial 3\"", lines[1]);
+            string pdf = PdfText(Path.Combine(folder, "WFR0007.pdf"));
+            Assert.Contains("Aspirated 250uL from vial 3", pdf);
+            Assert.Contains("(Workflow Report \\(WFR0007\\))", pdf);
+            Assert.Equal("", ExportService.m_exceptionDetails);
+        }
+
+        /// <summary>
+        /// The text of a PDF's content streams, inflated.
+        /// </summary>
+        private static string PdfText(string file)
+        {
+            byte[] data = File.ReadAllBytes(file);
+            string raw = Encoding.GetEncoding(28591).GetString(data);
+            Assert.StartsWith("%PDF", raw);
+            var text = new StringBuilder();
+            for (int at = raw.IndexOf(">>stream\n"); at >= 0; at = raw.IndexOf(">>stream\n", at + 1))
+            {
+                int start = at + ">>stream\n".Length, end = raw.IndexOf("endstream", start);
+                try
+                {
+                    using (var inflate = new DeflateStream(new MemoryStream(data, start + 2, end - start - 2), CompressionMode.Decompress))
+                    using (var reader = new StreamReader(inflate, Encoding.GetEncoding(28591)))
+                        text.Append(reader.ReadToEnd());
+                }
+                catch (InvalidDataException) { }
+            }
+            return text.ToString();
+        }
+
+        [Fact]
+        public void ABackupArchiveRestoresTheFilesItHolds()
+        {
+            new ImportController(new ImportService()).ImportAll(false);
+            WFData.OpenDatabase("WFRunDataBase");
+            BackupService.ShowMessage = (msg, buttons) => "OK";
+            string workflowsFile = Path.Combine(daltaRaSpecialFolders.WorkflowsFolder, "Example - Vial Rack.xml");
+            byte[] workflow = File.ReadAllBytes(workflowsFile);
+
+            string backup = Path.Combine(Path.GetTempPath(), "daltaRa-BACKUP-" + Guid.NewGuid().ToString("N"));
+            try
+            {
+                Assert.Equal("", new BackupService(null, true).CreateFullSystemBackup(backup, "", "1.0.0"));
+                Assert.False(Directory.Exists(backup));
+
+                // As the restore prepares the archive before the restore tool copies it back.
+                Assert.Equal("", ExportService.ExtractFiles(backup + BackupService.EXTENSION, backup + "_UNZIPPED"));
+                string data = Path.Combine(backup + "_UNZIPPED", "DATA");
+                Assert.Equal(workflow, File.ReadAllBytes(Path.Combine(data, "Workflows", "Example - Vial Rack.xml")));
+                Assert.True(File.Exists(Path.Combine(data, "Database", "daltaRa.sdf")));
+                Assert.True(File.Exists(Path.Combine(backup + "_UNZIPPED", "DALTARA", "daltaRa.BusinessLayer.dll")));
+                Assert.Contains("Copied: ", File.ReadAllText(Path.Combine(backup + "_UNZIPPED", "BACKUP_LOG.txt")));
+                Assert.True(File.Exists(Path.Combine(backup + "_UNZIPPED", "EXPORT", "AuditTrails.csv")));
+                Assert.True(File.Exists(Path.Combine(backup + "_UNZIPPED", "EXPORT", "Workflows", "Example - Vial Rack.xml")));
+            }
+            finally
+            {
+                BackupService.ShowMessage = null;
+                File.Delete(backup + BackupService.EXTENSION);
+                if (Directory.Exists(backup + "_UNZIPPED")) Directory.Delete(backup + "_UNZIPPED", true);
+            }
+        }
+    }
+}
