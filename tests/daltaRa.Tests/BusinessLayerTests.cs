@@ -6,11 +6,13 @@ using System.Linq;
 using System.Text;
 using daltaRa.ApplicationLayer.Export;
 using daltaRa.ApplicationLayer.Import;
+using daltaRa.ApplicationLayer.TargetedUpdates;
 using daltaRa.ApplicationLayer.WorkflowReports;
 using daltaRa.BusinessLayer;
 using daltaRa.BusinessLayer.AuditTrails;
 using daltaRa.BusinessLayer.Backup;
 using daltaRa.BusinessLayer.Import;
+using daltaRa.BusinessLayer.TargetedUpdates;
 using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.Common;
 using daltaRa.Data;
@@ -172,6 +174,47 @@ namespace daltaRa.Tests
                 catch (InvalidDataException) { }
             }
             return text.ToString();
+        }
+
+        [Fact]
+        public void ATargetedUpdateFileReplacesAToolClassOnlyWhenItsContentsPassTheCheck()
+        {
+            new ImportController(new ImportService()).ImportAll(false);
+            Assert.True(HelpData.OpenHelpDatabase(true));
+            string shipped = File.ReadAllText(Path.Combine(daltaRaSpecialFolders.ToolClassesFolder, "0050.tcls"));
+            string newer = shipped.Replace("VERSION=1", "VERSION=2").Replace("MAXIMUMVOLUME=1000", "MAXIMUMVOLUME=2000");
+
+            // A category folder holding a file of another kind fails the integrity check.
+            string log = "";
+            Assert.False(new TargetedUpdatesController(new TargetedUpdateService()).ExecuteTargetedUpdates(
+                UpdateFile(("ToolClasses/0050.tcls", newer), ("ToolClasses/notes.txt", "x")), ref log));
+            Assert.Contains("INTEGRITY CHECK DID NOT COMPLETE", log);
+            using (var uofw = new DbUnitOfWork())
+                Assert.Equal(1000, uofw.ToolClasses.GetSingle("0050").MaxVolume);
+
+            log = "";
+            Assert.True(new TargetedUpdatesController(new TargetedUpdateService()).ExecuteTargetedUpdates(
+                UpdateFile(("ToolClasses/0050.tcls", newer)), ref log), log);
+            Assert.Contains("Tool Classes updated successfully.", log);
+            using (var uofw = new DbUnitOfWork())
+            {
+                Assert.Equal(2000, uofw.ToolClasses.GetSingle("0050").MaxVolume);
+                Assert.Equal("2", uofw.ToolClasses.GetSingle("0050").Version);
+            }
+        }
+
+        /// <summary>
+        /// An update file as the update creator packs it: one folder per category.
+        /// </summary>
+        private static string UpdateFile(params (string entry, string text)[] files)
+        {
+            string file = Path.Combine(daltaRaSpecialFolders.OutputFolder, Guid.NewGuid().ToString("N") + ".eupdate");
+            Directory.CreateDirectory(daltaRaSpecialFolders.OutputFolder);
+            using (ZipArchive zip = ZipFile.Open(file, ZipArchiveMode.Create))
+                foreach (var (entry, text) in files)
+                    using (var writer = new StreamWriter(zip.CreateEntry(entry).Open()))
+                        writer.Write(text);
+            return file;
         }
 
         [Fact]
