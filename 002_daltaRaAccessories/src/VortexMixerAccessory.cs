@@ -8,17 +8,14 @@ using System.Windows.Forms;
 using daltaRa.BusinessLayer;
 using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.Commands;
-using daltaRa.Commands.Common;
 using daltaRa.Common;
 using static daltaRa.Common.AccData;
-using daltaRa.Common.Accessory;
-using daltaRa.Common.Audit;
 using daltaRa.CSPopup;
 using daltaRa.Data;
-using daltaRa.Data.Repository;
 using daltaRa.Database;
 using daltaRa.PresentationLayer.Debug;
 using daltaRa.PresentationLayer.Models;
+using EnumAuditEventLabel = daltaRa.BusinessLayer.AuditTrails.EnumAuditEventLabel;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 
@@ -720,7 +717,7 @@ namespace daltaRa.Accessories
                         if (Msg.GetStringReply() == "Cancel")
                         {
                             Msg.dialogMessage = "";
-                            CommandBase.IsCancelledMsg = "Cause: Vortex Mixer is not Initialising.".Format();
+                            CommandBase.IsCancelledMsg = "Cause: Vortex Mixer is not Initialising.";
 
                             return false; //user wants to cancel
                         }
@@ -779,7 +776,7 @@ namespace daltaRa.Accessories
                             if (Msg.GetStringReply() == "Cancel")
                             {
                                 Msg.dialogMessage = "";
-                                CommandBase.IsCancelledMsg = "Cause: Vortex Mixer is not Initialising.".Format();
+                                CommandBase.IsCancelledMsg = "Cause: Vortex Mixer is not Initialising.";
 
                                 return false;
                             }

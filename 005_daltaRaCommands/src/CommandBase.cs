@@ -9,10 +9,9 @@ namespace daltaRa.Commands
     using System.Threading;
     using System.Runtime.CompilerServices;
     using daltaRa.Common;
-    using daltaRa.Common.TaskData;
+    using static daltaRa.Common.TaskData;
     using daltaRa.BusinessLayer.AuditTrails;
     using daltaRa.Sampler;
-    using daltaRa.Sampler.DigitalOutput;
     using System.Windows.Forms;
     using daltaRa.Data;
     using static daltaRa.Common.WF_RUN_TIME;
@@ -1558,7 +1557,7 @@ namespace daltaRa.Commands
             CanPauseAfterThis(Status.Sys_Mode.SYS_IDLE);
         }
 
-        public static void CanPauseAfterThis(Status.Sys_Mode status)
+        public static void CanPauseAfterThis(Status.Sys_Mode status = Status.Sys_Mode.NORMAL)
         {
             PauseSystem(status, "", true);
         }
@@ -2369,7 +2368,7 @@ namespace daltaRa.Commands
             return m_maxHeight;
         }
 
-        public static float Optimized_Zpos(int rackIndex, bool tubeFound, bool detectTube, float fPos = -1)
+        public static float Optimized_Zpos(int rackIndex, bool tubeFound = true, bool detectTube = false, float fPos = -1)
         {
             // During Resume no motion is planned, so 0 is returned without reading the sampler
             // position.

@@ -288,7 +288,7 @@ namespace daltaRa.Commands
             float compression = SysData.UofW.Settings.GetSingle("Default_Luer_Compression").SingleValue;
             CompletionCode cc = PushOn(subtoolTop, engagement + compression);
             if (cc == CompletionCode.SUCCESS)
-                UpdateActiveSubToolData(subToolClassID, dg, rackPos.Position, SubToolStatus.Engaged);
+                UpdateActiveSubToolData(subToolClassID, dg, rackPos.Position, SubToolStatus.EngagedInRack);
             return cc;
         }
 
@@ -309,7 +309,7 @@ namespace daltaRa.Commands
 
             cc = MoveCommands.Instance.MultiMove(Z: m_Tool_PrePickup_Z, Zspeed: Speed.Z * 0.5f);
             if (cc == CompletionCode.SUCCESS)
-                dg.DeckObjects[dg.CurrentObjIndex].SubToolStatus = SubToolStatus.Removed;
+                dg.DeckObjects[dg.CurrentObjIndex].SubToolStatus = SubToolStatus.PickedUp;
             return cc;
         }
 
@@ -367,14 +367,13 @@ namespace daltaRa.Commands
         #region Touch-off probe
 
         /// <summary>
-        /// The digital input the touch-off probe answers on: TouchOffProbe while a touch-off probe
-        /// accessory is installed, None otherwise.
+        /// The digital input the installed touch-off probe accessory is configured on (its input
+        /// port), None when there is none.
         /// </summary>
         public daltaRaSampler.EnumHardware GetTouchOffProbePortAsEnumHardwareConstant()
         {
-            if (string.IsNullOrEmpty(Accessories.Instance.Get_ClassID_Where_Touch_Off_Probe_Is_Installed()))
-                return daltaRaSampler.EnumHardware.None;
-            return daltaRaSampler.EnumHardware.TouchOffProbe;
+            DbAccessory probe = Accessories.Instance.GetTouchOffProbe();
+            return probe == null ? daltaRaSampler.EnumHardware.None : TheSampler.GetDigitalIOPort(probe.InputPort);
         }
 
         /// <summary>

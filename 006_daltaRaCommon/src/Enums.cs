@@ -29,7 +29,8 @@ namespace daltaRa.Common
 
     /// <summary>
     /// Graphic commands sent through wfGraphicRouter to the screens. None (0) is no command:
-    /// the main program's interpreter ignores it.
+    /// the main program's interpreter ignores it. Names the libraries send for a command the
+    /// interpreter handles under another name (same arguments) are aliases of that name.
     /// </summary>
     public enum EnumGraphicCommandID
     {
@@ -62,7 +63,6 @@ namespace daltaRa.Common
         cWF_GR_CheckShakerComboBox,
         cWF_GR_ConnectFailed,
         cWF_GR_DeckGroupHightLight,
-        cWF_GR_DialogShowMessageBox,
         cWF_GR_Disconnected,
         cWF_GR_GenCMDWITHREPLY,
         cWF_GR_MessageBox,
@@ -87,7 +87,6 @@ namespace daltaRa.Common
         DisplayPauseTimer,
         DisplayRackTemp,
         DisplayTempData,
-        DisplayVacReading,
         DisplayVacuum,
         divert,
         DrawCalibDataPanel,
@@ -125,7 +124,6 @@ namespace daltaRa.Common
         MessageBoxTransition,
         MessageShow_DialogueYesNo,
         MixerBypass,
-        ModalMessageCommand,
         MotorSpeed_Updates,
         MoveBySteps,
         MoveFZ,
@@ -182,7 +180,6 @@ namespace daltaRa.Common
         ShakerCountDown,
         show_eP_EXE_psimg,
         SHOW_INFO_MESSAGE,
-        SHOW_PROMPT,
         ShowAccessories,
         ShowActiveTool,
         ShowConnect,
@@ -190,8 +187,7 @@ namespace daltaRa.Common
         ShowDialog,
         ShowFaultChecking,
         ShowLedColor,
-        ShowMessage,
-        ShowMSG,
+        ShowMsg,
         ShowMsgDialogQuery,
         ShowNvramDlg,
         ShowPause,
@@ -238,8 +234,6 @@ namespace daltaRa.Common
         UpdateWfTime,
         UroTestProcessing_58,
         WaitMessage,
-        Wash_Pump,
-        Wash_Timer,
         WfActivity,
         WfMessage,
         wfMESSAGEBOX,
@@ -247,14 +241,21 @@ namespace daltaRa.Common
         WFStatusString,
         Workflow,
         WorkFlowEnd,
-        WorkflowPause,
         WorkFlowState,
         WorkflowStopContinue,
         WriteCalData,
         WriteText,
         XChangePosition,
-        YesNoQuestion,
-        ShowMsg = ShowMSG
+        cWF_GR_DialogShowMessageBox = ShowMsg,
+        DisplayVacReading = DisplayVacuum,
+        ModalMessageCommand = ShowMsg,
+        SHOW_PROMPT = PromptMessage,
+        ShowMessage = ShowMsg,
+        ShowMSG = ShowMsg,
+        Wash_Pump = UpdateWashPumpON,
+        Wash_Timer = UpdateWashPumpTimer,
+        WorkflowPause = ShowPause,
+        YesNoQuestion = ShowMsg
     }
 
     /// <summary>
@@ -326,7 +327,7 @@ namespace daltaRa.Common
         SpecificPositions,
         Target,
         TipRackGroup,
-        Tube,
+        TUBE,
         TubeOrRack,
         Tubes,
         TYPE,
@@ -338,7 +339,7 @@ namespace daltaRa.Common
         WasteGroup,
         WasteStation,
         Output = OUTPUT,
-        TUBE = Tube
+        Tube = TUBE
     }
 
     /// <summary>
@@ -413,12 +414,11 @@ namespace daltaRa.Common
         BATCH_MODE,
         CalMode,
         CRASH_RECOVERY_MODE,
-        CRITICAL_SECTION,
         CYCLE_TEST,
         DecisionTree,
         DemoCompress,
         DESIGN,
-        Dryrun,
+        DryRun,
         Edit,
         EMT,
         END,
@@ -433,22 +433,18 @@ namespace daltaRa.Common
         INVALID,
         MANUAL,
         MANUALMODE,
-        Multi,
         NonVerbose,
-        NORMAL_PIXL,
         NoTransfer,
         Operation,
         PIXL_PRIME_TEST,
         POSTRUN,
         Predict,
         Preview,
-        PROCEDURES,
         PRODUCTIONDemo,
         Real_Simulate,
         Reversetracking,
         REWORK,
         RFID_Scan,
-        Runtime,
         Scanning,
         Shutdown,
         SIMULATE_AND_RUN,
@@ -458,8 +454,6 @@ namespace daltaRa.Common
         SingleStep,
         SmartMethod,
         SUMMARY,
-        TASKPROC,
-        Trajectory,
         Transfer,
         Verbose,
         VirtualRun,
@@ -471,16 +465,16 @@ namespace daltaRa.Common
         daltaRa = eUnAttended,
         Desc = eDefinition,
         Description = eDefinition,
-        DryRun = Dryrun,
+        Dryrun = DryRun,
         EditWorkflow = Edit,
         ESTIMATE = eValidation,
         Estimation = eValidation,
-        Execute = eUnAttended,
         EXECUTE = eUnAttended,
+        Execute = eUnAttended,
         EXECUTION = eUnAttended,
         FullSimulation = Simulation,
-        Normal = eUnAttended,
         NORMAL = eUnAttended,
+        Normal = eUnAttended,
         NormalProcessing = eUnAttended,
         Precheck = eValidation,
         Process = eUnAttended,
@@ -489,9 +483,9 @@ namespace daltaRa.Common
         Real = eUnAttended,
         Resume = CRASH_RECOVERY_MODE,
         RULE_CHECK = eValidation,
-        run = eUnAttended,
         RUN = eUnAttended,
         Run = eUnAttended,
+        run = eUnAttended,
         RunMode = eUnAttended,
         Running = eUnAttended,
         RUNONLINE = eUnAttended,
@@ -507,7 +501,15 @@ namespace daltaRa.Common
         VALIDATE_ALL = eValidation,
         VALIDATION = eValidation,
         Validation = eValidation,
-        Workflow_Validation_Mode = eValidation
+        Workflow_Validation_Mode = eValidation,
+        // Gates of the instrument work in a real run
+        CRITICAL_SECTION = eUnAttended,
+        Multi = eUnAttended,
+        NORMAL_PIXL = eUnAttended,
+        PROCEDURES = eUnAttended,
+        Runtime = eUnAttended,
+        TASKPROC = eUnAttended,
+        Trajectory = eUnAttended
     }
 
     /// <summary>
@@ -560,7 +562,7 @@ namespace daltaRa.Common
         EditDeckGroupPerm,
         EditorImportExportSampleNames,
         EditorSampleRelationships,
-        EditWorkflow,
+        EditWorkFlow,
         EditWorkFlowDefinition,
         Engineer,
         EWS_Reagents_Prime_Tube,
@@ -601,6 +603,8 @@ namespace daltaRa.Common
         WorkflowApprove,
         WorkflowReapprove,
         WRV_View,
+        Tool_CFM_Expiry,
+        CanRegisterScannedResources,
         AdvancedSettings = Edit_Advanced_Settings,
         AllowRunWorkflow = Run_WF,
         Always = Unknown,
@@ -617,15 +621,15 @@ namespace daltaRa.Common
         Edit_WF_TaskVars = Edit_WFVars,
         EditDeckGroup = Edit_WFGroup,
         EditUserAccounts = Edit_UserAccounts,
-        EditWorkFlow = EditWorkflow,
+        EditWorkflow = EditWorkFlow,
         eNone = Unknown,
         Export_WF_Reports = Export_Reports,
         ExportWorkflowReports = Export_Reports,
         No_check = Unknown,
         NoAuth = Unknown,
         NONE = Unknown,
-        none = Unknown,
         None = Unknown,
+        none = Unknown,
         NoPermission = Unknown,
         NoSecurity = Unknown,
         NotSet = Unknown,
@@ -640,6 +644,21 @@ namespace daltaRa.Common
         ViewReports = Review_Reports,
         ViewWorkflowReport = Review_Reports,
         ViewWorkflowReports = Review_Reports
+    }
+
+    /// <summary>
+    /// Permissions the workflow checks by these group names; callers cast them through int to
+    /// the EnumPermission of the same name.
+    /// </summary>
+    public enum EnumSpecialPermission
+    {
+        Tool_CFM_Expiry = EnumPermission.Tool_CFM_Expiry,
+        CanRegisterScannedResources = EnumPermission.CanRegisterScannedResources
+    }
+
+    public enum EnumBasicPermission
+    {
+        ConfigureAccessories = EnumPermission.ConfigureAccessories
     }
 
     /// <summary>
@@ -729,7 +748,7 @@ namespace daltaRa.Common
         PostFracTask,
         PRIMARY,
         Repeat,
-        Sample,
+        SAMPLE,
         Separate,
         Sequential,
         Serial,
@@ -752,16 +771,135 @@ namespace daltaRa.Common
         WorkFlowStep,
         Write,
         Group = GROUP,
-        SAMPLE = Sample,
+        Sample = SAMPLE,
         Single = SINGLE
     }
 
     /// <summary>
-    /// Kind of a deck group; DbRack.IsCompatibleRack limits "Set Sample Volume" on a TYPE_Normal
-    /// group to the allowed rack classes.
+    /// How the workflow editor saves a workflow (SaveWorkflow).
+    /// </summary>
+    public enum eSaveType
+    {
+        Safe,
+        ChangeTubes,
+        CreateRunFile,
+        MakeTempCopy,
+        QuickSave,
+        SaveAs,
+        Undo,
+        WorkFlowOnly
+    }
+
+    /// <summary>
+    /// Kind of deck group a task works with (DbRack.IsCompatibleRack, the tasks' group lists).
     /// </summary>
     public enum EnumGroupType
     {
-        TYPE_Normal
+        None,
+        ADDITION_SOURCE,
+        AdditionSourceGroup,
+        Aux,
+        Aux3Group,
+        Aux_Cont,
+        AuxDeckGroup,
+        AuxGroup,
+        AUXILIARY,
+        Auxillary,
+        Barcode,
+        Cells,
+        CleanUpFluid,
+        Configure,
+        DESTINATION,
+        DISPENSE,
+        FillerGroup,
+        GroupMethod,
+        In_Cont,
+        INPUT,
+        INPUT_LIQUID_TYPE,
+        InputGroup,
+        InputTubeType,
+        IsAux,
+        IsInput,
+        IsOutput,
+        LastGroup,
+        LH_INPUT,
+        LH_OUTPUT,
+        MainTask,
+        Out_Cont,
+        OUTPUT,
+        OUTPUTA_LIQUID_TYPE,
+        OutputDeckGroup,
+        OutputGroup,
+        OutputTargetGroup,
+        OutputTubeType,
+        ParallelTask,
+        QAMetric,
+        RackTubeType,
+        Reagent,
+        ReagentType,
+        SampletoReagent,
+        SelBut,
+        SelButton,
+        SOURCE,
+        Source_Aux,
+        Sources,
+        SPE_Output,
+        SPE_Utility,
+        SPECartridge,
+        SPEED,
+        SPEmxCartridge,
+        SPEmxWashNeedle,
+        StartRack,
+        Task,
+        TaskButton,
+        TaskGroup,
+        TOOL,
+        TYPE_Normal,
+        Undefined,
+        Unknown,
+        WAS,
+        Wash,
+        wfGroupAux,
+        wfGroupIn,
+        wfGroupOut,
+        Auxiliary = AUXILIARY,
+        Destination = DESTINATION,
+        Input = INPUT,
+        NONE = None,
+        Output = OUTPUT,
+        Source = SOURCE
+    }
+
+    /// <summary>
+    /// Vortex mixer accessory commands; AccessoryBase.AccCommand calls the accessory's method of
+    /// the same name.
+    /// </summary>
+    public enum VortexMixerCommands
+    {
+        CHECK_CONNECTION,
+        COM_OPEN,
+        START_A_SESSION,
+        SET_BAY_LED_LOCATION,
+        SetActiveBay,
+        SHAKER,
+        VortexMix
+    }
+
+    /// <summary>
+    /// Where a user stands at log-in. The stored states have the values of DbUser.EnumStatus, so
+    /// a user's Status compares with them; the others are states of the log-in screen only.
+    /// </summary>
+    public enum EnumUserStatus
+    {
+        ActiveUser = 1,
+        Expired = 2,
+        NewUserNoTmpPassword = 3,
+        ResetPassword = 4,
+        Suspended = 5,
+        Archived = 6,
+        NewUserTmpPassword = 8,
+        ActiveTemporary,
+        ResetPasswordForce,
+        ResetPasswordWithTmpPassword
     }
 }

@@ -34,7 +34,17 @@ namespace daltaRa.Common
             public string WorkflowReportEventDetails = string.Empty;
         }
 
-        public static RunTimeData WorkflowRunTimeData = new RunTimeData();
+        private static RunTimeData m_workflowRunTimeData;
+
+        /// <summary>
+        /// The record of the run. Setting it to null (as a workflow reset does) starts a fresh
+        /// record on the next use.
+        /// </summary>
+        public static RunTimeData WorkflowRunTimeData
+        {
+            get { return m_workflowRunTimeData ?? (m_workflowRunTimeData = new RunTimeData()); }
+            set { m_workflowRunTimeData = value; }
+        }
 
         #endregion
 
@@ -143,11 +153,11 @@ namespace daltaRa.Common
             return seconds;
         }
 
-        public static void GetSecondsToWaitBeforeStartingWorkflow(string startTime, ref double secondsLeft)
+        public static double GetSecondsToWaitBeforeStartingWorkflow(string startTime, ref double secondsLeft)
         {
             secondsLeft = 0;
             DateTime start;
-            if (string.IsNullOrEmpty(startTime) || !DateTime.TryParse(startTime, out start)) return;
+            if (string.IsNullOrEmpty(startTime) || !DateTime.TryParse(startTime, out start)) return secondsLeft;
             DateTime now = DateTime.Now;
             bool timeOnly = !startTime.Contains("/") && !startTime.Contains("-");
             if (timeOnly)
@@ -156,6 +166,7 @@ namespace daltaRa.Common
                 if (start < now) start = start.AddDays(1);
             }
             secondsLeft = Math.Max(0, (start - now).TotalSeconds);
+            return secondsLeft;
         }
 
         /// <summary>
@@ -181,6 +192,14 @@ namespace daltaRa.Common
                 public float startTime;
                 public float runTime;
                 public float endTime;
+
+                /// <summary>
+                /// A Pause task, which can hold the run until a scheduled time.
+                /// </summary>
+                public bool isSheduleTask
+                {
+                    get { return baseName == gTaskNames.PAUSE; }
+                }
             }
 
             public static List<Entry> entries = new List<Entry>();

@@ -3,17 +3,12 @@ using System.Collections.Generic;
 using System.Windows.Forms;
 using System.Threading;
 using daltaRa.Common;
-using daltaRa.Common.CfgData;
-using daltaRa.Common.ResultsData;
 using static daltaRa.Common.SPEData;
 using static daltaRa.Common.BackgroundProcesses;
-using TelroLix.Messaging.daltaRaActivex.Client.ActivexObj;
-using daltaRa.Common.wf;
 using static daltaRa.Common.ToolData;
 using daltaRa.Database.WorkflowReports;
 using daltaRa.BusinessLayer.WorkflowReports;
-using daltaRa.Data.WFData.UofW;
-using daltaRa.Database.Accessories;
+using daltaRa.Data;
 using static daltaRa.Common.AccData;
 using VacManifold = daltaRa.Common.SPEData.VacManifold;
 
@@ -819,7 +814,9 @@ namespace daltaRa.Sampler
                 NoResponse = -2,
                 None = -1,
                 Busy = 0,
-                Idle = 1
+                Idle = 1,
+                NotConnected = NoResponse,
+                NotInitialized = 2
             };
 
             public enum enumError
@@ -833,7 +830,12 @@ namespace daltaRa.Sampler
                 Valve_Overload = 10,
                 Move_NotAllowed = 11,
                 Command_Overflow = 15,
-                None = 20
+                None = 20,
+                InitialisationError = Init_Error,
+                HomeSwitchError = 21,
+                Tool_needle_is_correctly_installed = 22,
+                MISSING_HOME_SENSOR = 23,
+                NO_TIP_COUPLED_TO_WORKBASE = 24
             };
 
             #endregion
@@ -1406,7 +1408,8 @@ namespace daltaRa.Sampler
                 Unknown = 0,
                 Idle = 1,
                 Remote = 2,
-                Manual = 3
+                Manual = 3,
+                TIMER_ON_MODE = Remote
             }
 
             public enum enumErrorCode

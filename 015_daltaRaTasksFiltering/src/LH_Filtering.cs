@@ -4,13 +4,10 @@ using TelroLix;
 using TelroLix.Core;
 using daltaRa.Common;
 using daltaRa.Sampler;
-using daltaRa.Sampler.Common;
 using daltaRa.BusinessLayer;
 using daltaRa.Data;
 using daltaRa.Database;
 using daltaRa.Commands;
-using daltaRa.BusinessLayer.Common;
-using daltaRa.BusinessLayer.QC;
 using daltaRa.BusinessLayer.WorkflowReports;
 using daltaRa.Accessories;
 
@@ -284,7 +281,7 @@ namespace daltaRa.Tasks.Filtering
 
                 ActiveTool_DeckPos = dg.CurrentRack.Position;
                 // The report uses a 1-based filter number, so index 0 is reported as "Filter #1".
-                CommandBase.AddWFReportEvent(TaskProcedureAction.PickupSubTool, "Filter #" + (dg.CurrentObjIndex + 1).ToString());
+                CommandBase.AddWFReportEvent(TaskProcedureAction.PickupSubTool, "Filter #" + (dg.CurrentObjIndex + 1).ToString(), string.Empty);
                 sw2.m_extraInfo = sw2.ForceStopInternal();
 
                 sw1.Stop(sw1.Make_RealVsEstimate_ComparisonString("PickupFilter() in LH_Luer.cs [1]",
