@@ -23,6 +23,21 @@ using Xunit;
 namespace daltaRa.Tests
 {
     /// <summary>
+    /// Debug lines go to the audit trail database of the first AuditTrailsService made in the
+    /// process (SysDebug.ReportAuditEventDebug), and a save that keeps failing there is retried
+    /// without end. A test that gives the program a new data folder unhooks it first, so that the
+    /// next service hooks the new folder's database, and again when it deletes its folder.
+    /// </summary>
+    public static class DebugAudits
+    {
+        public static void Unhook()
+        {
+            typeof(SysDebug).GetField("ReportAuditEventDebug", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, null);
+            SysDebug.methodPointerAdded = false;
+        }
+    }
+
+    /// <summary>
     /// The business layer's jobs on a data folder laid out from the shipped seed data, as the
     /// program opens it at start.
     /// </summary>
@@ -31,7 +46,7 @@ namespace daltaRa.Tests
     {
         public BusinessLayerTests()
         {
-            UnhookDebugAudits();
+            DebugAudits.Unhook();
             daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
             CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride);
             daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.DatabaseFolder);
@@ -46,22 +61,12 @@ namespace daltaRa.Tests
 
         public void Dispose()
         {
-            UnhookDebugAudits();
+            DebugAudits.Unhook();
             SysData.Dispose();
             SysData.debugService = new BusinessLayer.Debug.DebugService();
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
             if (Environment.GetEnvironmentVariable("KEEP_TEST_DATA") == null) try { Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true); } catch (IOException) { }
-        }
-
-        /// <summary>
-        /// Debug lines go to the audit trail database of the first AuditTrailsService made in the
-        /// process; each test's data folder gets its own.
-        /// </summary>
-        private static void UnhookDebugAudits()
-        {
-            typeof(SysDebug).GetField("ReportAuditEventDebug", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, null);
-            SysDebug.methodPointerAdded = false;
         }
 
         private static void CopyFolder(string from, string to)

@@ -20,6 +20,7 @@ namespace daltaRa.Tests
     {
         public CSPopupTests()
         {
+            DebugAudits.Unhook();
             daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
             // As the program opens them at start: the audit trail and workflow run databases.
             AuditTrailsData.OpenAuditTrailsDatabase();
@@ -30,6 +31,7 @@ namespace daltaRa.Tests
 
         public void Dispose()
         {
+            DebugAudits.Unhook();
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
             try { Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true); } catch (IOException) { }
