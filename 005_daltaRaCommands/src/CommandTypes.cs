@@ -5,8 +5,9 @@ namespace daltaRa.Commands
     // CommandBase.ActiveTool_DeckPos holds where the head is: a deck position 0-15 (0 is the
     // tool park), an accessories-area position 16-21, the SPE ports from 22, or one of the
     // negative codes below. -10 is the wash port, -11 the waste station, -12 a tool held on the
-    // head away from any rack, -13 the locked head and -100 not known. Optimized_Zpos counts
-    // every code at or below Wash_2 as off the racks.
+    // head away from any rack, -13 the locked head, -15 over the SPE mix position and -100 not
+    // known. Optimized_Zpos counts every code at or below Wash_3 as off the racks, and gives the
+    // wash height for the wash codes (the SPE port raise asks it for -15).
 
     public enum WFRackPositions
     {
@@ -17,7 +18,7 @@ namespace daltaRa.Commands
         Waste_1 = -11,
         Wash_2 = -2,
         Wash_3 = -3,
-        Wash_4 = -4,
+        Wash_4 = -15,
         Waste_2 = -5,
         Waste_3 = -6,
     }
@@ -33,7 +34,9 @@ namespace daltaRa.Commands
     public enum EnumToolLocation
     {
         WashPort_PermissionToMove = WFRackPositions.Wash_1,
-        WashPort_NoPermission = WFRackPositions.Wash_2,
+        // The waste station: MoveToolToWaste leaves the head here, the skim check takes -11 as the
+        // waste station.
+        WashPort_NoPermission = WFRackPositions.Waste_1,
         FrontOfWash = -7,
         TubeMovement = -8,
         Carrier3 = -19,
