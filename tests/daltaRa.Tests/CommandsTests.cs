@@ -1,0 +1,90 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using daltaRa.Commands;
+using daltaRa.Common;
+using daltaRa.Data;
+using daltaRa.Database;
+using daltaRa.Sampler;
+using Xunit;
+
+namespace daltaRa.Tests
+{
+    /// <summary>
+    /// The commands (005) driving the instrument stand-in through daltaRaSampler, reached as the
+    /// program's port COM7 like the sampler tests.
+    /// </summary>
+    [Collection("ProgramDataFolder")]
+    public class CommandsTests : IClassFixture<SamplerDatabase>, IDisposable
+    {
+        private const int Port = 7;
+        // The sampler tests' instrument: the program exits when the serial number changes.
+        private const string Serial = "4321";
+        private readonly Process m_instrument;
+
+        private static string Folder
+        {
+            get { return AppDomain.CurrentDomain.BaseDirectory; }
+        }
+
+        public CommandsTests()
+        {
+            string link = Path.Combine(Folder, "COM" + Port);
+            var start = new ProcessStartInfo("mono", string.Format("\"{0}\" --link \"{1}\" --serial {2}",
+                Path.Combine(Folder, "InstrumentStub.exe"), link, Serial))
+            {
+                UseShellExecute = false,
+                RedirectStandardOutput = true,
+            };
+            m_instrument = Process.Start(start);
+            Assert.Contains(link, m_instrument.StandardOutput.ReadLine());
+            Assert.Equal(Port, daltaRaSampler.Instance.Connect(false, true, true));
+        }
+
+        public void Dispose()
+        {
+            if (!m_instrument.HasExited)
+            {
+                m_instrument.Kill();
+                m_instrument.WaitForExit();
+            }
+            daltaRaSampler.Instance.SerialPortClose();
+            CommandBase.ActiveTool = null;
+        }
+
+        [Fact]
+        public void AMultiMoveCompletesWithTheInstrumentIdle()
+        {
+            // X, Y and Z to deck 100/50/20 mm at the usual speeds; the rest stays where it is.
+            CompletionCode cc = MoveCommands.Instance.MultiMove(100, Speed.X, 50, Speed.Y, 20, Speed.Z,
+                MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort,
+                MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort,
+                MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort,
+                MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort,
+                MoveCommands.NoMove, 0, MoveCommands.NoMove, 0, "All", daltaRaSampler.FootMoveMode.Smart);
+
+            Assert.Equal(CompletionCode.SUCCESS, cc);
+            Assert.Equal(EnumStateMachine.IDLE, daltaRaSampler.Instance.GetStatus());
+            // Where the move went, as the program keeps it (deck mm, the instrument uncalibrated).
+            Assert.Equal(100, daltaRaSampler.Instance.mm_XSet, 1);
+            Assert.Equal(50, daltaRaSampler.Instance.mm_YSet, 1);
+        }
+
+        [Fact]
+        public void ADispenseTheInstrumentDoesNotAnswerIsNotBookedToTheTool()
+        {
+            var tool = new DbTool { SerialNo = "T0001", ToolVolume = 500 };
+            tool.ToolClass = new DbToolClass { ToolType = ToolData.EnumToolType.LH_Syringe, MaxVolume = 1000, PlungerLength = 60, VolumeCoefficient = 0.06f };
+            CommandBase.ActiveTool = tool;
+            m_instrument.Kill();
+            m_instrument.WaitForExit();
+
+            CompletionCode cc = DispenseCommands.Instance.DispenseCommand(TaskData.AspDispType.Dispense, null, tool, 100, 50, 0, 1);
+
+            // The plunger move has no reply: the dispense reports the module not responding and
+            // the tool keeps the volume it had.
+            Assert.Equal(CompletionCode.ModuleNotResponding, cc);
+            Assert.Equal(500, tool.ToolVolume);
+        }
+    }
+}
