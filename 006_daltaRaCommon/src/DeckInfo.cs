@@ -202,10 +202,11 @@ namespace daltaRa.Common
     public static float bumperCorrectionZ = 0.10F;
 
     /// <summary>
-    /// Every conversion factor starts at -1 and must be set before use. The inverse property is
-    /// just 1/factor, so a factor of 80 steps per mm reads back as 0.0125 mm per step.
+    /// Every conversion factor starts at the instrument's drive (the steps per mm the command log
+    /// reads positions with). The inverse property is just 1/factor, so a factor of 80 steps per
+    /// mm reads back as 0.0125 mm per step.
     /// </summary>
-    private static float m_mm_to_XSteps = -1;
+    private static float m_mm_to_XSteps = CommandLogs.DriveSystemValues.DEEFAULT_STEPS_PER_MM["X"];
     public static float mm_to_XSteps
     {
       get { return m_mm_to_XSteps; }
@@ -217,7 +218,7 @@ namespace daltaRa.Common
       get { return 1/m_mm_to_XSteps; }
     }
 
-    private static float m_mm_to_YSteps = -1;
+    private static float m_mm_to_YSteps = CommandLogs.DriveSystemValues.DEEFAULT_STEPS_PER_MM["Y"];
     public static float mm_to_YSteps
     {
       get { return m_mm_to_YSteps; }
@@ -229,7 +230,7 @@ namespace daltaRa.Common
       get { return 1/m_mm_to_YSteps; }
     }
 
-    private static float m_mm_to_ZSteps = -1;
+    private static float m_mm_to_ZSteps = CommandLogs.DriveSystemValues.DEEFAULT_STEPS_PER_MM["Z"];
     public static float mm_to_ZSteps
     {
       get { return m_mm_to_ZSteps; }
@@ -241,7 +242,7 @@ namespace daltaRa.Common
       get { return 1/m_mm_to_ZSteps; }
     }
 
-    private static float m_mm_to_FSteps = -1;
+    private static float m_mm_to_FSteps = CommandLogs.DriveSystemValues.DEEFAULT_STEPS_PER_MM["FG"];
     public static float mm_to_FSteps
     {
       get { return m_mm_to_FSteps; }
@@ -253,7 +254,7 @@ namespace daltaRa.Common
       get { return 1/m_mm_to_FSteps; }
     }
 
-    private static float m_degrees_to_RSteps = -1;
+    private static float m_degrees_to_RSteps = CommandLogs.DriveSystemValues.DEEFAULT_STEPS_PER_MM["R"];
     public static float degrees_to_RSteps
     {
       get { return m_degrees_to_RSteps; }
@@ -265,7 +266,7 @@ namespace daltaRa.Common
       get { return 1/m_degrees_to_RSteps; }
     }
 
-    private static float m_mm_to_PSteps = -1;
+    private static float m_mm_to_PSteps = CommandLogs.DriveSystemValues.DEEFAULT_STEPS_PER_MM["P"];
     public static float mm_to_PSteps
     {
       get { return m_mm_to_PSteps; }
@@ -279,7 +280,6 @@ namespace daltaRa.Common
 
     /// <summary>
     /// The plunger limit is in steps: 70 mm times the factor, so a factor of 100 gives 7000 steps.
-    /// It stays negative while the factor is unset.
     /// </summary>
     public static float Max_P_Steps
     {

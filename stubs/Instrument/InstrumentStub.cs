@@ -5,7 +5,8 @@
 //                (cc 0 success, 1 invalid command, 3 range error), with the EEPROM kept in memory;
 //   bootloader:  raw bytes (ping, version, connect, erase, block writes with their check bytes),
 //                the received blocks written to the --firmware file.
-// Nothing moves: the instrument is IDLE with no axis moving and no fault.
+// Moves (F, t, L, e, r) finish at once, so the instrument is always IDLE with no axis moving and
+// no fault; the positions it reports (Y, in steps) follow them.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -65,6 +66,11 @@ namespace InstrumentStub
 
         private readonly Dictionary<int, float> m_eeprom = new Dictionary<int, float>();
         private readonly float[] m_position = new float[7];   // steps: X, Y, Z, F, G, R, P
+        // The drive: steps per mm of X, Y, Z, F, G and P, per degree of R.
+        private static readonly float[] StepsPerUnit = { 33.333f, 52.4934f, 196.85f, 196.85f, 196.85f, 56.2963f, 196.85f };
+        private const int Z = 2, F = 3, G = 4, P = 6;
+        private const float Keep = -1000;
+        private const float PlungerTravel = 70;   // mm; the plunger homes to the end of its travel
         private readonly string m_mainVersion, m_pVersion, m_firmwareFile;
         private readonly byte m_bootMajor, m_bootMinor;
         private readonly bool m_verbose;
@@ -218,6 +224,37 @@ namespace InstrumentStub
                     Reply("T", 0, "0", "0", "0", "0", "0", "0", "0", "0", "0", "0", "1", "0", "0");
                     break;
 
+                case 'F':   // move all: F,mode,X,Xs,Y,Ys,Z,Zs,F,Fs,G,Gs,R,Rs,P,Ps (mm, -1000 keeps an axis)
+                    for (int axis = 0; axis < 7; axis++) MoveTo(axis, Number(f, 2 + 2 * axis));
+                    Reply("F", 0);
+                    break;
+
+                case 't':   // foot/Z move: t,mode,FZ,FZG,speed,skim; Z drops by FZ, the foot (mode 0/2) and guide (1/2) follow
+                    float fz = Number(f, 2), fzg = Number(f, 3), skim = Number(f, 5);
+                    int mode = (int)Number(f, 1), up = fz < 0 ? -1 : 1;
+                    MoveBy(Z, -fz - up * skim);
+                    if (mode == 0 || mode == 2) MoveBy(F, fz);
+                    if (mode == 1 || mode == 2) MoveBy(G, fz);
+                    if (fzg > 0) MoveBy(G, -up * fzg);
+                    Reply("t", 0);
+                    break;
+
+                case 'L':   // plunger: L,0,steps,... to a step position; L,1,mm,... by a distance
+                    if (Arg(f, 1) == "0") m_position[P] = Number(f, 2);
+                    else MoveBy(P, Number(f, 2));
+                    Reply("L", 0);
+                    break;
+
+                case 'e':   // plunger home
+                    m_position[P] = (float)Math.Round(PlungerTravel * StepsPerUnit[P]);
+                    Reply("e", 0);
+                    break;
+
+                case 'r':   // set the positions: r,X,Y,Z,F,G,R,P (mm)
+                    for (int axis = 0; axis < 7; axis++) MoveTo(axis, Number(f, 1 + axis));
+                    Reply("r", 0);
+                    break;
+
                 case 'O':   // plunger home / tool encoder reading
                     Reply("O", 0, "0");
                     break;
@@ -236,6 +273,21 @@ namespace InstrumentStub
                     Reply(letter, 0);
                     break;
             }
+        }
+
+        private static float Number(string[] fields, int index)
+        {
+            return float.TryParse(Arg(fields, index), NumberStyles.Float, CultureInfo.InvariantCulture, out float value) ? value : Keep;
+        }
+
+        private void MoveTo(int axis, float mm)
+        {
+            if (mm != Keep) m_position[axis] = (float)Math.Round(mm * StepsPerUnit[axis]);
+        }
+
+        private void MoveBy(int axis, float mm)
+        {
+            m_position[axis] = (float)Math.Round(m_position[axis] + mm * StepsPerUnit[axis]);
         }
 
         private static string Arg(string[] fields, int index)

@@ -104,6 +104,21 @@ namespace daltaRa.Tests
         }
 
         [Fact]
+        public void PositionsSetInMillimetresAreReadBackFromTheInstrumentsSteps()
+        {
+            StartInstrument();
+            Assert.Equal(Port, daltaRaSampler.Instance.Connect(false, true, true));
+
+            Assert.Equal(CompletionCode.SUCCESS, daltaRaSampler.Instance.SecretSquirrel(X: 400, Z: 120, P: 35));
+            Assert.True(daltaRaSampler.Instance.GetPosition(false));
+
+            // One step is at most 0.03 mm.
+            Assert.Equal(400f, daltaRaSampler.Instance.mm_X, 1);
+            Assert.Equal(120f, daltaRaSampler.Instance.mm_Z, 1);
+            Assert.Equal(35f, daltaRaSampler.Instance.mm_P, 1);
+        }
+
+        [Fact]
         public void AnInstrumentThatDoesNotAnswerIsNotConnected()
         {
             // Waiting in its bootloader, the instrument gives no reply to the version request.
