@@ -29,7 +29,8 @@ namespace daltaRa.Common
 
     /// <summary>
     /// Graphic commands sent through wfGraphicRouter to the screens. None (0) is no command:
-    /// the main program's interpreter ignores it.
+    /// the main program's interpreter ignores it. Names the libraries send for a command the
+    /// interpreter handles under another name (same arguments) are aliases of that name.
     /// </summary>
     public enum EnumGraphicCommandID
     {
@@ -62,7 +63,6 @@ namespace daltaRa.Common
         cWF_GR_CheckShakerComboBox,
         cWF_GR_ConnectFailed,
         cWF_GR_DeckGroupHightLight,
-        cWF_GR_DialogShowMessageBox,
         cWF_GR_Disconnected,
         cWF_GR_GenCMDWITHREPLY,
         cWF_GR_MessageBox,
@@ -87,7 +87,6 @@ namespace daltaRa.Common
         DisplayPauseTimer,
         DisplayRackTemp,
         DisplayTempData,
-        DisplayVacReading,
         DisplayVacuum,
         divert,
         DrawCalibDataPanel,
@@ -125,7 +124,6 @@ namespace daltaRa.Common
         MessageBoxTransition,
         MessageShow_DialogueYesNo,
         MixerBypass,
-        ModalMessageCommand,
         MotorSpeed_Updates,
         MoveBySteps,
         MoveFZ,
@@ -182,7 +180,6 @@ namespace daltaRa.Common
         ShakerCountDown,
         show_eP_EXE_psimg,
         SHOW_INFO_MESSAGE,
-        SHOW_PROMPT,
         ShowAccessories,
         ShowActiveTool,
         ShowConnect,
@@ -190,8 +187,7 @@ namespace daltaRa.Common
         ShowDialog,
         ShowFaultChecking,
         ShowLedColor,
-        ShowMessage,
-        ShowMSG,
+        ShowMsg,
         ShowMsgDialogQuery,
         ShowNvramDlg,
         ShowPause,
@@ -238,8 +234,6 @@ namespace daltaRa.Common
         UpdateWfTime,
         UroTestProcessing_58,
         WaitMessage,
-        Wash_Pump,
-        Wash_Timer,
         WfActivity,
         WfMessage,
         wfMESSAGEBOX,
@@ -247,14 +241,21 @@ namespace daltaRa.Common
         WFStatusString,
         Workflow,
         WorkFlowEnd,
-        WorkflowPause,
         WorkFlowState,
         WorkflowStopContinue,
         WriteCalData,
         WriteText,
         XChangePosition,
-        YesNoQuestion,
-        ShowMsg = ShowMSG
+        cWF_GR_DialogShowMessageBox = ShowMsg,
+        DisplayVacReading = DisplayVacuum,
+        ModalMessageCommand = ShowMsg,
+        SHOW_PROMPT = PromptMessage,
+        ShowMessage = ShowMsg,
+        ShowMSG = ShowMsg,
+        Wash_Pump = UpdateWashPumpON,
+        Wash_Timer = UpdateWashPumpTimer,
+        WorkflowPause = ShowPause,
+        YesNoQuestion = ShowMsg
     }
 
     /// <summary>
@@ -413,7 +414,6 @@ namespace daltaRa.Common
         BATCH_MODE,
         CalMode,
         CRASH_RECOVERY_MODE,
-        CRITICAL_SECTION,
         CYCLE_TEST,
         DecisionTree,
         DemoCompress,
@@ -433,22 +433,18 @@ namespace daltaRa.Common
         INVALID,
         MANUAL,
         MANUALMODE,
-        Multi,
         NonVerbose,
-        NORMAL_PIXL,
         NoTransfer,
         Operation,
         PIXL_PRIME_TEST,
         POSTRUN,
         Predict,
         Preview,
-        PROCEDURES,
         PRODUCTIONDemo,
         Real_Simulate,
         Reversetracking,
         REWORK,
         RFID_Scan,
-        Runtime,
         Scanning,
         Shutdown,
         SIMULATE_AND_RUN,
@@ -458,8 +454,6 @@ namespace daltaRa.Common
         SingleStep,
         SmartMethod,
         SUMMARY,
-        TASKPROC,
-        Trajectory,
         Transfer,
         Verbose,
         VirtualRun,
@@ -507,7 +501,15 @@ namespace daltaRa.Common
         VALIDATE_ALL = eValidation,
         VALIDATION = eValidation,
         Validation = eValidation,
-        Workflow_Validation_Mode = eValidation
+        Workflow_Validation_Mode = eValidation,
+        // Gates of the instrument work in a real run
+        CRITICAL_SECTION = eUnAttended,
+        Multi = eUnAttended,
+        NORMAL_PIXL = eUnAttended,
+        PROCEDURES = eUnAttended,
+        Runtime = eUnAttended,
+        TASKPROC = eUnAttended,
+        Trajectory = eUnAttended
     }
 
     /// <summary>
@@ -601,6 +603,8 @@ namespace daltaRa.Common
         WorkflowApprove,
         WorkflowReapprove,
         WRV_View,
+        Tool_CFM_Expiry,
+        CanRegisterScannedResources,
         AdvancedSettings = Edit_Advanced_Settings,
         AllowRunWorkflow = Run_WF,
         Always = Unknown,
@@ -640,6 +644,21 @@ namespace daltaRa.Common
         ViewReports = Review_Reports,
         ViewWorkflowReport = Review_Reports,
         ViewWorkflowReports = Review_Reports
+    }
+
+    /// <summary>
+    /// Permissions the workflow checks by these group names; callers cast them through int to
+    /// the EnumPermission of the same name.
+    /// </summary>
+    public enum EnumSpecialPermission
+    {
+        Tool_CFM_Expiry = EnumPermission.Tool_CFM_Expiry,
+        CanRegisterScannedResources = EnumPermission.CanRegisterScannedResources
+    }
+
+    public enum EnumBasicPermission
+    {
+        ConfigureAccessories = EnumPermission.ConfigureAccessories
     }
 
     /// <summary>
@@ -757,6 +776,21 @@ namespace daltaRa.Common
     }
 
     /// <summary>
+    /// How the workflow editor saves a workflow (SaveWorkflow).
+    /// </summary>
+    public enum eSaveType
+    {
+        Safe,
+        ChangeTubes,
+        CreateRunFile,
+        MakeTempCopy,
+        QuickSave,
+        SaveAs,
+        Undo,
+        WorkFlowOnly
+    }
+
+    /// <summary>
     /// Kind of deck group a task works with (DbRack.IsCompatibleRack, the tasks' group lists).
     /// </summary>
     public enum EnumGroupType
@@ -849,5 +883,23 @@ namespace daltaRa.Common
         SetActiveBay,
         SHAKER,
         VortexMix
+    }
+
+    /// <summary>
+    /// Where a user stands at log-in. The stored states have the values of DbUser.EnumStatus, so
+    /// a user's Status compares with them; the others are states of the log-in screen only.
+    /// </summary>
+    public enum EnumUserStatus
+    {
+        ActiveUser = 1,
+        Expired = 2,
+        NewUserNoTmpPassword = 3,
+        ResetPassword = 4,
+        Suspended = 5,
+        Archived = 6,
+        NewUserTmpPassword = 8,
+        ActiveTemporary,
+        ResetPasswordForce,
+        ResetPasswordWithTmpPassword
     }
 }
