@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Reflection;
 using daltaRa.BusinessLayer.Debug;
 using daltaRa.BusinessLayer.Import;
 using daltaRa.Common;
@@ -34,6 +35,10 @@ namespace daltaRa.Tests
             SysData.Dispose();
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
+            // The program hands its debug lines to the first audit trail service it makes (through
+            // SysDebug's event); that one writes to the folder removed below, so it is let go.
+            typeof(SysDebug).GetField("ReportAuditEventDebug", BindingFlags.Static | BindingFlags.NonPublic).SetValue(null, null);
+            SysDebug.methodPointerAdded = false;
             SysData.debugService = new DebugService();
             Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true);
         }
