@@ -43,7 +43,15 @@ namespace InstrumentStub
 
             var device = new Instrument(options, eeprom);
             var pty = new Pty();
-            pty.Link(options["link"]);
+            try
+            {
+                pty.Link(options["link"]);
+            }
+            catch (IOException ex)
+            {
+                Console.Error.WriteLine(ex.Message);
+                return 1;
+            }
             Console.WriteLine("Instrument stand-in on {0}, linked as {1}", pty.SlavePath, Path.GetFullPath(options["link"]));
             device.Run(pty);
             return 0;
