@@ -25,15 +25,12 @@ namespace daltaRa.Tasks.Common
             AddRange(task.Variables);
         }
 
+        /// <summary>
+        /// Null when the task has no such setting, as the run and the volume validation test it.
+        /// </summary>
         public wfTaskVariable this[string name]
         {
-            get
-            {
-                int index = IndexOf(name);
-                if (index < 0)
-                    throw new KeyNotFoundException(string.Format("Task variable '{0}' does not exist.", name));
-                return this[index];
-            }
+            get { return GetSingle(name); }
         }
 
         public wfTaskVariable this[EnumVarName name]
