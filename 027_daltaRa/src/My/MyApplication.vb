@@ -204,6 +204,9 @@ Namespace My
                 ' set to 2013-01-02 00:00:00
                 Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
 
+                ' The data the imports read (descriptions, settings, classes, workflows, help)
+                CopyInstalledProgramData()
+
                 ' Setup the AuditTrails database
                 DoAuditTrailsSetup()
 
