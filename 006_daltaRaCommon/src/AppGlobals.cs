@@ -163,7 +163,10 @@ namespace daltaRa.Common
         public static string MyActiveForm = string.Empty;
         public static string MyActiveTask = string.Empty;
         public static string MyActiveCommand = string.Empty;
-        public static Cursor CursorType = Cursors.Default;
+        public static Cursor CursorType
+        {
+            get { return Cursors.Default; }
+        }
 
         public static bool splashScreenShowing = false;
         public static bool fullScreenNotAvailable = false;
@@ -260,16 +263,12 @@ namespace daltaRa.Common
         public static bool RAN_FROM_RECOVERY = false;
 
         /// <summary>
-        /// The run-time record of the workflow being run, WF_RUN_TIME.WorkflowRunTimeData, under
+        /// The run-time record of the workflow being run: WF_RUN_TIME.WorkflowRunTimeData under
         /// the name the tasks use.
         /// </summary>
-        public static class WorkflowRunTimeData
+        public static WF_RUN_TIME.RunTimeData WorkflowRunTimeData
         {
-            public static string TaskProcedure
-            {
-                get { return WF_RUN_TIME.WorkflowRunTimeData.TaskProcedure; }
-                set { WF_RUN_TIME.WorkflowRunTimeData.TaskProcedure = value; }
-            }
+            get { return WF_RUN_TIME.WorkflowRunTimeData; }
         }
 
         /// <summary>
@@ -521,21 +520,21 @@ namespace daltaRa.Common
         /// Delay of the backup progress animation, in milliseconds per step, growing with the size
         /// of the program data folder.
         /// </summary>
-        public static float GetProgressBarAnimationDelayForSystemBackup()
+        public static int GetProgressBarAnimationDelayForSystemBackup()
         {
             return DelayForBytes(FolderSize(daltaRaSpecialFolders.ProgramDataFolder));
         }
 
-        public static float GetProgressBarAnimationDelayForTargetedUpdate(string updateFile, bool isFolder)
+        public static int GetProgressBarAnimationDelayForTargetedUpdate(string updateFile, bool isFolder)
         {
             long size = isFolder ? FolderSize(updateFile) : new FileInfo(updateFile).Length;
             return DelayForBytes(size);
         }
 
-        private static float DelayForBytes(long bytes)
+        private static int DelayForBytes(long bytes)
         {
             // About one step per 2 MB, between 5 and 500 ms.
-            return Math.Max(5f, Math.Min(500f, bytes / 2097152f));
+            return (int)Math.Max(5f, Math.Min(500f, bytes / 2097152f));
         }
 
         private static long FolderSize(string folder)

@@ -458,7 +458,7 @@ namespace daltaRa.Common
       OutputSkipped = -2,
       EndOutputSkipped = -3,
       // Names the callers use
-      AllowUncommonTool,
+      AllowUncommonTool = 5,
       CanInput,
       CanOutput,
       CommonTool_NotAvaiable,
@@ -683,11 +683,11 @@ namespace daltaRa.Common
 			SPIPETTORNG,
 			VERSETTE2,
 			XPipetteXT,
-			probe,
 			µSPEed,
 			SPEED = SPEed,
 			Standard = STANDARD,
-			Syringe = SYRINGE
+			Syringe = SYRINGE,
+			probe = Probe
 		}
 
     public enum EnumToolWash

@@ -1177,6 +1177,7 @@ namespace daltaRa.Common
         UNKNOWN,
         UnknownFault,
         Warning_DeviceNotSelected,
+        TIMEOUT,
         NeedleTouchDetected,
         Aborted = ABORT,
         CANCEL_COMMAND = CANCELLED,
@@ -1192,7 +1193,6 @@ namespace daltaRa.Common
         OPERATION_TIMED_OUT = TIMED_OUT,
         Succeed = SUCCESS,
         Success = SUCCESS,
-        TIMEOUT = TIMED_OUT,
         VALIDATED = SUCCESS
     }
 
@@ -1349,14 +1349,12 @@ namespace daltaRa.Common
         REFERENCE,
         Subgroup,
         TaskLocation,
-        text,
         TubeGroup,
         VAR_EMAIL,
         Vargroup,
         VOLUMELINE,
         Widget,
-        ComboBox,
-        RadioButtonGroup,
+        text = String,
         BOOL = Boolean,
         Bool = Boolean,
         CHOICE = List,
@@ -1407,7 +1405,9 @@ namespace daltaRa.Common
         VAR_YESNO = Boolean,
         Varchar = String,
         WholeNumber = Numeric_Integer,
-        YN = Boolean
+        YN = Boolean,
+        ComboBox = List,
+        RadioButtonGroup = List
     }
 
     /// <summary>
