@@ -625,7 +625,7 @@ Public Class Deck_Confirm
     ''' scaling, and the scaled result is rounded again to Integer. For example, ds("12.6") with a
     ''' factor of 1.2 gives 13 * 1.2 = 15.6, which becomes 16.
     ''' </summary>
-    Public Function ds(ByVal value As Object) As Integer
+    Public Function ds(ByVal value As Object) As Integer Implements Common.Interfaces_C.iDS.ds
         If TypeOf value Is String Then value = Val(value)
         Return CInt(value) * DeckScaleFactor
     End Function
@@ -1937,7 +1937,7 @@ Public Class Deck_Confirm
         End If
     End Sub
 
-    Public Sub AddHandlers(rackindex As Integer, tubeindex As Integer)
+    Public Sub AddHandlers(rackindex As Integer, tubeindex As Integer) Implements Common.Interfaces_C.iDS.AddHandlers
         AddHandler GraphicObject(rackindex)(tubeindex).ButCLick, AddressOf RackSelect_Click
     End Sub
 

@@ -306,7 +306,7 @@ Partial Public Class Editor_Groups
 
     End Sub
 
-    Public Function RackInterferenceCheck() As Boolean Implements iDS.RackInterferenceCheck
+    Public Function RackInterferenceCheck() As Boolean
         Dim lstResult As List(Of String) = Deck_Scan.RackInterferenceCheck()
         Dim errorMsg As String = ""
         ' Each reported problem is followed by a blank line. An empty list leaves errorMsg empty,

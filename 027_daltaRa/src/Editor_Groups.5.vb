@@ -211,7 +211,7 @@ Partial Public Class Editor_Groups
 
 
 #End Region
-    Sub AddHandlers(rackindex As Integer, tubeindex As Integer)
+    Sub AddHandlers(rackindex As Integer, tubeindex As Integer) Implements Common.Interfaces_C.iDS.AddHandlers
         ' Calling this twice for the same button attaches the handlers twice, and each click then
         ' runs them twice.
         AddHandler GraphicTopViewObj(rackindex)(tubeindex).ButCLick, AddressOf TubeSelect_Click

@@ -68,10 +68,6 @@ Partial Public Class Editor_Groups
 
     Private min As Integer
     Private max As Integer
-    Private Enum enumEditMode
-        None
-        EditGroup
-    End Enum
 
     Private RackPosTag(16) As Label
     Private ScanPosTag(16) As Label
@@ -193,7 +189,7 @@ Partial Public Class Editor_Groups
         WaitDisplay(Me)
     End Sub
 
-    Public Property FromWorkFlowGroupButton As Boolean Implements iDS.FromWorkFlowGroupButton
+    Public Property FromWorkFlowGroupButton As Boolean
         Get
             Return _fromWorkFlowGroupButton
         End Get

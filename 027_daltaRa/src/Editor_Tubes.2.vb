@@ -143,7 +143,7 @@ Partial Public Class Editor_Tubes
     ''' Example: RunDeckScaling 2 and ScaleFactor 1 turn 220 into 440. The result is rounded to
     ''' Integer.
     ''' </summary>
-    Function ds(value) As Integer
+    Function ds(value) As Integer Implements Common.Interfaces_C.iDS.ds
 
         If TypeOf value Is String Then value = Val(value)
 

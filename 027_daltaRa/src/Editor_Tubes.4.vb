@@ -192,7 +192,7 @@ Partial Public Class Editor_Tubes
     ''' <summary>
     ''' Handles movements in the deck as fingure gestures are made
     ''' </summary>
-    Private Sub DoGesture(sender As Object, XVal As Single, YVal As Single) Implements Common.Interfaces_C.iDS.DoGesture
+    Private Sub DoGesture(sender As Object, XVal As Single, YVal As Single)
         Dim MyYPos As Integer = backpanel.Top
         Dim MyXPos As Integer = backpanel.Left
 
@@ -344,7 +344,7 @@ Partial Public Class Editor_Tubes
     ''' <summary>
     ''' Handles all the delegate stuff among gestures
     ''' </summary>
-    Overloads Public Sub AddHandlers(rackindex As Integer, tubeIndex As Integer)
+    Overloads Public Sub AddHandlers(rackindex As Integer, tubeIndex As Integer) Implements Common.Interfaces_C.iDS.AddHandlers
 
         ' EditObj is indexed by rack, then tube. Tube buttons feed the same gesture handlers as
         ' racks, and mouse-up ends the gesture.

@@ -125,7 +125,7 @@ Partial Public Class Editor_Tubes
     ''' _EdRacks, then the tube or accessory layout. The form stays hidden until it is built,
     ''' and failures inside the try are rethrown to the caller.
     ''' </summary>
-    Public Sub LoadForm(ByVal sender As Form, ByVal data As Deck_Data, ByVal selectedGroup As Integer, Optional ByVal IsVolumeSet As Boolean = True) Implements Interfaces_C.iDS.LoadForm
+    Public Sub LoadForm(ByVal sender As Form, ByVal data As Deck_Data, ByVal selectedGroup As Integer, Optional ByVal IsVolumeSet As Boolean = True)
         ' Double buffering with user painting keeps the many rack and tube controls from
         ' flickering while the range is painted.
         SetStyle(ControlStyles.SupportsTransparentBackColor Or ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.DoubleBuffer, True)

@@ -564,14 +564,6 @@ Partial Public Class Workflow_Run_2
     End Sub
 #Region "Run Time"
 
-    Enum enumTimeClock
-        noComms
-        Reset
-        Start
-        Halt
-        Pause
-        Unpause
-    End Enum
     Public Sub RunTime_Clock(status As enumTimeClock)
         ' The 1 s tick interval is reapplied on every call.
         RunTime.Interval = 1000  '1 second
