@@ -847,7 +847,7 @@ Partial Public Class Editor_SampleGroups
                 ' The result is not acted on. Failures are already in the validator, and the
                 ' screen closes either way.
                 If Not PostSaveValidate(False) Then
-                    Debug.Print("FAILED SAMPLE GROUP SAVE/VALIDATION  This error message should never occur we returned without calling post save validate")
+                    System.Diagnostics.Debug.Print("FAILED SAMPLE GROUP SAVE/VALIDATION  This error message should never occur we returned without calling post save validate")
                 End If
 
                 Me.Close()

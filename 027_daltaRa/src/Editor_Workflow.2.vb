@@ -329,7 +329,7 @@ Partial Public Class Editor_Workflow
         DisplayPageMenu()
         TasKButHeight = TaskHeight - TaskSpacing
 
-        Init()
+        SystemSettings.Init()
         DrawWorkFlowEditor()
         DisplayTaskGroupFuncMenu()
         DrawSkipMessage()

@@ -242,6 +242,17 @@ Public Class FrmDialog
     End Sub
 
     ''' <summary>
+    ''' DisplayMessage by the names the main menu gives its arguments: the warning, the button
+    ''' captions, the owner, a second message under the warning and a table of details. The
+    ''' warning is taken As Object so that calls by position keep to DisplayMessage(Msg, Keys).
+    ''' </summary>
+    Public Sub DisplayMessage(ByVal Warning_message As Object, Optional ByVal Rightbutton_caption As String = "OK",
+                              Optional ByVal Msg_Source As Form = Nothing, Optional ByVal SepMsg As String = "",
+                              Optional ByVal detailsTable As DataTable = Nothing)
+        DisplayMessage(CStr(Warning_message), Rightbutton_caption, Msg_Source, SepMsg, dataTable_:=detailsTable)
+    End Sub
+
+    ''' <summary>
     ''' This does nothing unless the user is locked and screen_lock is set.
     ''' </summary>
     Public Sub ManageLockScreen()

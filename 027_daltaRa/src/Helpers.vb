@@ -12,22 +12,38 @@ Public Module Helpers
 #Region "Dispose"
 
     ''' <summary>
-    ''' Lets go of a reference; the object itself is left to its owner and the collector.
+    ''' Disposes the object (a control leaves its parent) and lets go of the reference.
     ''' </summary>
     Public Sub SafeDispose(ByRef obj As Object)
-        If obj IsNot Nothing Then obj = Nothing
+        If obj Is Nothing Then Return
+        If TypeOf obj Is IDisposable Then DirectCast(obj, IDisposable).Dispose()
+        obj = Nothing
     End Sub
 
+    ''' <summary>
+    ''' Disposes every element of an array or list, then lets go of it.
+    ''' </summary>
     Public Sub SafeDisposeArray(ByRef obj As Object)
-        If obj IsNot Nothing Then obj = Nothing
+        If obj Is Nothing Then Return
+        For Each item As Object In DirectCast(obj, IEnumerable)
+            If TypeOf item Is IDisposable Then DirectCast(item, IDisposable).Dispose()
+        Next
+        obj = Nothing
     End Sub
 
     Public Sub SafeDisposeList(ByRef obj As Object)
-        If obj IsNot Nothing Then obj = Nothing
+        SafeDisposeArray(obj)
     End Sub
 
+    ''' <summary>
+    ''' A list of lists (or arrays): every inner element is disposed.
+    ''' </summary>
     Public Sub SafeDispose2DList(ByRef obj As Object)
-        If obj IsNot Nothing Then obj = Nothing
+        If obj Is Nothing Then Return
+        For Each inner As Object In DirectCast(obj, IEnumerable)
+            If inner IsNot Nothing Then SafeDisposeArray(inner)
+        Next
+        obj = Nothing
     End Sub
 
 #End Region

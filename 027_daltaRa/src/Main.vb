@@ -1620,7 +1620,7 @@ Public Class Main
             If saveValidationWFReports Then
 
                 Dim wfValidationRepotModel As New PresentationLayer.Models.WorkflowReportModel(New ApplicationLayer.WorkflowReports.WorkflowReportsController(New BusinessLayer.WorkflowReports.WorkflowReportsService()), New ApplicationLayer.Export.ExportController(New BusinessLayer.ExportService))
-                Dim myExportWorkflowReportResult = wfValidationRepotModel.ExportWorkflowReportToCSV(WorkflowRunTimeData.WorkflowRunID)
+                Dim myExportWorkflowReportResult = wfValidationRepotModel.ExportWorkflowReportToCSV(WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID)
             End If
             EditWorkFlow = Nothing
             Dim resultMsg As String = "Workflow Validated Successfully"

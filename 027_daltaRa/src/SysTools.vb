@@ -163,6 +163,16 @@ Module SysTools
         Return CInt(int) * SystemSettings.scalefactor
     End Function
 
+    ''' <summary>
+    ''' sn for the pages that always fill the screen (the viewers): the screen-size percent that
+    ''' windowed pages are scaled by is left out.
+    ''' </summary>
+    Public Function Fixed_sn(ByVal int As Object) As Integer
+        Dim scale As Single = SystemSettings.scalefactor
+        If Not AppGlobals.DISPLAY.isFullScreen AndAlso SystemSettings.ScreenSizePercent > 0 Then scale = scale * 100.0F / SystemSettings.ScreenSizePercent
+        Return CInt(CInt(int) * scale)
+    End Function
+
 
     Public Enum VarsSortType
         ByPriority
@@ -901,10 +911,10 @@ DefaultReturn:
 
         'Number of seconds remaining in the day
         'Use this value to avoid problems if we pass midnight
-        Time_Remaining = 86400 - Timer
+        Time_Remaining = 86400 - DateAndTime.Timer
 
         'Number of seconds from Start Of Day to Now
-        TWhen_Started = Timer
+        TWhen_Started = DateAndTime.Timer
 
         'Do while we haven't passed midnight yet
         If MySeconds > Time_Remaining Then
@@ -925,9 +935,9 @@ DefaultReturn:
 
         Do
             If Not Precalculated Then
-                If Timer < TWhen_Started Then Precalculated = True
+                If DateAndTime.Timer < TWhen_Started Then Precalculated = True
             End If
-            If (Precalculated = True) And (Timer >= FinalTimer) Then Exit Do
+            If (Precalculated = True) And (DateAndTime.Timer >= FinalTimer) Then Exit Do
 
         Loop
 

@@ -654,7 +654,7 @@ Partial Public Class Workflow_Run_2
          Dim workflowRun As Database.DbWorkflowRun
          m_flashColor = flashColor
          SetInstrumentLogoColor(m_flashColor, True, 500)
-         workflowRun = WFData.UofW.WfRun.GetSingle(WorkflowRunTimeData.WorkflowRunID)
+         workflowRun = WFData.UofW.WfRun.GetSingle(WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID)
          ' The report button is offered only when the user holds ViewWorkflowReport and a run
          ' record exists for the current run ID.
          If Authority.IsAuthorised(EnumPermission.ViewWorkflowReport) And Not IsNothing(workflowRun) Then
@@ -678,7 +678,7 @@ Partial Public Class Workflow_Run_2
          ' This matches only the upper-case form of the button label offered above.
          If Selection = "VIEW WORKFLOW REPORT" Then
             Dim workflowList As New FileList.WorkflowRunListItem
-            Dim reportRun As Database.DbWorkflowRun = WFData.UofW.WfRun.GetSingle(WorkflowRunTimeData.WorkflowRunID)
+            Dim reportRun As Database.DbWorkflowRun = WFData.UofW.WfRun.GetSingle(WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID)
             With workflowList
                .WorkflowID = reportRun.WorkflowID
                .WorkflowName = reportRun.WorkflowName

@@ -585,7 +585,7 @@ Partial Class Workflow_Run_2
 
             Dim vortexMatSpan = BaseDeckForm.GetVortexMixerMatSpanByBayIndex(deckIndex, 2)
             Dim rackClassId As String = AppGlobals.VortexMixer.GetVortexClassByMatSpan(vortexMatSpan)
-            Dim rackClass As DbRackClass = UofW.RackClasses.GetSingle(rackClassId)
+            Dim rackClass As DbRackClass = SysData.UofW.RackClasses.GetSingle(rackClassId)
 
             If IsNothing(FrontViewShaker(deckIndex)) Then
 
@@ -612,7 +612,7 @@ Partial Class Workflow_Run_2
 
             End If
 
-            Dim overRackOffset As Object = UofW.Settings.GetSingle("OverRackOffset").Value
+            Dim overRackOffset As Object = SysData.UofW.Settings.GetSingle("OverRackOffset").Value
 
             With FrontViewShaker(deckIndex)
 

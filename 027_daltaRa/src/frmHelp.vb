@@ -247,7 +247,7 @@ Public Class frmHelp
             If topic = "" Then topic = helpID
 
             'Verify what we have next (helpID) is valid.
-            If UofW.Help.Contains(helpID) = False Then
+            If HelpData.UofW.Help.Contains(helpID) = False Then
                 'If protocol defined by User, use Name as help ID, else use ID to help ID.
                 'Bad FI software possibly.  Do not just show an error and not assist user.
                 topic = helpID
@@ -260,7 +260,7 @@ Public Class frmHelp
             End If
 
             CurrentHelpName = helpID
-            helpRecord = UofW.Help.GetSingle(helpID)
+            helpRecord = HelpData.UofW.Help.GetSingle(helpID)
 
             ActiveHelpFile = filePath
             If historyForward Then SetHistoryForward(helpID)
@@ -418,7 +418,7 @@ Public Class frmHelp
 
         mRtfDialog.Clear()
 
-        aboutHelp = UofW.Help.GetSingle(HELP_ABOUT)
+        aboutHelp = HelpData.UofW.Help.GetSingle(HELP_ABOUT)
         helpData = System.Text.Encoding.ASCII.GetString(aboutHelp.HelpData)
         mRtfDialog.Rtf = helpData
         aboutHelp = Nothing
@@ -733,7 +733,7 @@ Public Class frmHelp
                     ' When the second field is not an enumHelpType name and the first is not a
                     ' help record, the second field is taken as the ID, e.g. "Rack|Wash" gives
                     ' "Wash".
-                    Dim helpItem As DbHelp = UofW.Help.GetSingle(HelpID)
+                    Dim helpItem As DbHelp = HelpData.UofW.Help.GetSingle(HelpID)
                     If IsNothing(helpItem) Then
                         HelpID = GetSplit(1, helpIndex, "|")
                     End If
