@@ -286,7 +286,7 @@ Partial Public Class Editor_Workflow
 
     End Sub
 
-    Public Sub LoadForm(ByVal workflowName As String, Optional wf As wfWorkflow = Nothing, Optional Mode As EditorMode = EditorMode.Edit)
+    Public Sub LoadForm(Optional ByVal workflowName As String = "", Optional wf As wfWorkflow = Nothing, Optional Mode As EditorMode = EditorMode.Edit)
 
         Me.Cursor = AppGlobals.CursorType
 

@@ -411,7 +411,7 @@ Public Class Main
                             Dim toolClassId As String = GetSplit(1, item, "_", False).Replace("]", "").Trim
                             If SysData.UofW.ToolClasses.Contains(toolClassId) And Not SysData.UofW.Tools.Contains(String.Format("#{0}", toolClassId)) Then
                                 'So we should configure a caloriTherm tool automatically for the user.
-                                CreateGenericTool(toolClassId, True, True)
+                                CommandBase.CreateGenericTool(toolClassId, True, True)
                             End If
                         End If
                     Next

@@ -1,7 +1,7 @@
 Public Module Transition
     Private Myspeed As Double
 
-    Public Sub fade_in(ByVal frm As Form, ByVal speed As Integer)
+    Public Sub fade_in(ByVal frm As Form, Optional ByVal speed As Integer = 0)
 
         If SystemSettings.TransitionEffects > 0 Then
             ' Opacity step is TransitionEffects * 0.1. Example: setting 2 steps 0.1, 0.3, 0.5,

@@ -174,6 +174,7 @@ namespace daltaRa.PresentationLayer.Models
     {
         public const string OpenSoftware = "Open Software";
         public const string CloseSoftware = "Close Software";
+        public const string CloseApplication = CloseSoftware;
         public const string Login = "Login";
         public const string CreateRecord = "Create Record";
         public const string EditRecord = "Edit Record";
