@@ -381,7 +381,7 @@ Partial Public Class Editor_Workflow
         howManyTasksAreInWorkflow = GetTotalTasksInWorkflow()
 
         howManyTasksAreInWorkflow += numOfNewTasksToAdd
-        If Write_To_Console Then
+        If CommonSettings.Write_To_Console Then
             Console.WriteLine(String.Format("TASK COUNT:{0}", howManyTasksAreInWorkflow))
         End If
         If howManyTasksAreInWorkflow > maxAllowed Then

@@ -218,6 +218,47 @@ Partial Public Class but_ListButton
             _ExtraTag(index) = Value
         End Set
     End Property
+    ''' <summary>
+    ''' The ExtraTag slots by the names the pages use: button(0), .Item(0), .Group(0) and
+    ''' .Particle(0) all read and write the same slots.
+    ''' </summary>
+    Default Public Property Item(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
+    Public Property Group(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
+    Public Property Particle(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The position of the item the button stands for (a rack, needle or deck slot).
+    ''' </summary>
+    Public Property Index As Integer
+
+    ''' <summary>
+    ''' The value the button shows while nothing is chosen (-1 for none).
+    ''' </summary>
+    Public Property NotSelected As Integer = -1
+
     Private _Locked As Boolean = False
     Public Property Locked() As Boolean
         Get

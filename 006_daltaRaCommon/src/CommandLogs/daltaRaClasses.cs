@@ -1074,6 +1074,8 @@ namespace daltaRa.Common
         CommsError,
         FileError,
         ERR_LOAD_NOT_OK = FAILED,
+        Good = SUCCESS,
+        STATE_OK = SUCCESS,
         Fault = FAILED,
         LOADED = SUCCESS,
         OK = SUCCESS

@@ -23,7 +23,7 @@ namespace daltaRa.PresentationLayer.Models
         /// </summary>
         private static readonly AuditTrailsController _auditTrailsController = new AuditTrailsController(new AuditTrailsService());
 
-        public static void ReportAction(string auditActionType, string reportName, string auditDescriptionCode, params object[] arguments)
+        public static void ReportAction(string auditActionType, string reportName = "", string auditDescriptionCode = "", params object[] arguments)
         {
             _auditTrailsController.ReportAction(auditActionType, reportName, auditDescriptionCode, arguments);
         }
