@@ -308,9 +308,100 @@ namespace daltaRa.Common
         public static List<string> tasksWithRequiredRegisteredToolSetToYes = new List<string>();
         public static List<string> UPDATED_ACCESSORIES = new List<string>();
 
-        public static class SampleTable
+        /// <summary>
+        /// The sample table of the workflow being edited: its rows are exported to a CSV file in
+        /// the output folder, named after the workflow, and read back from there. A row is
+        /// "Index,Workflow Name,Sample Name,Sample Type,Input Group,Input Position,Output Group,
+        /// Output Position" (after a run: "Index,Workflow Name,Sample Name,Sample Type,Group,
+        /// Position"); rows are numbered from 1.
+        /// </summary>
+        public class SampleTable
         {
             public static List<string> m_groupsWithMissingTubes = new List<string>();
+
+            private static SampleTable m_instance;
+            public static SampleTable Instance
+            {
+                get { return m_instance ?? (m_instance = new SampleTable()); }
+            }
+
+            private const string HEADER = "Index,Workflow Name,Sample Name,Sample Type,Input Group,Input Position,Output Group,Output Position";
+            private const string RUN_HEADER = "Index,Workflow Name,Sample Name,Sample Type,Group,Position";
+            private List<string> m_exportRows = new List<string>();
+            private List<string[]> m_importRows = new List<string[]>();
+
+            public static string CsvFilePath(string workflowName)
+            {
+                return Path.Combine(daltaRaSpecialFolders.OutputFolder, workflowName + " Sample Table.csv");
+            }
+
+            /// <summary>
+            /// The workflow's present rows, kept while a table is imported over them.
+            /// </summary>
+            public void SetExportRows(List<string> rows)
+            {
+                m_exportRows = rows ?? new List<string>();
+            }
+
+            public bool ExportToCSV(ref string err, List<string> rows, string workflowName, bool fromRun)
+            {
+                try
+                {
+                    string path = CsvFilePath(workflowName);
+                    Directory.CreateDirectory(Path.GetDirectoryName(path));
+                    var lines = new List<string> { fromRun ? RUN_HEADER : HEADER };
+                    lines.AddRange(rows);
+                    File.WriteAllLines(path, lines);
+                    err = "The sample table was exported to" + Environment.NewLine + path;
+                    return true;
+                }
+                catch (Exception ex)
+                {
+                    err = "EXPORT ERROR" + Environment.NewLine + Environment.NewLine + ex.Message;
+                    return false;
+                }
+            }
+
+            public bool ImportFromCSV(ref string err, string workflowName)
+            {
+                string path = CsvFilePath(workflowName);
+                m_importRows = new List<string[]>();
+                if (!File.Exists(path))
+                {
+                    err = "IMPORT ERROR" + Environment.NewLine + Environment.NewLine + "No sample table to import:" + Environment.NewLine + path;
+                    return false;
+                }
+                foreach (string line in File.ReadAllLines(path).Skip(1))
+                {
+                    if (line.Trim() == string.Empty) continue;
+                    string[] fields = line.Split(',');
+                    if (fields.Length < 8)
+                    {
+                        err = "IMPORT ERROR" + Environment.NewLine + Environment.NewLine + "A sample table row lacks its input and output groups:" + Environment.NewLine + line;
+                        m_importRows.Clear();
+                        return false;
+                    }
+                    m_importRows.Add(fields);
+                }
+                err = "The sample table was imported from" + Environment.NewLine + path;
+                return true;
+            }
+
+            public int GetImportRowsCount() { return m_importRows.Count; }
+            public string GetSampleName(int row) { return m_importRows[row - 1][2]; }
+            public string GetType(int row) { return m_importRows[row - 1][3]; }
+            public string GetInputGroupName(int row) { return m_importRows[row - 1][4]; }
+            public int GetInputVialPosition(int row) { return int.Parse(m_importRows[row - 1][5]); }
+            public string GetOutputGroupName(int row) { return m_importRows[row - 1][6]; }
+            public int GetOutputVialPosition(int row) { return int.Parse(m_importRows[row - 1][7]); }
+
+            /// <summary>
+            /// Each input group and output group pair of the imported rows is one relationship.
+            /// </summary>
+            public int GetNumberOfRelationships()
+            {
+                return m_importRows.Select(r => r[4] + "\n" + r[6]).Distinct().Count();
+            }
         }
 
         /// <summary>
