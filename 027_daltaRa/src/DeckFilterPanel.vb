@@ -239,7 +239,7 @@ Public Class DeckFilterPanel
         Dim dp As Deck_Configure = dfp.FindForm
         Dim clearedAlready As Boolean = False
 
-        For Each filter In dfp.list_DeckFilters
+        For Each filter As DeckFilter In dfp.list_DeckFilters
 
             ' Must be reset for each filter, or one filter's result would carry over to the next.
             clearedAlready = False
@@ -276,7 +276,7 @@ Public Class DeckFilterPanel
     Sub AddFilterComponentsToForm()
 
         If Not IsNothing(list_DeckFilters) Then
-            For Each filter In list_DeckFilters
+            For Each filter As DeckFilter In list_DeckFilters
                 filter.AddToForm(FindForm())
             Next
         End If

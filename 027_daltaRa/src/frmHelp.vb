@@ -418,7 +418,7 @@ Public Class frmHelp
 
         mRtfDialog.Clear()
 
-        aboutHelp = HelpData.UofW.Help.GetSingle(HELP_ABOUT)
+        aboutHelp = Data.HelpData.UofW.Help.GetSingle(HELP_ABOUT)
         helpData = System.Text.Encoding.ASCII.GetString(aboutHelp.HelpData)
         mRtfDialog.Rtf = helpData
         aboutHelp = Nothing
