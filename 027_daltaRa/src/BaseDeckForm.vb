@@ -358,7 +358,7 @@ Public Class BaseDeckForm
     End Sub
 
     'rems in seconds
-    Public Sub ShowVortexMixerMsg(status As Boolean, rems As Integer, accessoryAddress As Int16)
+    Public Sub ShowVortexMixerMsg(status As Boolean, Optional rems As Integer = 0, Optional accessoryAddress As Int16 = 0)
         Try
             ' accessoryAddress is 1-based. A bad address is caught and written to the console.
             Dim stirrer = VortexMsg(accessoryAddress - 1)

@@ -812,7 +812,7 @@ Module DeckDisplay
     ''' It colours them by index and writes index as their GroupNo.
     ''' </summary>
     Public Sub DrawConfirmDeckObjects(frm As iDS, graphicRack() As pnl_SimplePanel, graphicTube As List(Of List(Of but_TubeButton)),
-                                      index As Integer, racks As List(Of Database.DbRack))
+                                      index As Integer, Optional racks As List(Of Database.DbRack) = Nothing)
 
         Try
 

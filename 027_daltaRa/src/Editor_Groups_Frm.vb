@@ -176,7 +176,7 @@ Partial Public Class Editor_Groups
 
     Private Sub Editor_Groups_Load(sender As Object, e As System.EventArgs) Handles Me.Load
         PageMenu = "Tube Group Editor"
-        Header_New.ShowPageHelp(PageMenu, False)
+        Global.daltaRa.Header_New.ShowPageHelp(PageMenu, False)
 
         SetPos(Me)
         Me.Show()
@@ -199,8 +199,8 @@ Partial Public Class Editor_Groups
     End Property
 
     Private Sub DrawHeader_New(ByVal header_Text As String)
-        Header_New.DrawPageHeader_New_3(Me, HeaderPanel, but_back_new, but_help_new, but_user_new, but_bat_new, but_settings_new, Nothing)
-        Header_New.HeaderText(HeaderPanel, header_Text)
+        Global.daltaRa.Header_New.DrawPageHeader_New_3(Me, HeaderPanel, but_back_new, but_help_new, but_user_new, but_bat_new, but_settings_new, Nothing)
+        Global.daltaRa.Header_New.HeaderText(HeaderPanel, header_Text)
     End Sub
 
     Public Sub Loadform(sender As Form, data As Deck_Data, Optional ByVal DispGroup As Integer = -1, _
@@ -218,7 +218,7 @@ Partial Public Class Editor_Groups
         Me.Visible = False
         Me.MyOwner = sender
 
-        Header_New.SetSize_New(Me)
+        Global.daltaRa.Header_New.SetSize_New(Me)
 
         Dim subHeaderText As String = ""
 
@@ -316,7 +316,7 @@ Partial Public Class Editor_Groups
             If Editor_Group_Loaded Then DisplayPageMenu(selectButton_Case_Override_String)
 
             HeaderPanel.Show()
-            Header_New.SubHeaderText(HeaderPanel, subHeaderText)
+            Global.daltaRa.Header_New.SubHeaderText(HeaderPanel, subHeaderText)
             Dim grp As Integer = -1
             ' An explicit DispGroup takes priority over the group found from the group type.
             If mDispGroup <> -1 Then

@@ -33,7 +33,7 @@ Partial Class Editor_Workflow
                     .Left = left
                     .Width = width
                     .Height = height
-                    Skin.Set_TaskVarsEditor(pnlVarsEditor)
+                    Skin_1.Set_TaskVarsEditor(pnlVarsEditor)
                 End With
                 lblToolHeader = New System.Windows.Forms.Label
                 With lblToolHeader
@@ -56,7 +56,7 @@ Partial Class Editor_Workflow
                     ' left offset is removed.
                     .Width = pnlVarsEditor.Width - sn(15 + 15 + 7 + 7 + 7) - .Left
                     .Height = sn(45)
-                    Skin.Set_VarsToolButton_New(ButTool)
+                    Skin_1.Set_VarsToolButton_New(ButTool)
                     .AuthTask = EnumPermission.None
 
                     AddHandler .ButMouseUp, AddressOf ButTool_Click
@@ -71,7 +71,7 @@ Partial Class Editor_Workflow
                     .Height = .Width
                     .Top = ButTool.Top + ButTool.Height / 2 - .Height / 2
                     .Left = ButTool.Left + ButTool.Width + sn(5)
-                    Skin.Set_FunctionButton_New(ButToolLock, -1)
+                    Skin_1.Set_FunctionButton_New(ButToolLock, -1)
                     .Font = eFont.Font("Webdings", sn(20), FontStyle.Regular)
                     .Text = "Ð"
                     ButToolLock_Enabled(False)
@@ -90,7 +90,7 @@ Partial Class Editor_Workflow
                     ' Right edge is aligned with the tool button's right edge.
                     .Width = 110 : .Left = ButTool.Left + (ButTool.Width - .Width)
                     .Height = sn(25)
-                    Skin.Set_FunctionButton_New(ButErr, -1)
+                    Skin_1.Set_FunctionButton_New(ButErr, -1)
                     .Font = eFont.Font("Arial Narrow", sn(10), FontStyle.Regular)
                     .Text = "Errors" : .HelpIndex = .Text : .Tag = .Text
                     .AuthTask = EnumPermission.None
@@ -105,7 +105,7 @@ Partial Class Editor_Workflow
                     .Width = 110
                     ' Undo sits left of Errors and Restore All left of Undo, each sn(5) apart.
                     .Left = ButErr.Left - .Width - sn(5)
-                    Skin.Set_FunctionButton_New(butUndo, -1)
+                    Skin_1.Set_FunctionButton_New(butUndo, -1)
                     .Font = eFont.Font("Arial Narrow", sn(10), FontStyle.Regular)
                     .Text = "Undo" : .HelpIndex = .Text
                     .AuthTask = EnumPermission.PrepareTools
@@ -120,7 +120,7 @@ Partial Class Editor_Workflow
                     .Width = 130
                     .Left = butUndo.Left - .Width - sn(5)
                     .Height = ButErr.Height
-                    Skin.Set_FunctionButton_New(ButRestoreAll, -1)
+                    Skin_1.Set_FunctionButton_New(ButRestoreAll, -1)
                     .Font = eFont.Font("Arial Narrow", sn(10), FontStyle.Regular)
                     .Text = "Restore All" : .HelpIndex = .Text
                     .Visible = False
@@ -130,7 +130,7 @@ Partial Class Editor_Workflow
 
                 ButTaskInfo = New but_SimpleButton
                 With ButTaskInfo
-                    Skin.Set_VarsHelpButton_New(ButTaskInfo)
+                    Skin_1.Set_VarsHelpButton_New(ButTaskInfo)
                     .BackColor = Color.Transparent
                     .ColorFillSolid = Color.Transparent
                     ' Reads the active task's button, so ActiveEditGroup and ActiveEditTask must
@@ -160,7 +160,7 @@ Partial Class Editor_Workflow
                     .Top = ButTool.Top + ButTool.Height + sn(15)
                     .Width = sn(130)
                     .Left = ButTool.Left + (ButTool.Width - .Width)
-                    Skin.Set_FunctionButton_New(ButNotes, -1)
+                    Skin_1.Set_FunctionButton_New(ButNotes, -1)
                     .Font = eFont.Font("Arial Narrow", sn(10), FontStyle.Regular)
                     .Text = "Task Notes" : .HelpIndex = .Text
                     .AuthTask = EnumPermission.PrepareTools
@@ -176,7 +176,7 @@ Partial Class Editor_Workflow
                     .Top = ButNotes.Top
                     .Width = sn(130)
                     .Left = ButNotes.Left - .Width - sn(20)
-                    Skin.Set_FunctionButton_New(ButTaskName, -1)
+                    Skin_1.Set_FunctionButton_New(ButTaskName, -1)
                     .Font = eFont.Font("Arial Narrow", sn(10), FontStyle.Regular)
                     .Text = "Task Name" : .HelpIndex = .Text
                     .AuthTask = EnumPermission.PrepareTools

@@ -423,7 +423,7 @@ Partial Public Class Editor_Workflow
             Dim findCat As Boolean = False
             If TaskVariables.Item(i).DataType = EnumDataType.Category _
                 Or catSplit.Count = 1 _
-                Or (catSplit.Count > 1 AndAlso catSplit.Item(1) = "0") Then findCat = True
+                Or (catSplit.Count > 1 AndAlso catSplit(1) = "0") Then findCat = True
 
             If findCat Then
                 ivisible += 1

@@ -277,9 +277,7 @@ Partial Public Class Editor_Workflow
         Select Case SysTools.Unify(sender.Text)
             Case "CLOSE".ToUpper
                 If selected_ListTask IsNot Nothing Then
-                    With Skin_1.Skin.Editor.ListEditor
-                        .Set_TaskButton_UnSelected(selected_ListTask)
-                    End With
+                    Skin_1.Skin.Editor.ListEditor.Set_TaskButton_UnSelected(selected_ListTask)
                     selected_ListTask = Nothing
                     pnlListInfo.Visible = False
                     ButListInfo.HLState = False

@@ -42,7 +42,7 @@ Partial Public Class Editor_Workflow
             ' Each entry is comma-separated: the first field is the rack or group index and the
             ' rest are missing positions. For example, "3,0,4" means rack 3 with positions 0 and 4
             ' missing. Any non-integer field throws.
-            zRack = Convert.ToInt32(SampleTable.m_groupsWithMissingTubes.Item(zrlp).Split(","c).Item(0))
+            zRack = Convert.ToInt32(SampleTable.m_groupsWithMissingTubes.Item(zrlp).Split(","c)(0))
 
             Dim zMissSamples As Array =
                 SampleTable.m_groupsWithMissingTubes.Item(zrlp).Split(","c).Select(Function(n) Integer.Parse(n)).ToArray()

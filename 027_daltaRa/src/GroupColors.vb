@@ -242,7 +242,7 @@ Friend Module GroupColors
   ''' Values above 100 brighten, capped at 255. Alpha is dropped, so the result is opaque. A degree
   ''' of 0 returns the colour unchanged, not black.
   ''' </summary>
-  Public Function DimTheColor(DimColor As Color, DimDegree As Integer) As Color
+  Public Function DimTheColor(DimColor As Color, Optional DimDegree As Integer = 50) As Color
     ' A function to return a color that was dimmed by a given percent
     ' Dimming degree should between 1% to 100%
     If DimColor = Color.Transparent Or DimDegree = 0 Then

@@ -1897,7 +1897,7 @@ Public Class LogIn
                 If UserModel.IsAdmin(Me.mLoginUser.AccessLevelID) Then
                     Dim days As Integer = 8  ' DateInterval.Minute
                     Dim logging As DateTime = New DateTime(Me.mLoginUser.LastLoginDate).ToLocalTime()
-                    Dim daysd As Integer = DateDiff(days, CDate(logging.ToString()), Now)
+                    Dim daysd As Integer = DateDiff(CType(days, DateInterval), CDate(logging.ToString()), Now)
                     If Not (daysd < 15) Then
                         If Me.mLoginUser.Password = "" Then
                             ' Reset password so user can logon

@@ -7,7 +7,7 @@ Module Messages
   ''' Report events are saved before the modal dialog opens. Every exception is swallowed. A new
   ''' dialog is made on each call, and GlobalForms.wr is the owner when none is given.
   ''' </summary>
-  Public Sub DispMsg(msg As String, buttons As String, Optional myparent As Form = Nothing)
+  Public Sub DispMsg(msg As String, Optional buttons As String = "OK", Optional myparent As Form = Nothing)
     Try
 
       CommandBase.SaveWFReportEvents()
@@ -29,7 +29,7 @@ Module Messages
   End Sub
 
   Public Function ShowMsg(Msg As String,
-                          buttons As String,
+                          Optional buttons As String = "OK",
                           Optional myparent As Form = Nothing,
                           Optional ByVal auxMsg As String = "",
                           Optional ByVal withDatePicker As Boolean = False,

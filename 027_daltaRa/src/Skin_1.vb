@@ -453,7 +453,7 @@ Public Module Skin_1
             .ForeColor = fColor
         End With
     End Sub
-    Public Sub Set_StripButton_New(ByVal sender As but_SimpleButton, ByVal HPos As StripButPos, ByVal rad As Integer)
+    Public Sub Set_StripButton_New(ByVal sender As but_SimpleButton, ByVal HPos As StripButPos, Optional ByVal rad As Integer = 0)
         Set_StripButton_New(sender, HPos, rad, Skin.FuncButtons.Border, Skin.FuncButtons.BackColor, Skin.FuncButtons.ForeColor)
     End Sub
 

@@ -246,6 +246,7 @@ Module SysTools
 
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetTextHeight(ByVal text As String, ByVal c As System.Windows.Forms.Control, ByVal f As Font) As Integer
         Dim sg As SizeF = New SizeF()
         Dim grf As Graphics = c.CreateGraphics()
@@ -429,6 +430,7 @@ DefaultReturn:
     End Sub
 
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetTextWidth(ByVal text As String, ByVal c As System.Windows.Forms.Control, Optional ByVal f As Font = Nothing) As Integer
         Dim sg As SizeF = New SizeF()
         If f Is Nothing Then
@@ -545,7 +547,7 @@ DefaultReturn:
     End Sub
 
 
-    Public Sub DoScrollGesture(ByVal sender As Object, ByVal NoOfButs As Integer, ByVal NoOfVisButs As Integer, ByRef scrollPanel As pnl_SimplePanel, ByRef scrollpanelHolder As pnl_SimplePanel, ByRef UpArrow As Object, ByRef dwnArrow As Object, ByVal Val As Single)
+    Public Sub DoScrollGesture(ByVal sender As Object, ByVal NoOfButs As Integer, ByVal NoOfVisButs As Integer, ByRef scrollPanel As pnl_SimplePanel, ByRef scrollpanelHolder As pnl_SimplePanel, ByRef UpArrow As Object, ByRef dwnArrow As Object, Optional ByVal Val As Single = 0)
 
         Try
             ' Content that fits inside the holder and is not offset cannot scroll. Any error while
@@ -862,7 +864,7 @@ DefaultReturn:
     Public frmNotes As FrmDialog = Nothing
 
     Private m_hideCenterFrame As Boolean = False
-    Public Sub WaitDisplay(ByVal Owner As Form, ByVal STATUS As Boolean, Optional ByVal Txt As String = "", Optional ByVal AuxTxt As String = "", Optional ByVal pos As Point = Nothing, Optional ByVal size As Size = Nothing, Optional ByVal overlay As but_Button = Nothing, Optional ByVal myfont As Drawing.Font = Nothing, Optional ByVal disptime As Integer = -1)
+    Public Sub WaitDisplay(Optional ByVal Owner As Form = Nothing, Optional ByVal STATUS As Boolean = False, Optional ByVal Txt As String = "", Optional ByVal AuxTxt As String = "", Optional ByVal pos As Point = Nothing, Optional ByVal size As Size = Nothing, Optional ByVal overlay As but_Button = Nothing, Optional ByVal myfont As Drawing.Font = Nothing, Optional ByVal disptime As Integer = -1)
 
         If STATUS Then
             ' A Point or Size of (0,0) equals Nothing, so an explicit origin or zero size is also

@@ -335,7 +335,7 @@ Partial Public Class Workflow_Run_2
    Private Sub MakeExportSampleTableButton()
 
       exportSampleTableButton = New but_SimpleButton()
-      Skin.Set_FunctionButton_New(exportSampleTableButton)
+      Skin_1.Set_FunctionButton_New(exportSampleTableButton)
 
       exportSampleTableButton.Parent = pnlRunControlFrame
       exportSampleTableButton.Style = but_SimpleButton.eStyle.Task
@@ -379,7 +379,7 @@ Partial Public Class Workflow_Run_2
       ControlPanel_Holder = New pnl_SimplePanel
       With ControlPanel_Holder
          .Parent = Me
-         Skin.Set_SimplePanel_New(ControlPanel_Holder)
+         Skin_1.Set_SimplePanel_New(ControlPanel_Holder)
          .Top = Skin.Background.FramePos_top + Skin.Background.Frame_BorderWidth
          .Left = Skin.Background.FramePos_left + Skin.Background.Frame_BorderWidth
          ' The holder runs from its own top down to the bottom of the run deck frame.
@@ -488,7 +488,7 @@ Partial Public Class Workflow_Run_2
       pnlBatteryPower = New pnl_SimplePanel
       With pnlBatteryPower
          .Parent = Me
-         Skin.Set_SimplePanel_New(pnlBatteryPower)
+         Skin_1.Set_SimplePanel_New(pnlBatteryPower)
          .Style = pnl_SimplePanel.eStyle.Vars
          .BorderWidth = sn(1)
          .AuxSpacePercent = 30
@@ -516,7 +516,7 @@ Partial Public Class Workflow_Run_2
       pnlTimer = New pnl_SimplePanel
       With pnlTimer
          .Parent = GlobalForms.wr.ZAxis
-         Skin.Set_SimplePanel_New(pnlTimer)
+         Skin_1.Set_SimplePanel_New(pnlTimer)
          .Style = pnl_SimplePanel.eStyle.Task
          .AuxSpacePercent = 0
          .Left = sn(1)
@@ -539,7 +539,7 @@ Partial Public Class Workflow_Run_2
       With pnlRemTime
          .Parent = ZAxis
 
-         Skin.Set_SimplePanel_New(pnlRemTime)
+         Skin_1.Set_SimplePanel_New(pnlRemTime)
          .Style = pnl_SimplePanel.eStyle.Task
          .AuxSpacePercent = 60
          .TextAlign = ContentAlignment.MiddleCenter
@@ -569,7 +569,7 @@ Partial Public Class Workflow_Run_2
       deckCaddy = New pnl_SimplePanel
       With deckCaddy
          .Parent = pnlpDrive
-         Skin.Set_SimplePanel_New(deckCaddy)
+         Skin_1.Set_SimplePanel_New(deckCaddy)
          .Height = sd(35)
          .Width = pDrive.Width
          .Left = pDrive.Left
@@ -581,7 +581,7 @@ Partial Public Class Workflow_Run_2
       deckStripe = New pnl_SimplePanel
       With deckStripe
          .Parent = deckCaddy
-         Skin.Set_SimplePanel_New(deckStripe)
+         Skin_1.Set_SimplePanel_New(deckStripe)
          .Height = sd(8)
          .Width = pDrive.Width
          .Top = deckCaddy.Height - .Height - sd(8)
@@ -592,7 +592,7 @@ Partial Public Class Workflow_Run_2
       pnlXCHANGE = New pnl_SimplePanel
       With pnlXCHANGE
          .Parent = pDrive
-         Skin.Set_SimplePanel_New(pnlXCHANGE)
+         Skin_1.Set_SimplePanel_New(pnlXCHANGE)
          .Height = sd(7)
          .Width = sd(20)
          .Top = pDrive.Height - .Height - sd(1)
@@ -604,7 +604,7 @@ Partial Public Class Workflow_Run_2
       With FrontViewWashStation
          .Parent = BaseDeckForm.PnlDeck
 
-         Skin.Set_SimplePanel_New(FrontViewWashStation)
+         Skin_1.Set_SimplePanel_New(FrontViewWashStation)
          .Width = rds(40)
          ' Wash_X places the station's centre. Half the width is subtracted so the image centres
          ' on that point.

@@ -129,7 +129,7 @@ Partial Public Class Workflow_Run_2
 
         Dim exceptionHandled As Boolean = False
 
-        Header_New.HeaderButtons_Enabled(False, _
+        Global.daltaRa.Header_New.HeaderButtons_Enabled(False, _
                                      but_back_new, but_help_new, , but_settings_new)
 
         'set up available tools

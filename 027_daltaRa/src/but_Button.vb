@@ -68,7 +68,7 @@ Public Class but_Button
 
 #End Region
 
-    <Runtime.InteropServices.DllImport("user32", EntryPoint:="SendMessageA", CharSet:=Runtime.InteropServices.CharSet.Ansi, SetLastError:=True, ExactSpelling:=True)> _
+    <System.Runtime.InteropServices.DllImport("user32", EntryPoint:="SendMessageA", CharSet:=System.Runtime.InteropServices.CharSet.Ansi, SetLastError:=True, ExactSpelling:=True)> _
     Private Shared Function SendMessage(ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
     End Function
 
@@ -1156,7 +1156,7 @@ Public Class but_Button
                     TextArea = AdjustRect(Me.ButtonArea, Me._TextMargin)
                     Me.ImageArea = Me.ButtonArea
                     TextArea.Y += Me.PressedOffset
-                    Me.Imagept = Me.ImageLocation(Me.GetStringFormat(Me.ImageAlign), _
+                    Me.Imagept = Me.ImageLocation(GetStringFormat(Me.ImageAlign), _
                                                 Me.ButtonArea.Size, Me.ImageSizeUse)
                     Me.Imagept.X += Me.ButtonArea.X
 
@@ -1167,7 +1167,7 @@ Public Class but_Button
                     TextArea.Y += Me.PressedOffset
                     Me.ImageArea = New RectangleF((Me.TextArea.X - Me.ImageSizeUse.Width), (Me.ButtonArea.Y), Me.ImageSizeUse.Width, Me.ImageSizeUse.Height)
 
-                    Me.Imagept = Me.ImageLocation(Me.GetStringFormat(Me.ImageAlign), _
+                    Me.Imagept = Me.ImageLocation(GetStringFormat(Me.ImageAlign), _
                                                 Me.ButtonArea.Size, Me.ImageArea.Size)
                     Select Case GetStringFormat(TextAlign).Alignment
                         Case StringAlignment.Center
@@ -1190,7 +1190,7 @@ Public Class but_Button
                     TextArea.Y += Me.PressedOffset
                     Me.ImageArea = New RectangleF((Me.TextArea.X), (Me.ButtonArea.Y), Me.ImageSizeUse.Width, Me.ImageSizeUse.Height)
 
-                    Me.Imagept = Me.ImageLocation(Me.GetStringFormat(Me.ImageAlign), _
+                    Me.Imagept = Me.ImageLocation(GetStringFormat(Me.ImageAlign), _
                                                 Me.ButtonArea.Size, Me.ImageArea.Size)
                     Select Case GetStringFormat(TextAlign).Alignment
                         Case StringAlignment.Center

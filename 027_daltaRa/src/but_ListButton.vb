@@ -249,10 +249,20 @@ Partial Public Class but_ListButton
         End Set
     End Property
 
+    Private _Index(10) As Object
     ''' <summary>
-    ''' The position of the item the button stands for (a rack, needle or deck slot).
+    ''' What the button stands for, by slot: .Index is slot 0 (a rack, needle or deck position),
+    ''' .Index(1) the next.
     ''' </summary>
-    Public Property Index As Integer
+    Public Property Index(Optional ByVal slot As Integer = 0) As Object
+        Get
+            If slot > 10 Then Return Nothing
+            Return _Index(slot)
+        End Get
+        Set(ByVal Value As Object)
+            If slot <= 10 Then _Index(slot) = Value
+        End Set
+    End Property
 
     ''' <summary>
     ''' The value the button shows while nothing is chosen (-1 for none).

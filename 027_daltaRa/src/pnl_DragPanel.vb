@@ -151,6 +151,18 @@ Public Overloads Property Corners() As CornersProperty
             If index <= 10 Then _ExtraTag(index) = value
         End Set
     End Property
+    ''' <summary>
+    ''' The ExtraTag slots as the pages index the control: panel(0) and .Item(0).
+    ''' </summary>
+    Default Public Property Item(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
 
     Private _HLState As Boolean = False
     <DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)> _

@@ -202,6 +202,32 @@ Public Class pnl_SimplePanel
             _ExtraTag(index) = Value
         End Set
     End Property
+    ''' <summary>
+    ''' The ExtraTag slots as the pages index the control: panel(0) and .Item(0).
+    ''' </summary>
+    Default Public Property Item(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
+    Private _ImageName(10) As Object
+    ''' <summary>
+    ''' Which of the control's images is shown (ImageInfo.enumGraphicDimmed), by slot.
+    ''' </summary>
+    Public Property ImageName(Optional ByVal index As Integer = 0) As Object
+        Get
+            If index > 10 Then Return Nothing
+            Return _ImageName(index)
+        End Get
+        Set(ByVal Value As Object)
+            If index <= 10 Then _ImageName(index) = Value
+        End Set
+    End Property
+
     Private _BorderShow As Boolean = False
     Public Property BorderShow As Boolean
         Get
