@@ -25,6 +25,12 @@ Public Class BaseDeckForm
     Public pnl_TopviewToolRack As pnl_SimplePanel
     Public TopViewTools(gToolStationsSize) As but_TubeButton
     Public TopViewRack(22) As pnl_SimplePanel
+    ''' <summary>
+    ''' The racks drawn from the front, and the strip that covers the deck's edge under them (the
+    ''' run screen draws both).
+    ''' </summary>
+    Public FrontViewRacks(22) As pnl_SimplePanel
+    Public coverstrip As pnl_SimplePanel
     Public PosLabel(16) As pnl_SimplePanel
     Public RunDeckScaling As Single
     Public Shared VortexMsg(VortexMixer.MaxVortexMixers - 1) As pnl_SimplePanel

@@ -215,6 +215,7 @@ Public Module Declarations
     Public Enum DescriptionType
         TaskGroup
         Workflow
+        Process
     End Enum
     Public Class Capacity
         Public availableObjects As Integer

@@ -401,7 +401,7 @@ Partial Public Class Editor_Workflow
         Dim tool As Database.DbTool
         Dim [SET] As Boolean = True
 
-        tool = Tools.GetSingle(EditWorkFlow.TaskGroups(ActiveEditGroup).Tasks(ActiveEditTask).ToolSerialNo)
+        tool = SysData.UofW.Tools.GetSingle(EditWorkFlow.TaskGroups(ActiveEditGroup).Tasks(ActiveEditTask).ToolSerialNo)
         Dim toolIsLocked As Boolean = EditWorkFlow.TaskGroups(ActiveEditGroup).Tasks(ActiveEditTask).ToolLocked
         If toolIsLocked = False Then
             EditWorkFlow.TaskGroups(ActiveEditGroup).Tasks(ActiveEditTask).ToolLocked = True

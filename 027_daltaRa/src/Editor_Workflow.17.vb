@@ -112,6 +112,9 @@ Partial Public Class Editor_Workflow
         SelectedEdit
         Validate
         Highlight
+        VarsSelected
+        HLEdit
+        UnDef
     End Enum
 
 #End Region

@@ -141,7 +141,7 @@ Partial Public Class Editor_Workflow
     ''' Builds the three bottom menu panels and their buttons only once. The validate message panel
     ''' is rebuilt on every call, and SelectMessage is built once.
     ''' </summary>
-    Public Sub DisplayTaskGroupFuncMenu(ByVal DisabledState As Boolean)
+    Public Sub DisplayTaskGroupFuncMenu(Optional ByVal DisabledState As Boolean = False)
         Dim det(6) As String
         Dim w As Integer = gutter
 

@@ -34,7 +34,7 @@ Partial Class Editor_Workflow
 
 #Region " File, Save, Close stuff "
 
-    Private Function SaveWorkflow(ByVal saveType As eSaveType) As Boolean
+    Private Function SaveWorkflow(Optional ByVal saveType As eSaveType = eSaveType.Safe) As Boolean
         ' ChangeTubes returns here with success before any field, name or rack list is touched.
         If saveType = eSaveType.ChangeTubes Then
             Return True

@@ -24,7 +24,7 @@ Partial Public Class Editor_Workflow
         Throw New NotImplementedException("Editor_Workflow.DrawSkipMessage")
     End Sub
 
-    Public Sub DisableForm(ByVal type As DisableType)
+    Public Sub DisableForm(Optional ByVal type As DisableType = DisableType.All)
         Throw New NotImplementedException("Editor_Workflow.DisableForm")
     End Sub
 
@@ -36,7 +36,7 @@ Partial Public Class Editor_Workflow
         Throw New NotImplementedException("Editor_Workflow.butGroup_Click")
     End Sub
 
-    Private Sub UpdateTaskGroup(ByVal groupIndex As Integer, ByVal redraw As Boolean, ByVal selectTask As Boolean, ByVal toolChanged As Boolean)
+    Private Sub UpdateTaskGroup(ByVal groupIndex As Integer, ByVal redraw As Boolean, ByVal selectTask As Boolean, Optional ByVal toolChanged As Boolean = False)
         Throw New NotImplementedException("Editor_Workflow.UpdateTaskGroup")
     End Sub
 
@@ -107,5 +107,13 @@ Partial Public Class Editor_Workflow
     Public Sub ShowDeckDisplayFromSampleGroups(ByVal sender As Object, ByVal e As EventArgs, ByVal title As String)
         Throw New NotImplementedException("Editor_Workflow.ShowDeckDisplayFromSampleGroups")
     End Sub
+
+    Private Sub DisplayVars(ByVal disabledState As Boolean)
+        Throw New NotImplementedException("Editor_Workflow.DisplayVars")
+    End Sub
+
+    Private Function ManageRogueDeckGroups(ByVal operation As String) As Object
+        Throw New NotImplementedException("Editor_Workflow.ManageRogueDeckGroups")
+    End Function
 
 End Class

@@ -978,9 +978,9 @@ Module Header_New
     Public Sub HeaderButtons_Enabled(ByVal status As Boolean,
                                      ByRef but_back As but_IndentedRound,
                                      ByRef but_help As but_SimpleButton,
-                                     ByRef but_user As but_SimpleButton,
-                                     ByRef but_settings As but_SimpleButton,
-                                     ByRef but_bat As but_SimpleButton)
+                                     Optional ByRef but_user As but_SimpleButton = Nothing,
+                                     Optional ByRef but_settings As but_SimpleButton = Nothing,
+                                     Optional ByRef but_bat As but_SimpleButton = Nothing)
 
         'to disable header buttons when a screen transition is underway
 

@@ -145,6 +145,13 @@ Public Module Helpers
     End Function
 
     ''' <summary>
+    ''' Records can be signed: electronic signatures are on and a user is logged in.
+    ''' </summary>
+    Public Function CanSign(ByVal owner As Form) As Boolean
+        Return ActiveSession.User.IsLoggedIn AndAlso SysData.UofW.Settings.GetSingle("Electronic_Signatures").BoolValue
+    End Function
+
+    ''' <summary>
     ''' Lists the signatures saved against a record.
     ''' </summary>
     Public Sub ShowSignatures(ByVal owner As Form, ByVal description As String, ByVal recordId As String)

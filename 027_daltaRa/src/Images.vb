@@ -279,7 +279,7 @@ Module Images
                 ' file2 is a full path. Path.Combine returns a rooted second argument unchanged,
                 ' so the images folder is ignored.
                 Dim img As Image = GetImage(file2)
-                img = DimImageByPercentage(CType(img, Bitmap), DeckGraphics.UnusedAccDimFactor)
+                img = DimImageByPercentage(CType(img, Bitmap), Skin.DeckGraphics.UnusedAccDimFactor)
                 ' Writes into the accessory image folder, so that folder must be writable.
                 img.Save(file, ImageFormat.Png)
             End If

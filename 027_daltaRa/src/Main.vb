@@ -1795,7 +1795,7 @@ Public Class Main
                     Header_new.Show()
 
                 Case SubSubText(1, 1)
-                    Dim ViewAudit = New PresentationLayer.Viewer_AuditTrails()
+                    Dim ViewAudit = New Viewer_AuditTrails()
                     ViewAudit.Loadform(Me)
                     Header_new.Hide()
                     ViewAudit.ShowDialog(Me)

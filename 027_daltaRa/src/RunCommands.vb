@@ -73,6 +73,15 @@ Public Module RunCommands
     End Function
 
     ''' <summary>
+    ''' The header's Comms button: connects to the daltaRa when it is not connected, and shows
+    ''' the connection on the comms panel.
+    ''' </summary>
+    Public Sub DisplayComms()
+        ConnectToDaltara(delayConnection:=True)
+        Header_New.CheckConnection()
+    End Sub
+
+    ''' <summary>
     ''' The port the daltaRa answers on (0 or less when none does).
     ''' </summary>
     Public Function Connect(ByVal showMsg As Boolean) As Integer

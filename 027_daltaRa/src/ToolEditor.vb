@@ -25,4 +25,16 @@ Public Module ToolEditor
         Throw New NotImplementedException("ToolEditor.CheckToolCanLock")
     End Function
 
+    Public Sub DisplayToolInfoPanel(ByVal owner As Form)
+        Throw New NotImplementedException("ToolEditor.DisplayToolInfoPanel")
+    End Sub
+
+    Public Sub DisplayToolInfo(ByVal owner As Form, ByVal editable As Boolean)
+        Throw New NotImplementedException("ToolEditor.DisplayToolInfo")
+    End Sub
+
+    Public Sub DisplayToolPicture(ByVal tool As Object, ByVal owner As Form)
+        Throw New NotImplementedException("ToolEditor.DisplayToolPicture")
+    End Sub
+
 End Module

@@ -325,8 +325,8 @@ Partial Public Class Workflow_Run_2
          runTime_ScheduledWaitTime = secondsToWaitBeforeWfStarts
          ' The remaining time is reset to the whole run time. For example, 600 s without the wait
          ' plus a 236 s wait gives runTime and remainTime of 836 s.
-         runTime = runTime_WithoutScheduledWaitTime + runTime_ScheduledWaitTime
-         remainTime = runTime
+         WF_RUN_TIME.runTime = runTime_WithoutScheduledWaitTime + runTime_ScheduledWaitTime
+         remainTime = WF_RUN_TIME.runTime
 
       End If
 

@@ -535,7 +535,7 @@ Partial Public Class Workflow_Run_2
         For nTgrp = 0 To ActiveWorkFlow.TaskGroups.Count - 1
             For nTask = 0 To ActiveWorkFlow.TaskGroups(nTgrp).Tasks.Count - 1
 
-                If ActiveWorkFlow.TaskGroups(nTgrp).Tasks(nTask).ToolType <> EnumToolType.none Then
+                If ActiveWorkFlow.TaskGroups(nTgrp).Tasks(nTask).ToolType <> ToolData.EnumToolType.none Then
                     Return True
                 End If
 

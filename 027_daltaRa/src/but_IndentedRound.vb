@@ -388,6 +388,11 @@ Imports System.Resources
         End Set
     End Property
 
+
+    ''' <summary>
+    ''' The share of the button left see-through, in percent (the pages set 0: opaque).
+    ''' </summary>
+    Public Property UserTransparency As Integer = 0
 #Region "Highlight State - EDGE"
     Private _HL_EdgeState As Boolean = False
     Public Property HL_EdgeState() As Boolean

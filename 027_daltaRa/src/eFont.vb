@@ -15,6 +15,23 @@ Public Module eFont
     ' add a zero global font resizer value to the (NominalFontSize/100 * 1.33 + 1.87) formula of The Generic Factor
     Private Const globalFontResizer As Single = +0.0F ' This is used to adjust the font size of all fonts to provide relief issues with many zooms and fonts.
 
+    ''' <summary>
+    ''' The kit's fonts by name.
+    ''' </summary>
+    Public Enum eFonts
+        eArialNarrow
+        eCalibri
+    End Enum
+
+    Public Function Font(fontName As eFonts, emSize As Single, Optional style As System.Drawing.FontStyle = FontStyle.Regular) As System.Drawing.Font
+        Select Case fontName
+            Case eFonts.eCalibri
+                Return eFont.Font("Calibri", emSize, style)
+            Case Else
+                Return eFont.Font("Arial Narrow", emSize, style)
+        End Select
+    End Function
+
     Public Function Font(family As FontFamily, emSize As Single) As System.Drawing.Font
         Dim desiredName As String = family.Name
 

@@ -227,6 +227,11 @@ Public Class pnl_SimplePanel
             If index <= 10 Then _ImageName(index) = Value
         End Set
     End Property
+    ''' <summary>
+    ''' The share of the panel left see-through, in percent (the pages set 0: opaque).
+    ''' </summary>
+    Public Property TransPortion As Integer = 0
+
 
     Private _BorderShow As Boolean = False
     Public Property BorderShow As Boolean
