@@ -81,6 +81,11 @@ namespace daltaRa.Common
 
         public static readonly float SET_SAMPLE_VOLUME_MEASURED_VALUE_DEVIATION = 0.1f;
 
+        /// <summary>
+        /// The times of day a scheduled start can take, as the keypad shows them.
+        /// </summary>
+        public const string SCHEDULER_TIME_ENTRY_RANGE = "00:00 - 23:59";
+
         public static string commsFault = string.Empty;
         public static int maxReconnectAttempts = 3;
 

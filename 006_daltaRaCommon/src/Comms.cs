@@ -9,7 +9,7 @@ namespace daltaRa.Common
     {
         public enum EnumCommsType { None, USB, Bluetooth, Auto, Reconnecting,
             // Names the callers use
-            ALL, daltaRa200Wired, daltaRa200Wireless, NONE = None, BLUETOOTH = Bluetooth }
+            ALL, daltaRa200Wired, daltaRa200Wireless, NONE = None, BLUETOOTH = Bluetooth, Undefined = None }
         private static EnumCommsType m_comms_Type;
         private static EnumCommsType m_defaultCommsType;
         public static EnumCommsType CommsType

@@ -472,7 +472,8 @@ namespace daltaRa.Common
       ReqCommonGroupOnSensor,
       ReqdGroupOnSensor,
       ReqdRepl,
-      ReqdReplBasic
+      ReqdReplBasic,
+      No_Tip
     }
 
     public enum EnumInheritToolData
@@ -684,6 +685,8 @@ namespace daltaRa.Common
 			VERSETTE2,
 			XPipetteXT,
 			µSPEed,
+			// A tool type the workflow editor checks for
+			Sample_Container,
 			SPEED = SPEed,
 			Standard = STANDARD,
 			Syringe = SYRINGE,

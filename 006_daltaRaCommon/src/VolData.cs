@@ -62,6 +62,8 @@ namespace daltaRa.Common
 
         /// <summary>Tubes, and the volume in the last of them, the outputs need beyond the group.</summary>
         public int ExtraOutput_Tubes;
+        /// <summary>Further source tubes the group would need beyond its own.</summary>
+        public int ExtraSource_Tubes;
         public float ExtraOutput_TubeVolume;
     }
 

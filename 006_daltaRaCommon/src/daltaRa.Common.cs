@@ -952,6 +952,9 @@ namespace daltaRa.Common
         VortexMixType,
         WashWasteStation,
         WasteTubeDispensePos,
+        // Variables the workflow editor checks by name
+        DESIRED_SAMPLE_VOLUME,
+        SAMPLE_TUBE_LOCATION,
         ASPIRATE_VOLUME = Aspirate_Volume,
         CYCLES = Cycles,
         DILUENT_VOLUME = Diluent_Volume,

@@ -158,6 +158,22 @@ namespace daltaRa.Database
             }
         }
 
+        int m_sortOrder;
+        /// <summary>
+        /// Where the task stands in the editor's task lists (the task's gTaskSortOrder key).
+        /// </summary>
+        [Column]
+        public int SortOrder
+        {
+            get { return m_sortOrder; }
+            set
+            {
+                OnPropertyChanging("SortOrder");
+                m_sortOrder = value;
+                RaisePropertyChanged("SortOrder");
+            }
+        }
+
         [Column(DbType = K_DBTYPE_VERSION)]
         public string Version
         {

@@ -167,7 +167,7 @@ namespace daltaRa.Database
 		/// <param name="userName">The key to retrieve from the collection by User Name.</param>
 		/// <param name="throwException">Indicates whether an exception is thrown if the item is not found.</param>
 		/// <returns>The <see cref="DbUser"/> from the user collection.</returns>
-		public DbUser GetSingleByUserName(String userName, Boolean throwException)
+		public DbUser GetSingleByUserName(String userName, Boolean throwException = false)
 		{
 			if (ContainsUserName(userName))
 			{

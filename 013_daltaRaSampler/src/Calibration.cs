@@ -52,6 +52,17 @@ namespace daltaRa.Sampler
 
         public bool ApplyCalibration { get; set; } = true;
         public bool ApplyCalibration_Z { get; set; } = true;
+
+        /// <summary>
+        /// The axes a calibration covers, one character per axis in the calibration page's order
+        /// ("1" calibrates it), as the page sets them before starting.
+        /// </summary>
+        public string CalibAxes { get; private set; } = "111111";
+
+        public void SetCalibAxis(string axes)
+        {
+            CalibAxes = axes;
+        }
         public bool CalibDataLoaded { get; private set; }
 
         // The axes a deck calibration run starts with selected.

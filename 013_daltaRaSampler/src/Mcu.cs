@@ -26,6 +26,8 @@ namespace daltaRa.Sampler
         FF_INIT_FAILURE = 13,
         FF_INIT_TOUCH_FAIL = 14,
         FF_POSSIBLY_NO_COMMS = 20,
+        // The gripper tool met an obstruction (the buzzer stays quiet for it)
+        GripperObstructed = 21,
         // Names the commands use
         NoFault = FF_NONE,
         BUMPER = FF_BUMPER,

@@ -124,6 +124,9 @@ namespace daltaRa.Sampler
             Never,
             Once,
             Continuously,
+            // Names the pages use: no reading on the DC supply, a steady reading on battery
+            Disabled = Never,
+            Battery = Continuously,
 
         }
 
@@ -131,7 +134,8 @@ namespace daltaRa.Sampler
         
                 successful,
                 failed,
-                unknown
+                unknown,
+                FailedBecauseOfIncompatibleFirmwareVersion
             }
 
         public enum FootMoveMode
@@ -165,7 +169,11 @@ namespace daltaRa.Sampler
         {
             Unknown,
             DCPower,
-            Battery
+            Battery,
+            // Names the pages use
+            power = DCPower,
+            DCPowerSupply = DCPower,
+            BackUpBattery = Battery
         }
 
         public enum ProbeInstall
@@ -175,6 +183,9 @@ namespace daltaRa.Sampler
             reported_False,
             confirmed_True,
             confirmed_False,
+            // Names the calibration page uses
+            Yes = confirmed_True,
+            No = confirmed_False,
         }
 
         public enum EnumHardware

@@ -112,6 +112,25 @@ namespace daltaRa.Tasks.Common
         public int TaskGroupsInWf { get; set; }
 
         public bool IsFirstTaskInGroup { get { return TaskNo == 0; } }
+        public bool IsFirstTaskInWorkflow { get { return GroupNo == 0 && TaskNo == 0; } }
+
+        /// <summary>
+        /// Faults found beside the validator's own (shown on the error list's Warnings tab).
+        /// </summary>
+        public List<string> ExtraErrorList = new List<string>();
+
+        /// <summary>
+        /// Takes the values of another task (its fields, shared references and all) into this one.
+        /// </summary>
+        public void ShallowClone(wfTaskBase source)
+        {
+            for (Type t = source.GetType(); t != null && t != typeof(object); t = t.BaseType)
+            {
+                if (!t.IsAssignableFrom(GetType())) continue;
+                foreach (var field in t.GetFields(System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.DeclaredOnly))
+                    field.SetValue(this, field.GetValue(source));
+            }
+        }
         public bool IsLastTaskInGroup { get { return TaskNo >= TasksInGroup; } }
         public bool IsLastTaskInWorkflow { get { return IsLastTaskInGroup && GroupNo >= TaskGroupsInWf; } }
 

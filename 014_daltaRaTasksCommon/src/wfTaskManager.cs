@@ -145,7 +145,8 @@ namespace daltaRa.Tasks.Common
                         && dbItem.BaseName == task.BaseName
                         && dbItem.FileName == type.Module.Name
                         && dbItem.IsVisible == task.IsVisible 
-                        && dbItem.EditTaskType==task.EditTaskType)
+                        && dbItem.EditTaskType==task.EditTaskType
+                        && dbItem.SortOrder == task.SortOrder)
                     {
                         // do nothing changed.
                     }
@@ -157,6 +158,7 @@ namespace daltaRa.Tasks.Common
                         dbItem.FileName = type.Module.Name;
                         dbItem.IsVisible = task.IsVisible;
                         dbItem.EditTaskType = task.EditTaskType;
+                        dbItem.SortOrder = task.SortOrder;
 
                         SysData.UofW.Tasks.SaveChanges();
                     }
@@ -172,6 +174,7 @@ namespace daltaRa.Tasks.Common
                     dbItem.FileName = type.Module.Name;
                     dbItem.EditTaskType = task.EditTaskType;
                     dbItem.IsVisible = task.IsVisible;
+                    dbItem.SortOrder = task.SortOrder;
                     SysData.UofW.Tasks.SaveChanges();
                 }
             }
@@ -190,6 +193,7 @@ namespace daltaRa.Tasks.Common
                 dbItem.FileName = type.Module.Name;
                 dbItem.EditTaskType = task.EditTaskType;
                 dbItem.IsVisible = task.IsVisible;
+                dbItem.SortOrder = task.SortOrder;
                 SysData.UofW.Tasks.Add(dbItem);
                 SysData.UofW.Tasks.SaveChanges();
             }

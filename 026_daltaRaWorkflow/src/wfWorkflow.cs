@@ -1356,7 +1356,7 @@ namespace daltaRa.Workflow
             return WFRunRestore.LoadRecoveryWF(wf, failedWfRecoveryObject);
         }
 
-        public void ResetWFRacks(bool preloadAccessories)
+        public void ResetWFRacks(bool preloadAccessories = false)
         {
             // Clear the DeviceBank
             if (DeckData.gWFRacks == null)

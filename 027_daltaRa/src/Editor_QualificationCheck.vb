@@ -336,7 +336,7 @@ Public Class Editor_QualificationCheck
         ' The current standard date string is passed into the signature as part of the signed
         ' content.
         Dim standardDateString = New Common.daltaRaDateTime().GetStandardDateString
-        Dim sign As Boolean = Helpers.SignDocument(Me, sender.Tag.ToString.Replace("_", " "), sender.Tag, ElectronicSignatures.ElectronicRecordType.QualificationCheck, standardDateString)
+        Dim sign As Boolean = Helpers.SignDocument(Me, sender.Tag.ToString.Replace("_", " "), sender.Tag, ElectronicSignatures.ElectronicRecordType.IqPqOqConfirmation, standardDateString)
         If sign = True Then
             ' The last event is read again after signing so that the panel shows the signature
             ' just made, not the one cached when the form opened.

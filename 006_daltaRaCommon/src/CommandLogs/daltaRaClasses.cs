@@ -1356,6 +1356,9 @@ namespace daltaRa.Common
         Vargroup,
         VOLUMELINE,
         Widget,
+        // Kinds of task variable the workflow editor offers
+        Dropdown_Select,
+        Keypad,
         text = String,
         BOOL = Boolean,
         Bool = Boolean,
@@ -1409,7 +1412,15 @@ namespace daltaRa.Common
         WholeNumber = Numeric_Integer,
         YN = Boolean,
         ComboBox = List,
-        RadioButtonGroup = List
+        RadioButtonGroup = List,
+        SByte = Numeric_Integer,
+        TimeSpan = Time,
+        Numeric_Parms = Numeric_Single,
+        NumericUnits = Numeric_Single,
+        DoubleNumeric = Numeric_Single,
+        DateTime = Time,
+        Alpha_Numeric = String,
+        Text_Data = Label
     }
 
     /// <summary>

@@ -171,7 +171,7 @@ namespace daltaRa.Presentation.DataModels
         /// <param name="workflowID"></param>
         /// <param name="loadOptions"></param>
         /// <returns></returns>
-        public virtual wfWorkflow Load(string workflowID, wfLoadOptions loadOptions)
+        public virtual wfWorkflow Load(string workflowID, wfLoadOptions loadOptions = wfLoadOptions.All)
         {
             // The second argument to GetSingle is passed here but not by the other lookups;
             // dbWorkflow is dereferenced below without a null check.
