@@ -1619,7 +1619,7 @@ Public Class Main
             DoWorkflowValidation()
             If saveValidationWFReports Then
 
-                Dim wfValidationRepotModel As New PresentationLayer.Models.WorkflowReportModel(New ApplicationLayer.WorkflowReports.WorkflowReportsController(New BusinessLayer.WorkflowReports.WorkflowReportsService()), New ApplicationLayer.Export.ExportController(New BusinessLayer.ExportService))
+                Dim wfValidationRepotModel As New PresentationLayer.Models.WorkflowReportModel(New ApplicationLayer.WorkflowReports.WorkflowReportsController(New BusinessLayer.WorkflowReports.WorkflowReportsService()), New ApplicationLayer.Export.ExportController(New BusinessLayer.ExportService(False, "")))
                 Dim myExportWorkflowReportResult = wfValidationRepotModel.ExportWorkflowReportToCSV(WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID)
             End If
             EditWorkFlow = Nothing
