@@ -25,6 +25,12 @@ Public Class BaseDeckForm
     Public pnl_TopviewToolRack As pnl_SimplePanel
     Public TopViewTools(gToolStationsSize) As but_TubeButton
     Public TopViewRack(22) As pnl_SimplePanel
+    ''' <summary>
+    ''' The racks drawn from the front, and the strip that covers the deck's edge under them (the
+    ''' run screen draws both).
+    ''' </summary>
+    Public FrontViewRacks(22) As pnl_SimplePanel
+    Public coverstrip As pnl_SimplePanel
     Public PosLabel(16) As pnl_SimplePanel
     Public RunDeckScaling As Single
     Public Shared VortexMsg(VortexMixer.MaxVortexMixers - 1) As pnl_SimplePanel
@@ -358,7 +364,7 @@ Public Class BaseDeckForm
     End Sub
 
     'rems in seconds
-    Public Sub ShowVortexMixerMsg(status As Boolean, rems As Integer, accessoryAddress As Int16)
+    Public Sub ShowVortexMixerMsg(status As Boolean, Optional rems As Integer = 0, Optional accessoryAddress As Int16 = 0)
         Try
             ' accessoryAddress is 1-based. A bad address is caught and written to the console.
             Dim stirrer = VortexMsg(accessoryAddress - 1)

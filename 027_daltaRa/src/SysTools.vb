@@ -163,6 +163,16 @@ Module SysTools
         Return CInt(int) * SystemSettings.scalefactor
     End Function
 
+    ''' <summary>
+    ''' sn for the pages that always fill the screen (the viewers): the screen-size percent that
+    ''' windowed pages are scaled by is left out.
+    ''' </summary>
+    Public Function Fixed_sn(ByVal int As Object) As Integer
+        Dim scale As Single = SystemSettings.scalefactor
+        If Not AppGlobals.DISPLAY.isFullScreen AndAlso SystemSettings.ScreenSizePercent > 0 Then scale = scale * 100.0F / SystemSettings.ScreenSizePercent
+        Return CInt(CInt(int) * scale)
+    End Function
+
 
     Public Enum VarsSortType
         ByPriority
@@ -236,6 +246,7 @@ Module SysTools
 
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetTextHeight(ByVal text As String, ByVal c As System.Windows.Forms.Control, ByVal f As Font) As Integer
         Dim sg As SizeF = New SizeF()
         Dim grf As Graphics = c.CreateGraphics()
@@ -419,6 +430,7 @@ DefaultReturn:
     End Sub
 
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function GetTextWidth(ByVal text As String, ByVal c As System.Windows.Forms.Control, Optional ByVal f As Font = Nothing) As Integer
         Dim sg As SizeF = New SizeF()
         If f Is Nothing Then
@@ -535,7 +547,7 @@ DefaultReturn:
     End Sub
 
 
-    Public Sub DoScrollGesture(ByVal sender As Object, ByVal NoOfButs As Integer, ByVal NoOfVisButs As Integer, ByRef scrollPanel As pnl_SimplePanel, ByRef scrollpanelHolder As pnl_SimplePanel, ByRef UpArrow As Object, ByRef dwnArrow As Object, ByVal Val As Single)
+    Public Sub DoScrollGesture(ByVal sender As Object, ByVal NoOfButs As Integer, ByVal NoOfVisButs As Integer, ByRef scrollPanel As pnl_SimplePanel, ByRef scrollpanelHolder As pnl_SimplePanel, ByRef UpArrow As Object, ByRef dwnArrow As Object, Optional ByVal Val As Single = 0)
 
         Try
             ' Content that fits inside the holder and is not offset cannot scroll. Any error while
@@ -852,7 +864,7 @@ DefaultReturn:
     Public frmNotes As FrmDialog = Nothing
 
     Private m_hideCenterFrame As Boolean = False
-    Public Sub WaitDisplay(ByVal Owner As Form, ByVal STATUS As Boolean, Optional ByVal Txt As String = "", Optional ByVal AuxTxt As String = "", Optional ByVal pos As Point = Nothing, Optional ByVal size As Size = Nothing, Optional ByVal overlay As but_Button = Nothing, Optional ByVal myfont As Drawing.Font = Nothing, Optional ByVal disptime As Integer = -1)
+    Public Sub WaitDisplay(Optional ByVal Owner As Form = Nothing, Optional ByVal STATUS As Boolean = False, Optional ByVal Txt As String = "", Optional ByVal AuxTxt As String = "", Optional ByVal pos As Point = Nothing, Optional ByVal size As Size = Nothing, Optional ByVal overlay As but_Button = Nothing, Optional ByVal myfont As Drawing.Font = Nothing, Optional ByVal disptime As Integer = -1)
 
         If STATUS Then
             ' A Point or Size of (0,0) equals Nothing, so an explicit origin or zero size is also
@@ -901,10 +913,10 @@ DefaultReturn:
 
         'Number of seconds remaining in the day
         'Use this value to avoid problems if we pass midnight
-        Time_Remaining = 86400 - Timer
+        Time_Remaining = 86400 - DateAndTime.Timer
 
         'Number of seconds from Start Of Day to Now
-        TWhen_Started = Timer
+        TWhen_Started = DateAndTime.Timer
 
         'Do while we haven't passed midnight yet
         If MySeconds > Time_Remaining Then
@@ -925,9 +937,9 @@ DefaultReturn:
 
         Do
             If Not Precalculated Then
-                If Timer < TWhen_Started Then Precalculated = True
+                If DateAndTime.Timer < TWhen_Started Then Precalculated = True
             End If
-            If (Precalculated = True) And (Timer >= FinalTimer) Then Exit Do
+            If (Precalculated = True) And (DateAndTime.Timer >= FinalTimer) Then Exit Do
 
         Loop
 

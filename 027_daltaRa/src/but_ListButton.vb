@@ -218,6 +218,57 @@ Partial Public Class but_ListButton
             _ExtraTag(index) = Value
         End Set
     End Property
+    ''' <summary>
+    ''' The ExtraTag slots by the names the pages use: button(0), .Item(0), .Group(0) and
+    ''' .Particle(0) all read and write the same slots.
+    ''' </summary>
+    Default Public Property Item(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
+    Public Property Group(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
+    Public Property Particle(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
+    Private _Index(10) As Object
+    ''' <summary>
+    ''' What the button stands for, by slot: .Index is slot 0 (a rack, needle or deck position),
+    ''' .Index(1) the next.
+    ''' </summary>
+    Public Property Index(Optional ByVal slot As Integer = 0) As Object
+        Get
+            If slot > 10 Then Return Nothing
+            Return _Index(slot)
+        End Get
+        Set(ByVal Value As Object)
+            If slot <= 10 Then _Index(slot) = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The value the button shows while nothing is chosen (-1 for none).
+    ''' </summary>
+    Public Property NotSelected As Integer = -1
+
     Private _Locked As Boolean = False
     Public Property Locked() As Boolean
         Get
