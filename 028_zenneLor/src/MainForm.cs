@@ -16,28 +16,33 @@ namespace zenneLor
         /// The trailing space separates the prefix from the date part, which is appended later as
         /// "&lt;year&gt; Mon dd.txt".
         /// </summary>
-        private const string DEBUG_FILE = "C:/ProgramData/daltaRa/Debug/Debug ";
-        private const string COMMAND_DEBUG_FILE = "C:/ProgramData/daltaRa/Debug/Commands/DebugCommands ";
-        private const string COMMAND_DEBUG_RAW_FILE = "C:/ProgramData/daltaRa/Debug/Commands/DebugCommandsRaw ";
-        private const string AUDIT_FILE = "C:/ProgramData/daltaRa/Audit/Audit ";
-        private const string DATABASE_FILE = "C:/ProgramData/daltaRa/Database/daltaRa.sdf";
-        private const string DATABASE_FILE_REPORTS = "C:/ProgramData/daltaRa/Reports/WFRunDataBase.sdf";
-        private const string RUN_FILE = "C:/ProgramData/daltaRa/Debug/RunData.txt";
-        private const string DB_ERRORS_FILE = "C:/ProgramData/daltaRa/Debug/DatabaseErrorLog.txt";
+        /// <summary>
+        /// The program's data folder (C:/ProgramData/daltaRa on Windows), with '/' separators as
+        /// the paths below are split on '/'.
+        /// </summary>
+        private static readonly string PROGRAM_DATA = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "daltaRa").Replace('\\', '/');
+        private static readonly string DEBUG_FILE = PROGRAM_DATA + "/Debug/Debug ";
+        private static readonly string COMMAND_DEBUG_FILE = PROGRAM_DATA + "/Debug/Commands/DebugCommands ";
+        private static readonly string COMMAND_DEBUG_RAW_FILE = PROGRAM_DATA + "/Debug/Commands/DebugCommandsRaw ";
+        private static readonly string AUDIT_FILE = PROGRAM_DATA + "/Audit/Audit ";
+        private static readonly string DATABASE_FILE = PROGRAM_DATA + "/Database/daltaRa.sdf";
+        private static readonly string DATABASE_FILE_REPORTS = PROGRAM_DATA + "/Reports/WFRunDataBase.sdf";
+        private static readonly string RUN_FILE = PROGRAM_DATA + "/Debug/RunData.txt";
+        private static readonly string DB_ERRORS_FILE = PROGRAM_DATA + "/Debug/DatabaseErrorLog.txt";
 
-        private const string WORKFLOWS_DIR = "C:/ProgramData/daltaRa/Workflows";
-        private const string CALIBRATION_DIR = "C:/ProgramData/daltaRa/CalibrationData";
-        private const string ACCESSORIES_DIR = "C:/ProgramData/daltaRa/Data/Accessories";
-        private const string INIT_DATA_FILE = "C:/ProgramData/daltaRa/Debug/InitData.txt";
-        private const string SETTINGS_DIR = "C:/ProgramData/daltaRa/Data/Settings";
-        private const string RACK_CLASSES_DIR = "C:/ProgramData/daltaRa/Data/RackClasses";
-        private const string TOOL_CLASSES_DIR = "C:/ProgramData/daltaRa/Data/ToolClasses";
-        private const string SUB_TOOL_CLASSES_DIR = "C:/ProgramData/daltaRa/Data/SubToolClasses";
+        private static readonly string WORKFLOWS_DIR = PROGRAM_DATA + "/Workflows";
+        private static readonly string CALIBRATION_DIR = PROGRAM_DATA + "/CalibrationData";
+        private static readonly string ACCESSORIES_DIR = PROGRAM_DATA + "/Data/Accessories";
+        private static readonly string INIT_DATA_FILE = PROGRAM_DATA + "/Debug/InitData.txt";
+        private static readonly string SETTINGS_DIR = PROGRAM_DATA + "/Data/Settings";
+        private static readonly string RACK_CLASSES_DIR = PROGRAM_DATA + "/Data/RackClasses";
+        private static readonly string TOOL_CLASSES_DIR = PROGRAM_DATA + "/Data/ToolClasses";
+        private static readonly string SUB_TOOL_CLASSES_DIR = PROGRAM_DATA + "/Data/SubToolClasses";
         /// <summary>
         /// Trailing space for the same reason; the day's output is named after the prefix plus the
         /// date part.
         /// </summary>
-        private const string OUTPUT_DIR = "C:/ProgramData/daltaRa/Output/Workflow Output ";
+        private static readonly string OUTPUT_DIR = PROGRAM_DATA + "/Output/Workflow Output ";
 
         private const string DEBUG_DATA_ADDITION_TO_FOLDER_NAME = "-DEBUG-DALTARA";
         private const string LOG_ERROR_SEPERATOR = "\n";
@@ -49,7 +54,7 @@ namespace zenneLor
         /// The package folder and zip are created here. The installer logs are also read from this
         /// directory.
         /// </summary>
-        private string packagedContentsPath = "C:/daltaRa";
+        private string packagedContentsPath = (Path.GetPathRoot(AppDomain.CurrentDomain.BaseDirectory) + "daltaRa").Replace('\\', '/');
         private string version = "daltaRa Debug Packager v0.56";
         private bool includeWorkflows = true;
 
@@ -290,10 +295,10 @@ namespace zenneLor
                     System.IO.Directory.CreateDirectory(installerLogsFolderName);
 
                     // Process the list of files found in the directory.
-                    string[] fileEntries = System.IO.Directory.GetFiles("C:\\daltaRa");
+                    string[] fileEntries = System.IO.Directory.GetFiles(packagedContentsPath);
                     for (int i = 0; i < fileEntries.Count(); i++)
                         if (fileEntries[i].Contains("InstallerLog_"))
-                            Copy(fileEntries[i], installerLogsFolderName + "/" + fileEntries[i].Split('\\')[2]);
+                            Copy(fileEntries[i], installerLogsFolderName + "/" + Path.GetFileName(fileEntries[i]));
                 }
                 catch (Exception ex)
                 {

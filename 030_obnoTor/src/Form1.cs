@@ -30,17 +30,17 @@ namespace obnoTor
         /// Staging folder. Each non-empty category gets a subfolder here, and that subfolder
         /// becomes a top-level entry in the archive.
         /// </summary>
-        public static string updateFolderLocation = @"C:\daltaRa\daltaRaUpdates";
+        public static string updateFolderLocation = Path.Combine(Path.GetPathRoot(AppDomain.CurrentDomain.BaseDirectory), "daltaRa", "daltaRaUpdates");
         /// <summary>
         /// This path lies inside the staging folder, so the finished .eupdate sits next to the
         /// staged category folders.
         /// </summary>
-        public static string updateFilePath = @"C:\daltaRa\daltaRaUpdates\daltaRaUpdate";
+        public static string updateFilePath = Path.Combine(updateFolderLocation, "daltaRaUpdate");
         /// <summary>
         /// This path lies outside the staging folder, so the temporary .zip is not swept into the
         /// archive being built from that folder.
         /// </summary>
-        public static string updateFileDestination = @"C:\daltaRa\daltaRaUpdate";
+        public static string updateFileDestination = Path.Combine(Path.GetPathRoot(AppDomain.CurrentDomain.BaseDirectory), "daltaRa", "daltaRaUpdate");
         public static string compressedUpdateFileExtension = "zip";
         public static string updateFileExtension = "eupdate";
 
