@@ -475,7 +475,7 @@ namespace daltaRa.Commands
         /// A single volume is wrapped into a one-element array, which NextVolumes and MaxAliquots
         /// treat as the same volume for every aliquot.
         /// </summary>
-        public VolData GotoReagentTube(EnumTaskType taskType, int targetAliquots, wfDeckGroup reagentGroup, wfDeckGroup dispenseToGroup, float reagentVolume, double needleInsert, PrimeVolumes pv, int cycle = 1, int startIndex = -1, bool SingleTube = false, bool showStatus = true)
+        public VolData GotoReagentTube(EnumTaskType taskType, int targetAliquots, wfDeckGroup reagentGroup, wfDeckGroup dispenseToGroup, float reagentVolume, double needleInsert, PrimeVolumes pv = null, int cycle = 1, int startIndex = -1, bool SingleTube = false, bool showStatus = true)
         {
             float[] vols = {reagentVolume};
             if (pv == null)
@@ -831,7 +831,7 @@ namespace daltaRa.Commands
         /// The zPos plus the size of the structure must reach at least the tube depth for X/Y
         /// movement to work properly.
         /// </summary>
-        public CompletionCode GotoCommand(DbRack rack, int physicalTubeNumber, float zPos, bool forTubeDetect, daltaRaSampler.MoveMode moveMode = daltaRaSampler.MoveMode.NoPreSelect)
+        public CompletionCode GotoCommand(DbRack rack, int physicalTubeNumber, float zPos, bool forTubeDetect = false, daltaRaSampler.MoveMode moveMode = daltaRaSampler.MoveMode.NoPreSelect)
         {   // -- zPos is the safety Z position of Z.  Z pos plus size of the structure should be
             // -- longer than or equal of the depth of the tube for X/Y movement to work properly.
 

@@ -9,7 +9,6 @@ using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 using daltaRa.Tasks.SPSPE;
 
-using _Room = daltaRa.Common.Room;
 using _STR = daltaRa.Common._STR;
 using VarName = daltaRa.Common.EnumVarName;
 using static daltaRa.Common.TaskData;
@@ -42,7 +41,7 @@ namespace daltaRa.Tasks.SPE_Base
             InputIsType = EnumGroupIs.Rack;
 
             // Edit Control Options
-            EditControl_Options = new List<EditControl> { EditControl.Volume, EditControl.Syringe };
+            EditControl_Options = new List<EditControl> { TaskData.EditControl.Volume, TaskData.EditControl.Syringe };
 
             // Aux Group
             HasAuxGroup = EnumHasGroup.Optional;
