@@ -13,14 +13,14 @@ namespace zenneLor
     public partial class MainForm : Form
     {
         /// <summary>
-        /// The trailing space separates the prefix from the date part, which is appended later as
-        /// "&lt;year&gt; Mon dd.txt".
-        /// </summary>
-        /// <summary>
         /// The program's data folder (C:/ProgramData/daltaRa on Windows), with '/' separators as
         /// the paths below are split on '/'.
         /// </summary>
         private static readonly string PROGRAM_DATA = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "daltaRa").Replace('\\', '/');
+        /// <summary>
+        /// The trailing space separates the prefix from the date part, which is appended later as
+        /// "&lt;year&gt; Mon dd.txt".
+        /// </summary>
         private static readonly string DEBUG_FILE = PROGRAM_DATA + "/Debug/Debug ";
         private static readonly string COMMAND_DEBUG_FILE = PROGRAM_DATA + "/Debug/Commands/DebugCommands ";
         private static readonly string COMMAND_DEBUG_RAW_FILE = PROGRAM_DATA + "/Debug/Commands/DebugCommandsRaw ";
@@ -473,7 +473,7 @@ namespace zenneLor
             if (files.Length == 0)
             {
                 // Logged when the folder is missing or empty.
-                log_file += "C:/ProgramData/daltaRa/Data/Accessories/AccData.accs file is missing!" + LOG_ERROR_SEPERATOR;
+                log_file += ACCESSORIES_DIR + "/AccData.accs file is missing!" + LOG_ERROR_SEPERATOR;
                 return;
             }
             else if (files.Length > 1)

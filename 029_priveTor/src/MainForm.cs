@@ -15,22 +15,26 @@ namespace priveTor
         private bool m_debug = false;
         private int  m_progressBarIncrement = 0;
 
-        private const String DATA_DIR = "C:\\ProgramData\\daltaRa";
-        private const String DALTARA_DIR = "C:\\Program Files (x86)\\daltaRa";
-        private const String MANIFEST_LOCATION_CURRENT = "C:\\Program Files (x86)\\daltaRa";
+        /// <summary>
+        /// The program's drive (C:\ on Windows), which holds the daltaRa folder and Program Files (x86).
+        /// </summary>
+        private static readonly String DRIVE = Path.GetPathRoot(AppDomain.CurrentDomain.BaseDirectory);
+        private readonly String DATA_DIR = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "daltaRa");
+        private readonly String DALTARA_DIR = Path.Combine(DRIVE, "Program Files (x86)", "daltaRa");
+        private readonly String MANIFEST_LOCATION_CURRENT = Path.Combine(DRIVE, "Program Files (x86)", "daltaRa");
         private const String MANIFEST_FILENAME = "daltaRaApp.exe.manifest";
         private String m_unzippedRestoreFilesLocation = "";
         private const String BACKUP_RESTORE_TOKEN = "daltaRa-RESTORE-BACKUP-";
-        private const String LOG_FILE = "C:\\daltaRa\\Current\\DaltaRa_RESTORE_LOG.txt";
-        private const String RESTORE_RESULTS_FILE = "C:\\daltaRa\\Current\\RestoreStatus.txt";
-        private const String MSI_VERSION_FILE = "C:\\daltaRa\\Current\\MsiVersion.txt";
-        private const string DALTARA_CURRENT_INSTALLER_MSI = "C:\\daltaRa\\Current\\Setup.msi";
-        private const string DALTARA_CURRENT_INSTALLER_EXE = "C:\\daltaRa\\Current\\setup.exe";
-        private const string DALTARA_RESTORED_INSTALLER_EXE = "C:\\daltaRa\\Current\\setup_temp.exe";
-        private const string DALTARA_RESTORED_INSTALLER_MSI = "C:\\daltaRa\\Current\\Setup_temp.msi";
+        private readonly String LOG_FILE = Path.Combine(DRIVE, "daltaRa", "Current", "DaltaRa_RESTORE_LOG.txt");
+        private readonly String RESTORE_RESULTS_FILE = Path.Combine(DRIVE, "daltaRa", "Current", "RestoreStatus.txt");
+        private readonly String MSI_VERSION_FILE = Path.Combine(DRIVE, "daltaRa", "Current", "MsiVersion.txt");
+        private readonly string DALTARA_CURRENT_INSTALLER_MSI = Path.Combine(DRIVE, "daltaRa", "Current", "Setup.msi");
+        private readonly string DALTARA_CURRENT_INSTALLER_EXE = Path.Combine(DRIVE, "daltaRa", "Current", "setup.exe");
+        private readonly string DALTARA_RESTORED_INSTALLER_EXE = Path.Combine(DRIVE, "daltaRa", "Current", "setup_temp.exe");
+        private readonly string DALTARA_RESTORED_INSTALLER_MSI = Path.Combine(DRIVE, "daltaRa", "Current", "Setup_temp.msi");
         private String m_log_file = "";
         private String m_backupFile = "";
-        private String m_backupPath = "C:\\daltaRa";
+        private String m_backupPath = Path.Combine(DRIVE, "daltaRa");
         private String m_backupFileAndPath = "";
         private ProcessWindowStyle m_windowStyle = ProcessWindowStyle.Hidden;
         private string[] months = new string[13] { "", "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec" };
@@ -75,38 +79,38 @@ namespace priveTor
             }
 
             string all_args = String.Join(" ", args.Take(args.Length - 1));
-            m_unzippedRestoreFilesLocation = all_args.Replace("/", "\\");
+            m_unzippedRestoreFilesLocation = all_args.Replace('/', Path.DirectorySeparatorChar);
             if(!DirectoryExists(m_unzippedRestoreFilesLocation)) 
             { 
                 Environment.Exit(0); 
             }
 
-            if(!DirectoryExists(m_unzippedRestoreFilesLocation + "\\DALTARA")) 
+            if(!DirectoryExists(Path.Combine(m_unzippedRestoreFilesLocation, "DALTARA"))) 
             { 
                 Environment.Exit(0); 
             }
 
-            if (!FileExists(m_unzippedRestoreFilesLocation + "\\DALTARA\\" + MANIFEST_FILENAME)) 
+            if (!FileExists(Path.Combine(m_unzippedRestoreFilesLocation, "DALTARA", MANIFEST_FILENAME))) 
             { 
                 Environment.Exit(0); 
             }
 
-            if (!DirectoryExists(m_unzippedRestoreFilesLocation + "\\DATA")) 
+            if (!DirectoryExists(Path.Combine(m_unzippedRestoreFilesLocation, "DATA"))) 
             { 
                 Environment.Exit(0); 
             }
 
-            if (!DirectoryExists(m_unzippedRestoreFilesLocation + "\\INSTALLER")) 
+            if (!DirectoryExists(Path.Combine(m_unzippedRestoreFilesLocation, "INSTALLER"))) 
             { 
                 Environment.Exit(0); 
             }
 
-            if (!FileExists(m_unzippedRestoreFilesLocation + "\\INSTALLER\\setup.exe")) 
+            if (!FileExists(Path.Combine(m_unzippedRestoreFilesLocation, "INSTALLER", "setup.exe"))) 
             {
                 Environment.Exit(0);
             }
 
-            if (!FileExists(m_unzippedRestoreFilesLocation + "\\INSTALLER\\Setup.msi")) 
+            if (!FileExists(Path.Combine(m_unzippedRestoreFilesLocation, "INSTALLER", "Setup.msi"))) 
             {
                 Environment.Exit(0);
             }
@@ -174,6 +178,12 @@ namespace priveTor
                 m_log_file = ex.Message + "\n";
                 Rollback(ex.Message);
             }
+            // The steps return their errors instead of throwing them: one past the point of no
+            // return is rolled back in the same way.
+            if (m_log_file.Length > 0)
+            {
+                Rollback(m_log_file);
+            }
             DeleteBackupFolder();
             File.WriteAllText(LOG_FILE, GetDateAndTime() + "  -  " + m_log_file);
             Environment.Exit(0);
@@ -238,7 +248,7 @@ namespace priveTor
         }
         private String RunRestore()
         {
-            string versionToRestore = GetVersionFromManifest(m_unzippedRestoreFilesLocation + "\\DALTARA", MANIFEST_FILENAME);
+            string versionToRestore = GetVersionFromManifest(Path.Combine(m_unzippedRestoreFilesLocation, "DALTARA"), MANIFEST_FILENAME);
             string returnResults = "";
 
             this.infoLabel.Text = "Restoring daltaRa Software Version: " + versionToRestore + "...";
@@ -397,8 +407,8 @@ namespace priveTor
                         File.Delete(DALTARA_RESTORED_INSTALLER_MSI);
                     }
                     
-                    File.Copy(m_unzippedRestoreFilesLocation + "\\INSTALLER\\setup.exe", DALTARA_RESTORED_INSTALLER_EXE);
-                    File.Copy(m_unzippedRestoreFilesLocation + "\\INSTALLER\\Setup.msi", DALTARA_RESTORED_INSTALLER_MSI);
+                    File.Copy(Path.Combine(m_unzippedRestoreFilesLocation, "INSTALLER", "setup.exe"), DALTARA_RESTORED_INSTALLER_EXE);
+                    File.Copy(Path.Combine(m_unzippedRestoreFilesLocation, "INSTALLER", "Setup.msi"), DALTARA_RESTORED_INSTALLER_MSI);
 
                     if (Directory.Exists(m_unzippedRestoreFilesLocation))
                     {
@@ -428,7 +438,7 @@ namespace priveTor
             bool threadFinished = false;
             String errors = "";
             Thread thread = new Thread(() => {
-                errors = RestoreSnapshot(m_unzippedRestoreFilesLocation + "\\DATA");
+                errors = RestoreSnapshot(Path.Combine(m_unzippedRestoreFilesLocation, "DATA"));
                 threadFinished = true;
             });
             thread.SetApartmentState(ApartmentState.MTA);
@@ -511,11 +521,11 @@ namespace priveTor
                 }
                 if (Directory.Exists(DATA_DIR))
                 {
-                    DirectoryCopy(DATA_DIR, folderName + "\\DATA", true);
+                    DirectoryCopy(DATA_DIR, Path.Combine(folderName, "DATA"), true);
                 }
                 if (Directory.Exists(DALTARA_DIR))
                 {
-                    DirectoryCopy(DALTARA_DIR, folderName + "\\DALTARA", true);
+                    DirectoryCopy(DALTARA_DIR, Path.Combine(folderName, "DALTARA"), true);
                 }
             }
             catch (Exception ex)
@@ -528,13 +538,13 @@ namespace priveTor
         {
             try
             {
-                if (!Directory.Exists(GetBackupFolderNameAndPath() + "\\DATA"))
+                if (!Directory.Exists(Path.Combine(GetBackupFolderNameAndPath(), "DATA")))
                 {
-                    return "Rollback Error - The data folder to rollback (revert the restore operation) does not exist or could not be found at: \n" + GetBackupFolderNameAndPath() + "\\DATA";
+                    return "Rollback Error - The data folder to rollback (revert the restore operation) does not exist or could not be found at: \n" + Path.Combine(GetBackupFolderNameAndPath(), "DATA");
                 }
                 if (!File.Exists(DALTARA_CURRENT_INSTALLER_MSI))
                 {
-                    return "Rollback Error - The daltaRa Installer to rollback (revert the restore operation) does not exist or could not be found at: \nC:\\daltaRa\\Current\\Setup.msi";
+                    return "Rollback Error - The daltaRa Installer to rollback (revert the restore operation) does not exist or could not be found at: \n" + DALTARA_CURRENT_INSTALLER_MSI;
                 }
                 if (Directory.Exists(DALTARA_DIR))
                 {
@@ -545,7 +555,7 @@ namespace priveTor
                     Directory.Delete(DATA_DIR, true);
                 }
 
-                DirectoryCopy(GetBackupFolderNameAndPath() + "\\DATA", "C:\\ProgramData\\daltaRa\\Data", true);
+                DirectoryCopy(Path.Combine(GetBackupFolderNameAndPath(), "DATA"), DATA_DIR, true);
                 this.Install(DALTARA_CURRENT_INSTALLER_MSI);
                 this.DeleteBackupFolder();
             }
@@ -570,7 +580,7 @@ namespace priveTor
             string suffix = now.Day + "-" + months[now.Month] + "-" + now.Year;
             m_backupFile = BACKUP_RESTORE_TOKEN + suffix + "-" + prefix;
 
-            m_backupFileAndPath = m_backupPath + "\\" + m_backupFile;
+            m_backupFileAndPath = Path.Combine(m_backupPath, m_backupFile);
             return m_backupFileAndPath;
         }
         private String DeleteCurrentInstallation()
@@ -581,23 +591,23 @@ namespace priveTor
                 {
                     if (!File.Exists(DALTARA_CURRENT_INSTALLER_MSI))
                     {
-                        return "Error - Current daltaRa Installer Missing: C:\\daltaRa\\Current\\Setup.msi" + "This is required in case a rollback is needed.";
+                        return "Error - Current daltaRa Installer Missing: " + DALTARA_CURRENT_INSTALLER_MSI + "This is required in case a rollback is needed.";
                     }
-                    if (!Directory.Exists(GetBackupFolderNameAndPath() + "\\DALTARA"))
+                    if (!Directory.Exists(Path.Combine(GetBackupFolderNameAndPath(), "DALTARA")))
                     {
-                        return "Error - Backup Missing: " + GetBackupFolderNameAndPath() + "\\DALTARA";
+                        return "Error - Backup Missing: " + Path.Combine(GetBackupFolderNameAndPath(), "DALTARA");
                     }
                     this.Uninstall();
                 }
                 if (Directory.Exists(DATA_DIR))
                 {
-                    if (Directory.Exists(GetBackupFolderNameAndPath() + "\\DATA"))
+                    if (Directory.Exists(Path.Combine(GetBackupFolderNameAndPath(), "DATA")))
                     {
                         Directory.Delete(DATA_DIR, true);
                     }
                     else
                     {
-                        return "Error - Backup Missing: " + GetBackupFolderNameAndPath() + "\\DATA";
+                        return "Error - Backup Missing: " + Path.Combine(GetBackupFolderNameAndPath(), "DATA");
                     }
                 }
                 return "";
@@ -611,14 +621,14 @@ namespace priveTor
         {
             try
             {
-                String msiFile = m_unzippedRestoreFilesLocation + "\\INSTALLER\\Setup.msi";
+                String msiFile = Path.Combine(m_unzippedRestoreFilesLocation, "INSTALLER", "Setup.msi");
                 if (!File.Exists(msiFile))
                 {
                     return "Error - The daltaRa Installer required does not exist or could not be found: \n" + msiFile;
                 }
                 DirectoryCopy(sourceLocation_DATA, DATA_DIR, true);
-                this.Install(m_unzippedRestoreFilesLocation + "\\INSTALLER\\Setup.msi");
-                String updatesFolder = DALTARA_DIR + "\\Updates";
+                this.Install(Path.Combine(m_unzippedRestoreFilesLocation, "INSTALLER", "Setup.msi"));
+                String updatesFolder = Path.Combine(DALTARA_DIR, "Updates");
                 if(Directory.Exists(updatesFolder))
                 {
                     Directory.Delete(updatesFolder, true);
@@ -678,9 +688,9 @@ namespace priveTor
             char space = ' ';
             try
             {
-                if (Directory.Exists(manifestLocation) && File.Exists(manifestLocation + "\\" + manifestName))
+                if (Directory.Exists(manifestLocation) && File.Exists(Path.Combine(manifestLocation, manifestName)))
                 {
-                    string[] manifestLines = System.IO.File.ReadAllLines(manifestLocation + "\\" + manifestName);
+                    string[] manifestLines = System.IO.File.ReadAllLines(Path.Combine(manifestLocation, manifestName));
                     for (int i = 0; i < manifestLines.Length; i++)
                     {
                         if (manifestLines[i].Contains("<entryPoint>"))
@@ -826,7 +836,7 @@ namespace priveTor
         }
         private String RunDaltaraAndExit(bool rollingBack = false)
         {
-            String daltaraExePath = DALTARA_DIR.Replace("\\", "/") + "/daltaRaApp.exe";
+            String daltaraExePath = Path.Combine(DALTARA_DIR, "daltaRaApp.exe");
             try
             {
                 Process.Start(daltaraExePath);

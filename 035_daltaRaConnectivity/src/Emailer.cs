@@ -1,4 +1,7 @@
 using System;
+using System.Configuration;
+using System.Net;
+using System.Net.Configuration;
 using System.Net.Mail;
 using System.Diagnostics;
 
@@ -57,12 +60,34 @@ namespace daltaRa.Connectivity
 
         public static bool SendTestEmail(string address="") 
         {
-            return true; 
+            return SendEmail("daltaRa Test Email", "This is a test email from the daltaRa System.", address);
         }
 
+        /// <summary>
+        /// Sends the message through the mail server the program's configuration names
+        /// (system.net/mailSettings/smtp: host, port, sender and any account).
+        /// </summary>
+        /// <param name="address">The recipient; empty sends to the configured sender.</param>
+        /// <param name="password">The sender's password, when the server wants one.</param>
+        /// <returns>True if the server took the message.</returns>
         public static bool SendEmail(string Subject, string msg, string address = "", string password = "")
         {
-            return true;
+            try
+            {
+                var settings = (SmtpSection)ConfigurationManager.GetSection("system.net/mailSettings/smtp");
+                using (var client = new SmtpClient())
+                using (var mail = new MailMessage(settings.From, address == "" ? settings.From : address, Subject, msg))
+                {
+                    if (password != "")
+                        client.Credentials = new NetworkCredential(settings.From, password);
+                    client.Send(mail);
+                }
+                return true;
+            }
+            catch
+            {
+                return false;
+            }
         }
     }
 }
