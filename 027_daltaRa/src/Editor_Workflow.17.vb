@@ -112,6 +112,9 @@ Partial Public Class Editor_Workflow
         SelectedEdit
         Validate
         Highlight
+        VarsSelected
+        HLEdit
+        UnDef
     End Enum
 
 #End Region
@@ -381,7 +384,7 @@ Partial Public Class Editor_Workflow
         howManyTasksAreInWorkflow = GetTotalTasksInWorkflow()
 
         howManyTasksAreInWorkflow += numOfNewTasksToAdd
-        If Write_To_Console Then
+        If CommonSettings.Write_To_Console Then
             Console.WriteLine(String.Format("TASK COUNT:{0}", howManyTasksAreInWorkflow))
         End If
         If howManyTasksAreInWorkflow > maxAllowed Then

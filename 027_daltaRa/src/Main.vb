@@ -411,7 +411,7 @@ Public Class Main
                             Dim toolClassId As String = GetSplit(1, item, "_", False).Replace("]", "").Trim
                             If SysData.UofW.ToolClasses.Contains(toolClassId) And Not SysData.UofW.Tools.Contains(String.Format("#{0}", toolClassId)) Then
                                 'So we should configure a caloriTherm tool automatically for the user.
-                                CreateGenericTool(toolClassId, True, True)
+                                CommandBase.CreateGenericTool(toolClassId, True, True)
                             End If
                         End If
                     Next
@@ -1619,8 +1619,8 @@ Public Class Main
             DoWorkflowValidation()
             If saveValidationWFReports Then
 
-                Dim wfValidationRepotModel As New PresentationLayer.Models.WorkflowReportModel(New ApplicationLayer.WorkflowReports.WorkflowReportsController(New BusinessLayer.WorkflowReports.WorkflowReportsService()), New ApplicationLayer.Export.ExportController(New BusinessLayer.ExportService))
-                Dim myExportWorkflowReportResult = wfValidationRepotModel.ExportWorkflowReportToCSV(WorkflowRunTimeData.WorkflowRunID)
+                Dim wfValidationRepotModel As New PresentationLayer.Models.WorkflowReportModel(New ApplicationLayer.WorkflowReports.WorkflowReportsController(New BusinessLayer.WorkflowReports.WorkflowReportsService()), New ApplicationLayer.Export.ExportController(New BusinessLayer.ExportService(False, "")))
+                Dim myExportWorkflowReportResult = wfValidationRepotModel.ExportWorkflowReportToCSV(WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID)
             End If
             EditWorkFlow = Nothing
             Dim resultMsg As String = "Workflow Validated Successfully"
@@ -1795,7 +1795,7 @@ Public Class Main
                     Header_new.Show()
 
                 Case SubSubText(1, 1)
-                    Dim ViewAudit = New PresentationLayer.Viewer_AuditTrails()
+                    Dim ViewAudit = New Viewer_AuditTrails()
                     ViewAudit.Loadform(Me)
                     Header_new.Hide()
                     ViewAudit.ShowDialog(Me)

@@ -129,7 +129,7 @@ Partial Public Class Workflow_Run_2
 
         Dim exceptionHandled As Boolean = False
 
-        Header_New.HeaderButtons_Enabled(False, _
+        Global.daltaRa.Header_New.HeaderButtons_Enabled(False, _
                                      but_back_new, but_help_new, , but_settings_new)
 
         'set up available tools
@@ -535,7 +535,7 @@ Partial Public Class Workflow_Run_2
         For nTgrp = 0 To ActiveWorkFlow.TaskGroups.Count - 1
             For nTask = 0 To ActiveWorkFlow.TaskGroups(nTgrp).Tasks.Count - 1
 
-                If ActiveWorkFlow.TaskGroups(nTgrp).Tasks(nTask).ToolType <> EnumToolType.none Then
+                If ActiveWorkFlow.TaskGroups(nTgrp).Tasks(nTask).ToolType <> ToolData.EnumToolType.none Then
                     Return True
                 End If
 
@@ -564,14 +564,6 @@ Partial Public Class Workflow_Run_2
     End Sub
 #Region "Run Time"
 
-    Enum enumTimeClock
-        noComms
-        Reset
-        Start
-        Halt
-        Pause
-        Unpause
-    End Enum
     Public Sub RunTime_Clock(status As enumTimeClock)
         ' The 1 s tick interval is reapplied on every call.
         RunTime.Interval = 1000  '1 second
