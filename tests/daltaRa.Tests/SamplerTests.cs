@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Reflection;
 using daltaRa.BusinessLayer.Debug;
 using daltaRa.BusinessLayer.Import;
 using daltaRa.Common;
@@ -34,6 +35,10 @@ namespace daltaRa.Tests
             SysData.Dispose();
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
+            // The program hands its debug lines to the first audit trail service it makes (through
+            // SysDebug's event); that one writes to the folder removed below, so it is let go.
+            typeof(SysDebug).GetField("ReportAuditEventDebug", BindingFlags.Static | BindingFlags.NonPublic).SetValue(null, null);
+            SysDebug.methodPointerAdded = false;
             SysData.debugService = new DebugService();
             Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true);
         }
@@ -101,6 +106,21 @@ namespace daltaRa.Tests
 
             Assert.True(daltaRaSampler.Instance.WriteEEPROM(EEPROM.K_DATA_ADDRESS_START, 12.5f));
             Assert.Equal(12.5f, daltaRaSampler.Instance.ReadEEPROM_asFloat(EEPROM.K_DATA_ADDRESS_START));
+        }
+
+        [Fact]
+        public void PositionsSetInMillimetresAreReadBackFromTheInstrumentsSteps()
+        {
+            StartInstrument();
+            Assert.Equal(Port, daltaRaSampler.Instance.Connect(false, true, true));
+
+            Assert.Equal(CompletionCode.SUCCESS, daltaRaSampler.Instance.SecretSquirrel(X: 400, Z: 120, P: 35));
+            Assert.True(daltaRaSampler.Instance.GetPosition(false));
+
+            // One step is at most 0.03 mm.
+            Assert.Equal(400f, daltaRaSampler.Instance.mm_X, 1);
+            Assert.Equal(120f, daltaRaSampler.Instance.mm_Z, 1);
+            Assert.Equal(35f, daltaRaSampler.Instance.mm_P, 1);
         }
 
         [Fact]
