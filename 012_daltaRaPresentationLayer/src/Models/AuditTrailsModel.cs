@@ -23,7 +23,7 @@ namespace daltaRa.PresentationLayer.Models
         /// </summary>
         private static readonly AuditTrailsController _auditTrailsController = new AuditTrailsController(new AuditTrailsService());
 
-        public static void ReportAction(string auditActionType, string reportName, string auditDescriptionCode, params object[] arguments)
+        public static void ReportAction(string auditActionType, string reportName = "", string auditDescriptionCode = "", params object[] arguments)
         {
             _auditTrailsController.ReportAction(auditActionType, reportName, auditDescriptionCode, arguments);
         }
@@ -174,6 +174,7 @@ namespace daltaRa.PresentationLayer.Models
     {
         public const string OpenSoftware = "Open Software";
         public const string CloseSoftware = "Close Software";
+        public const string CloseApplication = CloseSoftware;
         public const string Login = "Login";
         public const string CreateRecord = "Create Record";
         public const string EditRecord = "Edit Record";
