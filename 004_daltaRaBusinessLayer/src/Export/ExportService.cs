@@ -276,6 +276,8 @@ namespace daltaRa.BusinessLayer
                 foreach (FileInfo file in source.GetFiles())
                 {
                     if (file.Name == excludeA || file.Name == excludeB) continue;
+                    // A link (such as a serial line's) is no file of the program or its data.
+                    if ((file.Attributes & FileAttributes.ReparsePoint) != 0) continue;
                     file.CopyTo(Path.Combine(destDir, file.Name), true);
                 }
                 if (copySubDirs)
