@@ -19,7 +19,6 @@ namespace daltaRa.Tests
     {
         public SamplerDatabase()
         {
-            DebugAudits.Unhook();
             daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
             daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.DatabaseFolder);
             // As the program starts: the audit trails, the main database, the workflow run log.
@@ -33,7 +32,6 @@ namespace daltaRa.Tests
 
         public void Dispose()
         {
-            DebugAudits.Unhook();
             SysData.Dispose();
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
