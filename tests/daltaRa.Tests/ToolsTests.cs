@@ -13,8 +13,10 @@ namespace daltaRa.Tests
 {
     /// <summary>
     /// The three tools beside the program, each driven through its own handlers under xvfb: 030 Update
-    /// Creator, 028 Debug Packager and 029 Restore.
+    /// Creator, 028 Debug Packager and 029 Restore. With the other tests that show forms, as Mono's
+    /// forms on two test threads at once can stop each other's message loops.
     /// </summary>
+    [Collection("ProgramDataFolder")]
     public class ToolsTests : IDisposable
     {
         private readonly string m_root = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
