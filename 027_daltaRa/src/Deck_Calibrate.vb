@@ -235,7 +235,7 @@ Public Class Deck_Calibrate
     ''' the graphic handler.
     ''' </summary>
     Public Sub Back_Click(sender As but_IndentedRound, e As System.EventArgs) Implements iFormDisplay_New.Back_Click
-        PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "", PresentationLayer.Models.EnumAuditEventLabel.exitCalibrateDeck.ToString())
+        PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "", EnumAuditEventLabel.exitCalibrateDeck.ToString())
         Me.Hide()
         Me.Close()
         Me.Dispose()

@@ -1683,7 +1683,7 @@ Public Class Deck_Configure
     Private Sub iFormDisplay_New_PageMenu_Click_New(ByVal sender As but_SimpleButton, _
                                                     ByVal e As System.EventArgs) Implements iFormDisplay_New.PageMenu_Click_New
 
-        Models.AuditTrailsModel.ReportAction("Navigate", "", Models.EnumAuditEventLabel.MenuClicked.ToString, sender.Text)
+        Models.AuditTrailsModel.ReportAction("Navigate", "", EnumAuditEventLabel.MenuClicked.ToString, sender.Text)
 
         Select Case sender.Tag.ToString()
             ' These header actions need nothing from this page.
@@ -1706,7 +1706,7 @@ Public Class Deck_Configure
                 Me.Dispose()
 
             Case "Search"
-                Models.AuditTrailsModel.ReportAction("Navigate", "", Models.EnumAuditEventLabel.MenuClicked.ToString, sender.Text)
+                Models.AuditTrailsModel.ReportAction("Navigate", "", EnumAuditEventLabel.MenuClicked.ToString, sender.Text)
 
                 Dim dialogHeading As String = "KEY Phrases: ['P3' List Racks with Plate Size of 3]                     "
                 KB_Alpha.Display(Me, Nothing, False, dialogHeading & "Search For: ", "", KB_Enter.AlphaEntry, "Enter", New Size(), 100, False, False, ScrollBars.None, 14, 3)
@@ -1804,7 +1804,7 @@ Public Class Deck_Configure
                             End If
                             ' Audit entries number mats from 1, matching the labels under the
                             ' deck.
-                            AuditTrailsModel.ReportAction("Edit Record", "Workflow", Models.EnumAuditEventLabel.RackReplaced.ToString, NewClassDesc, RackID + 1)
+                            AuditTrailsModel.ReportAction("Edit Record", "Workflow", EnumAuditEventLabel.RackReplaced.ToString, NewClassDesc, RackID + 1)
 
                             .Position = RackID
                             .ClassID = RackClass
@@ -1824,7 +1824,7 @@ Public Class Deck_Configure
                     End With
                 Else
                     If Not gWFRacks(RackID).ClassID = "0000" Then
-                        AuditTrailsModel.ReportAction("Edit Record", "Workflow", Models.EnumAuditEventLabel.RackRemoved.ToString, gWFRacks(RackID).RackClass.Name, RackID + 1)
+                        AuditTrailsModel.ReportAction("Edit Record", "Workflow", EnumAuditEventLabel.RackRemoved.ToString, gWFRacks(RackID).RackClass.Name, RackID + 1)
 
                         ' A removed rack gets Position -1, the empty ClassID 0000 and no rack
                         ' class.

@@ -1371,7 +1371,7 @@ Module EditorSettings
     Public Sub CloseForm(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim description As String = "Navigate"
         Dim title As String = "Settings"
-        Dim eventType As String = PresentationLayer.Models.EnumAuditEventLabel.Exited.ToString
+        Dim eventType As String = EnumAuditEventLabel.Exited.ToString
         PresentationLayer.Models.AuditTrailsModel.ReportAction(description, title, eventType)
         SystemSettings.UpdateCommonSettings()
         Owner.close()

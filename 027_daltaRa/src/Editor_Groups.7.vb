@@ -193,15 +193,15 @@ Partial Public Class Editor_Groups
                 ' using the group in several slots gets one audit entry per slot.
                 If wftask.InputGroupIndex = groupId Then
                     wftask.InputGroupIndex = -1
-                    Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.DeleteTubeGroupfromTaskMethod.ToString, wftask.InputGroupID, groupId, wftask.Name)
+                    Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.DeleteTubeGroupfromTaskMethod.ToString, wftask.InputGroupID, groupId, wftask.Name)
                 End If
                 If wftask.OutputGroupIndex = groupId Then
                     wftask.OutputGroupIndex = -1
-                    Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.DeleteTubeGroupfromTaskMethod.ToString, wftask.OutputGroupID, groupId, wftask.Name)
+                    Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.DeleteTubeGroupfromTaskMethod.ToString, wftask.OutputGroupID, groupId, wftask.Name)
                 End If
                 If wftask.AuxGroupIndex = groupId Then
                     wftask.AuxGroupIndex = -1
-                    Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.DeleteTubeGroupfromTaskMethod.ToString, wftask.AuxGroupID, groupId, wftask.Name)
+                    Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.DeleteTubeGroupfromTaskMethod.ToString, wftask.AuxGroupID, groupId, wftask.Name)
                 End If
                 ' Only values containing ':' are checked; the second ':' field holds the group
                 ' index. A non-numeric field or one outside Int16 range makes Convert.ToInt16
@@ -211,28 +211,28 @@ Partial Public Class Editor_Groups
                     If loopindex = groupId Then
                         ' The reference is replaced by "*" and the removal is audited.
                         wftask.Variables(EnumVarName.PlateRotororCupGroup).Value = "*"
-                        Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.DeletefromLoopMethod.ToString, groupId, wftask.Name)
+                        Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.DeletefromLoopMethod.ToString, groupId, wftask.Name)
                     End If
                 End If
                 If wftask.Variables.Contains(EnumVarName.SampleorSolutionTubeorTipGroup) AndAlso wftask.Variables(EnumVarName.SampleorSolutionTubeorTipGroup).Value.Contains(":") Then
                     loopindex = Convert.ToInt16(MyString.GetSplit(1, wftask.Variables(EnumVarName.SampleorSolutionTubeorTipGroup).Value, ":"))
                     If loopindex = groupId Then
                         wftask.Variables(EnumVarName.SampleorSolutionTubeorTipGroup).Value = "*"
-                        Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.DeletefromLoadDrawerMethod.ToString, groupId, wftask.Name)
+                        Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.DeletefromLoadDrawerMethod.ToString, groupId, wftask.Name)
                     End If
                 End If
                 If wftask.Variables.Contains(EnumVarName.InputTubeSettingsGroup) AndAlso wftask.Variables(EnumVarName.InputTubeSettingsGroup).Value.Contains(":") Then
                     loopindex = Convert.ToInt16(MyString.GetSplit(1, wftask.Variables(EnumVarName.InputTubeSettingsGroup).Value, ":"))
                     If loopindex = groupId Then
                         wftask.Variables(EnumVarName.InputTubeSettingsGroup).Value = "*"
-                        Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.DeletefromCommonofHyamastarandAgilent.ToString, groupId, wftask.Name)
+                        Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.DeletefromCommonofHyamastarandAgilent.ToString, groupId, wftask.Name)
                     End If
                 End If
                 If wftask.Variables.Contains(EnumVarName.WasteTubeorTipsGroup) AndAlso wftask.Variables(EnumVarName.WasteTubeorTipsGroup).Value.Contains(":") Then
                     loopindex = Convert.ToInt16(MyString.GetSplit(1, wftask.Variables(EnumVarName.WasteTubeorTipsGroup).Value, ":"))
                     If loopindex = groupId Then
                         wftask.Variables(EnumVarName.WasteTubeorTipsGroup).Value = "*"
-                        Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.DeletefromUnload.ToString, groupId, wftask.Name)
+                        Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.DeletefromUnload.ToString, groupId, wftask.Name)
                     End If
                 End If
             Next
@@ -277,7 +277,7 @@ Partial Public Class Editor_Groups
 
 32:     SelectedGroup = -1
 33:     Editor_Workflow.needToSave = True
-34:     Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.deletetubegroup.ToString, GroupId)
+34:     Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.deletetubegroup.ToString, GroupId)
     End Sub
 
     Private Sub DeleteAllGroup(ByVal startrack As Integer, ByVal endrack As Integer, ByVal groupid As Integer)

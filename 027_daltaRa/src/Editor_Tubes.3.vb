@@ -95,7 +95,7 @@ Partial Public Class Editor_Tubes
         ' and the new value.
         Dim tempPreviousValue As String = _EdDeckGroup.GetNeedleToBaseOffset(Nothing)
 
-        daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "Workflow", PresentationLayer.Models.EnumAuditEventLabel.EWS_DN_NeedleBaseOffset.ToString, sender.Text)
+        daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "Workflow", EnumAuditEventLabel.EWS_DN_NeedleBaseOffset.ToString, sender.Text)
         ' The keypad is pre-filled with the current button text minus the unit and is limited to 0
         ' up to the group's maximum offset, with 3 decimals.
         KB_Numeric.Display(Me, Nothing, False, String.Concat(_EdDeckGroup.GetNeedleBaseOffsetText(), ": "), sender.Text.Replace(tempUnit, "").Trim, tempRange, tempUnit, EnumDataType.Dbl, eEntryMode.FromBottom, False, "", "", tempDecimal, Nothing, False, Nothing)
@@ -124,7 +124,7 @@ Partial Public Class Editor_Tubes
             pnlbut_NeedleBaseOffset.Text = String.Format("{0} mm", tempNeedleToBaseOffsetValue)
             _EdDeckGroup.NeedleToBaseOffset = tempNeedleToBaseOffsetValue
             Dim tempValue As String = _EdDeckGroup.GetNeedleToBaseOffset(Nothing)
-            daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, PresentationLayer.Models.EnumAuditEventLabel.EditWorkFlow_Settings_NeedleBaseOffset.ToString, String.Format("{0}mm", tempPreviousValue), String.Format("{0}mm", tempValue))
+            daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.EditWorkFlow_Settings_NeedleBaseOffset.ToString, String.Format("{0}mm", tempPreviousValue), String.Format("{0}mm", tempValue))
         End If
         ' Changes are pushed and the warning is refreshed even when the entry was cancelled or
         ' left unchanged.
@@ -227,12 +227,12 @@ Partial Public Class Editor_Tubes
         If VolumeUnit = EnumVolUnit.uL Then
             VolumeUnit = EnumVolUnit.mL
             DisplayVolumeInUnits()
-            daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "Workflow", PresentationLayer.Models.EnumAuditEventLabel.EWS_UnitChange.ToString, "Units changed from uL to mL")
+            daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "Workflow", EnumAuditEventLabel.EWS_UnitChange.ToString, "Units changed from uL to mL")
 
         ElseIf VolumeUnit = EnumVolUnit.mL Then
             VolumeUnit = EnumVolUnit.uL
             DisplayVolumeInUnits()
-            daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "Workflow", PresentationLayer.Models.EnumAuditEventLabel.EWS_UnitChange.ToString, "Units changed from mL to uL")
+            daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "Workflow", EnumAuditEventLabel.EWS_UnitChange.ToString, "Units changed from mL to uL")
         End If
 
     End Sub

@@ -189,7 +189,7 @@ Public Class Update_Manager
     ''' </summary>
     Public Sub Back_Click(sender As but_IndentedRound, e As System.EventArgs) Implements Interfaces_VB.iFormDisplay_New.Back_Click
 
-        PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "", PresentationLayer.Models.EnumAuditEventLabel.Exits.ToString())
+        PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "", EnumAuditEventLabel.Exits.ToString())
 
         Msg.dialogMessage = ""
 

@@ -273,7 +273,7 @@ Public Module Validation
                                 ' Open Accessory Editor
                                 Common.Msg.dialogMessage = ""
                                 Common.Msg.dialogReply = DialogResult.None
-                                PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "", PresentationLayer.Models.EnumAuditEventLabel.Resources_Accessories.ToString())
+                                PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "", EnumAuditEventLabel.Resources_Accessories.ToString())
                                 Dim frmAccessories As New Deck_Accessories
                                 frmAccessories.LoadForm()
                                 GlobalForms.we.Header_new.Hide()
