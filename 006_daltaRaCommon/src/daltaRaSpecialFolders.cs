@@ -397,7 +397,8 @@ namespace daltaRa.Common
         /// </summary>
         public static string BaseRootFolder
 		{
-			get { return "C:\\daltaRa"; }
+			// C:\daltaRa: the daltaRa folder at the root of the program's drive (as 030 builds it).
+			get { return Path.Combine(Path.GetPathRoot(AppDomain.CurrentDomain.BaseDirectory), "daltaRa"); }
 		}
     }
 }

@@ -43,12 +43,15 @@ Public Class BaseForm
 
         DrawHeader()
         Header_New.CheckConnection(pnl_comms_new)
+        ' The main menu opens once this form is shown and its Load is over (SetSize_New shows the
+        ' form while it maximizes it, and Mono raises Shown right there).
+        Me.BeginInvoke(New MethodInvoker(AddressOf OpenMainMenu))
     End Sub
 
     ''' <summary>
     ''' Once the background shows, the main menu opens over it.
     ''' </summary>
-    Private Sub BaseForm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+    Private Sub OpenMainMenu()
         Me.Refresh()
         Main.LoadForm(Me)
         Main.Show(Me)

@@ -122,7 +122,7 @@ Public Class Battery_Meter
 
         'Draw the Battery power meter
         'get the state of the battery
-        Dim pwr As PowerStatus = SystemInformation.PowerStatus
+        Dim pwr As PowerReading = PowerReading.Read()
         ' This local shadows the percent field, so each paint uses a fresh reading rather than the
         ' last UpdateStatus value.
         Dim percent As Single = pwr.BatteryLifePercent
@@ -207,7 +207,7 @@ Public Class Battery_Meter
     Private CurrentStatus As PowerLineStatus = PowerLineStatus.Unknown
     Public Sub UpdateStatus()
 
-        Dim pwr As PowerStatus = SystemInformation.PowerStatus
+        Dim pwr As PowerReading = PowerReading.Read()
         percent = pwr.BatteryLifePercent
         Dim status As BatteryChargeStatus = pwr.BatteryChargeStatus
         Dim PowerState As PowerLineStatus = pwr.PowerLineStatus

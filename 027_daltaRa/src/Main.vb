@@ -2610,9 +2610,9 @@ Public Class Main
             Dim maxAuditTrailsDatabaseSize As Single = maxDatabaseSize * exceedThresholdToCauseSoftwareToExit
             Dim maxReportsDatabaseSize As Single = maxDatabaseSize * exceedThresholdToCauseSoftwareToExit
 
-            Dim currentDaltaraDatabaseSize As Single = GetDBSize("C:\\ProgramData\\daltaRa\\Database", "daltaRa.sdf")
-            Dim currentAuditTrailsDatabaseSize As Single = GetDBSize("C:\\ProgramData\\daltaRa\\AuditTrails", "daltaRaAuditTrails.sdf")
-            Dim currentReportsDatabaseSize As Single = GetDBSize("C:\\ProgramData\\daltaRa\\Reports", "WFRunDataBase.sdf")
+            Dim currentDaltaraDatabaseSize As Single = GetDBSize(daltaRaSpecialFolders.DatabaseFolder, "daltaRa.sdf")
+            Dim currentAuditTrailsDatabaseSize As Single = GetDBSize(daltaRaSpecialFolders.AuditTrailsDatabaseFolder, "daltaRaAuditTrails.sdf")
+            Dim currentReportsDatabaseSize As Single = GetDBSize(IO.Path.Combine(daltaRaSpecialFolders.ProgramDataFolder, "Reports"), "WFRunDataBase.sdf")
 
             Dim percentageExceeded As Single = exceedThresholdToCauseSoftwareToExit * 100
             Dim fullDatabaseName As String = String.Empty

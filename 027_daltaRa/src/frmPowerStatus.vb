@@ -8,7 +8,7 @@ Public Class frmPowerStatus
     ''' These values are read once, when the form is created; UpdatePowerStatus uses them, not the
     ''' PowerStatus object.
     ''' </summary>
-    Dim power As PowerStatus = SystemInformation.PowerStatus
+    Dim power As PowerReading = PowerReading.Read()
     Dim status As PowerLineStatus = power.PowerLineStatus
     Dim percent As Single = power.BatteryLifePercent
     Dim charging As PowerLineStatus = power.PowerLineStatus

@@ -191,6 +191,8 @@ Namespace My
                 ' SHOW SPLASH
                 '-------------------------
                 SplashScreen1.Show()
+                ' The splash is painted now; nothing pumps its messages until the main form runs.
+                Application.DoEvents()
 
                 ' Set main thread name for debugging
                 Thread.CurrentThread.Name = "Main"
@@ -349,7 +351,9 @@ Namespace My
 
             If SystemInfo.CLEAN_INSTALL_OR_UPDATE_PERFORMED Then
                 ' Go through the InstallLogs and figure out which log containes the last installer run
-                Dim logFiles As String() = IO.Directory.GetFiles("C:\\daltaRa")
+                ' The base folder (C:\daltaRa on the instrument) holds the installer logs; with no
+                ' base folder (no installer ran) there are none.
+                Dim logFiles As String() = If(IO.Directory.Exists(daltaRaSpecialFolders.BaseRootFolder), IO.Directory.GetFiles(daltaRaSpecialFolders.BaseRootFolder), New String() {})
                 Dim logFiles_InstallerX = logFiles.Where(Function(file) IO.Path.GetFileName(file).Contains("InstallerLog_")).ToArray
                 Dim maxDate As DateTime = DateTime.MinValue
                 Dim logPath As String = ""
