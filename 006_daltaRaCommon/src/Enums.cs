@@ -520,6 +520,8 @@ namespace daltaRa.Common
     /// </summary>
     public enum EnumPermission
     {
+        // First, so a permission left unset (0, as the buttons' AuthTask starts) is Unknown, always allowed.
+        Unknown,
         General,
         Edit_Settings,
         Register_Resources,
@@ -541,7 +543,6 @@ namespace daltaRa.Common
         Service,
         Updates,
         Override,
-        Unknown,
         ActivateCalibration,
         ApplicationEntry,
         Archive,

@@ -39,6 +39,11 @@ Public Class BaseForm
         SystemSettings.SetScreenSize()
         ' The background (radial shading and the page frame) is painted on this form.
         SetSize_New(Me, False, False, False, True)
+        ' A maximize is left to the window manager; with none (a bare X server) the form takes the
+        ' page size SetSize_New worked out.
+        If Me.Width < SystemSettings.frmPageWidth Or Me.Height < SystemSettings.frmPageHeight Then
+            Me.Bounds = New Rectangle(SystemSettings.frmPageLeft, SystemSettings.frmPageTop, SystemSettings.frmPageWidth, SystemSettings.frmPageHeight)
+        End If
         SystemSettings.Init()
 
         DrawHeader()

@@ -85,9 +85,23 @@ Public Class but_KB_Button
         DCTimer.Enabled = False
         ' The hold threshold is the system double-click time plus 50 ms. With the Windows default
         ' of 500 ms this gives 550 ms.
-        DCTimer.Interval = GetDoubleClickTime() + 50
+        DCTimer.Interval = DoubleClickTime() + 50
 
     End Sub
+
+    ''' <summary>
+    ''' user32's GetDoubleClickTime; where there is no user32 (Mono off Windows) the same setting
+    ''' comes from SystemInformation.
+    ''' </summary>
+    Private Shared Function DoubleClickTime() As Integer
+        Try
+            Return GetDoubleClickTime()
+        Catch ex As EntryPointNotFoundException
+            Return SystemInformation.DoubleClickTime
+        Catch ex As DllNotFoundException
+            Return SystemInformation.DoubleClickTime
+        End Try
+    End Function
 
     Public Function Clone() As Object Implements ICloneable.Clone
         ' MemberwiseClone is shallow, so the copy shares reference fields such as fonts, blends
