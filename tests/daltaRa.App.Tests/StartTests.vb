@@ -1,0 +1,134 @@
+Imports System.Collections.ObjectModel
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports daltaRa.Common
+Imports daltaRa.Data
+Imports daltaRa.Database
+
+''' <summary>
+''' The program's start (My.MyApplication's Startup: splash, audit trail, main, help and reports
+''' databases, the shipped data imported) run once on an empty data folder.
+''' </summary>
+Public Class StartFixture
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "daltaRa.App.Tests." & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        daltaRaSpecialFolders.RootFolderOverride = Root
+        Directory.CreateDirectory(Root)
+
+        Dim program As Assembly = GetType(daltaRa.LogIn).Assembly
+        Dim appType As Type = program.GetType("daltaRa.My.MyApplication")
+        Dim app As Object = Activator.CreateInstance(appType, True)
+        Dim startup As MethodInfo = appType.GetMethod("MyApplication_Startup", BindingFlags.NonPublic Or BindingFlags.Instance)
+        startup.Invoke(app, New Object() {app, New ApplicationServices.StartupEventArgs(New ReadOnlyCollection(Of String)(New List(Of String)))})
+
+        ' Main closes the splash once it shows; here nothing else does.
+        For Each splash As daltaRa.SplashScreen1 In System.Windows.Forms.Application.OpenForms.OfType(Of daltaRa.SplashScreen1)().ToList()
+            splash.Close()
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SysData.Dispose()
+        AuditTrailsData.CleanUpAfterTesting()
+        WFData.CleanUpAfterTesting()
+        If Environment.GetEnvironmentVariable("KEEP_TEST_DATA") Is Nothing Then
+            Try
+                Directory.Delete(Root, True)
+            Catch ex As IOException
+            End Try
+        End If
+    End Sub
+End Class
+
+Public Class StartTests
+    Implements IClassFixture(Of StartFixture)
+
+    Private ReadOnly fixture As StartFixture
+
+    Public Sub New(fixture As StartFixture)
+        Me.fixture = fixture
+    End Sub
+
+    <Fact>
+    Public Sub TheStartCreatesAndFillsTheDatabases()
+        For Each db As String In {Path.Combine("Database", "daltaRa.sdf"),
+                                  Path.Combine("AuditTrails", "daltaRaAuditTrails.sdf"),
+                                  Path.Combine("Help", "daltaRaHelp.sdf"),
+                                  Path.Combine("Reports", "WFRunDataBase.sdf")}
+            Assert.True(File.Exists(Path.Combine(fixture.Root, db)), db)
+        Next
+
+        Dim uofw = SysData.UofW
+        ' The shipped settings, users and classes.
+        Assert.True(uofw.Settings.GetAll().Count() > 100)
+        Assert.Equal("1", uofw.Settings.GetSingle("User_Accounts_Access_Levels").Value.ToString())
+        Assert.True(uofw.UserRepository.ContainsUserName("Admin"))
+        Assert.True(uofw.UserRepository.ContainsUserName("DefaultUser"))
+        Assert.True(uofw.Permissions.GetAll().Any())
+        Assert.True(uofw.UserAccessLevels.GetAll().Any())
+        Assert.True(uofw.ToolClasses.GetAll().Any())
+        Assert.True(uofw.RackClasses.GetAll().Any())
+        ' The task libraries beside the program.
+        Assert.True(uofw.Tasks.GetAll().Any())
+        ' The help pages and the audit trail descriptions.
+        Assert.True(HelpData.UofW.Help.GetAll().Any())
+        Using audits As New DbUnitOfWorkAuditTrails(AuditTrailsData.Database())
+            Assert.True(audits.AuditTrailDescriptions.GetAll().Any())
+            Assert.True(audits.AuditTrails.GetAll().Any())
+        End Using
+        ' This version is recorded as the last run.
+        Assert.Equal(AppGlobals.softwareVersionNumber, uofw.Settings.GetSingle("LastRunSoftwareVersion").Value.ToString())
+    End Sub
+
+    ''' <summary>
+    ''' The import's Admin account, as the log-in form takes it at the first start: its temporary
+    ''' password, then a new password of the set format.
+    ''' </summary>
+    <Fact>
+    Public Sub TheDefaultAccountLogsInAndAWrongPasswordIsRefused()
+        Dim login As New daltaRa.LogIn()
+        login.LoadForm(Nothing, daltaRa.LogIn.EnumLoginType.StartupLogin)
+        Invoke(login, "UserSelected", "Admin", False)
+
+        ' Each check as the form makes it when a password is entered.
+        Assert.False(Invoke(login, "CheckUserPassword", "wrong", True))
+        Assert.Equal("ERROR", CType(GetField(login, "pnlHead"), Control).Text)
+        Assert.True(Invoke(login, "CheckUserPassword", "admin", True))
+
+        SetField(login, "PassWord", "admin")
+        SetField(login, "PassWord_new", "Daltara01")
+        SetField(login, "PassWord_confirm", "Daltara01")
+        Dim logInButton As New daltaRa.but_SimpleButton With {.Tag = "LogIn"}
+        login.ButMainFunc_Click(logInButton, EventArgs.Empty)
+        Assert.Equal("Admin", ActiveSession.User.Username)
+        Assert.Equal(CInt(EnumUserStatus.ActiveUser), SysData.UofW.UserRepository.GetSingle("Admin").Status)
+
+        ' The next log-in asks for the password set.
+        Dim again As New daltaRa.LogIn()
+        again.LoadForm(Nothing, daltaRa.LogIn.EnumLoginType.StartupLogin)
+        Invoke(again, "UserSelected", "Admin", False)
+        Assert.False(Invoke(again, "CheckUserPassword", "Daltara02", False))
+        Assert.True(Invoke(again, "CheckUserPassword", "Daltara01", False))
+    End Sub
+
+    Private Shared Function Invoke(target As Object, name As String, ParamArray args As Object()) As Object
+        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
+    End Function
+
+    Private Shared Function GetField(target As Object, name As String) As Object
+        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target)
+    End Function
+
+    Private Shared Sub SetField(target As Object, name As String, value As Object)
+        Dim t As Type = target.GetType()
+        Dim f As FieldInfo = t.GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
+        If f IsNot Nothing Then
+            f.SetValue(target, value)
+        Else
+            t.GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(target, value)
+        End If
+    End Sub
+End Class
