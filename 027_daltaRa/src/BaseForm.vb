@@ -39,16 +39,24 @@ Public Class BaseForm
         SystemSettings.SetScreenSize()
         ' The background (radial shading and the page frame) is painted on this form.
         SetSize_New(Me, False, False, False, True)
+        ' A maximize is left to the window manager; with none (a bare X server) the form takes the
+        ' page size SetSize_New worked out.
+        If Me.Width < SystemSettings.frmPageWidth Or Me.Height < SystemSettings.frmPageHeight Then
+            Me.Bounds = New Rectangle(SystemSettings.frmPageLeft, SystemSettings.frmPageTop, SystemSettings.frmPageWidth, SystemSettings.frmPageHeight)
+        End If
         SystemSettings.Init()
 
         DrawHeader()
         Header_New.CheckConnection(pnl_comms_new)
+        ' The main menu opens once this form is shown and its Load is over (SetSize_New shows the
+        ' form while it maximizes it, and Mono raises Shown right there).
+        Me.BeginInvoke(New MethodInvoker(AddressOf OpenMainMenu))
     End Sub
 
     ''' <summary>
     ''' Once the background shows, the main menu opens over it.
     ''' </summary>
-    Private Sub BaseForm_Shown(sender As Object, e As EventArgs) Handles Me.Shown
+    Private Sub OpenMainMenu()
         Me.Refresh()
         Main.LoadForm(Me)
         Main.Show(Me)
