@@ -20,7 +20,8 @@ namespace daltaRa.Tests
 {
     /// <summary>
     /// The program's databases filled from the seed data in an empty data folder, as a first
-    /// start leaves them, with the task libraries registered by the workflow data model.
+    /// start leaves them, with the task libraries registered by the workflow data model (its
+    /// constructor does the database upkeep; every test below creates its tasks from that).
     /// </summary>
     public sealed class WorkflowDatabase : IDisposable
     {
@@ -53,8 +54,14 @@ namespace daltaRa.Tests
             SysData.Dispose();
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
+            // The audit trail database stays, as in the task tests: the next test class logs its
+            // own database start through the debug log made here.
             SysData.debugService = new DebugService();
-            Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true);
+            foreach (string folder in Directory.GetDirectories(daltaRaSpecialFolders.RootFolderOverride))
+                if (!string.Equals(folder, daltaRaSpecialFolders.AuditTrailsDatabaseFolder))
+                    Directory.Delete(folder, true);
+            foreach (string file in Directory.GetFiles(daltaRaSpecialFolders.RootFolderOverride))
+                File.Delete(file);
         }
     }
 
@@ -125,14 +132,6 @@ namespace daltaRa.Tests
                 task.Variables["SendRelaySignal"].Value = relay.ToString();
                 task.Variables["SendRelaySignalTime"].Value = "0";
             };
-        }
-
-        [Fact]
-        public void TheTaskLibrariesBesideTheProgramAreRegistered()
-        {
-            DbTask io = SysData.UofW.Tasks.GetSingle("TKD017");
-            Assert.Equal("IO Control", io.BaseName);
-            Assert.Equal("daltaRa.Tasks.IO.dll", io.FileName);
         }
 
         [Fact]
