@@ -2,29 +2,33 @@ namespace daltaRa.Common
 {
     /// <summary>
     /// Kind of a workflow message (wfMessageRouter). ErrorMessage is the name the main program
-    /// looks for; it is the same message as Error.
+    /// looks for; it is the same message as Error. The description screen and the PDF report
+    /// read the router's messages under their own names: the task notes (Description, with their
+    /// "/info/" and "/endtask/" lines) as DescriptionNote and TraceInfo, the task summaries as
+    /// ExecutionNote and TraceSummary, and the run's "Starting task" lines (Information) as
+    /// TraceWorkflowStart.
     /// </summary>
     public enum EnumMessageID
     {
         Information,
         Description,
-        DescriptionNote,
         DialogMessage,
         Error,
-        ExecutionNote,
         FailedValidation,
         no_validator,
         SamplerPosition,
         ShowMessageDialog,
         Summary,
         Trace,
-        TraceInfo,
-        TraceSummary,
-        TraceWorkflowStart,
         ValidateVolume,
         Validation,
         Warning,
-        ErrorMessage = Error
+        ErrorMessage = Error,
+        DescriptionNote = Description,
+        TraceInfo = Description,
+        ExecutionNote = Summary,
+        TraceSummary = Summary,
+        TraceWorkflowStart = Information
     }
 
     /// <summary>
