@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Text;
 using System.Threading;
 using System.Xml;
 using daltaRa.BusinessLayer.Debug;
@@ -14,6 +15,7 @@ using daltaRa.Presentation.Views;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 using daltaRa.Workflow;
+using iTextSharp.text.pdf;
 using Xunit;
 
 namespace daltaRa.Tests
@@ -210,6 +212,25 @@ namespace daltaRa.Tests
             Assert.True(record.EndTime > 0);
             var events = new WorkflowReportsService().GetWorkflowReportEvents(record.WorkflowRunID).ToList();
             Assert.Contains(events, e => e.TaskName == "IO Control" && e.TaskProcedureAction == TaskProcedureAction.SendRelaySignal);
+        }
+    
+        [Fact]
+        public void TheDescriptionOfAWorkflowMakesItsPdfReport()
+        {
+            wfWorkflow workflow = SaveAndLoad("Describe IO", Relay(1), Relay(2));
+            string file = Path.Combine(daltaRaSpecialFolders.RootFolderOverride, "Describe IO.pdf");
+            using (var run = new WorkflowRunViewController(SysData.DataContext))
+            {
+                // As the description screen: it describes the workflow, then exports the PDF.
+                run.Workflow = workflow;
+                run.Start(EnumProcessMode.Desc);
+                PdfFile.CreateFileWorkFlow(file, workflow.Name, workflow.CreatedDate, run.Messages);
+            }
+
+            string text = Encoding.ASCII.GetString(new PdfReader(file).GetPageContent(1));
+            Assert.Contains("(Describe IO)", text);
+            Assert.Contains("(1 IO Control)", text);
+            Assert.Contains("(2 IO Control)", text);
         }
     }
 }
