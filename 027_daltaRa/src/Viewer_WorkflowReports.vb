@@ -247,6 +247,12 @@ Public Class Viewer_WorkflowReports
                     End If
                 End If
             Case "RUN"
+                ' The workflow as this run used it, opened in the editor's recovery view.
+                GlobalForms.we = New Editor_Workflow
+                GlobalForms.we.LoadFormWithWorkflowRunID(ReportId.WorkflowRunID, True)
+                pnlHeader_new.Hide()
+                GlobalForms.we.ShowDialog()
+                pnlHeader_new.Show()
         End Select
     End Sub
 

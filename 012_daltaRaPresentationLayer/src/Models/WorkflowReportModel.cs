@@ -61,7 +61,7 @@ namespace daltaRa.PresentationLayer.Models
             SaveFileDialog dlg = new SaveFileDialog();
             dlg.Filter = "CSV File (.csv)|*.csv";
             dlg.InitialDirectory = null;
-            dlg.InitialDirectory = Path.GetFullPath("C:/daltaRa");
+            dlg.InitialDirectory = daltaRaSpecialFolders.BaseRootFolder;
             dlg.RestoreDirectory = false;            
 
             //set file name with respect to culture date time format, so that reserved file name characters are removed (e.g. replacing ':' char in English-US culture)
@@ -105,7 +105,7 @@ namespace daltaRa.PresentationLayer.Models
             SaveFileDialog dlg = new SaveFileDialog();
             dlg.Filter = "PDF File (.pdf)|*.pdf";
             dlg.InitialDirectory = null;
-            dlg.InitialDirectory = Path.GetFullPath("C:/daltaRa");
+            dlg.InitialDirectory = daltaRaSpecialFolders.BaseRootFolder;
             dlg.RestoreDirectory = false;
             dlg.FileName = workflowRun.WorkflowRunID + seperator + workflowRun.WorkflowName + seperator + dateTimeStr + ".pdf";
 

@@ -552,7 +552,7 @@ namespace daltaRa.PresentationLayer.Views
             // folder, and the name is then built from the start date.
             if (singleDaySelected)
             {
-                fileSaveDialog.InitialDirectory = @"C:\daltaRa";
+                fileSaveDialog.InitialDirectory = daltaRaSpecialFolders.BaseRootFolder;
                 // FilterIndex is 1-based, so the typed filter is the one selected, not "All
                 // Files".
                 fileSaveDialog.FilterIndex = 1;
@@ -567,7 +567,7 @@ namespace daltaRa.PresentationLayer.Views
                 // The user can only choose an existing folder.
                 folderBrowserDialog.ShowNewFolderButton = false;
                 folderBrowserDialog.RootFolder = Environment.SpecialFolder.Desktop;
-                folderBrowserDialog.SelectedPath = @"C:\daltaRa";
+                folderBrowserDialog.SelectedPath = daltaRaSpecialFolders.BaseRootFolder;
 
                 result = folderBrowserDialog.ShowDialog();
             }
