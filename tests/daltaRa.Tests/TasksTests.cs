@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Xml;
 using daltaRa.BusinessLayer.Debug;
 using daltaRa.BusinessLayer.Import;
@@ -25,6 +26,11 @@ namespace daltaRa.Tests
         {
             daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
             CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride);
+            // The program hands its debug lines to the first audit trail service it makes (through
+            // SysDebug's event); one left by an earlier test class may write to a folder since
+            // removed, so the first one made here, on this folder, takes them.
+            typeof(SysDebug).GetField("ReportAuditEventDebug", BindingFlags.Static | BindingFlags.NonPublic).SetValue(null, null);
+            SysDebug.methodPointerAdded = false;
             // As the program starts: the audit trails, the main database, the workflow run log.
             Assert.True(AuditTrailsData.OpenAuditTrailsDatabase());
             Assert.True(SysData.OpenDatabase());
