@@ -478,7 +478,7 @@ Partial Public Class Editor_Workflow
     Public Sub butTaskList_Click(ByVal sender As but_ListButton, ByVal e As System.Windows.Forms.MouseEventArgs)
 
         ' A double click is ignored here; butTaskList_DoubleClick handles it.
-        If e.Clicks = 2 Then
+        If Not IsNothing(e) AndAlso e.Clicks = 2 Then
             Return
             ' Do nothing with DblClick
         Else

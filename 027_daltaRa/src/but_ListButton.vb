@@ -240,6 +240,19 @@ Partial Public Class but_ListButton
         End Set
     End Property
 
+    ''' <summary>
+    ''' Tag(0) is the same slot too (the group buttons' arrow direction, Skin_1); Tag alone stays
+    ''' the control's Tag.
+    ''' </summary>
+    Public Overloads Property Tag(ByVal index As Integer) As Object
+        Get
+            Return ExtraTag(index)
+        End Get
+        Set(ByVal Value As Object)
+            ExtraTag(index) = Value
+        End Set
+    End Property
+
     Public Property Particle(ByVal index As Integer) As Object
         Get
             Return ExtraTag(index)
