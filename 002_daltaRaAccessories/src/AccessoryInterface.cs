@@ -39,6 +39,8 @@ namespace daltaRa.Accessories
         {
             TopLevel = false;
             FormBorderStyle = FormBorderStyle.None;
+            // The deck frame it sits in is transparent.
+            SetStyle(ControlStyles.SupportsTransparentBackColor, true);
             BackColor = deckFrame.BackColor;
             Bounds = deckFrame.ClientRectangle;
             Dock = DockStyle.Fill;
