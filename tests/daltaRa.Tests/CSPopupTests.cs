@@ -34,7 +34,8 @@ namespace daltaRa.Tests
             DebugAudits.Unhook();
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
-            try { Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true); } catch (IOException) { }
+            // The data folder stays: the popup's audit trail service (FrmDialog.auditTrailService)
+            // and Helpers' services are made once per process and keep writing to it.
         }
 
         [Fact]
