@@ -502,12 +502,13 @@ namespace daltaRa.Common
       SameForSource,
       SpeedAssayBuilder,
       SupplierWithConsumer,
-      Undefined,
       UseDeckGroupTool,
       UseDefaultTool,
       UseNewTool,
       UseSameTool,
-      UseTaskTool
+      UseTaskTool,
+      // A task that sets none has no inherit-tool data
+      Undefined = NONE
     }
 
     public enum EnumSubToolType
@@ -628,7 +629,6 @@ namespace daltaRa.Common
 			PiercerWithNeedle,
 			PinTool,
 			PIPET,
-			Pipette_Tip,
 			Plastic,
 			Probe,
 			PROBE_PORT,
@@ -690,7 +690,9 @@ namespace daltaRa.Common
 			SPEED = SPEed,
 			Standard = STANDARD,
 			Syringe = SYRINGE,
-			probe = Probe
+			probe = Probe,
+			// The validator's name for a task that takes no tool
+			Pipette_Tip = None
 		}
 
     public enum EnumToolWash

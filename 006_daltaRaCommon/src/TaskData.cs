@@ -270,13 +270,14 @@ namespace daltaRa.Common
         public static class ToolLoad
         {
             public static bool ReplaceAllTools;
-            public static bool AllToolsFound;
+            // All found until a load finds one missing (wfTaskBase.CheckTool)
+            public static bool AllToolsFound = true;
             public static bool ChangeRequired;
 
             public static void Reset()
             {
                 ReplaceAllTools = false;
-                AllToolsFound = false;
+                AllToolsFound = true;
                 ChangeRequired = false;
             }
         }

@@ -1058,8 +1058,14 @@ namespace daltaRa.Tasks.Common
             return TaskCompletion.Success;
         }
 
+        /// <summary>
+        /// The tasks call this first. A task with no deck group has no objects to work through, so
+        /// its first pass completes it (RemainingObjInTask then ends its group's run).
+        /// </summary>
         public virtual TaskCompletion Execute()
         {
+            if (InputDeckGroup == null && AuxDeckGroup == null && OutputDeckGroup == null)
+                Completed = true;
             return TaskCompletion.Success;
         }
 

@@ -162,7 +162,7 @@ Public Class Deck_Confirm
         InitializeComponent()
     End Sub
 
-    Private Sub Deck_View_Activated(sender As Object, e As EventArgs)
+    Private Sub Deck_View_Activated(sender As Object, e As EventArgs) Handles Me.Activated
         AppGlobals.ActiveForm = Me
     End Sub
 
@@ -2254,11 +2254,11 @@ Public Class Deck_Confirm
 
 #End Region
 
-    Private Sub Deck_View_Disposed(sender As Object, e As EventArgs)
+    Private Sub Deck_View_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         Finalize()
     End Sub
 
-    Private Sub Deck_View_VisibleChanged(sender As Object, e As EventArgs)
+    Private Sub Deck_View_VisibleChanged(sender As Object, e As EventArgs) Handles Me.VisibleChanged
         If Visible = True Then SetPos(Me)
     End Sub
 

@@ -2690,6 +2690,10 @@ Public Class Main
             DisplayRecoveryWorkflowPanel()
         End If
 
+        'A workflow run that did not complete can be finished from its restore point
+        Dim failedRunID As String = CheckFor_RWF()
+        If failedRunID <> String.Empty Then PerformOperation(enumOperation.Restore, failedRunID)
+
 
         Dim s As DbSettingRepository = Data.SysData.UofW.Settings
         Dim settingClass As DbSetting = s.GetSingle("ShowInstallationGuide")
