@@ -187,6 +187,17 @@ namespace daltaRa.Accessories
             workflowEndedDueToLostComms = false;
         }
 
+        /// <summary>
+        /// Called by name at the start of a workflow run (AccessoryBase.AccCommand with
+        /// VortexMixerCommands.START_A_SESSION): the mixers start the run with nothing left from the
+        /// last one. True lets the run go on.
+        /// </summary>
+        public bool START_A_SESSION()
+        {
+            ResetAnyStaticVarsSoWeAreReadyForNextRun();
+            return true;
+        }
+
         public string GetVortexMixerFirmwareVersion(int accAddress)
         {
             if (Mode.IsDemo)

@@ -2865,6 +2865,7 @@ namespace daltaRa.Sampler
                     {
                         return false;
                     }
+                    ret = CompletionCode.SUCCESS;
                 }
                 else
                 {
