@@ -88,10 +88,10 @@ Public Class Deck_Tools
         Visible = False
         Header_New.DrawPageHeader_New_3(Me, pnlHeader_new, but_back_new, but_help_new, but_user_new, but_bat_new, but_settings_new, Nothing)
 
-        MenuArray(0) = "1," & Data_Display.Scanned.ToString & ",Scanned Tools,Blue,0"
-        MenuArray(1) = "1," & Data_Display.Registered.ToString & ",Registered Tools,Blue,0"
-        MenuArray(2) = "1," & Data_Display.Unregister.ToString & ",Unregistered Tools,Blue,0"
-        If SelectMode Then MenuArray(3) = "1,Select,Select Tool,Blue," & CInt(EnumPermission.Edit_WFTool).ToString
+        MenuArray(0) = "1,Scanned Tools," & Data_Display.Scanned.ToString & ",Blue,0"
+        MenuArray(1) = "1,Registered Tools," & Data_Display.Registered.ToString & ",Blue,0"
+        MenuArray(2) = "1,Unregistered Tools," & Data_Display.Unregister.ToString & ",Blue,0"
+        If SelectMode Then MenuArray(3) = "1,Select Tool,Select,Blue," & CInt(EnumPermission.Edit_WFTool).ToString
         Page_Menus_New.DrawMenu_New(Me, but_Menu, pnl_Menu, MenuArray)
 
         ToolEditor.DrawEditor(Me, Nothing)

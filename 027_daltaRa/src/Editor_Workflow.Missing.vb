@@ -28,7 +28,7 @@ Partial Public Class Editor_Workflow
                     Header_new.Show()
                     UpdatePageMenu()
 
-                Case "Validate"
+                Case "ValidON"
                     ' The task checks, then the volumes the run would take from each tube.
                     ValidateMe(-1, -1, True, sender, True, True)
                     If Not Errorsfound Then
@@ -72,7 +72,7 @@ Partial Public Class Editor_Workflow
                         UpdatePageMenu()
                     End If
 
-                Case "View Signatures"
+                Case "ViewSignatures"
                     Helpers.ShowSignatures(Me, "Workflow: " & EditWorkFlow.Name, EditWorkFlow.WorkflowID)
             End Select
         Catch ex As Exception

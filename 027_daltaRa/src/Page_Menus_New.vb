@@ -82,7 +82,8 @@ Module Page_Menus_New
                 blnVisible = CBool(mA(0).Trim)
                 ButPage_called = mA(1)
                 ButPageDisplay = mA(2)
-                ' An empty caption falls back to the target page name.
+                ' The first field is the caption and the second the Tag the page's click handler
+                ' tests; an empty Tag falls back to the caption.
                 If ButPageDisplay = String.Empty Then
                     ButPageDisplay = ButPage_called
                 End If
@@ -106,8 +107,8 @@ Module Page_Menus_New
                     .Height = pnl.Height - (.Top * 2)
 
                     Set_PageMenuButton_New(buts(i), ButImage)
-                    .Text = ButPageDisplay
-                    .Tag = ButPage_called
+                    .Text = ButPage_called
+                    .Tag = ButPageDisplay
                     .Enabled = blnVisible
                     .AuthTask = Auth
                     .AuthDisabled = True

@@ -9,8 +9,8 @@ namespace daltaRa.Common.SettingsDependencies
         TO_YES,
         TO_NO,
         DONOT_CHANGE,
-        // Names the callers use
-        InvertCurrent,
+        // Names the callers use (the settings editor's InvertCurrent keeps the child as it is)
+        InvertCurrent = DONOT_CHANGE,
         CLEAR = TO_NO,
         NONE = DONOT_CHANGE,
         SET = TO_YES,
