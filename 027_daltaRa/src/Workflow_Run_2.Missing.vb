@@ -19,6 +19,7 @@ Partial Public Class Workflow_Run_2
         MyBase.Show()
         Transition.fade_in(Me, 3)
         Me.BringToFront()
+        SysTools.WaitDisplay(Me, False)
         RefreshButtons(EnumRunState.Initial)
         Show_Connect(False)
     End Sub
@@ -89,8 +90,9 @@ Partial Public Class Workflow_Run_2
     End Sub
 
     ''' <summary>
-    ''' The top view of the deck that BaseDeckForm drew, on this screen's control panel holder at
-    ''' the same place: racks, tubes, tools and the target are drawn on it.
+    ''' The deck that BaseDeckForm drew, on this screen at the same places: its top view on the
+    ''' control panel holder (racks, tubes, tools and the target are drawn on it) and its front view
+    ''' behind the sampler, racks and tubes.
     ''' </summary>
     Private Sub DrawDeck()
         DeckFrame = GlobalForms.wrb.Deckframe
@@ -104,6 +106,11 @@ Partial Public Class Workflow_Run_2
             .Visible = True
             .BringToFront()
         End With
+        If BaseDeckForm.PnlDeck IsNot Nothing Then
+            BaseDeckForm.PnlDeck.Parent = Me
+            BaseDeckForm.PnlDeck.Visible = True
+            BaseDeckForm.PnlDeck.SendToBack()
+        End If
     End Sub
 
     ''' <summary>
@@ -134,7 +141,7 @@ Partial Public Class Workflow_Run_2
             With but
                 .Parent = pnlRunControlFrame
                 Skin_1.Set_FunctionButton_New(but)
-                .Width = SysTools.sn(120)
+                .Width = (pnl_ElapsedTime.Width - gap) \ 2
                 .Height = SysTools.sn(40)
                 .Top = pnl_RemainTime.Top + pnl_RemainTime.Height + gap
                 .Font = eFont.Font("Arial", SysTools.sn(12), FontStyle.Bold)
@@ -148,7 +155,7 @@ Partial Public Class Workflow_Run_2
         AddHandler butStart.ButCLick, AddressOf StartButton_Click
         butStop.Text = "Stop"
         butStop.ColorFillSolid = Color.Firebrick
-        butStop.Left = pnl_ElapsedTime.Left + pnl_ElapsedTime.Width - butStop.Width
+        butStop.Left = butStart.Left + butStart.Width + gap
         AddHandler butStop.ButCLick, AddressOf StopButton_Click
 
         pnlIdle = New but_TubeButton
@@ -234,7 +241,8 @@ Partial Public Class Workflow_Run_2
     End Sub
 
     ''' <summary>
-    ''' Start runs the workflow; while it runs the same button pauses it and then continues it.
+    ''' Start runs the workflow (with a timer for each of its tasks); while it runs the same button
+    ''' pauses it and then continues it.
     ''' </summary>
     Private Sub StartButton_Click(sender As but_SimpleButton, e As MouseEventArgs)
         If m_workflowController Is Nothing Then Return
@@ -245,6 +253,7 @@ Partial Public Class Workflow_Run_2
                 ContinueWorkflow()
             Case Else
                 butStart.Enabled = False
+                Workflow.RunTimeManager.Set_RunTimeData(ActiveWorkFlow)
                 ProcessWorkflow()
         End Select
     End Sub
