@@ -67,6 +67,15 @@ Namespace Export
             SelectRange(False)
         End Sub
 
+        ''' <summary>
+        ''' Mono's ShowDialog disables every open form, this one inside the dialog too (Windows
+        ''' disables top-level windows only): it stays enabled while its page is.
+        ''' </summary>
+        Protected Overrides Sub OnEnabledChanged(e As EventArgs)
+            If Not Enabled AndAlso Parent IsNot Nothing AndAlso Parent.Enabled Then Enabled = True
+            MyBase.OnEnabledChanged(e)
+        End Sub
+
         Public Sub SetDateButtonsFontSizeAndBorder(ByVal font As Font, ByVal borderColor As Color, ByVal borderWidth As Integer)
             For Each but As Button In {butAllDates, butDateRange}
                 SetButton(but, font, borderColor, borderWidth)
@@ -111,7 +120,7 @@ Namespace Export
         ''' </summary>
         Private Sub Arrange()
             Dim top As Integer = butAllDates.Bottom + sn(15)
-            For Each row As Control() In {({lblFrom, dtpFrom}), ({lblTo, dtpTo})}
+            For Each row As Control() In {New Control() {lblFrom, dtpFrom}, New Control() {lblTo, dtpTo}}
                 row(0).SetBounds(sn(20), top, sn(120), row(1).Height)
                 row(1).Location = New Point(Width - sn(20) - row(1).Width, top)
                 top += row(1).Height + sn(10)

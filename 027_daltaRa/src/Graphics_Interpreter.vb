@@ -1247,6 +1247,10 @@ Module Graphics_Interpreter
             Case Common.EnumGraphicCommandID.ShowNvramDlg
                 ShowMsg(arg, False)
 
+            Case Common.EnumGraphicCommandID.PopupMessage
+                ' The message, then its reply buttons; the reply comes back through Msg.
+                ShowMsg(arg, True)
+
             Case Common.EnumGraphicCommandID.SignMessage
                 ' The conformance result is passed back through Msg.dialogMessage.
                 If CanSign(Deck_Tools.GetParentForm) Then

@@ -144,7 +144,9 @@ Public Class Viewer_WorkflowReports
             ' Only columns from GetColumnHeaders appear. Each DataPropertyName must name a
             ' property of WorkflowReportEvent to show data.
             .AutoGenerateColumns = False
-            .AutoSize = True
+            ' The dock sets its size; auto-sized as well, Mono's grid lays out and repaints itself
+            ' without end.
+            .AutoSize = False
             .ReadOnly = True
 
             Dim col As DataGridViewColumn

@@ -194,7 +194,9 @@ Partial Public Class Viewer_AuditTrails
             ' Only the columns from GetColumnHeaders are shown. DataPropertyName binds each one to
             ' a property of AuditEventReportObject.
             .AutoGenerateColumns = False
-            .AutoSize = True
+            ' The dock sets its size; auto-sized as well, Mono's grid lays out and repaints itself
+            ' without end.
+            .AutoSize = False
             .ReadOnly = True
 
             'populate from the DB

@@ -109,7 +109,9 @@ Public Class Exporter
         frmExport = Nothing
         sender.HLState = False
         fade_out(Me, 2)
-        Me.Hide()
+        ' Closed rather than hidden: Mono's ShowDialog gives the pages it disabled back only when
+        ' the dialog closes.
+        Me.Close()
     End Sub
 
     Private Sub Exporter_Activated(sender As Object, e As EventArgs) Handles Me.Activated

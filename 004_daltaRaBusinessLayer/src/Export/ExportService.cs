@@ -98,7 +98,7 @@ namespace daltaRa.BusinessLayer
                         using (var unitOfWork = new DbUnitOfWork())
                         {
                             foreach (DbWorkflow workflow in unitOfWork.Workflows.GetAll())
-                                File.WriteAllBytes(Path.Combine(name, workflow.FileName), workflow.Data);
+                                File.WriteAllBytes(Path.Combine(name, workflow.FileInfo.Name), workflow.Data);
                         }
                         break;
                 }
@@ -122,7 +122,7 @@ namespace daltaRa.BusinessLayer
                     DbWorkflow workflow = unitOfWork.Workflows.GetSingle(workflowID);
                     string folder = m_exportFolder.Length > 0 ? m_exportFolder : Path.Combine(daltaRa.Common.daltaRaSpecialFolders.OutputFolder, "Export");
                     Directory.CreateDirectory(folder);
-                    m_exportPath = Path.Combine(folder, workflow.FileName);
+                    m_exportPath = Path.Combine(folder, workflow.FileInfo.Name);
                     File.WriteAllBytes(m_exportPath, workflow.Data);
                     m_auditService.ReportAction(AuditAction.Export, workflow.Name, EnumAuditEventLabel.EXPORT_WF.ToString(), workflow.Name);
                 }
