@@ -558,6 +558,27 @@ Module Header_New
 
 #Region "NEW STYLE HEADER buttons"
 
+    ''' <summary>
+    ''' Mono paints a form's TransparencyKey colour instead of seeing through it, so a page hides
+    ''' the base form's header buttons under its own see-through ones.
+    ''' </summary>
+    Private ReadOnly pagesHideBaseHeader As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
+    ''' <summary>
+    ''' Where the page hides the base form's header, its see-through button is labelled with the
+    ''' name of the base button it stands over.
+    ''' </summary>
+    Private Sub ShowBaseButtonName(ByVal overlay As but_SimpleButton, ByVal base As but_IndentedRound)
+        If Not pagesHideBaseHeader Then Return
+        With overlay
+            .Text = base.AuxText
+            .Font = eFont.Font("Arial Narrow", sn(8), FontStyle.Bold)
+            .ForeColor = Color.Black
+            .BorderShow = True
+            .BorderWidth = 1
+        End With
+    End Sub
+
     Public headerRight As Integer = Nothing
     Public Sub DrawSettingsButton(ByVal Owner As Object, ByRef but_settings As but_IndentedRound)
 
@@ -713,6 +734,7 @@ Module Header_New
                 ' headerRight is left sn(5) right of the panel's left edge. The next button
                 ' subtracts a full spacing, so its gap to the panel is spacing minus sn(5).
                 headerRight = pnl_comms.Left + sn(5)
+                AddHandler pnl_comms.ButCLick, AddressOf DisplayComs
             End If
 
         Catch
@@ -776,6 +798,7 @@ Module Header_New
                 .Font = eFont.Font("Segoe MDL2 Assets", sn(16), FontStyle.Regular)
             End With
             headerRight = but_help.Left
+            AddHandler but_help.ButCLick, AddressOf DisplayHelp
         End If
 
     End Sub
@@ -826,6 +849,7 @@ Module Header_New
                     .Height = Skin.Header.buttonSize_new
 
                     Set_HeadOverlayButton_New(but_Settings)
+                    ShowBaseButtonName(but_Settings, BaseForm.but_settings_new)
 
                     .HelpIndex = "Header|Options"
 
@@ -846,6 +870,7 @@ Module Header_New
                     .Height = Skin.Header.buttonSize_new
 
                     Set_HeadOverlayButton_New(but_bat)
+                    ShowBaseButtonName(but_bat, BaseForm.but_bat_new)
 
                     .HelpIndex = "Header|Battery"
 
@@ -867,6 +892,7 @@ Module Header_New
                     .Height = Skin.Header.buttonSize_new
 
                     Set_HeadOverlayButton_New(but_user)
+                    ShowBaseButtonName(but_user, BaseForm.but_user_new)
 
                     .HelpIndex = "Header|UserAcc"
                     .Top = sn(5)
@@ -894,6 +920,7 @@ Module Header_New
                     .Height = Skin.Header.buttonSize_new
 
                     Set_HeadOverlayButton_New(but_help)
+                    ShowBaseButtonName(but_help, BaseForm.but_help_new)
 
                     .HelpIndex = "Header|Help"
                     .Top = sn(5)
@@ -965,6 +992,8 @@ Module Header_New
                 ' The panel ends sn(5) above the frame top.
                 .Height = Skin.Background.FramePos_top - .Top - sn(5)
 
+                ' The page's title opens the page's help.
+                AddHandler .ButCLick, AddressOf Header_Click
             End With
 
         Catch

@@ -360,6 +360,10 @@ Public Class LogIn
                     GlobalForms.guiLock = New GUILock
                 End If
                 GlobalForms.guiLock.LockSystem(False, False)
+                ' The lock screen takes the clicks from here on (the caller goes on with the
+                ' session locked).
+                Me.Hide()
+                Me.Close()
             Case "Change"
                 Show_ChangeCurr()
             Case "Details"

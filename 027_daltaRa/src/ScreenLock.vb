@@ -33,6 +33,8 @@ Public Class ScreenLock
     End Function
 
     Public Sub LoadForm()
+        ' Placed where Top and Left say, also where no window manager maximizes it.
+        Me.StartPosition = FormStartPosition.Manual
         Me.WindowState = FormWindowState.Maximized
         Me.Top = 0
         Me.Left = 0

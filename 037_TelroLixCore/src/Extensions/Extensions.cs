@@ -9,13 +9,13 @@ namespace TelroLix.Extensions
     public static class StringExtensions
     {
         /// <summary>
-        /// Matching is by prefix after trimming and upper-casing, so "yes", " True " and "1" give
-        /// true, and anything else false.
+        /// Matching is by prefix after trimming and upper-casing, so "yes", " True ", "1" and "-1"
+        /// (Visual Basic's True as a number) give true, and anything else false.
         /// </summary>
         public static bool ToBoolean(this string value)
         {
             string str = value.ToUpper().Trim();
-            return str.StartsWith("YES") || str.StartsWith("TRUE") || str.StartsWith("1");
+            return str.StartsWith("YES") || str.StartsWith("TRUE") || str.StartsWith("1") || str.StartsWith("-1");
         }
 
         /// <summary>
