@@ -28,6 +28,8 @@ Public Class Backup
         Transition.fade_in(Me, 5)
         PageMenu = "Backup"
         Header_New.ShowPageHelp(PageMenu, False)
+        ' Mono's ShowDialog disables every open form, the backup form inside this page too.
+        If backupForm IsNot Nothing Then backupForm.Enabled = True
         Me.Update()
     End Sub
 

@@ -162,6 +162,8 @@ Public Class Update_Manager
         Me.Show()
         Me.BringToFront()
         Transition.fade_in(Me, 5)
+        ' Mono's ShowDialog disables every open form, the updates form inside this page too.
+        If updateForm IsNot Nothing Then updateForm.Enabled = True
     End Sub
 
     Private Sub Type_of_update_Activated(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Activated

@@ -1,14 +1,13 @@
 Namespace Upgrade
 
     ''' <summary>
-    ''' The firmware loader of the instrument's bootloader, as Update_Manager names it (036 holds
-    ''' it as daltaRa.Sampler.picboot_n). Joining it belongs to the service pages' work; until
-    ''' then it says so when made.
+    ''' The firmware loader of the instrument's bootloader, as Update_Manager names it. 036, the
+    ''' firmware installer, holds it (daltaRa.Sampler.picboot_n) with Shared members only and runs
+    ''' the transfer there; DoFirmWareUpgrade makes one before it puts the instrument in its
+    ''' bootloader for that program, and uses none of it. 036's class needs its own form and serial
+    ''' link (frmFirmwareUpdate, Comms), so it is named here, not built into this program.
     ''' </summary>
     Public Class picboot_n
-        Public Sub New()
-            Throw New NotImplementedException("Upgrade.picboot_n")
-        End Sub
     End Class
 
 End Namespace

@@ -702,24 +702,26 @@ public class BackupService : IBackupService
 		// literal "true" or "false".
 		si.Arguments = '\"' + unzippedRestoreFilesLocation + '\"' + ((runningFromVisualStudio) ? " true" : " false");
 		si.FileName = filename;
+		System.Diagnostics.Process restoreTool;
 		try
 		{
-			System.Diagnostics.Process.Start(si);
+			restoreTool = System.Diagnostics.Process.Start(si);
 		}
 		catch
 		{
 			return "Could not start: priveTor.exe";
 		}
 
-		// Polls 20 times at 50 ms, about one second in total, for a process named "priveTor".
-		// As soon as one is found the whole application exits with code 0 so the tool can replace
-		// its files.
+		// Polls 20 times at 50 ms, about one second in total, for a process named "priveTor", or
+		// the one started still running (under Mono a program's process is named for the
+		// runtime). As soon as one is found the whole application exits with code 0 so the tool
+		// can replace its files.
 		int limit = 20;
 		do
 		{
 			System.Threading.Thread.Sleep(50);
 			var p = System.Diagnostics.Process.GetProcessesByName("priveTor");
-			if (p.Length > 0)
+			if (p.Length > 0 || (restoreTool != null && !restoreTool.HasExited))
 			{
 				System.Environment.Exit(0);
 			}

@@ -26,7 +26,12 @@ namespace daltaRa.Export
         {
             base.OnSizeChanged(e);
             if (Width > 0 && Height > 0)
-                Region = new Region(Helpers.GetRoundedRectPath(new RectangleF(0, 0, Width, Height), new CornersProperty(SysTools.sn(10))));
+            {
+                // Closed, or Mono makes an empty region of it and the button is not drawn.
+                var outline = Helpers.GetRoundedRectPath(new RectangleF(0, 0, Width, Height), new CornersProperty(SysTools.sn(10)));
+                outline.CloseFigure();
+                Region = new Region(outline);
+            }
         }
     }
 }

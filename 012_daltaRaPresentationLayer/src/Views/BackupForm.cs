@@ -526,7 +526,7 @@ namespace daltaRa.PresentationLayer.Views
                 operationCompleted = false;
 
                 
-                string path = @"C:\daltaRa";
+                string path = daltaRaSpecialFolders.BaseRootFolder;
                 string filename = "";
 
                 //Start a thread to Create CSV and PDF of the removed data.
@@ -560,11 +560,11 @@ namespace daltaRa.PresentationLayer.Views
 
 
                 //Below we create the name of the archived backup...  which has daltaRa-ARCHIVE-Audittrails-10-AUG-2023-11-06-00 at the end of its filename...
-                string[] backupNameParts = backupPath.Split('\\');
+                string[] backupNameParts = backupPath.Split('\\', '/');
                 string bareBonesName_data = "";
                 for(int i = 0; i < backupNameParts.Length - 1; i++)//ignore the last entry as that is the zip file name.
                 {
-                    bareBonesName_data += backupNameParts[i] + "\\";
+                    bareBonesName_data += backupNameParts[i] + Path.DirectorySeparatorChar;
                 }
 
                 if (File.Exists(bareBonesName_data + zipNameMaster)) File.Delete(bareBonesName_data + zipNameMaster);
@@ -578,20 +578,20 @@ namespace daltaRa.PresentationLayer.Views
 
 
                 //Now move everything to that Master folder for zipping...
-                if (File.Exists(path + @"\" + filename + ".pdf"))
-                    File.Copy(path + @"\" + filename + ".pdf", masterFolderAndPath + @"\" + filename + ".pdf");
+                if (File.Exists(Path.Combine(path, filename + ".pdf")))
+                    File.Copy(Path.Combine(path, filename + ".pdf"), Path.Combine(masterFolderAndPath, filename + ".pdf"));
 
-                if (File.Exists(path + @"\" + filename + ".csv"))
-                    File.Copy(path + @"\" + filename + ".csv", masterFolderAndPath + @"\" + filename + ".csv");
+                if (File.Exists(Path.Combine(path, filename + ".csv")))
+                    File.Copy(Path.Combine(path, filename + ".csv"), Path.Combine(masterFolderAndPath, filename + ".csv"));
 
                 if(File.Exists(backupPath))
-                    File.Copy(backupPath, masterFolderAndPath + @"\" + backupNameParts[backupNameParts.Length - 1]);
+                    File.Copy(backupPath, Path.Combine(masterFolderAndPath, backupNameParts[backupNameParts.Length - 1]));
 
                 //Write Log files from this operation.
                 operationCompleted = false;
                 // m_log holds every updateProgress message written since it was last cleared at
                 // the end of a successful archive.
-                File.WriteAllText(masterFolderAndPath + @"\ARCHIVE_LOG.txt", m_log);
+                File.WriteAllText(Path.Combine(masterFolderAndPath, "ARCHIVE_LOG.txt"), m_log);
 
                 //Create the final ZIP File with everything in the folder in it...
                 Thread thread4 = new Thread(delegate ()
@@ -616,8 +616,8 @@ namespace daltaRa.PresentationLayer.Views
                 //Now cleanup when that is done...
                 //Cleanup...
                 if (Directory.Exists(masterFolderAndPath)) Directory.Delete(masterFolderAndPath, true);
-                if (File.Exists(path + @"\" + filename + ".csv")) File.Delete(path + @"\" + filename + ".csv");
-                if (File.Exists(path + @"\" + filename + ".pdf")) File.Delete(path + @"\" + filename + ".pdf");
+                if (File.Exists(Path.Combine(path, filename + ".csv"))) File.Delete(Path.Combine(path, filename + ".csv"));
+                if (File.Exists(Path.Combine(path, filename + ".pdf"))) File.Delete(Path.Combine(path, filename + ".pdf"));
                 if (File.Exists(backupPath)) File.Delete(backupPath);
 
                 archiveSummary = archiveSummary.Replace("█", masterFolderAndPath + ".zip\\" + backupNameParts[backupNameParts.Length - 1] + "\n\n");//Fill in the true value.

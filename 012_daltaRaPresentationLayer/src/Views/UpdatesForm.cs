@@ -17,15 +17,23 @@ namespace daltaRa.PresentationLayer.Views
 {
     public class UpdatesForm : Form
     {
-        [DllImport("Gdi32.dll", EntryPoint = "CreateRoundRectRgn")]
-        private static extern IntPtr CreateRoundRectRgn(//Create a region from CreateRoundRectRgn API function
-            int nLeftRect,     // x-coordinate of upper left corner
-            int nTopRect,      // y-coordinate of upper left corner
-            int nRightRect,    // x-coordinate of lower right corner
-            int nBottomRect,   // y-coordinate of lower right corner
-            int nWidthEllipse, // width of ellipse
-            int nHeightEllipse // height of ellipse
-        );
+        /// <summary>
+        /// GDI's rounded rectangle region, as a handle Region.FromHrgn takes; made through GDI+, since
+        /// Gdi32.dll is Windows' own and Mono has none.
+        /// </summary>
+        private static IntPtr CreateRoundRectRgn(int nLeftRect, int nTopRect, int nRightRect, int nBottomRect, int nWidthEllipse, int nHeightEllipse)
+        {
+            var path = new System.Drawing.Drawing2D.GraphicsPath();
+            path.AddArc(nLeftRect, nTopRect, nWidthEllipse, nHeightEllipse, 180, 90);
+            path.AddArc(nRightRect - nWidthEllipse, nTopRect, nWidthEllipse, nHeightEllipse, 270, 90);
+            path.AddArc(nRightRect - nWidthEllipse, nBottomRect - nHeightEllipse, nWidthEllipse, nHeightEllipse, 0, 90);
+            path.AddArc(nLeftRect, nBottomRect - nHeightEllipse, nWidthEllipse, nHeightEllipse, 90, 90);
+            path.CloseFigure();
+            using (var image = new Bitmap(1, 1))
+            using (var graphics = Graphics.FromImage(image))
+            using (var region = new Region(path))
+                return region.GetHrgn(graphics);
+        }
 
         public bool m_updateButtonProcessing;
 
