@@ -104,7 +104,9 @@ Public Class Backup
 
         sender.HLState = False
         Transition.fade_out(Me, 2)
-        Me.Hide()
+        ' Closed rather than hidden: Mono's ShowDialog gives the pages it disabled back only when
+        ' the dialog closes.
+        Me.Close()
 
     End Sub
 
