@@ -103,7 +103,7 @@ namespace daltaRa.Tests
                 Assert.Equal(45f, uofw.SubToolClasses.GetSingle("0800").SubToolLength);
                 Assert.Equal("0050", uofw.Tools.GetSingle("#0050").ToolClassID);
                 Assert.True(uofw.Workflows.ContainsByName("Example - Vial Rack"));
-                Assert.Equal(2, uofw.Workflows.Count());
+                Assert.Equal(Directory.GetFiles(daltaRaSpecialFolders.WorkflowsFolder, "*.xml").Length, uofw.Workflows.Count());
             }
         }
 
