@@ -470,6 +470,38 @@ namespace daltaRa.Accessories
             return _n.CompletionCode == CompletionCode.NO_ERROR;
         }
         #endregion
+        #region Task commands
+        // The Temperature Control task sends these by the names of AccData.HeaterCooler.Commands
+        // (AccessoryBase.AccCommand, class "7720"): the unit's commands above under those names.
+
+        public bool TemperatureOFF(int address = -1, int portOut = -1, int portIn = -1)
+        {
+            return Abort(address, portOut, portIn);
+        }
+
+        public bool SetTempProbeError(int tolerance, int address = -1, int portOut = -1, int portIn = -1)
+        {
+            return Set_TempToolerance(tolerance, address, portOut, portIn);
+        }
+
+        public bool SetSingleTemperature(float t1, int holdTime, AccData.HeaterCooler.EnumEndMode endMode, int address = -1, int portOut = -1, int portIn = -1)
+        {
+            return Set_Isocratic_Temp(t1, holdTime, endMode, address, portOut, portIn);
+        }
+
+        /// <summary>
+        /// endMode is the task's End Mode text: "Temperature Hold" ends on Hold, the others Off.
+        /// </summary>
+        public bool SetDualTempProfile(float t1, int holdTime, float t2, string endMode, int address = -1, int portOut = -1, int portIn = -1)
+        {
+            return Set_Gradient_Temp(t1, holdTime, t2, endMode.ToUpper().Contains("HOLD") ? AccData.HeaterCooler.EnumEndMode.Hold : AccData.HeaterCooler.EnumEndMode.Off, address, portOut, portIn);
+        }
+
+        public bool InitTempController(int address = -1, int portOut = -1, int portIn = -1)
+        {
+            return Start(address, portOut, portIn);
+        }
+        #endregion
         #region Checks
         /// <summary>
         /// Returns "OK" for any non-empty reply, whatever its completion code, or an error text

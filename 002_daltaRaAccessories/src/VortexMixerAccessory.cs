@@ -198,6 +198,39 @@ namespace daltaRa.Accessories
             return true;
         }
 
+        // The other VortexMixerCommands the Vortex Mix task and the liquid-handling mix send by
+        // name: the mixer's methods below under those names. The bay is the rack position + 1.
+
+        public bool CHECK_CONNECTION(int accAddress)
+        {
+            return InIdle(accAddress);
+        }
+
+        public bool COM_OPEN()
+        {
+            return StartHome();
+        }
+
+        public void SET_BAY_LED_LOCATION(string bay)
+        {
+            SetDeckPosition(bay);
+        }
+
+        public void SetActiveBay(string bay)
+        {
+            SetDeckPosition(bay);
+        }
+
+        public CompletionCode SHAKER(int accel, int speed, int seconds, bool waitForCompletion, int accAddress)
+        {
+            return Vortex(accel, speed, seconds, waitForCompletion, accAddress);
+        }
+
+        public CompletionCode VortexMix(int accel, int speed, int seconds, bool waitForCompletion, int accAddress)
+        {
+            return Vortex(accel, speed, seconds, waitForCompletion, accAddress);
+        }
+
         public string GetVortexMixerFirmwareVersion(int accAddress)
         {
             if (Mode.IsDemo)

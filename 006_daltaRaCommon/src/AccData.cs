@@ -48,10 +48,7 @@ namespace daltaRa.Common
             ACC_NOT_IN_CORRECT_STATE = 99,
             ACC_SAMPLER_RESPONSE_NULL = 100,
             // Names the callers use
-            _CS_NULL,
-            _RESPONSE,
             ACC_ERROR_RESPONSE_INVALID,
-            ACC_ERROR_RESPONSE_NULL,
             CC_ACC_INVALID_RESPONSE_FROM_ACC,
             CC_ACC_RESPONSE_DATA_OUT_OF_RANGE,
             CC_ACC_UNEXPECTED_RESPONSE_FROM_ACC,
@@ -66,11 +63,15 @@ namespace daltaRa.Common
             COMPLETION_SUCCESSFUL,
             COMPLETION_UNKNOWN,
             NO_INIT,
-            OK,
             RET_MISC_ERROR,
             RUN_SUCCESSFUL,
             SPEED_OUT_OF_RANGE,
-            SUCCESS
+            // Names the callers use for the codes above
+            SUCCESS = ACC_SUCCESS,
+            OK = ACC_SUCCESS,
+            _RESPONSE = ACC_UNKNOWN_ERROR,
+            _CS_NULL = ACC_SAMPLER_RESPONSE_NULL,
+            ACC_ERROR_RESPONSE_NULL = ACC_SAMPLER_RESPONSE_NULL
         }
 
         /// <summary>
@@ -93,11 +94,12 @@ namespace daltaRa.Common
                                         // Use this to avoid false positives
                                         // E.g. abort command that resets the ACC from busy to idle
                                         // Names the callers use
-                                        COMMS_ERROR,
                                         ERROR,
                                         INVALID_STATE,
-                                        READY,
-                                        WAITING_FOR_INIT
+            // Names the callers use for the states above
+            READY = IDLE,
+            WAITING_FOR_INIT = UNINITIALISED,
+            COMMS_ERROR = UNKNOWN
         }
 
         #endregion

@@ -1025,11 +1025,12 @@ namespace daltaRa.Tasks.Common
         }
 
         /// <summary>
-        /// Ends the task's step in the run display.
+        /// Traces the task's end. Information is the run's "Starting task" message, which heads a
+        /// task in the description's PDF.
         /// </summary>
         public void Exit()
         {
-            wfMessageRouter.Information(GroupNo, TaskNo, string.Format("Exiting task '{0}'", Name));
+            wfMessageRouter.Trace(GroupNo, TaskID, string.Format("Exiting task '{0}'", Name));
         }
 
         #endregion

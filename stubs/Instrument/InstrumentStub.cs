@@ -6,7 +6,8 @@
 //   bootloader:  raw bytes (ping, version, connect, erase, block writes with their check bytes),
 //                the received blocks written to the --firmware file.
 // Moves (F, t, L, e, r) finish at once, so the instrument is always IDLE with no axis moving and
-// no fault; the positions it reports (Y, in steps) follow them.
+// no fault; the positions it reports (Y, in steps) follow them. A vortex mixer and a temperature
+// controller answer on its accessory bus (M).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -83,6 +84,11 @@ namespace InstrumentStub
         private readonly byte m_bootMajor, m_bootMinor;
         private readonly bool m_verbose;
         private Pty m_pty;
+        // The accessories on the bus (M).
+        private int m_mixerSeconds;
+        private DateTime m_mixerRunsUntil = DateTime.MinValue;
+        private bool m_heaterCoolerRunning;
+        private float m_heaterCoolerSetpoint = 2000;
 
         // Bootloader state: which processor it programs ('M' main, 'P' secondary), or none.
         private char m_bootTarget;
@@ -277,9 +283,68 @@ namespace InstrumentStub
                     if (Arg(f, 1) == "1") EnterBootloader('P');
                     break;
 
-                default:    // moves, pumps, switches, LEDs, accessories...: accepted
+                case 'M':   // accessory pass-through: M,out port,in port,<address><command> EOT
+                    Accessory(string.Join(",", f.Skip(3)));
+                    break;
+
+                default:    // moves, pumps, switches, LEDs...: accepted
                     Reply(letter, 0);
                     break;
+            }
+        }
+
+        /// <summary>
+        /// The accessory bus: a vortex mixer at address 1 and a temperature controller at address 2
+        /// (other addresses give the ack with no reply). An accessory echoes its address and the
+        /// command letter, then its data and EOT; W gives its class.
+        /// </summary>
+        private void Accessory(string message)
+        {
+            string address = new string(message.TakeWhile(char.IsDigit).ToArray());
+            string command = message.Substring(address.Length).TrimEnd('\x04');
+            string data;
+            if (command.Length == 0) data = null;
+            else if (address == "1") data = VortexMixer(command[0], command.Substring(1));
+            else if (address == "2") data = HeaterCooler(command[0], command.Substring(1));
+            else data = null;
+            if (data == null) Reply("M", 0);
+            else Reply("M", 0, address + command[0] + data + "\x04");
+        }
+
+        /// <summary>
+        /// Q gives the state ('0' + 6 idle, + 10 running); A, S and T set acceleration, speed and
+        /// run time, G runs for that time, X stops; these answer the success code 20.
+        /// </summary>
+        private string VortexMixer(char letter, string value)
+        {
+            const char Success = (char)20;
+            switch (letter)
+            {
+                case 'W': return "7505";
+                case 'F': return "1-4";
+                case 'Q': return ((char)('0' + (DateTime.Now < m_mixerRunsUntil ? 10 : 6))).ToString();
+                case 'T': m_mixerSeconds = (int)Number(new[] { value }, 0); return Success.ToString();
+                case 'G': m_mixerRunsUntil = DateTime.Now.AddSeconds(m_mixerSeconds); return Success.ToString();
+                case 'X': m_mixerRunsUntil = DateTime.MinValue; return Success.ToString();
+                default: return Success.ToString();
+            }
+        }
+
+        /// <summary>
+        /// Q gives the state, 1 idle or 8 running the programme that G starts and X stops; A sets
+        /// the temperature (hundredths of a degree) that J reports while it runs, 2000 otherwise.
+        /// </summary>
+        private string HeaterCooler(char letter, string value)
+        {
+            switch (letter)
+            {
+                case 'W': return "7720";
+                case 'Q': return m_heaterCoolerRunning ? "8" : "1";
+                case 'A': m_heaterCoolerSetpoint = Number(new[] { value }, 0); return string.Empty;
+                case 'G': m_heaterCoolerRunning = true; return string.Empty;
+                case 'X': m_heaterCoolerRunning = false; return string.Empty;
+                case 'J': return Text(m_heaterCoolerRunning ? m_heaterCoolerSetpoint : 2000);
+                default: return string.Empty;
             }
         }
 

@@ -231,6 +231,8 @@ namespace daltaRa.Tests
             Assert.Contains("(Describe IO)", text);
             Assert.Contains("(1 IO Control)", text);
             Assert.Contains("(2 IO Control)", text);
+            // One heading per task: a task's end is no heading.
+            Assert.DoesNotContain("Exiting", text);
         }
     }
 }
