@@ -469,7 +469,7 @@ namespace daltaRa.PresentationLayer.Views
 
                 using (OpenFileDialog ofd = new OpenFileDialog())
                 {
-                    ofd.InitialDirectory = "c:\\";
+                    ofd.InitialDirectory = Path.GetPathRoot(daltaRaSpecialFolders.BaseRootFolder);
                     ofd.Filter = "daltaRa Update File (*.eupdate)|*.eupdate";
                     ofd.FilterIndex = 2;
                     ofd.RestoreDirectory = true;
