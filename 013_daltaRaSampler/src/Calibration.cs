@@ -65,13 +65,14 @@ namespace daltaRa.Sampler
         }
         public bool CalibDataLoaded { get; private set; }
 
-        // The axes a deck calibration run starts with selected.
-        public bool Calibrate_XY_Axis { get; set; }
-        public bool Calibrate_Z_Axis { get; set; }
-        public bool Calibrate_ToolRack_Y { get; set; }
-        public bool Calibrate_ToolRack_Z { get; set; }
-        public bool Calibrate_Bumper { get; set; }
-        public bool Calibrate_Rotate { get; set; }
+        // The axes a deck calibration run starts with selected: all, as CalibAxes (the page
+        // keeps its axis choice hidden).
+        public bool Calibrate_XY_Axis { get; set; } = true;
+        public bool Calibrate_Z_Axis { get; set; } = true;
+        public bool Calibrate_ToolRack_Y { get; set; } = true;
+        public bool Calibrate_ToolRack_Z { get; set; } = true;
+        public bool Calibrate_Bumper { get; set; } = true;
+        public bool Calibrate_Rotate { get; set; } = true;
 
         public float XOffset { get { return m_values[EEPROM.Calibration.CAL_X_OFFSET]; } set { m_values[EEPROM.Calibration.CAL_X_OFFSET] = value; } }
         public float YOffset { get { return m_values[EEPROM.Calibration.CAL_Y_OFFSET]; } set { m_values[EEPROM.Calibration.CAL_Y_OFFSET] = value; } }

@@ -197,11 +197,11 @@ Public Class Deck_Calibrate
 
 #End Region
 
-    Private Sub Deck_Calibrate_Activated(sender As Object, e As System.EventArgs)
+    Private Sub Deck_Calibrate_Activated(sender As Object, e As System.EventArgs) Handles Me.Activated
         AppGlobals.ActiveForm = Me
     End Sub
 
-    Private Sub Deck_Calibrate_Deactivate(sender As Object, e As System.EventArgs)
+    Private Sub Deck_Calibrate_Deactivate(sender As Object, e As System.EventArgs) Handles Me.Deactivate
         Exit Sub
     End Sub
     Private Sub Deck_Calibrate_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs)
@@ -594,7 +594,7 @@ Public Class Deck_Calibrate
                 FullCalib = True
             End If
             If FullCalib Then
-                DrawHeader_New("Calibrate Deck//FULL CALIBRATION")
+                Header_New.HeaderText(pnlHeader_new, "Calibrate Deck//FULL CALIBRATION")
             End If
             UpdateButtons()
             Return True
