@@ -144,7 +144,9 @@ Public Class Viewer_WorkflowReports
             ' Only columns from GetColumnHeaders appear. Each DataPropertyName must name a
             ' property of WorkflowReportEvent to show data.
             .AutoGenerateColumns = False
-            .AutoSize = True
+            ' The dock sets its size; auto-sized as well, Mono's grid lays out and repaints itself
+            ' without end.
+            .AutoSize = False
             .ReadOnly = True
 
             Dim col As DataGridViewColumn
@@ -247,6 +249,12 @@ Public Class Viewer_WorkflowReports
                     End If
                 End If
             Case "RUN"
+                ' The workflow as this run used it, opened in the editor's recovery view.
+                GlobalForms.we = New Editor_Workflow
+                GlobalForms.we.LoadFormWithWorkflowRunID(ReportId.WorkflowRunID, True)
+                pnlHeader_new.Hide()
+                GlobalForms.we.ShowDialog()
+                pnlHeader_new.Show()
         End Select
     End Sub
 

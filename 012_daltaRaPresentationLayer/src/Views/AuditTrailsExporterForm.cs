@@ -17,8 +17,23 @@ namespace daltaRa.PresentationLayer.Views
 {
     public partial class AuditTrailsExporterForm : Form
     {
-        [DllImport("Gdi32.dll")]
-        private static extern IntPtr CreateRoundRectRgn(int nLeftRect, int nTopRect, int nRightRect, int nBottomRect, int nWidthEllipse, int nHeightEllipse);
+        /// <summary>
+        /// GDI's rounded rectangle region, as a handle Region.FromHrgn takes; made through GDI+, since
+        /// Gdi32.dll is Windows' own and Mono has none.
+        /// </summary>
+        private static IntPtr CreateRoundRectRgn(int nLeftRect, int nTopRect, int nRightRect, int nBottomRect, int nWidthEllipse, int nHeightEllipse)
+        {
+            var path = new GraphicsPath();
+            path.AddArc(nLeftRect, nTopRect, nWidthEllipse, nHeightEllipse, 180, 90);
+            path.AddArc(nRightRect - nWidthEllipse, nTopRect, nWidthEllipse, nHeightEllipse, 270, 90);
+            path.AddArc(nRightRect - nWidthEllipse, nBottomRect - nHeightEllipse, nWidthEllipse, nHeightEllipse, 0, 90);
+            path.AddArc(nLeftRect, nBottomRect - nHeightEllipse, nWidthEllipse, nHeightEllipse, 90, 90);
+            path.CloseFigure();
+            using (var image = new Bitmap(1, 1))
+            using (var graphics = Graphics.FromImage(image))
+            using (var region = new Region(path))
+                return region.GetHrgn(graphics);
+        }
 
         
         /// <summary>
@@ -552,7 +567,7 @@ namespace daltaRa.PresentationLayer.Views
             // folder, and the name is then built from the start date.
             if (singleDaySelected)
             {
-                fileSaveDialog.InitialDirectory = @"C:\daltaRa";
+                fileSaveDialog.InitialDirectory = daltaRaSpecialFolders.BaseRootFolder;
                 // FilterIndex is 1-based, so the typed filter is the one selected, not "All
                 // Files".
                 fileSaveDialog.FilterIndex = 1;
@@ -567,7 +582,7 @@ namespace daltaRa.PresentationLayer.Views
                 // The user can only choose an existing folder.
                 folderBrowserDialog.ShowNewFolderButton = false;
                 folderBrowserDialog.RootFolder = Environment.SpecialFolder.Desktop;
-                folderBrowserDialog.SelectedPath = @"C:\daltaRa";
+                folderBrowserDialog.SelectedPath = daltaRaSpecialFolders.BaseRootFolder;
 
                 result = folderBrowserDialog.ShowDialog();
             }
