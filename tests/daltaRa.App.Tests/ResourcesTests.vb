@@ -20,8 +20,12 @@ Public NotInheritable Class ResourcesDatabase
     Public Sub New()
         daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.App.Tests." & Guid.NewGuid().ToString("N"))
         CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride)
-        ' A class before may have let the database go (SysData.Dispose drops its debug log).
+        ' A class before may have let the database go (SysData.Dispose drops its debug log), and
+        ' left the program's debug lines going to its removed folder's audit trail service: the
+        ' first one made here takes them.
         SysData.debugService = New DebugService()
+        GetType(SysDebug).GetField("ReportAuditEventDebug", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
+        SysDebug.methodPointerAdded = False
         Assert.True(AuditTrailsData.OpenAuditTrailsDatabase())
         Assert.True(SysData.OpenDatabase())
         daltaRa.Database.UofW.UofWork = SysData.UofW

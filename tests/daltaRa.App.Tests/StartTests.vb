@@ -35,8 +35,11 @@ Public Class StartFixture
         AuditTrailsData.CleanUpAfterTesting()
         WFData.CleanUpAfterTesting()
         If Environment.GetEnvironmentVariable("KEEP_TEST_DATA") Is Nothing Then
+            ' The process's audit trail services keep this folder's audit trail database.
             Try
-                Directory.Delete(Root, True)
+                For Each folder As String In Directory.GetDirectories(Root)
+                    If folder <> daltaRaSpecialFolders.AuditTrailsDatabaseFolder Then Directory.Delete(folder, True)
+                Next
             Catch ex As IOException
             End Try
         End If
