@@ -115,6 +115,29 @@ Public Class ResourcesTests
     End Sub
 
     <Fact>
+    Public Sub TheHeadersSimModeSwitchesSimulationSpeedInDemoModeOnlyAndTheResourcePagesSaySo()
+        ' The header and the program's forms are the program's own (Friend).
+        Dim program As Assembly = GetType(daltaRa.LogIn).Assembly
+        Dim changeSimMode As MethodInfo = program.GetType("daltaRa.Header_New").GetMethod("ChangeSimMode")
+        Dim forms As Object = program.GetType("daltaRa.My.MyProject").GetProperty("Forms", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+        Dim base As daltaRa.BaseForm = forms.GetType().GetProperty("BaseForm").GetValue(forms)
+        Using page As New daltaRa.Deck_Tools()
+            page.LoadForm(Nothing, Nothing, daltaRa.Declarations.Data_Display.Registered)
+            Try
+                changeSimMode.Invoke(Nothing, Nothing)
+                Assert.False(CommonSettings.SimulationMode)
+                Mode.IsDemo = True
+                changeSimMode.Invoke(Nothing, Nothing)
+                Assert.True(CommonSettings.SimulationMode)
+                Assert.Equal("OFFLINE MODE - Simulation Speed", base.offline.Text)
+            Finally
+                Mode.IsDemo = False
+                CommonSettings.SimulationMode = False
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AScannedToolIsRegisteredUnderTheNameGivenAtItsPosition()
         ActiveSession.User.Username = "Admin"
         Dim page As New daltaRa.Deck_Register()
