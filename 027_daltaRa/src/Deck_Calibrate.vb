@@ -201,7 +201,7 @@ Public Class Deck_Calibrate
         AppGlobals.ActiveForm = Me
     End Sub
 
-    Private Sub Deck_Calibrate_Deactivate(sender As Object, e As System.EventArgs) Handles Me.Deactivate
+    Private Sub Deck_Calibrate_Deactivate(sender As Object, e As System.EventArgs)
         Exit Sub
     End Sub
     Private Sub Deck_Calibrate_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs)
