@@ -22,27 +22,46 @@ Public Class StartFixture
         Dim appType As Type = program.GetType("daltaRa.My.MyApplication")
         Dim app As Object = Activator.CreateInstance(appType, True)
         Dim startup As MethodInfo = appType.GetMethod("MyApplication_Startup", BindingFlags.NonPublic Or BindingFlags.Instance)
-        startup.Invoke(app, New Object() {app, New ApplicationServices.StartupEventArgs(New ReadOnlyCollection(Of String)(New List(Of String)))})
+        Dim start As Action =
+            Sub()
+                startup.Invoke(app, New Object() {app, New ApplicationServices.StartupEventArgs(New ReadOnlyCollection(Of String)(New List(Of String)))})
 
-        ' Main closes the splash once it shows; here nothing else does.
-        For Each splash As daltaRa.SplashScreen1 In System.Windows.Forms.Application.OpenForms.OfType(Of daltaRa.SplashScreen1)().ToList()
-            splash.Close()
-        Next
+                ' Main closes the splash once it shows; here nothing else does.
+                For Each splash As daltaRa.SplashScreen1 In System.Windows.Forms.Application.OpenForms.OfType(Of daltaRa.SplashScreen1)().ToList()
+                    splash.Close()
+                Next
+            End Sub
+        ' The start names its thread, which a thread takes once: a later start runs on a thread of its own.
+        If Threading.Thread.CurrentThread.Name Is Nothing Then
+            start()
+        Else
+            Dim other As New Threading.Thread(Sub() start())
+            other.SetApartmentState(Threading.ApartmentState.STA)
+            other.Start()
+            other.Join()
+        End If
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         SysData.Dispose()
+        ' Dispose drops the debug log a later start writes to.
+        SysData.debugService = New BusinessLayer.Debug.DebugService()
         AuditTrailsData.CleanUpAfterTesting()
         WFData.CleanUpAfterTesting()
         If Environment.GetEnvironmentVariable("KEEP_TEST_DATA") Is Nothing Then
+            ' The help database and the debug and audit logs stay open for the process (a later start
+            ' finds them open): their folders stay.
             Try
-                Directory.Delete(Root, True)
+                For Each folder As String In Directory.GetDirectories(Root)
+                    If Not {"Help", "AuditTrails", "Audit", "Debug"}.Contains(Path.GetFileName(folder)) Then Directory.Delete(folder, True)
+                Next
             Catch ex As IOException
             End Try
         End If
     End Sub
 End Class
 
+<Collection("ProgramDataFolder")>
 Public Class StartTests
     Implements IClassFixture(Of StartFixture)
 

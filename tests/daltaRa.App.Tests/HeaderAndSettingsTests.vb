@@ -1,0 +1,163 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports daltaRa.Common
+Imports daltaRa.Data
+Imports daltaRa.Database
+
+''' <summary>
+''' The header's jobs (issue 16): user accounts made in System > Administration (Editor_Users) and
+''' the log-in that takes them, the settings of Options > Settings (Editor_Settings), and what an
+''' access level without a permission is shown.
+''' </summary>
+<Collection("ProgramDataFolder")>
+Public Class HeaderAndSettingsTests
+    Implements IClassFixture(Of StartFixture)
+
+    Private ReadOnly fixture As StartFixture
+
+    Public Sub New(fixture As StartFixture)
+        Me.fixture = fixture
+    End Sub
+
+    ''' <summary>
+    ''' An account made with Create New User Account and Save logs in with its temporary password
+    ''' and a new one; once deactivated and saved, the same log-in is refused.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewAccountLogsInAndADeactivatedOneIsRefused()
+        Dim editor As New daltaRa.Editor_Users()
+        editor.LoadForm(New Form())
+        Using New DialogCloser()
+            editor.ButFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "Create New User Account"}, EventArgs.Empty)
+            ' What the keyboard entries of the account panel set.
+            Dim account As DbUser = CType(GetField(editor, "mSelectedUser"), DbUser)
+            account.FullName = "Jane Doe"
+            account.Username = "jdoe"
+            account.TemporaryPassword = "temp1234"
+            editor.ButFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "Save"}, EventArgs.Empty)
+        End Using
+        Assert.Equal(CInt(DbUser.EnumStatus.Created), SysData.UofW.UserRepository.GetSingle("jdoe").Status)
+
+        ActiveSession.LogOut()
+        Assert.True(LogInAs("jdoe", "temp1234", "Jdoe12345", True))
+        Assert.Equal("jdoe", ActiveSession.User.Username)
+        ActiveSession.LogOut()
+
+        ' Deactivate the account as the editor's account panel does, and save it.
+        Dim users As New daltaRa.Editor_Users()
+        users.LoadForm(New Form())
+        users.ButList_Click(users.UserList.Single(Function(b) b.AuxText = "jdoe"), EventArgs.Empty)
+        Using New DialogCloser()
+            Invoke(users, "ButReset_Click", New daltaRa.but_ListButton With {.Text = "Deactivate"}, EventArgs.Empty)
+            users.ButFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "Save"}, EventArgs.Empty)
+        End Using
+        Assert.Equal(CInt(DbUser.EnumStatus.Deactivated), SysData.UofW.UserRepository.GetSingle("jdoe").Status)
+
+        Assert.False(LogInAs("jdoe", "Jdoe12345", "", False))
+        Assert.NotEqual("jdoe", ActiveSession.User.Username)
+    End Sub
+
+    ''' <summary>
+    ''' Options > Settings: a Yes of a setting's row is saved, and a fresh read of the database
+    ''' has it.
+    ''' </summary>
+    <Fact>
+    Public Sub ASettingChangedInTheSettingsEditorIsSaved()
+        Assert.False(SysData.UofW.Settings.GetSingle("EnableGetTubeHeights").BoolValue)
+        Authority.LoadPermissions(2)
+        Dim settings As New daltaRa.Editor_Settings()
+        settings.Loadform_panel(Nothing, EnumPermission.Edit_Settings)
+
+        Dim row As daltaRa.but_ListButton = SettingsRows().Single(Function(b) CStr(b.Tag) = "EnableGetTubeHeights")
+        Dim yes As daltaRa.but_SimpleButton = row.Controls.OfType(Of daltaRa.but_SimpleButton)().Single(Function(b) b.Text = "Yes")
+        settings.ButFunc_Click(yes, EventArgs.Empty)
+
+        Using uofw As New DbUnitOfWork(SysData.Database())
+            Assert.True(uofw.Settings.GetSingle("EnableGetTubeHeights").BoolValue)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The settings list leaves out the user account and 21 CFR Part 11 settings for an access
+    ''' level without Edit_UserAccounts (the seed's Operator), and shows them to one with it.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAccessLevelWithoutThePermissionIsNotShownTheEntriesItGuards()
+        ' A user logged in (the log-in sets its time; no permission holds before).
+        ActiveSession.User.LoginTime = DateTime.Now
+        Authority.LoadPermissions(1)
+        Assert.False(Authority.IsAuthorised(EnumPermission.EditUserAccounts))
+        Dim operatorSettings As New daltaRa.Editor_Settings()
+        operatorSettings.Loadform_panel(Nothing, EnumPermission.Edit_Settings)
+        Assert.DoesNotContain(SettingsRows(), Function(b) CStr(b.Tag) = "User_Accounts_Access_Levels")
+
+        Authority.LoadPermissions(2)
+        Dim adminSettings As New daltaRa.Editor_Settings()
+        adminSettings.Loadform_panel(Nothing, EnumPermission.Edit_Settings)
+        Assert.Contains(SettingsRows(), Function(b) CStr(b.Tag) = "User_Accounts_Access_Levels")
+        ActiveSession.LogOut()
+    End Sub
+
+    ''' <summary>
+    ''' The log-in form's steps for a user: the name, the password (a temporary one with a new
+    ''' password for a new account), then Log In. True when the user is logged in after.
+    ''' </summary>
+    Private Shared Function LogInAs(userName As String, password As String, newPassword As String, temporary As Boolean) As Boolean
+        Dim login As New daltaRa.LogIn()
+        login.LoadForm(Nothing, daltaRa.LogIn.EnumLoginType.StartupLogin)
+        Invoke(login, "UserSelected", userName, False)
+        If temporary Then Invoke(login, "CheckUserPassword", password, True)
+        SetField(login, "PassWord", password)
+        SetField(login, "PassWord_new", newPassword)
+        SetField(login, "PassWord_confirm", newPassword)
+        login.ButMainFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "LogIn"}, EventArgs.Empty)
+        Return ActiveSession.User.Username = userName
+    End Function
+
+    ''' <summary>
+    ''' The rows the settings list holds (the module EditorSettings keeps them).
+    ''' </summary>
+    Private Shared Function SettingsRows() As List(Of daltaRa.but_ListButton)
+        Dim editorSettings As Type = GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.EditorSettings")
+        Return CType(editorSettings.GetField("ButList").GetValue(Nothing), List(Of daltaRa.but_ListButton))
+    End Function
+
+    ''' <summary>
+    ''' Closes the program's message boxes (FrmDialog) as they open, as a user pressing OK.
+    ''' </summary>
+    Private Class DialogCloser
+        Implements IDisposable
+        Private ReadOnly timer As New Timer With {.Interval = 200}
+
+        Public Sub New()
+            AddHandler timer.Tick, Sub()
+                                       For Each dialog As daltaRa.FrmDialog In Application.OpenForms.OfType(Of daltaRa.FrmDialog)().ToList()
+                                           If dialog.Visible Then dialog.Close()
+                                       Next
+                                   End Sub
+            timer.Start()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            timer.Dispose()
+        End Sub
+    End Class
+
+    Private Shared Function Invoke(target As Object, name As String, ParamArray args As Object()) As Object
+        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, args)
+    End Function
+
+    Private Shared Function GetField(target As Object, name As String) As Object
+        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(target)
+    End Function
+
+    Private Shared Sub SetField(target As Object, name As String, value As Object)
+        Dim t As Type = target.GetType()
+        Dim f As FieldInfo = t.GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
+        If f IsNot Nothing Then
+            f.SetValue(target, value)
+        Else
+            t.GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(target, value)
+        End If
+    End Sub
+End Class
