@@ -173,9 +173,6 @@ Namespace My
 
         Private Sub MyApplication_Startup(ByVal sender As Object, ByVal e As ApplicationServices.StartupEventArgs) Handles Me.Startup
             Try
-                ' The data folder set for this installation, before anything reads or writes it.
-                If My.Settings.Default.DataFolder <> "" Then daltaRaSpecialFolders.RootFolderOverride = My.Settings.Default.DataFolder
-
                 ' These handlers are registered first, so exceptions on any thread during the
                 ' later startup steps are already logged.
                 AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException   ' Handle exceptions in non-UI threads.

@@ -53,16 +53,6 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
-
-        '''<summary>The program's data folder; empty keeps the default (CommonApplicationData\daltaRa).</summary>
-        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
-         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
-         Global.System.Configuration.DefaultSettingValueAttribute("")> _
-        Public ReadOnly Property DataFolder() As String
-            Get
-                Return CType(Me("DataFolder"), String)
-            End Get
-        End Property
     End Class
 End Namespace
 
