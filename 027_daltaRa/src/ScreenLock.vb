@@ -160,7 +160,8 @@ Public Class ScreenLock
         LogIn.CheckIfDisplayed()
         LogIn.LoadForm(Me, LogIn.EnumLoginType.UnLockInterface, "")
         LogIn.TopMost = True
-        LogIn.ShowDialog()
+        ' Owned by the lock screen, so it centres over it (it opens at CenterParent).
+        LogIn.ShowDialog(Me)
         LogIn.TopMost = False
 
         ' The result comes from the session lock state, not from the dialog's return value.
