@@ -43,6 +43,7 @@ Public Class StartFixture
     End Sub
 End Class
 
+<Collection("ProgramDataFolder")>
 Public Class StartTests
     Implements IClassFixture(Of StartFixture)
 
