@@ -2254,6 +2254,15 @@ Public Class Deck_Configure
 
     Private Sub Deck_Builder_VisibleChanged(sender As Object, e As EventArgs) Handles Me.VisibleChanged
         If Me.Visible Then SysTools.SetPos(Me)
+        ' Load runs already when Loadform first makes the form visible, before Loadform hides the
+        ' frames again; they are shown with the page. Shown then behind the page it is opened
+        ' from (a dialog itself), the form was disabled with the windows behind that dialog
+        ' (Mono), so as a dialog it takes input again.
+        If Me.Visible AndAlso Not IsNothing(Deckframe) AndAlso Not IsNothing(DeckFrame_Avail) Then
+            Deckframe.Show()
+            DeckFrame_Avail.Visible = True
+            If Me.Modal Then Me.Enabled = True
+        End If
     End Sub
 
     Private Sub ScrollMouse(sender As Object, e As MouseEventArgs) Handles Me.MouseWheel

@@ -20,7 +20,14 @@ Partial Public Class Editor_Groups
 
     Private m_CompatibleRacksExist As Boolean
 #Region "      Create Groups Page"
-    Private Header_new As pnl_SimplePanel
+    ''' <summary>
+    ''' The page header (HeaderPanel) by the name the dialogs opened from this page hide it under.
+    ''' </summary>
+    Private ReadOnly Property Header_new As pnl_SimplePanel
+        Get
+            Return HeaderPanel
+        End Get
+    End Property
 
     ' groups panel
 

@@ -14,7 +14,7 @@ Partial Public Class Editor_Workflow
 #Region "Page menu and Back"
 
     ''' <summary>
-    ''' The page menu's entries (DisplayPageMenu) by the name each button carries in its Tag.
+    ''' The page menu's entries (DisplayPageMenu) by the key each button carries in its Tag.
     ''' </summary>
     Public Sub PageMenu_Click_New(ByVal sender As but_SimpleButton, ByVal e As EventArgs) Implements iFormDisplay_New.PageMenu_Click_New
         AuditTrailsModel.ReportAction("Navigate", "", EnumAuditEventLabel.NavigateToClickedItem.ToString, sender.Text)
@@ -28,7 +28,7 @@ Partial Public Class Editor_Workflow
                     Header_new.Show()
                     UpdatePageMenu()
 
-                Case "Validate"
+                Case "ValidON"
                     ' The task checks, then the volumes the run would take from each tube.
                     ValidateMe(-1, -1, True, sender, True, True)
                     If Not Errorsfound Then
@@ -72,7 +72,7 @@ Partial Public Class Editor_Workflow
                         UpdatePageMenu()
                     End If
 
-                Case "View Signatures"
+                Case "ViewSignatures"
                     Helpers.ShowSignatures(Me, "Workflow: " & EditWorkFlow.Name, EditWorkFlow.WorkflowID)
             End Select
         Catch ex As Exception
@@ -543,6 +543,11 @@ Partial Public Class Editor_Workflow
         If String.IsNullOrEmpty(value) Then Exit Sub
 
         Dim variable As wfTaskVariable = TaskVariables(CInt(button.Tag))
+        ' A list's choice comes as "Select|item"; its Exit button gives no value.
+        If variable.DataType = EnumDataType.Dropdown Or variable.DataType = EnumDataType.Dropdown_Select Then
+            If Not value.StartsWith("Select|", StringComparison.OrdinalIgnoreCase) Then Exit Sub
+            value = SysTools.GetSplit(1, value, "|", False)
+        End If
         If variable.Value = value Then Exit Sub
         Dim task As wfTaskBase = EditWorkFlow.TaskGroups(ActiveEditGroup).Tasks(ActiveEditTask)
         Dim oldValue As String = variable.Value

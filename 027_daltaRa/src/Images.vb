@@ -37,7 +37,7 @@ Module Images
     ''' </summary>
     Public Function Rack_Image(ByVal folder As String, ByVal name As String) As String
         Dim file As String = String.Empty
-        Dim directory As String = daltaRaSpecialFolders.RackImagesFolder & "\" & folder & " Images\"
+        Dim directory As String = IO.Path.Combine(daltaRaSpecialFolders.RackImagesFolder, folder & " Images") & IO.Path.DirectorySeparatorChar
 
         file = directory & name & Filetype
         Dim info As New IO.FileInfo(file)
@@ -61,7 +61,7 @@ Module Images
             Return DefaultRackImage(rack.RackClass.MatSpan, rackView)
         End If
         Dim file As String = String.Empty
-        Dim directory As String = daltaRaSpecialFolders.RackImagesFolder & "\" & rack.RackClass.Icon & " Images\"
+        Dim directory As String = IO.Path.Combine(daltaRaSpecialFolders.RackImagesFolder, rack.RackClass.Icon & " Images") & IO.Path.DirectorySeparatorChar
 
         file = directory & rack.RackClass.Icon & "_" & rackView.ToString & Filetype
         Dim info As New IO.FileInfo(file)
@@ -95,7 +95,7 @@ Module Images
             Return DefaultRackImage(rClass.MatSpan, rackView)
         End If
 
-        Dim directory As String = daltaRaSpecialFolders.RackImagesFolder & "\" & rClass.Icon & " Images\"
+        Dim directory As String = IO.Path.Combine(daltaRaSpecialFolders.RackImagesFolder, rClass.Icon & " Images") & IO.Path.DirectorySeparatorChar
 
         Dim file As String = directory & rClass.Icon & "_" & rackView.ToString & Filetype
 
@@ -127,7 +127,7 @@ Module Images
     ''' </summary>
     Private Function DefaultRackImage(ByVal matspan As Integer, ByVal rackview As Rack_View) As String
         ' return default Rack image
-        Dim directory As String = daltaRaSpecialFolders.RackImagesFolder & "\0000 Images\"
+        Dim directory As String = IO.Path.Combine(daltaRaSpecialFolders.RackImagesFolder, "0000 Images") & IO.Path.DirectorySeparatorChar
         Dim file As String = String.Empty
         Dim info As IO.FileInfo = Nothing
 
@@ -181,7 +181,7 @@ Module Images
         Dim xtra As String = ""
         If forDeckDisplay Then xtra = "F"
         If dimmed Then xtra &= "D"
-        Dim directory As String = daltaRaSpecialFolders.AccessoryImagesFolder & "\" & acc.Icon & " Images\"
+        Dim directory As String = IO.Path.Combine(daltaRaSpecialFolders.AccessoryImagesFolder, acc.Icon & " Images") & IO.Path.DirectorySeparatorChar
         Dim file As String = directory & acc.Icon & xtra & "_" & rackView.ToString & Filetype
         Dim info As New IO.FileInfo(file)
         ' if the image does not exist try .bmp
@@ -235,7 +235,7 @@ Module Images
     End Function
 
     Public Function Acc_Image_View(ByRef aClass As DbRackClass, ByVal rackView As Rack_View) As String
-        Dim directory As String = daltaRaSpecialFolders.AccessoryImagesFolder & "\" & aClass.Icon & " Images\"
+        Dim directory As String = IO.Path.Combine(daltaRaSpecialFolders.AccessoryImagesFolder, aClass.Icon & " Images") & IO.Path.DirectorySeparatorChar
 
         Dim file As String = directory & aClass.Icon & "_" & rackView.ToString & Filetype
         ' Collapses doubled separators, for example when the folder setting already ends with a
@@ -263,7 +263,7 @@ Module Images
     End Function
 
     Public Function Acc_Image_Dimmed(ByRef aClass As DbRackClass) As String
-        Dim directory As String = daltaRaSpecialFolders.AccessoryImagesFolder & "\" & aClass.Icon & " Images\"
+        Dim directory As String = IO.Path.Combine(daltaRaSpecialFolders.AccessoryImagesFolder, aClass.Icon & " Images") & IO.Path.DirectorySeparatorChar
         ' Only ".png" is tried for the dimmed image, because that is the format this method
         ' writes.
         Dim file As String = directory & aClass.Icon & "_Dimmed" & Filetype
@@ -289,7 +289,7 @@ Module Images
 
     Public Function DefaultAccImage(ByVal matspan As Integer, ByVal rackview As Rack_View) As String
         ' return default Accessory image
-        Dim directory As String = daltaRaSpecialFolders.AccessoryImagesFolder & "\0000 Images\"
+        Dim directory As String = IO.Path.Combine(daltaRaSpecialFolders.AccessoryImagesFolder, "0000 Images") & IO.Path.DirectorySeparatorChar
         Dim file As String = String.Empty
         Dim info As IO.FileInfo = Nothing
 
@@ -324,10 +324,10 @@ Module Images
     ''' index is used as a MatSpan. The ".bmp" path is returned without checking that it exists.
     ''' </summary>
     Public Function CalibRackImage(ByVal index As Integer) As String
-        Dim file As Object = daltaRaSpecialFolders.RackImagesFolder & String.Format("\0000 Images\BlankMat_{0}" & Filetype, index)
+        Dim file As Object = IO.Path.Combine(daltaRaSpecialFolders.RackImagesFolder, "0000 Images", String.Format("BlankMat_{0}" & Filetype, index))
         Dim info As New IO.FileInfo(CStr(file))
         If Not info.Exists Then
-            file = daltaRaSpecialFolders.RackImagesFolder & String.Format("\0000 Images\BlankMat_{0}.bmp", index)
+            file = IO.Path.Combine(daltaRaSpecialFolders.RackImagesFolder, "0000 Images", String.Format("BlankMat_{0}.bmp", index))
         End If
         Return CStr(file)
     End Function
