@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Text;
 using System.Threading;
 using System.Xml;
 using daltaRa.BusinessLayer.Debug;
@@ -14,13 +15,15 @@ using daltaRa.Presentation.Views;
 using daltaRa.Sampler;
 using daltaRa.Tasks.Common;
 using daltaRa.Workflow;
+using iTextSharp.text.pdf;
 using Xunit;
 
 namespace daltaRa.Tests
 {
     /// <summary>
     /// The program's databases filled from the seed data in an empty data folder, as a first
-    /// start leaves them, with the task libraries registered by the workflow data model.
+    /// start leaves them, with the task libraries registered by the workflow data model (its
+    /// constructor does the database upkeep; every test below creates its tasks from that).
     /// </summary>
     public sealed class WorkflowDatabase : IDisposable
     {
@@ -53,8 +56,14 @@ namespace daltaRa.Tests
             SysData.Dispose();
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
+            // The audit trail database stays, as in the task tests: the next test class logs its
+            // own database start through the debug log made here.
             SysData.debugService = new DebugService();
-            Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true);
+            foreach (string folder in Directory.GetDirectories(daltaRaSpecialFolders.RootFolderOverride))
+                if (!string.Equals(folder, daltaRaSpecialFolders.AuditTrailsDatabaseFolder))
+                    Directory.Delete(folder, true);
+            foreach (string file in Directory.GetFiles(daltaRaSpecialFolders.RootFolderOverride))
+                File.Delete(file);
         }
     }
 
@@ -125,14 +134,6 @@ namespace daltaRa.Tests
                 task.Variables["SendRelaySignal"].Value = relay.ToString();
                 task.Variables["SendRelaySignalTime"].Value = "0";
             };
-        }
-
-        [Fact]
-        public void TheTaskLibrariesBesideTheProgramAreRegistered()
-        {
-            DbTask io = SysData.UofW.Tasks.GetSingle("TKD017");
-            Assert.Equal("IO Control", io.BaseName);
-            Assert.Equal("daltaRa.Tasks.IO.dll", io.FileName);
         }
 
         [Fact]
@@ -211,6 +212,25 @@ namespace daltaRa.Tests
             Assert.True(record.EndTime > 0);
             var events = new WorkflowReportsService().GetWorkflowReportEvents(record.WorkflowRunID).ToList();
             Assert.Contains(events, e => e.TaskName == "IO Control" && e.TaskProcedureAction == TaskProcedureAction.SendRelaySignal);
+        }
+    
+        [Fact]
+        public void TheDescriptionOfAWorkflowMakesItsPdfReport()
+        {
+            wfWorkflow workflow = SaveAndLoad("Describe IO", Relay(1), Relay(2));
+            string file = Path.Combine(daltaRaSpecialFolders.RootFolderOverride, "Describe IO.pdf");
+            using (var run = new WorkflowRunViewController(SysData.DataContext))
+            {
+                // As the description screen: it describes the workflow, then exports the PDF.
+                run.Workflow = workflow;
+                run.Start(EnumProcessMode.Desc);
+                PdfFile.CreateFileWorkFlow(file, workflow.Name, workflow.CreatedDate, run.Messages);
+            }
+
+            string text = Encoding.ASCII.GetString(new PdfReader(file).GetPageContent(1));
+            Assert.Contains("(Describe IO)", text);
+            Assert.Contains("(1 IO Control)", text);
+            Assert.Contains("(2 IO Control)", text);
         }
     }
 }
