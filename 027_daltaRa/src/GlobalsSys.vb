@@ -95,7 +95,8 @@ Module SystemSettings
         If SystemSettings.AspectRatio = "16:9" Then
             TasKButHeight = SysTools.sn(40)
             TaskSpacing = SysTools.sn(6)
-        ElseIf SystemSettings.AspectRatio = "3:2" Then
+        Else
+            ' 3:2 and the other ratios (4:3, 16:10, a screen's own W:H): the taller layout.
             TasKButHeight = SysTools.sn(45)
             TaskSpacing = SysTools.sn(8)
         End If
@@ -178,8 +179,7 @@ Module SystemSettings
             SystemSettings.AspectRatio = "16:9"
             PageMenu_Pos = "Left"
         Else
-            ' For other ratios, Init sets neither the task button height nor the spacing, so they
-            ' keep their previous values (0 at start).
+            ' Init gives other ratios the task rows of 3:2.
             SystemSettings.AspectRatio = String.Format("{0}:{1}", H, V)
 
         End If
