@@ -413,6 +413,9 @@ Partial Public Class Editor_Groups
     Private Sub Editor_Groups_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.VisibleChanged
         ' The page is repositioned every time it becomes visible, not only on first load.
         If Me.Visible Then SysTools.SetPos(Me)
+        ' Hidden while a dialog (Back, Select): a dialog result ends the dialog as on Windows, so
+        ' that Mono enables again the pages it disabled (Hide alone left them disabled).
+        If Not Me.Visible AndAlso Me.Modal Then Me.DialogResult = DialogResult.Cancel
     End Sub
 
     Private Sub Timer_Groups_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer_Groups.Tick
