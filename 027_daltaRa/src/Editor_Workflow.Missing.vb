@@ -14,7 +14,7 @@ Partial Public Class Editor_Workflow
 #Region "Page menu and Back"
 
     ''' <summary>
-    ''' The page menu's entries (DisplayPageMenu) by the name each button carries in its Tag.
+    ''' The page menu's entries (DisplayPageMenu) by the key each button carries in its Tag.
     ''' </summary>
     Public Sub PageMenu_Click_New(ByVal sender As but_SimpleButton, ByVal e As EventArgs) Implements iFormDisplay_New.PageMenu_Click_New
         AuditTrailsModel.ReportAction("Navigate", "", EnumAuditEventLabel.NavigateToClickedItem.ToString, sender.Text)
@@ -543,6 +543,11 @@ Partial Public Class Editor_Workflow
         If String.IsNullOrEmpty(value) Then Exit Sub
 
         Dim variable As wfTaskVariable = TaskVariables(CInt(button.Tag))
+        ' A list's choice comes as "Select|item"; its Exit button gives no value.
+        If variable.DataType = EnumDataType.Dropdown Or variable.DataType = EnumDataType.Dropdown_Select Then
+            If Not value.StartsWith("Select|", StringComparison.OrdinalIgnoreCase) Then Exit Sub
+            value = SysTools.GetSplit(1, value, "|", False)
+        End If
         If variable.Value = value Then Exit Sub
         Dim task As wfTaskBase = EditWorkFlow.TaskGroups(ActiveEditGroup).Tasks(ActiveEditTask)
         Dim oldValue As String = variable.Value
