@@ -1,0 +1,124 @@
+Imports System.Diagnostics
+Imports System.Windows.Forms
+Imports daltaRa.Common
+Imports daltaRa.Data
+Imports daltaRa.Sampler
+
+' The program's pieces share static state (data folder, instrument, forms): one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Workflow runs (issue 12) on the program started on an empty data folder, against the
+''' instrument stand-in as the demo dongle, reached as the program's port COM7.
+''' </summary>
+Public Class RunTests
+    Implements IClassFixture(Of StartFixture), IDisposable
+
+    Private Const Port As Integer = 7
+    Private ReadOnly m_instrument As Process
+
+    Public Sub New(fixture As StartFixture)
+        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim link As String = Path.Combine(folder, "COM" & Port)
+        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --link ""{1}"" --offline 1", Path.Combine(folder, "InstrumentStub.exe"), link)) With {
+            .UseShellExecute = False,
+            .RedirectStandardOutput = True
+        }
+        m_instrument = Process.Start(start)
+        Assert.Contains(link, m_instrument.StandardOutput.ReadLine())
+        Assert.Equal(Port, daltaRaSampler.Instance.Connect(False, True, True))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not m_instrument.HasExited Then
+            m_instrument.Kill()
+            m_instrument.WaitForExit()
+        End If
+        daltaRaSampler.Instance.SerialPortClose()
+    End Sub
+
+    ''' <summary>
+    ''' The shipped workflow with a task runs to its end as the program runs one without its
+    ''' screens (Main.RunWorkflowWithOutGraphics: RunCommands' load, the run screen's run through
+    ''' WorkflowRunViewController and WorkflowRunThread), and leaves its run record and report.
+    ''' </summary>
+    <Fact>
+    Public Sub AShippedWorkflowRunsToItsEndAndLeavesItsReport()
+        Dim runsBefore As Integer = WFData.UofW.WfRun.GetAll().Count()
+        AppGlobals.runningFromVisualStudio = True
+        ' The mode keeps the run's record in the reports database it names.
+        Common.App.Mode = UnitTestingVariables.runWFwoGraphics
+        Common.App.wfRun_db_path = daltaRaSpecialFolders.wfReportsFolder
+        Common.App.wfRun_db_name = "WFRunDataBase"
+        Dim result As String
+        Try
+            result = New daltaRa.Main().RunWorkflowWithOutGraphics("Example - Timed Pause")
+        Finally
+            Common.App.Mode = ""
+            AppGlobals.runningFromVisualStudio = False
+        End Try
+
+        Assert.Equal("Workflow Completed", result)
+        Dim runs = WFData.UofW.WfRun.GetAll().ToList()
+        Assert.Equal(runsBefore + 1, runs.Count)
+        Dim run = runs.Last()
+        Assert.Equal("Example - Timed Pause", run.WorkflowName)
+        Assert.True(run.EndTime >= run.StartTime AndAlso run.EndTime > 0)
+        Dim events = New BusinessLayer.WorkflowReports.WorkflowReportsService().GetWorkflowReportEvents(run.WorkflowRunID).ToList()
+        Assert.NotEmpty(events)
+        Assert.Contains(events, Function(e) e.TaskName = "Pause")
+    End Sub
+
+    ''' <summary>
+    ''' Workflow > Run of a workflow whose pre-run validation fails: the run screen never opens,
+    ''' the user is told and (answering OK) gets the workflow in the editor.
+    ''' </summary>
+    <Fact>
+    Public Sub ARunWhoseValidationFailsDoesNotStartAndOpensTheEditor()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.RunTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        ' A pause whose type is not chosen: its task fails when the run is tried out.
+        File.WriteAllText(Path.Combine(folder, "Pause Not Set.xml"),
+            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+            "<Racks /><SampleTable /><DeckGroups /><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks><Task TaskID=""TKD018"" Name=""Pause"" GroupNo=""0"" TaskNo=""0""><Variables><Variable Name=""PAUSE"" Value=""*"" /></Variables></Task></Tasks></TaskGroup></TaskGroups></Workflow>")
+        Dim import As New BusinessLayer.Import.ImportService()
+        import.ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Directory.Delete(folder, True)
+
+        Dim runsBefore As Integer = WFData.UofW.WfRun.GetAll().Count()
+        Dim messages As New List(Of String)
+        Dim screens As New List(Of String)
+        ' Answers each dialog with OK and closes the screens it opens, noting them.
+        Dim answer As New Timer With {.Interval = 200}
+        AddHandler answer.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                    If Not f.Visible Then Continue For
+                    If TypeOf f Is daltaRa.FrmDialog Then
+                        messages.Add(AllText(f))
+                        Msg.dialogReply = DialogResult.OK
+                        f.Close()
+                    ElseIf TypeOf f Is daltaRa.Editor_Workflow OrElse TypeOf f Is daltaRa.Workflow_Run_2 OrElse TypeOf f Is daltaRa.Deck_Confirm Then
+                        screens.Add(f.GetType().Name)
+                        f.Close()
+                    End If
+                Next
+            End Sub
+        answer.Start()
+        Try
+            Dim main As New daltaRa.Main()
+            main.PerformOperation(daltaRa.Main.enumOperation.Run, "Pause Not Set")
+        Finally
+            answer.Stop()
+        End Try
+
+        Assert.True(Validation.Errorsfound)
+        Assert.Contains(messages, Function(m) m.Contains("Pre-Run Workflow Validation failed"))
+        Assert.Equal({"Editor_Workflow"}, screens.Distinct())
+        Assert.Equal(runsBefore, WFData.UofW.WfRun.GetAll().Count())
+    End Sub
+
+    Private Shared Function AllText(control As Control) As String
+        Return control.Text & String.Concat(control.Controls.Cast(Of Control)().Select(Function(c) AllText(c)))
+    End Function
+End Class
