@@ -2,29 +2,33 @@ namespace daltaRa.Common
 {
     /// <summary>
     /// Kind of a workflow message (wfMessageRouter). ErrorMessage is the name the main program
-    /// looks for; it is the same message as Error.
+    /// looks for; it is the same message as Error. The description screen and the PDF report
+    /// read the router's messages under their own names: the task notes (Description, with their
+    /// "/info/" and "/endtask/" lines) as DescriptionNote and TraceInfo, the task summaries as
+    /// ExecutionNote and TraceSummary, and the run's "Starting task" lines (Information) as
+    /// TraceWorkflowStart.
     /// </summary>
     public enum EnumMessageID
     {
         Information,
         Description,
-        DescriptionNote,
         DialogMessage,
         Error,
-        ExecutionNote,
         FailedValidation,
         no_validator,
         SamplerPosition,
         ShowMessageDialog,
         Summary,
         Trace,
-        TraceInfo,
-        TraceSummary,
-        TraceWorkflowStart,
         ValidateVolume,
         Validation,
         Warning,
-        ErrorMessage = Error
+        ErrorMessage = Error,
+        DescriptionNote = Description,
+        TraceInfo = Description,
+        ExecutionNote = Summary,
+        TraceSummary = Summary,
+        TraceWorkflowStart = Information
     }
 
     /// <summary>
@@ -804,8 +808,6 @@ namespace daltaRa.Common
         Aux_Cont,
         AuxDeckGroup,
         AuxGroup,
-        AUXILIARY,
-        Auxillary,
         Barcode,
         Cells,
         CleanUpFluid,
@@ -825,7 +827,6 @@ namespace daltaRa.Common
         LastGroup,
         LH_INPUT,
         LH_OUTPUT,
-        MainTask,
         Out_Cont,
         OUTPUT,
         OUTPUTA_LIQUID_TYPE,
@@ -833,8 +834,6 @@ namespace daltaRa.Common
         OutputGroup,
         OutputTargetGroup,
         OutputTubeType,
-        ParallelTask,
-        QAMetric,
         RackTubeType,
         Reagent,
         ReagentType,
@@ -863,7 +862,13 @@ namespace daltaRa.Common
         wfGroupAux,
         wfGroupIn,
         wfGroupOut,
-        Auxiliary = AUXILIARY,
+        AUXILIARY = Aux,
+        Auxillary = Aux,
+        Auxiliary = Aux,
+        // The editor's columns: input, auxiliary and output (Skin_1.Set_WFButton_New).
+        ParallelTask = INPUT,
+        MainTask = Aux,
+        QAMetric = OUTPUT,
         Destination = DESTINATION,
         Input = INPUT,
         NONE = None,
