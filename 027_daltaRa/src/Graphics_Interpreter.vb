@@ -1233,6 +1233,11 @@ Module Graphics_Interpreter
 
                 Return OpStatus
 
+            Case Common.EnumGraphicCommandID.SEND_EMAIL
+                ' The Send Email task's message, whole; it names no address, so it goes to the
+                ' sender the mail settings name.
+                daltaRa.Connectivity.Emailer.SendEmail("Message from daltaRa System", argstring)
+
             Case Common.EnumGraphicCommandID.ShowStirrerMsg
                 ' The wait display is hidden before the stirrer message is shown.
                 SysTools.WaitDisplay()

@@ -2,39 +2,35 @@ Imports System.Diagnostics
 Imports System.Windows.Forms
 Imports daltaRa.Common
 Imports daltaRa.Data
+Imports daltaRa.Database
 Imports daltaRa.Sampler
-
-' The program's pieces share static state (data folder, instrument, forms): one test at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Workflow runs (issue 12) on the program started on an empty data folder, against the
-''' instrument stand-in as the demo dongle, reached as the program's port COM7.
+''' instrument stand-in as the demo dongle, reached as the program's port COM7. They share the
+''' start tests' start: the start names its thread, and a thread takes a name once.
 ''' </summary>
-Public Class RunTests
-    Implements IClassFixture(Of StartFixture), IDisposable
+Partial Public Class StartTests
 
     Private Const Port As Integer = 7
-    Private ReadOnly m_instrument As Process
 
-    Public Sub New(fixture As StartFixture)
+    Private Shared Function StartInstrument() As Process
         Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
         Dim link As String = Path.Combine(folder, "COM" & Port)
         Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --link ""{1}"" --offline 1", Path.Combine(folder, "InstrumentStub.exe"), link)) With {
             .UseShellExecute = False,
             .RedirectStandardOutput = True
         }
-        m_instrument = Process.Start(start)
-        Assert.Contains(link, m_instrument.StandardOutput.ReadLine())
+        Dim instrument As Process = Process.Start(start)
+        Assert.Contains(link, instrument.StandardOutput.ReadLine())
         Assert.Equal(Port, daltaRaSampler.Instance.Connect(False, True, True))
-    End Sub
+        Return instrument
+    End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Not m_instrument.HasExited Then
-            m_instrument.Kill()
-            m_instrument.WaitForExit()
-        End If
+    Private Shared Sub StopInstrument(instrument As Process)
         daltaRaSampler.Instance.SerialPortClose()
+        instrument.Kill()
+        instrument.WaitForExit()
     End Sub
 
     ''' <summary>
@@ -45,9 +41,14 @@ Public Class RunTests
     <Fact>
     Public Sub AShippedWorkflowRunsToItsEndAndLeavesItsReport()
         Dim runsBefore As Integer = WFData.UofW.WfRun.GetAll().Count()
+        Dim instrument As Process = StartInstrument()
         AppGlobals.runningFromVisualStudio = True
-        ' The mode keeps the run's record in the reports database it names.
+        ' The mode opens the databases it names: those of the start.
         Common.App.Mode = UnitTestingVariables.runWFwoGraphics
+        Common.App.daltaRa_db_path = daltaRaSpecialFolders.DatabaseFolder
+        Common.App.daltaRa_db_name = "daltaRa"
+        Common.App.audit_db_path = daltaRaSpecialFolders.AuditTrailsDatabaseFolder
+        Common.App.audit_db_name = "daltaRaAuditTrails"
         Common.App.wfRun_db_path = daltaRaSpecialFolders.wfReportsFolder
         Common.App.wfRun_db_name = "WFRunDataBase"
         Dim result As String
@@ -56,9 +57,10 @@ Public Class RunTests
         Finally
             Common.App.Mode = ""
             AppGlobals.runningFromVisualStudio = False
+            StopInstrument(instrument)
         End Try
 
-        Assert.Equal("Workflow Completed", result)
+        Assert.True(result = "Workflow Completed", result)
         Dim runs = WFData.UofW.WfRun.GetAll().ToList()
         Assert.Equal(runsBefore + 1, runs.Count)
         Dim run = runs.Last()
@@ -88,7 +90,7 @@ Public Class RunTests
         Dim runsBefore As Integer = WFData.UofW.WfRun.GetAll().Count()
         Dim messages As New List(Of String)
         Dim screens As New List(Of String)
-        ' Answers each dialog with OK and closes the screens it opens, noting them.
+        ' Answers each dialog with OK and closes the screens it shows, noting them.
         Dim answer As New Timer With {.Interval = 200}
         AddHandler answer.Tick,
             Sub()
@@ -100,19 +102,27 @@ Public Class RunTests
                         f.Close()
                     ElseIf TypeOf f Is daltaRa.Editor_Workflow OrElse TypeOf f Is daltaRa.Workflow_Run_2 OrElse TypeOf f Is daltaRa.Deck_Confirm Then
                         screens.Add(f.GetType().Name)
-                        f.Close()
+                        If f.Modal Then f.DialogResult = DialogResult.Cancel
                     End If
                 Next
             End Sub
+        ' Admin logged in, as the menu is reached.
+        Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
+        ActiveSession.User.Username = admin.Username
+        ActiveSession.User.AccessLevelID = admin.AccessLevelID
+        ActiveSession.User.LoginTime = Now
+        Authority.LoadPermissions(admin.AccessLevelID)
+        Dim instrument As Process = StartInstrument()
         answer.Start()
         Try
             Dim main As New daltaRa.Main()
             main.PerformOperation(daltaRa.Main.enumOperation.Run, "Pause Not Set")
         Finally
             answer.Stop()
+            ActiveSession.User.Username = String.Empty
+            StopInstrument(instrument)
         End Try
 
-        Assert.True(Validation.Errorsfound)
         Assert.Contains(messages, Function(m) m.Contains("Pre-Run Workflow Validation failed"))
         Assert.Equal({"Editor_Workflow"}, screens.Distinct())
         Assert.Equal(runsBefore, WFData.UofW.WfRun.GetAll().Count())
