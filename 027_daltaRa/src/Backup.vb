@@ -28,6 +28,8 @@ Public Class Backup
         Transition.fade_in(Me, 5)
         PageMenu = "Backup"
         Header_New.ShowPageHelp(PageMenu, False)
+        ' Mono's ShowDialog disables every open form, the backup form inside this page too.
+        If backupForm IsNot Nothing Then backupForm.Enabled = True
         Me.Update()
     End Sub
 
@@ -102,7 +104,9 @@ Public Class Backup
 
         sender.HLState = False
         Transition.fade_out(Me, 2)
-        Me.Hide()
+        ' Closed rather than hidden: Mono's ShowDialog gives the pages it disabled back only when
+        ' the dialog closes.
+        Me.Close()
 
     End Sub
 
