@@ -158,9 +158,6 @@ Public Class RecordsTests
     Implements IClassFixture(Of RecordsDatabase)
 
     Private ReadOnly fixture As RecordsDatabase
-    ' These pass alone or after the start, but not after StartTests' log-in in the same process:
-    ' a window it leaves fails to paint (a 0 high gradient) inside their pages' dialogs and load.
-    Private Const AfterLogIn As String = "fails after StartTests' log-in in one process (see the note above)"
 
     Public Sub New(fixture As RecordsDatabase)
         Me.fixture = fixture
@@ -181,7 +178,7 @@ Public Class RecordsTests
         Return folder
     End Function
 
-    <Fact(Skip:=AfterLogIn)>
+    <Fact>
     Public Sub TheReportsListShowsTheRunAndViewReportOpensItsEvents()
         Dim shown As List(Of String) = Nothing
         Using selector As New daltaRa.Selector_Reports(), answers As New Answers(fixture.Folder)
@@ -202,7 +199,7 @@ Public Class RecordsTests
         Assert.Contains("Relay 2", shown(1))
     End Sub
 
-    <Fact(Skip:=AfterLogIn)>
+    <Fact>
     Public Sub ARunsReportExportsToCsvAndPdfWithItsEvents()
         Dim folder As String = NewFolder()
         Dim run As New FileList.WorkflowRunListItem With {.WorkflowRunID = RecordsDatabase.RunID, .WorkflowName = "Records Run"}
@@ -223,7 +220,7 @@ Public Class RecordsTests
         Assert.Contains("Relay 2 sent", PdfText(pdf))
     End Sub
 
-    <Fact(Skip:=AfterLogIn)>
+    <Fact>
     Public Sub AnAuditSearchByPhraseShowsOnlyTheMatchingRowsOfTheDay()
         Using viewer As New daltaRa.Viewer_AuditTrails()
             viewer.Loadform(Nothing)

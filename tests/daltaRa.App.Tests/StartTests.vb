@@ -108,6 +108,11 @@ Public Class StartTests
     ''' </summary>
     <Fact>
     Public Sub TheDefaultAccountLogsInAndAWrongPasswordIsRefused()
+        ' Main's load measures the screen before its log-in; the page menus take their height
+        ' from that measure once, for the whole run.
+        Using main As New Form()
+            GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.Header_New").GetMethod("SetSize_New").Invoke(Nothing, {main, False, True, True, True})
+        End Using
         Dim login As New daltaRa.LogIn()
         login.LoadForm(Nothing, daltaRa.LogIn.EnumLoginType.StartupLogin)
         Invoke(login, "UserSelected", "Admin", False)
