@@ -158,6 +158,25 @@ namespace daltaRa.Tests
             Assert.Equal("", ExportService.m_exceptionDetails);
         }
 
+        [Fact]
+        public void AnExportOfAllDatesWritesEveryAuditEvent()
+        {
+            WFData.OpenDatabase("WFRunDataBase");
+            new AuditTrailsService().ReportAction(AuditAction.Navigate, "Main Menu", EnumAuditEventLabel.Menu_Navigation.ToString(), "Export");
+
+            // As the Export page with All Dates chosen (its To date disabled) and only the audit trail.
+            string folder = Path.Combine(daltaRaSpecialFolders.OutputFolder, "AllDates");
+            var label = new System.Windows.Forms.Label();
+            var progress = new System.Windows.Forms.ProgressBar();
+            var from = new System.Windows.Forms.DateTimePicker();
+            var to = new System.Windows.Forms.DateTimePicker { Enabled = false };
+            var console = new System.Windows.Forms.TextBox();
+            new ExportService(true, folder).Export(new[] { true, false, false }, ref label, ref progress, ref from, ref to, ref console);
+
+            Assert.Contains(File.ReadAllLines(Path.Combine(folder, "AuditTrails.csv")), line => line.EndsWith("Menu Navigation: Export"));
+            Assert.True(File.Exists(Path.Combine(folder, "AuditTrails.pdf")));
+        }
+
         /// <summary>
         /// The text of a PDF's content streams, inflated.
         /// </summary>

@@ -86,7 +86,9 @@ namespace daltaRa.BusinessLayer
                 switch (option)
                 {
                     case Enum_Options.AuditTrails:
-                        var audits = m_auditService.GetFilteredAuditsByDateTickRange(fromTicks, toTicks);
+                        // The audit trail keeps its timestamps as text (nvarchar), compared as text:
+                        // a bound of another length than theirs finds none, so all dates take all.
+                        var audits = dateTimePickerTo.Enabled ? m_auditService.GetFilteredAuditsByDateTickRange(fromTicks, toTicks) : m_auditService.GetAllAudits();
                         ExportArchiveAuditTrailsToPDFAndCSV(ref audits, folder, option.ToString());
                         break;
                     case Enum_Options.WorkflowReports:
