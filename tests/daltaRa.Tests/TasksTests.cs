@@ -107,15 +107,16 @@ namespace daltaRa.Tests
         [Fact]
         public void TaskKeepsItsPlaceDeckGroupsAndVariablesInTheWorkflowXml()
         {
-            wfTaskBase task = CreateTask("TKD017");
+            // Aliquot Sample builds its settings from its tool's class parameters (ToolVariables).
+            wfTaskBase task = CreateTask("TKD002");
             task.GroupNo = 2;
             task.TaskNo = 1;
-            task.Name = "Signal the mass spectrometer";
+            task.Name = "Aliquot the samples";
             task.OutputGroupIndex = 3;
+            task.ToolClassID = "0050";
             task.LoadVariables();
-            task.Variables["IO_Option"].Value = "Send via Relay";
-            task.Variables["SendRelaySignal"].Value = "3";
-            task.Variables["SendRelaySignalTime"].Value = "250";
+            task.Variables["VOLUME"].Value = "250";
+            task.Variables["AspiratePwm"].Value = "20";
 
             var stream = new MemoryStream();
             var writer = new T4XmlTextWriter(stream);
@@ -135,7 +136,7 @@ namespace daltaRa.Tests
             Assert.Equal(task.Name, loaded.Name);
             Assert.Equal(3, loaded.OutputGroupIndex);
             Assert.Equal(task.Variables.Select(v => v.Name + "=" + v.Value), loaded.Variables.Select(v => v.Name + "=" + v.Value));
-            Assert.Equal(3, loaded.Variables["SendRelaySignal"].IntegerValue);
+            Assert.Equal(250f, loaded.Variables["VOLUME"].SingleValue);
         }
 
         [Fact]
