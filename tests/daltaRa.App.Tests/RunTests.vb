@@ -1,4 +1,5 @@
 Imports System.Diagnostics
+Imports System.Windows.Forms
 Imports daltaRa.Common
 Imports daltaRa.Data
 Imports daltaRa.Database
@@ -70,4 +71,65 @@ Public Class RunTests
         Assert.NotEmpty(events)
         Assert.Contains(events, Function(e) e.TaskName = "Pause")
     End Sub
+
+    ''' <summary>
+    ''' Workflow > Run of a workflow whose pre-run validation fails: the run screen never opens,
+    ''' the user is told and (answering OK) gets the workflow in the editor.
+    ''' </summary>
+    <Fact>
+    Public Sub ARunWhoseValidationFailsDoesNotStartAndOpensTheEditor()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.RunTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        ' A pause whose type is not chosen: its task fails when the run is tried out.
+        File.WriteAllText(Path.Combine(folder, "Pause Not Set.xml"),
+            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+            "<Racks /><SampleTable /><DeckGroups /><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks><Task TaskID=""TKD018"" Name=""Pause"" GroupNo=""0"" TaskNo=""0""><Variables><Variable Name=""PAUSE"" Value=""*"" /></Variables></Task></Tasks></TaskGroup></TaskGroups></Workflow>")
+        Dim import As New BusinessLayer.Import.ImportService()
+        import.ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Directory.Delete(folder, True)
+
+        Dim runsBefore As Integer = WFData.UofW.WfRun.GetAll().Count()
+        Dim messages As New List(Of String)
+        Dim screens As New List(Of String)
+        ' Answers each dialog with OK and closes the screens it shows, noting them.
+        Dim answer As New Timer With {.Interval = 200}
+        AddHandler answer.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                    If Not f.Visible Then Continue For
+                    If TypeOf f Is daltaRa.FrmDialog Then
+                        messages.Add(AllText(f))
+                        Msg.dialogReply = DialogResult.OK
+                        f.Close()
+                    ElseIf TypeOf f Is daltaRa.Editor_Workflow OrElse TypeOf f Is daltaRa.Workflow_Run_2 OrElse TypeOf f Is daltaRa.Deck_Confirm Then
+                        screens.Add(f.GetType().Name)
+                        If f.Modal Then f.DialogResult = DialogResult.Cancel
+                    End If
+                Next
+            End Sub
+        ' Admin logged in, as the menu is reached.
+        Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
+        ActiveSession.User.Username = admin.Username
+        ActiveSession.User.AccessLevelID = admin.AccessLevelID
+        ActiveSession.User.LoginTime = Now
+        Authority.LoadPermissions(admin.AccessLevelID)
+        Dim instrument As Process = StartInstrument()
+        answer.Start()
+        Try
+            Dim main As New daltaRa.Main()
+            main.PerformOperation(daltaRa.Main.enumOperation.Run, "Pause Not Set")
+        Finally
+            answer.Stop()
+            ActiveSession.User.Username = String.Empty
+            StopInstrument(instrument)
+        End Try
+
+        Assert.Contains(messages, Function(m) m.Contains("Pre-Run Workflow Validation failed"))
+        Assert.Equal({"Editor_Workflow"}, screens.Distinct())
+        Assert.Equal(runsBefore, WFData.UofW.WfRun.GetAll().Count())
+    End Sub
+
+    Private Shared Function AllText(control As Control) As String
+        Return control.Text & String.Concat(control.Controls.Cast(Of Control)().Select(Function(c) AllText(c)))
+    End Function
 End Class
