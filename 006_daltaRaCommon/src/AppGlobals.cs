@@ -90,8 +90,8 @@ namespace daltaRa.Common
         public static int maxReconnectAttempts = 3;
 
         /// <summary>
-        /// Reads the main and sub numbers of a firmware version text such as "1.57", "V1.57" or
-        /// "1.57:2.01" (main board first). Parts that are not numbers leave the values as they are.
+        /// Reads the main and sub numbers of a firmware version text such as "1-57", "1.57", "V1.57" or
+        /// "1-57:2-01" (main board first). Parts that are not numbers leave the values as they are.
         /// </summary>
         public static void GetMainFirmwareVersionsAsIntegers(string version, ref int mainVersion, ref int subVersion)
         {
@@ -99,7 +99,7 @@ namespace daltaRa.Common
             string main = version.Split(':')[0].Trim();
             int start = 0;
             while (start < main.Length && !char.IsDigit(main[start])) start++;
-            string[] parts = main.Substring(start).Split('.');
+            string[] parts = main.Substring(start).Split('.', '-');
             int value;
             if (parts.Length > 0 && int.TryParse(parts[0], out value)) mainVersion = value;
             if (parts.Length > 1 && int.TryParse(new string(parts[1].TakeWhile(char.IsDigit).ToArray()), out value)) subVersion = value;

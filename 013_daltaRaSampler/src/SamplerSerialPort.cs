@@ -50,6 +50,15 @@ namespace daltaRa.Sampler
             }
         }
 
+        /// <summary>
+        /// What the port holds now, or empty when nothing waits (Mono's SerialPort waits out
+        /// ReadTimeout and throws instead).
+        /// </summary>
+        public new string ReadExisting()
+        {
+            return BytesToRead == 0 ? string.Empty : base.ReadExisting();
+        }
+
         public new string PortName
         {
             get { return m_portName ?? base.PortName; }

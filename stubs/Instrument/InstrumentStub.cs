@@ -98,8 +98,8 @@ namespace InstrumentStub
 
         public Instrument(Dictionary<string, string> options, List<string> eeprom)
         {
-            m_mainVersion = Option(options, "main-version", "1.60");
-            m_pVersion = Option(options, "p-version", "1.20");
+            m_mainVersion = Option(options, "main-version", "1-60");
+            m_pVersion = Option(options, "p-version", "1-20");
             string[] boot = Option(options, "bootloader-version", "1.6").Split('.');
             m_bootMajor = byte.Parse(boot[0]);
             m_bootMinor = byte.Parse(boot.Length > 1 ? boot[1] : "0");

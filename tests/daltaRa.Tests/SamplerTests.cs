@@ -93,7 +93,7 @@ namespace daltaRa.Tests
             Assert.Equal(Port, daltaRaSampler.Instance.Connect(false, true, true));
 
             Assert.True(daltaRaSampler.Instance.IsConnected);
-            Assert.Equal("1.60:1.20", SysData.UofW.Settings.GetSingle("FirmwareVersion").Value);
+            Assert.Equal("1-60:1-20", SysData.UofW.Settings.GetSingle("FirmwareVersion").Value);
             Assert.Equal(Serial, daltaRaSampler.Instance.GetInstrumentSerialNumber());
             Assert.Equal(Port.ToString(), SysData.UofW.Settings.GetSingle("DefaultSerialPort").Value);
         }
