@@ -48,7 +48,7 @@ namespace daltaRa.Tests
         {
             DebugAudits.Unhook();
             daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
-            CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride);
+            TasksDatabase.CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride);
             daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.DatabaseFolder);
             daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.AuditTrailsDatabaseFolder);
 
@@ -67,14 +67,6 @@ namespace daltaRa.Tests
             AuditTrailsData.CleanUpAfterTesting();
             WFData.CleanUpAfterTesting();
             if (Environment.GetEnvironmentVariable("KEEP_TEST_DATA") == null) try { Directory.Delete(daltaRaSpecialFolders.RootFolderOverride, true); } catch (IOException) { }
-        }
-
-        private static void CopyFolder(string from, string to)
-        {
-            foreach (string dir in Directory.GetDirectories(from, "*", SearchOption.AllDirectories))
-                Directory.CreateDirectory(dir.Replace(from, to));
-            foreach (string file in Directory.GetFiles(from, "*", SearchOption.AllDirectories))
-                File.Copy(file, file.Replace(from, to));
         }
 
         [Fact]

@@ -40,7 +40,7 @@ namespace daltaRa.Tests
             new wfTaskManager().Import();
         }
 
-        private static void CopyFolder(string from, string to)
+        internal static void CopyFolder(string from, string to)
         {
             Directory.CreateDirectory(to);
             foreach (string file in Directory.GetFiles(from))
@@ -50,6 +50,14 @@ namespace daltaRa.Tests
         }
 
         public void Dispose()
+        {
+            ReleaseDataFolder();
+        }
+
+        /// <summary>
+        /// Closes the databases and empties the data folder but for its audit trail database.
+        /// </summary>
+        internal static void ReleaseDataFolder()
         {
             SysData.Dispose();
             AuditTrailsData.CleanUpAfterTesting();

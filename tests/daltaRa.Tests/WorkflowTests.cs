@@ -30,7 +30,7 @@ namespace daltaRa.Tests
         public WorkflowDatabase()
         {
             daltaRaSpecialFolders.RootFolderOverride = Path.Combine(Path.GetTempPath(), "daltaRa.Tests." + Guid.NewGuid().ToString("N"));
-            CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride);
+            TasksDatabase.CopyFolder(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ProgramData"), daltaRaSpecialFolders.RootFolderOverride);
             Assert.True(AuditTrailsData.OpenAuditTrailsDatabase());
             Assert.True(SysData.OpenDatabase());
             WFData.OpenDatabase("WFRunDataBase");
@@ -42,28 +42,11 @@ namespace daltaRa.Tests
             using (new WorkflowEditViewController(SysData.DataContext)) { }
         }
 
-        private static void CopyFolder(string from, string to)
-        {
-            Directory.CreateDirectory(to);
-            foreach (string file in Directory.GetFiles(from))
-                File.Copy(file, Path.Combine(to, Path.GetFileName(file)), true);
-            foreach (string folder in Directory.GetDirectories(from))
-                CopyFolder(folder, Path.Combine(to, Path.GetFileName(folder)));
-        }
-
         public void Dispose()
         {
-            SysData.Dispose();
-            AuditTrailsData.CleanUpAfterTesting();
-            WFData.CleanUpAfterTesting();
             // The audit trail database stays, as in the task tests: the next test class logs its
             // own database start through the debug log made here.
-            SysData.debugService = new DebugService();
-            foreach (string folder in Directory.GetDirectories(daltaRaSpecialFolders.RootFolderOverride))
-                if (!string.Equals(folder, daltaRaSpecialFolders.AuditTrailsDatabaseFolder))
-                    Directory.Delete(folder, true);
-            foreach (string file in Directory.GetFiles(daltaRaSpecialFolders.RootFolderOverride))
-                File.Delete(file);
+            TasksDatabase.ReleaseDataFolder();
         }
     }
 
