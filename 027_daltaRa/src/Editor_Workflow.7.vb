@@ -147,6 +147,8 @@ Partial Public Class Editor_Workflow
                     If TaskID <> EditWorkFlow.TaskGroups(G).Tasks(T).TaskID Then
                         EditWorkFlow.TaskGroups(G).Tasks(T).TaskID = TaskID
                         EditWorkFlow.TaskGroups(G).Tasks(T) = CType(m_viewController, WorkflowDataModel).CreateTask(TaskID)
+                        ' The task reads its deck groups from the workflow's, as a loaded workflow's tasks do.
+                        EditWorkFlow.TaskGroups(G).Tasks(T).DeckGroups = EditWorkFlow.DeckGroups
 
                         EditWorkFlow.TaskGroups(G).Tasks(T).GroupNo = G
                         EditWorkFlow.TaskGroups(G).Tasks(T).TaskNo = T

@@ -553,9 +553,14 @@ Partial Public Class Editor_Workflow
                             If Not StartingTools.Contains(EditWorkFlow.TaskGroups(tg).Tasks(tk).ToolSerialNo) Then StartingTools.Add(EditWorkFlow.TaskGroups(tg).Tasks(tk).ToolSerialNo)
                         End If
 
-                        ' Tasks whose options lack Enabled get their edit control switched off.
+                        ' Tasks whose options lack Enabled get their edit control switched off. A
+                        ' task whose tool its edit control does not know (none chosen yet, or a
+                        ' tip) keeps its own deck object types.
                         If Not EditWorkFlow.TaskGroups(tg).Tasks(tk).EditControl_Options.Contains(TaskData.EditControl.Enabled) Then
-                            EditWorkFlow.TaskGroups(tg).Tasks(tk).EditControl(False)
+                            Try
+                                EditWorkFlow.TaskGroups(tg).Tasks(tk).EditControl(False)
+                            Catch ex As Exception
+                            End Try
                         End If
 
                     Next

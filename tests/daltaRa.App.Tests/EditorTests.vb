@@ -78,14 +78,27 @@ Public Class EditorTests
     End Sub
 
     <Fact>
-    Public Sub ANewWorkflowOfTwoTasksSavesAndOpensAgainUnchanged()
+    Public Sub ANewWorkflowOfTwoTasksWithTheirDeckGroupsSavesAndOpensAgainUnchanged()
         Dim name As String = "Editor test " & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Pause", "Prompt")
-        Dim task As wfTaskBase = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(0)
-        ' A setting changed as the task's settings panel changes it.
-        Dim variable As wfTaskVariable = task.Variables("PAUSE_TIME")
-        Dim value As String = "90"
-        variable.Value = value
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample", "Add Reagent")
+        ' Configure Racks' Accept puts three 24 x 2mL vial racks on the deck.
+        For position As Integer = 0 To 2
+            Dim rack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(position)
+            rack.Position = position
+            rack.ClassID = "0010"
+            rack.IsInstalled = True
+            rack.RackClass = SysData.UofW.RackClasses.GetSingle("0010")
+        Next
+        ' Each deck group button opens the deck group editor: a click on a rack makes a new group
+        ' of it, a click on a group button takes that group; Select hands it to the task.
+        SetDeckGroup(editor, 0, EnumGroupType.Input, Sub(ge) Invoke(ge, "RackSelect", 0))
+        SetDeckGroup(editor, 0, EnumGroupType.Output, Sub(ge) Invoke(ge, "RackSelect", 1))
+        SetDeckGroup(editor, 1, EnumGroupType.Aux, Sub(ge) Invoke(ge, "RackSelect", 2))
+        SetDeckGroup(editor, 1, EnumGroupType.Output, Sub(ge) Invoke(ge, "SelectGroup", 2))
+        Dim groupsOf = Function(t As wfTaskBase) {t.InputGroupIndex, t.AuxGroupIndex, t.OutputGroupIndex}
+        Dim tasks = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks
+        Dim groups = tasks.Select(groupsOf).ToArray()
+        Assert.Equal({1, 2, 3, 2}, {groups(0)(0), groups(0)(2), groups(1)(1), groups(1)(2)})
 
         ' Save asks Selector_Workflow for the name.
         WhenOpen(Of daltaRa.Selector_Workflow)(Sub(selector)
@@ -102,9 +115,9 @@ Public Class EditorTests
         opened.Show()
         Dim loaded = daltaRa.Declarations.EditWorkFlow
         Assert.Equal(name, loaded.Name)
-        Assert.Equal(1, loaded.TaskGroups.Count)
-        Assert.Equal({"Pause", "Prompt"}, loaded.TaskGroups(0).Tasks.Select(Function(t) t.Name).ToArray())
-        Assert.Equal(value, loaded.TaskGroups(0).Tasks(0).Variables.First(Function(v) v.Name = variable.Name).Value)
+        Assert.Equal({"Aliquot Sample", "Add Reagent"}, loaded.TaskGroups(0).Tasks.Select(Function(t) t.Name).ToArray())
+        Assert.Equal(groups, loaded.TaskGroups(0).Tasks.Select(groupsOf).ToArray())
+        Assert.Equal({"0010", "0010", "0010"}, {1, 2, 3}.Select(Function(g) loaded.DeckGroups(g).RackClassID).ToArray())
         opened.Dispose()
     End Sub
 
@@ -137,6 +150,20 @@ Public Class EditorTests
         Return editor
     End Function
 
+    ''' <summary>
+    ''' A task's deck group button (input, aux or output): the deck group editor opens, choose
+    ''' picks the group in it and its page menu's Select hands the group back.
+    ''' </summary>
+    Private Shared Sub SetDeckGroup(editor As daltaRa.Editor_Workflow, taskIndex As Integer, type As EnumGroupType, choose As Action(Of daltaRa.Editor_Groups))
+        Dim button As daltaRa.but_ListButton = Find(Of daltaRa.but_ListButton)(editor, Function(b) TypeOf b.Tag Is daltaRa.Declarations.Deck_Data AndAlso
+                                                     CType(b.Tag, daltaRa.Declarations.Deck_Data).TaskIndex = taskIndex AndAlso CType(b.Tag, daltaRa.Declarations.Deck_Data).GroupType = type)
+        WhenOpen(Of daltaRa.Editor_Groups)(Sub(groups)
+                                               choose(groups)
+                                               Invoke(groups, "iFormDisplay_PageMenu_Click", Find(Of daltaRa.but_SimpleButton)(groups, "Select"), EventArgs.Empty)
+                                           End Sub)
+        Invoke(editor, "butGroup_Click", button, Nothing)
+    End Sub
+
     Private Shared Function MenuButton(editor As daltaRa.Editor_Workflow, text As String) As daltaRa.but_SimpleButton
         Return editor.but_Menu.First(Function(b) b IsNot Nothing AndAlso b.Text = text)
     End Function
@@ -156,9 +183,13 @@ Public Class EditorTests
     End Sub
 
     Private Shared Function Find(Of T As Control)(parent As Control, text As String) As T
+        Return Find(Of T)(parent, Function(c) c.Text = text)
+    End Function
+
+    Private Shared Function Find(Of T As Control)(parent As Control, match As Func(Of T, Boolean)) As T
         For Each child As Control In parent.Controls
-            If TypeOf child Is T AndAlso child.Visible AndAlso child.Text = text Then Return child
-            Dim found As T = Find(Of T)(child, text)
+            If TypeOf child Is T AndAlso child.Visible AndAlso match(CType(child, T)) Then Return child
+            Dim found As T = Find(Of T)(child, match)
             If found IsNot Nothing Then Return found
         Next
         Return Nothing
