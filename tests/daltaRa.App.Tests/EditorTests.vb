@@ -111,8 +111,16 @@ Public Class EditorTests
 
         ' Open: the editor loads it by name.
         Dim opened As New daltaRa.Editor_Workflow()
+        ' A load that fails tells the user in message boxes: they are closed and fail the test.
+        Dim told As Integer = 0
+        Dim messages As Timer = WhenOpen(Of daltaRa.FrmDialog)(Sub(message)
+                                                                   told += 1
+                                                                   message.Close()
+                                                               End Sub, True)
         opened.LoadForm(name)
         opened.Show()
+        messages.Stop()
+        Assert.Equal(0, told)
         Dim loaded = daltaRa.Declarations.EditWorkFlow
         Assert.Equal(name, loaded.Name)
         Assert.Equal({"Aliquot Sample", "Add Reagent"}, loaded.TaskGroups(0).Tasks.Select(Function(t) t.Name).ToArray())
@@ -169,18 +177,19 @@ Public Class EditorTests
     End Function
 
     ''' <summary>
-    ''' Answers the next dialog of type T once it shows.
+    ''' Answers the next dialog of type T once it shows (everyOne: each one, until stopped).
     ''' </summary>
-    Private Shared Sub WhenOpen(Of T As Form)(answer As Action(Of T))
+    Private Shared Function WhenOpen(Of T As Form)(answer As Action(Of T), Optional everyOne As Boolean = False) As Timer
         Dim timer As New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
                                    If dialog Is Nothing Then Return
-                                   timer.Stop()
+                                   If Not everyOne Then timer.Stop()
                                    answer(dialog)
                                End Sub
         timer.Start()
-    End Sub
+        Return timer
+    End Function
 
     Private Shared Function Find(Of T As Control)(parent As Control, text As String) As T
         Return Find(Of T)(parent, Function(c) c.Text = text)
