@@ -78,9 +78,13 @@ Public Class EditorTests
     End Sub
 
     <Fact>
-    Public Sub ANewWorkflowOfTwoTasksWithTheirDeckGroupsSavesAndOpensAgainUnchanged()
+    Public Sub ANewWorkflowWithDeckGroupsAndSettingsSavesAndOpensAgainUnchanged()
         Dim name As String = "Editor test " & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample", "Add Reagent")
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample", "Add Reagent", "Pause")
+        ' A setting changed as the task's settings panel changes it (the two tool tasks have none
+        ' until a tool is chosen).
+        Dim variable As wfTaskVariable = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(2).Variables("PAUSE_TIME")
+        variable.Value = "90"
         ' Configure Racks' Accept puts three 24 x 2mL vial racks on the deck.
         For position As Integer = 0 To 2
             Dim rack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(position)
@@ -123,7 +127,8 @@ Public Class EditorTests
         Assert.Equal(0, told)
         Dim loaded = daltaRa.Declarations.EditWorkFlow
         Assert.Equal(name, loaded.Name)
-        Assert.Equal({"Aliquot Sample", "Add Reagent"}, loaded.TaskGroups(0).Tasks.Select(Function(t) t.Name).ToArray())
+        Assert.Equal({"Aliquot Sample", "Add Reagent", "Pause"}, loaded.TaskGroups(0).Tasks.Select(Function(t) t.Name).ToArray())
+        Assert.Equal("90", loaded.TaskGroups(0).Tasks(2).Variables.First(Function(v) v.Name = variable.Name).Value)
         Assert.Equal(groups, loaded.TaskGroups(0).Tasks.Select(groupsOf).ToArray())
         Assert.Equal({"0010", "0010", "0010"}, {1, 2, 3}.Select(Function(g) loaded.DeckGroups(g).RackClassID).ToArray())
         opened.Dispose()
