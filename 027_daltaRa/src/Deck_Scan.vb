@@ -131,10 +131,13 @@ Public Class Deck_Scan
     End Sub
 
     ''' <summary>
-    ''' The scan starts once the form shows; its graphic commands come here while it runs.
+    ''' The scan starts once the form shows; its graphic commands come here while it runs. The run
+    ''' screen's status polling stops first: its position graphics would wait on the graphic
+    ''' router that the scan thread holds while this form draws.
     ''' </summary>
     Private Sub Deck_Scan_Shown(sender As Object, e As EventArgs) Handles Me.Shown
         If ScanThread IsNot Nothing Then Exit Sub
+        RunCommands.GetStatus_ON(False)
         Header_New.HeaderButtons_Enabled(False, but_back_new, but_help_new, but_user_new, but_settings_new, but_bat_new)
         AppGlobals.stoppedFromScan = False
         ScanRacksCommands.abortedByUser = False
