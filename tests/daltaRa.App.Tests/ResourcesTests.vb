@@ -194,6 +194,7 @@ Public Class ResourcesTests
                 Mode.IsDemo = False
                 instrument.Kill()
                 instrument.WaitForExit()
+                File.Delete(link)
             End Try
         End Using
     End Sub

@@ -32,6 +32,8 @@ Public Class RunTests
         daltaRaSampler.Instance.SerialPortClose()
         instrument.Kill()
         instrument.WaitForExit()
+        ' The killed stand-in leaves its link, whose pseudo-terminal may go to another process.
+        File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "COM" & Port))
     End Sub
 
     ''' <summary>

@@ -82,6 +82,8 @@ namespace daltaRa.Tests
                 m_instrument.Kill();
                 m_instrument.WaitForExit();
             }
+            // The killed stand-in leaves its link, whose pseudo-terminal may go to another process.
+            File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "COM" + Port));
             daltaRaSampler.Instance.SerialPortClose();
         }
 
