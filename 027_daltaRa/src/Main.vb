@@ -279,6 +279,9 @@ Public Class Main
         AppGlobals.SurfaceSerialNo = MS_Surface.GetBios_SNO()
         Debug.WriteDebugInfo("~ Startup Complete ~")
         DrawMainMenu()
+        ' Updates found at the start are imported when the user says OK, before the tool data is built.
+        Dim updatesPath As String = CheckForUpdates()
+        If updatesPath <> String.Empty Then My.Application.ImportUpdates(updatesPath)
         ' Dependent tools are created before Scanner builds its tool data, so the data includes
         ' them.
         CheckForDependentTool()

@@ -327,7 +327,8 @@ Again:
                                         data1.InstallDir = GetInstallDir(data1.Detail)
                                         UpdateReadData.Add(data1)
                                     ElseIf UpdateType = eUpdateType.All Then
-                                        directoryToCreate = IO.Path.Combine(daltaRaSpecialFolders.UpdatesFolder_Available, resource)
+                                        ' The folder is named as the class, the name Install takes it by.
+                                        directoryToCreate = IO.Path.Combine(daltaRaSpecialFolders.UpdatesFolder_Available, CType(ClassID, UpdateClasses).ToString)
                                         FullPath = IO.Path.Combine(directoryToCreate, FileType)
 
                                         '========================= 
@@ -344,6 +345,16 @@ Again:
                                                 Update_Module.DownloadFile(downloadURL, directoryToCreate)
                                                 If ReturnHash(FullPath).ToUpper = hash.ToUpper Then
                                                     counter2 = counter2 + 1
+                                                    ' Listed as in Selected mode, so the class list shows what was downloaded.
+                                                    data1 = New UpdateData
+                                                    data1.ClassID = ClassID
+                                                    data1.ListID = counter2
+                                                    data1.DownloadURL = downloadURL
+                                                    data1.Title = jLevel1(i)("title")
+                                                    data1.Detail = jLevel1(i)("detail")
+                                                    data1.HashString = hash
+                                                    data1.InstallDir = GetInstallDir(data1.Detail)
+                                                    UpdateReadData.Add(data1)
                                                     Main.DownloadDetails_Holder.AuxText = String.Format("{0} of {1}", tc, Tcounter)
                                                     Main.DownloadDetails_Holder.Refresh()
                                                 End If

@@ -441,6 +441,10 @@ namespace InstrumentStub
                     Record(m_bootTarget + " erase");
                     m_pending.RemoveAt(0);
                 }
+                else if (!m_erased)             // blocks follow an erase; other bytes (e.g. application frames) are dropped
+                {
+                    m_pending.RemoveAt(0);
+                }
                 else                            // block: length, option, address (3 bytes), data, check
                 {
                     int length = command, tail = NewProtocol ? 2 : 1;

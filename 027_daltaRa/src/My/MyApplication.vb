@@ -232,6 +232,10 @@ Namespace My
 
                 ImportAllDataToDaltaraDatabase(CUTOFF_ENABLED)
 
+                ' The Updates Manager (036) starts the program with "Install:<folder>" once it has
+                ' moved the updates it installs into that folder.
+                InstallUpdates(e.CommandLine)
+
                 ' Setup Help database
                 SetupHelpDatabase()
 
@@ -576,7 +580,31 @@ Namespace My
         End Sub
 
         Private Sub MyApplication_StartupNextInstance(sender As Object, e As ApplicationServices.StartupNextInstanceEventArgs) Handles Me.StartupNextInstance
+            InstallUpdates(e.CommandLine)
+        End Sub
 
+        Private Sub InstallUpdates(ByVal commandLine As IEnumerable(Of String))
+            For Each argument As String In commandLine
+                If argument.StartsWith("Install:", StringComparison.OrdinalIgnoreCase) Then ImportUpdates(argument.Substring("Install:".Length))
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Imports the tool, rack and sub-tool classes and the workflows of an updates folder (the
+        ''' files themselves or in its class folders, as the Updates Manager leaves them), then
+        ''' removes the folder, whose updates are installed.
+        ''' </summary>
+        Public Sub ImportUpdates(ByVal updatesPath As String)
+            If Not IO.Directory.Exists(updatesPath) Then Return
+            Dim importService As New ImportService()
+            For Each folder As String In {updatesPath}.Concat(IO.Directory.GetDirectories(updatesPath))
+                Dim folderInfo As New IO.DirectoryInfo(folder)
+                importService.ImportToolClasses(folderInfo)
+                importService.ImportRackClasses(folderInfo)
+                If IO.File.Exists(IO.Path.Combine(folder, "SubToolClasses.csv")) Then importService.ImportSubToolClassesFromCSV(IO.Path.Combine(folder, "SubToolClasses.csv"))
+                importService.ImportDefaultWorkflows(folderInfo)
+            Next
+            IO.Directory.Delete(updatesPath, True)
         End Sub
 
         ''' <summary>
