@@ -1483,7 +1483,7 @@ Public Class Main
                 If item = 0 Then .Top = 0 Else .Top = but_UpdateList(item - 1).Top + but_UpdateList(item - 1).Height
                 pnlListScroll.Height = .Top + .Height
                 buttonCount = item
-                HighlightSelection(index, item, Update_Data(index)(item).DoUpdate)
+                HighlightSelection(activeClassListBut.Item(1), item, Update_Data(index)(item).DoUpdate)
             End With
 
             Updating = False
@@ -1536,10 +1536,11 @@ Public Class Main
                 buttonCount = item
             End With
             Updating = False
-            HighlightSelection(index, item, Update_Data(SelectedClassIndex)(item).DoUpdate)
+            HighlightSelection(activeClassListBut.Item(1), item, Update_Data(SelectedClassIndex)(item).DoUpdate)
         Next
 
-        but_Menu(5).Enabled = DownloadSelected()
+        ' The Download menu is drawn in Selected mode only (All mode has downloaded them).
+        If UpdateType = eUpdateType.Selected Then but_Menu(5).Enabled = DownloadSelected()
 
         If buttonCount < but_UpdateList.Count - 1 Then
             Dim DeleteCount As Integer = 0
@@ -1636,7 +1637,7 @@ Public Class Main
         Next
 
         ' if we have selected any updates to download - make the menu item download enabled...
-        but_Menu(5).Enabled = DownloadSelected()
+        If UpdateType = eUpdateType.Selected Then but_Menu(5).Enabled = DownloadSelected()
 
     End Sub
 
@@ -1660,7 +1661,7 @@ Public Class Main
         but_UpdateClassList(classbutton).AuxText = $"{SelectedCount(SelectedClassIndex)} of {but_UpdateClassList(classbutton).Item(0)}"
 
         ' if we have selected any updates to download - make the menu item download enabled...
-        but_Menu(5).Enabled = DownloadSelected()
+        If UpdateType = eUpdateType.Selected Then but_Menu(5).Enabled = DownloadSelected()
 
     End Sub
 
@@ -1675,7 +1676,7 @@ Public Class Main
 
         Update_Data(SelectedClassIndex)(sender.Tag).DoUpdate = sender.HLState
         ' if we have selected any updates to download - make the menu item download enabled...
-        but_Menu(5).Enabled = DownloadSelected()
+        If UpdateType = eUpdateType.Selected Then but_Menu(5).Enabled = DownloadSelected()
 
     End Sub
 
