@@ -13,10 +13,14 @@ Public Class StartFixture
     Implements IDisposable
 
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "daltaRa.App.Tests." & Guid.NewGuid().ToString("N"))
+    ''' <summary>The updates folder the start is given, as the Updates Manager gives it ("Install:&lt;folder&gt;").</summary>
+    Public ReadOnly Updates As String = Root & ".Updates"
 
     Public Sub New()
         daltaRaSpecialFolders.RootFolderOverride = Root
         Directory.CreateDirectory(Root)
+        Directory.CreateDirectory(Path.Combine(Updates, "ToolClasses"))
+        File.WriteAllText(Path.Combine(Updates, "Tool-1000ul.tcls"), "[TOOLCLASS]" & vbLf & "CLASS=1000" & vbLf & "VERSION=1" & vbLf & "ID=1000uL Syringe" & vbLf & "TYPE=LH_Syringe" & vbLf & "*END" & vbLf)
 
         Dim program As Assembly = GetType(daltaRa.LogIn).Assembly
         Dim appType As Type = program.GetType("daltaRa.My.MyApplication")
@@ -24,7 +28,7 @@ Public Class StartFixture
         Dim startup As MethodInfo = appType.GetMethod("MyApplication_Startup", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim start As Action =
             Sub()
-                startup.Invoke(app, New Object() {app, New ApplicationServices.StartupEventArgs(New ReadOnlyCollection(Of String)(New List(Of String)))})
+                startup.Invoke(app, New Object() {app, New ApplicationServices.StartupEventArgs(New ReadOnlyCollection(Of String)(New List(Of String) From {"Install:" & Updates}))})
 
                 ' Main closes the splash once it shows; here nothing else does.
                 For Each splash As daltaRa.SplashScreen1 In System.Windows.Forms.Application.OpenForms.OfType(Of daltaRa.SplashScreen1)().ToList()
@@ -43,6 +47,7 @@ Public Class StartFixture
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(Updates) Then Directory.Delete(Updates, True)
         SysData.Dispose()
         ' Dispose drops the debug log a later start writes to.
         SysData.debugService = New BusinessLayer.Debug.DebugService()
@@ -100,6 +105,13 @@ Public Class StartTests
         End Using
         ' This version is recorded as the last run.
         Assert.Equal(AppGlobals.softwareVersionNumber, uofw.Settings.GetSingle("LastRunSoftwareVersion").Value.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub TheStartGivenAnUpdatesFolderImportsItsToolClassAndRemovesTheFolder()
+        Dim imported As DbToolClass = SysData.UofW.ToolClasses.GetSingle("1000")
+        Assert.Equal("1000uL Syringe", imported.Description)
+        Assert.False(Directory.Exists(fixture.Updates))
     End Sub
 
     ''' <summary>

@@ -10,7 +10,7 @@ Public Class UpdatesManagerTests
     Implements IDisposable
 
     Private ReadOnly site As String = Path.Combine(Path.GetTempPath(), "updates-" & Guid.NewGuid().ToString("N"))
-    ' A class name of its own, so that the Updates folders of other runs stay apart.
+    ' A class name of its own, so that the installed lists of other runs stay apart.
     Private ReadOnly resource As String = "testclasses" & Guid.NewGuid().ToString("N")
     Private ReadOnly port As Integer = StandIns.FreePort()
     Private ReadOnly server As Process
@@ -57,8 +57,15 @@ Public Class UpdatesManagerTests
         File.WriteAllText(Path.Combine(site, "s", resource), "[" & String.Join(",", entries) & "]" & vbLf)
     End Sub
 
+    ''' <summary>The folder All mode downloads tool classes to: the one Install takes them from.</summary>
+    Private ReadOnly Property ToolClassesFolder As String
+        Get
+            Return Path.Combine(UpdatesFolder_Available, "ToolClasses")
+        End Get
+    End Property
+
     <Fact>
-    Public Sub DownloadAll_KeepsTheFileWhoseHashMatchesAndCountsNoOther()
+    Public Sub DownloadAll_KeepsTheFileWhoseHashMatchesInTheFolderInstallTakesAndListsItAlone()
         Dim good As String = Serve("Tool-Good.tcls", "[TOOLCLASS]" & vbLf & "ID=7" & vbLf)
         Dim corrupt As String = Serve("Tool-Corrupt.tcls", "[TOOLCLASS]" & vbLf & "ID=8" & vbLf)
         List(Entry("Tools", "Two tools", False,
@@ -69,7 +76,9 @@ Public Class UpdatesManagerTests
         Dim result As DownloadDetails = DownloadFiles_JSON(resource, UpdatesFolder_Available, 2)
 
         Assert.Equal(1, result.Count)
-        Assert.Equal("[TOOLCLASS]" & vbLf & "ID=7" & vbLf, File.ReadAllText(Path.Combine(UpdatesFolder_Available, resource, "Tool-Good.tcls")))
+        Assert.Equal("[TOOLCLASS]" & vbLf & "ID=7" & vbLf, File.ReadAllText(Path.Combine(ToolClassesFolder, "Tool-Good.tcls")))
+        ' The class list shows what was downloaded.
+        Assert.Equal(good, Assert.Single(UpdateReadData).DownloadURL)
     End Sub
 
     <Fact>
@@ -85,13 +94,15 @@ Public Class UpdatesManagerTests
         Dim update As UpdateData = Assert.Single(UpdateReadData)
         Assert.Equal({"New tool", "A new tool", "Tools", HashOf("new"), $"http://127.0.0.1:{port}/files/Tool-New.tcls"},
                      {update.Title, update.Detail, update.InstallDir, update.HashString, update.DownloadURL})
-        Assert.False(Directory.Exists(Path.Combine(UpdatesFolder_Available, resource)))
+        Assert.False(File.Exists(Path.Combine(ToolClassesFolder, "Tool-New.tcls")))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StandIns.Finish(server)
         File.Delete(InstalledList)
-        If Directory.Exists(Path.Combine(UpdatesFolder_Available, resource)) Then Directory.Delete(Path.Combine(UpdatesFolder_Available, resource), True)
+        File.Delete(Path.Combine(ToolClassesFolder, "Tool-Good.tcls"))
+        File.Delete(Path.Combine(ToolClassesFolder, "Tool-Corrupt.tcls"))
+        If Directory.Exists(ToolClassesFolder) AndAlso Not Directory.EnumerateFileSystemEntries(ToolClassesFolder).Any() Then Directory.Delete(ToolClassesFolder)
         Directory.Delete(site, True)
     End Sub
 End Class
