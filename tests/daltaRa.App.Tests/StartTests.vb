@@ -108,10 +108,11 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub TheStartGivenAnUpdatesFolderImportsItsToolClassAndRemovesTheFolder()
+    Public Sub TheStartGivenAnUpdatesFolderImportsItsToolClassAndLeavesNothingToFindAgain()
         Dim imported As DbToolClass = SysData.UofW.ToolClasses.GetSingle("1000")
         Assert.Equal("1000uL Syringe", imported.Description)
-        Assert.False(Directory.Exists(fixture.Updates))
+        ' The file and its emptied class folder go, so the next start finds no updates.
+        Assert.Empty(Directory.GetFileSystemEntries(fixture.Updates))
     End Sub
 
     ''' <summary>

@@ -592,7 +592,8 @@ Namespace My
         ''' <summary>
         ''' Imports the tool, rack and sub-tool classes and the workflows of an updates folder (the
         ''' files themselves or in its class folders, as the Updates Manager leaves them), then
-        ''' removes the folder, whose updates are installed.
+        ''' removes the files imported and the class folders left empty, so they are not found again
+        ''' at the next start. Firmware and software stay for the Updates Manager.
         ''' </summary>
         Public Sub ImportUpdates(ByVal updatesPath As String)
             If Not IO.Directory.Exists(updatesPath) Then Return
@@ -604,7 +605,14 @@ Namespace My
                 If IO.File.Exists(IO.Path.Combine(folder, "SubToolClasses.csv")) Then importService.ImportSubToolClassesFromCSV(IO.Path.Combine(folder, "SubToolClasses.csv"))
                 importService.ImportDefaultWorkflows(folderInfo)
             Next
-            IO.Directory.Delete(updatesPath, True)
+            For Each pattern As String In {"*.tcls", "*.rcls", "SubToolClasses.csv", "*.xml"}
+                For Each imported As String In IO.Directory.GetFiles(updatesPath, pattern, IO.SearchOption.AllDirectories)
+                    IO.File.Delete(imported)
+                Next
+            Next
+            For Each folder As String In IO.Directory.GetDirectories(updatesPath)
+                If Not IO.Directory.EnumerateFileSystemEntries(folder).Any() Then IO.Directory.Delete(folder)
+            Next
         End Sub
 
         ''' <summary>
