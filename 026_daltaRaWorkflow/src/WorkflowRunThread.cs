@@ -3008,7 +3008,7 @@ namespace daltaRa.Workflow
             {
                 string msg = AppGlobals.RemoveUnexpectedExceptionMessage(ex);
                 SysOutput.runMode.AddLine(msg);
-                WF_RUN_TIME.WorkflowRunTimeData.WorkflowStatus = "Error";
+                WF_RUN_TIME.WorkflowRunTimeData.WorkflowStatus = ExceptionHandler.IsAbortedException(msg) ? "Aborted" : "Error";
                 CommandBase.AddWFReportEvent(TaskProcedureAction.Empty, "", msg);
                 // Abort messages are rethrown as a normal exit instead of being reported as
                 // errors.

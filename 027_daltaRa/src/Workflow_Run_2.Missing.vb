@@ -264,9 +264,10 @@ Partial Public Class Workflow_Run_2
         FrmDialog.ShowDialog(Me)
         If Msg.dialogReply <> DialogResult.Yes Then Return
         butStop.Enabled = False
-        CommandBase.Paused = False
-        m_workflowController.CompletionMessage = "[ABORTED:] The workflow was stopped by the user."
-        m_workflowController.Stop()
+        ' The run stops at its next pause point (a timed pause or between steps), which throws the
+        ' user's abort; the controller then records the run's end as stopped and turns Aborted.
+        CommandBase.Paused = True
+        CommandBase.abortNow = True
     End Sub
 
     ''' <summary>
