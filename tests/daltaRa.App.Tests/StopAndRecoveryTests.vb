@@ -1,0 +1,153 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports daltaRa.Commands
+Imports daltaRa.Common
+Imports daltaRa.Data
+Imports daltaRa.Database
+
+''' <summary>
+''' Stop during a run, and the recovery of a broken run at the next start (issue 25), through the
+''' program's run screens. With the other runs: the run's report service keeps the data folder of
+''' the first run in the test process.
+''' </summary>
+Partial Public Class RunTests
+
+    ''' <summary>
+    ''' A workflow of one timed pause per task group, imported as the shipped examples are.
+    ''' </summary>
+    Private Shared Sub ImportPauses(name As String, ParamArray minutes As String())
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.StopAndRecoveryTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim groups As String = String.Concat(minutes.Select(Function(m, i) String.Format(
+            "<TaskGroup GroupNo=""{0}"" TaskType=""Separate""><Tasks><Task TaskID=""TKD018"" Name=""Pause {0}"" GroupNo=""{0}"" TaskNo=""0""><Variables>" &
+            "<Variable Name=""PAUSE"" Value=""Pause Time"" /><Variable Name=""PAUSE_TIME"" Value=""{1}"" /><Variable Name=""PAUSE_MESSAGE"" Value=""Pausing"" /></Variables></Task></Tasks></TaskGroup>", i, m)))
+        File.WriteAllText(Path.Combine(folder, name & ".xml"),
+            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+            "<Racks /><SampleTable /><DeckGroups /><TaskGroups>" & groups & "</TaskGroups></Workflow>")
+        Dim import As New BusinessLayer.Import.ImportService()
+        import.ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Directory.Delete(folder, True)
+    End Sub
+
+    Private Shared Sub Click(form As Form, name As String, ParamArray args As Object())
+        Dim method As MethodInfo = form.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
+        form.BeginInvoke(Sub() method.Invoke(form, args))
+    End Sub
+
+    ''' <summary>
+    ''' Runs the operation as Admin with a user at the screens: each dialog answered Yes (or OK),
+    ''' the deck confirmed, the run started (and stopped once it pauses, when asked) and, after its
+    ''' end message, the run screen left. Returns the dialogs' texts.
+    ''' </summary>
+    Private Shared Function RunAsUser(operation As Action, stopInPause As Boolean) As List(Of String)
+        Dim messages As New List(Of String)
+        Dim started, stopped, ended As Boolean
+        Dim user As New Timer With {.Interval = 200}
+        AddHandler user.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(o) o.Visible).ToList()
+                    If TypeOf f Is daltaRa.FrmDialog Then
+                        Dim buttons = All(f).OfType(Of daltaRa.but_SimpleButton)().Where(Function(b) b.Visible)
+                        Dim reply = If(buttons.FirstOrDefault(Function(b) b.Text = "Yes"), buttons.FirstOrDefault(Function(b) b.Text = "OK"))
+                        If reply Is Nothing Then Continue For
+                        Dim text As String = String.Concat(All(f).Select(Function(c) c.Text))
+                        messages.Add(text)
+                        ended = ended OrElse text.Contains("Workflow execution was Stopped") OrElse text.Contains("Workflow Completed")
+                        GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {reply, EventArgs.Empty})
+                    ElseIf TypeOf f Is daltaRa.Deck_Confirm Then
+                        f.GetType().GetMethod("butOK_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
+                    ElseIf TypeOf f Is daltaRa.Workflow_Run_2 AndAlso f.Modal Then
+                        Dim screen = DirectCast(f, daltaRa.Workflow_Run_2)
+                        If ended Then
+                            user.Stop()
+                            screen.BeginInvoke(Sub() screen.Back_Click(screen.but_back_new, EventArgs.Empty))
+                        ElseIf Not started AndAlso screen.butStart IsNot Nothing AndAlso screen.butStart.Enabled Then
+                            started = True
+                            Click(f, "StartButton_Click", screen.butStart, Nothing)
+                        ElseIf stopInPause AndAlso started AndAlso Not stopped AndAlso CommandBase.Paused Then
+                            stopped = True
+                            Click(f, "StopButton_Click", screen.butStop, Nothing)
+                        End If
+                    End If
+                Next
+            End Sub
+        Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
+        ActiveSession.User.Username = admin.Username
+        ActiveSession.User.AccessLevelID = admin.AccessLevelID
+        ActiveSession.User.LoginTime = Now
+        Authority.LoadPermissions(admin.AccessLevelID)
+        Dim instrument As Process = StartInstrument()
+        user.Start()
+        Try
+            operation()
+        Finally
+            user.Stop()
+            ActiveSession.User.Username = String.Empty
+            StopInstrument(instrument)
+        End Try
+        Return messages
+    End Function
+
+    Private Shared Function NewMain() As daltaRa.Main
+        Return New daltaRa.Main()
+    End Function
+
+    Private Shared Function All(control As Control) As IEnumerable(Of Control)
+        Return control.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(All(c)))
+    End Function
+
+    Private Shared Function Events(run As DbWorkflowRun) As List(Of Database.WorkflowReports.DbWorkflowReportEvent)
+        Return New BusinessLayer.WorkflowReports.WorkflowReportsService().GetWorkflowReportEvents(run.WorkflowRunID).ToList()
+    End Function
+
+    ''' <summary>
+    ''' Workflow > Run, Start, then Stop while the first task pauses, answered Yes: the run ends
+    ''' there (its second task never starts), says it was stopped and its report ends Aborted.
+    ''' </summary>
+    <Fact>
+    Public Sub StopDuringARunStopsItAndRecordsItAborted()
+        ImportPauses("Stop Test", "1", "0.02")
+        Dim runsBefore As Integer = WFData.UofW.WfRun.GetAll().Count()
+
+        Dim messages = RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Stop Test"), True)
+
+        Assert.Contains(messages, Function(m) m.Contains("Stop the workflow?"))
+        Assert.Contains(messages, Function(m) m.Contains("Workflow execution was Stopped"))
+        Dim runs = WFData.UofW.WfRun.GetAll().ToList()
+        Assert.Equal(runsBefore + 1, runs.Count)
+        Dim reported = Events(runs.Last())
+        Assert.DoesNotContain(reported, Function(e) e.TaskName = "Pause 1")
+        Assert.Equal("Aborted", reported.Last().WorkflowStatus)
+        Assert.StartsWith("[ABORTED:]", reported.Last().WorkflowReportEventDetails)
+    End Sub
+
+    ''' <summary>
+    ''' A run broken after its first task (its run record and the restore point the run leaves
+    ''' after each task, as a killed program leaves them): the next start offers to complete it,
+    ''' and, answered Yes, the run goes on from its second task to its end under the same record.
+    ''' </summary>
+    <Fact>
+    Public Sub ARunBrokenHalfwayIsRecoveredAtTheStartAndGoesToItsEnd()
+        ImportPauses("Recovery Test", "0.02", "0.02", "0.02")
+        Dim wf As daltaRa.Workflow.wfWorkflow = daltaRa.RunCommands.LoadWorkflowFromDB("Recovery Test")
+        Dim broken As DbWorkflowRun = WFData.UofW.WfRun.Create(wf.WorkflowID, wf.Name, wf.GetWorkflowInByteArray())
+        WFData.UofW.WfRun.Add(broken)
+        WFData.UofW.WfRun.SaveChanges()
+        WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID = broken.WorkflowRunID
+        wf.TaskGroups(0).Tasks(0).Completed = True
+        daltaRa.Workflow.WFRunRestore.SaveAsXml(wf)
+        Dim runsBefore As Integer = WFData.UofW.WfRun.GetAll().Count()
+
+        Dim messages = RunAsUser(Sub() NewMain().Startup(), False)
+
+        Assert.Contains(messages, Function(m) m.Contains("'Recovery Test' did not complete correctly"))
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.Equal(runsBefore, WFData.UofW.WfRun.GetAll().Count())
+        Dim run As DbWorkflowRun = WFData.UofW.WfRun.GetSingle(broken.WorkflowRunID)
+        Assert.True(run.EndTime > 0)
+        Dim reported = Events(run)
+        Assert.Contains(reported, Function(e) e.WorkflowReportEventDetails = "Recovering Failed Workflow.")
+        Assert.Equal({"Pause 1", "Pause 2"}, reported.Where(Function(e) e.TaskProcedureAction = "Pause Workflow").Select(Function(e) e.TaskName))
+        Assert.False(File.Exists(daltaRaSpecialFolders.RestoredWorkflowDataFilePath))
+    End Sub
+End Class
