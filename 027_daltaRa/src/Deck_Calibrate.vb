@@ -353,8 +353,8 @@ Public Class Deck_Calibrate
                 If FullCalib Then
                     but_Test.Visible = False
                 End If
-                ' False means the user cancelled, or the form has already been closed and
-                ' disposed. No control may be touched after that.
+                ' False means the user cancelled, or the form is to close once its Load is
+                ' over. No control may be touched after that.
                 If Not ShowNormalMsg() Then
                     Exit Sub
                 End If
@@ -440,11 +440,13 @@ Public Class Deck_Calibrate
             msgText = "Select Ok to go back"
             FrmDialog.DisplayFixedMsg(Me, pnl.Left, pnl.Top + pnl.Height + SysTools.sn(9), pnl.Width, SysTools.sn(150), Message, "OK", ContentAlignment.TopCenter, False, msgText)
             FrmDialog.ShowDialog(Me)
-            Me.Hide()
-            Me.Close()
-            Me.Dispose()
-            ' The form has been closed and disposed at this point. Callers must stop at once on
-            ' False.
+            ' This runs inside the form's Load: the form closes and is disposed once the Load is
+            ' over, as Back closes it. Callers must stop at once on False.
+            Me.BeginInvoke(New MethodInvoker(Sub()
+                                                 Me.Hide()
+                                                 Me.Close()
+                                                 Me.Dispose()
+                                             End Sub))
             Return False
         End If
         If Message > String.Empty Then

@@ -625,14 +625,14 @@ Public Class FrmDialog
     End Sub
 
     ''' <summary>
-    ''' Dialog is dropped without being disposed, so the next Display or Show call builds a fresh
-    ''' panel. Errors are ignored.
+    ''' Dialog is disposed, which takes it off the form, so the next Display or Show call builds a
+    ''' fresh panel that nothing covers. Errors are ignored.
     ''' </summary>
     Public Sub CloseMessage()
 
         Try
             Me.Hide()
-            Dialog = Nothing
+            SafeDispose(Dialog)
 
             ' Only a form that has shown a wait message disposes SysTools.frmNotes.
             If isWaitDisp Then

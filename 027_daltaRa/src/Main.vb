@@ -2100,6 +2100,7 @@ Public Class Main
                 ' calibration.
                 If Not cd.LoadForm(Nothing, RunType = Workflow_Run_2.runType.FullCalib) Then
                     cd.Deck_Calibrate_New_FormClosing(Nothing, Nothing)
+                    SysTools.WaitDisplay(Me, False)
                     Exit Select
 
                 End If
