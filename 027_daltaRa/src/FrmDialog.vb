@@ -927,9 +927,10 @@ Public Class FrmDialog
         Finalize()
     End Sub
 
-    'Terminate form after tick
+    'Terminate form after tick. A prompt shown on this form before the tick of an earlier timed
+    'notice is not closeable, and stays.
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        CloseMessage()
+        If closeable Then CloseMessage()
         Timer1.Stop()
         Timer1.Enabled = False
     End Sub

@@ -2101,6 +2101,9 @@ Public Class Main
                 If Not cd.LoadForm(Nothing, RunType = Workflow_Run_2.runType.FullCalib) Then
                     cd.Deck_Calibrate_New_FormClosing(Nothing, Nothing)
                     SysTools.WaitDisplay(Me, False)
+                    FrmDialog.DisplayMessage("Could not connect to the daltaRa" & vbCrLf & "Please ensure it is switched on" & vbCrLf &
+                                             "and either the USB cable is connected or BlueTooth is active")
+                    FrmDialog.ShowDialog(Me)
                     Exit Select
 
                 End If
