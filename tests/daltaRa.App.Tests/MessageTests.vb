@@ -1,0 +1,53 @@
+''' <summary>
+''' The program's message form (FrmDialog), one form that notices and prompts take in turn.
+''' </summary>
+<Collection("ProgramDataFolder")>
+Public Class MessageTests
+    Implements IClassFixture(Of StartFixture)
+
+    Public Sub New(fixture As StartFixture)
+    End Sub
+
+    ''' <summary>
+    ''' A connecting notice closes (its time runs out at once), then the form asks "Press OK to
+    ''' Quit": the prompt stays up, and what the user presses at its OK is its OK button.
+    ''' </summary>
+    <Fact>
+    Public Sub APromptAfterAClosedNoticeShowsItsOwnButtons()
+        ' The page's size, which the message forms measure against (Main measures it at its load).
+        Using main As New Windows.Forms.Form()
+            GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.Header_New").GetMethod("SetSize_New").Invoke(Nothing, {main, False, True, True, True})
+        End Using
+        Dim dialog As New daltaRa.FrmDialog()
+        dialog.ShowCommsMsg("Connecting to daltaRa...", 100)
+        dialog.CloseMessage()
+
+        Dim ok As daltaRa.but_SimpleButton = Nothing
+        Dim pressed As Windows.Forms.Control = Nothing
+        Dim press As New Windows.Forms.Timer With {.Interval = 600}
+        AddHandler press.Tick, Sub()
+                                   press.Stop()
+                                   If dialog.Visible Then
+                                       ' The control on top at the centre of OK, as a click finds it.
+                                       Dim screenPoint As Drawing.Point = ok.PointToScreen(New Drawing.Point(ok.Width \ 2, ok.Height \ 2))
+                                       pressed = dialog
+                                       Dim child As Windows.Forms.Control = pressed.GetChildAtPoint(pressed.PointToClient(screenPoint), Windows.Forms.GetChildAtPointSkip.Invisible)
+                                       While child IsNot Nothing
+                                           pressed = child
+                                           child = pressed.GetChildAtPoint(pressed.PointToClient(screenPoint), Windows.Forms.GetChildAtPointSkip.Invisible)
+                                       End While
+                                   End If
+                                   If pressed Is ok Then
+                                       GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(dialog, {ok, EventArgs.Empty})
+                                   Else
+                                       dialog.Close()
+                                   End If
+                               End Sub
+        dialog.DisplayMessage("Press OK to Quit", "OK|Cancel")
+        ok = dialog.Replybut.First(Function(b) b.Text = "OK")
+        press.Start()
+        dialog.ShowDialog()
+        press.Dispose()
+        Assert.Same(ok, pressed)
+    End Sub
+End Class
