@@ -42,8 +42,8 @@ Public Class FrmDialog
     Dim isWaitDisp As Boolean = False
 
     ''' <summary>
-    ''' True for timed messages, timed wait notices and comms notices. FrmDialog_Deactivate closes
-    ''' only these.
+    ''' True for timed messages, timed wait notices and comms notices. FrmDialog_Deactivate and the
+    ''' timer's tick close only these, so a prompt shown after a notice stays up.
     ''' </summary>
     Dim closeable As Boolean = False
 
@@ -927,8 +927,7 @@ Public Class FrmDialog
         Finalize()
     End Sub
 
-    'Terminate form after tick. A prompt shown on this form before the tick of an earlier timed
-    'notice is not closeable, and stays.
+    'Terminate form after tick
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         If closeable Then CloseMessage()
         Timer1.Stop()
