@@ -42,8 +42,8 @@ Public Class FrmDialog
     Dim isWaitDisp As Boolean = False
 
     ''' <summary>
-    ''' True for timed messages, timed wait notices and comms notices. FrmDialog_Deactivate closes
-    ''' only these.
+    ''' True for timed messages, timed wait notices and comms notices. FrmDialog_Deactivate and the
+    ''' timer's tick close only these, so a prompt shown after a notice stays up.
     ''' </summary>
     Dim closeable As Boolean = False
 
@@ -625,14 +625,14 @@ Public Class FrmDialog
     End Sub
 
     ''' <summary>
-    ''' Dialog is dropped without being disposed, so the next Display or Show call builds a fresh
-    ''' panel. Errors are ignored.
+    ''' Dialog is disposed, which takes it off the form, so the next Display or Show call builds a
+    ''' fresh panel that nothing covers. Errors are ignored.
     ''' </summary>
     Public Sub CloseMessage()
 
         Try
             Me.Hide()
-            Dialog = Nothing
+            SafeDispose(Dialog)
 
             ' Only a form that has shown a wait message disposes SysTools.frmNotes.
             If isWaitDisp Then
@@ -929,7 +929,7 @@ Public Class FrmDialog
 
     'Terminate form after tick
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-        CloseMessage()
+        If closeable Then CloseMessage()
         Timer1.Stop()
         Timer1.Enabled = False
     End Sub
