@@ -505,11 +505,12 @@ namespace daltaRa.BusinessLayer
             {
                 Document document           = new Document(iTextSharp.text.PageSize.A4.Rotate(), 2f, 2f, 2f, 2f);
                 PdfWriter writer;
+                FileStream stream;
 
                 try
                 {
                     // FileMode.Create overwrites any existing file at this path.
-                    FileStream stream       = new FileStream(pathAndFile, FileMode.Create);
+                    stream                  = new FileStream(pathAndFile, FileMode.Create);
                     writer                  = PdfWriter.GetInstance(document, stream);
                     document.Open();
                 } catch (System.Exception e)
@@ -571,6 +572,7 @@ namespace daltaRa.BusinessLayer
 
                 //---Close off this document ---------------------------
                 document.Close();
+                stream.Close();
                 document.Dispose();
                 document                   = null;
 

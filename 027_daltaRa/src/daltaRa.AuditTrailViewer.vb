@@ -114,9 +114,9 @@ Partial Public Class Viewer_AuditTrails
             .CalendarTitleForeColor = Color.Black
             .CalendarForeColor = Skin.DarkBlue
 
-            ' CloseUp fires only when the calendar drop-down closes. A date changed by keyboard
-            ' alone does not reload the grid.
-            AddHandler .CloseUp, AddressOf CheckNewdate
+            ' Each date picked, in the calendar or by keyboard, reloads the grid (Mono's picker
+            ' raises no CloseUp).
+            AddHandler .ValueChanged, AddressOf CheckNewdate
         End With
 
         ' The query covers the selected day up to the start of the following day, both as

@@ -171,7 +171,8 @@ namespace zenneLor
 
         private void dateTimePicker1_ValueChanged(object sender, EventArgs e)
         {
-
+            // Mono's picker raises no CloseUp: a date picked is checked here.
+            dateTimePicker1_CloseUp(sender, e);
         }
 
         // this is the function that is called when the calendar closes and the date is changed in anyway

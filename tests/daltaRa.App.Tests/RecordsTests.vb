@@ -115,6 +115,7 @@ Friend NotInheritable Class Answers
     Private ReadOnly timer As New Timer With {.Interval = 200}
     Private ReadOnly folder As String
     Private ReadOnly replies As String()
+    Private ReadOnly saved As New HashSet(Of Form)
     Public Other As Action(Of Form)
 
     Public Sub New(folder As String, ParamArray replies As String())
@@ -131,10 +132,14 @@ Friend NotInheritable Class Answers
     Private Sub Answer(sender As Object, e As EventArgs)
         For Each form As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).ToList()
             If form.Text = "Save As" Then
+                ' Once, and after this tick: its Save may ask a question of its own, which a later
+                ' tick answers (Other).
+                If Not saved.Add(form) Then Continue For
                 ' The file name box comes after the file type box.
                 Dim name As ComboBox = All(form).OfType(Of ComboBox)().Last(Function(c) c.Text.Contains("."))
                 name.Text = Path.Combine(folder, Path.GetFileName(name.Text))
-                All(form).OfType(Of Button)().First(Function(b) b.Text = "Save").PerformClick()
+                Dim save As Button = All(form).OfType(Of Button)().First(Function(b) b.Text = "Save")
+                form.BeginInvoke(Sub() save.PerformClick())
             ElseIf TypeOf form Is daltaRa.FrmDialog Then
                 Dim reply As daltaRa.but_SimpleButton = All(form).OfType(Of daltaRa.but_SimpleButton)().FirstOrDefault(Function(b) b.Visible AndAlso replies.Contains(b.Text))
                 If reply IsNot Nothing Then GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {reply, EventArgs.Empty})
@@ -257,6 +262,40 @@ Public Class RecordsTests
         Assert.True(records.Count > 2)
         Assert.All(records.Skip(1), Sub(record) Assert.StartsWith(DateTime.Today.ToString("dd/MM/yyyy"), record(0)))
         Assert.Contains(records, Function(record) record.Contains("Records14 entry of " & DateTime.Today.ToString("dd/MM/yyyy")))
+    End Sub
+
+    <Fact>
+    Public Sub TheAuditViewerShowsTheRowsOfTheDayPicked()
+        Using viewer As New daltaRa.Viewer_AuditTrails()
+            viewer.Loadform(Nothing)
+            viewer.Show()
+            Dim grid As DataGridView = Field(Of DataGridView)(viewer, "dgvAuditTrails")
+            Dim picker As DateTimePicker = Field(Of DateTimePicker)(viewer, "dtp")
+            For Each day As DateTime In {DateTime.Today.AddDays(-1), DateTime.Today}
+                ' As the calendar sets the day picked.
+                picker.Value = day.Add(picker.Value.TimeOfDay)
+                Assert.Contains("|Records14 entry of " & day.ToString("dd/MM/yyyy") & "|", Assert.Single(Rows(grid), Function(r) r.Contains("|Records14 entry of ")))
+            Next
+            viewer.Back_Click(viewer.but_back_new, EventArgs.Empty)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheAuditPdfExportedTwiceToOneFileHoldsTheRowsBothTimes()
+        Dim folder As String = NewFolder()
+        Using viewer As New daltaRa.Viewer_AuditTrails(), answers As New Answers(folder, "OK")
+            ' Mono's save dialog asks whether to overwrite the file saved before.
+            answers.Other = Sub(form) If form.Text = "Save" Then form.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+            viewer.Loadform(Nothing)
+            Using exporter As New daltaRa.PresentationLayer.Views.AuditTrailsExporterForm(DateTime.Today)
+                Field(Of ComboBox)(exporter, "exportFormatComboBox").SelectedItem = "PDF"
+                For Each export As Integer In {1, 2}
+                    exporter.GetType().GetMethod("Export_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(exporter, {exporter, EventArgs.Empty})
+                    Assert.Contains("Records14 entry of " & DateTime.Today.ToString("dd/MM/yyyy"), PdfText(Directory.GetFiles(folder, "AuditTrail_*.pdf").Single()))
+                Next
+            End Using
+            viewer.Back_Click(viewer.but_back_new, EventArgs.Empty)
+        End Using
     End Sub
 
     <Fact>
