@@ -1611,7 +1611,7 @@ namespace daltaRa.BusinessLayer.Import
 		/// <param name="folderInfo"><see cref="DirectoryInfo" /> of the subject directory.</param>
 		public void ImportDefaultWorkflows(DirectoryInfo folderInfo)
 		{
-			FileInfo[] fileList = folderInfo.GetFiles("*.xml");
+			FileInfo[] fileList = folderInfo.GetFiles().Where(f => f.Extension.Equals(".xml", StringComparison.OrdinalIgnoreCase)).ToArray();
 
 			for (int fileIndex = 0; fileIndex < fileList.Length; fileIndex++)
 			{
