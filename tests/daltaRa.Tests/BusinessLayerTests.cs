@@ -193,7 +193,7 @@ namespace daltaRa.Tests
         }
 
         [Fact]
-        public void ATargetedUpdateFileReplacesAToolClassOnlyWhenItsContentsPassTheCheck()
+        public void ATargetedUpdateFileReplacesAToolClassAndAddsADefaultWorkflowOnlyWhenItsContentsPassTheCheck()
         {
             new ImportController(new ImportService()).ImportAll(false);
             Assert.True(HelpData.OpenHelpDatabase(true));
@@ -208,14 +208,18 @@ namespace daltaRa.Tests
             using (var uofw = new DbUnitOfWork())
                 Assert.Equal(1000, uofw.ToolClasses.GetSingle("0050").MaxVolume);
 
+            // A default workflow goes in with the extension the program saves workflows with.
+            string workflow = File.ReadAllText(Path.Combine(daltaRaSpecialFolders.WorkflowsFolder, "Example - Vial Rack.xml"));
             log = "";
             Assert.True(new TargetedUpdatesController(new TargetedUpdateService()).ExecuteTargetedUpdates(
-                UpdateFile(("ToolClasses/0050.tcls", newer)), ref log), log);
+                UpdateFile(("ToolClasses/0050.tcls", newer), ("DefaultWorkflows/Updated Vials.Xml", workflow)), ref log), log);
             Assert.Contains("Tool Classes updated successfully.", log);
+            Assert.Contains("Default Workflows updated successfully.", log);
             using (var uofw = new DbUnitOfWork())
             {
                 Assert.Equal(2000, uofw.ToolClasses.GetSingle("0050").MaxVolume);
                 Assert.Equal("2", uofw.ToolClasses.GetSingle("0050").Version);
+                Assert.True(uofw.Workflows.ContainsByName("Updated Vials"));
             }
         }
 
