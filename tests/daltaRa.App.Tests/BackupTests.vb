@@ -71,20 +71,22 @@ Public Class BackupTests
     End Sub
 
     ''' <summary>
-    ''' Answers the file dialogs that open while the action runs (Mono's own dialog form), in turn,
-    ''' with the given file names.
+    ''' Answers the file dialogs that open while the action runs (Mono's own dialog form, which
+    ''' CommonDialog holds), in turn, with the given file names; one more is cancelled.
     ''' </summary>
     Private Shared Sub AnswerFileDialogs(fileNames As IEnumerable(Of String), action As Action)
         Dim answers As New Queue(Of String)(fileNames)
         Using timer As New Timer With {.Interval = 200}
             AddHandler timer.Tick,
                 Sub()
-                    For Each dialog As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                        Dim accept = FindAll(dialog).OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "Open" OrElse b.Text = "Save")
-                        Dim fileName = FindAll(dialog).OfType(Of ComboBox)().FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
-                        If accept Is Nothing OrElse fileName Is Nothing OrElse Not dialog.Visible OrElse answers.Count = 0 Then Continue For
-                        fileName.Text = answers.Dequeue()
-                        accept.PerformClick()
+                    For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().DeclaringType Is GetType(CommonDialog)).ToList()
+                        Dim buttons = FindAll(dialog).OfType(Of Button)().ToList()
+                        If answers.Count = 0 Then
+                            buttons.First(Function(b) b.Text = "Cancel").PerformClick()
+                            Continue For
+                        End If
+                        FindAll(dialog).OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = answers.Dequeue()
+                        buttons.First(Function(b) b.Text = "Open" OrElse b.Text = "Save").PerformClick()
                     Next
                 End Sub
             timer.Start()

@@ -17,6 +17,10 @@ Public Class StartFixture
     Public Sub New()
         daltaRaSpecialFolders.RootFolderOverride = Root
         Directory.CreateDirectory(Root)
+        ' A class on EditorDatabase before this one leaves the debug lines on its removed folder
+        ' (each save there is retried without end): this start hooks them anew.
+        GetType(SysDebug).GetField("ReportAuditEventDebug", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, Nothing)
+        SysDebug.methodPointerAdded = False
 
         Dim program As Assembly = GetType(daltaRa.LogIn).Assembly
         Dim appType As Type = program.GetType("daltaRa.My.MyApplication")
@@ -40,6 +44,9 @@ Public Class StartFixture
             other.Start()
             other.Join()
         End If
+        ' And the pages' audit entries, on this start's folder.
+        GetType(daltaRa.PresentationLayer.Models.AuditTrailsModel).GetField("_auditTrailsController", BindingFlags.Static Or BindingFlags.NonPublic) _
+            .SetValue(Nothing, New daltaRa.ApplicationLayer.AuditTrails.AuditTrailsController(New daltaRa.BusinessLayer.AuditTrails.AuditTrailsService()))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
