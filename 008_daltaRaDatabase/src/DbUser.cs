@@ -253,6 +253,7 @@ namespace daltaRa.Database
             }
             set
             {
+                this.OnPropertyChanging("Password");
                 this.m_password = value;
                 this.RaisePropertyChanged("Password");
             }
@@ -273,6 +274,7 @@ namespace daltaRa.Database
             }
             set
             {
+                this.OnPropertyChanging("PW_1");
                 this.m_pW_1 = value;
                 this.RaisePropertyChanged("PW_1");
             }
@@ -288,6 +290,7 @@ namespace daltaRa.Database
             }
             set
             {
+                this.OnPropertyChanging("PW_2");
                 this.m_pW_2 = value;
                 this.RaisePropertyChanged("PW_2");
             }
@@ -303,6 +306,7 @@ namespace daltaRa.Database
             }
             set
             {
+                this.OnPropertyChanging("PW_3");
                 this.m_pW_3 = value;
                 this.RaisePropertyChanged("PW_3");
             }
@@ -318,6 +322,7 @@ namespace daltaRa.Database
             }
             set
             {
+                this.OnPropertyChanging("PW_4");
                 this.m_pW_4 = value;
                 this.RaisePropertyChanged("PW_4");
             }
@@ -333,6 +338,7 @@ namespace daltaRa.Database
             }
             set
             {
+                this.OnPropertyChanging("PW_5");
                 this.m_pW_5 = value;
                 this.RaisePropertyChanged("PW_5");
             }
@@ -483,6 +489,7 @@ namespace daltaRa.Database
             }
             set
             {
+                this.OnPropertyChanging("CanList");
                 this.m_canList = value;
                 this.RaisePropertyChanged("CanList");
             }
@@ -497,6 +504,7 @@ namespace daltaRa.Database
             }
             set
             {
+                this.OnPropertyChanging("ImagePath");
                 this.m_imagePath = value;
                 this.RaisePropertyChanged("ImagePath");
             }
