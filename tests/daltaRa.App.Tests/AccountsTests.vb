@@ -9,7 +9,7 @@ Imports daltaRa.Database
 ''' password history that a password change keeps.
 ''' </summary>
 <Collection("ProgramDataFolder")>
-Public Class UserAccountsTests
+Public Class AccountsTests
     Implements IClassFixture(Of EditorDatabase)
 
     Public Sub New(fixture As EditorDatabase)
