@@ -709,7 +709,6 @@ namespace daltaRa.Common
         Undefined,
         Accessory,
         Aspirate,
-        Batch,
         Block,
         COMMAND,
         Common,
@@ -755,7 +754,6 @@ namespace daltaRa.Common
         Repeat,
         SAMPLE,
         Separate,
-        Sequential,
         Serial,
         SINGLE,
         SingleTask,
@@ -777,7 +775,10 @@ namespace daltaRa.Common
         Write,
         Group = GROUP,
         Sample = SAMPLE,
-        Single = SINGLE
+        Single = SINGLE,
+        // A task group of one task, and of several (Group_Data.TaskGroupType)
+        Batch = Repeat,
+        Sequential = Fixed
     }
 
     /// <summary>

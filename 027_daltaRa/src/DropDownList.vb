@@ -146,7 +146,7 @@ Public Class DropDownList
             Dim index As Integer = firstItem + i
             With itemButtons(i)
                 .Visible = index < ListItems.Count
-                If .Visible Then
+                If index < ListItems.Count Then
                     .Text = ListItems(index)
                     .Tag = ListItems(index)
                     .HLState = (ListItems(index) = Selection)

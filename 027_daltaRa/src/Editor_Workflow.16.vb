@@ -20,7 +20,7 @@ Partial Public Class Editor_Workflow
         Dim airGap As Single = FindAirGap()
 
         Select Case TaskVariables(iTaskIndex).DataType
-            Case Common.EnumDataType.Numeric, Common.EnumDataType.Numeric_Parms, Common.EnumDataType.NumericUnits, Common.EnumDataType.DoubleNumeric
+            Case Common.EnumDataType.Numeric, Common.EnumDataType.Numeric_Parms, Common.EnumDataType.NumericUnits, Common.EnumDataType.DoubleNumeric, Common.EnumDataType.Numeric_Integer, Common.EnumDataType.Numeric_Integer_Neg, Common.EnumDataType.Numeric_Single_Neg
                 ' Line breaks in the label are replaced with spaces so the tag checks below see a
                 ' single line. The other data types use the label as it is.
                 VarDesc = Replace(TaskVariables(iTaskIndex).Label, vbCrLf, " ")
@@ -284,7 +284,7 @@ Partial Public Class Editor_Workflow
             Case Common.EnumDataType.Text_Data
                 ' Text_Data opens no editor and passes an empty value.
                 UpdateVarsValues(Sender, "")
-            Case Common.EnumDataType.Dropdown
+            Case Common.EnumDataType.Dropdown, Common.EnumDataType.Boolean
                 Try
                     VarDesc = TaskVariables(iTaskIndex).Label
                     VarSelection = TaskVariables(iTaskIndex).Value

@@ -544,7 +544,7 @@ Partial Public Class Editor_Workflow
 
         Dim variable As wfTaskVariable = TaskVariables(CInt(button.Tag))
         ' A list's choice comes as "Select|item"; its Exit button gives no value.
-        If variable.DataType = EnumDataType.Dropdown Or variable.DataType = EnumDataType.Dropdown_Select Then
+        If variable.DataType = EnumDataType.Dropdown Or variable.DataType = EnumDataType.Boolean Or variable.DataType = EnumDataType.Dropdown_Select Then
             If Not value.StartsWith("Select|", StringComparison.OrdinalIgnoreCase) Then Exit Sub
             value = SysTools.GetSplit(1, value, "|", False)
         End If
@@ -607,6 +607,8 @@ Partial Public Class Editor_Workflow
             butVars(i).Enabled = Not TaskVariables(i).IsDisabled
             butVars(i).Refresh()
         Next
+        ' The settings the change shows or hides take or give up their rows.
+        If withLogic Then EditorVariables.DisplayGroupedVars()
     End Sub
 
     ''' <summary>

@@ -1,0 +1,93 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports daltaRa.Common
+Imports daltaRa.Data
+Imports daltaRa.Tasks.Common
+
+''' <summary>
+''' The workflow editor's task settings panel: a setting row pressed opens its keypad or list and
+''' keeps the value entered, and "Select a tool" gives a liquid task a shipped tool.
+''' </summary>
+Partial Public Class EditorTests
+
+    <Fact>
+    Public Sub SettingsEnteredOnTheirRowsAreSavedWithTheWorkflow()
+        Dim name As String = "Editor settings test " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Vortex Mix", "Pause")
+        ' Vortex Mix opens only with its tubes chosen: a vortex mixer rack on the deck.
+        Dim rack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(0)
+        rack.Position = 0
+        rack.ClassID = "0030"
+        rack.IsInstalled = True
+        rack.RackClass = SysData.UofW.RackClasses.GetSingle("0030")
+        SetDeckGroup(editor, 0, EnumGroupType.Output, Sub(ge) Invoke(ge, "RackSelect", 0))
+
+        ' A number: the keypad opens on the row, the value is typed and entered.
+        OpenTask(editor, "Vortex Mix")
+        WhenOpen(Of daltaRa.KB_Numeric)(Sub(keypad)
+                                            For Each key As String In {"1", "2", "0", "Enter"}
+                                                Invoke(keypad, "but_Click", Find(Of daltaRa.but_KB_Button)(keypad, Function(b) b.Text.Trim() = key), EventArgs.Empty)
+                                            Next
+                                        End Sub)
+        Press(SettingRow(editor, "Vortex Mix Time"))
+
+        ' A choice: the list opens on the row and the item is chosen.
+        OpenTask(editor, "Pause")
+        WhenOpen(Of daltaRa.DropDownList)(Sub(list) Invoke(list, "Item_Click", Find(Of daltaRa.but_ListButton)(list, "Pause Time"), Nothing))
+        Press(SettingRow(editor, "Select Pause Type:"))
+
+        WhenOpen(Of daltaRa.Selector_Workflow)(Sub(selector)
+                                                    SetField(selector, "m_name", name)
+                                                    Invoke(selector, "ReplyWith", "Save")
+                                                End Sub)
+        editor.PageMenu_Click_New(MenuButton(editor, "Save"), EventArgs.Empty)
+        editor.Dispose()
+
+        Dim opened As New daltaRa.Editor_Workflow()
+        opened.LoadForm(name)
+        opened.Show()
+        Dim tasks = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks
+        Assert.Equal("120", tasks(0).Variables(EnumVarName.MIX_TIME.ToString()).Value)
+        Assert.Equal("Pause Time", tasks(1).Variables(EnumVarName.PAUSE.ToString()).Value)
+        opened.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub ALiquidTaskGivenAShippedToolGetsItsSettings()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample")
+        OpenTask(editor, "Aliquot Sample")
+        ' "Select a tool" lists the tools of the types the task takes; the shipped default tools
+        ' are not registered.
+        WhenOpen(Of daltaRa.Deck_Tools)(Sub(tools)
+                                            tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b.Tag.ToString() = "Unregister"), EventArgs.Empty)
+                                            Invoke(tools, "ToolRow_Click", tools.ButList.First(Function(b) b.TagEx IsNot Nothing), EventArgs.Empty)
+                                            tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b IsNot Nothing AndAlso b.Tag.ToString() = "Select"), EventArgs.Empty)
+                                        End Sub)
+        Invoke(editor, "ButTool_Click", editor.ButTool, Nothing)
+        Dim task As wfTaskBase = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(0)
+        editor.Dispose()
+        Assert.Equal("0210", task.ToolClassID)
+        Assert.Equal("150", task.Variables(EnumVarName.VOLUME.ToString()).HighRange)
+    End Sub
+
+    ''' <summary>
+    ''' The task's button in its group: its settings panel opens.
+    ''' </summary>
+    Private Shared Sub OpenTask(editor As daltaRa.Editor_Workflow, taskName As String)
+        Invoke(editor, "ButTask_click", Find(Of daltaRa.but_TaskButton)(editor, taskName), EventArgs.Empty)
+    End Sub
+
+    Private Shared Function SettingRow(editor As daltaRa.Editor_Workflow, label As String) As daltaRa.but_ListButton
+        Return Find(Of daltaRa.but_ListButton)(editor, Function(b) b.Text.StartsWith(label))
+    End Function
+
+    ''' <summary>
+    ''' A press and release on the middle of a button, as the screen gives them.
+    ''' </summary>
+    Private Shared Sub Press(button As Control)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, button.Width \ 2, button.Height \ 2, 0)
+        For Each handler As String In {"OnMouseDown", "OnMouseUp"}
+            GetType(Control).GetMethod(handler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(button, New Object() {e})
+        Next
+    End Sub
+End Class
