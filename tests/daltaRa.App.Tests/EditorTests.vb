@@ -145,6 +145,8 @@ Public Class EditorTests
         editor.PageMenu_Click_New(MenuButton(editor, "Errors"), EventArgs.Empty)
         editor.Dispose()
         Assert.Contains("The Sample Tubes are not selected for this task", listed)
+        ' Headed by its task.
+        Assert.Contains("1.  Aliquot Sample", listed)
     End Sub
 
     ''' <summary>
