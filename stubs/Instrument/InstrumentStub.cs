@@ -5,9 +5,12 @@
 //                (cc 0 success, 1 invalid command, 3 range error), with the EEPROM kept in memory;
 //   bootloader:  raw bytes (ping, version, connect, erase, block writes with their check bytes),
 //                the received blocks written to the --firmware file.
-// Moves (F, t, L, e, r) finish at once, so the instrument is always IDLE with no axis moving and
-// no fault; the positions it reports (Y, in steps) follow them. A vortex mixer and a temperature
-// controller answer on its accessory bus (M).
+// An F move takes the time its speeds (mm/s) give, BUSY until then; it stops where the head meets
+// the deck (Deck.cs: a FAULT with the bumper fault, cleared by 'a'), where the firmware's RFID
+// polling (v,3,1) sees a rack tag, or when braked or aborted (C). Other moves (t, L, e, r) finish
+// at once. The positions it reports (Y, in steps) follow them. The RFID reader (v) reads the tag
+// within its reach; the HED sensor reports a tool's magnet (state TOOLFOUND while moving). A vortex
+// mixer and a temperature controller answer on its accessory bus (M).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -23,26 +26,31 @@ namespace InstrumentStub
         private const string Usage =
             "usage: InstrumentStub --link <path> [--offline 0|1] [--serial <n>] [--main-version <text>]\n" +
             "       [--p-version <text>] [--bootloader-version <major.minor>] [--eeprom <address>=<value>]...\n" +
-            "       [--firmware <file>] [--verbose]\n" +
+            "       [--firmware <file>] [--verbose] [--rack <position>=<class>]... [--tool <slot>=<class>:<serial>]...\n" +
+            "       [--surface <z>] [--tilt <per mm X>,<per mm Y>] [--probe <mm>] [--toolrack <y>,<z>]\n" +
             "  --link       where the serial line is linked, e.g. <program folder>/COM7 for the program's COM7\n" +
             "  --offline    EEPROM 21, the offline flag (1 = demo dongle); default 0\n" +
             "  --eeprom 403=0  starts in the bootloader (no application firmware)\n" +
-            "  --firmware   file the bootloader appends the erases and written blocks to";
+            "  --firmware   file the bootloader appends the erases and written blocks to\n" +
+            "  the deck settings (Deck.cs) may also be typed while it runs, one a line: rack 3=0010, probe 0";
 
         public static int Main(string[] args)
         {
             var options = new Dictionary<string, string>();
             var eeprom = new List<string>();
+            var deck = new Deck();
             for (int i = 0; i < args.Length; i++)
             {
                 string name = args[i].TrimStart('-');
                 if (name == "verbose") { options[name] = "1"; continue; }
                 if (!args[i].StartsWith("--") || i + 1 >= args.Length) { Console.Error.WriteLine(Usage); return 2; }
-                if (name == "eeprom") eeprom.Add(args[++i]); else options[name] = args[++i];
+                if (name == "eeprom") eeprom.Add(args[++i]);
+                else if (!deck.Set(name, args[i + 1])) options[name] = args[i + 1];
+                i++;
             }
             if (!options.ContainsKey("link")) { Console.Error.WriteLine(Usage); return 2; }
 
-            var device = new Instrument(options, eeprom);
+            var device = new Instrument(options, eeprom, deck);
             var pty = new Pty();
             try
             {
@@ -54,6 +62,20 @@ namespace InstrumentStub
                 return 1;
             }
             Console.WriteLine("Instrument stand-in on {0}, linked as {1}", pty.SlavePath, Path.GetFullPath(options["link"]));
+            // The deck's user: settings typed on the input change the deck while it runs.
+            new Thread(() =>
+            {
+                string line;
+                while ((line = Console.In.ReadLine()) != null)
+                {
+                    string[] setting = line.Trim().TrimStart('-').Split(new[] { ' ' }, 2, StringSplitOptions.RemoveEmptyEntries);
+                    try
+                    {
+                        lock (device) Console.WriteLine(setting.Length == 2 && deck.Set(setting[0], setting[1]) ? "deck: " + line.Trim() : "not a deck setting: " + line);
+                    }
+                    catch (FormatException) { Console.WriteLine("not a deck setting: " + line); }
+                }
+            }) { IsBackground = true }.Start();
             device.Run(pty);
             return 0;
         }
@@ -64,7 +86,8 @@ namespace InstrumentStub
         private const byte STX = 2, ETX = 3;
         // Command letters the firmware knows (the sampler's command table); others are INVALID_COMMAND.
         private const string Commands = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcefghijklmnopqrstuvwxyz";
-        private const int StateIdle = 1;
+        private const int StateIdle = 1, StateBusy = 2, StateFault = 4, StateToolFound = 24;
+        private const int FaultBumper = 4;
         private const int SensorMainsPower = 8;
         // EEPROM addresses the stand-in reads itself.
         private const int SerialNumberAddress = 18, PBootstrapAddress = 403, FInitAddress = 436, OfflineAddress = 21;
@@ -84,6 +107,16 @@ namespace InstrumentStub
         private readonly byte m_bootMajor, m_bootMinor;
         private readonly bool m_verbose;
         private Pty m_pty;
+        private readonly Deck m_deck;
+        // The move under way: each axis from m_from to m_to (mm, degrees for R) at m_speed from
+        // m_moveStart; a move that ends against something ends in the bumper fault.
+        private readonly float[] m_from = new float[7], m_to = new float[7], m_speed = new float[7];
+        private DateTime m_moveStart;
+        private bool m_endsInContact;
+        private int m_fault;
+        // The RFID reader: what its last read found (sent on v,0), and the firmware's tag polling.
+        private string m_rfidBuffer = string.Empty;
+        private bool m_tagPolling;
         // The accessories on the bus (M).
         private int m_mixerSeconds;
         private DateTime m_mixerRunsUntil = DateTime.MinValue;
@@ -96,8 +129,9 @@ namespace InstrumentStub
         private int m_blocksWritten;
         private readonly List<byte> m_pending = new List<byte>();
 
-        public Instrument(Dictionary<string, string> options, List<string> eeprom)
+        public Instrument(Dictionary<string, string> options, List<string> eeprom, Deck deck)
         {
+            m_deck = deck;
             m_mainVersion = Option(options, "main-version", "1-60");
             m_pVersion = Option(options, "p-version", "1-20");
             string[] boot = Option(options, "bootloader-version", "1.6").Split('.');
@@ -175,6 +209,11 @@ namespace InstrumentStub
 
         private void Command(string content)
         {
+            lock (this) Application(content);
+        }
+
+        private void Application(string content)
+        {
             // The frame holds ',' body ','.
             string body = content.StartsWith(",") ? content.Substring(1) : content;
             if (body.EndsWith(",")) body = body.Substring(0, body.Length - 1);
@@ -214,6 +253,7 @@ namespace InstrumentStub
                     break;
 
                 case 'Y':   // positions in steps
+                    Settle();
                     Reply("Y", 0, m_position.Select(Text).ToArray());
                     break;
 
@@ -229,21 +269,42 @@ namespace InstrumentStub
                     Reply("f", 0);
                     break;
 
-                case 'x':   // wait for done: the ack now, the status frame once idle (it is)
+                case 'x':   // wait for done: the ack now, the status frame once the move has ended
                     Reply("x", 0);
-                    new Thread(() => { Thread.Sleep(50); Status("x"); }) { IsBackground = true }.Start();
+                    new Thread(() =>
+                    {
+                        do Thread.Sleep(50); while (Moving());
+                        lock (this) Status("x");
+                    }) { IsBackground = true }.Start();
                     break;
 
                 case 'T':   // hardware: X/Y/Z opto, D1-D4, vial, battery and bumper voltage, power source (1 mains), humidity, temperature
                     Reply("T", 0, "0", "0", "0", "0", "0", "0", "0", "0", "0", "0", "1", "0", "0");
                     break;
 
-                case 'F':   // move all: F,mode,X,Xs,Y,Ys,Z,Zs,F,Fs,G,Gs,R,Rs,P,Ps (mm, -1000 keeps an axis)
-                    for (int axis = 0; axis < 7; axis++) MoveTo(axis, Number(f, 2 + 2 * axis));
+                case 'F':   // move all: F,mode,X,Xs,Y,Ys,Z,Zs,F,Fs,G,Gs,R,Rs,P,Ps (mm, -1000 keeps an axis; speeds mm/s)
+                    StartMove(f);
                     Reply("F", 0);
                     break;
 
+                case 'C':   // abort (C,0) or brake (C,1): the axes stop where they are
+                    Settle();
+                    for (int axis = 0; axis < 7; axis++) Hold(axis);
+                    m_endsInContact = false;
+                    Reply("C", 0);
+                    break;
+
+                case 'a':   // clear the fault
+                    m_fault = 0;
+                    Reply("a", 0);
+                    break;
+
+                case 'v':   // RFID: v,1,<reader command> CR; v,0 the reader's reply; v,2 buffer blocking; v,3 firmware tag polling
+                    Rfid(Arg(f, 1), Arg(f, 2));
+                    break;
+
                 case 't':   // foot/Z move: t,mode,FZ,FZG,speed,skim; Z drops by FZ, the foot (mode 0/2) and guide (1/2) follow
+                    Settle();
                     float fz = Number(f, 2), fzg = Number(f, 3), skim = Number(f, 5);
                     int mode = (int)Number(f, 1), up = fz < 0 ? -1 : 1;
                     MoveBy(Z, -fz - up * skim);
@@ -254,17 +315,20 @@ namespace InstrumentStub
                     break;
 
                 case 'L':   // plunger: L,0,steps,... to a step position; L,1,mm,... by a distance
+                    Settle();
                     if (Arg(f, 1) == "0") m_position[P] = Number(f, 2);
                     else MoveBy(P, Number(f, 2));
                     Reply("L", 0);
                     break;
 
                 case 'e':   // plunger home
+                    Settle();
                     m_position[P] = (float)Math.Round(PlungerTravel * StepsPerUnit[P]);
                     Reply("e", 0);
                     break;
 
                 case 'r':   // set the positions: r,X,Y,Z,F,G,R,P (mm)
+                    Settle();
                     for (int axis = 0; axis < 7; axis++) MoveTo(axis, Number(f, 1 + axis));
                     Reply("r", 0);
                     break;
@@ -356,11 +420,129 @@ namespace InstrumentStub
         private void MoveTo(int axis, float mm)
         {
             if (mm != Keep) m_position[axis] = (float)Math.Round(mm * StepsPerUnit[axis]);
+            Hold(axis);
         }
 
         private void MoveBy(int axis, float mm)
         {
             m_position[axis] = (float)Math.Round(m_position[axis] + mm * StepsPerUnit[axis]);
+            Hold(axis);
+        }
+
+        /// <summary>The axis stays where it is (its position in steps).</summary>
+        private void Hold(int axis)
+        {
+            m_from[axis] = m_to[axis] = m_position[axis] / StepsPerUnit[axis];
+            m_speed[axis] = 0;
+        }
+
+        /// <summary>Where the axis is now, mm.</summary>
+        private float Now(int axis)
+        {
+            float d = m_to[axis] - m_from[axis];
+            if (d == 0 || m_speed[axis] <= 0) return m_to[axis];
+            float travelled = (float)(DateTime.Now - m_moveStart).TotalSeconds * m_speed[axis];
+            return travelled >= Math.Abs(d) ? m_to[axis] : m_from[axis] + Math.Sign(d) * travelled;
+        }
+
+        private bool Moving()
+        {
+            lock (this) return Enumerable.Range(0, 7).Any(axis => Now(axis) != m_to[axis]);
+        }
+
+        /// <summary>The positions in steps brought up to now; a move that has ended against something faults.</summary>
+        private void Settle()
+        {
+            for (int axis = 0; axis < 7; axis++) m_position[axis] = (float)Math.Round(Now(axis) * StepsPerUnit[axis]);
+            if (m_endsInContact && !Moving())
+            {
+                m_endsInContact = false;
+                m_fault = FaultBumper;
+                Log("contact at X " + Text(m_to[0]) + " Y " + Text(m_to[1]) + " Z " + Text(m_to[Z]) + " F " + Text(m_to[F]) + " R " + Text(m_to[5]));
+            }
+        }
+
+        /// <summary>
+        /// Starts an F move from where the axes are: it ends early where the head first meets the
+        /// deck (or, upwards past it, the foot rotation's home flag), or where armed RFID polling
+        /// brings a rack tag within the reader's reach.
+        /// </summary>
+        private void StartMove(string[] f)
+        {
+            Settle();
+            m_fault = 0;
+            for (int axis = 0; axis < 7; axis++)
+            {
+                float target = Number(f, 2 + 2 * axis), speed = Number(f, 3 + 2 * axis);
+                m_from[axis] = m_position[axis] / StepsPerUnit[axis];
+                m_to[axis] = target == Keep ? m_from[axis] : target;
+                m_speed[axis] = speed > 0 ? speed : 0;
+            }
+            m_moveStart = DateTime.Now;
+
+            // The share of the way (0..1) at which the move ends.
+            float end = 1, length = new[] { 0, 1, Z, F }.Max(a => Math.Abs(m_to[a] - m_from[a]));
+            bool touching = m_deck.Touches(m_from[0], m_from[1], m_from[Z], m_from[F]);
+            int steps = (int)Math.Ceiling(length / 0.01f);
+            for (int i = 1; i <= steps; i++)
+            {
+                float s = (float)i / steps;
+                bool touches = m_deck.Touches(At(0, s), At(1, s), At(Z, s), At(F, s));
+                if (touches && (!touching || i == 1)) { end = touching ? 0 : s; break; }
+                touching = touches;
+            }
+            const int R = 5;
+            if (m_from[R] < Deck.RotationStop && m_to[R] > Deck.RotationStop)
+                end = Math.Min(end, (Deck.RotationStop - m_from[R]) / (m_to[R] - m_from[R]));
+            bool contact = end < 1;
+            if (m_tagPolling && m_to[0] != m_from[0])
+            {
+                float? tag = m_deck.FirstTagOnTheWay(m_from[0], m_to[0], m_from[1]);
+                float share = tag.HasValue ? (tag.Value - m_from[0]) / (m_to[0] - m_from[0]) : 1;
+                if (share < end) { end = share; contact = false; m_tagPolling = false; }
+            }
+            if (end < 1)
+            {
+                float[] stop = Enumerable.Range(0, 7).Select(a => At(a, end)).ToArray();
+                Array.Copy(stop, m_to, 7);
+            }
+            m_endsInContact = contact;
+        }
+
+        private float At(int axis, float share)
+        {
+            return m_from[axis] + (m_to[axis] - m_from[axis]) * share;
+        }
+
+        /// <summary>
+        /// v,1,RBnn reads block nn of the tag within reach (nothing when none is), v,1,WBnn...
+        /// writes it, v,1,MOF measures the coil's frequency (kHz); v,0 hands over what the reader
+        /// has, empty as "v,0," as the program reads an empty reply.
+        /// </summary>
+        private void Rfid(string mode, string command)
+        {
+            Settle();
+            float x = m_position[0] / StepsPerUnit[0], y = m_position[1] / StepsPerUnit[1];
+            switch (mode)
+            {
+                case "0":
+                    string reply = m_rfidBuffer;
+                    m_rfidBuffer = string.Empty;
+                    Reply("v", 0, reply, string.Empty);
+                    return;
+                case "1":
+                    if (command.StartsWith("RB") && int.TryParse(command.Substring(2), out int block))
+                        m_rfidBuffer = m_deck.ReadTag(x, y, block) ?? string.Empty;
+                    else if (command.StartsWith("WB") && command.Length >= 4 && int.TryParse(command.Substring(2, 2), out block))
+                        m_rfidBuffer = m_deck.WriteTag(x, y, block, command.Substring(4)) ? string.Empty : "?";
+                    else if (command == "MOF")
+                        m_rfidBuffer = "13560";
+                    break;
+                case "3":
+                    m_tagPolling = command == "1";
+                    break;
+            }
+            Reply("v", 0);
         }
 
         private static string Arg(string[] fields, int index)
@@ -371,7 +553,13 @@ namespace InstrumentStub
         /// <summary>Status layout: state, axes moving, failure fault, sensors, spare, one character each.</summary>
         private void Status(string letter)
         {
-            Reply(letter, 0, ((char)('0' + StateIdle)).ToString(), "0", "0", ((char)('0' + SensorMainsPower)).ToString(), "@");
+            Settle();
+            int moving = 0;
+            for (int axis = 0; axis < 7; axis++) if (Now(axis) != m_to[axis]) moving |= 1 << axis;
+            float x = m_position[0] / StepsPerUnit[0], y = m_position[1] / StepsPerUnit[1];
+            int state = moving != 0 ? (m_deck.SeesToolMagnet(x, y) ? StateToolFound : StateBusy) : m_fault != 0 ? StateFault : StateIdle;
+            Reply(letter, 0, ((char)('0' + state)).ToString(), ((char)('0' + moving)).ToString(), ((char)('0' + m_fault)).ToString(),
+                ((char)('0' + SensorMainsPower)).ToString(), "@");
         }
 
         private void Reply(string letter, int cc, params string[] fields)

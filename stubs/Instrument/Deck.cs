@@ -1,0 +1,172 @@
+// Stand-in for the instrument's deck: what stands on it and what the head meets there, as its
+// user sets it on the command line (or types it on the stand-in's input while it runs):
+//   --rack <deck position>=<rack class>      a rack whose RFID tag holds its class (positions 1..16)
+//   --tool <slot>=<tool class>:<serial>       a tool in the tool rack (its HED magnet and RFID tag)
+//   --surface <z>                             where the foot's underside meets the deck (head Z + foot F + probe)
+//   --tilt <per mm of X>,<per mm of Y>        how the deck surface falls (+) or rises (-) across it
+//   --probe <mm>                              the calibration probe fitted below the foot (0: none)
+//   --toolrack <y>,<z>                        the tool rack's face (Y) and top (head Z)
+// The deck positions are 55 mm bays from X 0, their tags at the bay's start + 3.48 mm along the
+// front edge; the tool rack slots are 40 mm apart from X 90, their tags beside their magnets.
+// The calibration plates have a locating hole at each of their corners.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.Linq;
+
+namespace InstrumentStub
+{
+    internal sealed class Deck
+    {
+        private const float BayWidth = 55f, RackTagX = 3.48f, RackTagY = 301f;
+        private const float ToolFirstX = 90f, ToolSpacing = 40f;
+        // How far from a tag the reader reads it, and from a magnet the HED sensor sees it.
+        private const float TagReach = 6f, TagReachY = 40f, MagnetReach = 3f;
+        private const float HoleRadius = 3.5f, HoleDepth = 10f;
+        // The foot rotation's home flag: R passing it upwards touches.
+        public const float RotationStop = 0f;
+        private static readonly float[,] Holes = { { 110, 0 }, { 110, 330 }, { 770, 330 }, { 770, 0 }, { 220, 0 }, { 220, 330 } };
+
+        private readonly Dictionary<int, string> m_racks = new Dictionary<int, string>();
+        private readonly Dictionary<int, string[]> m_tools = new Dictionary<int, string[]>();
+        private float m_surface = 250, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 33;
+
+        /// <summary>Takes one setting (name without the dashes, value); false when it is not a deck setting.</summary>
+        public bool Set(string name, string value)
+        {
+            string[] pair = value.Split('=');
+            switch (name)
+            {
+                case "rack":
+                    if (pair.Length < 2 || pair[1] == "") m_racks.Remove(int.Parse(pair[0]));
+                    else m_racks[int.Parse(pair[0])] = pair[1];
+                    return true;
+                case "tool":
+                    if (pair.Length < 2 || pair[1] == "") m_tools.Remove(int.Parse(pair[0]));
+                    else m_tools[int.Parse(pair[0])] = pair[1].Split(':');
+                    return true;
+                case "surface": m_surface = Parse(value); return true;
+                case "tilt": m_tiltX = Parse(value.Split(',')[0]); m_tiltY = Parse(value.Split(',')[1]); return true;
+                case "probe": m_probe = Parse(value); return true;
+                case "toolrack": m_toolRackY = Parse(value.Split(',')[0]); m_toolRackZ = Parse(value.Split(',')[1]); return true;
+                default: return false;
+            }
+        }
+
+        private static float Parse(string text)
+        {
+            return float.Parse(text, NumberStyles.Float, CultureInfo.InvariantCulture);
+        }
+
+        #region RFID
+
+        /// <summary>
+        /// What the tag within the reader's reach of the head (X, Y in mm) holds in a block, or
+        /// null when no tag is there. A rack tag holds its class (block 5, "0000" + class); a
+        /// tool tag holds its class, lock and the code of its serial's first character (block 5)
+        /// and the codes of the other four (block 6).
+        /// </summary>
+        public string ReadTag(float x, float y, int block)
+        {
+            foreach (var rack in m_racks)
+            {
+                if (Math.Abs(x - RackTagXOf(rack.Key)) <= TagReach && Math.Abs(y - RackTagY) <= TagReachY)
+                    return block == 5 ? "0000" + rack.Value : block == 6 ? "00000000" : null;
+            }
+            foreach (var tool in m_tools)
+            {
+                if (Math.Abs(x - ToolX(tool.Key)) <= TagReach && Math.Abs(y - m_toolRackY) <= TagReachY)
+                {
+                    string serial = tool.Value.Length > 1 ? tool.Value[1] : "";
+                    string locked = tool.Value.Length > 2 ? tool.Value[2] : "00";
+                    if (block == 5) return tool.Value[0] + locked + (serial.Length > 0 ? ((int)serial[0]).ToString() : "00");
+                    if (block == 6) return string.Concat(serial.Skip(1).Select(c => ((int)c).ToString()));
+                }
+            }
+            return null;
+        }
+
+        /// <summary>Writes a block of the tool tag under the head (tool registration); false when none is there.</summary>
+        public bool WriteTag(float x, float y, int block, string data)
+        {
+            foreach (var tool in m_tools)
+            {
+                if (Math.Abs(x - ToolX(tool.Key)) > TagReach || Math.Abs(y - m_toolRackY) > TagReachY) continue;
+                string[] t = tool.Value.Length > 2 ? tool.Value : new[] { tool.Value[0], tool.Value.Length > 1 ? tool.Value[1] : "", "00" };
+                if (block == 5 && data.Length >= 8)
+                {
+                    t[0] = data.Substring(0, 4);
+                    t[2] = data.Substring(4, 2);
+                    t[1] = ((char)int.Parse(data.Substring(6, 2))) + (t[1].Length > 1 ? t[1].Substring(1) : "");
+                }
+                else if (block == 6)
+                {
+                    string rest = "";
+                    for (int i = 0; i + 1 < data.Length; i += 2) rest += (char)int.Parse(data.Substring(i, 2));
+                    t[1] = (t[1].Length > 0 ? t[1].Substring(0, 1) : "?") + rest;
+                }
+                else return false;
+                m_tools[tool.Key] = t;
+                return true;
+            }
+            return false;
+        }
+
+        /// <summary>The first rack tag the head comes within reach of going from x0 to x1 along the front edge (null: none).</summary>
+        public float? FirstTagOnTheWay(float x0, float x1, float y)
+        {
+            if (Math.Abs(y - RackTagY) > TagReachY) return null;
+            float? first = null;
+            foreach (int position in m_racks.Keys)
+            {
+                float edge = RackTagXOf(position) - Math.Sign(x1 - x0) * TagReach;
+                bool ahead = x1 > x0 ? edge > x0 && edge <= x1 : edge < x0 && edge >= x1;
+                if (ahead && (first == null || Math.Abs(edge - x0) < Math.Abs(first.Value - x0))) first = edge;
+            }
+            return first;
+        }
+
+        private static float RackTagXOf(int position)
+        {
+            return (position - 1) * BayWidth + RackTagX;
+        }
+
+        private static float ToolX(int slot)
+        {
+            return ToolFirstX + slot * ToolSpacing;
+        }
+
+        /// <summary>Whether the head's HED sensor sees a tool's magnet at X, Y.</summary>
+        public bool SeesToolMagnet(float x, float y)
+        {
+            return m_tools.Keys.Any(slot => Math.Abs(x - ToolX(slot)) <= MagnetReach) && Math.Abs(y - m_toolRackY) <= TagReachY;
+        }
+
+        #endregion
+
+        #region Contact
+
+        /// <summary>
+        /// Whether the head at these positions (X, Y, Z and F in mm) touches the deck, a plate's
+        /// hole or the tool rack: the foot's underside
+        /// (with the probe) below the deck's surface there, the probe tip outside a hole it is
+        /// in, or the probe at the tool rack's top (head Z) over it.
+        /// </summary>
+        public bool Touches(float x, float y, float z, float f)
+        {
+            float tip = z + f + m_probe;
+            float deck = m_surface + m_tiltX * x + m_tiltY * y;
+            if (y <= m_toolRackY && m_probe > 0) return z >= m_toolRackZ;
+            if (tip <= deck) return false;
+            // Below the deck's top only inside a plate's hole, down to its bottom.
+            for (int i = 0; i < Holes.GetLength(0); i++)
+            {
+                float dx = x - Holes[i, 0], dy = y - Holes[i, 1];
+                if (dx * dx + dy * dy <= HoleRadius * HoleRadius) return tip >= deck + HoleDepth;
+            }
+            return true;
+        }
+
+        #endregion
+    }
+}
