@@ -745,8 +745,8 @@ namespace daltaRa.Database
             }
 
             string offsetVal = MyString.GetSplit(offsetID, m_tagOffsets, ",");
-            if (offsetVal == null)
-                offsetVal = "0"; // not found, set a default
+            if (string.IsNullOrEmpty(offsetVal))
+                offsetVal = "0"; // not found (a class with no tag offsets), set a default
             return sum += Convert.ToInt16(offsetVal);
         }
 

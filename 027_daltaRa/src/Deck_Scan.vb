@@ -153,9 +153,13 @@ Public Class Deck_Scan
 
     ''' <summary>
     ''' The scan thread: the tools, then the racks, or the accessories. A rack scan whose
-    ''' accessories ask for it is repeated.
+    ''' accessories ask for it is repeated. The scans work the instrument only in the run's
+    ''' process mode (Running), which they run in; the caller's mode (e.g. the deck group
+    ''' editor's EditWorkflow) comes back after.
     ''' </summary>
     Private Sub RunScan()
+        Dim callerMode As EnumProcessMode = CommandBase.ProcessMode
+        CommandBase.ProcessMode = EnumProcessMode.Running
         Try
             If Registration = RegType.Tools Or Registration = RegType.ToolsAndRacks Then
                 ScanToolsCommands.Instance.ScanToolsCommand_init()
@@ -175,6 +179,8 @@ Public Class Deck_Scan
         Catch ex As Exception
             DebugHelper.WriteDebugError(ex)
             ScanResult = ex.Message
+        Finally
+            CommandBase.ProcessMode = callerMode
         End Try
         Try
             BeginInvoke(New MethodInvoker(AddressOf ScanEnded))

@@ -2,7 +2,8 @@
 // user sets it on the command line (or types it on the stand-in's input while it runs):
 //   --rack <deck position>=<rack class>      a rack whose RFID tag holds its class (positions 1..16)
 //   --tool <slot>=<tool class>:<serial>       a tool in the tool rack (its HED magnet and RFID tag)
-//   --surface <z>                             where the foot's underside meets the deck (head Z + foot F + probe)
+//   --surface <z>                             where the foot's underside meets the deck (head Z + foot F + probe); 252
+//                                             by default, 2 mm under the base the program takes before calibration
 //   --tilt <per mm of X>,<per mm of Y>        how the deck surface falls (+) or rises (-) across it
 //   --probe <mm>                              the calibration probe fitted below the foot (0: none)
 //   --toolrack <y>,<z>                        the tool rack's face (Y) and top (head Z)
@@ -29,7 +30,7 @@ namespace InstrumentStub
 
         private readonly Dictionary<int, string> m_racks = new Dictionary<int, string>();
         private readonly Dictionary<int, string[]> m_tools = new Dictionary<int, string[]>();
-        private float m_surface = 250, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 33;
+        private float m_surface = 252, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 33;
 
         /// <summary>Takes one setting (name without the dashes, value); false when it is not a deck setting.</summary>
         public bool Set(string name, string value)

@@ -515,9 +515,9 @@ namespace InstrumentStub
         }
 
         /// <summary>
-        /// v,1,RBnn reads block nn of the tag within reach (nothing when none is), v,1,WBnn...
+        /// v,1,RBnn reads block nn of the tag within reach ("?" when none is), v,1,WBnn...
         /// writes it, v,1,MOF measures the coil's frequency (kHz); v,0 hands over what the reader
-        /// has, empty as "v,0," as the program reads an empty reply.
+        /// has, nothing (the reader has not answered) as "v,0,", as the program reads an empty reply.
         /// </summary>
         private void Rfid(string mode, string command)
         {
@@ -532,7 +532,7 @@ namespace InstrumentStub
                     return;
                 case "1":
                     if (command.StartsWith("RB") && int.TryParse(command.Substring(2), out int block))
-                        m_rfidBuffer = m_deck.ReadTag(x, y, block) ?? string.Empty;
+                        m_rfidBuffer = m_deck.ReadTag(x, y, block) ?? "?";
                     else if (command.StartsWith("WB") && command.Length >= 4 && int.TryParse(command.Substring(2, 2), out block))
                         m_rfidBuffer = m_deck.WriteTag(x, y, block, command.Substring(4)) ? string.Empty : "?";
                     else if (command == "MOF")

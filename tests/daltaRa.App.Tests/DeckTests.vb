@@ -1,0 +1,105 @@
+Imports System.Diagnostics
+Imports System.Windows.Forms
+Imports daltaRa.Commands
+Imports daltaRa.Common
+Imports daltaRa.Data
+Imports daltaRa.Sampler
+
+''' <summary>
+''' The deck (issue 25) on the program started on an empty data folder, against the instrument
+''' stand-in holding a deck set on its command line, reached as the program's port COM7.
+''' </summary>
+<Collection("ProgramDataFolder")>
+Public Class DeckTests
+    Implements IClassFixture(Of StartFixture)
+
+    Private Const Port As Integer = 7
+
+    Private Shared Function StartInstrument(deck As String) As Process
+        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim link As String = Path.Combine(folder, "COM" & Port)
+        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --link ""{1}"" {2}", Path.Combine(folder, "InstrumentStub.exe"), link, deck)) With {
+            .UseShellExecute = False,
+            .RedirectStandardOutput = True,
+            .RedirectStandardInput = True
+        }
+        Dim instrument As Process = Process.Start(start)
+        Assert.Contains(link, instrument.StandardOutput.ReadLine())
+        ' What it prints (with --verbose the frames), read as it comes.
+        Frames.Clear()
+        Dim reader As New Threading.Thread(
+            Sub()
+                Dim line As String = instrument.StandardOutput.ReadLine()
+                While line IsNot Nothing
+                    SyncLock Frames
+                        Frames.Add(line)
+                    End SyncLock
+                    line = instrument.StandardOutput.ReadLine()
+                End While
+            End Sub) With {.IsBackground = True}
+        reader.Start()
+        Assert.Equal(Port, daltaRaSampler.Instance.Connect(False, True, True))
+        Return instrument
+    End Function
+
+    Private Shared ReadOnly Frames As New List(Of String)
+
+    Private Shared Sub StopInstrument(instrument As Process)
+        daltaRaSampler.Instance.SerialPortClose()
+        instrument.Kill()
+        instrument.WaitForExit()
+        ' The killed stand-in leaves its link, whose pseudo-terminal may go to another process.
+        File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "COM" & Port))
+    End Sub
+
+    ''' <summary>
+    ''' A timer that answers each dialog with OK, noting its text.
+    ''' </summary>
+    Private Shared Function Answering(messages As List(Of String)) As Timer
+        Dim answer As New Timer With {.Interval = 200}
+        AddHandler answer.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                    If f.Visible AndAlso TypeOf f Is daltaRa.FrmDialog Then
+                        messages.Add(AllText(f))
+                        Msg.dialogReply = DialogResult.OK
+                        f.Close()
+                    End If
+                Next
+            End Sub
+        Return answer
+    End Function
+
+    Private Shared Function AllText(control As Control) As String
+        Return control.Text & String.Concat(control.Controls.Cast(Of Control)().Select(Function(c) AllText(c)))
+    End Function
+
+    ''' <summary>
+    ''' Scan Racks as the deck group editor opens it (in its EditWorkflow mode) finds the rack the
+    ''' instrument holds at deck position 3 and records it installed there.
+    ''' </summary>
+    <Fact>
+    Public Sub TheDeckScanFindsTheRackTheInstrumentHolds()
+        Dim messages As New List(Of String)
+        Dim answer As Timer = Answering(messages)
+        Dim instrument As Process = StartInstrument("--rack 3=0010 --verbose")
+        Dim mode As EnumProcessMode = CommandBase.ProcessMode
+        CommandBase.ProcessMode = EnumProcessMode.EditWorkflow
+        answer.Start()
+        Try
+            Dim scan As New daltaRa.Deck_Scan()
+            scan.Loadform(Nothing, Declarations.RegType.Racks, Nothing, daltaRa.Deck_Scan.Checking.DeckGroupEditor, False, Nothing, False)
+            scan.ShowDialog()
+            Assert.Equal(EnumProcessMode.EditWorkflow, CommandBase.ProcessMode)
+        Finally
+            answer.Stop()
+            CommandBase.ProcessMode = mode
+            StopInstrument(instrument)
+        End Try
+
+        Assert.True(Msg.dialogMessage = "", Msg.dialogMessage & String.Join("|", messages))
+        Dim installed = SysData.UofW.Racks.GetAll().Where(Function(r) r.IsInstalled AndAlso r.ClassID <> "0000").ToList()
+        Assert.Equal({"0010@2"}, installed.Select(Function(r) r.ClassID & "@" & r.Position))
+    End Sub
+
+End Class
