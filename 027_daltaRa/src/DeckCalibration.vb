@@ -76,6 +76,8 @@ Public Class DeckCalibration
         Dim fitted As Boolean = False
         Try
             Dim surface As Single = DeckInfo.BasePos - K_FOOT
+            ' The surface is where the probe meets it with the foot out at K_FOOT.
+            MoveCommands.Instance.MultiMove(Z:=0, Zspeed:=Speed.Z, F:=K_FOOT, Fspeed:=Speed.F)
             MoveTo(CalibrationPoint(0), K_SAFE_Z)
             fitted = Search("Z", surface - K_PROBE_LENGTH - K_APPROACH, surface - K_PROBE_LENGTH / 2).HasValue
             MoveCommands.Instance.MultiMove(Z:=K_SAFE_Z, Zspeed:=Speed.Z)

@@ -102,4 +102,44 @@ Public Class DeckTests
         Assert.Equal({"0010@2"}, installed.Select(Function(r) r.ClassID & "@" & r.Position))
     End Sub
 
+    ''' <summary>
+    ''' The deck calibration of Z (Calibrate Deck's run) on a deck whose surface lies 1 mm under the
+    ''' program's base and falls 0.002 mm per mm of X: it finds the surface at each corner, and the
+    ''' offset and gradients it works out are written to the instrument (f) and read back.
+    ''' </summary>
+    <Fact>
+    Public Sub TheCalibrationIsComputedFromATiltedSurface()
+        Dim instrument As Process = StartInstrument("--surface 251 --tilt 0.002,0 --verbose")
+        Dim cal As Calibration = Calibration.Instance
+        Dim axes As String = cal.CalibAxes
+        Dim ended As New Threading.ManualResetEvent(False)
+        Dim outcome As String = Nothing
+        Dim handler As EventHandler(Of wfGraphicEventArgs) =
+            Sub(sender, e)
+                If e.GraphicMessageID = EnumGraphicCommandID.CalibrationExit Then
+                    outcome = If(e.Args Is Nothing, "", String.Join(",", e.Args))
+                    ended.Set()
+                End If
+            End Sub
+        AddHandler wfGraphicRouter.Commands, handler
+        Try
+            daltaRaSampler.Instance.Initialize()
+            cal.SetCalibAxis("010000")
+            Dim calibration As New daltaRa.DeckCalibration()
+            calibration.StartAsync("1001")
+            Assert.True(ended.WaitOne(TimeSpan.FromMinutes(3)), "the calibration did not end")
+        Finally
+            RemoveHandler wfGraphicRouter.Commands, handler
+            cal.SetCalibAxis(axes)
+            StopInstrument(instrument)
+        End Try
+
+        Assert.True(outcome = "", outcome)
+        Assert.Equal(1.0F, cal.ZOffset, 1)
+        Assert.Equal(0.002F, cal.ZGradRear, 4)
+        Assert.Equal(0.002F, cal.ZGradFront, 4)
+        Assert.Equal(0.0F, cal.ZBackToFrontDiff, 1)
+        Assert.Contains(Frames, Function(line) line.StartsWith("<- f,"))
+    End Sub
+
 End Class
