@@ -69,8 +69,9 @@ Public Class DeckCalibration
     End Function
 
     ''' <summary>
-    ''' Whether the calibration probe is fitted: lowered over the back left plate, the probe
-    ''' touches the plate before the foot would. Sets the sampler's ProbeInstalled.
+    ''' Whether the calibration probe is fitted: lowered over the back left plate beside its
+    ''' locating hole, the probe touches the plate before the foot would. Sets the sampler's
+    ''' ProbeInstalled.
     ''' </summary>
     Public Function CheckProbeFitted(Optional ByVal showMessage As Boolean = False, Optional ByVal quiet As Boolean = False) As Boolean
         Dim fitted As Boolean = False
@@ -78,7 +79,7 @@ Public Class DeckCalibration
             Dim surface As Single = DeckInfo.BasePos - K_FOOT
             ' The surface is where the probe meets it with the foot out at K_FOOT.
             MoveCommands.Instance.MultiMove(Z:=0, Zspeed:=Speed.Z, F:=K_FOOT, Fspeed:=Speed.F)
-            MoveTo(CalibrationPoint(0), K_SAFE_Z)
+            MoveTo(New PointF(CalibrationPoint(0).X + 2 * K_HOLE, CalibrationPoint(0).Y), K_SAFE_Z)
             fitted = Search("Z", surface - K_PROBE_LENGTH - K_APPROACH, surface - K_PROBE_LENGTH / 2).HasValue
             MoveCommands.Instance.MultiMove(Z:=K_SAFE_Z, Zspeed:=Speed.Z)
         Catch ex As Exception

@@ -6,7 +6,7 @@
 //                                             by default, 2 mm under the base the program takes before calibration
 //   --tilt <per mm of X>,<per mm of Y>        how the deck surface falls (+) or rises (-) across it
 //   --probe <mm>                              the calibration probe fitted below the foot (0: none)
-//   --toolrack <y>,<z>                        the tool rack's face (Y) and top (head Z)
+//   --toolrack <y>,<z>                        the tool rack's face (Y) and top (head Z + foot F + probe; 113)
 // The deck positions are 55 mm bays from X 0, their tags at the bay's start + 3.48 mm along the
 // front edge; the tool rack slots are 40 mm apart from X 90, their tags beside their magnets.
 // The calibration plates have a locating hole at each of their corners.
@@ -30,7 +30,7 @@ namespace InstrumentStub
 
         private readonly Dictionary<int, string> m_racks = new Dictionary<int, string>();
         private readonly Dictionary<int, string[]> m_tools = new Dictionary<int, string[]>();
-        private float m_surface = 252, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 33;
+        private float m_surface = 252, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 113;
 
         /// <summary>Takes one setting (name without the dashes, value); false when it is not a deck setting.</summary>
         public bool Set(string name, string value)
@@ -151,13 +151,13 @@ namespace InstrumentStub
         /// Whether the head at these positions (X, Y, Z and F in mm) touches the deck, a plate's
         /// hole or the tool rack: the foot's underside
         /// (with the probe) below the deck's surface there, the probe tip outside a hole it is
-        /// in, or the probe at the tool rack's top (head Z) over it.
+        /// in, or the probe at the tool rack's top over it.
         /// </summary>
         public bool Touches(float x, float y, float z, float f)
         {
             float tip = z + f + m_probe;
             float deck = m_surface + m_tiltX * x + m_tiltY * y;
-            if (y <= m_toolRackY && m_probe > 0) return z >= m_toolRackZ;
+            if (y <= m_toolRackY && m_probe > 0) return tip >= m_toolRackZ;
             if (tip <= deck) return false;
             // Below the deck's top only inside a plate's hole, down to its bottom.
             for (int i = 0; i < Holes.GetLength(0); i++)
