@@ -567,11 +567,12 @@ Partial Class Workflow_Run_2
     Private Sub WashPumpTimer_Tick(sender As Object, e As EventArgs)
         ' The timer turns itself off so it fires only once.
         WashPump_Timer.Enabled = False
-        WashIn.Visible = False
+        ' A run without its screen (Main.RunWorkflowWithOutGraphics) has no pump indicators.
+        If WashIn IsNot Nothing Then WashIn.Visible = False
     End Sub
     Private Sub DrainPumpTimer_Tick(sender As Object, e As EventArgs)
         DrainPump_Timer.Enabled = False
-        WashOut.Visible = False
+        If WashOut IsNot Nothing Then WashOut.Visible = False
     End Sub
 
     ''' <summary>

@@ -5,7 +5,8 @@
 //                (cc 0 success, 1 invalid command, 3 range error), with the EEPROM kept in memory;
 //   bootloader:  raw bytes (ping, version, connect, erase, block writes with their check bytes),
 //                the received blocks written to the --firmware file.
-// An F move takes the time its speeds (mm/s) give, BUSY until then; it stops where the head meets
+// An F move takes the time its speeds (mm/s) give, BUSY until then (the demo dongle's at once,
+// meeting nothing); it stops where the head meets
 // the deck (Deck.cs: a FAULT with the bumper fault, cleared by 'a'), where the firmware's RFID
 // polling (v,3,1) sees a rack tag, or when braked or aborted (C). Other moves (t, L, e, r) finish
 // at once. The positions it reports (Y, in steps) follow them. The RFID reader (v) reads the tag
@@ -44,7 +45,7 @@ namespace InstrumentStub
                 string name = args[i].TrimStart('-');
                 if (name == "verbose") { options[name] = "1"; continue; }
                 if (!args[i].StartsWith("--") || i + 1 >= args.Length) { Console.Error.WriteLine(Usage); return 2; }
-                if (name == "eeprom") eeprom.Add(args[++i]);
+                if (name == "eeprom") eeprom.Add(args[i + 1]);
                 else if (!deck.Set(name, args[i + 1])) options[name] = args[i + 1];
                 i++;
             }
@@ -471,14 +472,21 @@ namespace InstrumentStub
         {
             Settle();
             m_fault = 0;
+            // The demo dongle has no axes: its moves end at once and meet nothing.
+            bool dongle = Read(OfflineAddress) == 1;
             for (int axis = 0; axis < 7; axis++)
             {
                 float target = Number(f, 2 + 2 * axis), speed = Number(f, 3 + 2 * axis);
                 m_from[axis] = m_position[axis] / StepsPerUnit[axis];
                 m_to[axis] = target == Keep ? m_from[axis] : target;
-                m_speed[axis] = speed > 0 ? speed : 0;
+                m_speed[axis] = speed > 0 && !dongle ? speed : 0;
             }
             m_moveStart = DateTime.Now;
+            if (dongle)
+            {
+                m_endsInContact = false;
+                return;
+            }
 
             // The share of the way (0..1) at which the move ends.
             float end = 1, length = new[] { 0, 1, Z, F }.Max(a => Math.Abs(m_to[a] - m_from[a]));
