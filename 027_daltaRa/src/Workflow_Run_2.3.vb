@@ -410,8 +410,9 @@ Partial Class Workflow_Run_2
 
         End With
 
-        ' The strip is brought to the front after every rack so no rack covers it.
-        coverstrip.BringToFront()
+        ' The strip (DisplayRacks makes it as the deck form's) is brought to the front after every
+        ' rack so no rack covers it.
+        GlobalForms.wrb.coverstrip.BringToFront()
 
     End Sub
 
