@@ -244,7 +244,9 @@ namespace daltaRa.Commands
                 return response.CompletionCode;
 
             CompletionCode cc = CheckDone(TheSampler.WaitForCompletion_Multi(waitFor, K_MOVE_TIMEOUT));
-            if (cc == CompletionCode.SUCCESS)
+            // A move not waited for ("None", e.g. a scan's sweep) is still under way: where the axes
+            // are is read from the instrument.
+            if (cc == CompletionCode.SUCCESS && waitFor.ToUpper() != "NONE")
                 TheSampler.SetPositions(X, Y, Z, F, G, R, P, NoMove, 0, 0, FootMode);
             return cc;
         }

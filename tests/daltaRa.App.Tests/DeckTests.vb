@@ -103,6 +103,37 @@ Public Class DeckTests
     End Sub
 
     ''' <summary>
+    ''' The tool scan (Deck_Scan of the tools, as a run opens it) finds the tool the instrument
+    ''' holds in tool rack slot 3 by its magnet, reads its class and serial from its tag and, the
+    ''' tool being new, hands it on to be registered.
+    ''' </summary>
+    <Fact>
+    Public Sub TheToolScanFindsTheToolTheInstrumentHolds()
+        Dim messages As New List(Of String)
+        Dim answer As Timer = Answering(messages)
+        Dim found As New List(Of String)
+        Dim handler As EventHandler(Of wfGraphicEventArgs) =
+            Sub(sender, e)
+                If e.GraphicMessageID = EnumGraphicCommandID.AddNewResourceToList_13 Then found.Add(String.Join(",", e.Args))
+            End Sub
+        Dim instrument As Process = StartInstrument("--tool 3=0050:NP12Y")
+        AddHandler wfGraphicRouter.Commands, handler
+        answer.Start()
+        Try
+            Dim scan As New daltaRa.Deck_Scan()
+            scan.Loadform(Nothing, Declarations.RegType.Tools, Nothing, daltaRa.Deck_Scan.Checking.NoChecking, True, Nothing, False)
+            scan.ShowDialog()
+        Finally
+            answer.Stop()
+            RemoveHandler wfGraphicRouter.Commands, handler
+            StopInstrument(instrument)
+        End Try
+
+        Assert.True(Msg.dialogMessage = "", Msg.dialogMessage & String.Join("|", messages))
+        Assert.Equal({"3,NP12Y,0050"}, found)
+    End Sub
+
+    ''' <summary>
     ''' The deck calibration of Z (Calibrate Deck's run) on a deck whose surface lies 1 mm under the
     ''' program's base and falls 0.002 mm per mm of X: it finds the surface at each corner, and the
     ''' offset and gradients it works out are written to the instrument (f) and read back.
