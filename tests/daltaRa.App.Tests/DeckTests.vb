@@ -1,0 +1,176 @@
+Imports System.Diagnostics
+Imports System.Windows.Forms
+Imports daltaRa.Commands
+Imports daltaRa.Common
+Imports daltaRa.Data
+Imports daltaRa.Sampler
+
+''' <summary>
+''' The deck (issue 25) on the program started on an empty data folder, against the instrument
+''' stand-in holding a deck set on its command line, reached as the program's port COM7.
+''' </summary>
+<Collection("ProgramDataFolder")>
+Public Class DeckTests
+    Implements IClassFixture(Of StartFixture)
+
+    Private Const Port As Integer = 7
+
+    Private Shared Function StartInstrument(deck As String) As Process
+        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim link As String = Path.Combine(folder, "COM" & Port)
+        Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --link ""{1}"" {2}", Path.Combine(folder, "InstrumentStub.exe"), link, deck)) With {
+            .UseShellExecute = False,
+            .RedirectStandardOutput = True,
+            .RedirectStandardInput = True
+        }
+        Dim instrument As Process = Process.Start(start)
+        Assert.Contains(link, instrument.StandardOutput.ReadLine())
+        ' What it prints (with --verbose the frames), read as it comes.
+        Frames.Clear()
+        Dim reader As New Threading.Thread(
+            Sub()
+                Dim line As String = instrument.StandardOutput.ReadLine()
+                While line IsNot Nothing
+                    SyncLock Frames
+                        Frames.Add(line)
+                    End SyncLock
+                    line = instrument.StandardOutput.ReadLine()
+                End While
+            End Sub) With {.IsBackground = True}
+        reader.Start()
+        Assert.Equal(Port, daltaRaSampler.Instance.Connect(False, True, True))
+        Return instrument
+    End Function
+
+    Private Shared ReadOnly Frames As New List(Of String)
+
+    Private Shared Sub StopInstrument(instrument As Process)
+        daltaRaSampler.Instance.SerialPortClose()
+        instrument.Kill()
+        instrument.WaitForExit()
+        ' The killed stand-in leaves its link, whose pseudo-terminal may go to another process.
+        File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "COM" & Port))
+    End Sub
+
+    ''' <summary>
+    ''' A timer that answers each dialog with OK, noting its text.
+    ''' </summary>
+    Private Shared Function Answering(messages As List(Of String)) As Timer
+        Dim answer As New Timer With {.Interval = 200}
+        AddHandler answer.Tick,
+            Sub()
+                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                    If f.Visible AndAlso TypeOf f Is daltaRa.FrmDialog Then
+                        messages.Add(AllText(f))
+                        Msg.dialogReply = DialogResult.OK
+                        f.Close()
+                    End If
+                Next
+            End Sub
+        Return answer
+    End Function
+
+    Private Shared Function AllText(control As Control) As String
+        Return control.Text & String.Concat(control.Controls.Cast(Of Control)().Select(Function(c) AllText(c)))
+    End Function
+
+    ''' <summary>
+    ''' Scan Racks as the deck group editor opens it (in its EditWorkflow mode) finds the rack the
+    ''' instrument holds at deck position 3 and records it installed there.
+    ''' </summary>
+    <Fact>
+    Public Sub TheDeckScanFindsTheRackTheInstrumentHolds()
+        Dim messages As New List(Of String)
+        Dim answer As Timer = Answering(messages)
+        Dim instrument As Process = StartInstrument("--rack 3=0010 --verbose")
+        Dim mode As EnumProcessMode = CommandBase.ProcessMode
+        CommandBase.ProcessMode = EnumProcessMode.EditWorkflow
+        answer.Start()
+        Try
+            Dim scan As New daltaRa.Deck_Scan()
+            scan.Loadform(Nothing, Declarations.RegType.Racks, Nothing, daltaRa.Deck_Scan.Checking.DeckGroupEditor, False, Nothing, False)
+            scan.ShowDialog()
+            Assert.Equal(EnumProcessMode.EditWorkflow, CommandBase.ProcessMode)
+        Finally
+            answer.Stop()
+            CommandBase.ProcessMode = mode
+            StopInstrument(instrument)
+        End Try
+
+        Assert.True(Msg.dialogMessage = "", Msg.dialogMessage & String.Join("|", messages))
+        Dim installed = SysData.UofW.Racks.GetAll().Where(Function(r) r.IsInstalled AndAlso r.ClassID <> "0000").ToList()
+        Assert.Equal({"0010@2"}, installed.Select(Function(r) r.ClassID & "@" & r.Position))
+    End Sub
+
+    ''' <summary>
+    ''' The tool scan (Deck_Scan of the tools, as a run opens it) finds the tool the instrument
+    ''' holds in tool rack slot 3 by its magnet, reads its class and serial from its tag and, the
+    ''' tool being new, hands it on to be registered.
+    ''' </summary>
+    <Fact>
+    Public Sub TheToolScanFindsTheToolTheInstrumentHolds()
+        Dim messages As New List(Of String)
+        Dim answer As Timer = Answering(messages)
+        Dim found As New List(Of String)
+        Dim handler As EventHandler(Of wfGraphicEventArgs) =
+            Sub(sender, e)
+                If e.GraphicMessageID = EnumGraphicCommandID.AddNewResourceToList_13 Then found.Add(String.Join(",", e.Args))
+            End Sub
+        Dim instrument As Process = StartInstrument("--tool 3=0050:NP12Y")
+        AddHandler wfGraphicRouter.Commands, handler
+        answer.Start()
+        Try
+            Dim scan As New daltaRa.Deck_Scan()
+            scan.Loadform(Nothing, Declarations.RegType.Tools, Nothing, daltaRa.Deck_Scan.Checking.NoChecking, True, Nothing, False)
+            scan.ShowDialog()
+        Finally
+            answer.Stop()
+            RemoveHandler wfGraphicRouter.Commands, handler
+            StopInstrument(instrument)
+        End Try
+
+        Assert.True(Msg.dialogMessage = "", Msg.dialogMessage & String.Join("|", messages))
+        Assert.Equal({"3,NP12Y,0050"}, found)
+    End Sub
+
+    ''' <summary>
+    ''' The deck calibration of Z (Calibrate Deck's run) on a deck whose surface lies 1 mm under the
+    ''' program's base and falls 0.002 mm per mm of X: it finds the surface at each corner, and the
+    ''' offset and gradients it works out are written to the instrument (f) and read back.
+    ''' </summary>
+    <Fact>
+    Public Sub TheCalibrationIsComputedFromATiltedSurface()
+        Dim instrument As Process = StartInstrument("--surface 251 --tilt 0.002,0 --verbose")
+        Dim cal As Calibration = Calibration.Instance
+        Dim axes As String = cal.CalibAxes
+        Dim ended As New Threading.ManualResetEvent(False)
+        Dim outcome As String = Nothing
+        Dim handler As EventHandler(Of wfGraphicEventArgs) =
+            Sub(sender, e)
+                If e.GraphicMessageID = EnumGraphicCommandID.CalibrationExit Then
+                    outcome = If(e.Args Is Nothing, "", String.Join(",", e.Args))
+                    ended.Set()
+                End If
+            End Sub
+        AddHandler wfGraphicRouter.Commands, handler
+        Try
+            daltaRaSampler.Instance.Initialize()
+            cal.SetCalibAxis("010000")
+            Dim calibration As New daltaRa.DeckCalibration()
+            calibration.StartAsync("1001")
+            Assert.True(ended.WaitOne(TimeSpan.FromMinutes(3)), "the calibration did not end")
+        Finally
+            RemoveHandler wfGraphicRouter.Commands, handler
+            cal.SetCalibAxis(axes)
+            StopInstrument(instrument)
+        End Try
+
+        Assert.True(outcome = "", outcome)
+        Assert.Equal(1.0F, cal.ZOffset, 1)
+        Assert.Equal(0.002F, cal.ZGradRear, 4)
+        Assert.Equal(0.002F, cal.ZGradFront, 4)
+        Assert.Equal(0.0F, cal.ZBackToFrontDiff, 1)
+        Assert.Contains(Frames, Function(line) line.StartsWith("<- f,"))
+    End Sub
+
+End Class
