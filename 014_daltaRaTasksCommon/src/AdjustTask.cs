@@ -195,6 +195,12 @@ namespace daltaRa.Tasks.Common
 			var allTaskOutTubeDeckGroups	= CommandBase.GetDeckGroupListByObjectType(_STR.Cat("TUBE", SMPORT.GetAllOutputPorts()), deckGroups_rackMatchingTaskToolType);
 			var allTaskInObjs				= CommandBase.GetDeckGroupListByObjectType(ObjectHelper.GetAllInputObjects(), deckGroups_rackMatchingTaskToolType);
 
+			// The vortex settings a liquid task takes from VortexMix.LoadMixOptionsVariables show
+			// only while its Mix Type is Vortex Mix, as the gMixLocation settings below do.
+			if (task.Variables.Contains(EnumVarName.MixType) && task.Variables.Contains(EnumVarName.MIX_TIME))
+				foreach (EnumVarName vortexVar in new[] { EnumVarName.MIX_SETTINGS_MOMENT_TYPE, EnumVarName.MIX_TYPE, EnumVarName.MIX_TIME, EnumVarName.MIX_SPEED, EnumVarName.MIX_ACCEL_TIME, EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING })
+					task.Variables[vortexVar].IsHidden = task.Variables[EnumVarName.MixType].Value != "Vortex Mix";
+
 			if (task.BaseClass == "XT_Dispenser_BaseProcedure")
 			{
 				task.Variables[EnumVarName.gPrimeType].IsHidden = true;
