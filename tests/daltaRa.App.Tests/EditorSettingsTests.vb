@@ -68,6 +68,9 @@ Partial Public Class EditorTests
         editor.Dispose()
         Assert.Equal("0210", task.ToolClassID)
         Assert.Equal("150", task.Variables(EnumVarName.VOLUME.ToString()).HighRange)
+        ' Mixing is off (Mix Type OFF), so the vortex settings, Vortex Mix Time with them, are hidden
+        ' and left out of the range check.
+        Assert.True(task.Variables(EnumVarName.MIX_TIME.ToString()).IsHidden)
     End Sub
 
     ''' <summary>
