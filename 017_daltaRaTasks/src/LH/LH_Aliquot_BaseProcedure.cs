@@ -437,7 +437,7 @@ namespace daltaRa.Tasks.LH
                     rt = TaskCompletion.None;
 
                     // Variable values must be set before validation reads
-                    // ValidationAspirateVolume.
+                    // the sample volume.
                     SetTaskValues(task);
 
                     // Set Up Output Groups ReadyForDispense Times
@@ -447,7 +447,7 @@ namespace daltaRa.Tasks.LH
 
                     // Validate
                     // -----------------------------------------------------------------------------------------               
-                    rt = VolumeValidation_V2.Instance.ValidateVolumes(task, task.Variables[EnumVarName.ValidationAspirateVolume].SingleValue);
+                    rt = VolumeValidation_V2.Instance.ValidateVolumes(task, task.Variables[EnumVarName.VOLUME].SingleValue);
 
                     // The task is marked completed once validation reaches the last output object.
                     if (task.OutputDeckGroup.IsAtEndObj())
@@ -544,7 +544,7 @@ namespace daltaRa.Tasks.LH
                     dispense_goto_height = task.Variables[EnumVarName.DispPiercerPosition].SingleValue;
 
                 var over_asp_vol_percent = task.Variables[EnumVarName.OverAspirateVolume].SingleValue;
-                var validate_asp_vol = task.Variables[EnumVarName.ValidationAspirateVolume].SingleValue;
+                var validate_asp_vol = task.Variables[EnumVarName.VOLUME].SingleValue;
                 var dispense_wait = task.Variables[EnumVarName.DispensePause].IntegerValue;
                 var dispense_pwm = task.Variables[EnumVarName.DispensePwm].SingleValue;
 
