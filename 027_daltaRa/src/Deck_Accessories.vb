@@ -195,6 +195,25 @@ Partial Public Class Deck_Accessories
         accessoriesInterfaceForm.Show()
 
         DisplayFunctionButs()
+        MenuArray(0) = "1,Scan,Scan,Blue," & CInt(EnumPermission.ConfigureAccessories).ToString
+        MenuArray(1) = "1,Accept,Accept,Blue," & CInt(EnumPermission.ConfigureAccessories).ToString
+        Page_Menus_New.DrawMenu_New(Me, but_Menu, pnl_Menu, MenuArray)
+        Deckframe.Top = PageTop_New + spacer
+        ' The holders of the accessories area's positions 16 to 22, named "holder,class" for those
+        ' installed; a scan fills them again.
+        For i As Integer = 0 To AccHolder.Count - 1
+            AccHolder(i) = New pnl_SimplePanel
+            Set_SimplePanel_New(AccHolder(i))
+            With AccHolder(i)
+                .Parent = Deckframe
+                .Visible = False
+                .Font = eFont.Font("Calibri", sn(14), FontStyle.Regular)
+                .TextAlign = ContentAlignment.MiddleLeft
+                .SetBounds(sn(40), sn(60) + i * sn(40), Deckframe.Width - sn(80), sn(36))
+                Dim installed As DbAccessory = SysData.UofW.Accessories.GetAll.FirstOrDefault(Function(a) a.Position = i + 16)
+                .Name = If(installed Is Nothing, "", i & "," & installed.ClassID)
+            End With
+        Next
         RunCommands.ConnectToDaltara(False, False, False, True, True, True)
     End Sub
 
@@ -332,10 +351,10 @@ Partial Public Class Deck_Accessories
                 GlobalForms.dscan = New Deck_Scan
             End If
             ' The current process mode is kept so it can be put back after the scan runs in
-            ' Operation mode.
+            ' the run's mode (RUNONLINE), the only one in which the scan moves the instrument.
             Dim pm As EnumProcessMode = CommandBase.ProcessMode
 
-            CommandBase.ProcessMode = EnumProcessMode.Operation
+            CommandBase.ProcessMode = EnumProcessMode.RUNONLINE
 
             GlobalForms.dscan.Loadform(Me, RegType.Racks, Nothing, Deck_Scan.Checking.CheckForNone, True, Nothing, False)
             GlobalForms.dscan.ShowDialog(Me)
@@ -352,8 +371,18 @@ Partial Public Class Deck_Accessories
             End If
 
             Header_New.SubHeaderText(pnlHeader, "Scanning Accessories")
-
-            ScanAccessoriesCommands.Instance.StartAccessoryScan(20.0F, 145.0F, 50.0F)
+            ' The scan's accessories replace the listed ones; their display commands come here.
+            accessoriesInterfaceForm.Hide()
+            For Each holder As pnl_SimplePanel In AccHolder
+                holder.Name = ""
+                holder.Visible = False
+            Next
+            AddHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
+            Try
+                ScanAccessoriesCommands.Instance.StartAccessoryScan(20.0F, 145.0F, 50.0F)
+            Finally
+                RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
+            End Try
             If dialogMessage.StartsWith("SCAN.ABORTED") Then Exit Sub
             CommandBase.ProcessMode = pm
         Catch ex As Exception
@@ -365,6 +394,37 @@ Partial Public Class Deck_Accessories
         End Try
 
     End Sub
+    ''' <summary>
+    ''' The scan's graphic commands, on this form's thread: an accessory it found
+    ''' (ptlUpdateAccessoryDisplay: holder index, class) fills its holder; the rest go to the
+    ''' interpreter.
+    ''' </summary>
+    Private Sub OnGraphicCommand(ByVal sender As Object, ByVal args As wfGraphicEventArgs)
+        If InvokeRequired Then
+            Invoke(New wfGraphicEventDelegate(AddressOf DoGraphicCommand), New Object() {args})
+        Else
+            DoGraphicCommand(args)
+        End If
+    End Sub
+
+    Private Sub DoGraphicCommand(ByVal args As wfGraphicEventArgs)
+        If args.GraphicMessageID <> EnumGraphicCommandID.ptlUpdateAccessoryDisplay Then
+            Graphics_Interpreter.Active_Form = Me
+            Graphics_Interpreter.er(args)
+            Exit Sub
+        End If
+        Dim index As Integer = CInt(GetSplit(0, args.GetArgs, ","))
+        If index < 0 Or index >= AccHolder.Count Then Exit Sub
+        Dim rackClass As DbRackClass = SysData.UofW.RackClasses.GetSingle(GetSplit(1, args.GetArgs, ","))
+        With AccHolder(index)
+            .Name = args.GetArgs
+            .Text = String.Format("Area position {0}   {1} ({2})", index + 1, If(rackClass Is Nothing, "", rackClass.Name), GetSplit(1, args.GetArgs, ","))
+            .Visible = True
+            .BringToFront()
+            .Refresh()
+        End With
+    End Sub
+
     Private Sub ConfirmEdit_Click(sender As but_ListButton, e As EventArgs)
         sender.HLState = True
         Dim item As String = sender.Text
@@ -422,6 +482,8 @@ Partial Public Class Deck_Accessories
     Public Sub PageMenu_Click_New(sender As daltaRa.but_SimpleButton, e As System.EventArgs) Implements Interfaces_VB.iFormDisplay_New.PageMenu_Click_New
 
         Select Case sender.Tag.ToString
+            Case "Scan"
+                Perform_Scan()
             Case "Accept"
                 ' The installed accessories are saved while the holder panels still exist, before
                 ' the form is disposed.

@@ -1518,7 +1518,7 @@ Module Graphics_Interpreter
                 DisplayProbePlunger(arg(0), CInt(arg(1)), CInt(arg(2)))
                 Return OpStatus
 
-            Case Common.EnumGraphicCommandID.ShowAccessories
+            Case Common.EnumGraphicCommandID.ShowAccessories, Common.EnumGraphicCommandID.OpenConfigureAccessories
                 daltaRa.PresentationLayer.Models.AuditTrailsModel.ReportAction("Navigate", "", EnumAuditEventLabel.Accessories.ToString)
                 Dim AccForm As New Deck_Accessories
                 AccForm.LoadForm()

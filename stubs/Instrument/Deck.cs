@@ -7,8 +7,10 @@
 //   --tilt <per mm of X>,<per mm of Y>        how the deck surface falls (+) or rises (-) across it
 //   --probe <mm>                              the calibration probe fitted below the foot (0: none)
 //   --toolrack <y>,<z>                        the tool rack's face (Y) and top (head Z + foot F + probe; 113)
+//   --accessory <area position>=<class>       an accessory in the accessories area (positions 1..7), its RFID tag holding its class
 // The deck positions are 55 mm bays from X 0, their tags at the bay's start + 3.48 mm along the
-// front edge; the tool rack slots are 40 mm apart from X 90, their tags beside their magnets.
+// front edge; the tool rack slots are 40 mm apart from X 90, their tags beside their magnets; the
+// accessories area's positions are 55 mm bays along Y at the deck's left (X 20), their tags mid-bay.
 // The calibration plates have a locating hole at each of their corners.
 using System;
 using System.Collections.Generic;
@@ -21,6 +23,7 @@ namespace InstrumentStub
     {
         private const float BayWidth = 55f, RackTagX = 3.48f, RackTagY = 301f;
         private const float ToolFirstX = 90f, ToolSpacing = 40f;
+        private const float AreaTagX = 20f, AreaFirstTagY = 39.4f;
         // How far from a tag the reader reads it, and from a magnet the HED sensor sees it.
         private const float TagReach = 6f, TagReachY = 40f, MagnetReach = 3f;
         private const float HoleRadius = 3.5f, HoleDepth = 10f;
@@ -30,6 +33,7 @@ namespace InstrumentStub
 
         private readonly Dictionary<int, string> m_racks = new Dictionary<int, string>();
         private readonly Dictionary<int, string[]> m_tools = new Dictionary<int, string[]>();
+        private readonly Dictionary<int, string> m_accessories = new Dictionary<int, string>();
         private float m_surface = 252, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 113;
 
         /// <summary>Takes one setting (name without the dashes, value); false when it is not a deck setting.</summary>
@@ -45,6 +49,10 @@ namespace InstrumentStub
                 case "tool":
                     if (pair.Length < 2 || pair[1] == "") m_tools.Remove(int.Parse(pair[0]));
                     else m_tools[int.Parse(pair[0])] = pair[1].Split(':');
+                    return true;
+                case "accessory":
+                    if (pair.Length < 2 || pair[1] == "") m_accessories.Remove(int.Parse(pair[0]));
+                    else m_accessories[int.Parse(pair[0])] = pair[1];
                     return true;
                 case "surface": m_surface = Parse(value); return true;
                 case "tilt": m_tiltX = Parse(value.Split(',')[0]); m_tiltY = Parse(value.Split(',')[1]); return true;
@@ -73,6 +81,11 @@ namespace InstrumentStub
             {
                 if (Math.Abs(x - RackTagXOf(rack.Key)) <= TagReach && Math.Abs(y - RackTagY) <= TagReachY)
                     return block == 5 ? "0000" + rack.Value : block == 6 ? "00000000" : null;
+            }
+            foreach (var accessory in m_accessories)
+            {
+                if (Math.Abs(x - AreaTagX) <= TagReach && Math.Abs(y - AreaTagY(accessory.Key)) <= TagReach)
+                    return block == 5 ? "0000" + accessory.Value : block == 6 ? "00000000" : null;
             }
             foreach (var tool in m_tools)
             {
@@ -130,6 +143,17 @@ namespace InstrumentStub
         private static float RackTagXOf(int position)
         {
             return (position - 1) * BayWidth + RackTagX;
+        }
+
+        /// <summary>Whether an accessory's tag in the accessories area is within the reader's reach.</summary>
+        public bool SeesAccessoryTag(float x, float y)
+        {
+            return Math.Abs(x - AreaTagX) <= TagReach && m_accessories.Keys.Any(position => Math.Abs(y - AreaTagY(position)) <= TagReach);
+        }
+
+        private static float AreaTagY(int position)
+        {
+            return AreaFirstTagY + (position - 1) * BayWidth;
         }
 
         private static float ToolX(int slot)

@@ -28,7 +28,7 @@ namespace InstrumentStub
             "usage: InstrumentStub --link <path> [--offline 0|1] [--serial <n>] [--main-version <text>]\n" +
             "       [--p-version <text>] [--bootloader-version <major.minor>] [--eeprom <address>=<value>]...\n" +
             "       [--firmware <file>] [--verbose] [--rack <position>=<class>]... [--tool <slot>=<class>:<serial>]...\n" +
-            "       [--surface <z>] [--tilt <per mm X>,<per mm Y>] [--probe <mm>] [--toolrack <y>,<z>]\n" +
+            "       [--surface <z>] [--tilt <per mm X>,<per mm Y>] [--probe <mm>] [--toolrack <y>,<z>] [--accessory <position>=<class>]...\n" +
             "  --link       where the serial line is linked, e.g. <program folder>/COM7 for the program's COM7\n" +
             "  --offline    EEPROM 21, the offline flag (1 = demo dongle); default 0\n" +
             "  --eeprom 403=0  starts in the bootloader (no application firmware)\n" +
@@ -117,7 +117,7 @@ namespace InstrumentStub
         private int m_fault;
         // The RFID reader: what its last read found (sent on v,0), and the firmware's tag polling.
         private string m_rfidBuffer = string.Empty;
-        private bool m_tagPolling;
+        private bool m_tagPolling, m_rfidBlocked;
         // The accessories on the bus (M).
         private int m_mixerSeconds;
         private DateTime m_mixerRunsUntil = DateTime.MinValue;
@@ -525,7 +525,8 @@ namespace InstrumentStub
         /// <summary>
         /// v,1,RBnn reads block nn of the tag within reach ("?" when none is), v,1,WBnn...
         /// writes it, v,1,MOF measures the coil's frequency (kHz); v,0 hands over what the reader
-        /// has, nothing (the reader has not answered) as "v,0,", as the program reads an empty reply.
+        /// has, nothing (the reader has not answered) as "v,0,", as the program reads an empty reply;
+        /// v,2,1 blocks its buffer, v,2,0 unblocks it.
         /// </summary>
         private void Rfid(string mode, string command)
         {
@@ -534,7 +535,8 @@ namespace InstrumentStub
             switch (mode)
             {
                 case "0":
-                    string reply = m_rfidBuffer;
+                    // Unblocked (v,2,0), the reader also hands over an accessory tag within its reach.
+                    string reply = m_rfidBuffer != string.Empty || m_rfidBlocked || !m_deck.SeesAccessoryTag(x, y) ? m_rfidBuffer : m_deck.ReadTag(x, y, 5);
                     m_rfidBuffer = string.Empty;
                     Reply("v", 0, reply, string.Empty);
                     return;
@@ -545,6 +547,9 @@ namespace InstrumentStub
                         m_rfidBuffer = m_deck.WriteTag(x, y, block, command.Substring(4)) ? string.Empty : "?";
                     else if (command == "MOF")
                         m_rfidBuffer = "13560";
+                    break;
+                case "2":
+                    m_rfidBlocked = command == "1";
                     break;
                 case "3":
                     m_tagPolling = command == "1";
