@@ -91,7 +91,7 @@ namespace daltaRa.Tests
                 Assert.Equal(1000, syringe.MaxVolume);
                 Assert.Equal("50", syringe.GetParameterValue("DefaultAspirateFlowrate"));
                 Assert.Equal(24, uofw.RackClasses.GetSingle("0010").Objects.Count);
-                Assert.Equal(2, uofw.AccessoryClass.Count());
+                Assert.Equal(4, uofw.AccessoryClass.Count());
                 Assert.Equal(45f, uofw.SubToolClasses.GetSingle("0800").SubToolLength);
                 Assert.Equal("0050", uofw.Tools.GetSingle("#0050").ToolClassID);
                 Assert.True(uofw.Workflows.ContainsByName("Example - Vial Rack"));
