@@ -641,6 +641,9 @@ namespace daltaRa.Tasks.LH
       /// </summary>
       public override TaskCompletion Execute()
       {
+         // A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+         if (ProcessMode == EnumProcessMode.VALIDATE)
+            return ExecuteValidation();
          CommandBase.LiquidID = "Reagent";
          SetSourceAndTarget(EnumGroupType.INPUT_LIQUID_TYPE, EnumGroupType.OUTPUTA_LIQUID_TYPE);
          LH_Addition_BaseProcedure Proc = new LH_Addition_BaseProcedure();

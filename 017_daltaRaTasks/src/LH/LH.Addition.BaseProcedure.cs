@@ -358,13 +358,14 @@ namespace daltaRa.Tasks.LH
                 float defaultPauseAfterAspirate = task.Variables[EnumVarName.AspiratePause].SingleValue;
                 float defaultAspirateFlowrate = task.Variables[EnumVarName.AspirateFlowrate].SingleValue;
                 float[] aspVolumes = null;
-                // Without explicit volumes every output tube gets the same AspVolume. Example: 8
+                // Without explicit volumes every output tube gets the same transfer volume (TRANSFER_VOL, the
+                // setting the addition tasks add). Example: 8
                 // output tubes and 50 µL gives eight entries of 50. In Validate mode the array is
                 // also stored for volume checks.
                 if (aspVol == null && task.OutputDeckGroup != null && task.OutputDeckGroup.DeckObjects.Count() > 0)
                 {
                     aspVolumes = new float[task.OutputDeckGroup.DeckObjects.Count()];
-                    for (int i = 0; i < task.OutputDeckGroup.DeckObjects.Count(); i++) aspVolumes[i] = task.Variables[EnumVarName.AspVolume].SingleValue;
+                    for (int i = 0; i < task.OutputDeckGroup.DeckObjects.Count(); i++) aspVolumes[i] = task.Variables[EnumVarName.TRANSFER_VOL].SingleValue;
                     if (CommandBase.ProcessMode == EnumProcessMode.Validate) task.AspirateVolumes = aspVolumes;
                 }
                 else

@@ -596,8 +596,10 @@ namespace daltaRa.Tasks.LH
                 else
                     TaskData.VortexMixer.waitForCompletion = false;
 
-                var mix_repeats = task.Variables[EnumVarName.SyringeMixRepeats].SingleValue; // Use Single because it might be -1.
-                var start_mix_at_disp = task.Variables[EnumVarName.SyringeMixStartAtDispense].SingleValue;
+                // No task adds the syringe mix repeats or start settings: without them nothing is
+                // syringe mixed and the start keeps the -1000 "not configured" value.
+                var mix_repeats = task.Variables.Contains(EnumVarName.SyringeMixRepeats) ? task.Variables[EnumVarName.SyringeMixRepeats].SingleValue : 0f; // Use Single because it might be -1.
+                var start_mix_at_disp = task.Variables.Contains(EnumVarName.SyringeMixStartAtDispense) ? task.Variables[EnumVarName.SyringeMixStartAtDispense].SingleValue : -1000f;
 
                 // The -1000 sentinel becomes -1001, which selects the whole plunger range for
                 // mixing.
