@@ -314,17 +314,9 @@ Again:
                                         counter = counter + 1
                                         Main.DownloadDetails_Holder.AuxText = String.Format("Found: {0}", counter)
                                         Main.DownloadDetails_Holder.Refresh()
-                                        data1 = Nothing
-                                        data1 = New UpdateData
-                                        data1.ClassID = ClassID
-                                        data1.ListID = counter
-                                        data1.DownloadURL = downloadURL
-                                        data1.Title = jLevel1(i)("title")
-                                        data1.Detail = jLevel1(i)("detail")
+                                        data1 = ListedUpdate(ClassID, counter, downloadURL, jLevel1(i), hash)
                                         data1.DoUpdate = True
-                                        data1.HashString = hash
                                         data1.IsBitmap = False
-                                        data1.InstallDir = GetInstallDir(data1.Detail)
                                         UpdateReadData.Add(data1)
                                     ElseIf UpdateType = eUpdateType.All Then
                                         ' The folder is named as the class, the name Install takes it by.
@@ -346,15 +338,7 @@ Again:
                                                 If ReturnHash(FullPath).ToUpper = hash.ToUpper Then
                                                     counter2 = counter2 + 1
                                                     ' Listed as in Selected mode, so the class list shows what was downloaded.
-                                                    data1 = New UpdateData
-                                                    data1.ClassID = ClassID
-                                                    data1.ListID = counter2
-                                                    data1.DownloadURL = downloadURL
-                                                    data1.Title = jLevel1(i)("title")
-                                                    data1.Detail = jLevel1(i)("detail")
-                                                    data1.HashString = hash
-                                                    data1.InstallDir = GetInstallDir(data1.Detail)
-                                                    UpdateReadData.Add(data1)
+                                                    UpdateReadData.Add(ListedUpdate(ClassID, counter2, downloadURL, jLevel1(i), hash))
                                                     Main.DownloadDetails_Holder.AuxText = String.Format("{0} of {1}", tc, Tcounter)
                                                     Main.DownloadDetails_Holder.Refresh()
                                                 End If
@@ -421,6 +405,21 @@ Again:
 #End Region
 
 #Region "Main"
+    ''' <summary>
+    ''' An update of the server's list (its title and detail) as the class list shows it.
+    ''' </summary>
+    Private Function ListedUpdate(ClassID As Integer, listID As Integer, downloadURL As String, item As JToken, hash As String) As UpdateData
+        Dim data1 As New UpdateData
+        data1.ClassID = ClassID
+        data1.ListID = listID
+        data1.DownloadURL = downloadURL
+        data1.Title = item("title")
+        data1.Detail = item("detail")
+        data1.HashString = hash
+        data1.InstallDir = GetInstallDir(data1.Detail)
+        Return data1
+    End Function
+
     Public Function DownloadFile(download_Url As String, SaveToFolder As String) As Boolean
         Dim filename As String = Path.GetFileName(download_Url)
         If (Not Directory.Exists(SaveToFolder)) Then Directory.CreateDirectory(SaveToFolder)

@@ -44,14 +44,6 @@ Public Class DeckTests
 
     Private Shared ReadOnly Frames As New List(Of String)
 
-    Private Shared Sub StopInstrument(instrument As Process)
-        daltaRaSampler.Instance.SerialPortClose()
-        instrument.Kill()
-        instrument.WaitForExit()
-        ' The killed stand-in leaves its link, whose pseudo-terminal may go to another process.
-        File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "COM" & Port))
-    End Sub
-
     ''' <summary>
     ''' A timer that answers each dialog with OK, noting its text.
     ''' </summary>
@@ -94,7 +86,7 @@ Public Class DeckTests
         Finally
             answer.Stop()
             CommandBase.ProcessMode = mode
-            StopInstrument(instrument)
+            RunTests.StopInstrument(instrument)
         End Try
 
         Assert.True(Msg.dialogMessage = "", Msg.dialogMessage & String.Join("|", messages))
@@ -126,7 +118,7 @@ Public Class DeckTests
         Finally
             answer.Stop()
             RemoveHandler wfGraphicRouter.Commands, handler
-            StopInstrument(instrument)
+            RunTests.StopInstrument(instrument)
         End Try
 
         Assert.True(Msg.dialogMessage = "", Msg.dialogMessage & String.Join("|", messages))
@@ -162,7 +154,7 @@ Public Class DeckTests
         Finally
             RemoveHandler wfGraphicRouter.Commands, handler
             cal.SetCalibAxis(axes)
-            StopInstrument(instrument)
+            RunTests.StopInstrument(instrument)
         End Try
 
         Assert.True(outcome = "", outcome)

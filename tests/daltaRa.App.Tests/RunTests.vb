@@ -28,7 +28,7 @@ Public Class RunTests
         Return instrument
     End Function
 
-    Private Shared Sub StopInstrument(instrument As Process)
+    Friend Shared Sub StopInstrument(instrument As Process)
         daltaRaSampler.Instance.SerialPortClose()
         instrument.Kill()
         instrument.WaitForExit()
