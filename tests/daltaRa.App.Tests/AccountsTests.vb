@@ -80,7 +80,7 @@ Public Class AccountsTests
         ActiveSession.LogOut()
         Using New DialogCloser()
             ' The first log-in replaces the temporary password.
-            Assert.True(LogInAs("Admin", "admin", "Daltara01"))
+            Assert.True(LogInAs("Admin", "admin", "Daltara01", True))
             Assert.Equal("", ChangePassword("Daltara01", "Daltara02"))
             Assert.Equal("Use a password that has not been used recently", ChangePassword("Daltara02", "Daltara01"))
         End Using
@@ -93,21 +93,6 @@ Public Class AccountsTests
         Dim errorLog As String = TelroLix.Core.SoftwareUpdateHandler.DatabaseErrorLogFile
         Assert.False(File.Exists(errorLog) AndAlso File.ReadAllText(errorLog).Contains("Row not found or changed"))
     End Sub
-
-    ''' <summary>
-    ''' The start's log-in with a temporary password and a new one.
-    ''' </summary>
-    Private Shared Function LogInAs(userName As String, temporary As String, newPassword As String) As Boolean
-        Dim login As New daltaRa.LogIn()
-        login.LoadForm(Nothing, daltaRa.LogIn.EnumLoginType.StartupLogin)
-        Invoke(login, "UserSelected", userName, False)
-        Invoke(login, "CheckUserPassword", temporary, True)
-        SetField(login, "PassWord", temporary)
-        SetField(login, "PassWord_new", newPassword)
-        SetField(login, "PassWord_confirm", newPassword)
-        login.ButMainFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "LogIn"}, EventArgs.Empty)
-        Return ActiveSession.User.Username = userName
-    End Function
 
     ''' <summary>
     ''' The header's User > Change Password for the logged-in user: current password, the new
@@ -126,42 +111,6 @@ Public Class AccountsTests
         Return If(shown, "")
     End Function
 
-    ''' <summary>
-    ''' Closes the program's message boxes (FrmDialog) as they open, as a user pressing OK.
-    ''' </summary>
-    Private Class DialogCloser
-        Implements IDisposable
-        Private ReadOnly timer As New Timer With {.Interval = 200}
-
-        Public Sub New()
-            AddHandler timer.Tick, Sub()
-                                       For Each dialog As daltaRa.FrmDialog In Application.OpenForms.OfType(Of daltaRa.FrmDialog)().ToList()
-                                           If dialog.Visible Then dialog.Close()
-                                       Next
-                                   End Sub
-            timer.Start()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            timer.Dispose()
-        End Sub
-    End Class
-
-    ''' <summary>
-    ''' Answers the next shown form of type T once.
-    ''' </summary>
-    Private Shared Function WhenOpen(Of T As Form)(answer As Action(Of T)) As Timer
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
-                                   If dialog Is Nothing Then Return
-                                   timer.Stop()
-                                   answer(dialog)
-                               End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     Private Shared Function Controls(Of T As Control)(parent As Control) As List(Of T)
         Dim found As New List(Of T)
         For Each child As Control In parent.Controls
@@ -170,22 +119,4 @@ Public Class AccountsTests
         Next
         Return found
     End Function
-
-    Private Shared Function Invoke(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, args)
-    End Function
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(target)
-    End Function
-
-    Private Shared Sub SetField(target As Object, name As String, value As Object)
-        Dim t As Type = target.GetType()
-        Dim f As FieldInfo = t.GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
-        If f IsNot Nothing Then
-            f.SetValue(target, value)
-        Else
-            t.GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(target, value)
-        End If
-    End Sub
 End Class

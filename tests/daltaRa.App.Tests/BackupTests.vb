@@ -93,8 +93,4 @@ Public Class BackupTests
             action()
         End Using
     End Sub
-
-    Private Shared Function FindAll(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(FindAll(c)))
-    End Function
 End Class

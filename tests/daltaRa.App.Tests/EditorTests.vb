@@ -32,16 +32,6 @@ Public NotInheritable Class EditorDatabase
         AppGlobals.softwareVersionNumber = "1.0.0.0"
     End Sub
 
-    Private Shared Sub CopyFolder(from As String, [to] As String)
-        Directory.CreateDirectory([to])
-        For Each file As String In Directory.GetFiles(from)
-            IO.File.Copy(file, Path.Combine([to], Path.GetFileName(file)), True)
-        Next
-        For Each folder As String In Directory.GetDirectories(from)
-            CopyFolder(folder, Path.Combine([to], Path.GetFileName(folder)))
-        Next
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
         SysData.Dispose()
         AuditTrailsData.CleanUpAfterTesting()
@@ -183,21 +173,6 @@ Public Class EditorTests
         Return editor.but_Menu.First(Function(b) b IsNot Nothing AndAlso b.Text = text)
     End Function
 
-    ''' <summary>
-    ''' Answers the next dialog of type T once it shows (everyOne: each one, until stopped).
-    ''' </summary>
-    Private Shared Function WhenOpen(Of T As Form)(answer As Action(Of T), Optional everyOne As Boolean = False) As Timer
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   Dim dialog As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
-                                   If dialog Is Nothing Then Return
-                                   If Not everyOne Then timer.Stop()
-                                   answer(dialog)
-                               End Sub
-        timer.Start()
-        Return timer
-    End Function
-
     Private Shared Function Find(Of T As Control)(parent As Control, text As String) As T
         Return Find(Of T)(parent, Function(c) c.Text = text)
     End Function
@@ -210,16 +185,4 @@ Public Class EditorTests
         Next
         Return Nothing
     End Function
-
-    Private Shared Function Invoke(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
-    End Function
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target)
-    End Function
-
-    Private Shared Sub SetField(target As Object, name As String, value As Object)
-        target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(target, value)
-    End Sub
 End Class

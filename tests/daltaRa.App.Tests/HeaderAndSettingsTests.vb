@@ -99,65 +99,10 @@ Public Class HeaderAndSettingsTests
     End Sub
 
     ''' <summary>
-    ''' The log-in form's steps for a user: the name, the password (a temporary one with a new
-    ''' password for a new account), then Log In. True when the user is logged in after.
-    ''' </summary>
-    Private Shared Function LogInAs(userName As String, password As String, newPassword As String, temporary As Boolean) As Boolean
-        Dim login As New daltaRa.LogIn()
-        login.LoadForm(Nothing, daltaRa.LogIn.EnumLoginType.StartupLogin)
-        Invoke(login, "UserSelected", userName, False)
-        If temporary Then Invoke(login, "CheckUserPassword", password, True)
-        SetField(login, "PassWord", password)
-        SetField(login, "PassWord_new", newPassword)
-        SetField(login, "PassWord_confirm", newPassword)
-        login.ButMainFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "LogIn"}, EventArgs.Empty)
-        Return ActiveSession.User.Username = userName
-    End Function
-
-    ''' <summary>
     ''' The rows the settings list holds (the module EditorSettings keeps them).
     ''' </summary>
     Private Shared Function SettingsRows() As List(Of daltaRa.but_ListButton)
         Dim editorSettings As Type = GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.EditorSettings")
         Return CType(editorSettings.GetField("ButList").GetValue(Nothing), List(Of daltaRa.but_ListButton))
     End Function
-
-    ''' <summary>
-    ''' Closes the program's message boxes (FrmDialog) as they open, as a user pressing OK.
-    ''' </summary>
-    Private Class DialogCloser
-        Implements IDisposable
-        Private ReadOnly timer As New Timer With {.Interval = 200}
-
-        Public Sub New()
-            AddHandler timer.Tick, Sub()
-                                       For Each dialog As daltaRa.FrmDialog In Application.OpenForms.OfType(Of daltaRa.FrmDialog)().ToList()
-                                           If dialog.Visible Then dialog.Close()
-                                       Next
-                                   End Sub
-            timer.Start()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            timer.Dispose()
-        End Sub
-    End Class
-
-    Private Shared Function Invoke(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).Invoke(target, args)
-    End Function
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(target)
-    End Function
-
-    Private Shared Sub SetField(target As Object, name As String, value As Object)
-        Dim t As Type = target.GetType()
-        Dim f As FieldInfo = t.GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
-        If f IsNot Nothing Then
-            f.SetValue(target, value)
-        Else
-            t.GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(target, value)
-        End If
-    End Sub
 End Class

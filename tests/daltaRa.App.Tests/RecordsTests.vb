@@ -80,16 +80,6 @@ Public NotInheritable Class RecordsDatabase
     Private Shared Sub Handled(sender As Object, e As Threading.ThreadExceptionEventArgs)
     End Sub
 
-    Private Shared Sub CopyFolder(from As String, [to] As String)
-        Directory.CreateDirectory([to])
-        For Each file As String In Directory.GetFiles(from)
-            IO.File.Copy(file, Path.Combine([to], Path.GetFileName(file)), True)
-        Next
-        For Each folder As String In Directory.GetDirectories(from)
-            CopyFolder(folder, Path.Combine([to], Path.GetFileName(folder)))
-        Next
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveHandler Application.ThreadException, AddressOf Handled
         ActiveSession.User.Username = String.Empty
@@ -125,10 +115,6 @@ Friend NotInheritable Class Answers
         timer.Start()
     End Sub
 
-    Private Shared Function All(control As Control) As IEnumerable(Of Control)
-        Return control.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(All(c)))
-    End Function
-
     Private Sub Answer(sender As Object, e As EventArgs)
         For Each form As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).ToList()
             If form.Text = "Save As" Then
@@ -136,12 +122,12 @@ Friend NotInheritable Class Answers
                 ' tick answers (Other).
                 If Not saved.Add(form) Then Continue For
                 ' The file name box comes after the file type box.
-                Dim name As ComboBox = All(form).OfType(Of ComboBox)().Last(Function(c) c.Text.Contains("."))
+                Dim name As ComboBox = FindAll(form).OfType(Of ComboBox)().Last(Function(c) c.Text.Contains("."))
                 name.Text = Path.Combine(folder, Path.GetFileName(name.Text))
-                Dim save As Button = All(form).OfType(Of Button)().First(Function(b) b.Text = "Save")
+                Dim save As Button = FindAll(form).OfType(Of Button)().First(Function(b) b.Text = "Save")
                 form.BeginInvoke(Sub() save.PerformClick())
             ElseIf TypeOf form Is daltaRa.FrmDialog Then
-                Dim reply As daltaRa.but_SimpleButton = All(form).OfType(Of daltaRa.but_SimpleButton)().FirstOrDefault(Function(b) b.Visible AndAlso replies.Contains(b.Text))
+                Dim reply As daltaRa.but_SimpleButton = FindAll(form).OfType(Of daltaRa.but_SimpleButton)().FirstOrDefault(Function(b) b.Visible AndAlso replies.Contains(b.Text))
                 If reply IsNot Nothing Then GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {reply, EventArgs.Empty})
             ElseIf Other IsNot Nothing Then
                 Other(form)

@@ -34,16 +34,6 @@ Public NotInheritable Class ResourcesDatabase
         daltaRaSpecialFolders.CheckFolderExists(daltaRaSpecialFolders.CalibDataFolder)
     End Sub
 
-    Private Shared Sub CopyFolder(from As String, [to] As String)
-        Directory.CreateDirectory([to])
-        For Each file As String In Directory.GetFiles(from)
-            IO.File.Copy(file, Path.Combine([to], Path.GetFileName(file)), True)
-        Next
-        For Each folder As String In Directory.GetDirectories(from)
-            CopyFolder(folder, Path.Combine([to], Path.GetFileName(folder)))
-        Next
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
         SysData.Dispose()
         AuditTrailsData.CleanUpAfterTesting()
@@ -65,10 +55,6 @@ End Class
 Public Class ResourcesTests
     Implements IClassFixture(Of ResourcesDatabase)
 
-    Private Shared Function Call_(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
-    End Function
-
     Private Shared Function Fit(name As String, ParamArray args As Object()) As Single()
         Return GetType(daltaRa.DeckCalibration).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, args)
     End Function
@@ -89,7 +75,7 @@ Public Class ResourcesTests
             ' The rack stands over mat 3; a press on it chooses its class.
             Dim rack As daltaRa.pnl_SimplePanel = page.Deck.Controls.OfType(Of daltaRa.pnl_SimplePanel)().Single()
             Assert.Equal(2 * rack.Width, rack.Left)
-            Call_(page, "Rack_Click", rack, Nothing)
+            Invoke(page, "Rack_Click", rack, Nothing)
             Assert.True(vialRack.HLState)
             Assert.Equal("24 x 2mL Vial Rack", page.Toolname.Text)
         End Using
@@ -108,7 +94,7 @@ Public Class ResourcesTests
         Using choice As New daltaRa.Deck_Tools()
             choice.LoadFormSelect(Nothing, New List(Of EnumToolType) From {EnumToolType.XT_Dispenser}, Nothing, daltaRa.Declarations.Data_Display.Unregister, False)
             Assert.Equal({"Probe Dispenser", "    Probe Dispenser"}, choice.ButList.Select(Function(b) b.Text).ToArray())
-            Call_(choice, "ToolRow_Click", choice.ButList(1), EventArgs.Empty)
+            Invoke(choice, "ToolRow_Click", choice.ButList(1), EventArgs.Empty)
             choice.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Select"}, EventArgs.Empty)
             Assert.Equal("0150:#0150", Msg.dialogMessage)
         End Using
@@ -143,7 +129,7 @@ Public Class ResourcesTests
         Dim page As New daltaRa.Deck_Register()
         page.LoadForm(daltaRa.Declarations.RegType.Tools, 3, "SN-4711", "0050")
         page.Toolname.Text = "Syringe 4711"
-        Call_(page, "RegTool_Click", New daltaRa.but_SimpleButton With {.Tag = "ToolReg"}, EventArgs.Empty)
+        Invoke(page, "RegTool_Click", New daltaRa.but_SimpleButton With {.Tag = "ToolReg"}, EventArgs.Empty)
 
         Dim tool As DbTool = SysData.UofW.Tools.GetSingle("SN-4711")
         Assert.True(tool.IsRegistered)
@@ -169,7 +155,7 @@ Public Class ResourcesTests
                 Assert.True(Mode.IsDemo)
 
                 Calibration.Instance.SetCalibAxis("010000")
-                Call_(New daltaRa.DeckCalibration(), "Run", "1001")
+                Invoke(New daltaRa.DeckCalibration(), "Run", "1001")
                 Dim measured As Single = Calibration.Instance.ZOffset
                 Calibration.Instance.ZOffset = 0
 
@@ -215,5 +201,4 @@ Public Class ResourcesTests
         Dim p As Single() = Fit("FitPlane", dx, x, y)
         Assert.Equal({1.2F, 0.001F, 0.0005F}, p.Select(Function(v) CSng(Math.Round(v, 5))).ToArray())
     End Sub
-
 End Class

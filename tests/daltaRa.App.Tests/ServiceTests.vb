@@ -25,8 +25,4 @@ Public Class ServiceTests
             viewer.Close()
         End Using
     End Sub
-
-    Private Shared Function FindAll(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(FindAll(c)))
-    End Function
 End Class

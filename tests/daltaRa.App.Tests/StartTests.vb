@@ -157,22 +157,4 @@ Public Class StartTests
         Assert.False(Invoke(again, "CheckUserPassword", "Daltara02", False))
         Assert.True(Invoke(again, "CheckUserPassword", "Daltara01", False))
     End Sub
-
-    Private Shared Function Invoke(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
-    End Function
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(target)
-    End Function
-
-    Private Shared Sub SetField(target As Object, name As String, value As Object)
-        Dim t As Type = target.GetType()
-        Dim f As FieldInfo = t.GetField(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance)
-        If f IsNot Nothing Then
-            f.SetValue(target, value)
-        Else
-            t.GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).SetValue(target, value)
-        End If
-    End Sub
 End Class
