@@ -232,7 +232,9 @@ Public Class RecordsTests
         ' The viewer shows the export's messages (its graphic command handler), as in the program.
         Using viewer As New daltaRa.Viewer_AuditTrails(), answers As New Answers(folder, "OK")
             viewer.Loadform(Nothing)
-            Using exporter As New daltaRa.PresentationLayer.Views.AuditTrailsExporterForm(DateTime.Today)
+            Using exporter As New daltaRa.PresentationLayer.Views.AuditTrailsExporterForm(DateTime.Today.AddDays(-1))
+                ' The day picked in the single-day mode, which the end date follows.
+                Field(Of DateTimePicker)(exporter, "startDatePicker").Value = DateTime.Today
                 exporter.GetType().GetMethod("Export_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(exporter, {exporter, EventArgs.Empty})
             End Using
             viewer.Back_Click(viewer.but_back_new, EventArgs.Empty)

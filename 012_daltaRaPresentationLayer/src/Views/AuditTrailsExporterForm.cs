@@ -227,6 +227,8 @@ namespace daltaRa.PresentationLayer.Views
             this.startDatePicker.Enabled = true;
             this.startDatePicker.Value = selectedDate;
             this.startDatePicker.CloseUp += new EventHandler(this.StartDatePicker_CloseUp);
+            // Mono's picker raises no CloseUp: a date picked is followed on ValueChanged too.
+            this.startDatePicker.ValueChanged += new EventHandler(this.StartDatePicker_CloseUp);
             this.startDatePanel.Controls.Add(this.startDatePicker);
 
 
