@@ -62,7 +62,7 @@ namespace daltaRa
         }
 
         /// <summary>
-        /// When aspVol is null, every output target gets the task's gV_Aliquot_Vol; otherwise the
+        /// When aspVol is null, every output target gets the task's VOLUME; otherwise the
         /// caller's array is used as given. Any exception is reported as CommandRunError.
         /// </summary>
         public TaskCompletion ValidateVolumes(wfTaskBase task, float[] aspVol = null)
@@ -96,11 +96,11 @@ namespace daltaRa
                     if (aspVol == null)
                     {
                         // One entry per output target. For example, 4 outputs with an aliquot of
-                        // 50 give {50, 50, 50, 50}.
+                        // 50 give {50, 50, 50, 50}. The aliquot tasks keep that volume as VOLUME.
                         aliquot_Volume = new float[requiredOutputs];
                         for (int n = 0; n < requiredOutputs; n++)
                         {
-                            aliquot_Volume[n] = task.Variables[EnumVarName.gV_Aliquot_Vol].SingleValue;
+                            aliquot_Volume[n] = task.Variables[EnumVarName.VOLUME].SingleValue;
                         }
                     }
                     else

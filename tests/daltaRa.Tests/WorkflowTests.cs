@@ -171,6 +171,53 @@ namespace daltaRa.Tests
             Assert.All(workflow.GetTaskList(), task => Assert.True(task.Completed));
         }
 
+        /// <summary>
+        /// Validate of one task group (its tasks take each sample in turn): Aliquot Sample, then two
+        /// addition tasks, each given its tool, tubes and volume.
+        /// </summary>
+        [Fact]
+        public void AValidationRunChecksEveryLiquidTaskOfAGroup()
+        {
+            ConnectInstrument();
+            // As the editor saves it: three 24 x 2 mL vial racks holding the samples, the output
+            // tubes and the diluent and reagent source, a deck group each.
+            string xml = @"<Workflow><Header Name=""Aliquot and add"" Version=""1.1"" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />
+  <Racks>
+    <Rack ObjHeight=""32"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" />
+    <Rack ObjHeight=""32"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" />
+    <Rack ObjHeight=""32"" Index=""2"" ClassID=""0010"" Position=""2"" SetVolume=""2000"" />
+  </Racks>
+  <DeckGroups>
+    <DeckGroup GroupNo=""1"" ObjType=""TUBE"" StartPos=""0"" EndPos=""3"" StartRack=""0"" EndRack=""0"" ObjCount=""4"" Name=""Samples"" />
+    <DeckGroup GroupNo=""2"" ObjType=""TUBE"" StartPos=""0"" EndPos=""3"" StartRack=""1"" EndRack=""1"" ObjCount=""4"" Name=""Outputs"" />
+    <DeckGroup GroupNo=""3"" ObjType=""TUBE"" StartPos=""0"" EndPos=""0"" StartRack=""2"" EndRack=""2"" ObjCount=""1"" Name=""Source"" />
+  </DeckGroups>
+  <TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Group""><Tasks>
+    <Task TaskID=""TKD002"" Name=""Aliquot Sample"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""#0210"" ToolClass=""0210"" InputGroupIndex=""1"" AuxGroupIndex=""-1"" OutputGroupIndex=""2"">
+      <Variables><Variable Name=""VOLUME"" Value=""50"" /></Variables></Task>
+    <Task TaskID=""TKD009"" Name=""Add Diluent"" GroupNo=""0"" TaskNo=""1"" ToolSerialNo=""#0200"" ToolClass=""0200"" InputGroupIndex=""-1"" AuxGroupIndex=""3"" OutputGroupIndex=""2"">
+      <Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>
+    <Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""2"" ToolSerialNo=""#0200"" ToolClass=""0200"" InputGroupIndex=""-1"" AuxGroupIndex=""3"" OutputGroupIndex=""2"">
+      <Variables><Variable Name=""TRANSFER_VOL"" Value=""20"" /></Variables></Task>
+  </Tasks></TaskGroup></TaskGroups></Workflow>";
+            wfWorkflow workflow = wfWorkflow.Create();
+            workflow.LoadFromXMLStream(new MemoryStream(Encoding.UTF8.GetBytes(xml)), wfLoadOptions.All);
+            Assert.False(workflow.HasLoadErrors, workflow.LoadError);
+            foreach (int g in new[] { 1, 3 })
+                foreach (var tube in workflow.DeckGroups[g].DeckObjects)
+                    tube.SetTubeVolume = 1000;
+            // As the editor's Validate: the tube counts, then the run in validation mode.
+            wfValidator.Instance.ValidateWorkflow(workflow);
+            using (var run = new WorkflowRunViewController(SysData.DataContext))
+            {
+                run.Workflow = workflow;
+                run.StartValidation();
+            }
+
+            // Each task took its validation step (its settings read for the volume check) and ended.
+            Assert.All(workflow.GetTaskList(), task => Assert.True(task.VarValuesSet && task.Completed, task.Name));
+        }
+
         [Fact]
         public void ARunAgainstTheInstrumentCompletesAndWritesItsRecordAndReport()
         {

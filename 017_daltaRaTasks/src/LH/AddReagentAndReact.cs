@@ -170,6 +170,9 @@ namespace daltaRa.Tasks.LH
       /// </summary>
       public override TaskCompletion Execute()
       {
+         // A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+         if (ProcessMode == EnumProcessMode.VALIDATE)
+            return ExecuteValidation();
          // Execute repeats the LiquidID and source/target setup, so it does not depend on
          // validation having run first.
          CommandBase.LiquidID = "Reagent";
@@ -335,6 +338,9 @@ namespace daltaRa.Tasks.LH
       /// </summary>
       public override TaskCompletion Execute()
       {
+         // A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+         if (ProcessMode == EnumProcessMode.VALIDATE)
+            return ExecuteValidation();
          // Execute repeats the setup done in validation, so either method can be called first.
          CommandBase.LiquidID = "Diluent";
          SetSourceAndTarget(EnumGroupType.INPUT_LIQUID_TYPE, EnumGroupType.OUTPUTA_LIQUID_TYPE);
@@ -489,6 +495,9 @@ namespace daltaRa.Tasks.LH
       /// </summary>
       public override TaskCompletion Execute()
       {
+         // A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+         if (ProcessMode == EnumProcessMode.VALIDATE)
+            return ExecuteValidation();
          CommandBase.LiquidID = "Internal Standard";
          SetSourceAndTarget(EnumGroupType.INPUT_LIQUID_TYPE, EnumGroupType.OUTPUTA_LIQUID_TYPE);
          LH_Addition_BaseProcedure Proc = new LH_Addition_BaseProcedure();
@@ -805,6 +814,9 @@ namespace daltaRa.Tasks.LH
       /// </summary>
       public override TaskCompletion Execute()
       {
+         // A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+         if (ProcessMode == EnumProcessMode.VALIDATE)
+            return ExecuteValidation();
          // The same source and target pair is set as in validation.
          CommandBase.LiquidID = "Surrogate";
          SetSourceAndTarget(EnumGroupType.INPUT_LIQUID_TYPE, EnumGroupType.OUTPUTA_LIQUID_TYPE);

@@ -144,6 +144,9 @@ namespace daltaRa.Tasks.LH
 
 		public override TaskCompletion Execute()
 		{
+			// A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+			if (ProcessMode == EnumProcessMode.VALIDATE)
+				return ExecuteValidation();
 			CommandBase.LiquidID = "Sample";
 			MultiVolumeMode = false;
 			SetSourceAndTarget(EnumGroupType.INPUT, EnumGroupType.OUTPUT);

@@ -288,11 +288,14 @@ namespace daltaRa.Tasks.LH
 
                     tCode = VolumeValidation_V2.Instance.ValidateVolumes(task, task.AspirateVolumes);
 
-                    // The task completes at the last output object or as soon as validation skips.
-                    if (task.OutputDeckGroup.IsAtEndObj(true, -1) || tCode == TaskCompletion.Skipped)
+                    // The task completes at the last output object, as soon as validation skips, or
+                    // when it takes no action (None) for the task's function, as then nothing steps
+                    // through the output group.
+                    if (task.OutputDeckGroup.IsAtEndObj(true, -1) || tCode == TaskCompletion.Skipped || tCode == TaskCompletion.None)
                         task.Completed = true;
 
-                    if (tCode != TaskCompletion.OK)
+                    // As in the aliquot procedure, None (no action taken) reports nothing found.
+                    if (tCode != TaskCompletion.OK && tCode != TaskCompletion.None)
                         return tCode;
 
                     return TaskCompletion.OK;
@@ -452,32 +455,32 @@ namespace daltaRa.Tasks.LH
                     }
                 }
 
-                // This check uses the instance's own Variables, not task.Variables, unlike the
-                // lines around it.
+                // The vortex settings are read from the task under the names
+                // VortexMix.LoadMixOptionsVariables adds them.
                 TaskData.VortexMixer.matSpan = "";
-                if (Variables.Contains(EnumVarName.VortexMixType))
+                if (task.Variables.Contains(EnumVarName.MIX_TYPE))
                 {
-                    TaskData.VortexMixer.matSpan = Variables[EnumVarName.VortexMixType].Value;
+                    TaskData.VortexMixer.matSpan = task.Variables[EnumVarName.MIX_TYPE].Value;
                 }
                 TaskData.VortexMixer.acceleration = 0;
-                if (task.Variables.Contains(EnumVarName.VortexMix_Acceleration))
+                if (task.Variables.Contains(EnumVarName.MIX_ACCEL_TIME))
                 {
-                    TaskData.VortexMixer.acceleration = task.Variables[EnumVarName.VortexMix_Acceleration].IntegerValue;
+                    TaskData.VortexMixer.acceleration = task.Variables[EnumVarName.MIX_ACCEL_TIME].IntegerValue;
                 }
                 TaskData.VortexMixer.speed = 0;
-                if (task.Variables.Contains(EnumVarName.VortexMix_Speed))
+                if (task.Variables.Contains(EnumVarName.MIX_SPEED))
                 {
-                    TaskData.VortexMixer.speed = task.Variables[EnumVarName.VortexMix_Speed].IntegerValue;
+                    TaskData.VortexMixer.speed = task.Variables[EnumVarName.MIX_SPEED].IntegerValue;
                 }
                 TaskData.VortexMixer.time = 0;
-                if (task.Variables.Contains(EnumVarName.VortexMix_Time))
+                if (task.Variables.Contains(EnumVarName.MIX_TIME))
                 {
-                    TaskData.VortexMixer.time = task.Variables[EnumVarName.VortexMix_Time].IntegerValue;
+                    TaskData.VortexMixer.time = task.Variables[EnumVarName.MIX_TIME].IntegerValue;
                 }
                 TaskData.VortexMixer.waitForCompletion = false;
-                if (task.Variables.Contains(EnumVarName.VortexMix_Complete))
+                if (task.Variables.Contains(EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING))
                 {
-                    TaskData.VortexMixer.waitForCompletion = task.Variables[EnumVarName.VortexMix_Complete].BoolValue;
+                    TaskData.VortexMixer.waitForCompletion = task.Variables[EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING].BoolValue;
                 }
 
                 //Set mix values for sync call.....

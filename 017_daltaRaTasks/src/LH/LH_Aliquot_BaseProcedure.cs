@@ -449,14 +449,18 @@ namespace daltaRa.Tasks.LH
                     // -----------------------------------------------------------------------------------------               
                     rt = VolumeValidation_V2.Instance.ValidateVolumes(task, task.Variables[EnumVarName.VOLUME].SingleValue);
 
-                    // The task is marked completed once validation reaches the last output object.
-                    if (task.OutputDeckGroup.IsAtEndObj())
+                    // The task is marked completed once validation reaches the last output object,
+                    // or when the volume validation takes no action (None) for its function, as
+                    // then nothing steps through the output group.
+                    if (task.OutputDeckGroup.IsAtEndObj() || rt == TaskCompletion.None)
                         task.Completed = true;
 
                     if (rt != TaskCompletion.None)
                         return rt;
 
-                    return TaskCompletion.None;
+                    // Nothing found: the run goes on with the group's next task (it ends the
+                    // group on any result but Success).
+                    return TaskCompletion.OK;
                 }
                 else
                     return TaskCompletion.SourceNotFound;
@@ -571,28 +575,30 @@ namespace daltaRa.Tasks.LH
                         TaskData.mixMethod = task.Variables[EnumVarName.MixMethod].Value;
                 }
 
-                if (task.Variables.Contains(EnumVarName.MatrixSpanSelector))
-                    TaskData.VortexMixer.matSpan = task.Variables[EnumVarName.MatrixSpanSelector].Value;
+                // The vortex settings are read under the names VortexMix.LoadMixOptionsVariables
+                // adds them.
+                if (task.Variables.Contains(EnumVarName.MIX_TYPE))
+                    TaskData.VortexMixer.matSpan = task.Variables[EnumVarName.MIX_TYPE].Value;
                 else
                     TaskData.VortexMixer.matSpan = "";
 
-                if (task.Variables.Contains(EnumVarName.MatrixAcceleration))
-                    TaskData.VortexMixer.acceleration = task.Variables[EnumVarName.MatrixAcceleration].IntegerValue;
+                if (task.Variables.Contains(EnumVarName.MIX_ACCEL_TIME))
+                    TaskData.VortexMixer.acceleration = task.Variables[EnumVarName.MIX_ACCEL_TIME].IntegerValue;
                 else
                     TaskData.VortexMixer.acceleration = 0;
 
-                if (task.Variables.Contains(EnumVarName.MatrixSpeed))
-                    TaskData.VortexMixer.speed = task.Variables[EnumVarName.MatrixSpeed].IntegerValue;
+                if (task.Variables.Contains(EnumVarName.MIX_SPEED))
+                    TaskData.VortexMixer.speed = task.Variables[EnumVarName.MIX_SPEED].IntegerValue;
                 else
                     TaskData.VortexMixer.speed = 0;
 
-                if (task.Variables.Contains(EnumVarName.MatrixMixTime))
-                    TaskData.VortexMixer.time = task.Variables[EnumVarName.MatrixMixTime].IntegerValue;
+                if (task.Variables.Contains(EnumVarName.MIX_TIME))
+                    TaskData.VortexMixer.time = task.Variables[EnumVarName.MIX_TIME].IntegerValue;
                 else
                     TaskData.VortexMixer.time = 0;
 
-                if (task.Variables.Contains(EnumVarName.MatrixWaitForCompletion))
-                    TaskData.VortexMixer.waitForCompletion = task.Variables[EnumVarName.MatrixWaitForCompletion].BoolValue;
+                if (task.Variables.Contains(EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING))
+                    TaskData.VortexMixer.waitForCompletion = task.Variables[EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING].BoolValue;
                 else
                     TaskData.VortexMixer.waitForCompletion = false;
 
