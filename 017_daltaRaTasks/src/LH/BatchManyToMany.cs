@@ -137,6 +137,9 @@ namespace daltaRa.Tasks.LH
 				SetSourceAndTarget(EnumGroupType.INPUT, EnumGroupType.OUTPUT);
 				// Abort when CheckTool resolves no tool, before anything below reads the tool.
 				if (CommandBase.TaskTool == null) { return TaskCompletion.Aborted; }
+				// A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+				if (ProcessMode == EnumProcessMode.VALIDATE)
+					return ExecuteValidation();
 				// Task options
 				float? SourceVol = Variables.Contains(EnumVarName.SOURCE_VOLUME) ? Variables[EnumVarName.SOURCE_VOLUME].SingleValue : (float?) null;
 				float? AbsorbLoops = Variables.Contains(EnumVarName.ABSORB_LOOPS) ? Variables[EnumVarName.ABSORB_LOOPS].SingleValue : (float?) null;

@@ -200,6 +200,9 @@ namespace daltaRa.Tasks.LH
                 CheckTool();
                 if (CommandBase.TaskTool == null)
                     return TaskCompletion.ToolNotFound;
+                // A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+                if (ProcessMode == EnumProcessMode.VALIDATE)
+                    return ExecuteValidation();
 
                 float autoEject = Variables.Contains(EnumVarName.EjectAfterDispense) ? Variables[EnumVarName.EjectAfterDispense].SingleValue : 0;
 

@@ -167,6 +167,9 @@ namespace daltaRa.Tasks.LH
         // A task with no output group has nothing to dispense and counts as valid, whereas a
         // missing tool fails the task.
         if (OutputDeckGroup == null) return TaskCompletion.Valid;
+        // A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+        if (ProcessMode == EnumProcessMode.VALIDATE)
+            return ExecuteValidation();
 
         // We're operating in a "SerialDispense" mode, where the "OutputDeckGroup" really is a collection of destination tubes, all possibly with different volume settings
         // we need to get the settings for each tube, so that we generate a multi-volume percent for the mix 1:4 algorithm

@@ -270,6 +270,9 @@ namespace daltaRa.Tasks.LH
                 {
                     return TaskCompletion.SUCCESS;
                 }
+                // A Validate run takes the task's validation step, as the SPE tasks' Execute does.
+                if (ProcessMode == EnumProcessMode.VALIDATE)
+                    return ExecuteValidation();
 
 				LiquidID = "Variable Dispense Reagent";
 				float dVolume = 0;
