@@ -175,14 +175,15 @@ namespace InstrumentStub
         /// Whether the head at these positions (X, Y, Z and F in mm) touches the deck, a plate's
         /// hole or the tool rack: the foot's underside
         /// (with the probe) below the deck's surface there, the probe tip outside a hole it is
-        /// in, or the probe at the tool rack's top over it.
+        /// in, or the probe at the tool rack's top over it. A foot that bears (the rack scan's
+        /// moves) rides on the deck's surface.
         /// </summary>
-        public bool Touches(float x, float y, float z, float f)
+        public bool Touches(float x, float y, float z, float f, bool bearing)
         {
             float tip = z + f + m_probe;
             float deck = m_surface + m_tiltX * x + m_tiltY * y;
             if (y <= m_toolRackY && m_probe > 0) return tip >= m_toolRackZ;
-            if (tip <= deck) return false;
+            if (tip <= deck || bearing) return false;
             // Below the deck's top only inside a plate's hole, down to its bottom.
             for (int i = 0; i < Holes.GetLength(0); i++)
             {

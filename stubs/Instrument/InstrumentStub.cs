@@ -103,6 +103,7 @@ namespace InstrumentStub
         private static readonly float[] StepsPerUnit = { 33.333f, 52.4934f, 196.85f, 196.85f, 196.85f, 56.2963f, 196.85f };
         private const int Z = 2, F = 3, G = 4, P = 6;
         private const float Keep = -1000;
+        private const float FootBearing = 9;   // the F frame's foot mode NORMALSPEEDONBEAR
         private const float PlungerTravel = 70;   // mm; the plunger homes to the end of its travel
         private readonly string m_mainVersion, m_pVersion, m_firmwareFile;
         private readonly byte m_bootMajor, m_bootMinor;
@@ -490,12 +491,14 @@ namespace InstrumentStub
 
             // The share of the way (0..1) at which the move ends.
             float end = 1, length = new[] { 0, 1, Z, F }.Max(a => Math.Abs(m_to[a] - m_from[a]));
-            bool touching = m_deck.Touches(m_from[0], m_from[1], m_from[Z], m_from[F]);
+            // The rack scan's moves (foot mode NORMALSPEEDONBEAR) run the foot bearing on the deck.
+            bool bearing = Number(f, 1) == FootBearing;
+            bool touching = m_deck.Touches(m_from[0], m_from[1], m_from[Z], m_from[F], bearing);
             int steps = (int)Math.Ceiling(length / 0.01f);
             for (int i = 1; i <= steps; i++)
             {
                 float s = (float)i / steps;
-                bool touches = m_deck.Touches(At(0, s), At(1, s), At(Z, s), At(F, s));
+                bool touches = m_deck.Touches(At(0, s), At(1, s), At(Z, s), At(F, s), bearing);
                 if (touches && (!touching || i == 1)) { end = touching ? 0 : s; break; }
                 touching = touches;
             }

@@ -52,7 +52,7 @@ Public Class DeckTests
         AddHandler answer.Tick,
             Sub()
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                    If f.Visible AndAlso TypeOf f Is daltaRa.FrmDialog Then
+                    If f.Visible AndAlso (TypeOf f Is daltaRa.FrmDialog OrElse TypeOf f Is daltaRa.CSPopup.FrmDialog) Then
                         messages.Add(AllText(f))
                         Msg.dialogReply = DialogResult.OK
                         f.Close()
@@ -128,13 +128,18 @@ Public Class DeckTests
     ''' <summary>
     ''' The deck calibration of Z (Calibrate Deck's run) on a deck whose surface lies 1 mm under the
     ''' program's base and falls 0.002 mm per mm of X: it finds the surface at each corner, and the
-    ''' offset and gradients it works out are written to the instrument (f) and read back.
+    ''' offset and gradients it works out are written to the instrument (f) and read back. The deck
+    ''' scan that follows runs on that calibration over the surface without touching it and finds
+    ''' the rack.
     ''' </summary>
     <Fact>
     Public Sub TheCalibrationIsComputedFromATiltedSurface()
-        Dim instrument As Process = StartInstrument("--surface 251 --tilt 0.002,0 --verbose")
+        Dim instrument As Process = StartInstrument("--surface 251 --tilt 0.002,0 --rack 5=0010 --verbose")
         Dim cal As Calibration = Calibration.Instance
         Dim axes As String = cal.CalibAxes
+        Dim mode As EnumProcessMode = CommandBase.ProcessMode
+        Dim messages As New List(Of String)
+        Dim answer As Timer = Answering(messages)
         Dim ended As New Threading.ManualResetEvent(False)
         Dim outcome As String = Nothing
         Dim handler As EventHandler(Of wfGraphicEventArgs) =
@@ -151,7 +156,18 @@ Public Class DeckTests
             Dim calibration As New daltaRa.DeckCalibration()
             calibration.StartAsync("1001")
             Assert.True(ended.WaitOne(TimeSpan.FromMinutes(3)), "the calibration did not end")
+            Assert.Contains(Frames, Function(line) line.StartsWith("<- f,"))
+            SyncLock Frames
+                Frames.Clear()
+            End SyncLock
+            CommandBase.ProcessMode = EnumProcessMode.EditWorkflow
+            answer.Start()
+            Dim scan As New daltaRa.Deck_Scan()
+            scan.Loadform(Nothing, Declarations.RegType.Racks, Nothing, daltaRa.Deck_Scan.Checking.DeckGroupEditor, False, Nothing, False)
+            scan.ShowDialog()
         Finally
+            answer.Stop()
+            CommandBase.ProcessMode = mode
             RemoveHandler wfGraphicRouter.Commands, handler
             cal.SetCalibAxis(axes)
             RunTests.StopInstrument(instrument)
@@ -162,7 +178,9 @@ Public Class DeckTests
         Assert.Equal(0.002F, cal.ZGradRear, 4)
         Assert.Equal(0.002F, cal.ZGradFront, 4)
         Assert.Equal(0.0F, cal.ZBackToFrontDiff, 1)
-        Assert.Contains(Frames, Function(line) line.StartsWith("<- f,"))
+        Assert.True(Msg.dialogMessage = "", Msg.dialogMessage & String.Join("|", messages))
+        Assert.DoesNotContain(Frames, Function(line) line.StartsWith("contact"))
+        Assert.Contains("0010@4", SysData.UofW.Racks.GetAll().Where(Function(r) r.IsInstalled).Select(Function(r) r.ClassID & "@" & r.Position))
     End Sub
 
 End Class
