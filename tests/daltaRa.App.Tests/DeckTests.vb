@@ -156,8 +156,9 @@ Public Class DeckTests
             Dim calibration As New daltaRa.DeckCalibration()
             calibration.StartAsync("1001")
             Assert.True(ended.WaitOne(TimeSpan.FromMinutes(3)), "the calibration did not end")
-            Assert.Contains(Frames, Function(line) line.StartsWith("<- f,"))
+            Assert.True(outcome = "", outcome)
             SyncLock Frames
+                Assert.Contains(Frames, Function(line) line.StartsWith("<- f,"))
                 Frames.Clear()
             End SyncLock
             CommandBase.ProcessMode = EnumProcessMode.EditWorkflow
@@ -173,13 +174,14 @@ Public Class DeckTests
             RunTests.StopInstrument(instrument)
         End Try
 
-        Assert.True(outcome = "", outcome)
         Assert.Equal(1.0F, cal.ZOffset, 1)
         Assert.Equal(0.002F, cal.ZGradRear, 4)
         Assert.Equal(0.002F, cal.ZGradFront, 4)
         Assert.Equal(0.0F, cal.ZBackToFrontDiff, 1)
         Assert.True(Msg.dialogMessage = "", Msg.dialogMessage & String.Join("|", messages))
-        Assert.DoesNotContain(Frames, Function(line) line.StartsWith("contact"))
+        SyncLock Frames
+            Assert.DoesNotContain(Frames, Function(line) line.StartsWith("contact"))
+        End SyncLock
         Assert.Contains("0010@4", SysData.UofW.Racks.GetAll().Where(Function(r) r.IsInstalled).Select(Function(r) r.ClassID & "@" & r.Position))
     End Sub
 
