@@ -92,7 +92,8 @@ namespace daltaRa.Accessories
                 .OrderBy(a => a.Position).ToList();
 
             int rowHeight = Math.Max(24, Font.Height * 2);
-            int top = 0;
+            // Inside the deck frame's rounded border, a row's height in.
+            int top = rowHeight;
             if (accessories.Count == 0)
             {
                 listPanel.Controls.Add(Row(deck ? "No accessory on the deck" : "No accessory in the accessories area", top, rowHeight));
@@ -101,8 +102,8 @@ namespace daltaRa.Accessories
             {
                 DbAccessoryClass accClass = SysData.UofW.AccessoryClass.GetSingle(acc.ClassID, false);
                 string position = deck ? string.Format("Deck position {0}", acc.Position) : string.Format("Area position {0}", acc.Position - K_FIRST_AREA_POSITION + 1);
-                string text = string.Format("{0}   {1}   {2}{3}", position, accClass == null ? acc.ClassID : accClass.Description, acc.AccessoryID,
-                    string.IsNullOrEmpty(acc.Version) ? "" : "   v" + acc.Version);
+                string text = string.Format("{0}   {1}   {2}{3}   {4}", position, accClass == null ? acc.ClassID : accClass.Description, acc.AccessoryID,
+                    string.IsNullOrEmpty(acc.Version) ? "" : "   v" + acc.Version, acc.Comms);
                 listPanel.Controls.Add(Row(text, top, rowHeight));
                 top += rowHeight;
             }
@@ -114,8 +115,9 @@ namespace daltaRa.Accessories
             return new CustomLabel
             {
                 Text = text,
-                Location = new Point(0, top),
-                Size = new Size(listPanel.ClientSize.Width, height),
+                Location = new Point(height, top),
+                Size = new Size(listPanel.ClientSize.Width - 2 * height, height),
+                ForeColor = Color.Black,
                 Anchor = AnchorStyles.Left | AnchorStyles.Right | AnchorStyles.Top,
                 TextAlign = ContentAlignment.MiddleLeft,
             };

@@ -236,11 +236,23 @@ Partial Public Class Deck_Accessories
         ' keep their own index-based position.
         For i As Integer = 0 To AccHolder.Count - 1
             If AccHolder(i).Name > String.Empty Then
-                ' Only field 1 of the comma-separated holder Name is stored as the accessory ID.
-                db.Add(DbAccessory.Create(GetSplit(1, AccHolder(i).Name, ",", False), i + 16, ""))
+                ' Only field 1 of the comma-separated holder Name is stored as the accessory ID. It
+                ' takes its class's comms type ("A": on the accessory bus) and, being in the area,
+                ' is available: ResetAccessoryComms then finds it on the bus.
+                Dim classID As String = GetSplit(1, AccHolder(i).Name, ",", False)
+                Dim accessory As DbAccessory = DbAccessory.Create(classID, i + 16, If(SysData.UofW.AccessoryClass.GetSingle(classID, False)?.CommsType, ""))
+                accessory.IsAvailable = True
+                db.Add(accessory)
             End If
         Next
         db.SaveChanges()
+        ' The bus is reached through the instrument: each saved accessory's comms (its ports and
+        ' address) are found anew.
+        If daltaRaSampler.Instance.IsConnected Then
+            Header_New.SubHeaderText(pnlHeader, "Finding the accessories on the accessory bus")
+            Me.Refresh()
+            Accessories.AccessoryBase.ResetAccessoryComms()
+        End If
     End Sub
 
     ' DisplayFunctionButs function sets up all pageitems

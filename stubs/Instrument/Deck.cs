@@ -8,6 +8,8 @@
 //   --probe <mm>                              the calibration probe fitted below the foot (0: none)
 //   --toolrack <y>,<z>                        the tool rack's face (Y) and top (head Z + foot F + probe; 113)
 //   --accessory <area position>=<class>       an accessory in the accessories area (positions 1..7), its RFID tag holding its class
+//   --bus [<out>,<in>,]<address>=<class>[:<serial>]  an accessory cabled to the accessory bus at digital out and in
+//                                             ports (1,1 when not given) and address, of that class (and serial)
 // The deck positions are 55 mm bays from X 0, their tags at the bay's start + 3.48 mm along the
 // front edge; the tool rack slots are 40 mm apart from X 90, their tags beside their magnets; the
 // accessories area's positions are 55 mm bays along Y at the deck's left (X 20), their tags mid-bay.
@@ -34,6 +36,7 @@ namespace InstrumentStub
         private readonly Dictionary<int, string> m_racks = new Dictionary<int, string>();
         private readonly Dictionary<int, string[]> m_tools = new Dictionary<int, string[]>();
         private readonly Dictionary<int, string> m_accessories = new Dictionary<int, string>();
+        private readonly Dictionary<string, string[]> m_bus = new Dictionary<string, string[]>();
         private float m_surface = 252, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 113;
 
         /// <summary>Takes one setting (name without the dashes, value); false when it is not a deck setting.</summary>
@@ -53,6 +56,11 @@ namespace InstrumentStub
                 case "accessory":
                     if (pair.Length < 2 || pair[1] == "") m_accessories.Remove(int.Parse(pair[0]));
                     else m_accessories[int.Parse(pair[0])] = pair[1];
+                    return true;
+                case "bus":
+                    string place = pair[0].Contains(",") ? pair[0] : "1,1," + pair[0];
+                    if (pair.Length < 2 || pair[1] == "") m_bus.Remove(place);
+                    else m_bus[place] = pair[1].Split(':');
                     return true;
                 case "surface": m_surface = Parse(value); return true;
                 case "tilt": m_tiltX = Parse(value.Split(',')[0]); m_tiltY = Parse(value.Split(',')[1]); return true;
@@ -168,6 +176,12 @@ namespace InstrumentStub
         }
 
         #endregion
+
+        /// <summary>The class (and serial) of the accessory on the bus at "out port,in port,address", or null.</summary>
+        public string[] OnBus(string place)
+        {
+            return m_bus.TryGetValue(place, out string[] placed) ? placed : null;
+        }
 
         #region Contact
 

@@ -10,8 +10,8 @@
 // the deck (Deck.cs: a FAULT with the bumper fault, cleared by 'a'), where the firmware's RFID
 // polling (v,3,1) sees a rack tag, or when braked or aborted (C). Other moves (t, L, e, r) finish
 // at once. The positions it reports (Y, in steps) follow them. The RFID reader (v) reads the tag
-// within its reach; the HED sensor reports a tool's magnet (state TOOLFOUND while moving). A vortex
-// mixer and a temperature controller answer on its accessory bus (M).
+// within its reach; the HED sensor reports a tool's magnet (state TOOLFOUND while moving). On its
+// accessory bus (M) the accessories that --bus places answer (a vortex mixer, a temperature controller).
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -29,6 +29,7 @@ namespace InstrumentStub
             "       [--p-version <text>] [--bootloader-version <major.minor>] [--eeprom <address>=<value>]...\n" +
             "       [--firmware <file>] [--verbose] [--rack <position>=<class>]... [--tool <slot>=<class>:<serial>]...\n" +
             "       [--surface <z>] [--tilt <per mm X>,<per mm Y>] [--probe <mm>] [--toolrack <y>,<z>] [--accessory <position>=<class>]...\n" +
+            "       [--bus [<out port>,<in port>,]<address>=<class>[:<serial>]]...\n" +
             "  --link       where the serial line is linked, e.g. <program folder>/COM7 for the program's COM7\n" +
             "  --offline    EEPROM 21, the offline flag (1 = demo dongle); default 0\n" +
             "  --eeprom 403=0  starts in the bootloader (no application firmware)\n" +
@@ -118,11 +119,16 @@ namespace InstrumentStub
         // The RFID reader: what its last read found (sent on v,0), and the firmware's tag polling.
         private string m_rfidBuffer = string.Empty;
         private bool m_tagPolling, m_rfidBlocked;
-        // The accessories on the bus (M).
-        private int m_mixerSeconds;
-        private DateTime m_mixerRunsUntil = DateTime.MinValue;
-        private bool m_heaterCoolerRunning;
-        private float m_heaterCoolerSetpoint = 2000;
+        // What the accessories on the bus (M) hold, by their place ("<out port>,<in port>,<address>=<class>[:<serial>]").
+        private sealed class BusAccessory
+        {
+            public readonly Dictionary<int, string> Eeprom = new Dictionary<int, string>();
+            public int MixerSeconds;
+            public DateTime MixerRunsUntil = DateTime.MinValue;
+            public bool HeaterCoolerRunning;
+            public float HeaterCoolerSetpoint = 2000;
+        }
+        private readonly Dictionary<string, BusAccessory> m_bus = new Dictionary<string, BusAccessory>();
 
         // Bootloader state: which processor it programs ('M' main, 'P' secondary), or none.
         private char m_bootTarget;
@@ -349,7 +355,7 @@ namespace InstrumentStub
                     break;
 
                 case 'M':   // accessory pass-through: M,out port,in port,<address><command> EOT
-                    Accessory(string.Join(",", f.Skip(3)));
+                    Accessory(Arg(f, 1) + "," + Arg(f, 2), string.Join(",", f.Skip(3)));
                     break;
 
                 default:    // moves, pumps, switches, LEDs...: accepted
@@ -359,38 +365,58 @@ namespace InstrumentStub
         }
 
         /// <summary>
-        /// The accessory bus: a vortex mixer at address 1 and a temperature controller at address 2
-        /// (other addresses give the ack with no reply). An accessory echoes its address and the
-        /// command letter, then its data and EOT; W gives its class.
+        /// The accessory bus: the accessory that the deck's --bus places at these ports and address
+        /// answers (elsewhere the ack with no reply, as where nothing is cabled). It echoes its
+        /// address and the command letter, then its data and EOT: W gives its class, E0/E1 with
+        /// an address character read and write its EEPROM (45 its serial); the temperature
+        /// controller (7720) answers its own commands, any other class those of the vortex mixer.
         /// </summary>
-        private void Accessory(string message)
+        private void Accessory(string ports, string message)
         {
             string address = new string(message.TakeWhile(char.IsDigit).ToArray());
             string command = message.Substring(address.Length).TrimEnd('\x04');
+            string place = ports + "," + address;
+            string[] placed = m_deck.OnBus(place);
+            if (placed == null || command.Length == 0)
+            {
+                Reply("M", 0);
+                return;
+            }
+            // An accessory placed anew (typed on the input) starts afresh.
+            string key = place + "=" + string.Join(":", placed);
+            if (!m_bus.TryGetValue(key, out BusAccessory acc))
+            {
+                m_bus[key] = acc = new BusAccessory();
+                if (placed.Length > 1) acc.Eeprom[45] = placed[1];
+            }
             string data;
-            if (command.Length == 0) data = null;
-            else if (address == "1") data = VortexMixer(command[0], command.Substring(1));
-            else if (address == "2") data = HeaterCooler(command[0], command.Substring(1));
-            else data = null;
-            if (data == null) Reply("M", 0);
-            else Reply("M", 0, address + command[0] + data + "\x04");
+            if (command[0] == 'W') data = placed[0];
+            else if (command[0] == 'E' && command.Length > 2) data = Eeprom(acc, command[1] == '1', command[2], command.Substring(3));
+            else if (placed[0] == "7720") data = HeaterCooler(acc, command[0], command.Substring(1));
+            else data = VortexMixer(acc, command[0], command.Substring(1));
+            Reply("M", 0, address + command[0] + data + "\x04");
+        }
+
+        private static string Eeprom(BusAccessory acc, bool write, char address, string value)
+        {
+            if (write) acc.Eeprom[address] = value;
+            return write ? ((char)20).ToString() : acc.Eeprom.TryGetValue(address, out string stored) ? stored : "0";
         }
 
         /// <summary>
         /// Q gives the state ('0' + 6 idle, + 10 running); A, S and T set acceleration, speed and
         /// run time, G runs for that time, X stops; these answer the success code 20.
         /// </summary>
-        private string VortexMixer(char letter, string value)
+        private string VortexMixer(BusAccessory acc, char letter, string value)
         {
             const char Success = (char)20;
             switch (letter)
             {
-                case 'W': return "7505";
                 case 'F': return "1-4";
-                case 'Q': return ((char)('0' + (DateTime.Now < m_mixerRunsUntil ? 10 : 6))).ToString();
-                case 'T': m_mixerSeconds = (int)Number(new[] { value }, 0); return Success.ToString();
-                case 'G': m_mixerRunsUntil = DateTime.Now.AddSeconds(m_mixerSeconds); return Success.ToString();
-                case 'X': m_mixerRunsUntil = DateTime.MinValue; return Success.ToString();
+                case 'Q': return ((char)('0' + (DateTime.Now < acc.MixerRunsUntil ? 10 : 6))).ToString();
+                case 'T': acc.MixerSeconds = (int)Number(new[] { value }, 0); return Success.ToString();
+                case 'G': acc.MixerRunsUntil = DateTime.Now.AddSeconds(acc.MixerSeconds); return Success.ToString();
+                case 'X': acc.MixerRunsUntil = DateTime.MinValue; return Success.ToString();
                 default: return Success.ToString();
             }
         }
@@ -399,16 +425,15 @@ namespace InstrumentStub
         /// Q gives the state, 1 idle or 8 running the programme that G starts and X stops; A sets
         /// the temperature (hundredths of a degree) that J reports while it runs, 2000 otherwise.
         /// </summary>
-        private string HeaterCooler(char letter, string value)
+        private string HeaterCooler(BusAccessory acc, char letter, string value)
         {
             switch (letter)
             {
-                case 'W': return "7720";
-                case 'Q': return m_heaterCoolerRunning ? "8" : "1";
-                case 'A': m_heaterCoolerSetpoint = Number(new[] { value }, 0); return string.Empty;
-                case 'G': m_heaterCoolerRunning = true; return string.Empty;
-                case 'X': m_heaterCoolerRunning = false; return string.Empty;
-                case 'J': return Text(m_heaterCoolerRunning ? m_heaterCoolerSetpoint : 2000);
+                case 'Q': return acc.HeaterCoolerRunning ? "8" : "1";
+                case 'A': acc.HeaterCoolerSetpoint = Number(new[] { value }, 0); return string.Empty;
+                case 'G': acc.HeaterCoolerRunning = true; return string.Empty;
+                case 'X': acc.HeaterCoolerRunning = false; return string.Empty;
+                case 'J': return Text(acc.HeaterCoolerRunning ? acc.HeaterCoolerSetpoint : 2000);
                 default: return string.Empty;
             }
         }

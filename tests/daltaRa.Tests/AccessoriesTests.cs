@@ -16,7 +16,7 @@ namespace daltaRa.Tests
     /// <summary>
     /// The accessory tasks against the instrument stand-in: their accessories, reached by class ID
     /// (AccessoryBase.AccCommand), talk over the stand-in's accessory bus (a vortex mixer at
-    /// address 1, a temperature controller at address 2).
+    /// address 1, a temperature controller at address 2, as its command line places them).
     /// </summary>
     [Collection("ProgramDataFolder")]
     public class AccessoriesTests : IClassFixture<SamplerDatabase>, System.IDisposable
@@ -28,7 +28,7 @@ namespace daltaRa.Tests
         {
             string folder = System.AppDomain.CurrentDomain.BaseDirectory;
             string link = Path.Combine(folder, "COM" + Port);
-            m_instrument = Process.Start(new ProcessStartInfo("mono", string.Format("\"{0}\" --link \"{1}\" --serial 4321",
+            m_instrument = Process.Start(new ProcessStartInfo("mono", string.Format("\"{0}\" --link \"{1}\" --serial 4321 --bus 1=7505 --bus 2=7720",
                 Path.Combine(folder, "InstrumentStub.exe"), link))
             {
                 UseShellExecute = false,
