@@ -126,6 +126,52 @@ Public Class DeckTests
     End Sub
 
     ''' <summary>
+    ''' Resources > Accessories: Scan finds the accessory whose tag the instrument's accessories area
+    ''' holds at position 2; Accept saves it and finds it on the accessory bus, where the instrument
+    ''' has it at address 1 of out and in ports 1.
+    ''' </summary>
+    <Fact>
+    Public Sub TheAccessoriesPageFindsTheAccessoryInTheAreaAndOnTheBus()
+        Dim messages As New List(Of String)
+        Dim answer As Timer = Answering(messages)
+        Dim instrument As Process = StartInstrument("--accessory 2=7505 --bus 1=7505 --verbose")
+        answer.Start()
+        Try
+            ' The page menu's buttons are as high as the screen's dots per cm that the program's first
+            ' form measured when the menus were first reached; here the menus may have been reached
+            ' first (0 high, their gradient paint throws in a wait's DoEvents and ends the scan).
+            Dim menus As Reflection.FieldInfo = GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.Page_Menus_New").GetField("sbheight")
+            If CInt(menus.GetValue(Nothing)) = 0 Then
+                Using measure As New Form(), g As Drawing.Graphics = measure.CreateGraphics()
+                    menus.SetValue(Nothing, CInt(g.DpiY / 2.54))
+                End Using
+            End If
+            ' As Main opens it; once shown, Scan, then Accept (which closes it) when the scan found
+            ' an accessory (the bus search of nothing takes long), else the page is closed.
+            Dim page As New daltaRa.Deck_Accessories()
+            page.LoadForm()
+            AddHandler page.Shown,
+                Sub() page.BeginInvoke(New MethodInvoker(
+                    Sub()
+                        page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
+                        If page.AccHolder.Any(Function(holder) holder.Name <> "") Then
+                            page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Accept"}, EventArgs.Empty)
+                        Else
+                            page.Close()
+                        End If
+                    End Sub))
+            page.ShowDialog()
+        Finally
+            answer.Stop()
+            RunTests.StopInstrument(instrument)
+        End Try
+
+        Dim saved = SysData.UofW.Accessories.GetAll().Select(Function(a) a.ClassID & "@" & a.Position & " " & a.Comms).ToList()
+        Assert.True({"7505@17 A1,1,1"}.SequenceEqual(saved), String.Join(",", saved) & " " & String.Join("|", messages))
+        Assert.Contains("-> ,M,0,1W7505<EOT>", Frames)
+    End Sub
+
+    ''' <summary>
     ''' The deck calibration of Z (Calibrate Deck's run) on a deck whose surface lies 1 mm under the
     ''' program's base and falls 0.002 mm per mm of X: it finds the surface at each corner, and the
     ''' offset and gradients it works out are written to the instrument (f) and read back.
