@@ -112,7 +112,7 @@ namespace daltaRa.Accessories
 
         private Control Row(string text, int top, int height)
         {
-            return new CustomLabel
+            return new Label
             {
                 Text = text,
                 Location = new Point(height, top),

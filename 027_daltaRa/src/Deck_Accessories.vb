@@ -228,8 +228,9 @@ Partial Public Class Deck_Accessories
     Private Sub SaveInstalledAcc()
         Dim db As Database.DbAccessoryRepository = SysData.UofW.Accessories   'save the deck layout
         ' The whole stored list is cleared first, so the saved set of accessories is replaced
-        ' rather than merged.
-        If IsNothing(db) = False Then db.DeleteAll()
+        ' rather than merged. Each row is deleted through the data context, which has the
+        ' listed accessories loaded: one added again under its ID is then no duplicate key.
+        If IsNothing(db) = False Then db.DeleteAll_X()
 
         ' The stored position is the holder index plus 16, so the seven holders 0 to 6 are saved
         ' as positions 16 to 22. Holders with an empty Name are skipped, and the slots after them
