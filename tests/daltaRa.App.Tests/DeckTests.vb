@@ -167,6 +167,8 @@ Public Class DeckTests
         End Try
 
         Dim saved = SysData.UofW.Accessories.GetAll().Select(Function(a) a.ClassID & "@" & a.Position & " " & a.Comms).ToList()
+        ' A later rack scan would take the saved accessory as installed in the area.
+        SysData.UofW.Accessories.DeleteAll_X()
         Assert.True({"7505@17 A1,1,1"}.SequenceEqual(saved), String.Join(",", saved) & " " & String.Join("|", messages))
         Assert.Contains("-> ,M,0,1W7505<EOT>", Frames)
     End Sub
