@@ -228,19 +228,32 @@ Partial Public Class Deck_Accessories
     Private Sub SaveInstalledAcc()
         Dim db As Database.DbAccessoryRepository = SysData.UofW.Accessories   'save the deck layout
         ' The whole stored list is cleared first, so the saved set of accessories is replaced
-        ' rather than merged.
-        If IsNothing(db) = False Then db.DeleteAll()
+        ' rather than merged. Each row is deleted through the data context, which has the
+        ' listed accessories loaded: one added again under its ID is then no duplicate key.
+        If IsNothing(db) = False Then db.DeleteAll_X()
 
         ' The stored position is the holder index plus 16, so the seven holders 0 to 6 are saved
         ' as positions 16 to 22. Holders with an empty Name are skipped, and the slots after them
         ' keep their own index-based position.
         For i As Integer = 0 To AccHolder.Count - 1
             If AccHolder(i).Name > String.Empty Then
-                ' Only field 1 of the comma-separated holder Name is stored as the accessory ID.
-                db.Add(DbAccessory.Create(GetSplit(1, AccHolder(i).Name, ",", False), i + 16, ""))
+                ' Only field 1 of the comma-separated holder Name is stored as the accessory ID. It
+                ' takes its class's comms type ("A": on the accessory bus) and, being in the area,
+                ' is available: ResetAccessoryComms then finds it on the bus.
+                Dim classID As String = GetSplit(1, AccHolder(i).Name, ",", False)
+                Dim accessory As DbAccessory = DbAccessory.Create(classID, i + 16, If(SysData.UofW.AccessoryClass.GetSingle(classID, False)?.CommsType, ""))
+                accessory.IsAvailable = True
+                db.Add(accessory)
             End If
         Next
         db.SaveChanges()
+        ' The bus is reached through the instrument: each saved accessory's comms (its ports and
+        ' address) are found anew.
+        If daltaRaSampler.Instance.IsConnected Then
+            Header_New.SubHeaderText(pnlHeader, "Finding the accessories on the accessory bus")
+            Me.Refresh()
+            Accessories.AccessoryBase.ResetAccessoryComms()
+        End If
     End Sub
 
     ' DisplayFunctionButs function sets up all pageitems
