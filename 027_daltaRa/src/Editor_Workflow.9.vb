@@ -449,7 +449,7 @@ Partial Public Class Editor_Workflow
         ' The button text is restored after the error dialog closes, which undoes any change made
         ' by validation or the dialog.
         Dim tempText As String = sender.Text
-        ValidateMe(-1, -1, True, sender, False, False)
+        If NeedToValidate Then ValidateMe(-1, -1, True, sender, False, False)
         Header_new.Hide()
 
         ErrorDesc.LoadForm(Me)

@@ -21,7 +21,8 @@ Partial Public Class Editor_Workflow
         Try
             Select Case sender.Tag.ToString
                 Case "Error List"
-                    ValidateMe(-1, -1, True, sender, False, False)
+                    ' What Validate's run found stays listed until the workflow changes.
+                    If NeedToValidate Then ValidateMe(-1, -1, True, sender, False, False)
                     Header_new.Hide()
                     ErrorDesc.LoadForm(Me)
                     ErrorDesc.ShowDialog()

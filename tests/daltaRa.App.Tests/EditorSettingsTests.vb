@@ -74,6 +74,82 @@ Partial Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' Validate (the editor's pre-run validation: the tasks' checks, then the run in validation
+    ''' mode) of an Add Reagent and an Aliquot Sample given their tools, tubes and volumes, with
+    ''' the instrument stand-in as the demo dongle. The demo mode its connection sets would stay
+    ''' for a later connection to an instrument that leaves it as it is (DeckTests' stand-in), so
+    ''' it is put back.
+    ''' </summary>
+    <Fact>
+    Public Sub LiquidTasksGivenToolsTubesAndVolumesPassValidate()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Add Reagent", "Aliquot Sample")
+        For position As Integer = 0 To 2
+            Dim rack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(position)
+            rack.Position = position
+            rack.ClassID = "0010"
+            rack.IsInstalled = True
+            rack.RackClass = SysData.UofW.RackClasses.GetSingle("0010")
+        Next
+        SetDeckGroup(editor, 0, EnumGroupType.Aux, Sub(ge) Invoke(ge, "RackSelect", 0))
+        SetDeckGroup(editor, 0, EnumGroupType.Output, Sub(ge) Invoke(ge, "RackSelect", 1))
+        SetDeckGroup(editor, 1, EnumGroupType.Input, Sub(ge) Invoke(ge, "RackSelect", 2))
+        SetDeckGroup(editor, 1, EnumGroupType.Output, Sub(ge) Invoke(ge, "SelectGroup", 2))
+        For Each taskName As String In {"Add Reagent", "Aliquot Sample"}
+            OpenTask(editor, taskName)
+            WhenOpen(Of daltaRa.Deck_Tools)(Sub(tools)
+                                                tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b.Tag.ToString() = "Unregister"), EventArgs.Empty)
+                                                Invoke(tools, "ToolRow_Click", tools.ButList.First(Function(b) b.TagEx IsNot Nothing), EventArgs.Empty)
+                                                tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b IsNot Nothing AndAlso b.Tag.ToString() = "Select"), EventArgs.Empty)
+                                            End Sub)
+            Invoke(editor, "ButTool_Click", editor.ButTool, Nothing)
+        Next
+        Dim tasks = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks
+        tasks(0).Variables(EnumVarName.TRANSFER_VOL.ToString()).Value = "100"
+        tasks(1).Variables(EnumVarName.VOLUME.ToString()).Value = "50"
+        For g As Integer = 1 To 3
+            For Each tube In daltaRa.Declarations.EditWorkFlow.DeckGroups(g).DeckObjects
+                tube.SetTubeVolume = 1000
+            Next
+        Next
+
+        Dim demo As Boolean = Mode.IsDemo
+        Dim instrument As Process = RunTests.StartInstrument()
+        Try
+            editor.PageMenu_Click_New(MenuButton(editor, "Validate"), EventArgs.Empty)
+        Finally
+            RunTests.StopInstrument(instrument)
+            Mode.IsDemo = demo
+        End Try
+        editor.Dispose()
+        Dim statuses = daltaRa.Workflow.wfValidator.Validation_Status(0)
+        Dim found As String = String.Join(" ", statuses.Select(Function(status) status.ErrorText & status.SourceErrorText & status.OutputErrorText))
+        Assert.True(daltaRa.Validation.WorkflowValidationCompleted AndAlso Not daltaRa.Validation.Errorsfound, found)
+        Assert.DoesNotContain(statuses, Function(status) status.HasErrors OrElse status.HasSourceErrors OrElse status.HasOutputErrors)
+    End Sub
+
+    ''' <summary>
+    ''' Validate with no instrument connected: the tasks' checks pass and the run in validation
+    ''' mode stops at its first move. The Errors page lists why (it validated the tasks again, which
+    ''' dropped what the run had found).
+    ''' </summary>
+    <Fact>
+    Public Sub AFailedValidateIsListedOnTheErrorsPage()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Pause")
+        Dim task As wfTaskBase = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(0)
+        task.Variables(EnumVarName.PAUSE.ToString()).Value = "Pause Time"
+        task.Variables(EnumVarName.PAUSE_TIME.ToString()).Value = "5"
+        editor.PageMenu_Click_New(MenuButton(editor, "Validate"), EventArgs.Empty)
+        Dim listed As String = Nothing
+        WhenOpen(Of daltaRa.ErrorDesc)(Sub(errors)
+                                           listed = CType(GetField(errors, "mRtfDialog"), RichTextBox).Text
+                                           errors.Back_Click(Nothing, EventArgs.Empty)
+                                       End Sub)
+        editor.PageMenu_Click_New(MenuButton(editor, "Errors"), EventArgs.Empty)
+        editor.Dispose()
+        Assert.Contains("Error Detected while validating volumes", listed)
+    End Sub
+
+    ''' <summary>
     ''' The task's button in its group: its settings panel opens.
     ''' </summary>
     Private Shared Sub OpenTask(editor As daltaRa.Editor_Workflow, taskName As String)

@@ -15,7 +15,7 @@ Public Class RunTests
 
     Private Const Port As Integer = 7
 
-    Private Shared Function StartInstrument() As Process
+    Friend Shared Function StartInstrument() As Process
         Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
         Dim link As String = Path.Combine(folder, "COM" & Port)
         Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --link ""{1}"" --offline 1", Path.Combine(folder, "InstrumentStub.exe"), link)) With {
