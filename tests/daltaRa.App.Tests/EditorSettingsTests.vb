@@ -55,15 +55,7 @@ Partial Public Class EditorTests
     <Fact>
     Public Sub ALiquidTaskGivenAShippedToolGetsItsSettings()
         Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample")
-        OpenTask(editor, "Aliquot Sample")
-        ' "Select a tool" lists the tools of the types the task takes; the shipped default tools
-        ' are not registered.
-        WhenOpen(Of daltaRa.Deck_Tools)(Sub(tools)
-                                            tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b.Tag.ToString() = "Unregister"), EventArgs.Empty)
-                                            Invoke(tools, "ToolRow_Click", tools.ButList.First(Function(b) b.TagEx IsNot Nothing), EventArgs.Empty)
-                                            tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b IsNot Nothing AndAlso b.Tag.ToString() = "Select"), EventArgs.Empty)
-                                        End Sub)
-        Invoke(editor, "ButTool_Click", editor.ButTool, Nothing)
+        ChooseTool(editor, "Aliquot Sample")
         Dim task As wfTaskBase = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(0)
         editor.Dispose()
         Assert.Equal("0210", task.ToolClassID)
@@ -83,26 +75,13 @@ Partial Public Class EditorTests
     <Fact>
     Public Sub LiquidTasksGivenToolsTubesAndVolumesPassValidate()
         Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Add Reagent", "Aliquot Sample")
-        For position As Integer = 0 To 2
-            Dim rack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(position)
-            rack.Position = position
-            rack.ClassID = "0010"
-            rack.IsInstalled = True
-            rack.RackClass = SysData.UofW.RackClasses.GetSingle("0010")
-        Next
+        PlaceVialRacks()
         SetDeckGroup(editor, 0, EnumGroupType.Aux, Sub(ge) Invoke(ge, "RackSelect", 0))
         SetDeckGroup(editor, 0, EnumGroupType.Output, Sub(ge) Invoke(ge, "RackSelect", 1))
         SetDeckGroup(editor, 1, EnumGroupType.Input, Sub(ge) Invoke(ge, "RackSelect", 2))
         SetDeckGroup(editor, 1, EnumGroupType.Output, Sub(ge) Invoke(ge, "SelectGroup", 2))
-        For Each taskName As String In {"Add Reagent", "Aliquot Sample"}
-            OpenTask(editor, taskName)
-            WhenOpen(Of daltaRa.Deck_Tools)(Sub(tools)
-                                                tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b.Tag.ToString() = "Unregister"), EventArgs.Empty)
-                                                Invoke(tools, "ToolRow_Click", tools.ButList.First(Function(b) b.TagEx IsNot Nothing), EventArgs.Empty)
-                                                tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b IsNot Nothing AndAlso b.Tag.ToString() = "Select"), EventArgs.Empty)
-                                            End Sub)
-            Invoke(editor, "ButTool_Click", editor.ButTool, Nothing)
-        Next
+        ChooseTool(editor, "Add Reagent")
+        ChooseTool(editor, "Aliquot Sample")
         Dim tasks = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks
         tasks(0).Variables(EnumVarName.TRANSFER_VOL.ToString()).Value = "100"
         tasks(1).Variables(EnumVarName.VOLUME.ToString()).Value = "50"
@@ -139,13 +118,7 @@ Partial Public Class EditorTests
         task.Variables(EnumVarName.PAUSE.ToString()).Value = "Pause Time"
         task.Variables(EnumVarName.PAUSE_TIME.ToString()).Value = "5"
         editor.PageMenu_Click_New(MenuButton(editor, "Validate"), EventArgs.Empty)
-        Dim listed As String = Nothing
-        WhenOpen(Of daltaRa.ErrorDesc)(Sub(errors)
-                                           listed = CType(GetField(errors, "mRtfDialog"), RichTextBox).Text
-                                           errors.Back_Click(Nothing, EventArgs.Empty)
-                                       End Sub)
-        editor.PageMenu_Click_New(MenuButton(editor, "Errors"), EventArgs.Empty)
-        editor.Dispose()
+        Dim listed As String = ErrorsListed(editor)
         Assert.Contains("Error Detected while validating volumes", listed)
     End Sub
 
@@ -154,6 +127,20 @@ Partial Public Class EditorTests
     ''' </summary>
     Private Shared Sub OpenTask(editor As daltaRa.Editor_Workflow, taskName As String)
         Invoke(editor, "ButTask_click", Find(Of daltaRa.but_TaskButton)(editor, taskName), EventArgs.Empty)
+    End Sub
+
+    ''' <summary>
+    ''' The task's "Select a tool": the first tool listed of the types the task takes (the shipped
+    ''' default tools are not registered) is selected.
+    ''' </summary>
+    Private Shared Sub ChooseTool(editor As daltaRa.Editor_Workflow, taskName As String)
+        OpenTask(editor, taskName)
+        WhenOpen(Of daltaRa.Deck_Tools)(Sub(tools)
+                                            tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b.Tag.ToString() = "Unregister"), EventArgs.Empty)
+                                            Invoke(tools, "ToolRow_Click", tools.ButList.First(Function(b) b.TagEx IsNot Nothing), EventArgs.Empty)
+                                            tools.PageMenu_Click_New(tools.but_Menu.First(Function(b) b IsNot Nothing AndAlso b.Tag.ToString() = "Select"), EventArgs.Empty)
+                                        End Sub)
+        Invoke(editor, "ButTool_Click", editor.ButTool, Nothing)
     End Sub
 
     Private Shared Function SettingRow(editor As daltaRa.Editor_Workflow, label As String) As daltaRa.but_ListButton

@@ -75,14 +75,7 @@ Public Class EditorTests
         ' until a tool is chosen).
         Dim variable As wfTaskVariable = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(2).Variables("PAUSE_TIME")
         variable.Value = "90"
-        ' Configure Racks' Accept puts three 24 x 2mL vial racks on the deck.
-        For position As Integer = 0 To 2
-            Dim rack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(position)
-            rack.Position = position
-            rack.ClassID = "0010"
-            rack.IsInstalled = True
-            rack.RackClass = SysData.UofW.RackClasses.GetSingle("0010")
-        Next
+        PlaceVialRacks()
         ' Each deck group button opens the deck group editor: a click on a rack makes a new group
         ' of it, a click on a group button takes that group; Select hands it to the task.
         SetDeckGroup(editor, 0, EnumGroupType.Input, Sub(ge) Invoke(ge, "RackSelect", 0))
@@ -126,14 +119,7 @@ Public Class EditorTests
 
     <Fact>
     Public Sub ATaskWithoutItsDeckGroupIsListedInTheErrorList()
-        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample")
-        Dim listed As String = Nothing
-        WhenOpen(Of daltaRa.ErrorDesc)(Sub(errors)
-                                           listed = CType(GetField(errors, "mRtfDialog"), RichTextBox).Text
-                                           errors.Back_Click(Nothing, EventArgs.Empty)
-                                       End Sub)
-        editor.PageMenu_Click_New(MenuButton(editor, "Errors"), EventArgs.Empty)
-        editor.Dispose()
+        Dim listed As String = ErrorsListed(NewWorkflow("Aliquot Sample"))
         Assert.Contains("The Sample Tubes are not selected for this task", listed)
         ' Headed by its task.
         Assert.Contains("1.  Aliquot Sample", listed)
@@ -167,6 +153,33 @@ Public Class EditorTests
                                                Invoke(groups, "iFormDisplay_PageMenu_Click", Find(Of daltaRa.but_SimpleButton)(groups, "Select"), EventArgs.Empty)
                                            End Sub)
         Invoke(editor, "butGroup_Click", button, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' The page menu's Errors: the text the Errors page lists; the page and the editor are closed.
+    ''' </summary>
+    Private Shared Function ErrorsListed(editor As daltaRa.Editor_Workflow) As String
+        Dim listed As String = Nothing
+        WhenOpen(Of daltaRa.ErrorDesc)(Sub(errors)
+                                           listed = CType(GetField(errors, "mRtfDialog"), RichTextBox).Text
+                                           errors.Back_Click(Nothing, EventArgs.Empty)
+                                       End Sub)
+        editor.PageMenu_Click_New(MenuButton(editor, "Errors"), EventArgs.Empty)
+        editor.Dispose()
+        Return listed
+    End Function
+
+    ''' <summary>
+    ''' Configure Racks' Accept: three 24 x 2mL vial racks on the deck.
+    ''' </summary>
+    Private Shared Sub PlaceVialRacks()
+        For position As Integer = 0 To 2
+            Dim rack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(position)
+            rack.Position = position
+            rack.ClassID = "0010"
+            rack.IsInstalled = True
+            rack.RackClass = SysData.UofW.RackClasses.GetSingle("0010")
+        Next
     End Sub
 
     Private Shared Function MenuButton(editor As daltaRa.Editor_Workflow, text As String) As daltaRa.but_SimpleButton
