@@ -775,12 +775,13 @@ namespace daltaRa.Tasks.Common
         }
 
         /// <summary>
-        /// After each pass: the tool of the task is the one now in use, and it has served this
-        /// task's groups.
+        /// After each pass: a task that uses a tool keeps the tool it ran with (its TaskTool; the
+        /// held tool is another task's while a Validate moves no tools), and that tool has served
+        /// this task's groups.
         /// </summary>
         public void SetToolInfo()
         {
-            DbTool tool = CommandBase.ActiveTool;
+            DbTool tool = Tool_IsRequired ? CommandBase.TaskTool : null;
             if (tool == null)
                 return;
             if (ToolSerialNo != tool.SerialNo)

@@ -216,6 +216,15 @@ namespace daltaRa.Tests
 
             // Each task took its validation step (its settings read for the volume check) and ended.
             Assert.All(workflow.GetTaskList(), task => Assert.True(task.VarValuesSet && task.Completed, task.Name));
+
+            // Saved and opened again, each task keeps its own tool and the ranges it gives.
+            var saved = new MemoryStream();
+            workflow.SaveToXMLStream(saved);
+            wfWorkflow reopened = wfWorkflow.Create();
+            reopened.LoadFromXMLStream(new MemoryStream(saved.ToArray()), wfLoadOptions.All);
+            var tasks = reopened.GetTaskList().ToList();
+            Assert.Equal(new[] { "#0210", "#0200", "#0200" }, tasks.Select(t => t.ToolSerialNo));
+            Assert.Equal("1000", tasks[1].Variables["ToolWashVolume"].HighRange);
         }
 
         [Fact]
