@@ -119,6 +119,7 @@ namespace daltaRa.Commands
             switch (ActiveTool.ToolClass.ToolType)
             {
                 case EnumToolType.LH_Syringe:
+                case EnumToolType.DISPOSABLE_TIP: case EnumToolType.DISPOSABLE_SAMPLE_TIP: case EnumToolType.FINE_FIXED_TIP: case EnumToolType.MC384_50ul: case EnumToolType.MC384_150ul:
                     tp = LH_Syringe.Instance.ParkCommand(toolPosition, checkWash);
                     break;
                 case EnumToolType.TM_Gripper:
@@ -207,6 +208,7 @@ namespace daltaRa.Commands
             switch (TaskTool.ToolClass.ToolType)
             {
                 case EnumToolType.LH_Syringe:
+                case EnumToolType.DISPOSABLE_TIP: case EnumToolType.DISPOSABLE_SAMPLE_TIP: case EnumToolType.FINE_FIXED_TIP: case EnumToolType.MC384_50ul: case EnumToolType.MC384_150ul:
                     tp = LH_Syringe.Instance.PickupCommand(toolPosition);
                     break;
                 case EnumToolType.TM_Gripper:

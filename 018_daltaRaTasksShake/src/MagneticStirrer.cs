@@ -286,7 +286,7 @@ namespace daltaRa.Tasks.Shake
                 // The Contains check stops tasks without a MixType variable from being indexed.
                 if (taskList[i].Variables.Contains("MixType"))
                 {
-                    syringeMix = (taskList[i].Variables[EnumVarName.Tool_MixType].StringValue == "Magnetic Stirrer") ? true : false;
+                    syringeMix = (taskList[i].Variables[EnumVarName.MixType].StringValue == "Magnetic Stirrer") ? true : false;
                 }
                 if (syringeMix || taskList[i].BaseName == "Magnetic Stirrer")
                 {

@@ -1614,7 +1614,7 @@ Module Graphics_Interpreter
                     dscan.AddToolID(arg(1), arg(2), CInt(arg(0)), 0)
                 End If
 
-            Case Common.EnumGraphicCommandID.RegisterTube
+            Case Common.EnumGraphicCommandID.RegisterTube, Common.EnumGraphicCommandID.AddPlaceholderToList_14
                 ' Register tube
                 '<Message>,<Registration box>, Scan id # 
                 If IsNothing(dscan) Then Return True
@@ -1631,7 +1631,7 @@ Module Graphics_Interpreter
                     NewToolForm = Nothing
                 End If
 
-            Case Common.EnumGraphicCommandID.RegisterTest
+            Case Common.EnumGraphicCommandID.RegisterTest, Common.EnumGraphicCommandID.LockToWorkflow_15
                 ToolEditor.RegisterGenericTool(arg(0), arg(1))
 
             Case Common.EnumGraphicCommandID.ScanAbort

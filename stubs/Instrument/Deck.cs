@@ -161,6 +161,25 @@ namespace InstrumentStub
             return ToolFirstX + slot * ToolSpacing;
         }
 
+        /// <summary>The tool in the slot under the head (taken out of the rack), or null.</summary>
+        public string[] TakeTool(float x, float y)
+        {
+            int slot = m_tools.Keys.FirstOrDefault(s => Math.Abs(x - ToolX(s)) <= TagReach);
+            if (!m_tools.ContainsKey(slot) || Math.Abs(y - m_toolRackY) > TagReachY) return null;
+            string[] tool = m_tools[slot];
+            m_tools.Remove(slot);
+            return tool;
+        }
+
+        /// <summary>Leaves the tool in the empty slot under the head; false when there is none.</summary>
+        public bool PutTool(float x, float y, string[] tool)
+        {
+            int slot = (int)Math.Round((x - ToolFirstX) / ToolSpacing);
+            if (slot < 1 || Math.Abs(x - ToolX(slot)) > TagReach || m_tools.ContainsKey(slot) || Math.Abs(y - m_toolRackY) > TagReachY) return false;
+            m_tools[slot] = tool;
+            return true;
+        }
+
         /// <summary>Whether the head's HED sensor sees a tool's magnet at X, Y.</summary>
         public bool SeesToolMagnet(float x, float y)
         {

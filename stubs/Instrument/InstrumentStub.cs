@@ -8,7 +8,8 @@
 // An F move takes the time its speeds (mm/s) give, BUSY until then (the demo dongle's at once,
 // meeting nothing); it stops where the head meets
 // the deck (Deck.cs: a FAULT with the bumper fault, cleared by 'a'), where the firmware's RFID
-// polling (v,3,1) sees a rack tag, or when braked or aborted (C). Other moves (t, L, e, r) finish
+// polling (v,3,1) sees a rack tag, or when braked or aborted (C). The coupling (j) takes the tool from
+// the slot under the head and leaves it there again; the encoder (O) tells whether one is held. Other moves (t, L, e, r) finish
 // at once. The positions it reports (Y, in steps) follow them. The RFID reader (v) reads the tag
 // within its reach; the HED sensor reports a tool's magnet (state TOOLFOUND while moving). A vortex
 // mixer and a temperature controller answer on its accessory bus (M).
@@ -115,6 +116,8 @@ namespace InstrumentStub
         private DateTime m_moveStart;
         private bool m_endsInContact;
         private int m_fault;
+        // The tool in the coupling (class, serial, lock), taken from the tool rack.
+        private string[] m_heldTool;
         // The RFID reader: what its last read found (sent on v,0), and the firmware's tag polling.
         private string m_rfidBuffer = string.Empty;
         private bool m_tagPolling, m_rfidBlocked;
@@ -334,8 +337,15 @@ namespace InstrumentStub
                     Reply("r", 0);
                     break;
 
-                case 'O':   // plunger home / tool encoder reading
-                    Reply("O", 0, "0");
+                case 'j':   // tool coupling: j,1 opens it (a tool held is left in the slot under the head), j,0 closes it (on the tool in the slot under it)
+                    Settle();
+                    if (Arg(f, 1) == "1" && m_heldTool != null && m_deck.PutTool(Now(0), Now(1), m_heldTool)) m_heldTool = null;
+                    else if (Arg(f, 1) == "0" && m_heldTool == null) m_heldTool = m_deck.TakeTool(Now(0), Now(1));
+                    Reply("j", 0);
+                    break;
+
+                case 'O':   // tool encoder reading: -300 with a tool in the coupling, 300 without (the program's windows are -150..-500 and 50..500)
+                    Reply("O", 0, m_heldTool != null ? "-300" : "300");
                     break;
 
                 case 'N':   // soft reset: restarts into the bootloader while the bootstrap flag is 0
