@@ -144,7 +144,7 @@ namespace daltaRa
                 // Unlike primeType, the method string is not upper-cased here, so the comparisons
                 // below use mixed-case literals exactly as GetPrimeMethod returns them.
                 primeMethod =task.GetPrimeMethod();
-                primeFirstTo = task.Variables[EnumVarName.PrimeTo].Value;
+                primeFirstTo = (task.Variables[EnumVarName.PrimeTo] ?? task.Variables[EnumVarName.PrimeWaste]).Value;
                 primevolume = task.Variables[EnumVarName.PrimeVolume].SingleValue;
                 primeCycles = task.Variables[EnumVarName.PrimeCycles].IntegerValue;
 

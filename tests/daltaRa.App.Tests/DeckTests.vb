@@ -15,7 +15,7 @@ Public Class DeckTests
 
     Private Const Port As Integer = 7
 
-    Private Shared Function StartInstrument(deck As String) As Process
+    Friend Shared Function StartInstrument(deck As String) As Process
         Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
         Dim link As String = Path.Combine(folder, "COM" & Port)
         Dim start As New ProcessStartInfo("mono", String.Format("""{0}"" --link ""{1}"" {2}", Path.Combine(folder, "InstrumentStub.exe"), link, deck)) With {
@@ -42,7 +42,7 @@ Public Class DeckTests
         Return instrument
     End Function
 
-    Private Shared ReadOnly Frames As New List(Of String)
+    Friend Shared ReadOnly Frames As New List(Of String)
 
     ''' <summary>
     ''' A timer that answers each dialog with OK, noting its text.

@@ -39,7 +39,7 @@ Partial Public Class RunTests
     ''' the deck confirmed, the run started (and stopped once it pauses, when asked) and, after its
     ''' end message, the run screen left. Returns the dialogs' texts.
     ''' </summary>
-    Private Shared Function RunAsUser(operation As Action, stopInPause As Boolean) As List(Of String)
+    Private Shared Function RunAsUser(operation As Action, stopInPause As Boolean, Optional deck As String = Nothing) As List(Of String)
         Dim messages As New List(Of String)
         Dim started, stopped, ended As Boolean
         Dim user As New Timer With {.Interval = 200}
@@ -76,7 +76,7 @@ Partial Public Class RunTests
         ActiveSession.User.AccessLevelID = admin.AccessLevelID
         ActiveSession.User.LoginTime = Now
         Authority.LoadPermissions(admin.AccessLevelID)
-        Dim instrument As Process = StartInstrument()
+        Dim instrument As Process = If(deck Is Nothing, StartInstrument(), DeckTests.StartInstrument(deck))
         user.Start()
         Try
             operation()
