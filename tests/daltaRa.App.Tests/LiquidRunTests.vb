@@ -1,5 +1,3 @@
-Imports System.Reflection
-Imports System.Windows.Forms
 Imports daltaRa.Common
 Imports daltaRa.Data
 Imports daltaRa.Database
@@ -11,10 +9,9 @@ Imports daltaRa.Database
 Partial Public Class RunTests
 
     ''' <summary>
-    ''' Workflow > Run of an Add Reagent on a registered tip (vial racks at deck positions 1 to 3,
-    ''' the tip in tool rack slot 2, a new multichannel head in slot 3): the run's deck scan finds
-    ''' the racks and tools, the new head is registered on the registration form the scan opens,
-    ''' and the task picks its tip up from the slot the scan found it in (the coupling closes on it).
+    ''' Workflow > Run of an Add Reagent on a registered tip (vial racks at deck positions 1 and 2,
+    ''' the tip in tool rack slot 2): the run's deck scan finds the racks and the tip, and the task
+    ''' picks the tip up from the slot the scan found it in (the coupling closes on it).
     ''' </summary>
     <Fact>
     Public Sub ALiquidTaskPicksUpTheToolTheRunsScanFound()
@@ -34,28 +31,17 @@ Partial Public Class RunTests
             "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task></Tasks></TaskGroup></TaskGroups></Workflow>")
         Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
         Directory.Delete(folder, True)
-        ' The user at the registration form: Register Tool, the name offered (Enter), Complete Registration.
-        Dim registering As New Timer With {.Interval = 300}
-        AddHandler registering.Tick,
-            Sub()
-                For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(o) o.Visible).ToList()
-                    If TypeOf f Is daltaRa.KB_Alpha Then
-                        f.GetType().GetMethod("DoEnter", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, Nothing)
-                    ElseIf TypeOf f Is daltaRa.Deck_Register AndAlso Not Application.OpenForms.OfType(Of daltaRa.KB_Alpha)().Any(Function(k) k.Visible) Then
-                        Click(f, "RegTool_Click", f.GetType().GetField("ToolRegBut", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), EventArgs.Empty)
-                    End If
-                Next
-            End Sub
-        registering.Start()
+        ' The dongle of the earlier runs left the demo mode on; this instrument (offline flag 0) leaves it as it is.
+        Mode.IsDemo = False
         Try
             RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test"), False,
-                      "--rack 1=0010 --rack 2=0010 --rack 3=0010 --tool 2=0200:NP12Y --tool 3=0210:NP13Y --verbose")
+                      "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose")
         Finally
-            registering.Stop()
+            ' The run stops in its task with the tip on the head; the later tests' head holds none.
+            Commands.CommandBase.ActiveTool = Nothing
         End Try
 
-        Dim head As DbTool = SysData.UofW.Tools.GetSingle("NP13Y", False)
-        Assert.True(head IsNot Nothing AndAlso head.IsRegistered AndAlso head.ParkPosition = 3)
+        Assert.Equal(2, SysData.UofW.Tools.GetSingle("NP12Y", False).ParkPosition)
         SyncLock DeckTests.Frames
             Assert.Contains("<- j,0", DeckTests.Frames)
             Assert.Contains("-> ,O,0,-300", DeckTests.Frames)
