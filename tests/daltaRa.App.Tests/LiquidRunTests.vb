@@ -32,13 +32,15 @@ Partial Public Class RunTests
         Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
         Directory.Delete(folder, True)
         ' The dongle of the earlier runs left the demo mode on; this instrument (offline flag 0) leaves it as it is.
+        Dim demo As Boolean = Mode.IsDemo
         Mode.IsDemo = False
         Try
             RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test"), False,
                       "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose")
         Finally
-            ' The run stops in its task with the tip on the head; the later tests' head holds none.
+            ' The run stops in its task with the tip on the head; the later tests' head holds none, in the mode they had.
             Commands.CommandBase.ActiveTool = Nothing
+            Mode.IsDemo = demo
         End Try
 
         Assert.Equal(2, SysData.UofW.Tools.GetSingle("NP12Y", False).ParkPosition)
