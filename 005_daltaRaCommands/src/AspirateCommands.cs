@@ -201,7 +201,8 @@ namespace daltaRa.Commands
                 {
                     eCompletionCode = XT_Dispenser.Instance.AspirateCommand(type, tubeGroup, aspVolume, aspirateFlowrate, aspiratePause, aspiratePort, waitForCompletion);
                 }
-                else if (ActiveTool.ToolClass.ToolType == EnumToolType.HighResSyringe || ActiveTool.ToolClass.ToolType == EnumToolType.NanoliterDispensePump || ActiveTool.ToolClass.ToolType == EnumToolType.LowResSyringeAuto)
+                else if (ActiveTool.ToolClass.ToolType == EnumToolType.HighResSyringe || ActiveTool.ToolClass.ToolType == EnumToolType.NanoliterDispensePump || ActiveTool.ToolClass.ToolType == EnumToolType.LowResSyringeAuto
+                    || ActiveTool.ToolClass.ToolType == EnumToolType.DISPOSABLE_TIP || ActiveTool.ToolClass.ToolType == EnumToolType.DISPOSABLE_SAMPLE_TIP || ActiveTool.ToolClass.ToolType == EnumToolType.FINE_FIXED_TIP || ActiveTool.ToolClass.ToolType == EnumToolType.MC384_50ul || ActiveTool.ToolClass.ToolType == EnumToolType.MC384_150ul)
                 {
                     //  Call the aspirate command
                     eCompletionCode = AspirateCommand(tubeGroup, aspVolume, aspirateFlowrate, aspiratePause, overAspirateVol, type);

@@ -165,6 +165,7 @@ namespace daltaRa.Commands
                     case ToolData.EnumToolType.Probe:
                     case ToolData.EnumToolType.Syringe:
                     case ToolData.EnumToolType.LuerSyringe:
+                    case ToolData.EnumToolType.DISPOSABLE_TIP: case ToolData.EnumToolType.DISPOSABLE_SAMPLE_TIP: case ToolData.EnumToolType.FINE_FIXED_TIP: case ToolData.EnumToolType.MC384_50ul: case ToolData.EnumToolType.MC384_150ul:
                         // A zero volume skips the plunger move, but the graphic is still cleared.
                         if (setVolume != 0)
                             code = DispenseCommand(type, tubeGroup, CommandBase.ActiveTool, setVolume, dispFlowrate, pause, aliquot, multiDispenseMode);

@@ -232,6 +232,7 @@ namespace daltaRa.Commands
 			switch (ActiveTool.ToolClass.ToolType)
 			{
 				case EnumToolType.Syringe:
+				case EnumToolType.DISPOSABLE_TIP: case EnumToolType.DISPOSABLE_SAMPLE_TIP: case EnumToolType.FINE_FIXED_TIP: case EnumToolType.MC384_50ul: case EnumToolType.MC384_150ul:
 					codeSuccess = LH_Syringe.Instance.PrimeCommand(primeSourceGroup, primeDeckGroup, taskVariables,
 																   primeCyclesForRefills, refillingSyringe);
 					break;

@@ -534,7 +534,8 @@ namespace InstrumentStub
             {
                 float s = (float)i / steps;
                 bool touches = m_deck.Touches(At(0, s), At(1, s), At(Z, s), At(F, s), bearing);
-                if (touches && (!touching || i == 1)) { end = touching ? 0 : s; break; }
+                // A move that starts touching ends at once, unless it lifts the foot off (Z + F falling).
+                if (touches && (!touching || i == 1 && m_to[Z] + m_to[F] >= m_from[Z] + m_from[F])) { end = touching ? 0 : s; break; }
                 touching = touches;
             }
             const int R = 5;
