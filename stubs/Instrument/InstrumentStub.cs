@@ -329,12 +329,13 @@ namespace InstrumentStub
                     Settle();
                     if (Arg(f, 1) == "0") m_position[P] = Number(f, 2);
                     else MoveBy(P, Number(f, 2));
+                    Hold(P);
                     Reply("L", 0);
                     break;
 
                 case 'e':   // plunger home
                     Settle();
-                    m_position[P] = (float)Math.Round(PlungerTravel * StepsPerUnit[P]);
+                    MoveTo(P, PlungerTravel);
                     Reply("e", 0);
                     break;
 

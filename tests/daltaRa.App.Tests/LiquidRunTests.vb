@@ -10,8 +10,9 @@ Partial Public Class RunTests
 
     ''' <summary>
     ''' Workflow > Run of an Add Reagent on a registered tip (vial racks at deck positions 1 and 2,
-    ''' the tip in tool rack slot 2): the run's deck scan finds the racks and the tip, and the task
-    ''' picks the tip up from the slot the scan found it in (the coupling closes on it).
+    ''' the tip in tool rack slot 2): the run's deck scan finds the racks and the tip, the task
+    ''' picks the tip up from the slot the scan found it in (the coupling closes on it), aspirates
+    ''' (the plunger drawn in from its home) and dispenses (driven out again), and the run completes.
     ''' </summary>
     <Fact>
     Public Sub ALiquidTaskPicksUpTheToolTheRunsScanFound()
@@ -34,19 +35,23 @@ Partial Public Class RunTests
         ' The dongle of the earlier runs left the demo mode on; this instrument (offline flag 0) leaves it as it is.
         Dim demo As Boolean = Mode.IsDemo
         Mode.IsDemo = False
+        Dim messages As List(Of String)
         Try
-            RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test"), False,
+            messages = RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test"), False,
                       "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose")
         Finally
-            ' The run stops in its task with the tip on the head; the later tests' head holds none, in the mode they had.
+            ' The later tests' head holds no tool, in the mode they had.
             Commands.CommandBase.ActiveTool = Nothing
             Mode.IsDemo = demo
         End Try
 
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
         Assert.Equal(2, SysData.UofW.Tools.GetSingle("NP12Y", False).ParkPosition)
         SyncLock DeckTests.Frames
             Assert.Contains("<- j,0", DeckTests.Frames)
             Assert.Contains("-> ,O,0,-300", DeckTests.Frames)
+            Dim plunger = DeckTests.Frames.Where(Function(line) line.StartsWith("<- L,0,")).Select(Function(line) Single.Parse(line.Split(","c)(2), Globalization.CultureInfo.InvariantCulture)).ToList()
+            Assert.True(plunger.Count >= 2 AndAlso plunger.Last() > plunger.Min(), String.Join(" ", plunger))
         End SyncLock
     End Sub
 End Class
