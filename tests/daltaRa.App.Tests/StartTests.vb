@@ -51,6 +51,11 @@ Public Class StartFixture
         ' And the pages' audit entries, on this start's folder.
         GetType(daltaRa.PresentationLayer.Models.AuditTrailsModel).GetField("_auditTrailsController", BindingFlags.Static Or BindingFlags.NonPublic) _
             .SetValue(Nothing, New daltaRa.ApplicationLayer.AuditTrails.AuditTrailsController(New daltaRa.BusinessLayer.AuditTrails.AuditTrailsService()))
+        ' And the run's report writers, which the commands, the sampler and the popups each make once
+        ' (an earlier class, on a folder of its own, may have made them).
+        For Each holder As Type In {GetType(daltaRa.Commands.CommandBase), GetType(daltaRa.Sampler.AccessoryRead), GetType(daltaRa.CSPopup.Helpers)}
+            holder.GetField("_workflowReportsService", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, New daltaRa.BusinessLayer.WorkflowReports.WorkflowReportsService())
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
