@@ -38,6 +38,9 @@ Public Class DeckTests
                 End While
             End Sub) With {.IsBackground = True}
         reader.Start()
+        ' A demo dongle connected earlier in the process (RunTests) left the demo mode on, which this
+        ' instrument (offline flag 0) leaves as it is.
+        Mode.IsDemo = False
         Assert.Equal(Port, daltaRaSampler.Instance.Connect(False, True, True))
         Return instrument
     End Function
