@@ -65,10 +65,6 @@ Public Class DeckTests
         Return answer
     End Function
 
-    Private Shared Function AllText(control As Control) As String
-        Return control.Text & String.Concat(control.Controls.Cast(Of Control)().Select(Function(c) AllText(c)))
-    End Function
-
     ''' <summary>
     ''' Scan Racks as the deck group editor opens it (in its EditWorkflow mode) finds the rack the
     ''' instrument holds at deck position 3 and records it installed there.
@@ -235,5 +231,4 @@ Public Class DeckTests
         End SyncLock
         Assert.Contains("0010@4", SysData.UofW.Racks.GetAll().Where(Function(r) r.IsInstalled).Select(Function(r) r.ClassID & "@" & r.Position))
     End Sub
-
 End Class

@@ -36,11 +36,7 @@ Partial Public Class EditorTests
         WhenOpen(Of daltaRa.DropDownList)(Sub(list) Invoke(list, "Item_Click", Find(Of daltaRa.but_ListButton)(list, "Pause Time"), Nothing))
         Press(SettingRow(editor, "Select Pause Type:"))
 
-        WhenOpen(Of daltaRa.Selector_Workflow)(Sub(selector)
-                                                    SetField(selector, "m_name", name)
-                                                    Invoke(selector, "ReplyWith", "Save")
-                                                End Sub)
-        editor.PageMenu_Click_New(MenuButton(editor, "Save"), EventArgs.Empty)
+        SaveAs(editor, name)
         editor.Dispose()
 
         Dim opened As New daltaRa.Editor_Workflow()

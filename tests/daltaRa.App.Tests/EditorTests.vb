@@ -87,12 +87,7 @@ Public Class EditorTests
         Dim groups = tasks.Select(groupsOf).ToArray()
         Assert.Equal({1, 2, 3, 2}, {groups(0)(0), groups(0)(2), groups(1)(1), groups(1)(2)})
 
-        ' Save asks Selector_Workflow for the name.
-        WhenOpen(Of daltaRa.Selector_Workflow)(Sub(selector)
-                                                    SetField(selector, "m_name", name)
-                                                    Invoke(selector, "ReplyWith", "Save")
-                                                End Sub)
-        editor.PageMenu_Click_New(MenuButton(editor, "Save"), EventArgs.Empty)
+        SaveAs(editor, name)
         editor.Dispose()
         Assert.NotNull(SysData.UofW.Workflows.GetSingleByName(name))
 
@@ -180,6 +175,17 @@ Public Class EditorTests
             rack.IsInstalled = True
             rack.RackClass = SysData.UofW.RackClasses.GetSingle("0010")
         Next
+    End Sub
+
+    ''' <summary>
+    ''' The page menu's Save: Selector_Workflow asks for the name, which is given.
+    ''' </summary>
+    Private Shared Sub SaveAs(editor As daltaRa.Editor_Workflow, name As String)
+        WhenOpen(Of daltaRa.Selector_Workflow)(Sub(selector)
+                                                    SetField(selector, "m_name", name)
+                                                    Invoke(selector, "ReplyWith", "Save")
+                                                End Sub)
+        editor.PageMenu_Click_New(MenuButton(editor, "Save"), EventArgs.Empty)
     End Sub
 
     Private Shared Function MenuButton(editor As daltaRa.Editor_Workflow, text As String) As daltaRa.but_SimpleButton

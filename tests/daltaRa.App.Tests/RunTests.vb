@@ -130,8 +130,4 @@ Public Class RunTests
         Assert.Equal({"Editor_Workflow"}, screens.Distinct())
         Assert.Equal(runsBefore, WFData.UofW.WfRun.GetAll().Count())
     End Sub
-
-    Private Shared Function AllText(control As Control) As String
-        Return control.Text & String.Concat(control.Controls.Cast(Of Control)().Select(Function(c) AllText(c)))
-    End Function
 End Class

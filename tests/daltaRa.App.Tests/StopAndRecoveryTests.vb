@@ -47,10 +47,10 @@ Partial Public Class RunTests
             Sub()
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(o) o.Visible).ToList()
                     If TypeOf f Is daltaRa.FrmDialog Then
-                        Dim buttons = All(f).OfType(Of daltaRa.but_SimpleButton)().Where(Function(b) b.Visible)
+                        Dim buttons = FindAll(f).OfType(Of daltaRa.but_SimpleButton)().Where(Function(b) b.Visible)
                         Dim reply = If(buttons.FirstOrDefault(Function(b) b.Text = "Yes"), buttons.FirstOrDefault(Function(b) b.Text = "OK"))
                         If reply Is Nothing Then Continue For
-                        Dim text As String = String.Concat(All(f).Select(Function(c) c.Text))
+                        Dim text As String = String.Concat(FindAll(f).Select(Function(c) c.Text))
                         messages.Add(text)
                         ended = ended OrElse text.Contains("Workflow execution was Stopped") OrElse text.Contains("Workflow Completed")
                         GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {reply, EventArgs.Empty})
@@ -90,10 +90,6 @@ Partial Public Class RunTests
 
     Private Shared Function NewMain() As daltaRa.Main
         Return New daltaRa.Main()
-    End Function
-
-    Private Shared Function All(control As Control) As IEnumerable(Of Control)
-        Return control.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(All(c)))
     End Function
 
     Private Shared Function Events(run As DbWorkflowRun) As List(Of Database.WorkflowReports.DbWorkflowReportEvent)

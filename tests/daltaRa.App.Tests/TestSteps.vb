@@ -41,6 +41,11 @@ Friend Module TestSteps
         Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(FindAll(c)))
     End Function
 
+    ''' <summary>The texts of the control and of all the controls it holds, at any depth.</summary>
+    Friend Function AllText(control As Control) As String
+        Return control.Text & String.Concat(control.Controls.Cast(Of Control)().Select(Function(c) AllText(c)))
+    End Function
+
     ''' <summary>
     ''' Answers the next dialog of type T once it shows (everyOne: each one, until stopped).
     ''' </summary>
