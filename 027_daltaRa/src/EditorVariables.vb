@@ -523,6 +523,9 @@ Module EditorVariables
                     End If
 
                     With butVars(i)
+                        ' A row laid out again (a setting with logic changed) keeps one handler.
+                        RemoveHandler .ButCLick, AddressOf editorWorkflow.ButVarsHeader_Click
+                        RemoveHandler .ButCLick, AddressOf editorWorkflow.ButVars_Click
                         ' Every row goes into the most recent header's panel. The first variable
                         ' after sorting must therefore be a header; otherwise groupindex is still
                         ' -1 and the layout ends in the catch.
@@ -561,13 +564,12 @@ Module EditorVariables
                                 .AuxSpacePercent = (newHeight / butVars(i).Width) * 100
                                 .Aux2SpacePercent = 90 - .AuxSpacePercent
                                 classIndex = Variables(i).Display.ToString
-                                If classIndex.ToUpper = "NONE" Then
+                                ' Display names another variable whose Value is shown beside
+                                ' the header; a name no variable has (None, Default, REF_ID)
+                                ' shows nothing.
+                                If classIndex.ToUpper = "NONE" OrElse Not Variables.Exists(Function(f) f.Name = classIndex) Then
                                     .Aux2Text = ""
                                 Else
-                                    ' Display names another variable whose Value is shown beside
-                                    ' the header. If no variable has that name, Find returns
-                                    ' Nothing and .Value throws. The outer catch then stops the
-                                    ' layout for every remaining row.
                                     .Aux2Text = Variables.Find(Function(f) f.Name = classIndex).Value.ToString
 
                                 End If
@@ -794,7 +796,7 @@ Module EditorVariables
             Variables(varsIndex).IsExpanded = False
             sender.Text = "►"
             Dim classIndexstr As String = Variables(varsIndex).Display.ToString
-            If classIndexstr.ToUpper = "NONE" Then sender.Aux2Text = "" Else sender.Aux2Text = Variables.Find(Function(f) f.Name = classIndexstr).Value.ToString
+            If classIndexstr.ToUpper = "NONE" OrElse Not Variables.Exists(Function(f) f.Name = classIndexstr) Then sender.Aux2Text = "" Else sender.Aux2Text = Variables.Find(Function(f) f.Name = classIndexstr).Value.ToString
 
             'Make sure the Collapsed Item is moved to the beginning of the page
             ResetVarsMenuPanels(groupIndex)

@@ -127,7 +127,7 @@ Public Class KB_Numeric
                        Optional ByVal task As Object = Nothing)
         Dim EType As EnumDataType = dataType
         decimalPlaces = decimals
-        If tool IsNot Nothing Then variableDispenseTool = tool
+        variableDispenseTool = tool
         Me.TopMost = topMostEntry
         ' A title goes before the note; an empty value starts from the default.
         If title <> "" Then Note = title & ": " & Note

@@ -1330,23 +1330,18 @@ namespace daltaRa.Common
         AccVortexMixer,
         Assembly,
         Button,
-        Category,
         DECK_STRING,
         DeckGroupCombo,
         DeckGroupList,
         dtMINMAX_FLOAT_RANGE,
-        Group,
         Image,
-        Label,
         LookUp,
         NoOp,
         PopUpSubgroup,
         REFERENCE,
-        Subgroup,
         TaskLocation,
         TubeGroup,
         VAR_EMAIL,
-        Vargroup,
         VOLUMELINE,
         Widget,
         // Kinds of task variable the workflow editor offers
@@ -1420,7 +1415,13 @@ namespace daltaRa.Common
         dtFLOAT_RANGE = Numeric_Single,
         OnOff = List,
         eWFstringdd = List,
-        dtSELECT_FROM_LIST_OR_STR = List
+        dtSELECT_FROM_LIST_OR_STR = List,
+        // A settings group's heading row, by the names the tasks give it
+        Category = Header,
+        Group = Header,
+        Label = Header,
+        Subgroup = Header,
+        Vargroup = Header
     }
 
     /// <summary>

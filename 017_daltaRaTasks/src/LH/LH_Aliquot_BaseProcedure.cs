@@ -64,7 +64,7 @@ namespace daltaRa.Tasks.LH
                     defaultValue: "NEVER",
                     height: 0.3m));
 
-            task.Variables.Add(new wfTaskVariable("Sample Parameters", EnumDataType.Text,
+            task.Variables.Add(new wfTaskVariable("Sample Parameters", EnumDataType.Heading,
                         caption:"Basic Settings",
                         argsindex: EnumVarName.REF_ID,
                         height: 1.0m));
@@ -102,7 +102,7 @@ namespace daltaRa.Tasks.LH
                         height: 1.2m));
 
             //'---------- Tool Wash Settings ----------
-            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWash_Settings, EnumDataType.Text,
+            task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWash_Settings, EnumDataType.Heading,
                         caption: "Tool Wash Settings",
                         argsindex: EnumVarName.ToolWash_Mode,
                         height: 2.0m));
@@ -235,7 +235,7 @@ namespace daltaRa.Tasks.LH
             }
 
             //'---------- Prime Settings ----------
-            task.Variables.Add(new wfTaskVariable(EnumVarName.Prime_Settings, EnumDataType.Text,caption: "Prime Settings", argsindex: EnumVarName.Prime_Type, height: 3.0m));
+            task.Variables.Add(new wfTaskVariable(EnumVarName.Prime_Settings, EnumDataType.Heading,caption: "Prime Settings", argsindex: EnumVarName.Prime_Type, height: 3.0m));
 
             task.Variables.Add(new wfTaskVariable(EnumVarName.Prime_Type, EnumDataType.ListBox,
                         caption: "Prime Type",
@@ -311,7 +311,7 @@ namespace daltaRa.Tasks.LH
                             isLocked: true));
 
             //'---------- Advanced Settings ----------
-            task.Variables.Add(new wfTaskVariable("Sample ParametersAdv", EnumDataType.Text,
+            task.Variables.Add(new wfTaskVariable("Sample ParametersAdv", EnumDataType.Heading,
                         caption: "Advanced Settings",
                         argsindex: EnumVarName.REF_ID,
                         height: 4.0m));
@@ -365,7 +365,7 @@ namespace daltaRa.Tasks.LH
                         height: 4.2m));
 
             //'---------- Mix Parameters ----------
-            task.Variables.Add(new wfTaskVariable("MixParameters", EnumDataType.Text,
+            task.Variables.Add(new wfTaskVariable("MixParameters", EnumDataType.Heading,
                                         caption: "Mix Settings",
                                         argsindex: EnumVarName.MixType,
                                         height: 6.0m));
