@@ -469,22 +469,24 @@ Public Module Validation
                                 wfValidator.Validation_Status(j)(t).ErrorText = "<point> Scheduler Task must be the first task in the workflow."
                             End If
                             ' The values "00:00" and "0" mean the schedule was never set.
-                            If task.Variables(EnumVarName.Schedule_CustomDaysOfWeek).Value = "00:00" Or _
-                               task.Variables(EnumVarName.Schedule_CustomDaysOfWeek).Value = "0" Then
+                            ' This Pause names no schedule days or repeat (only its START_TIME): those
+                            ' checks apply where the task has them.
+                            If task.Variables.Contains(EnumVarName.Schedule_CustomDaysOfWeek) AndAlso task.Variables(EnumVarName.Schedule_CustomDaysOfWeek).Value = "00:00" Or _
+                               task.Variables.Contains(EnumVarName.Schedule_CustomDaysOfWeek) AndAlso task.Variables(EnumVarName.Schedule_CustomDaysOfWeek).Value = "0" Then
                                 wfValidator.Validation_Status(j)(t).ErrorText = "<point> " & task.Variables(EnumVarName.Schedule_CustomDaysOfWeek).Label & " must be set."
                             End If
-                            If task.Variables(EnumVarName.RepeatDays).Value = "" Or _
-                               task.Variables(EnumVarName.RepeatDays).Value = "*" Then
+                            If task.Variables.Contains(EnumVarName.RepeatDays) AndAlso task.Variables(EnumVarName.RepeatDays).Value = "" Or _
+                               task.Variables.Contains(EnumVarName.RepeatDays) AndAlso task.Variables(EnumVarName.RepeatDays).Value = "*" Then
                                 wfValidator.Validation_Status(j)(t).ErrorText = "<point> " & task.Variables(EnumVarName.RepeatDays).Label & " is missing."
                             End If
                         End If
 
                         If IsPauseTask(task) Then
-                            If task.Variables(EnumVarName.PauseTime).Value = "0" Then
-                                wfValidator.Validation_Status(j)(t).ErrorText = "<point> " & task.Variables(EnumVarName.PauseTime).Label & " must be set."
+                            If task.Variables(EnumVarName.PAUSE_TIME).Value = "0" Then
+                                wfValidator.Validation_Status(j)(t).ErrorText = "<point> " & task.Variables(EnumVarName.PAUSE_TIME).Label & " must be set."
                             End If
-                            If task.Variables(EnumVarName.ResumeDateTime).Value = "" Or _
-                               task.Variables(EnumVarName.ResumeDateTime).Value = "*" Then
+                            If task.Variables.Contains(EnumVarName.ResumeDateTime) AndAlso (task.Variables(EnumVarName.ResumeDateTime).Value = "" Or _
+                               task.Variables(EnumVarName.ResumeDateTime).Value = "*") Then
                                 wfValidator.Validation_Status(j)(t).ErrorText = "<point> " & task.Variables(EnumVarName.ResumeDateTime).Label & " is missing."
                             End If
                         End If
@@ -501,12 +503,12 @@ Public Module Validation
                                     deckGroupPosition = (task.OutputDeckGroup.CurrentRack.Position + 1).ToString
                                     wfValidator.Validation_Status(j)(t).ErrorText = "<point> The rack at deck position " & deckGroupPosition & " is not compatible with Vortex Mixers. Please choose another rack."
                                 Else
-                                    If task.Variables(EnumVarName.PinsMotor).Value = "2 Pin" Then
+                                    If task.Variables(EnumVarName.MIX_TYPE).Value = "2 Pin" Then
                                         If task.OutputDeckGroup.CurrentRack.RackClass.MechanicalMaxRpm = 0 Then
                                             deckGroupPosition = (task.OutputDeckGroup.CurrentRack.Position + 1).ToString
                                             wfValidator.Validation_Status(j)(t).ErrorText = "<point> The rack at deck position " & deckGroupPosition & " cannot be Vortex Mixed by a 2-Pin Vortex Mixer. Please choose another rack."
                                         End If
-                                    ElseIf task.Variables(EnumVarName.PinsMotor).Value = "4 Pin" Then
+                                    ElseIf task.Variables(EnumVarName.MIX_TYPE).Value = "4 Pin" Then
                                         If task.OutputDeckGroup.CurrentRack.RackClass.MechanicalMaxRpm_7506 = 0 Then
                                             deckGroupPosition = (task.OutputDeckGroup.CurrentRack.Position + 1).ToString
                                             wfValidator.Validation_Status(j)(t).ErrorText = "<point> The rack at deck position " & deckGroupPosition & " cannot be Vortex Mixed by a 4-Pin Vortex Mixer. Please choose another rack."
@@ -520,10 +522,10 @@ Public Module Validation
 
                             ' WF-1878 - Vortex Mixer Mix After cannot be set to Each Dispense for 4-Pin Vortex Mixer
                             Dim mixAfterVortexErrorMessage As String = ""
-                            If task.Variables.Contains(EnumVarName.PinsMotor) Then
-                                If task.Variables(EnumVarName.PinsMotor).Value = "4 Pin" Then
-                                    If task.Variables.Contains(EnumVarName.MixVortexMode) Then
-                                        If task.Variables(EnumVarName.MixVortexMode).Value = "Each Dispense" Then
+                            If task.Variables.Contains(EnumVarName.MIX_TYPE) Then
+                                If task.Variables(EnumVarName.MIX_TYPE).Value = "4 Pin" Then
+                                    If task.Variables.Contains(EnumVarName.MIX_SETTINGS_MOMENT_TYPE) Then
+                                        If task.Variables(EnumVarName.MIX_SETTINGS_MOMENT_TYPE).Value = "Each Dispense" Then
                                             mixAfterVortexErrorMessage = "<point> 4-Pin Vortex Mixers cannot have 'Mix after' set to 'Each Dispense'. Must be 'End of Task'."
                                             ' The Contains test stops the same text from being
                                             ' added twice. HasErrors is set directly as well.
@@ -533,8 +535,8 @@ Public Module Validation
                                             wfValidator.Validation_Status(j)(t).HasErrors = True
                                         End If
                                     End If
-                                    If task.Variables.Contains(EnumVarName.WaitForCompletion) Then
-                                        If task.Variables(EnumVarName.WaitForCompletion).Value = "No" Then
+                                    If task.Variables.Contains(EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING) Then
+                                        If task.Variables(EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING).Value = "No" Then
                                             mixAfterVortexErrorMessage = "<point> 4-Pin Vortex Mixers must Wait For Completion. Set 'WaitForCompletion' to 'Yes'."
                                             If Not wfValidator.Validation_Status(j)(t).ErrorText.Contains(mixAfterVortexErrorMessage) Then
                                                 wfValidator.Validation_Status(j)(t).ErrorText = mixAfterVortexErrorMessage
@@ -1010,7 +1012,7 @@ Public Module Validation
                 End If
 
                 If hasVortex Then
-                    vortexMatSpan = tclass_x.Variables.GetSingle(EnumVarName.PinsMotor.ToString).Value
+                    vortexMatSpan = tclass_x.Variables.GetSingle(EnumVarName.MIX_TYPE.ToString).Value
                     Dim errorInRack As String = ""
                     vortexPosition = -1
                     If Not IsNothing(tclass_x.OutputDeckGroup) Then
@@ -1030,7 +1032,7 @@ Public Module Validation
                         stdVortexPosDescription(vortexPosition) = "<point>Task '" & taskName & "' uses a " & vortexMatSpan & " Vortex Mixer at deck position " & vortexPosition & "."
                     End If
                     If Mode.IsDemo And vortexPosition > -1 Then
-                        ' The first word of PinsMotor is the pin count. For example, "4 Pin" gives
+                        ' The first word of the Vortex Mixer Type (MIX_TYPE) is the pin count. For example, "4 Pin" gives
                         ' 4.
                         Dim vortexClass As String = AppGlobals.VortexMixer.GetVortexClassByMatSpan(Convert.ToInt16(vortexMatSpan.Split(" "c)(0)))
                         AppGlobals.VortexMixer.AddVortexClass(vortexClass, vortexPosition)
@@ -1064,7 +1066,7 @@ Public Module Validation
                 Batch += 1
                 task = EditWorkFlow.TaskGroups(Group).Tasks(Batch)
                 If TaskUsesVortex(task) Then
-                    Dim vortexMatSpan As String = task.Variables.GetSingle(EnumVarName.PinsMotor.ToString).Value
+                    Dim vortexMatSpan As String = task.Variables.GetSingle(EnumVarName.MIX_TYPE.ToString).Value
                     Dim vortexPosition As Integer = -1
                     If Not IsNothing(task.OutputDeckGroup) Then
                         vortexPosition = task.OutputDeckGroup.CurrentRack.Position
@@ -1265,11 +1267,11 @@ Public Module Validation
     ''' <param name="task">Reference of task to check</param>
     ''' <returns>true/false</returns>
     Private Function IsSchedulerTask(ByRef task As wfTaskBase) As Boolean
-        ' Check for task type as 'PauseType' variable while adding a pause task
+        ' Check for task type as PAUSE variable (Select Pause Type) while adding a pause task
         Dim returnVal As Boolean = False
-        ' Scheduler and Pause Time are both "Pause" tasks. They differ only by PauseType.
+        ' Scheduler and Pause Time are both "Pause" tasks. They differ only by that variable.
         If task.BaseName = "Pause" Then
-            If task.Variables(EnumVarName.PauseType).Value = "Scheduler" Then
+            If task.Variables(EnumVarName.PAUSE).Value = "Scheduler" Then
                 returnVal = True
             End If
         End If
@@ -1279,7 +1281,7 @@ Public Module Validation
     Private Function IsPauseTask(ByRef task As wfTaskBase) As Boolean
         Dim returnVal As Boolean = False
         If task.BaseName = "Pause" Then
-            If task.Variables(EnumVarName.PauseType).Value = "Pause Time" Then
+            If task.Variables(EnumVarName.PAUSE).Value = "Pause Time" Then
                 returnVal = True
             End If
         End If
