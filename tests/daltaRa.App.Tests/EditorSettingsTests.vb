@@ -22,14 +22,21 @@ Partial Public Class EditorTests
         rack.RackClass = SysData.UofW.RackClasses.GetSingle("0030")
         SetDeckGroup(editor, 0, EnumGroupType.Output, Sub(ge) Invoke(ge, "RackSelect", 0))
 
-        ' A number: the keypad opens on the row, the value is typed and entered.
+        ' A choice with logic lays the rows out again; each row still opens its keypad or list once.
         OpenTask(editor, "Vortex Mix")
-        WhenOpen(Of daltaRa.KB_Numeric)(Sub(keypad)
-                                            For Each key As String In {"1", "2", "0", "Enter"}
-                                                Invoke(keypad, "but_Click", Find(Of daltaRa.but_KB_Button)(keypad, Function(b) b.Text.Trim() = key), EventArgs.Empty)
-                                            Next
-                                        End Sub)
+        WhenOpen(Of daltaRa.DropDownList)(Sub(list) Invoke(list, "Item_Click", Find(Of daltaRa.but_ListButton)(list, "4 Pin"), Nothing))
+        Press(SettingRow(editor, "Vortex Mixer Type"))
+        ' A number: the keypad opens on the row, the value is typed and entered.
+        Dim keypads As Integer = 0
+        Dim typing As Timer = WhenOpen(Of daltaRa.KB_Numeric)(Sub(keypad)
+                                                                  keypads += 1
+                                                                  For Each key As String In {"1", "2", "0", "Enter"}
+                                                                      Invoke(keypad, "but_Click", Find(Of daltaRa.but_KB_Button)(keypad, Function(b) b.Text.Trim() = key), EventArgs.Empty)
+                                                                  Next
+                                                              End Sub, True)
         Press(SettingRow(editor, "Vortex Mix Time"))
+        typing.Stop()
+        Assert.Equal(1, keypads)
 
         ' A choice: the list opens on the row and the item is chosen.
         OpenTask(editor, "Pause")
@@ -43,7 +50,7 @@ Partial Public Class EditorTests
         opened.LoadForm(name)
         opened.Show()
         Dim tasks = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks
-        Assert.Equal("120", tasks(0).Variables(EnumVarName.MIX_TIME.ToString()).Value)
+        Assert.Equal({"4 Pin", "120"}, {tasks(0).Variables(EnumVarName.MIX_TYPE.ToString()).Value, tasks(0).Variables(EnumVarName.MIX_TIME.ToString()).Value})
         Assert.Equal("Pause Time", tasks(1).Variables(EnumVarName.PAUSE.ToString()).Value)
         opened.Dispose()
     End Sub
@@ -62,25 +69,49 @@ Partial Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' A settings group's heading (Add Reagent's Basic Settings) opens its rows.
+    ''' </summary>
+    <Fact>
+    Public Sub ASettingsGroupHeadingOpensItsRows()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Add Reagent")
+        ChooseTool(editor, "Add Reagent")
+        ' The editor on top, as its Activated sets it.
+        AppGlobals.ActiveForm = editor
+        Press(Find(Of daltaRa.but_ListButton)(editor, Function(b) b.AuxText = "Basic Settings"))
+        Dim task As wfTaskBase = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(0)
+        Dim expanded As Boolean = task.Variables(EnumVarName.AspirateFlowrate.ToString()).IsExpanded
+        editor.Dispose()
+        Assert.True(expanded)
+    End Sub
+
+    ''' <summary>
     ''' Validate (the editor's pre-run validation: the tasks' checks, then the run in validation
-    ''' mode) of an Add Reagent and an Aliquot Sample given their tools, tubes and volumes, with
+    ''' mode) of an Add Reagent and an Aliquot Sample given their tools, tubes and volumes into
+    ''' tubes on a vortex mixer rack, a Vortex Mix of those tubes and a timed Pause, with
     ''' the instrument stand-in as the demo dongle. The demo mode its connection sets would stay
     ''' for a later connection to an instrument that leaves it as it is (DeckTests' stand-in), so
     ''' it is put back.
     ''' </summary>
     <Fact>
     Public Sub LiquidTasksGivenToolsTubesAndVolumesPassValidate()
-        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Add Reagent", "Aliquot Sample")
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Add Reagent", "Aliquot Sample", "Vortex Mix", "Pause")
         PlaceVialRacks()
+        Dim vortexRack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(1)
+        vortexRack.ClassID = "0030"
+        vortexRack.RackClass = SysData.UofW.RackClasses.GetSingle("0030")
         SetDeckGroup(editor, 0, EnumGroupType.Aux, Sub(ge) Invoke(ge, "RackSelect", 0))
         SetDeckGroup(editor, 0, EnumGroupType.Output, Sub(ge) Invoke(ge, "RackSelect", 1))
         SetDeckGroup(editor, 1, EnumGroupType.Input, Sub(ge) Invoke(ge, "RackSelect", 2))
         SetDeckGroup(editor, 1, EnumGroupType.Output, Sub(ge) Invoke(ge, "SelectGroup", 2))
+        SetDeckGroup(editor, 2, EnumGroupType.Output, Sub(ge) Invoke(ge, "SelectGroup", 2))
         ChooseTool(editor, "Add Reagent")
         ChooseTool(editor, "Aliquot Sample")
         Dim tasks = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks
         tasks(0).Variables(EnumVarName.TRANSFER_VOL.ToString()).Value = "100"
         tasks(1).Variables(EnumVarName.VOLUME.ToString()).Value = "50"
+        tasks(2).Variables(EnumVarName.MIX_TIME.ToString()).Value = "60"
+        tasks(3).Variables(EnumVarName.PAUSE.ToString()).Value = "Pause Time"
+        tasks(3).Variables(EnumVarName.PAUSE_TIME.ToString()).Value = "1"
         For g As Integer = 1 To 3
             For Each tube In daltaRa.Declarations.EditWorkFlow.DeckGroups(g).DeckObjects
                 tube.SetTubeVolume = 1000
