@@ -13,7 +13,7 @@ Imports daltaRa.PresentationLayer.Models
 ''' are the axes' own. From the measured against the nominal positions it works out the values
 ''' Calibration converts deck positions with, writes them to the instrument with today's date
 ''' and reads them back. The page follows it through the graphic commands (Update_cf_cd,
-''' CalibrateNewPosition, WriteText, CalibrationExit) and the calibration data
+''' CalibrateNewPosition, WriteText, DrawCalibDataPanel, CalibrationExit) and the calibration data
 ''' file (CalibDataWriter).
 ''' </summary>
 Public Class DeckCalibration
@@ -149,6 +149,8 @@ Public Class DeckCalibration
             If Not cal.SaveCalibData() Then Throw New CommandException("The calibration data could not be written to the daltaRa")
             cal.LoadCalibData(True)
             AuditTrailsModel.ReportAction("System", "Calibrate Deck", EnumAuditEventLabel.NEW_CALIBRATION_DATA.ToString())
+            ' The page's header (Last Calibrated) and values are redrawn from the data read back.
+            wfGraphicRouter.FireCommand(EnumGraphicCommandID.DrawCalibDataPanel)
             Display(Calib.CalibPos.None, "")
             Report("Calibration completed and written to the daltaRa", True)
             wfGraphicRouter.FireCommand(EnumGraphicCommandID.CalibrationExit)

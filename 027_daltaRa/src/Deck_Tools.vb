@@ -91,7 +91,7 @@ Public Class Deck_Tools
         MenuArray(0) = "1,Scanned Tools," & Data_Display.Scanned.ToString & ",Blue,0"
         MenuArray(1) = "1,Registered Tools," & Data_Display.Registered.ToString & ",Blue,0"
         MenuArray(2) = "1,Unregistered Tools," & Data_Display.Unregister.ToString & ",Blue,0"
-        If SelectMode Then MenuArray(3) = "1,Select Tool,Select,Blue," & CInt(EnumPermission.Edit_WFTool).ToString
+        If SelectMode Then MenuArray(3) = "1,Select Tool,Select,Blue," & CInt(EnumPermission.Edit_WFTool).ToString Else MenuArray(3) = "1,Scan Tools,Scan,Blue,0"
         Page_Menus_New.DrawMenu_New(Me, but_Menu, pnl_Menu, MenuArray)
 
         ToolEditor.DrawEditor(Me, Nothing)
@@ -378,9 +378,36 @@ Public Class Deck_Tools
                 If SelectedTool Is Nothing Then Exit Sub
                 Common.Msg.dialogMessage = SelectedTool.ToolClassID & ":" & SelectedTool.SerialNo
                 Back_Click(but_back_new, e)
+            Case "Scan"
+                ScanTools()
             Case Else
                 ShowTools(DirectCast([Enum].Parse(GetType(Data_Display), sender.Tag.ToString), Data_Display))
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' Scan Tools (the page the workflow's tool messages send the user to): the tool rack is
+    ''' scanned as a run scans it, the registration form opening for each unregistered tool found,
+    ''' and the scanned tools are shown.
+    ''' </summary>
+    Private Sub ScanTools()
+        If Mode.IsDemo Then
+            Messages.DispMsg("This function is not allowed in Offline Mode", "OK", Nothing)
+            Exit Sub
+        End If
+        RunCommands.ConnectToDaltara(True, False, False, True, True, True)
+        If Not daltaRa.Sampler.daltaRaSampler.Instance.IsConnected Then Exit Sub
+        If Commands.ToolManager.Instance.CheckToolEngaged(True) Then Exit Sub
+        If Not RunCommands.DoInit(Nothing, daltaRa.Sampler.daltaRaSampler.AxisInit.Home, False, True, False, False) Then Exit Sub
+        Try
+            Dim scan As New Deck_Scan
+            scan.Loadform(Me, RegType.Tools)
+            scan.ShowDialog(Me)
+        Finally
+            Commands.LockCommands.Instance.LockSystem()
+        End Try
+        ShowToolRack()
+        ShowTools(Data_Display.Scanned)
     End Sub
 
 #End Region
