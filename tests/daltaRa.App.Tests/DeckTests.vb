@@ -125,6 +125,32 @@ Public Class DeckTests
     End Sub
 
     ''' <summary>
+    ''' Resources > Tools, Scan Tools (where the workflow's missing-tool messages send the user):
+    ''' the tool rack is scanned and the registered tool the instrument holds in slot 4 is
+    ''' recorded parked there.
+    ''' </summary>
+    <Fact>
+    Public Sub ScanToolsOnTheToolsPageRecordsTheToolInTheRack()
+        Dim messages As New List(Of String)
+        Dim answer As Timer = Answering(messages)
+        ActiveSession.User.Username = "Admin"
+        Assert.True(daltaRa.ToolEditor.RegisterTool("NP14Y", "Tip NP14Y", "0200", -1))
+        Dim instrument As Process = StartInstrument("--tool 4=0200:NP14Y")
+        answer.Start()
+        Try
+            Dim page As New daltaRa.Deck_Tools()
+            page.LoadForm(Nothing, Nothing, Declarations.Data_Display.Scanned)
+            page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
+            page.Dispose()
+        Finally
+            answer.Stop()
+            RunTests.StopInstrument(instrument)
+        End Try
+
+        Assert.Equal(4, SysData.UofW.Tools.GetSingle("NP14Y", False).ParkPosition)
+    End Sub
+
+    ''' <summary>
     ''' Resources > Accessories: Scan finds the accessory whose tag the instrument's accessories area
     ''' holds at position 2; Accept saves it and finds it on the accessory bus, where the instrument
     ''' has it at address 1 of out and in ports 1.
