@@ -482,8 +482,10 @@ namespace daltaRa.Tasks.Shake
 
                             if (hasError)
                                 return TaskCompletion.Fail;
-                            else
-                                return TaskCompletion.Success;
+                            // ESTIMATE is the same mode as VALIDATE: the run's validation pass
+                            // adds the vortex time and moves on past the group's tubes here.
+                            WF_RUN_TIME.AddTime(EnumWFRunTime.MIX_TIME, GetVortexMixTime());
+                            return EndOfTask.ProcessEndOfTask_NonTool(this, OutputDeckGroup);
                         }
                         else
                             return TaskCompletion.Fail;

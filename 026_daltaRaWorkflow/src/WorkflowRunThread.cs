@@ -2591,7 +2591,7 @@ namespace daltaRa.Workflow
                 mixType = task.Variables[EnumVarName.MIX_SWITCH].Value;
 
                 if (mixType == "Vortex Mix")
-                    volPerTube = (float)task.Variables[EnumVarName.MIX_MODE_SAMPLE_SECONDS].FloatValue;
+                    volPerTube = (float)task.Variables[EnumVarName.MIX_TIME].FloatValue;
 
                 else if (mixType == "Magnetic Stirrer")
                     volPerTube = (float)task.Variables[EnumVarName.STIRRER_TIMER_ON_MODE].FloatValue;
@@ -2633,9 +2633,9 @@ namespace daltaRa.Workflow
             if ((hasMixOn && task.Variables[EnumVarName.MIX_SWITCH].Value == "Vortex Mix")
                 || task.BaseName == "Vortex Mix")
             {
-                // Vortex mixes use MIX_MODE_SAMPLE_SECONDS. Stirrer tasks use the standard or
+                // Vortex mixes use their Vortex Mix Time (MIX_TIME). Stirrer tasks use the standard or
                 // interval time, depending on STIRRER_MODE.
-                sampleTime = task.Variables[EnumVarName.MIX_MODE_SAMPLE_SECONDS].IntegerValue;
+                sampleTime = task.Variables[EnumVarName.MIX_TIME].IntegerValue;
             }
             else if ((hasMixOn && task.Variables[EnumVarName.MIX_SWITCH].Value == "Magnetic Stirrer")
                 || task.BaseName == "Magnetic Stirrer")

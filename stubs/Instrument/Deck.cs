@@ -1,6 +1,7 @@
 // Stand-in for the instrument's deck: what stands on it and what the head meets there, as its
 // user sets it on the command line (or types it on the stand-in's input while it runs):
-//   --rack <deck position>=<rack class>      a rack whose RFID tag holds its class (positions 1..16)
+//   --rack <deck position>=<rack class>[:<serial>[:<class of the rack on it>]]  a rack whose RFID tag holds its
+//                                             class (positions 1..16) and serial (a vortex mixer's, 4 digits), and the rack it carries
 //   --tool <slot>=<tool class>:<serial>       a tool in the tool rack (its HED magnet and RFID tag)
 //   --surface <z>                             where the foot's underside meets the deck (head Z + foot F + probe); 252
 //                                             by default, 2 mm under the base the program takes before calibration
@@ -28,12 +29,15 @@ namespace InstrumentStub
         private const float AreaTagX = 20f, AreaFirstTagY = 39.4f;
         // How far from a tag the reader reads it, and from a magnet the HED sensor sees it.
         private const float TagReach = 6f, TagReachY = 40f, MagnetReach = 3f;
+        // How far above the deck the head reads the tag of a rack on another (on a vortex mixer):
+        // the deck scan's foot rides 3 mm over it, the read over a mixer 10 mm higher.
+        private const float CarriedTagAbove = 8f;
         private const float HoleRadius = 3.5f, HoleDepth = 10f;
         // The foot rotation's home flag: R passing it upwards touches.
         public const float RotationStop = 0f;
         private static readonly float[,] Holes = { { 110, 0 }, { 110, 330 }, { 770, 330 }, { 770, 0 }, { 220, 0 }, { 220, 330 } };
 
-        private readonly Dictionary<int, string> m_racks = new Dictionary<int, string>();
+        private readonly Dictionary<int, string[]> m_racks = new Dictionary<int, string[]>();
         private readonly Dictionary<int, string[]> m_tools = new Dictionary<int, string[]>();
         private readonly Dictionary<int, string> m_accessories = new Dictionary<int, string>();
         private readonly Dictionary<string, string[]> m_bus = new Dictionary<string, string[]>();
@@ -47,7 +51,7 @@ namespace InstrumentStub
             {
                 case "rack":
                     if (pair.Length < 2 || pair[1] == "") m_racks.Remove(int.Parse(pair[0]));
-                    else m_racks[int.Parse(pair[0])] = pair[1];
+                    else m_racks[int.Parse(pair[0])] = pair[1].Split(':');
                     return true;
                 case "tool":
                     if (pair.Length < 2 || pair[1] == "") m_tools.Remove(int.Parse(pair[0]));
@@ -81,14 +85,18 @@ namespace InstrumentStub
         /// What the tag within the reader's reach of the head (X, Y in mm) holds in a block, or
         /// null when no tag is there. A rack tag holds its class (block 5, "0000" + class); a
         /// tool tag holds its class, lock and the code of its serial's first character (block 5)
-        /// and the codes of the other four (block 6).
+        /// and the codes of the other four (block 6). A rack's serial is in block 6 ("0000" +
+        /// serial); with the head (Z + F, mm) raised off the deck over it, the tag read is that
+        /// of the rack it carries.
         /// </summary>
-        public string ReadTag(float x, float y, int block)
+        public string ReadTag(float x, float y, int block, float zf = float.MaxValue)
         {
             foreach (var rack in m_racks)
             {
-                if (Math.Abs(x - RackTagXOf(rack.Key)) <= TagReach && Math.Abs(y - RackTagY) <= TagReachY)
-                    return block == 5 ? "0000" + rack.Value : block == 6 ? "00000000" : null;
+                if (Math.Abs(x - RackTagXOf(rack.Key)) > TagReach || Math.Abs(y - RackTagY) > TagReachY) continue;
+                bool carried = rack.Value.Length > 2 && m_surface + m_tiltX * x + m_tiltY * y - zf > CarriedTagAbove;
+                string serial = rack.Value.Length > 1 && !carried ? rack.Value[1] : "";
+                return block == 5 ? "0000" + rack.Value[carried ? 2 : 0] : block == 6 ? "0000" + serial.PadLeft(4, '0') : null;
             }
             foreach (var accessory in m_accessories)
             {

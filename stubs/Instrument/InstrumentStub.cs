@@ -28,7 +28,7 @@ namespace InstrumentStub
         private const string Usage =
             "usage: InstrumentStub --link <path> [--offline 0|1] [--serial <n>] [--main-version <text>]\n" +
             "       [--p-version <text>] [--bootloader-version <major.minor>] [--eeprom <address>=<value>]...\n" +
-            "       [--firmware <file>] [--verbose] [--rack <position>=<class>]... [--tool <slot>=<class>:<serial>]...\n" +
+            "       [--firmware <file>] [--verbose] [--rack <position>=<class>[:<serial>[:<class on it>]]]... [--tool <slot>=<class>:<serial>]...\n" +
             "       [--surface <z>] [--tilt <per mm X>,<per mm Y>] [--probe <mm>] [--toolrack <y>,<z>] [--accessory <position>=<class>]...\n" +
             "       [--bus [<out port>,<in port>,]<address>=<class>[:<serial>]]...\n" +
             "  --link       where the serial line is linked, e.g. <program folder>/COM7 for the program's COM7\n" +
@@ -582,7 +582,7 @@ namespace InstrumentStub
                     return;
                 case "1":
                     if (command.StartsWith("RB") && int.TryParse(command.Substring(2), out int block))
-                        m_rfidBuffer = m_deck.ReadTag(x, y, block) ?? "?";
+                        m_rfidBuffer = m_deck.ReadTag(x, y, block, (m_position[Z] / StepsPerUnit[Z]) + (m_position[F] / StepsPerUnit[F])) ?? "?";
                     else if (command.StartsWith("WB") && command.Length >= 4 && int.TryParse(command.Substring(2, 2), out block))
                         m_rfidBuffer = m_deck.WriteTag(x, y, block, command.Substring(4)) ? string.Empty : "?";
                     else if (command == "MOF")
