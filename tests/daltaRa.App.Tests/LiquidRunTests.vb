@@ -9,6 +9,47 @@ Imports daltaRa.Database
 Partial Public Class RunTests
 
     ''' <summary>
+    ''' Workflow > Run of a workflow of one liquid task (its element given) on deck groups 1 and 2
+    ''' (24 vials each, on the vial racks at deck positions 1 and 2), its tool registered, on the
+    ''' stand-in's deck given. Returns the dialogs' texts.
+    ''' </summary>
+    Private Shared Function RunLiquidTask(serial As String, toolClass As String, deck As String, task As String) As List(Of String)
+        Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
+        ActiveSession.User.Username = admin.Username
+        Assert.True(daltaRa.ToolEditor.RegisterTool(serial, "Tool " & serial, toolClass, -1))
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.LiquidRunTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim tubes As String = String.Concat(Enumerable.Range(0, 24).Select(Function(i) String.Format("<Object Volume=""{0}:1000"" />", i)))
+        Dim groups As String = String.Concat({1, 2}.Select(Function(g) String.Format(
+            "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""23"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""24"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{2}</Objects></DeckGroup>", g, g - 1, tubes)))
+        File.WriteAllText(Path.Combine(folder, "Liquid Test " & toolClass & ".xml"),
+            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+            "<Racks><Rack ObjHeight=""40"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /><Rack ObjHeight=""40"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" /></Racks>" &
+            "<DeckGroups>" & groups & "</DeckGroups><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks>" & task & "</Tasks></TaskGroup></TaskGroups></Workflow>")
+        Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Directory.Delete(folder, True)
+        ' The dongle of the earlier runs left the demo mode on; this instrument (offline flag 0) leaves it as it is.
+        Dim demo As Boolean = Mode.IsDemo
+        Mode.IsDemo = False
+        Try
+            Return RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test " & toolClass), False, deck)
+        Finally
+            ' The later tests' head holds no tool, in the mode they had.
+            Commands.CommandBase.ActiveTool = Nothing
+            Mode.IsDemo = demo
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The plunger positions the run's L frames sent, in order.
+    ''' </summary>
+    Private Shared Function PlungerMoves() As List(Of Single)
+        SyncLock DeckTests.Frames
+            Return DeckTests.Frames.Where(Function(line) line.StartsWith("<- L,0,")).Select(Function(line) Single.Parse(line.Split(","c)(2), Globalization.CultureInfo.InvariantCulture)).ToList()
+        End SyncLock
+    End Function
+
+    ''' <summary>
     ''' Workflow > Run of an Add Reagent on a registered tip (vial racks at deck positions 1 and 2,
     ''' the tip in tool rack slot 2): the run's deck scan finds the racks and the tip, the task
     ''' picks the tip up from the slot the scan found it in (the coupling closes on it), aspirates
@@ -16,42 +57,37 @@ Partial Public Class RunTests
     ''' </summary>
     <Fact>
     Public Sub ALiquidTaskPicksUpTheToolTheRunsScanFound()
-        Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
-        ActiveSession.User.Username = admin.Username
-        Assert.True(daltaRa.ToolEditor.RegisterTool("NP12Y", "Tip NP12Y", "0200", -1))
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.LiquidRunTests." & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Dim tubes As String = String.Concat(Enumerable.Range(0, 24).Select(Function(i) String.Format("<Object Volume=""{0}:1000"" />", i)))
-        Dim groups As String = String.Concat({1, 2}.Select(Function(g) String.Format(
-            "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""23"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""24"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{2}</Objects></DeckGroup>", g, g - 1, tubes)))
-        File.WriteAllText(Path.Combine(folder, "Liquid Test.xml"),
-            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
-            "<Racks><Rack ObjHeight=""40"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /><Rack ObjHeight=""40"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" /></Racks>" &
-            "<DeckGroups>" & groups & "</DeckGroups><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks>" &
+        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose",
             "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP12Y"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""1"" OutputGroupIndex=""2"">" &
-            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task></Tasks></TaskGroup></TaskGroups></Workflow>")
-        Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
-        Directory.Delete(folder, True)
-        ' The dongle of the earlier runs left the demo mode on; this instrument (offline flag 0) leaves it as it is.
-        Dim demo As Boolean = Mode.IsDemo
-        Mode.IsDemo = False
-        Dim messages As List(Of String)
-        Try
-            messages = RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test"), False,
-                      "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose")
-        Finally
-            ' The later tests' head holds no tool, in the mode they had.
-            Commands.CommandBase.ActiveTool = Nothing
-            Mode.IsDemo = demo
-        End Try
+            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>")
 
         Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
         Assert.Equal(2, SysData.UofW.Tools.GetSingle("NP12Y", False).ParkPosition)
         SyncLock DeckTests.Frames
             Assert.Contains("<- j,0", DeckTests.Frames)
             Assert.Contains("-> ,O,0,-300", DeckTests.Frames)
-            Dim plunger = DeckTests.Frames.Where(Function(line) line.StartsWith("<- L,0,")).Select(Function(line) Single.Parse(line.Split(","c)(2), Globalization.CultureInfo.InvariantCulture)).ToList()
-            Assert.True(plunger.Count >= 2 AndAlso plunger.Last() > plunger.Min(), String.Join(" ", plunger))
         End SyncLock
+        Dim plunger As List(Of Single) = PlungerMoves()
+        Assert.True(plunger.Count >= 2 AndAlso plunger.Last() > plunger.Min(), String.Join(" ", plunger))
+    End Sub
+
+    ''' <summary>
+    ''' Workflow > Run of an Aliquot Sample on a registered 150uL multichannel head (in tool rack
+    ''' slot 3) from deck group 1 to deck group 2: the task picks the head up from its slot, draws
+    ''' each sample in and drives it out, and the run completes.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAliquotPicksUpItsMultichannelHeadAndMovesTheSamples()
+        Dim messages As List(Of String) = RunLiquidTask("NP13Y", "0210", "--rack 1=0010 --rack 2=0010 --tool 3=0210:NP13Y --verbose",
+            "<Task TaskID=""TKD002"" Name=""Aliquot Sample"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP13Y"" ToolClass=""0210"" ToolType=""MC384_150ul"" InputGroupIndex=""1"" AuxGroupIndex=""-1"" OutputGroupIndex=""2"">" &
+            "<Variables><Variable Name=""VOLUME"" Value=""50"" /></Variables></Task>")
+
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.Equal(3, SysData.UofW.Tools.GetSingle("NP13Y", False).ParkPosition)
+        SyncLock DeckTests.Frames
+            Assert.Contains("<- j,0", DeckTests.Frames)
+        End SyncLock
+        Dim plunger As List(Of Single) = PlungerMoves()
+        Assert.True(plunger.Count >= 2 AndAlso plunger.Last() > plunger.Min(), String.Join(" ", plunger))
     End Sub
 End Class
