@@ -25,6 +25,9 @@ namespace daltaRa.Common
         Continue = Success,
         TO_Continue = Success,
         SAMPLES_FOUND = Success,
+        // EndOfTask.ProcessEndOfTask's answer while the task's group has samples left: the run
+        // goes on with the next sample.
+        NoEndOfTask = Success,
 
         /// <summary>
         /// A task that runs once (IO control, prompt) has done its work: the run ends the task
@@ -46,11 +49,12 @@ namespace daltaRa.Common
         EndOfRuns = NoMoreObject,
 
         NotComplete,
-        NoEndOfTask,
         NotCurrentCommand,
-        EndOfTask,
         EndOfTaskAndWorkflow,
+        // The task has done its last sample but is not the last task of its group: the run ends
+        // the task and goes on with the group's other tasks.
         TaskSucceededButGroupNotCompleted,
+        EndOfTask = TaskSucceededButGroupNotCompleted,
         ValidationComplete,
         ValidateTaskEnd,
         SourceFilterLoadCompleted,

@@ -2244,6 +2244,14 @@ namespace daltaRa.Workflow
                     if (task.OutputIsType == groupType)
                         return task.DeckGroups[task.OutputGroupIndex];
 
+            // The tasks give their groups the editor's member rule (MUTUAL_EXCLUSIVE, ONE_TO_ONE..)
+            // as type, not the run's part: the input group is the one the task steps through for
+            // its samples, the output group the one it steps through for their outputs.
+            if (groupType == EnumGroupIs.GroupSource && task.InputGroupIndex > 0)
+                return task.InputDeckGroup;
+            if (groupType == EnumGroupIs.GroupOutput && task.OutputGroupIndex > 0)
+                return task.OutputDeckGroup;
+
             return null;
         }
 

@@ -10,7 +10,7 @@ Partial Public Class RunTests
 
     ''' <summary>
     ''' Workflow > Run of a workflow of one liquid task (its element given) on deck groups 1 and 2
-    ''' (24 vials each, on the vial racks at deck positions 1 and 2), its tool registered, on the
+    ''' (three vials each, on the vial racks at deck positions 1 and 2), its tool registered, on the
     ''' stand-in's deck given. Returns the dialogs' texts.
     ''' </summary>
     Private Shared Function RunLiquidTask(serial As String, toolClass As String, deck As String, task As String) As List(Of String)
@@ -19,9 +19,9 @@ Partial Public Class RunTests
         Assert.True(daltaRa.ToolEditor.RegisterTool(serial, "Tool " & serial, toolClass, -1))
         Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.LiquidRunTests." & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        Dim tubes As String = String.Concat(Enumerable.Range(0, 24).Select(Function(i) String.Format("<Object Volume=""{0}:1000"" />", i)))
+        Dim tubes As String = String.Concat(Enumerable.Range(0, 3).Select(Function(i) String.Format("<Object Volume=""{0}:1000"" />", i)))
         Dim groups As String = String.Concat({1, 2}.Select(Function(g) String.Format(
-            "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""23"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""24"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{2}</Objects></DeckGroup>", g, g - 1, tubes)))
+            "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""2"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""3"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{2}</Objects></DeckGroup>", g, g - 1, tubes)))
         File.WriteAllText(Path.Combine(folder, "Liquid Test " & toolClass & ".xml"),
             "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
             "<Racks><Rack ObjHeight=""40"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /><Rack ObjHeight=""40"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" /></Racks>" &
@@ -38,6 +38,22 @@ Partial Public Class RunTests
             Commands.CommandBase.ActiveTool = Nothing
             Mode.IsDemo = demo
         End Try
+    End Function
+
+    ''' <summary>
+    ''' What the last run wrote to the day's workflow output file (from its "Start Workflow." on).
+    ''' </summary>
+    Private Shared Function RunOutput() As String
+        Dim text As String = File.ReadAllText(Path.Combine(daltaRaSpecialFolders.OutputFolder, String.Format("Workflow Output {0}.txt", Date.Now.ToString("yyyy MMM dd"))))
+        Return text.Substring(text.LastIndexOf("Start Workflow."))
+    End Function
+
+    ''' <summary>
+    ''' The tubes (numbered from 1) of the deck group given that the last run's output names after
+    ''' the text given, in order.
+    ''' </summary>
+    Private Shared Function TubesIn(what As String, group As Integer) As List(Of String)
+        Return Text.RegularExpressions.Regex.Matches(RunOutput(), what & " Group " & group & " Tube (\d+)\.").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value).ToList()
     End Function
 
     ''' <summary>
@@ -62,6 +78,7 @@ Partial Public Class RunTests
             "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>")
 
         Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.Equal({"1", "2", "3"}, TubesIn("µl into", 2))
         Assert.Equal(2, SysData.UofW.Tools.GetSingle("NP12Y", False).ParkPosition)
         SyncLock DeckTests.Frames
             Assert.Contains("<- j,0", DeckTests.Frames)
@@ -83,6 +100,8 @@ Partial Public Class RunTests
             "<Variables><Variable Name=""VOLUME"" Value=""50"" /></Variables></Task>")
 
         Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.Equal({"1", "2", "3"}, TubesIn("from", 1))
+        Assert.Equal({"1", "2", "3"}, TubesIn("µl into", 2))
         Assert.Equal(3, SysData.UofW.Tools.GetSingle("NP13Y", False).ParkPosition)
         SyncLock DeckTests.Frames
             Assert.Contains("<- j,0", DeckTests.Frames)
