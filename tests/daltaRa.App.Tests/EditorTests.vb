@@ -165,7 +165,8 @@ Public Class EditorTests
     End Function
 
     ''' <summary>
-    ''' Configure Racks' Accept: three 24 x 2mL vial racks on the deck.
+    ''' Configure Racks' Accept: three 24 x 2mL vial racks on the deck, their vials' height given
+    ''' (as the tube editor gives it; a Validate checks the groups' needle offsets against it).
     ''' </summary>
     Private Shared Sub PlaceVialRacks()
         For position As Integer = 0 To 2
@@ -174,6 +175,7 @@ Public Class EditorTests
             rack.ClassID = "0010"
             rack.IsInstalled = True
             rack.RackClass = SysData.UofW.RackClasses.GetSingle("0010")
+            rack.ObjHeight = 40
         Next
     End Sub
 
