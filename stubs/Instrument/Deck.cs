@@ -6,7 +6,8 @@
 //                                             by default, 2 mm under the base the program takes before calibration
 //   --tilt <per mm of X>,<per mm of Y>        how the deck surface falls (+) or rises (-) across it
 //   --probe <mm>                              the calibration probe fitted below the foot (0: none)
-//   --toolrack <y>,<z>                        the tool rack's face (Y) and top (head Z + foot F + probe; 113)
+//   --toolrack <y>,<z>[,<top>]                the tool rack's face (Y), its top (head Z + foot F + probe; 113) and
+//                                             the tools' tops there, where the closing coupling takes one (head Z; 33)
 //   --accessory <area position>=<class>       an accessory in the accessories area (positions 1..7), its RFID tag holding its class
 //   --bus [<out>,<in>,]<address>=<class>[:<serial>]  an accessory cabled to the accessory bus at digital out and in
 //                                             ports (1,1 when not given) and address, of that class (and serial)
@@ -28,6 +29,8 @@ namespace InstrumentStub
         private const float AreaTagX = 20f, AreaFirstTagY = 39.4f;
         // How far from a tag the reader reads it, and from a magnet the HED sensor sees it.
         private const float TagReach = 6f, TagReachY = 40f, MagnetReach = 3f;
+        // How far above a tool's top the closing coupling still takes it.
+        private const float CouplingReach = 2f;
         private const float HoleRadius = 3.5f, HoleDepth = 10f;
         // The foot rotation's home flag: R passing it upwards touches.
         public const float RotationStop = 0f;
@@ -37,7 +40,7 @@ namespace InstrumentStub
         private readonly Dictionary<int, string[]> m_tools = new Dictionary<int, string[]>();
         private readonly Dictionary<int, string> m_accessories = new Dictionary<int, string>();
         private readonly Dictionary<string, string[]> m_bus = new Dictionary<string, string[]>();
-        private float m_surface = 252, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 113;
+        private float m_surface = 252, m_tiltX, m_tiltY, m_probe, m_toolRackY = -32, m_toolRackZ = 113, m_toolTopZ = 33;
 
         /// <summary>Takes one setting (name without the dashes, value); false when it is not a deck setting.</summary>
         public bool Set(string name, string value)
@@ -65,7 +68,10 @@ namespace InstrumentStub
                 case "surface": m_surface = Parse(value); return true;
                 case "tilt": m_tiltX = Parse(value.Split(',')[0]); m_tiltY = Parse(value.Split(',')[1]); return true;
                 case "probe": m_probe = Parse(value); return true;
-                case "toolrack": m_toolRackY = Parse(value.Split(',')[0]); m_toolRackZ = Parse(value.Split(',')[1]); return true;
+                case "toolrack":
+                    m_toolRackY = Parse(value.Split(',')[0]); m_toolRackZ = Parse(value.Split(',')[1]);
+                    if (value.Split(',').Length > 2) m_toolTopZ = Parse(value.Split(',')[2]);
+                    return true;
                 default: return false;
             }
         }
@@ -169,11 +175,11 @@ namespace InstrumentStub
             return ToolFirstX + slot * ToolSpacing;
         }
 
-        /// <summary>The tool in the slot under the head (taken out of the rack), or null.</summary>
-        public string[] TakeTool(float x, float y)
+        /// <summary>The tool in the slot under the head (taken out of the rack) when the head (Z) is down on its top, or null.</summary>
+        public string[] TakeTool(float x, float y, float z)
         {
             int slot = m_tools.Keys.FirstOrDefault(s => Math.Abs(x - ToolX(s)) <= TagReach);
-            if (!m_tools.ContainsKey(slot) || Math.Abs(y - m_toolRackY) > TagReachY) return null;
+            if (!m_tools.ContainsKey(slot) || Math.Abs(y - m_toolRackY) > TagReachY || z < m_toolTopZ - CouplingReach) return null;
             string[] tool = m_tools[slot];
             m_tools.Remove(slot);
             return tool;

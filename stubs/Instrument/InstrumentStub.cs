@@ -9,7 +9,7 @@
 // meeting nothing); it stops where the head meets
 // the deck (Deck.cs: a FAULT with the bumper fault, cleared by 'a'), where the firmware's RFID
 // polling (v,3,1) sees a rack tag, or when braked or aborted (C). The coupling (j) takes the tool from
-// the slot under the head and leaves it there again; the encoder (O) tells whether one is held. Other moves (t, L, e, r) finish
+// the slot under the head when closing down on its top and leaves it there again when opening; the encoder (O) tells whether one is held. Other moves (t, L, e, r) finish
 // at once. The positions it reports (Y, in steps) follow them. The RFID reader (v) reads the tag
 // within its reach; the HED sensor reports a tool's magnet (state TOOLFOUND while moving). On its
 // accessory bus (M) the accessories that --bus places answer (a vortex mixer, a temperature controller).
@@ -29,7 +29,7 @@ namespace InstrumentStub
             "usage: InstrumentStub --link <path> [--offline 0|1] [--serial <n>] [--main-version <text>]\n" +
             "       [--p-version <text>] [--bootloader-version <major.minor>] [--eeprom <address>=<value>]...\n" +
             "       [--firmware <file>] [--verbose] [--rack <position>=<class>]... [--tool <slot>=<class>:<serial>]...\n" +
-            "       [--surface <z>] [--tilt <per mm X>,<per mm Y>] [--probe <mm>] [--toolrack <y>,<z>] [--accessory <position>=<class>]...\n" +
+            "       [--surface <z>] [--tilt <per mm X>,<per mm Y>] [--probe <mm>] [--toolrack <y>,<z>[,<top>]] [--accessory <position>=<class>]...\n" +
             "       [--bus [<out port>,<in port>,]<address>=<class>[:<serial>]]...\n" +
             "  --link       where the serial line is linked, e.g. <program folder>/COM7 for the program's COM7\n" +
             "  --offline    EEPROM 21, the offline flag (1 = demo dongle); default 0\n" +
@@ -345,10 +345,10 @@ namespace InstrumentStub
                     Reply("r", 0);
                     break;
 
-                case 'j':   // tool coupling: j,1 opens it (a tool held is left in the slot under the head), j,0 closes it (on the tool in the slot under it)
+                case 'j':   // tool coupling: j,1 opens it (a tool held is left in the slot under the head), j,0 closes it (on the tool in the slot under it, the head down on its top)
                     Settle();
                     if (Arg(f, 1) == "1" && m_heldTool != null && m_deck.PutTool(Now(0), Now(1), m_heldTool)) m_heldTool = null;
-                    else if (Arg(f, 1) == "0" && m_heldTool == null) m_heldTool = m_deck.TakeTool(Now(0), Now(1));
+                    else if (Arg(f, 1) == "0" && m_heldTool == null) m_heldTool = m_deck.TakeTool(Now(0), Now(1), Now(2));
                     Reply("j", 0);
                     break;
 

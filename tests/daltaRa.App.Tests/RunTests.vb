@@ -75,6 +75,60 @@ Public Class RunTests
     End Sub
 
     ''' <summary>
+    ''' A one-task Add Reagent workflow on the tip with this serial (vial racks at deck positions 1
+    ''' and 2, the tip in tool rack slot 2), imported as the shipped examples are.
+    ''' </summary>
+    Friend Shared Sub ImportAddReagent(name As String, serial As String)
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.RunTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim tubes As String = String.Concat(Enumerable.Range(0, 24).Select(Function(i) String.Format("<Object Volume=""{0}:1000"" />", i)))
+        Dim groups As String = String.Concat({1, 2}.Select(Function(g) String.Format(
+            "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""23"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""24"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{2}</Objects></DeckGroup>", g, g - 1, tubes)))
+        File.WriteAllText(Path.Combine(folder, name & ".xml"),
+            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+            "<Racks><Rack ObjHeight=""40"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /><Rack ObjHeight=""40"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" /></Racks>" &
+            "<DeckGroups>" & groups & "</DeckGroups><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks>" &
+            "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""" & serial & """ ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""1"" OutputGroupIndex=""2"">" &
+            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task></Tasks></TaskGroup></TaskGroups></Workflow>")
+        Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Directory.Delete(folder, True)
+    End Sub
+
+    ''' <summary>
+    ''' A run whose task picks a tip up parks it back in its slot (issue 25): on the same
+    ''' instrument, Resources > Tools, Scan Tools after the run finds the tip in slot 2 again, as
+    ''' the next run's tool scan must.
+    ''' </summary>
+    <Fact>
+    Public Sub AToolParkedByARunIsFoundInItsSlotByTheNextScan()
+        ActiveSession.User.Username = "Admin"
+        Assert.True(daltaRa.ToolEditor.RegisterTool("NP16Y", "Tip NP16Y", "0200", -1))
+        ImportAddReagent("Park Test", "NP16Y")
+        Dim demo As Boolean = Mode.IsDemo
+        Mode.IsDemo = False
+        Dim messages As List(Of String)
+        Dim slotAfter As Integer = 0
+        Try
+            messages = RunAsUser(
+                Sub()
+                    NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Park Test")
+                    ActiveSession.User.Username = "Admin"
+                    Dim page As New daltaRa.Deck_Tools()
+                    page.LoadForm(Nothing, Nothing, Declarations.Data_Display.Scanned)
+                    page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
+                    page.Dispose()
+                    slotAfter = SysData.UofW.Tools.GetSingle("NP16Y", False).ParkPosition
+                End Sub, False, "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP16Y")
+        Finally
+            Commands.CommandBase.ActiveTool = Nothing
+            Mode.IsDemo = demo
+        End Try
+
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.Equal(2, slotAfter)
+    End Sub
+
+    ''' <summary>
     ''' Workflow > Run of a workflow whose pre-run validation fails: the run screen never opens,
     ''' the user is told and (answering OK) gets the workflow in the editor.
     ''' </summary>
