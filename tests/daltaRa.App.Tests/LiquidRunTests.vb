@@ -11,9 +11,10 @@ Partial Public Class RunTests
     ''' <summary>
     ''' Workflow > Run of a workflow of one liquid task (its element given) on deck groups 1 and 2
     ''' (three vials each, on the vial racks at deck positions 1 and 2), its tool registered, on the
-    ''' stand-in's deck given. Returns the dialogs' texts.
+    ''' stand-in's deck given, then what is given to do after it on the same deck. Returns the
+    ''' dialogs' texts.
     ''' </summary>
-    Private Shared Function RunLiquidTask(serial As String, toolClass As String, deck As String, task As String) As List(Of String)
+    Private Shared Function RunLiquidTask(serial As String, toolClass As String, deck As String, task As String, Optional after As Action = Nothing) As List(Of String)
         Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
         ActiveSession.User.Username = admin.Username
         Assert.True(daltaRa.ToolEditor.RegisterTool(serial, "Tool " & serial, toolClass, -1))
@@ -32,7 +33,11 @@ Partial Public Class RunTests
         Dim demo As Boolean = Mode.IsDemo
         Mode.IsDemo = False
         Try
-            Return RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test " & toolClass), False, deck)
+            Return RunAsUser(
+                Sub()
+                    NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test " & toolClass)
+                    If after IsNot Nothing Then after()
+                End Sub, False, deck)
         Finally
             ' The later tests' head holds no tool, in the mode they had.
             Commands.CommandBase.ActiveTool = Nothing
@@ -70,12 +75,21 @@ Partial Public Class RunTests
     ''' the tip in tool rack slot 2): the run's deck scan finds the racks and the tip, the task
     ''' picks the tip up from the slot the scan found it in (the coupling closes on it), aspirates
     ''' (the plunger drawn in from its home) and dispenses (driven out again), and the run completes.
+    ''' The tip is parked back in its slot: Resources > Tools, Scan Tools after the run finds it
+    ''' there, as the next run's tool scan must.
     ''' </summary>
     <Fact>
     Public Sub ALiquidTaskPicksUpTheToolTheRunsScanFound()
         Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose",
             "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP12Y"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""1"" OutputGroupIndex=""2"">" &
-            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>")
+            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>",
+            Sub()
+                ActiveSession.User.Username = "Admin"
+                Dim page As New daltaRa.Deck_Tools()
+                page.LoadForm(Nothing, Nothing, Declarations.Data_Display.Scanned)
+                page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
+                page.Dispose()
+            End Sub)
 
         Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
         Assert.Equal({"1", "2", "3"}, TubesIn("µl into", 2))
