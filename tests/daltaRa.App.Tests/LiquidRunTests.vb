@@ -18,14 +18,25 @@ Partial Public Class RunTests
         Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
         ActiveSession.User.Username = admin.Username
         Assert.True(daltaRa.ToolEditor.RegisterTool(serial, "Tool " & serial, toolClass, -1))
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.LiquidRunTests." & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
         Dim tubes As String = String.Concat(Enumerable.Range(0, 3).Select(Function(i) String.Format("<Object Volume=""{0}:1000"" />", i)))
         Dim groups As String = String.Concat({1, 2}.Select(Function(g) String.Format(
             "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""2"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""3"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{2}</Objects></DeckGroup>", g, g - 1, tubes)))
-        File.WriteAllText(Path.Combine(folder, "Liquid Test " & toolClass & ".xml"),
+        Return RunOnDeck("Liquid Test " & toolClass,
+            "<Rack ObjHeight=""40"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /><Rack ObjHeight=""40"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" />",
+            groups, task, deck, after)
+    End Function
+
+    ''' <summary>
+    ''' Workflow > Run of a one-task workflow of the racks, deck groups and task elements given,
+    ''' imported as the shipped examples are, on the stand-in's deck given, then what is given to
+    ''' do after it on the same deck. Returns the dialogs' texts.
+    ''' </summary>
+    Private Shared Function RunOnDeck(name As String, racks As String, groups As String, task As String, deck As String, Optional after As Action = Nothing) As List(Of String)
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.LiquidRunTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, name & ".xml"),
             "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
-            "<Racks><Rack ObjHeight=""40"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /><Rack ObjHeight=""40"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" /></Racks>" &
+            "<Racks>" & racks & "</Racks>" &
             "<DeckGroups>" & groups & "</DeckGroups><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks>" & task & "</Tasks></TaskGroup></TaskGroups></Workflow>")
         Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
         Directory.Delete(folder, True)
@@ -35,7 +46,7 @@ Partial Public Class RunTests
         Try
             Return RunAsUser(
                 Sub()
-                    NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Liquid Test " & toolClass)
+                    NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, name)
                     If after IsNot Nothing Then after()
                 End Sub, False, deck)
         Finally

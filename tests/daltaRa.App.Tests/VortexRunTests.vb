@@ -17,27 +17,13 @@ Partial Public Class RunTests
     ''' </summary>
     <Fact>
     Public Sub AVortexMixRunsOnTheMixerTheRacksSerialMatches()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.VortexRunTests." & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
         Dim tubes As String = String.Concat(Enumerable.Range(0, 24).Select(Function(i) String.Format("<Object Volume=""{0}:1000"" />", i)))
-        File.WriteAllText(Path.Combine(folder, "Vortex Test.xml"),
-            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
-            "<Racks><Rack ObjHeight=""40"" Index=""3"" ClassID=""0030"" Position=""3"" SetVolume=""2000"" /></Racks>" &
-            "<DeckGroups><DeckGroup GroupNo=""1"" ObjType=""TUBE"" StartPos=""0"" EndPos=""23"" StartRack=""3"" EndRack=""3"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""24"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>" & tubes & "</Objects></DeckGroup></DeckGroups>" &
-            "<TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks>" &
+        Dim messages As List(Of String) = RunOnDeck("Vortex Test",
+            "<Rack ObjHeight=""40"" Index=""3"" ClassID=""0030"" Position=""3"" SetVolume=""2000"" />",
+            "<DeckGroup GroupNo=""1"" ObjType=""TUBE"" StartPos=""0"" EndPos=""23"" StartRack=""3"" EndRack=""3"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""24"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>" & tubes & "</Objects></DeckGroup>",
             "<Task TaskID=""TKD016"" Name=""Vortex Mix"" GroupNo=""0"" TaskNo=""0"" InputGroupIndex=""-3"" AuxGroupIndex=""-3"" OutputGroupIndex=""1"">" &
-            "<Variables><Variable Name=""MIX_TIME"" Value=""2"" /><Variable Name=""MIX_SPEED"" Value=""600"" /><Variable Name=""WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING"" Value=""Yes"" /></Variables></Task></Tasks></TaskGroup></TaskGroups></Workflow>")
-        Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
-        Directory.Delete(folder, True)
-        Dim demo As Boolean = Mode.IsDemo
-        Mode.IsDemo = False
-        Dim messages As List(Of String)
-        Try
-            messages = RunAsUser(Sub() NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Vortex Test"), False,
-                      "--rack 4=7505:1234:0030 --bus 1=7505:1234 --verbose")
-        Finally
-            Mode.IsDemo = demo
-        End Try
+            "<Variables><Variable Name=""MIX_TIME"" Value=""2"" /><Variable Name=""MIX_SPEED"" Value=""600"" /><Variable Name=""WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING"" Value=""Yes"" /></Variables></Task>",
+            "--rack 4=7505:1234:0030 --bus 1=7505:1234 --verbose")
 
         Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
         Assert.Contains(Events(WFData.UofW.WfRun.GetAll().ToList().Last()), Function(e) e.TaskName = "Vortex Mix")
