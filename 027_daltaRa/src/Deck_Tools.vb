@@ -399,11 +399,14 @@ Public Class Deck_Tools
         If Not daltaRa.Sampler.daltaRaSampler.Instance.IsConnected Then Exit Sub
         If Commands.ToolManager.Instance.CheckToolEngaged(True) Then Exit Sub
         If Not RunCommands.DoInit(Nothing, daltaRa.Sampler.daltaRaSampler.AxisInit.Home, False, True, False, False) Then Exit Sub
+        ' The scan form is the shared dscan, as the run opens it: the interpreter opens the
+        ' registration form over it for each unregistered tool the scan reports.
         Try
-            Dim scan As New Deck_Scan
-            scan.Loadform(Me, RegType.Tools)
-            scan.ShowDialog(Me)
+            If IsNothing(dscan) Then dscan = New Deck_Scan
+            dscan.Loadform(Me, RegType.Tools)
+            dscan.ShowDialog(Me)
         Finally
+            dscan = Nothing
             Commands.LockCommands.Instance.LockSystem()
         End Try
         ShowToolRack()
