@@ -126,28 +126,39 @@ Public Class DeckTests
 
     ''' <summary>
     ''' Resources > Tools, Scan Tools (where the workflow's missing-tool messages send the user):
-    ''' the tool rack is scanned and the registered tool the instrument holds in slot 4 is
-    ''' recorded parked there.
+    ''' the tool rack is scanned, the registration form comes up for the unregistered tool the
+    ''' instrument holds in slot 4, and the tool, named there, is recorded parked there and listed
+    ''' on the page.
     ''' </summary>
     <Fact>
-    Public Sub ScanToolsOnTheToolsPageRecordsTheToolInTheRack()
+    Public Sub ScanToolsOnTheToolsPageRegistersTheNewToolInTheRack()
         Dim messages As New List(Of String)
         Dim answer As Timer = Answering(messages)
         ActiveSession.User.Username = "Admin"
-        Assert.True(daltaRa.ToolEditor.RegisterTool("NP14Y", "Tip NP14Y", "0200", -1))
+        Dim registration As Timer = WhenOpen(Of daltaRa.Deck_Register)(
+            Sub(form)
+                form.Toolname.Text = "Tip NP14Y"
+                Invoke(form, "RegTool_Click", New daltaRa.but_SimpleButton With {.Tag = "ToolReg"}, EventArgs.Empty)
+            End Sub)
         Dim instrument As Process = StartInstrument("--tool 4=0200:NP14Y")
         answer.Start()
+        Dim listed As New List(Of String)
         Try
-            Dim page As New daltaRa.Deck_Tools()
-            page.LoadForm(Nothing, Nothing, Declarations.Data_Display.Scanned)
-            page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
-            page.Dispose()
+            Using page As New daltaRa.Deck_Tools()
+                page.LoadForm(Nothing, Nothing, Declarations.Data_Display.Scanned)
+                page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
+                listed.AddRange(page.ButList.Where(Function(b) b.TagEx IsNot Nothing).Select(Function(b) b.Text.Trim() & " " & b.AuxText))
+            End Using
         Finally
             answer.Stop()
+            registration.Stop()
             RunTests.StopInstrument(instrument)
         End Try
 
-        Assert.Equal(4, SysData.UofW.Tools.GetSingle("NP14Y", False).ParkPosition)
+        Dim tool As daltaRa.Database.DbTool = SysData.UofW.Tools.GetSingle("NP14Y", False)
+        Assert.True(tool IsNot Nothing AndAlso tool.IsRegistered, String.Join("|", messages))
+        Assert.Equal(4, tool.ParkPosition)
+        Assert.Contains("Tip NP14Y Serial No: NP14Y   Position 4", listed)
     End Sub
 
     ''' <summary>
