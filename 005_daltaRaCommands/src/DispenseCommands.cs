@@ -499,6 +499,8 @@ namespace daltaRa.Commands
         {
             if ((type == TaskData.AspDispType.Dispense_and_Airgap) ||
                 (type == TaskData.AspDispType.Dispense) ||
+                // The tasks' dispenses into a group's tubes: Aliquot's Volume, the additions' Script, TubeDisp.
+                (type == TaskData.AspDispType.Volume) || (type == TaskData.AspDispType.Script) || (type == TaskData.AspDispType.TubeDisp) ||
                 (type == TaskData.AspDispType.Dispense_Push_Aspirate) ||
                 (type == TaskData.AspDispType.Dispense_Aspirate_and_Airgap))
                 return true;

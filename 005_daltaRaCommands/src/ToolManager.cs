@@ -155,6 +155,11 @@ namespace daltaRa.Commands
             {
                 TaskTool.ParkPosition = Accessories.Instance.GetXT_Tool().ParkPosition;
             }
+            // A generic tool ("#" + class) stands for any tool of its class: it is taken up from
+            // the slot the scan found one in (the pickup then looks the tool up by that slot).
+            if (TaskTool.isGeneric && TaskTool.ParkPosition < 1)
+                foreach (DbTool tool in SysData.UofW.Tools.GetAll())
+                    if (tool.ToolClassID == TaskTool.ToolClassID && !tool.isGeneric && tool.ParkPosition > 0) { TaskTool.ParkPosition = tool.ParkPosition; break; }
             return PickupController(TaskTool.ParkPosition, parkXChangeTool);
         }
 
