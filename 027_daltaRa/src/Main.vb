@@ -1982,7 +1982,9 @@ Public Class Main
                         EditWorkFlow = LoadWorkflow(command, workflow_ID)
                         RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
 
-                        If EditWorkFlow.HasToolConformanceExpiryError Then
+                        ' The load stops (HasLoadErrors) when a missing tool was reported and the user went back to
+                        ' the main menu, or when no substitute exists: the user was told, no validation follows.
+                        If EditWorkFlow.HasToolConformanceExpiryError OrElse (EditWorkFlow.HasLoadErrors AndAlso AppGlobals.missingRegisteredTools.Count > 0) Then
                             'Do not allow the run - stay in editing mode
                             Exit Select
                         End If

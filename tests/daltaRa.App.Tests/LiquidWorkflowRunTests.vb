@@ -1,3 +1,5 @@
+Imports System.Reflection
+Imports System.Windows.Forms
 Imports daltaRa.Common
 
 ''' <summary>
@@ -34,5 +36,42 @@ Partial Public Class RunTests
         Assert.Equal({"1", "2", "3"}, TubesIn("from", 1))
         ' The aliquots, then the reagent into the same tubes.
         Assert.Equal({"1", "2", "3", "1", "2", "3"}, TubesIn("µl into", 2))
+    End Sub
+
+    ''' <summary>
+    ''' Workflow > Run of a workflow whose task names a tool not registered here, its warning
+    ''' answered "Go Back To Main Menu": the run ends there, back at the main menu, with no
+    ''' pre-run validation of the workflow whose load was given up (it said the workflow had errors).
+    ''' </summary>
+    <Fact>
+    Public Sub GoingBackFromTheUnregisteredToolsWarningEndsTheRunQuietly()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.LiquidWorkflowRunTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, "Unregistered Tool Test.xml"),
+            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+            "<Racks /><DeckGroups /><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks><Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP77Y"" ToolClass=""0200"" ToolName=""Tip 77"" ToolType=""DISPOSABLE_TIP"" /></Tasks></TaskGroup></TaskGroups></Workflow>")
+        Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Directory.Delete(folder, True)
+        ' The user: Go Back To Main Menu where offered, else Cancel (or OK); each message's text kept.
+        Dim told As New List(Of String)
+        Dim user As New Timer With {.Interval = 200}
+        AddHandler user.Tick,
+            Sub()
+                For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.GetType().Name = "FrmDialog").ToList()
+                    Dim buttons = FindAll(dialog).Where(Function(b) b.Visible AndAlso {"GO BACK TO MAIN MENU", "CANCEL", "OK"}.Contains(b.Text.ToUpper())).OrderBy(Function(b) b.Text.Length).ToList()
+                    If buttons.Count = 0 Then Continue For
+                    told.Add(AllText(dialog))
+                    dialog.GetType().GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dialog, {buttons.Last(), EventArgs.Empty})
+                Next
+            End Sub
+        user.Start()
+        Try
+            NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, "Unregistered Tool Test")
+        Finally
+            user.Stop()
+        End Try
+
+        Assert.Equal(1, told.Count)
+        Assert.Contains("not registered(scanned)", told(0))
     End Sub
 End Class
