@@ -250,12 +250,14 @@ namespace daltaRa.Common
         WriteCalData,
         WriteText,
         XChangePosition,
+        // A tool's state on the run screen (its serial and Engaging, Using or Parking), as
+        // ShowActiveTool sends it: no message to answer. The interpreter names the message ShowMessage.
+        ShowMSG,
         cWF_GR_DialogShowMessageBox = ShowMsg,
         DisplayVacReading = DisplayVacuum,
         ModalMessageCommand = ShowMsg,
         SHOW_PROMPT = PromptMessage,
         ShowMessage = ShowMsg,
-        ShowMSG = ShowMsg,
         Wash_Pump = UpdateWashPumpON,
         Wash_Timer = UpdateWashPumpTimer,
         WorkflowPause = ShowPause,

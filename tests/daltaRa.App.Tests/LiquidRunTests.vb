@@ -11,10 +11,11 @@ Partial Public Class RunTests
     ''' <summary>
     ''' Workflow > Run of a workflow of one liquid task (its element given) on deck groups 1 and 2
     ''' (three vials each, on the vial racks at deck positions 1 and 2), its tool registered, on the
-    ''' stand-in's deck given, then what is given to do after it on the same deck. Returns the
-    ''' dialogs' texts.
+    ''' stand-in's deck given, then what is given to do after it on the same deck (the user's
+    ''' stop and reply as RunAsUser takes them). Returns the dialogs' texts.
     ''' </summary>
-    Private Shared Function RunLiquidTask(serial As String, toolClass As String, deck As String, task As String, Optional after As Action = Nothing) As List(Of String)
+    Private Shared Function RunLiquidTask(serial As String, toolClass As String, deck As String, task As String, Optional after As Action = Nothing,
+                                          Optional stopWhen As Func(Of Boolean) = Nothing, Optional reply As String = Nothing) As List(Of String)
         Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
         ActiveSession.User.Username = admin.Username
         Assert.True(daltaRa.ToolEditor.RegisterTool(serial, "Tool " & serial, toolClass, -1))
@@ -23,15 +24,17 @@ Partial Public Class RunTests
             "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""2"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""3"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{2}</Objects></DeckGroup>", g, g - 1, tubes)))
         Return RunOnDeck("Liquid Test " & toolClass,
             "<Rack ObjHeight=""40"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /><Rack ObjHeight=""40"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" />",
-            groups, task, deck, after)
+            groups, task, deck, after, stopWhen, reply)
     End Function
 
     ''' <summary>
     ''' Workflow > Run of a one-task workflow of the racks, deck groups and task elements given,
     ''' imported as the shipped examples are, on the stand-in's deck given, then what is given to
-    ''' do after it on the same deck. Returns the dialogs' texts.
+    ''' do after it on the same deck (the user's stop and reply as RunAsUser takes them). Returns
+    ''' the dialogs' texts.
     ''' </summary>
-    Private Shared Function RunOnDeck(name As String, racks As String, groups As String, task As String, deck As String, Optional after As Action = Nothing) As List(Of String)
+    Private Shared Function RunOnDeck(name As String, racks As String, groups As String, task As String, deck As String, Optional after As Action = Nothing,
+                                      Optional stopWhen As Func(Of Boolean) = Nothing, Optional reply As String = Nothing) As List(Of String)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.LiquidRunTests." & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         File.WriteAllText(Path.Combine(folder, name & ".xml"),
@@ -48,7 +51,7 @@ Partial Public Class RunTests
                 Sub()
                     NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, name)
                     If after IsNot Nothing Then after()
-                End Sub, False, deck)
+                End Sub, False, deck, stopWhen, reply)
         Finally
             ' The later tests' head holds no tool, in the mode they had.
             Commands.CommandBase.ActiveTool = Nothing
@@ -82,6 +85,15 @@ Partial Public Class RunTests
     End Function
 
     ''' <summary>
+    ''' An Add Reagent of 100 µl into deck group 2 (from deck group 1) on the tip NP12Y, and the
+    ''' stand-in's deck for it: the vial racks at deck positions 1 and 2, the tip in tool rack slot 2.
+    ''' </summary>
+    Private Const AddReagent As String =
+        "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP12Y"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""1"" OutputGroupIndex=""2"">" &
+        "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>"
+    Private Const TipDeck As String = "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose"
+
+    ''' <summary>
     ''' Workflow > Run of an Add Reagent on a registered tip (vial racks at deck positions 1 and 2,
     ''' the tip in tool rack slot 2): the run's deck scan finds the racks and the tip, the task
     ''' picks the tip up from the slot the scan found it in (the coupling closes on it), aspirates
@@ -91,9 +103,7 @@ Partial Public Class RunTests
     ''' </summary>
     <Fact>
     Public Sub ALiquidTaskPicksUpTheToolTheRunsScanFound()
-        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose",
-            "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP12Y"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""1"" OutputGroupIndex=""2"">" &
-            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>",
+        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", TipDeck, AddReagent,
             Sub()
                 ActiveSession.User.Username = "Admin"
                 Dim page As New daltaRa.Deck_Tools()
@@ -133,5 +143,34 @@ Partial Public Class RunTests
         End SyncLock
         Dim plunger As List(Of Single) = PlungerMoves()
         Assert.True(plunger.Count >= 2 AndAlso plunger.Last() > plunger.Min(), String.Join(" ", plunger))
+    End Sub
+
+    ''' <summary>
+    ''' Stop during an Add Reagent, once the tip has drawn its first reagent, answered Yes: the
+    ''' run ends there (not every vial gets its reagent), says it was stopped and its report ends
+    ''' Aborted.
+    ''' </summary>
+    <Fact>
+    Public Sub StopDuringALiquidTaskStopsTheRunAndRecordsItAborted()
+        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", TipDeck, AddReagent, stopWhen:=Function() PlungerMoves().Count >= 2)
+
+        Assert.Contains(messages, Function(m) m.Contains("Stop the workflow?"))
+        Assert.Contains(messages, Function(m) m.Contains("Workflow execution was Stopped"))
+        Assert.True(TubesIn("µl into", 2).Count < 3)
+        Dim reported = Events(WFData.UofW.WfRun.GetAll().Last())
+        Assert.Equal("Aborted", reported.Last().WorkflowStatus)
+    End Sub
+
+    ''' <summary>
+    ''' View Workflow Report on the completion message of a run with a liquid task opens the
+    ''' report of that run.
+    ''' </summary>
+    <Fact>
+    Public Sub TheCompletionMessagesViewWorkflowReportOpensTheRunsReport()
+        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", TipDeck, AddReagent, reply:="View Workflow Report")
+
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Dim run As DbWorkflowRun = WFData.UofW.WfRun.GetAll().Last()
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Reports Viewer") AndAlso m.Contains("[" & run.WorkflowRunID & "]"))
     End Sub
 End Class

@@ -35,11 +35,14 @@ Partial Public Class RunTests
     End Sub
 
     ''' <summary>
-    ''' Runs the operation as Admin with a user at the screens: each dialog answered Yes (or OK),
-    ''' the deck confirmed, the run started (and stopped once it pauses, when asked) and, after its
-    ''' end message, the run screen left. Returns the dialogs' texts.
+    ''' Runs the operation as Admin with a user at the screens: each dialog answered Yes (or OK,
+    ''' or the reply given where the dialog offers it), the deck confirmed, the run started (and
+    ''' stopped once it pauses, or once stopWhen holds, when asked), a report viewer it opens
+    ''' noted (its header) and closed and, after its end message, the run screen left. Returns the
+    ''' dialogs' texts.
     ''' </summary>
-    Private Shared Function RunAsUser(operation As Action, stopInPause As Boolean, Optional deck As String = Nothing) As List(Of String)
+    Private Shared Function RunAsUser(operation As Action, stopInPause As Boolean, Optional deck As String = Nothing,
+                                      Optional stopWhen As Func(Of Boolean) = Nothing, Optional reply As String = Nothing) As List(Of String)
         Dim messages As New List(Of String)
         Dim started, stopped, ended As Boolean
         Dim user As New Timer With {.Interval = 200}
@@ -48,12 +51,16 @@ Partial Public Class RunTests
                 For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(o) o.Visible).ToList()
                     If TypeOf f Is daltaRa.FrmDialog Then
                         Dim buttons = FindAll(f).OfType(Of daltaRa.but_SimpleButton)().Where(Function(b) b.Visible)
-                        Dim reply = If(buttons.FirstOrDefault(Function(b) b.Text = "Yes"), buttons.FirstOrDefault(Function(b) b.Text = "OK"))
-                        If reply Is Nothing Then Continue For
+                        Dim answer = If(If(buttons.FirstOrDefault(Function(b) b.Text = reply), buttons.FirstOrDefault(Function(b) b.Text = "Yes")), buttons.FirstOrDefault(Function(b) b.Text = "OK"))
+                        If answer Is Nothing Then Continue For
                         Dim text As String = String.Concat(FindAll(f).Select(Function(c) c.Text))
                         messages.Add(text)
                         ended = ended OrElse text.Contains("Workflow execution was Stopped") OrElse text.Contains("Workflow Completed")
-                        GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {reply, EventArgs.Empty})
+                        GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {answer, EventArgs.Empty})
+                    ElseIf TypeOf f Is daltaRa.Viewer_WorkflowReports Then
+                        Dim viewer = DirectCast(f, daltaRa.Viewer_WorkflowReports)
+                        messages.Add(String.Concat(FindAll(f).Select(Function(c) c.Text)))
+                        viewer.BeginInvoke(Sub() viewer.Back_Click(viewer.but_back_new, EventArgs.Empty))
                     ElseIf TypeOf f Is daltaRa.Deck_Confirm Then
                         f.GetType().GetMethod("butOK_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
                     ElseIf TypeOf f Is daltaRa.Workflow_Run_2 AndAlso f.Modal Then
@@ -64,7 +71,7 @@ Partial Public Class RunTests
                         ElseIf Not started AndAlso screen.butStart IsNot Nothing AndAlso screen.butStart.Enabled Then
                             started = True
                             Click(f, "StartButton_Click", screen.butStart, Nothing)
-                        ElseIf stopInPause AndAlso started AndAlso Not stopped AndAlso CommandBase.Paused Then
+                        ElseIf started AndAlso Not stopped AndAlso ((stopInPause AndAlso CommandBase.Paused) OrElse (stopWhen IsNot Nothing AndAlso stopWhen())) Then
                             stopped = True
                             Click(f, "StopButton_Click", screen.butStop, Nothing)
                         End If
