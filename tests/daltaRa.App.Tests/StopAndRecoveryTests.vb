@@ -65,7 +65,7 @@ Partial Public Class RunTests
                         f.GetType().GetMethod("butOK_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
                     ElseIf TypeOf f Is daltaRa.Workflow_Run_2 AndAlso f.Modal Then
                         Dim screen = DirectCast(f, daltaRa.Workflow_Run_2)
-                        If ended Then
+                        If ended AndAlso Not Application.OpenForms.OfType(Of daltaRa.Viewer_WorkflowReports)().Any() Then
                             user.Stop()
                             screen.BeginInvoke(Sub() screen.Back_Click(screen.but_back_new, EventArgs.Empty))
                         ElseIf Not started AndAlso screen.butStart IsNot Nothing AndAlso screen.butStart.Enabled Then
