@@ -38,7 +38,7 @@ Partial Public Class RunTests
     ''' Runs the operation as Admin with a user at the screens: each dialog answered Yes (or OK,
     ''' or the reply given where the dialog offers it), the deck confirmed, the run started (and
     ''' stopped once it pauses, or once stopWhen holds, when asked), a report viewer it opens
-    ''' noted (its header) and closed and, after its end message, the run screen left. Returns the
+    ''' noted (its panels' texts) and closed and, after its end message, the run screen left. Returns the
     ''' dialogs' texts.
     ''' </summary>
     Private Shared Function RunAsUser(operation As Action, stopInPause As Boolean, Optional deck As String = Nothing,
@@ -59,7 +59,7 @@ Partial Public Class RunTests
                         GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {answer, EventArgs.Empty})
                     ElseIf TypeOf f Is daltaRa.Viewer_WorkflowReports Then
                         Dim viewer = DirectCast(f, daltaRa.Viewer_WorkflowReports)
-                        messages.Add(String.Concat(FindAll(f).Select(Function(c) c.Text)))
+                        messages.Add(String.Concat(FindAll(f).OfType(Of daltaRa.pnl_SimplePanel)().Select(Function(c) c.Text & c.AuxText)))
                         viewer.BeginInvoke(Sub() viewer.Back_Click(viewer.but_back_new, EventArgs.Empty))
                     ElseIf TypeOf f Is daltaRa.Deck_Confirm Then
                         f.GetType().GetMethod("butOK_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {f, EventArgs.Empty})
