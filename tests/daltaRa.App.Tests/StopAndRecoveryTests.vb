@@ -38,8 +38,8 @@ Partial Public Class RunTests
     ''' Runs the operation as Admin with a user at the screens: each dialog answered Yes (or OK,
     ''' or the reply given where the dialog offers it), the deck confirmed, the run started (and
     ''' stopped once it pauses, or once stopWhen holds, when asked), a report viewer it opens
-    ''' noted (its panels' texts) and closed and, after its end message, the run screen left. Returns the
-    ''' dialogs' texts.
+    ''' noted (its panels' texts) and closed and, after its end message, the run screen left.
+    ''' Returns the dialogs' texts.
     ''' </summary>
     Private Shared Function RunAsUser(operation As Action, stopInPause As Boolean, Optional deck As String = Nothing,
                                       Optional stopWhen As Func(Of Boolean) = Nothing, Optional reply As String = Nothing) As List(Of String)
