@@ -97,7 +97,7 @@ namespace daltaRa.Commands
                 if (cc != CompletionCode.SUCCESS)
                     return cc;
                 if (rising) { Z = NoMove; } else { X = NoMove; Y = NoMove; F = NoMove; G = NoMove; R = NoMove; P = NoMove; }
-                others = !rising;
+                others = rising;
             }
 
             if (Z != NoMove || others)

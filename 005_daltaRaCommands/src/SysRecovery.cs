@@ -591,10 +591,11 @@ namespace daltaRa.Commands
                 ActiveTool = SysData.UofW.Tools.GetSingle(toolSN);
             }
 
-            // If the sampler is already initialised, normal recovery is used instead. DoRecovery
-            // returns true at once unless the stop came from a scan.
+            // If the sampler is already initialised, the recovery after a stop is used instead:
+            // the crash stopped the run.
             if (daltaRaSampler.Instance.IsInitialized)
             {
+                AppGlobals.stoppedFromScan = true;
                 return DoRecovery();
             }
 

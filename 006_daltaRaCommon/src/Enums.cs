@@ -398,10 +398,11 @@ namespace daltaRa.Common
     /// <summary>
     /// The one process mode of the program (CommandBase.ProcessMode). The screens set it and the run
     /// core, tasks and commands test it, under several names; the names of one mode are aliases:
-    /// eUnAttended is a real run (RUN, run, Normal, Execute, ...), eValidation a validation run
-    /// (VALIDATE, Validate, ...), eDefinition the description pass (Desc, Description),
-    /// CRASH_RECOVERY_MODE restoring after a crash (Resume), Edit the workflow editor and
-    /// Simulation the simulated modes. Names differing only in case are one mode.
+    /// eUnAttended is a real run (RUN, run, Normal, Execute, ...; the instrument moves, as in the
+    /// recovery after a crash, CRASH_RECOVERY_MODE), eValidation a validation run (VALIDATE,
+    /// Validate, ...), eDefinition the description pass (Desc, Description), Resume the replay
+    /// of a run without motion, Edit the workflow editor and Simulation the simulated modes.
+    /// Names differing only in case are one mode.
     /// </summary>
     public enum EnumProcessMode
     {
@@ -417,7 +418,6 @@ namespace daltaRa.Common
         AutoSave,
         BATCH_MODE,
         CalMode,
-        CRASH_RECOVERY_MODE,
         CYCLE_TEST,
         DecisionTree,
         DemoCompress,
@@ -446,6 +446,7 @@ namespace daltaRa.Common
         Preview,
         PRODUCTIONDemo,
         Real_Simulate,
+        Resume,
         Reversetracking,
         REWORK,
         RFID_Scan,
@@ -485,7 +486,6 @@ namespace daltaRa.Common
         Processing = eUnAttended,
         PRODUCTIONReal = eUnAttended,
         Real = eUnAttended,
-        Resume = CRASH_RECOVERY_MODE,
         RULE_CHECK = eValidation,
         RUN = eUnAttended,
         Run = eUnAttended,
@@ -507,6 +507,7 @@ namespace daltaRa.Common
         Validation = eValidation,
         Workflow_Validation_Mode = eValidation,
         // Gates of the instrument work in a real run
+        CRASH_RECOVERY_MODE = eUnAttended,
         CRITICAL_SECTION = eUnAttended,
         Multi = eUnAttended,
         NORMAL_PIXL = eUnAttended,

@@ -2087,6 +2087,10 @@ Public Class Main
                 Dim thisWorkFlow As wfWorkflow = RunCommands.Load_Workflow_Run(incompleteWFName)
                 RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
 
+                ' The tool the failed run left on the head goes back to its slot (over the workflow's
+                ' racks, at the settings' tool rack) before the run scans the tools
+                CommandBase.LoadSettings()
+                SysRecovery.Instance.DoCrashRecovery()
                 SysTools.WaitDisplay(Me, False)
 
                 Header_new.Hide()
