@@ -11,10 +11,10 @@ Partial Public Class RunTests
     ''' <summary>
     ''' Workflow > Run of a workflow of one liquid task (its element given) on deck groups 1 and 2
     ''' (three vials each, on the vial racks at deck positions 1 and 2), its tool registered, on the
-    ''' stand-in's deck given, then what is given to do after it on the same deck. Returns the
-    ''' dialogs' texts.
+    ''' stand-in's deck given (or what is given to do in its place), then what is given to do
+    ''' after it on the same deck. Returns the dialogs' texts.
     ''' </summary>
-    Private Shared Function RunLiquidTask(serial As String, toolClass As String, deck As String, task As String, Optional after As Action = Nothing) As List(Of String)
+    Private Shared Function RunLiquidTask(serial As String, toolClass As String, deck As String, task As String, Optional after As Action = Nothing, Optional run As Action = Nothing) As List(Of String)
         Dim admin As DbUser = SysData.UofW.UserRepository.GetSingle("Admin")
         ActiveSession.User.Username = admin.Username
         Assert.True(daltaRa.ToolEditor.RegisterTool(serial, "Tool " & serial, toolClass, -1))
@@ -23,15 +23,15 @@ Partial Public Class RunTests
             "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""2"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""3"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{2}</Objects></DeckGroup>", g, g - 1, tubes)))
         Return RunOnDeck("Liquid Test " & toolClass,
             "<Rack ObjHeight=""40"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /><Rack ObjHeight=""40"" Index=""1"" ClassID=""0010"" Position=""1"" SetVolume=""2000"" />",
-            groups, task, deck, after)
+            groups, task, deck, after, run)
     End Function
 
     ''' <summary>
     ''' Workflow > Run of a one-task workflow of the racks, deck groups and task elements given,
-    ''' imported as the shipped examples are, on the stand-in's deck given, then what is given to
-    ''' do after it on the same deck. Returns the dialogs' texts.
+    ''' imported as the shipped examples are, on the stand-in's deck given (or what is given to do
+    ''' in its place), then what is given to do after it on the same deck. Returns the dialogs' texts.
     ''' </summary>
-    Private Shared Function RunOnDeck(name As String, racks As String, groups As String, task As String, deck As String, Optional after As Action = Nothing) As List(Of String)
+    Private Shared Function RunOnDeck(name As String, racks As String, groups As String, task As String, deck As String, Optional after As Action = Nothing, Optional run As Action = Nothing) As List(Of String)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.LiquidRunTests." & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         File.WriteAllText(Path.Combine(folder, name & ".xml"),
@@ -46,7 +46,7 @@ Partial Public Class RunTests
         Try
             Return RunAsUser(
                 Sub()
-                    NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, name)
+                    If run Is Nothing Then NewMain().PerformOperation(daltaRa.Main.enumOperation.Run, name) Else run()
                     If after IsNot Nothing Then after()
                 End Sub, False, deck)
         Finally

@@ -146,4 +146,39 @@ Partial Public Class RunTests
         Assert.Equal({"Pause 1", "Pause 2"}, reported.Where(Function(e) e.TaskProcedureAction = "Pause Workflow").Select(Function(e) e.TaskName))
         Assert.False(File.Exists(daltaRaSpecialFolders.RestoredWorkflowDataFilePath))
     End Sub
+
+    ''' <summary>
+    ''' A liquid run broken with its tip on the head, as a program killed after the run picked the
+    ''' tip up from tool rack slot 2 (where its tool scan found it) leaves it: the next start offers
+    ''' to complete it and, answered Yes, parks the tip back in its slot, so the run's tool scan
+    ''' finds it there, and the run goes on to its end under the same record.
+    ''' </summary>
+    <Fact>
+    Public Sub ARunBrokenWithItsToolOnTheHeadIsRecoveredAtTheStart()
+        Dim broken As DbWorkflowRun = Nothing
+        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose",
+            "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP12Y"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""1"" OutputGroupIndex=""2"">" &
+            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>",
+            run:=Sub()
+                     Dim wf As daltaRa.Workflow.wfWorkflow = daltaRa.RunCommands.LoadWorkflowFromDB("Liquid Test 0200")
+                     broken = WFData.UofW.WfRun.Create(wf.WorkflowID, wf.Name, wf.GetWorkflowInByteArray())
+                     WFData.UofW.WfRun.Add(broken)
+                     WFData.UofW.WfRun.SaveChanges()
+                     WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID = broken.WorkflowRunID
+                     wf.ResetDeckGroups(False)
+                     daltaRa.Workflow.WFRunRestore.SaveAsXml(wf)
+                     Assert.True(daltaRa.ToolEditor.RegisterTool("NP12Y", "Tool NP12Y", "0200", 2))
+                     CommandBase.LoadSettings()
+                     CommandBase.ProcessMode = EnumProcessMode.Run
+                     CommandBase.TaskTool = SysData.UofW.Tools.GetSingle("NP12Y", False)
+                     Assert.Equal(CompletionCode.Success, ToolManager.Instance.PickupController(CommandBase.TaskTool, False))
+                     NewMain().Startup()
+                 End Sub)
+
+        Assert.Contains(messages, Function(m) m.Contains("'Liquid Test 0200' did not complete correctly"))
+        Assert.DoesNotContain(messages, Function(m) m.Contains("Invalid Tool Position"))
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.True(WFData.UofW.WfRun.GetSingle(broken.WorkflowRunID).EndTime > 0)
+        Assert.Equal({"1", "2", "3"}, TubesIn("µl into", 2))
+    End Sub
 End Class
