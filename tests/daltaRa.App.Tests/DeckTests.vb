@@ -135,11 +135,16 @@ Public Class DeckTests
         Dim messages As New List(Of String)
         Dim answer As Timer = Answering(messages)
         ActiveSession.User.Username = "Admin"
+        ' The scan's thread opens the form: it is answered on that thread, once.
+        Dim answered As New HashSet(Of daltaRa.Deck_Register)
         Dim registration As Timer = WhenOpen(Of daltaRa.Deck_Register)(
             Sub(form)
-                form.Toolname.Text = "Tip NP14Y"
-                Invoke(form, "RegTool_Click", New daltaRa.but_SimpleButton With {.Tag = "ToolReg"}, EventArgs.Empty)
-            End Sub)
+                If answered.Add(form) Then form.BeginInvoke(
+                    Sub()
+                        form.Toolname.Text = "Tip NP14Y"
+                        Invoke(form, "RegTool_Click", New daltaRa.but_SimpleButton With {.Tag = "ToolReg"}, EventArgs.Empty)
+                    End Sub)
+            End Sub, True)
         Dim instrument As Process = StartInstrument("--tool 4=0200:NP14Y")
         answer.Start()
         Dim listed As New List(Of String)
