@@ -1148,12 +1148,14 @@ namespace daltaRa.Tasks.Common
 		/// Rebuilds the shaker type list from the output rack class. A type is offered only when
 		/// its max, recommended and minimum RPM are all above zero. Returns false when neither type
 		/// qualifies.
+		/// The type, speed and wait settings are those Vortex Mix sets (MIX_TYPE, MIX_SPEED,
+		/// WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING); no task sets gShakerType and the like.
 		/// </summary>
 		public static bool ManageListData(wfTaskBase task)
 		{
 			try
 			{
-				var prevGivenVortexType = task.Variables[EnumVarName.gShakerType].Value;
+				var prevGivenVortexType = task.Variables[EnumVarName.MIX_TYPE].Value;
 
 				var rc = SysData.UofW.RackClasses.GetSingle(task.OutputDeckGroup.RackClassID);
 
@@ -1187,50 +1189,50 @@ namespace daltaRa.Tasks.Common
 				datString = datString.TrimEnd('|');
 
 
-				task.Variables[EnumVarName.gShakerType].ListData = datString;
+				task.Variables[EnumVarName.MIX_TYPE].ListData = datString;
 
 				// Default and value are forced into the offered list, with the first supported
 				// type as the fallback.
-				if ( !types.Contains( task.Variables[ EnumVarName.gShakerType ].DefaultValue ) )
-					task.Variables[ EnumVarName.gShakerType ].DefaultValue = types[ 0 ];
+				if ( !types.Contains( task.Variables[ EnumVarName.MIX_TYPE ].DefaultValue ) )
+					task.Variables[ EnumVarName.MIX_TYPE ].DefaultValue = types[ 0 ];
 
-				if ( !types.Contains( task.Variables[ EnumVarName.gShakerType ].Value ) )
-					task.Variables[ EnumVarName.gShakerType ].Value = types[ 0 ];
+				if ( !types.Contains( task.Variables[ EnumVarName.MIX_TYPE ].Value ) )
+					task.Variables[ EnumVarName.MIX_TYPE ].Value = types[ 0 ];
 
 				// "4 Pin" allows only waiting for completion, so the list, value and default are
 				// all pinned to "Yes".
-				if (task.Variables[EnumVarName.gShakerType].Value == "4 Pin")
+				if (task.Variables[EnumVarName.MIX_TYPE].Value == "4 Pin")
 				{
-					task.Variables[ EnumVarName.gVortexWaitForCompletion ].ListData = "Yes";
-					task.Variables[ EnumVarName.gVortexWaitForCompletion ].Value = "Yes";
-					task.Variables[ EnumVarName.gVortexWaitForCompletion ].DefaultValue = "Yes";
+					task.Variables[ EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING ].ListData = "Yes";
+					task.Variables[ EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING ].Value = "Yes";
+					task.Variables[ EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING ].DefaultValue = "Yes";
 				}
 				else
                 {
-                    task.Variables[EnumVarName.gVortexWaitForCompletion].ListData = "Yes|No";
+                    task.Variables[EnumVarName.WAIT_FOR_MIX_TO_COMPLETE_BEFORE_CONTINUING].ListData = "Yes|No";
                 }
 
 				// let's see if the user changed the vortext mix shaking type
-				if ( prevGivenVortexType != task.Variables[ EnumVarName.gShakerType ].Value )
+				if ( prevGivenVortexType != task.Variables[ EnumVarName.MIX_TYPE ].Value )
 				{
 					//            CHECK COMPATIBILITY
 
 					rc = daltaRa.Database.UofW.UofWork.RackClasses.GetSingle(task.vortexMix_CurrentlySelectedRackClass);
-					if ( (rc != null) && rc.IsCompatibleWithVortexType( task.Variables[ EnumVarName.gShakerType ].Value ) )
+					if ( (rc != null) && rc.IsCompatibleWithVortexType( task.Variables[ EnumVarName.MIX_TYPE ].Value ) )
 					{
 						// adjust Range values and safe defaults
-						task.Variables[ EnumVarName.gShakeRPM ].LowRange	 = task.GetMinimumRPM(task.OutputDeckGroup);
-						task.Variables[ EnumVarName.gShakeRPM ].HighRange	 = task.GetMechanicalMaxRPM(task.OutputDeckGroup);
-						task.Variables[ EnumVarName.gShakeRPM ].DefaultValue = task.GetRecommendedRPM(task.OutputDeckGroup);
+						task.Variables[ EnumVarName.MIX_SPEED ].LowRange	 = task.GetMinimumRPM(task.OutputDeckGroup);
+						task.Variables[ EnumVarName.MIX_SPEED ].HighRange	 = task.GetMechanicalMaxRPM(task.OutputDeckGroup);
+						task.Variables[ EnumVarName.MIX_SPEED ].DefaultValue = task.GetRecommendedRPM(task.OutputDeckGroup);
 					}
-					else if ( (rc == null) && ( Convert.ToInt32( task.Variables[ EnumVarName.gShakeRPM ].LowRange ) < 1 ) )
+					else if ( (rc == null) && ( Convert.ToInt32( task.Variables[ EnumVarName.MIX_SPEED ].LowRange ) < 1 ) )
 					{
 						SetRangeValuesToSafeDefaults(task);
 					}
 
 					// save edits to edit data
 					task.VortexEditData().m_oldType = prevGivenVortexType;
-					task.VortexEditData().m_newType = task.Variables[ EnumVarName.gShakerType ].Value;
+					task.VortexEditData().m_newType = task.Variables[ EnumVarName.MIX_TYPE ].Value;
 					if ( task.VortexEditData().m_outputDeckGroupChanged == false )
 					{
 						task.VortexEditData().m_typeChanged = true;
@@ -1430,9 +1432,9 @@ namespace daltaRa.Tasks.Common
 		/// </summary>
 		private static void SetRangeValuesToSafeDefaults(wfTaskBase task)
 		{
-			task.Variables[EnumVarName.gShakeRPM].LowRange   = string.Format("{0}", DEFAULT.__SAFE_MIN_RPM);
-			task.Variables[EnumVarName.gShakeRPM].HighRange  = string.Format("{0}", DEFAULT.__SAFE_MAX_RPM);
-			task.Variables[EnumVarName.gShakeRPM].DefaultValue = string.Format("{0}", DEFAULT.__SAFE_RECOMMENDED_RPM);
+			task.Variables[EnumVarName.MIX_SPEED].LowRange   = string.Format("{0}", DEFAULT.__SAFE_MIN_RPM);
+			task.Variables[EnumVarName.MIX_SPEED].HighRange  = string.Format("{0}", DEFAULT.__SAFE_MAX_RPM);
+			task.Variables[EnumVarName.MIX_SPEED].DefaultValue = string.Format("{0}", DEFAULT.__SAFE_RECOMMENDED_RPM);
 		}
 
 		/// <summary>

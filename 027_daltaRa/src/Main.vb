@@ -1672,6 +1672,9 @@ Public Class Main
 
 
                 validateMoves = False
+                ' Never shown, the screen has no window: Close only disposes it and raises no
+                ' FormClosing, so its closing handler is called to take its handlers off the routers.
+                .Workflow_Run_2_FormClosing(Nothing, Nothing)
                 .Close()
                 .Dispose()
             End With

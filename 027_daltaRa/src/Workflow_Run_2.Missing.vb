@@ -33,7 +33,7 @@ Partial Public Class Workflow_Run_2
     ''' The handlers LoadForm added come off, so the routers and the battery meter no longer call
     ''' a closed screen; the run controller goes with the screen.
     ''' </summary>
-    Private Sub Workflow_Run_2_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Public Sub Workflow_Run_2_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         RemoveHandler BaseForm.BatteryMeter_new.BatteryPowered, AddressOf Me.TabletIsBatteryPowered
         RemoveHandler BaseForm.BatteryMeter_new.BatteryPowerWarning, AddressOf Me.TabletPowerWarning
         RemoveHandler wfMessageRouter.Messages, AddressOf OnWorkflowMessage
