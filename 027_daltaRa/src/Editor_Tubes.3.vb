@@ -246,14 +246,14 @@ Partial Public Class Editor_Tubes
                 ' objects.
                 ButVol(i).Text = (_EdDeckGroup.DeckObjects(i).SetTubeVolume / 1000).ToString
             Next
-            TotalVol.AuxText = String.Concat((_EdDeckGroup.TotalVol / 1000).ToString, " mL")
+            TotalVol.AuxText = String.Concat((_EdDeckGroup.DeckObjects.TotalVolume / 1000).ToString, " mL")
         ElseIf VolumeUnit = EnumVolUnit.uL Then
             butVolUnits.Text = " µL"
             For i = 0 To ButVol.Count - 1
                 ButVol(i).Text = _EdDeckGroup.DeckObjects(i).SetTubeVolume.ToString
                 ButVol(i).Invalidate()
             Next
-            TotalVol.AuxText = String.Concat(_EdDeckGroup.TotalVol.ToString, " µL")
+            TotalVol.AuxText = String.Concat(_EdDeckGroup.DeckObjects.TotalVolume.ToString, " µL")
         End If
     End Sub
     Private Function ConvertVolTounits(ByVal val_As_uL As Single) As Single

@@ -364,10 +364,11 @@ Partial Public Class Workflow_Run_2
 
     ''' <summary>
     ''' What the run is doing, on the status line.
+    ''' The tasks' summary notes (ExecutionNote) are not: their placeholders are filled in by the Description page.
     ''' </summary>
     Private Sub DoWorkflowMessage(ByVal args As wfMessageEventArgs)
         Select Case args.MessageID
-            Case EnumMessageID.Description, EnumMessageID.Information, EnumMessageID.ExecutionNote, EnumMessageID.Warning
+            Case EnumMessageID.Description, EnumMessageID.Information, EnumMessageID.Warning
                 If pnlStatusDetails IsNot Nothing AndAlso Not String.IsNullOrEmpty(args.Message) Then pnlStatusDetails.Text = args.Message
         End Select
     End Sub

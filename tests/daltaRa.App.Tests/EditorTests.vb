@@ -121,6 +121,30 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' A deck group's Edit Tubes & Volumes: the Tube Editor totals the volumes its tubes are set to.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTubeEditorTotalsItsTubesVolumes()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample")
+        PlaceVialRacks()
+        Dim total As String = Nothing
+        SetDeckGroup(editor, 0, EnumGroupType.Input,
+            Sub(ge)
+                Invoke(ge, "RackSelect", 0)
+                For Each tube As daltaRa.Sampler.wfObj In daltaRa.Declarations.EditWorkFlow.DeckGroups(1).DeckObjects
+                    tube.SetTubeVolume = 500
+                Next
+                WhenOpen(Of daltaRa.Editor_Tubes)(Sub(te)
+                                                      total = CType(GetField(te, "TotalVol"), daltaRa.but_ListButton).AuxText
+                                                      te.Close()
+                                                  End Sub)
+                Invoke(ge, "Do_EditTubes", True)
+            End Sub)
+        editor.Dispose()
+        Assert.Equal("12 mL", total)
+    End Sub
+
+    ''' <summary>
     ''' Workflow > New: the editor opens with a task group and its task list; each task is chosen
     ''' in the list and added, then the list is closed.
     ''' </summary>

@@ -61,6 +61,20 @@ Partial Public Class RunTests
     End Function
 
     ''' <summary>
+    ''' A liquid task's summary note, its deck groups as placeholders only the Description page fills
+    ''' in, stays off the run screen's status line.
+    ''' </summary>
+    <Fact>
+    Public Sub ATasksSummaryNoteStaysOffTheRunsStatusLine()
+        Dim screen As New daltaRa.Workflow_Run_2()
+        Invoke(screen, "DrawPageFooter", True)
+        Invoke(screen, "OnWorkflowMessage", Nothing, New wfMessageEventArgs(EnumMessageID.Summary, 0, 0, "For each tube in <[InputGroupIndex],0,0>"))
+        Dim status As String = screen.pnlStatusDetails.Text
+        screen.Dispose()
+        Assert.DoesNotContain("<[", status)
+    End Sub
+
+    ''' <summary>
     ''' What the last run wrote to the day's workflow output file (from its "Start Workflow." on).
     ''' </summary>
     Private Shared Function RunOutput() As String
