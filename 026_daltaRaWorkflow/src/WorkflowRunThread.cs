@@ -2928,6 +2928,11 @@ namespace daltaRa.Workflow
                 if (ProcessMode == EnumProcessMode.eUnAttended)
                     DoWorkflowEpilogCommands();
 
+                // The run's end row in its report, as the failed paths below write theirs.
+                WF_RUN_TIME.WorkflowRunTimeData.WorkflowStatus = "Completed";
+                if (ProcessMode == EnumProcessMode.eUnAttended)
+                    CommandBase.AddWFReportEvent(TaskProcedureAction.Empty, "", "");
+
                 WF_RUN_TIME.eStopWatch.CleanUp(WF_RUN_TIME.eStopWatch.wf_run_stop_reason.COMPLETED_RUN_SUE);
 
                 WF_RUN_TIME.eStopWatch.m_isRunMode = false;

@@ -72,6 +72,8 @@ Public Class RunTests
         Dim events = New BusinessLayer.WorkflowReports.WorkflowReportsService().GetWorkflowReportEvents(run.WorkflowRunID).ToList()
         Assert.NotEmpty(events)
         Assert.Contains(events, Function(e) e.TaskName = "Pause")
+        ' Its last row is the run's end: Completed.
+        Assert.Equal("Completed", events.Last().WorkflowStatus)
         ' Its run screen, never shown, is gone: the graphic commands no longer go to it.
         Dim commands = TryCast(GetType(wfGraphicRouter).GetField("Commands", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing), [Delegate])
         Assert.False(commands IsNot Nothing AndAlso commands.GetInvocationList().Any(Function(h) TypeOf h.Target Is daltaRa.Workflow_Run_2))
