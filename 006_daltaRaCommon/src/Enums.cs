@@ -260,7 +260,8 @@ namespace daltaRa.Common
         ShowMessage = ShowMsg,
         Wash_Pump = UpdateWashPumpON,
         Wash_Timer = UpdateWashPumpTimer,
-        WorkflowPause = ShowPause,
+        // PlungerPause's countdown icon ("True,<seconds>" / "False,0"): the run is not paused.
+        WorkflowPause = DisplayPauseTimer,
         YesNoQuestion = ShowMsg
     }
 

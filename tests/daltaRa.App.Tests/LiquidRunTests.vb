@@ -141,15 +141,22 @@ Partial Public Class RunTests
     ''' <summary>
     ''' Workflow > Run of an Aliquot Sample on a registered 150uL multichannel head (in tool rack
     ''' slot 3) from deck group 1 to deck group 2: the task picks the head up from its slot, draws
-    ''' each sample in and drives it out, and the run completes.
+    ''' each sample in and drives it out, and the run completes, never shown paused (its timed
+    ''' plunger waits are no Pause).
     ''' </summary>
     <Fact>
     Public Sub AnAliquotPicksUpItsMultichannelHeadAndMovesTheSamples()
+        Dim paused As Boolean
         Dim messages As List(Of String) = RunLiquidTask("NP13Y", "0210", "--rack 1=0010 --rack 2=0010 --tool 3=0210:NP13Y --verbose",
             "<Task TaskID=""TKD002"" Name=""Aliquot Sample"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP13Y"" ToolClass=""0210"" ToolType=""MC384_150ul"" InputGroupIndex=""1"" AuxGroupIndex=""-1"" OutputGroupIndex=""2"">" &
-            "<Variables><Variable Name=""VOLUME"" Value=""50"" /></Variables></Task>")
+            "<Variables><Variable Name=""VOLUME"" Value=""50"" /></Variables></Task>",
+            stopWhen:=Function()
+                          paused = paused OrElse Windows.Forms.Application.OpenForms.OfType(Of daltaRa.Workflow_Run_2)().Any(Function(s) s.pnlStatusDetails.Text.StartsWith("Paused"))
+                          Return False
+                      End Function)
 
         Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.False(paused)
         Assert.Equal({"1", "2", "3"}, TubesIn("from", 1))
         Assert.Equal({"1", "2", "3"}, TubesIn("µl into", 2))
         Assert.Equal(3, SysData.UofW.Tools.GetSingle("NP13Y", False).ParkPosition)
