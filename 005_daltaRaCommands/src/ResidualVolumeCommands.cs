@@ -91,7 +91,8 @@ namespace daltaRa.Commands
 
 				if ((toolType == EnumToolType.Fixed)
 				   || (toolType == EnumToolType.Volume4_5mL)
-				   || (toolType == EnumToolType.Volume9mL))
+				   || (toolType == EnumToolType.Volume9mL)
+				   || (toolType == EnumToolType.DISPOSABLE_TIP) || (toolType == EnumToolType.DISPOSABLE_SAMPLE_TIP) || (toolType == EnumToolType.FINE_FIXED_TIP) || (toolType == EnumToolType.MC384_50ul) || (toolType == EnumToolType.MC384_150ul))
 				{
 					//nothing extra to do in this instance
 				}

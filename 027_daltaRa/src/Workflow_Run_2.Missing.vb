@@ -265,7 +265,9 @@ Partial Public Class Workflow_Run_2
         If Msg.dialogReply <> DialogResult.Yes Then Return
         butStop.Enabled = False
         ' The run stops at its next pause point (a timed pause or between steps), which throws the
-        ' user's abort; the controller then records the run's end as stopped and turns Aborted.
+        ' user's abort; the controller then records the run's end as stopped and turns Aborted. The
+        ' stop is flagged as 005's AbortButton flags one, for the recovery after it (RefreshStatus).
+        AppGlobals.stoppedFromScan = True
         CommandBase.Paused = True
         CommandBase.abortNow = True
     End Sub
@@ -451,6 +453,9 @@ Partial Public Class Workflow_Run_2
                 Dim started As Boolean = m_workflowController.RunThread IsNot Nothing
                 Graphics_Interpreter.ScrollTasks(If(started, "StoppedTask", "NotStartTask"), "")
                 Dim message As String = If(started, "Workflow execution was Stopped", "Could not Start the Workflow")
+                ' A user's stop skips the run's end park: the recovery after a stop parks the tool it
+                ' left on the head back in its slot (it does nothing when no stop was flagged).
+                If started AndAlso CommandBase.ActiveTool IsNot Nothing Then Commands.SysRecovery.Instance.DoRecovery(m_workflowController.CompletionMessage)
                 Dim cause As String = (m_workflowController.CompletionMessage & CommandBase.IsCancelledMsg & AppGlobals.commsFault).Trim()
                 If cause <> "" Then message &= Environment.NewLine & Environment.NewLine & cause
                 pnlStatusDetails.Text = message.Split(ControlChars.Lf)(0).Trim()

@@ -95,6 +95,17 @@ Partial Public Class RunTests
     Private Const TipDeck As String = "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose"
 
     ''' <summary>
+    ''' Resources > Tools, Scan Tools: the tools in the tool rack and their slots.
+    ''' </summary>
+    Private Shared Sub ScanTools()
+        ActiveSession.User.Username = "Admin"
+        Dim page As New daltaRa.Deck_Tools()
+        page.LoadForm(Nothing, Nothing, Declarations.Data_Display.Scanned)
+        page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
+        page.Dispose()
+    End Sub
+
+    ''' <summary>
     ''' Workflow > Run of an Add Reagent on a registered tip (vial racks at deck positions 1 and 2,
     ''' the tip in tool rack slot 2): the run's deck scan finds the racks and the tip, the task
     ''' picks the tip up from the slot the scan found it in (the coupling closes on it), aspirates
@@ -104,14 +115,7 @@ Partial Public Class RunTests
     ''' </summary>
     <Fact>
     Public Sub ALiquidTaskPicksUpTheToolTheRunsScanFound()
-        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", TipDeck, AddReagent,
-            Sub()
-                ActiveSession.User.Username = "Admin"
-                Dim page As New daltaRa.Deck_Tools()
-                page.LoadForm(Nothing, Nothing, Declarations.Data_Display.Scanned)
-                page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
-                page.Dispose()
-            End Sub)
+        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", TipDeck, AddReagent, AddressOf ScanTools)
 
         Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
         Assert.Equal({"1", "2", "3"}, TubesIn("µl into", 2))

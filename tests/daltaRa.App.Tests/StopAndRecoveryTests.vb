@@ -188,4 +188,17 @@ Partial Public Class RunTests
         Assert.True(WFData.UofW.WfRun.GetSingle(broken.WorkflowRunID).EndTime > 0)
         Assert.Equal({"1", "2", "3"}, TubesIn("µl into", 2))
     End Sub
+
+    ''' <summary>
+    ''' Stop during an Add Reagent, once the tip has drawn its reagent, answered Yes: the run ends
+    ''' without its end park, and the recovery after the stop parks the tip back in its slot, where
+    ''' the next tool scan (Resources > Tools, Scan Tools) finds it.
+    ''' </summary>
+    <Fact>
+    Public Sub AToolLeftOnTheHeadByAStopIsParkedBackInItsSlot()
+        Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", TipDeck, AddReagent, AddressOf ScanTools, stopWhen:=Function() PlungerMoves().Count >= 2)
+
+        Assert.Contains(messages, Function(m) m.Contains("Workflow execution was Stopped"))
+        Assert.Equal(2, SysData.UofW.Tools.GetSingle("NP12Y", False).ParkPosition)
+    End Sub
 End Class
