@@ -1906,10 +1906,13 @@ namespace daltaRa.Workflow
 
                 wfGraphicRouter.FireCommand(EnumGraphicCommandID.cWF_GR_SetIndicatorRunning, editBox2);
 
-                // The run state is recorded before and after the task, so a restore can resume at
-                // this task.
+                // The run state is recorded, and the restore point written, before and after the
+                // task, so a restore can resume at this task.
                 if (ProcessMode == EnumProcessMode.eUnAttended && AppGlobals.ENABLE_WORKFLOW_RESTORE_FEATURE)
+                {
+                    WFRunRestore.SaveAsXml(this.Workflow);
                     WorkflowRunFailureRecovery.RecordWorkflowRunState(this.Workflow);
+                }
 
                 result = task.Execute();
                 task.SetToolInfo();
