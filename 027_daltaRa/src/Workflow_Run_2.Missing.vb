@@ -455,8 +455,10 @@ Partial Public Class Workflow_Run_2
                 Graphics_Interpreter.ScrollTasks(If(started, "StoppedTask", "NotStartTask"), "")
                 Dim message As String = If(started, "Workflow execution was Stopped", "Could not Start the Workflow")
                 ' A user's stop skips the run's end park: the recovery after a stop parks the tool it
-                ' left on the head back in its slot (it does nothing when no stop was flagged).
+                ' left on the head back in its slot (it does nothing when no stop was flagged). The
+                ' stop's flag goes with this run, recovered or not: a later scan reads it as its own stop.
                 If started AndAlso CommandBase.ActiveTool IsNot Nothing Then Commands.SysRecovery.Instance.DoRecovery(m_workflowController.CompletionMessage)
+                AppGlobals.stoppedFromScan = False
                 Dim cause As String = (m_workflowController.CompletionMessage & CommandBase.IsCancelledMsg & AppGlobals.commsFault).Trim()
                 If cause <> "" Then message &= Environment.NewLine & Environment.NewLine & cause
                 pnlStatusDetails.Text = message.Split(ControlChars.Lf)(0).Trim()

@@ -122,6 +122,8 @@ Partial Public Class RunTests
         Assert.DoesNotContain(reported, Function(e) e.TaskName = "Pause 1")
         Assert.Equal("Aborted", reported.Last().WorkflowStatus)
         Assert.StartsWith("[ABORTED:]", reported.Last().WorkflowReportEventDetails)
+        ' No tool was held: the stop's flag does not outlive the run (the next deck scan would stop at once).
+        Assert.False(AppGlobals.stoppedFromScan)
     End Sub
 
     ''' <summary>
