@@ -286,7 +286,7 @@ Partial Public Class Editor_Tubes
                 .ColumnCount = noofMats
                 .RowStyles.Add(New RowStyle(SizeType.Percent, 100))
                 .CellBorderStyle = TableLayoutPanelCellBorderStyle.Single
-                For cnt = 0 To noofMats
+                For cnt = 1 To noofMats
                     ' Each width is rounded to a whole percent. With 8 mats, 12.5 becomes 12.
                     .ColumnStyles.Add(New ColumnStyle(SizeType.Percent, CInt(100 / noofMats)))
                 Next

@@ -145,6 +145,34 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' The Tube Editor draws the racks at deck positions 1-3 side by side, each on its own mat (one
+    ''' mat at the scale its tubes are drawn): none reaches into another's place.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTubeEditorDrawsEachRackOnItsOwnMat()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample")
+        PlaceVialRacks()
+        Dim bounds As Drawing.Rectangle() = Nothing
+        Dim mat As Integer = 0
+        SetDeckGroup(editor, 0, EnumGroupType.Input,
+            Sub(ge)
+                Invoke(ge, "RackSelect", 0)
+                WhenOpen(Of daltaRa.Editor_Tubes)(Sub(te)
+                                                      Dim racks = CType(GetField(te, "EditRack"), daltaRa.pnl_SimplePanel())
+                                                      bounds = {0, 1, 2}.Select(Function(r) racks(r).Bounds).ToArray()
+                                                      mat = te.ds(55)
+                                                      te.Close()
+                                                  End Sub)
+                Invoke(ge, "Do_EditTubes", True)
+            End Sub)
+        editor.Dispose()
+        For r As Integer = 0 To 2
+            Assert.InRange(bounds(r).Left, r * mat, (r + 1) * mat)
+            Assert.InRange(bounds(r).Right, r * mat, (r + 1) * mat)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Workflow > New: the editor opens with a task group and its task list; each task is chosen
     ''' in the list and added, then the list is closed.
     ''' </summary>
