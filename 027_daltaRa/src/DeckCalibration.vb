@@ -156,6 +156,12 @@ Public Class DeckCalibration
             wfGraphicRouter.FireCommand(EnumGraphicCommandID.CalibrationExit)
         Catch ex As Exception
             Debug.WriteDebugError(ex)
+            ' A contact outside a search (a bumper fault) is cleared as Search clears its own.
+            Try
+                Instrument.ClearCurrentFault()
+            Catch clearEx As Exception
+                Debug.WriteDebugError(clearEx)
+            End Try
             Display(Calib.CalibPos.None, "")
             Report("Calibration stopped: " & ex.Message, False)
             wfGraphicRouter.FireCommand(EnumGraphicCommandID.CalibrationExit, Text(ex.Message))
@@ -296,10 +302,11 @@ Public Class DeckCalibration
 #Region "Moves and fits"
 
     ''' <summary>
-    ''' Raised to the safe height, over the point, then down to z.
+    ''' Raised to the safe height (or left where it is higher, as at the tool rack), over the
+    ''' point, then down to z.
     ''' </summary>
     Private Sub MoveTo(ByVal p As PointF, ByVal z As Single)
-        MoveCommands.Instance.MultiMove(Z:=Math.Min(K_SAFE_Z, z), Zspeed:=Speed.Z)
+        MoveCommands.Instance.MultiMove(Z:=Math.Min(Math.Min(K_SAFE_Z, z), Instrument.mm_ZSet), Zspeed:=Speed.Z)
         MoveCommands.Instance.MultiMove(X:=p.X, Xspeed:=Speed.X, Y:=p.Y, Yspeed:=Speed.Y, R:=0, Rspeed:=Speed.R)
         MoveCommands.Instance.MultiMove(Z:=z, Zspeed:=Speed.Z)
     End Sub

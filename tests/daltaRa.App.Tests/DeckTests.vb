@@ -273,4 +273,50 @@ Public Class DeckTests
         End SyncLock
         Assert.Contains("0010@4", SysData.UofW.Racks.GetAll().Where(Function(r) r.IsInstalled).Select(Function(r) r.ClassID & "@" & r.Position))
     End Sub
+
+    ''' <summary>
+    ''' Calibrate Deck twice with the probe fitted, each as the page runs it (homing, probe check,
+    ''' the calibration of X and Y and of the tool rack, then the lock, which parks the head at the
+    ''' tool rack): each finds the probe, completes and writes its calibration (f).
+    ''' </summary>
+    <Fact>
+    Public Sub TwoCalibrationsInARowEachComplete()
+        Dim instrument As Process = StartInstrument("--probe 10 --tilt 0.001,0.0005 --verbose")
+        Dim cal As Calibration = Calibration.Instance
+        Dim axes As String = cal.CalibAxes
+        Dim applied As Boolean = cal.ApplyCalibration
+        Dim ended As New Threading.AutoResetEvent(False)
+        Dim outcome As String = Nothing
+        Dim handler As EventHandler(Of wfGraphicEventArgs) =
+            Sub(sender, e)
+                If e.GraphicMessageID = EnumGraphicCommandID.CalibrationExit Then
+                    outcome = If(e.Args Is Nothing, "", String.Join(",", e.Args))
+                    ended.Set()
+                End If
+            End Sub
+        AddHandler wfGraphicRouter.Commands, handler
+        Try
+            cal.SetCalibAxis("101100")
+            cal.ApplyCalibration = False
+            For run As Integer = 1 To 2
+                Assert.True(daltaRaSampler.Instance.Initialize())
+                Assert.True(New daltaRa.DeckCalibration().CheckProbeFitted(, True), "calibration " & run & ": the probe was not found")
+                SyncLock Frames
+                    Frames.Clear()
+                End SyncLock
+                Call New daltaRa.DeckCalibration().StartAsync("1001")
+                Assert.True(ended.WaitOne(TimeSpan.FromMinutes(3)), "calibration " & run & " did not end")
+                Assert.True(outcome = "", "calibration " & run & ": " & outcome)
+                SyncLock Frames
+                    Assert.Contains(Frames, Function(line) line.StartsWith("<- f,"))
+                End SyncLock
+                LockCommands.Instance.LockSystem()
+            Next
+        Finally
+            RemoveHandler wfGraphicRouter.Commands, handler
+            cal.SetCalibAxis(axes)
+            cal.ApplyCalibration = applied
+            RunTests.StopInstrument(instrument)
+        End Try
+    End Sub
 End Class
