@@ -289,7 +289,7 @@ Public Class RecordsTests
     <Fact>
     Public Sub TheExportPageWritesTheRecordsOfTheDaysChosen()
         Dim export As String = Path.Combine(daltaRaSpecialFolders.OutputFolder, "Export")
-        Using page As New daltaRa.Exporter()
+        Using closer As Timer = WhenOpen(Of daltaRa.CSPopup.FrmDialog)(Sub(d) d.Close(), True), page As New daltaRa.Exporter()
             page.Loadform(Nothing)
             page.Show()
             Dim form As Control = Field(Of Control)(page, "frmExport")
@@ -308,6 +308,39 @@ Public Class RecordsTests
         Assert.Contains("Relay 2 sent", PdfText(Path.Combine(export, "WorkflowReports.pdf")))
         Assert.True(IO.File.Exists(Path.Combine(export, "AuditTrails.pdf")))
         Assert.True(IO.File.Exists(Path.Combine(export, "Workflows", "Example - Vial Rack.xml")))
+    End Sub
+
+    ''' <summary>
+    ''' An Export of days without records after one of all dates leaves no PDF of other days, and
+    ''' each Export says it completed.
+    ''' </summary>
+    <Fact>
+    Public Sub AnExportOfDaysWithoutRecordsLeavesNoPdfOfTheExportBefore()
+        Dim export As String = Path.Combine(daltaRaSpecialFolders.OutputFolder, "Export")
+        Dim messages As New List(Of String)
+        Using closer As Timer = WhenOpen(Of daltaRa.CSPopup.FrmDialog)(Sub(d)
+                                                                            messages.Add(AllText(d))
+                                                                            d.Close()
+                                                                        End Sub, True), page As New daltaRa.Exporter()
+            page.Loadform(Nothing)
+            page.Show()
+            Dim form As Control = Field(Of Control)(page, "frmExport")
+            Dim click As Action(Of String) = Sub(caption) form.Controls.OfType(Of Button)().Single(Function(b) b.Text = caption).PerformClick()
+            click("All Dates")
+            click("Export")
+            Assert.Contains("Relay 2 sent", PdfText(Path.Combine(export, "WorkflowReports.pdf")))
+            click("Date Range")
+            For Each picker As String In {"dtpFrom", "dtpTo"}
+                Field(Of DateTimePicker)(form, picker).Value = DateTime.Today.AddDays(-3)
+            Next
+            click("Export")
+            page.Back_Click(page.but_back_new, EventArgs.Empty)
+        End Using
+
+        Assert.Single(IO.File.ReadAllLines(Path.Combine(export, "WorkflowReports.csv")))
+        Assert.False(IO.File.Exists(Path.Combine(export, "WorkflowReports.pdf")))
+        Assert.False(IO.File.Exists(Path.Combine(export, "AuditTrails.pdf")))
+        Assert.Equal(2, messages.Where(Function(m) m.Contains("Export Completed")).Count())
     End Sub
 
     ''' <summary>

@@ -20,6 +20,11 @@ namespace daltaRa.ApplicationLayer.Export
 
         public void Export(bool[] options, ref Label percentageLabel, ref ProgressBar progressBar, ref DateTimePicker dateTimePickerFrom, ref DateTimePicker dateTimePickerTo, ref TextBox console)
         {
+            if (ExportService.ShowMessage == null)
+            {
+                ExportService.ShowMessage += new ExportService.MethodPointer(ShowMessage);
+            }
+
             _exportService.Export(options, ref percentageLabel, ref progressBar, ref dateTimePickerFrom, ref dateTimePickerTo, ref console);
         }
 

@@ -227,6 +227,7 @@ namespace daltaRa.BusinessLayer
         {
             string pathAndFile = Path.Combine(path, filename);
             if (reports.Count > 0) new Db_To_PDF().ExportReportEventRecordsToPDF(ref reports, pathAndFile + ".pdf", Enum_Repo.WorkflowReportsPDF);
+            else File.Delete(pathAndFile + ".pdf");
             ExportRecordsToCSV(reports.Select(r => m_reportsService.Map(r)), pathAndFile + ".csv");
         }
 
@@ -237,6 +238,7 @@ namespace daltaRa.BusinessLayer
         {
             string pathAndFile = Path.Combine(path, filename);
             if (audits.Count > 0) new Db_To_PDF().ExportAuditRecordsToPDF(ref audits, pathAndFile, Enum_Repo.AuditTrail);
+            else File.Delete(pathAndFile + ".pdf");
             ExportRecordsToCSV(m_auditService.Map(audits), pathAndFile + ".csv");
         }
 
