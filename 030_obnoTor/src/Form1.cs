@@ -405,7 +405,7 @@ namespace obnoTor
             labelFileCategory.Text = "File Category";
             comboBoxFileCategories.DropDownStyle = ComboBoxStyle.DropDownList;
             comboBoxFileCategories.FormattingEnabled = true;
-            comboBoxFileCategories.Items.AddRange(new object[] { "ToolClasses", "RackClasses", "SubToolClasses", "Settings" });
+            comboBoxFileCategories.Items.AddRange(new object[] { "ToolClasses", "RackClasses", "SubToolClasses", "Settings", "DefaultWorkflows", "UserAccessLevels", "Help" });
             comboBoxFileCategories.Location = new Point(140, 25);
             comboBoxFileCategories.Name = "comboBoxFileCategories";
             comboBoxFileCategories.Size = new Size(200, 24);

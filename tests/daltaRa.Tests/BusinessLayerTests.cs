@@ -208,11 +208,11 @@ namespace daltaRa.Tests
             using (var uofw = new DbUnitOfWork())
                 Assert.Equal(1000, uofw.ToolClasses.GetSingle("0050").MaxVolume);
 
-            // A default workflow goes in with the extension the program saves workflows with.
+            // A default workflow goes in with its extension in either case (the program's exports write ".xml").
             string workflow = File.ReadAllText(Path.Combine(daltaRaSpecialFolders.WorkflowsFolder, "Example - Vial Rack.xml"));
             log = "";
             Assert.True(new TargetedUpdatesController(new TargetedUpdateService()).ExecuteTargetedUpdates(
-                UpdateFile(("ToolClasses/0050.tcls", newer), ("DefaultWorkflows/Updated Vials.Xml", workflow)), ref log), log);
+                UpdateFile(("ToolClasses/0050.tcls", newer), ("DefaultWorkflows/Updated Vials.Xml", workflow), ("DefaultWorkflows/Lower Probe.xml", workflow)), ref log), log);
             Assert.Contains("Tool Classes updated successfully.", log);
             Assert.Contains("Default Workflows updated successfully.", log);
             using (var uofw = new DbUnitOfWork())
@@ -220,6 +220,7 @@ namespace daltaRa.Tests
                 Assert.Equal(2000, uofw.ToolClasses.GetSingle("0050").MaxVolume);
                 Assert.Equal("2", uofw.ToolClasses.GetSingle("0050").Version);
                 Assert.True(uofw.Workflows.ContainsByName("Updated Vials"));
+                Assert.True(uofw.Workflows.ContainsByName("Lower Probe"));
             }
         }
 

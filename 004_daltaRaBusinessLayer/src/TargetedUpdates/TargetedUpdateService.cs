@@ -47,7 +47,7 @@ namespace daltaRa.BusinessLayer.TargetedUpdates
 
             foreach ( var fileName in Directory.GetFiles(subDirectory))
             {
-                if (Path.GetExtension(fileName) != fileExtension) integrityCheckSuccess = false;
+                if (!string.Equals(Path.GetExtension(fileName), fileExtension, StringComparison.OrdinalIgnoreCase)) integrityCheckSuccess = false;
             }
             return integrityCheckSuccess;
         }
