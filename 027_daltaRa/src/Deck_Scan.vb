@@ -12,8 +12,8 @@ Imports daltaRa.PresentationLayer.Debug
 ''' thread, lists the racks and tools the scan reports, checks the racks for interference and
 ''' closes when the scan ends. Stop (but_Menu(0)) aborts the scan. The outcome goes back in
 ''' Msg.dialogMessage: "" when the scan passed, "SCAN.ABORTED:cause" when it was stopped or
-''' failed, "STOPPED" when a check for none found racks or was stopped. The interference check of
-''' the deck is RunCommands'.
+''' failed or (checking a workflow) its racks are not on the deck, "STOPPED" when a check for none
+''' found racks or was stopped. The interference check of the deck is RunCommands'.
 ''' </summary>
 Public Class Deck_Scan
     Inherits System.Windows.Forms.Form
@@ -208,7 +208,8 @@ Public Class Deck_Scan
                 Msg.dialogMessage = "STOPPED"
             End If
         ElseIf Registration = RegType.Racks Or Registration = RegType.ToolsAndRacks Then
-            ShowRackInterference()
+            Dim missing As String = If(Check = Checking.Workflow And ActiveWf IsNot Nothing, WorkflowRacksNotOnDeck(), "")
+            If missing <> "" Then Msg.dialogMessage = "SCAN.ABORTED:" & missing Else ShowRackInterference()
         End If
         AppGlobals.stoppedFromScan = False
         Dim reply As String = Msg.dialogMessage
@@ -337,6 +338,24 @@ Public Class Deck_Scan
             DebugHelper.WriteDebugError(ex)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The workflow's racks that the scanned deck lacks or holds in another class
+    ''' (RacksDataModel.CheckInstalledRacks), one line each; "" when all are there.
+    ''' </summary>
+    Private Function WorkflowRacksNotOnDeck() As String
+        Dim missing As New List(Of String)
+        Using racksData As New Workflow.RacksDataModel()
+            For Each rack As wfRack In ActiveWf.WFRacks
+                If rack Is Nothing OrElse Not rack.IsUsed Then Continue For
+                If racksData.CheckInstalledRacks(New wfRacks From {rack}) > 0 Then
+                    Dim rackClass As DbRackClass = SysData.UofW.RackClasses.GetSingle(rack.ClassID)
+                    missing.Add(String.Format("The workflow's {0} ({1}) is not at deck position {2}", If(rackClass Is Nothing, "rack", rackClass.Name), rack.ClassID, rack.Position + 1))
+                End If
+            Next
+        End Using
+        Return String.Join(vbNewLine, missing)
+    End Function
 
     ''' <summary>
     ''' The racks of the deck that interfere ("a:b," pairs of deck positions).

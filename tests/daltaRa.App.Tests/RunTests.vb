@@ -135,4 +135,23 @@ Public Class RunTests
         Assert.Equal({"Editor_Workflow"}, screens.Distinct())
         Assert.Equal(runsBefore, WFData.UofW.WfRun.GetAll().Count())
     End Sub
+
+    ''' <summary>
+    ''' Workflow > Run of an Aliquot Sample from deck group 1 (vial rack at deck position 1) to deck
+    ''' group 2 (vial rack at deck position 2) on a deck without the rack at position 2: the run's
+    ''' deck scan names position 2 and the run stops before its task (its head is never picked up,
+    ''' its plunger never moved).
+    ''' </summary>
+    <Fact>
+    Public Sub ARunOnADeckMissingOneOfItsRacksStopsBeforeAnyTaskNamingThePosition()
+        Dim messages As List(Of String) = RunLiquidTask("NP13Y", "0210", "--rack 1=0010 --rack 3=0010 --tool 3=0210:NP13Y --verbose",
+            "<Task TaskID=""TKD002"" Name=""Aliquot Sample"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP13Y"" ToolClass=""0210"" ToolType=""MC384_150ul"" InputGroupIndex=""1"" AuxGroupIndex=""-1"" OutputGroupIndex=""2"">" &
+            "<Variables><Variable Name=""VOLUME"" Value=""50"" /></Variables></Task>")
+
+        Assert.Contains(messages, Function(m) m.Contains("Could not Start the Workflow") AndAlso m.Contains("deck position 2"))
+        SyncLock DeckTests.Frames
+            Assert.DoesNotContain("<- j,0", DeckTests.Frames)
+        End SyncLock
+        Assert.Empty(PlungerMoves())
+    End Sub
 End Class

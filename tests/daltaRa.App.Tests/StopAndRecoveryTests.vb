@@ -55,7 +55,7 @@ Partial Public Class RunTests
                         If answer Is Nothing Then Continue For
                         Dim text As String = String.Concat(FindAll(f).Select(Function(c) c.Text))
                         messages.Add(text)
-                        ended = ended OrElse text.Contains("Workflow execution was Stopped") OrElse text.Contains("Workflow Completed")
+                        ended = ended OrElse text.Contains("Workflow execution was Stopped") OrElse text.Contains("Workflow Completed") OrElse text.Contains("Could not Start the Workflow")
                         GetType(daltaRa.FrmDialog).GetMethod("ReplyBut_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, {answer, EventArgs.Empty})
                     ElseIf TypeOf f Is daltaRa.Viewer_WorkflowReports Then
                         Dim viewer = DirectCast(f, daltaRa.Viewer_WorkflowReports)
