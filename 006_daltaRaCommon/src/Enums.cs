@@ -386,7 +386,6 @@ namespace daltaRa.Common
         MaximumTubeFillVolumeExceeded,
         OutOfTubes,
         PRIME_DISP_VOL_ERROR,
-        Reagent_FillError,
         SOURCE_INSUFFICENT_AND_RES_INSUF_ERROR,
         SOURCE_INSUFFICENT_ERROR,
         SOURCE_INSUFFICENT_RES_BATCHPRIME_ERROR,
@@ -395,7 +394,9 @@ namespace daltaRa.Common
         WASH_DISP_VOL_ERROR,
         WASH_VOL_ERR,
         WASHTUBE_INSUFFICIENT_ERROR,
-        NOERROR = NoError
+        NOERROR = NoError,
+        // The addition source running short (VolumeValidation_Common)
+        Reagent_FillError = SOURCE_INSUFFICENT_ERROR
     }
 
     /// <summary>

@@ -2231,6 +2231,8 @@ Public Class Main
                     wr.ResetCommandBase()
 
                     wr.m_workflowController.StartValidation()
+                    ' What the volume check found (VolData's markers) is listed with the task checks.
+                    Validation.DoValidation(keepVolumeData:=True)
                     Validation.WorkflowValidationCompleted = True
                 End If
             End If

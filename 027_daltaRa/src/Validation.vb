@@ -85,7 +85,7 @@ Public Module Validation
     '              Integer - End_Task
     '              Boolean - withWFMessages -> Should we validate and produce errors for tasks which do not produce any WF Messages.
     ' *************************************************************************************************
-    Public Function DoValidation(Optional ByVal Task_Group As Integer = -1, Optional ByVal Start_Task As Integer = -1, Optional ByVal End_task As Integer = -1, Optional ByVal withWFMessages As Boolean = False)
+    Public Function DoValidation(Optional ByVal Task_Group As Integer = -1, Optional ByVal Start_Task As Integer = -1, Optional ByVal End_task As Integer = -1, Optional ByVal withWFMessages As Boolean = False, Optional ByVal keepVolumeData As Boolean = False)
 
         ' With no task groups, callers receive Nothing instead of a status list.
         If EditWorkFlow.TaskGroups.Count < 1 Then Return Nothing
@@ -116,8 +116,8 @@ Public Module Validation
             ' CHECK FOR STACKER GROUPS & ADD TO COMMAND QUEUE IF THERE ARE ANY
             Editor.SetGroupTypesAre()
 
-            ' CLEAR THE VOLUME VALIDATION DATA
-            ClearThedata()
+            ' CLEAR THE VOLUME VALIDATION DATA (kept after a volume check, whose findings it lists)
+            If Not keepVolumeData Then ClearThedata()
 
             ' Initialize the Validation Object
             wfValidator.Instance.InitValidationMessages(EditWorkFlow)
@@ -1598,7 +1598,8 @@ Public Module Validation
     Private Function CheckMinVol(ByVal task As wfTaskBase, ByVal dg As wfDeckGroup, ByVal vvd As Val_Vol_Data) As String
         Dim cnt As Integer = 0
         Dim minVol As Single = task.AspDeadVolume
-        Dim NeedlePos As Object = task.Variables(EnumVarName.NeedlePosition).Value.ToUpper
+        ' No task has this setting (it reads as Nothing): the Auto Low note below is given then.
+        Dim NeedlePos As Object = If(task.Variables(EnumVarName.NeedlePosition)?.Value, "").ToUpper
         Dim str As String = ""
         'skip by setting from a varible in Volume Validate routine 
         For i As Integer = 0 To dg.ValidationCount - 1
@@ -1740,9 +1741,9 @@ Public Module Validation
                         ValidationFailed = Not wfValidator.Instance.CheckGroup(EditWorkFlow, groupNo, i, EnumGroupType.Input)
                     End If
 
-                    'Source DeckGroup validation
-                    If Editor.DeckGroupRequired(EnumGroupType.Source, groupNo, i, False) Then
-                        ValidationFailed = Not wfValidator.Instance.CheckGroup(EditWorkFlow, groupNo, i, EnumGroupType.Source)
+                    'Source DeckGroup validation (the middle column; an optional one the task names none for, as Aliquot Sample's, is not checked)
+                    If Editor.DeckGroupRequired(EnumGroupType.Auxillary, groupNo, i, False) AndAlso Current_Task.AuxGroupID <> String.Empty Then
+                        ValidationFailed = Not wfValidator.Instance.CheckGroup(EditWorkFlow, groupNo, i, EnumGroupType.Auxillary)
                     End If
 
                     'Output DeckGroup validation

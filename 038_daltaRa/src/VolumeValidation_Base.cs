@@ -427,10 +427,11 @@ namespace daltaRa
             // Group_ErrData defines equality.
             if (!vvd.SourceErrMarker.Contains(errMarker))
             {
-                // The routing depends on the enum name's prefix: names starting with "ASP" go to
-                // source markers, which also record the dead volume, and names starting with "DIS"
-                // go to output markers. Any other type is recorded only in TasksUsingGroup.
-                if (type.ToString().ToUpper().StartsWith("ASP"))
+                // The routing depends on the enum name's prefix: names starting with "ASP", and the
+                // addition source (Reagent), go to source markers, which also record the dead
+                // volume, and names starting with "DIS" go to output markers. Any other type is
+                // recorded only in TasksUsingGroup.
+                if (type == eGroupType.Reagent || type.ToString().ToUpper().StartsWith("ASP"))
                 {
                     errMarker.TubeDeadVolume = task.AspDeadVolume;
                     vvd.SourceErrMarker.Add(errMarker);

@@ -136,6 +136,7 @@ namespace daltaRa
                                 requiredInputs, requiredOutputs, aspiratePos);
                             break;
                         case TaskData.LHFunction.ONE_to_MANY:
+                        case TaskData.LHFunction.Add:
                             // In multi-volume mode, ONE_to_MANY uses the variable-volume
                             // validator, the same one used for ONE_to_MANY_VARIABLE.
                             if (!task.MultiVolumeMode)

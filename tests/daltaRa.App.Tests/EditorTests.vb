@@ -121,6 +121,19 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' Add Reagent's middle deck group, its reagent sources: without it the Error List names it,
+    ''' with it chosen it is not named.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAddReagentWithoutItsReagentSourcesIsListedInTheErrorList()
+        Assert.Contains("The Reagent Sources are not selected for this task", ErrorsListed(NewWorkflow("Add Reagent")))
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Add Reagent")
+        PlaceVialRacks()
+        SetDeckGroup(editor, 0, EnumGroupType.Aux, Sub(ge) Invoke(ge, "RackSelect", 0))
+        Assert.DoesNotContain("Reagent Sources", ErrorsListed(editor))
+    End Sub
+
+    ''' <summary>
     ''' A deck group's Edit Tubes & Volumes: the Tube Editor totals the volumes its tubes are set to.
     ''' </summary>
     <Fact>

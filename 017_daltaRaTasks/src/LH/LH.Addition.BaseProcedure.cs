@@ -290,12 +290,14 @@ namespace daltaRa.Tasks.LH
 
                     // The task completes at the last output object, as soon as validation skips, or
                     // when it takes no action (None) for the task's function, as then nothing steps
-                    // through the output group.
-                    if (task.OutputDeckGroup.IsAtEndObj(true, -1) || tCode == TaskCompletion.Skipped || tCode == TaskCompletion.None)
+                    // through the output group, or at the check's stop (SourceEmpty: its outputs or
+                    // source tubes are done, a shortage recorded for the pre-run check).
+                    if (task.OutputDeckGroup.IsAtEndObj(true, -1) || tCode == TaskCompletion.Skipped || tCode == TaskCompletion.None || tCode == TaskCompletion.SourceEmpty)
                         task.Completed = true;
 
-                    // As in the aliquot procedure, None (no action taken) reports nothing found.
-                    if (tCode != TaskCompletion.OK && tCode != TaskCompletion.None)
+                    // As in the aliquot procedure, None (no action taken) reports nothing found; the
+                    // check's stop ends this task only, and the group goes on with its next task.
+                    if (tCode != TaskCompletion.OK && tCode != TaskCompletion.None && tCode != TaskCompletion.SourceEmpty)
                         return tCode;
 
                     return TaskCompletion.OK;
