@@ -30,8 +30,8 @@ Partial Public Class Editor_Workflow
             m_viewController = New WorkflowEditViewController(SysData.DataContext)
             SysTools.WaitDisplay(Me, False)
             Messages.DispMsg(Authority.GetNotAuthorisedMessage("open workflows"), "OK", Nothing)
-            Me.Close()
-            Me.Dispose()
+            ' Inside Load: the page closes once its Load is over, and ShowDialog returns.
+            Me.BeginInvoke(New MethodInvoker(AddressOf CloseMe))
             Exit Sub
 
         End If
@@ -76,8 +76,8 @@ Partial Public Class Editor_Workflow
                     End If
 
 
-                    Me.Close()
-                    Me.Dispose()
+                    ' Inside Load: the page closes once its Load is over, and ShowDialog returns.
+                    Me.BeginInvoke(New MethodInvoker(AddressOf CloseMe))
                     Exit Sub
 
                 Else
@@ -128,8 +128,8 @@ Partial Public Class Editor_Workflow
                             End If
                         End If
 
-                        Me.Close()
-                        Me.Dispose()
+                        ' Inside Load: the page closes once its Load is over, and ShowDialog returns.
+                        Me.BeginInvoke(New MethodInvoker(AddressOf CloseMe))
                         Exit Sub
 
                     End If
@@ -147,8 +147,8 @@ Partial Public Class Editor_Workflow
                             If EditWorkFlow.LoadError = String.Empty And newWorkflow = False Then
                                 Messages.DispMsg(String.Format("Workflow named: '{0}' could not be found", m_workflowName), "OK", Nothing)
                             End If
-                            Me.Close()
-                            Me.Dispose()
+                            ' Inside Load: the page closes once its Load is over, and ShowDialog returns.
+                            Me.BeginInvoke(New MethodInvoker(AddressOf CloseMe))
                             Exit Sub
                         End If
 
@@ -163,8 +163,8 @@ Partial Public Class Editor_Workflow
                                 If EditWorkFlow.LoadError = String.Empty And newWorkflow = False Then
                                     Messages.DispMsg(String.Format("Workflow named: '{0}' could not be found", m_workflowName), "OK", Nothing)
                                 End If
-                                Me.Close()
-                                Me.Dispose()
+                                ' Inside Load: the page closes once its Load is over, and ShowDialog returns.
+                                Me.BeginInvoke(New MethodInvoker(AddressOf CloseMe))
                                 Exit Sub
 
                             End If

@@ -221,7 +221,7 @@ Partial Public Class Editor_Workflow
         pnl_BottomMenu_Edit.Enabled = bottomEnabled
         pnl_BottomMenu_Move.Enabled = bottomEnabled
         ' View modes keep the task group menus off (UpdateTaskGroupFuncMenu).
-        If m_Mode = EditorMode.ViewFromRun Then UpdateTaskGroupFuncMenu()
+        If m_Mode = EditorMode.ViewFromRun OrElse m_Mode = EditorMode.ViewFromWFRunDB OrElse m_Mode = EditorMode.ViewFromRecoverWF Then UpdateTaskGroupFuncMenu()
     End Sub
 
     Public Sub DisplayEditorArrows(ByVal show As Boolean)

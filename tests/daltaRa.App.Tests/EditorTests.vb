@@ -145,6 +145,107 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' Workflow > Open of a shipped workflow with a vortex mixer and a temperature controller in
+    ''' the accessories area (as Resources > Accessories' Accept saves them): the load turns each
+    ''' into a rack of its class, and the editor opens with the workflow.
+    ''' </summary>
+    <Fact>
+    Public Sub AWorkflowOpensWithAccessoriesInstalled()
+        SysData.UofW.Accessories.Add(daltaRa.Database.DbAccessory.Create("7505", 16, "A"))
+        SysData.UofW.Accessories.Add(daltaRa.Database.DbAccessory.Create("7720", 18, "A"))
+        SysData.UofW.Accessories.SaveChanges()
+        Dim told As New List(Of String)
+        Try
+            Assert.Equal("Example - Vial Rack", OpenFromMenu("Example - Vial Rack", told))
+            Assert.Empty(told)
+            Assert.Equal({"7505", "7720"}, {16, 18}.Select(Function(p) daltaRa.Database.DeckData.gWFRacks(p).RackClass.ClassID).ToArray())
+        Finally
+            SysData.UofW.Accessories.DeleteAll_X()
+            SysData.UofW.Accessories.SaveChanges()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Workflow > Open of a workflow that needs a vortex mixer, with none installed: the user is
+    ''' told, and the editor, whose load failed, closes back to the menu.
+    ''' </summary>
+    <Fact>
+    Public Sub AWorkflowThatFailsToLoadReturnsToTheMenu()
+        Dim folder As String = Path.Combine(daltaRaSpecialFolders.RootFolderOverride, Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        ' The shipped vial rack workflow, its rack a vortex mixer in the accessories area.
+        Dim shipped As String = File.ReadAllText(Path.Combine(daltaRaSpecialFolders.RootFolderOverride, "Workflows", "Example - Vial Rack.xml"))
+        File.WriteAllText(Path.Combine(folder, "Needs A Mixer.xml"), shipped.Replace("Index=""0"" ClassID=""0010"" Position=""0""", "Index=""16"" ClassID=""7505"" Position=""16"""))
+        Call New daltaRa.BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Dim told As New List(Of String)
+
+        Assert.Null(OpenFromMenu("Needs A Mixer", told))
+        Assert.Contains(told, Function(m) m.Contains("requires the following accessories"))
+    End Sub
+
+    ''' <summary>
+    ''' System > Records, a run's report, Recover Workflow: the editor shows the workflow the run
+    ''' used (its record's copy) for viewing only: none of its task group buttons is live.
+    ''' </summary>
+    <Fact>
+    Public Sub ARunsWorkflowOpensReadOnly()
+        ' The run's record holds the workflow it ran, named, as a run writes it.
+        Dim ran As String = Text.Encoding.UTF8.GetString(SysData.UofW.Workflows.GetSingleByName("Example - Timed Pause").Data).Replace(" Name="""" ", " Name=""Timed Run"" ")
+        Dim runID As String = "WFR" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        WFData.UofW.WfRun.Add(New daltaRa.Database.DbWorkflowRun With {.WorkflowRunID = runID, .WorkflowID = "WF0001", .WorkflowName = "Timed Run",
+                              .WorkflowXML = Text.Encoding.UTF8.GetBytes(ran), .StartTime = DateTime.UtcNow.Ticks, .EndTime = DateTime.UtcNow.Ticks, .UserAccountID = "Admin"})
+        WFData.UofW.WfRun.SaveChanges()
+        Dim taskGroupButtons As String() = {"Add Task Group", "Insert Task Group", "Delete Task Group", "Duplicate Task Group", "Edit Task Group", "Move ▲", "Move ▼"}
+        Dim isLive = Function(c As Control) As Boolean
+                         While c IsNot Nothing
+                             If Not c.Enabled OrElse Not c.Visible Then Return False
+                             c = c.Parent
+                         End While
+                         Return True
+                     End Function
+
+        Dim view As New daltaRa.Editor_Workflow()
+        view.LoadFormWithWorkflowRunID(runID, True)
+        view.Show()
+        Dim shown As String = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(0).Name
+        Dim live As List(Of String) = FindAll(view).Where(Function(c) taskGroupButtons.Contains(c.Text) AndAlso isLive(c)).Select(Function(c) c.Text).ToList()
+        view.Dispose()
+        Assert.Equal("Pause", shown)
+        Assert.Empty(live)
+    End Sub
+
+    ''' <summary>
+    ''' Workflow > Open as the main menu runs it (Main.PerformOperation): the messages shown are
+    ''' noted and closed; once the editor's page is open with no message over it, the workflow it
+    ''' holds is noted and the page closed. Nothing when the page never opened so.
+    ''' </summary>
+    Private Shared Function OpenFromMenu(name As String, told As List(Of String)) As String
+        Dim opened As String = Nothing
+        Dim answer As New Timer With {.Interval = 200}
+        AddHandler answer.Tick,
+            Sub()
+                Dim shown As List(Of Form) = Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).ToList()
+                Dim messages As List(Of daltaRa.FrmDialog) = shown.OfType(Of daltaRa.FrmDialog)().ToList()
+                For Each message As daltaRa.FrmDialog In messages
+                    told.Add(AllText(message))
+                    message.Close()
+                Next
+                Dim page As daltaRa.Editor_Workflow = shown.OfType(Of daltaRa.Editor_Workflow)().FirstOrDefault()
+                If messages.Count = 0 AndAlso page IsNot Nothing AndAlso page.Modal Then
+                    opened = daltaRa.Declarations.EditWorkFlow.Name
+                    page.DialogResult = DialogResult.Cancel
+                End If
+            End Sub
+        answer.Start()
+        Try
+            Call New daltaRa.Main().PerformOperation(daltaRa.Main.enumOperation.Edit, name)
+        Finally
+            answer.Dispose()
+        End Try
+        Return opened
+    End Function
+
+    ''' <summary>
     ''' Workflow > New: the editor opens with a task group and its task list; each task is chosen
     ''' in the list and added, then the list is closed.
     ''' </summary>
