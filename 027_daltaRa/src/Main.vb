@@ -2093,8 +2093,11 @@ Public Class Main
                 RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
 
                 ' The tool the failed run left on the head goes back to its slot (over the workflow's
-                ' racks, at the settings' tool rack) before the run scans the tools
+                ' racks, at the settings' tool rack) before the run scans the tools; what it holds is
+                ' emptied by the failed task's settings, as after a stop
                 CommandBase.LoadSettings()
+                Dim failedTask = thisWorkFlow.TaskGroups.SelectMany(Function(g) g.Tasks).FirstOrDefault(Function(t) Not t.Completed)
+                If failedTask IsNot Nothing Then CommandBase.taskVariables = failedTask.LoadTaskVariables()
                 SysRecovery.Instance.DoCrashRecovery()
                 SysTools.WaitDisplay(Me, False)
 

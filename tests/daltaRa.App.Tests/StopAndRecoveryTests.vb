@@ -158,15 +158,17 @@ Partial Public Class RunTests
 
     ''' <summary>
     ''' A liquid run broken with its tip on the head, as a program killed after the run picked the
-    ''' tip up from tool rack slot 2 (where its tool scan found it) leaves it: the next start offers
-    ''' to complete it and, answered Yes, parks the tip back in its slot, so the run's tool scan
-    ''' finds it there, and the run goes on to its end under the same record.
+    ''' tip up from tool rack slot 2 (where its tool scan found it) for a task on the generic tool
+    ''' of its class (#0200, the editor's choice before any tool scan) and drew its first reagent
+    ''' leaves it: the next start offers to complete it and, answered Yes, empties the tip and
+    ''' parks it back in its slot, so the run's tool scan finds it there, and the run goes on to
+    ''' its end under the same record.
     ''' </summary>
     <Fact>
     Public Sub ARunBrokenWithItsToolOnTheHeadIsRecoveredAtTheStart()
         Dim broken As DbWorkflowRun = Nothing
         Dim messages As List(Of String) = RunLiquidTask("NP12Y", "0200", "--rack 1=0010 --rack 2=0010 --tool 2=0200:NP12Y --verbose",
-            "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP12Y"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""1"" OutputGroupIndex=""2"">" &
+            "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""#0200"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""1"" OutputGroupIndex=""2"">" &
             "<Variables><Variable Name=""TRANSFER_VOL"" Value=""100"" /></Variables></Task>",
             run:=Sub()
                      Dim wf As daltaRa.Workflow.wfWorkflow = daltaRa.RunCommands.LoadWorkflowFromDB("Liquid Test 0200")
@@ -179,8 +181,11 @@ Partial Public Class RunTests
                      Assert.True(daltaRa.ToolEditor.RegisterTool("NP12Y", "Tool NP12Y", "0200", 2))
                      CommandBase.LoadSettings()
                      CommandBase.ProcessMode = EnumProcessMode.Run
-                     CommandBase.TaskTool = SysData.UofW.Tools.GetSingle("NP12Y", False)
+                     CommandBase.TaskTool = SysData.UofW.Tools.GetSingle("#0200", False)
                      Assert.Equal(CompletionCode.Success, ToolManager.Instance.PickupController(CommandBase.TaskTool, False))
+                     ' The tip holds what the run's first aspirate drew; the next start's task settings are a new program's.
+                     AspirateCommands.Instance.AspirateAir(CommandBase.ActiveTool, 110)
+                     CommandBase.taskVariables = New TaskVariables()
                      NewMain().Startup()
                  End Sub)
 
