@@ -75,10 +75,11 @@ Partial Public Class RunTests
     End Sub
 
     ''' <summary>
-    ''' What the last run wrote to the day's workflow output file (from its "Start Workflow." on).
+    ''' What the last run wrote to the workflow output files (from its "Start Workflow." on): each
+    ''' write goes to the file of its day, so the files are read in the order they were written.
     ''' </summary>
     Private Shared Function RunOutput() As String
-        Dim text As String = File.ReadAllText(Path.Combine(daltaRaSpecialFolders.OutputFolder, String.Format("Workflow Output {0}.txt", Date.Now.ToString("yyyy MMM dd"))))
+        Dim text As String = String.Concat(New DirectoryInfo(daltaRaSpecialFolders.OutputFolder).GetFiles("Workflow Output *.txt").OrderBy(Function(f) f.LastWriteTimeUtc).Select(Function(f) File.ReadAllText(f.FullName)))
         Return text.Substring(text.LastIndexOf("Start Workflow."))
     End Function
 
