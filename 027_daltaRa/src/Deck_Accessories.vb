@@ -248,8 +248,8 @@ Partial Public Class Deck_Accessories
         Next
         db.SaveChanges()
         ' The bus is reached through the instrument: each saved accessory's comms (its ports and
-        ' address) are found anew.
-        If daltaRaSampler.Instance.IsConnected Then
+        ' address) are found anew. With none saved there is nothing to find.
+        If daltaRaSampler.Instance.IsConnected AndAlso db.GetAll().Any() Then
             Header_New.SubHeaderText(pnlHeader, "Finding the accessories on the accessory bus")
             Me.Refresh()
             Accessories.AccessoryBase.ResetAccessoryComms()

@@ -174,8 +174,38 @@ Public Class DeckTests
     <Fact>
     Public Sub TheAccessoriesPageFindsTheAccessoryInTheAreaAndOnTheBus()
         Dim messages As New List(Of String)
-        Dim answer As Timer = Answering(messages)
         Dim instrument As Process = StartInstrument("--accessory 2=7505 --bus 1=7505 --verbose")
+        ScanAndAccept(messages, instrument)
+
+        Dim saved = SysData.UofW.Accessories.GetAll().Select(Function(a) a.ClassID & "@" & a.Position & " " & a.Comms).ToList()
+        ' A later rack scan would take the saved accessory as installed in the area.
+        SysData.UofW.Accessories.DeleteAll_X()
+        Assert.True({"7505@17 A1,1,1"}.SequenceEqual(saved), String.Join(",", saved) & " " & String.Join("|", messages))
+        Assert.Contains("-> ,M,0,1W7505<EOT>", Frames)
+    End Sub
+
+    ''' <summary>
+    ''' Resources > Accessories on an instrument with no accessory in its area or on its bus: Scan
+    ''' finds none, and Accept saves none and closes the page at once (it searched the whole bus,
+    ''' about 11 minutes, for nothing).
+    ''' </summary>
+    <Fact>
+    Public Sub AcceptWithNoAccessoryFoundClosesThePage()
+        Dim messages As New List(Of String)
+        Dim instrument As Process = StartInstrument("--verbose")
+        Dim accept As TimeSpan = ScanAndAccept(messages, instrument)
+
+        Assert.Empty(SysData.UofW.Accessories.GetAll())
+        Assert.True(accept < TimeSpan.FromSeconds(30), accept.ToString() & " " & String.Join("|", messages))
+    End Sub
+
+    ''' <summary>
+    ''' Opens Resources > Accessories as Main opens it and, once shown, presses Scan, then Accept
+    ''' (which closes it), answering each dialog with OK; gives the time Accept took.
+    ''' </summary>
+    Private Shared Function ScanAndAccept(messages As List(Of String), instrument As Process) As TimeSpan
+        Dim answer As Timer = Answering(messages)
+        Dim accept As New Stopwatch()
         answer.Start()
         Try
             ' The page menu's buttons are as high as the screen's dots per cm that the program's first
@@ -187,32 +217,23 @@ Public Class DeckTests
                     menus.SetValue(Nothing, CInt(g.DpiY / 2.54))
                 End Using
             End If
-            ' As Main opens it; once shown, Scan, then Accept (which closes it) when the scan found
-            ' an accessory (the bus search of nothing takes long), else the page is closed.
             Dim page As New daltaRa.Deck_Accessories()
             page.LoadForm()
             AddHandler page.Shown,
                 Sub() page.BeginInvoke(New MethodInvoker(
                     Sub()
                         page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
-                        If page.AccHolder.Any(Function(holder) holder.Name <> "") Then
-                            page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Accept"}, EventArgs.Empty)
-                        Else
-                            page.Close()
-                        End If
+                        accept.Start()
+                        page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Accept"}, EventArgs.Empty)
+                        accept.Stop()
                     End Sub))
             page.ShowDialog()
         Finally
             answer.Stop()
             RunTests.StopInstrument(instrument)
         End Try
-
-        Dim saved = SysData.UofW.Accessories.GetAll().Select(Function(a) a.ClassID & "@" & a.Position & " " & a.Comms).ToList()
-        ' A later rack scan would take the saved accessory as installed in the area.
-        SysData.UofW.Accessories.DeleteAll_X()
-        Assert.True({"7505@17 A1,1,1"}.SequenceEqual(saved), String.Join(",", saved) & " " & String.Join("|", messages))
-        Assert.Contains("-> ,M,0,1W7505<EOT>", Frames)
-    End Sub
+        Return accept.Elapsed
+    End Function
 
     ''' <summary>
     ''' The deck calibration of Z (Calibrate Deck's run) on a deck whose surface lies 1 mm under the
