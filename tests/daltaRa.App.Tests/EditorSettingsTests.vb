@@ -118,15 +118,7 @@ Partial Public Class EditorTests
             Next
         Next
 
-        Dim demo As Boolean = Mode.IsDemo
-        Dim instrument As Process = RunTests.StartInstrument()
-        Try
-            editor.PageMenu_Click_New(MenuButton(editor, "Validate"), EventArgs.Empty)
-        Finally
-            RunTests.StopInstrument(instrument)
-            Mode.IsDemo = demo
-        End Try
-        editor.Dispose()
+        ValidateOnInstrument(editor)
         Dim statuses = daltaRa.Workflow.wfValidator.Validation_Status(0)
         Dim found As String = String.Join(" ", statuses.Select(Function(status) status.ErrorText & status.SourceErrorText & status.OutputErrorText))
         Assert.True(daltaRa.Validation.WorkflowValidationCompleted AndAlso Not daltaRa.Validation.Errorsfound, found)
@@ -165,21 +157,29 @@ Partial Public Class EditorTests
             editor.LoadForm(name)
             editor.Show()
             daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(1).Variables(EnumVarName.TRANSFER_VOL.ToString()).Value = volume
-            Dim demo As Boolean = Mode.IsDemo
-            Dim instrument As Process = RunTests.StartInstrument()
-            Try
-                editor.PageMenu_Click_New(MenuButton(editor, "Validate"), EventArgs.Empty)
-            Finally
-                RunTests.StopInstrument(instrument)
-                Mode.IsDemo = demo
-            End Try
-            editor.Dispose()
+            ValidateOnInstrument(editor)
             Dim status = daltaRa.Workflow.wfValidator.Validation_Status(0)(1)
             found.Add(If(daltaRa.Validation.WorkflowValidationCompleted AndAlso Not daltaRa.Validation.Errorsfound, "Validated", "Refused: " & status.SourceErrorText))
         Next
 
         Assert.StartsWith("Refused: <point>Insufficient usable volume in the 'Tube Group 3' to complete the task(s).", found(0))
         Assert.Equal("Validated", found(1))
+    End Sub
+
+    ''' <summary>
+    ''' The editor's Validate with the instrument stand-in connected (Validate reads its
+    ''' calibration); the editor is closed after.
+    ''' </summary>
+    Private Shared Sub ValidateOnInstrument(editor As daltaRa.Editor_Workflow)
+        Dim demo As Boolean = Mode.IsDemo
+        Dim instrument As Process = RunTests.StartInstrument()
+        Try
+            editor.PageMenu_Click_New(MenuButton(editor, "Validate"), EventArgs.Empty)
+        Finally
+            RunTests.StopInstrument(instrument)
+            Mode.IsDemo = demo
+        End Try
+        editor.Dispose()
     End Sub
 
     ''' <summary>

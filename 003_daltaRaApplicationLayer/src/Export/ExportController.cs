@@ -20,15 +20,17 @@ namespace daltaRa.ApplicationLayer.Export
 
         public void Export(bool[] options, ref Label percentageLabel, ref ProgressBar progressBar, ref DateTimePicker dateTimePickerFrom, ref DateTimePicker dateTimePickerTo, ref TextBox console)
         {
-            if (ExportService.ShowMessage == null)
-            {
-                ExportService.ShowMessage += new ExportService.MethodPointer(ShowMessage);
-            }
-
+            AttachShowMessage();
             _exportService.Export(options, ref percentageLabel, ref progressBar, ref dateTimePickerFrom, ref dateTimePickerTo, ref console);
         }
 
         public void ExportWorkflow(string workflowID)
+        {
+            AttachShowMessage();
+            _exportService.ExportWorkflow(workflowID);
+        }
+
+        private void AttachShowMessage()
         {
             // The handler is attached only while the static delegate is empty, so repeated exports
             // do not stack duplicate popups; the first controller to attach stays bound.
@@ -36,8 +38,6 @@ namespace daltaRa.ApplicationLayer.Export
             {
                 ExportService.ShowMessage += new ExportService.MethodPointer(ShowMessage);
             }
-
-            _exportService.ExportWorkflow(workflowID);
         }
 
         /// <summary>
