@@ -670,7 +670,7 @@ Module Graphics_Interpreter
                         OpStatus = True
                 End Select
 
-            Case Common.EnumGraphicCommandID.ShowMessage ' Blocking Message
+            Case Common.EnumGraphicCommandID.ShowMessage, Common.EnumGraphicCommandID.FORM_MESSAGE ' Blocking Message
                 Dim DialogMsg As String = arg(0)
                 Dim DialogMsg_1 As String = arg(1)
 

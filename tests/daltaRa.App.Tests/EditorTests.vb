@@ -212,16 +212,40 @@ Public Class EditorTests
     ''' </summary>
     <Fact>
     Public Sub AWorkflowThatFailsToLoadReturnsToTheMenu()
-        Dim folder As String = Path.Combine(daltaRaSpecialFolders.RootFolderOverride, Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
         ' The shipped vial rack workflow, its rack a vortex mixer in the accessories area.
-        Dim shipped As String = File.ReadAllText(Path.Combine(daltaRaSpecialFolders.RootFolderOverride, "Workflows", "Example - Vial Rack.xml"))
-        File.WriteAllText(Path.Combine(folder, "Needs A Mixer.xml"), shipped.Replace("Index=""0"" ClassID=""0010"" Position=""0""", "Index=""16"" ClassID=""7505"" Position=""16"""))
-        Call New daltaRa.BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
+        ImportVialRackChanged("Needs A Mixer", "Index=""0"" ClassID=""0010"" Position=""0""", "Index=""16"" ClassID=""7505"" Position=""16""")
         Dim told As New List(Of String)
 
         Assert.Null(OpenFromMenu("Needs A Mixer", told))
         Assert.Contains(told, Function(m) m.Contains("requires the following accessories"))
+    End Sub
+
+    ''' <summary>
+    ''' Workflow > Open of a workflow whose rack class isn't installed: the user is told, answers
+    ''' OK, and the editor closes back to the menu.
+    ''' </summary>
+    <Fact>
+    Public Sub AWorkflowNeedingAnUnknownRackClassReturnsToTheMenu()
+        ImportVialRackChanged("Needs Rack 9999", "ClassID=""0010""", "ClassID=""9999""")
+        Dim told As New List(Of String)
+
+        ' A message nobody sees is never answered: the load is given up after a minute.
+        Using giveUp As New Threading.Timer(Sub(s) Msg.dialogReply = DialogResult.Cancel, Nothing, 60000, Threading.Timeout.Infinite)
+            Assert.Null(OpenFromMenu("Needs Rack 9999", told))
+        End Using
+        Assert.Contains(told, Function(m) m.Contains("requires the Rack Class 9999"))
+    End Sub
+
+    ''' <summary>
+    ''' A copy of the shipped vial rack workflow with one part changed, brought in as the Install:
+    ''' start brings workflows in.
+    ''' </summary>
+    Private Shared Sub ImportVialRackChanged(name As String, from As String, [to] As String)
+        Dim folder As String = Path.Combine(daltaRaSpecialFolders.RootFolderOverride, Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim shipped As String = File.ReadAllText(Path.Combine(daltaRaSpecialFolders.RootFolderOverride, "Workflows", "Example - Vial Rack.xml"))
+        File.WriteAllText(Path.Combine(folder, name & ".xml"), shipped.Replace(from, [to]))
+        Call New daltaRa.BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
     End Sub
 
     ''' <summary>
@@ -269,7 +293,9 @@ Public Class EditorTests
                 Dim messages As List(Of daltaRa.FrmDialog) = shown.OfType(Of daltaRa.FrmDialog)().ToList()
                 For Each message As daltaRa.FrmDialog In messages
                     told.Add(AllText(message))
-                    message.Close()
+                    ' OK where the message has it, as the user answers.
+                    Dim ok As daltaRa.but_SimpleButton = If(message.Replybut, {}).FirstOrDefault(Function(b) b IsNot Nothing AndAlso b.Text = "OK")
+                    If ok Is Nothing Then message.Close() Else Invoke(message, "ReplyBut_Click", ok, EventArgs.Empty)
                 Next
                 Dim page As daltaRa.Editor_Workflow = shown.OfType(Of daltaRa.Editor_Workflow)().FirstOrDefault()
                 If messages.Count = 0 AndAlso page IsNot Nothing AndAlso page.Modal Then
