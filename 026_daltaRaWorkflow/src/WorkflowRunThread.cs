@@ -3388,7 +3388,7 @@ namespace daltaRa.Workflow
         }
 
         /// <summary>
-        /// Resets the deck groups that are still at their first object when running a restored workflow.
+        /// Resets the deck groups that are still at their first object, not yet used, when running a restored workflow.
         /// </summary>
         /// <param name="taskGroup">The task group.</param>
         public void ResetTube_Running_Restore(wfTaskGroup taskGroup)
@@ -3401,7 +3401,7 @@ namespace daltaRa.Workflow
                 if (task != null)
                     foreach (wfDeckGroup dg in task.DeckGroups)
                         if (dg != null)
-                            if (dg.CurrentObjIndex == 0 && dg.DeckObjects[0].ObjUsed != EnumObjUsed.Empty)
+                            if (dg.CurrentObjIndex == 0 && dg.DeckObjects[0].ObjUsed != EnumObjUsed.Used)
                                 dg.ResetPosToDefaultStart();
 
 

@@ -197,6 +197,37 @@ Partial Public Class RunTests
     End Sub
 
     ''' <summary>
+    ''' An aliquot run broken after its first sample (its restore point has sample tube 1 and output
+    ''' tube 1 used, as the run leaves them): the next start offers to complete it and, answered Yes,
+    ''' the restored run goes on with the second sample; the first is not drawn or dispensed again.
+    ''' </summary>
+    <Fact>
+    Public Sub ARecoveredRunGoesOnAfterTheSamplesItFinished()
+        Dim messages As List(Of String) = RunLiquidTask("NP13Y", "0210", "--rack 1=0010 --rack 2=0010 --tool 3=0210:NP13Y --verbose",
+            "<Task TaskID=""TKD002"" Name=""Aliquot Sample"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""NP13Y"" ToolClass=""0210"" ToolType=""MC384_150ul"" InputGroupIndex=""1"" AuxGroupIndex=""-1"" OutputGroupIndex=""2"">" &
+            "<Variables><Variable Name=""VOLUME"" Value=""50"" /></Variables></Task>",
+            run:=Sub()
+                     Dim wf As daltaRa.Workflow.wfWorkflow = daltaRa.RunCommands.LoadWorkflowFromDB("Liquid Test 0210")
+                     Dim broken As DbWorkflowRun = WFData.UofW.WfRun.Create(wf.WorkflowID, wf.Name, wf.GetWorkflowInByteArray())
+                     WFData.UofW.WfRun.Add(broken)
+                     WFData.UofW.WfRun.SaveChanges()
+                     WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID = broken.WorkflowRunID
+                     wf.ResetDeckGroups(False)
+                     For Each g As Integer In {1, 2}
+                         wf.DeckGroups(g).CurrentObjIndex = 0
+                         wf.DeckGroups(g).DeckObjects(0).ObjUsed = DeckGroups.EnumObjUsed.Used
+                     Next
+                     daltaRa.Workflow.WFRunRestore.SaveAsXml(wf)
+                     NewMain().Startup()
+                 End Sub)
+
+        Assert.Contains(messages, Function(m) m.Contains("'Liquid Test 0210' did not complete correctly"))
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.Equal({"2", "3"}, TubesIn("from", 1))
+        Assert.Equal({"2", "3"}, TubesIn("µl into", 2))
+    End Sub
+
+    ''' <summary>
     ''' Stop during an Add Reagent, once the tip has drawn its reagent, answered Yes: the run ends
     ''' without its end park, and the recovery after the stop parks the tip back in its slot, where
     ''' the next tool scan (Resources > Tools, Scan Tools) finds it.
