@@ -1232,7 +1232,6 @@ namespace daltaRa.Common
             notUsed,
             skip,
             // Names the callers use
-            Empty,
             NA = unset,
             No = notUsed,
             Skipped = skip,
