@@ -2510,6 +2510,9 @@ namespace daltaRa.Workflow
 
                             task.Completed = true;
                             taskGroupCompleted = true;
+                            // The group ends here (also at its last task's EndOfTaskAndWorkflow):
+                            // the next group starts at its first task.
+                            this.m_workflow.activeTask = 0;
                             break;  // any other failure...
                         }
                     }

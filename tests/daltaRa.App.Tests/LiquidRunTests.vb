@@ -200,4 +200,32 @@ Partial Public Class RunTests
         Dim run As DbWorkflowRun = WFData.UofW.WfRun.GetAll().Last()
         Assert.Contains(messages, Function(m) m.Contains("Workflow Reports Viewer") AndAlso m.Contains("[" & run.WorkflowRunID & "]"))
     End Sub
+
+    ''' <summary>
+    ''' Workflow > Run of a task group of an Aliquot Sample and an Add Reagent (issue 41), then a
+    ''' second group of a Pause: the first group's last task ends it, the Pause group runs from its
+    ''' first task, and the run completes, the sample aliquoted and the reagent added to its output.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTaskGroupAfterAGroupOfLiquidTasksRunsAndTheRunCompletes()
+        ActiveSession.User.Username = "Admin"
+        Assert.True(daltaRa.ToolEditor.RegisterTool("NP12Y", "Tool NP12Y", "0200", -1))
+        Assert.True(daltaRa.ToolEditor.RegisterTool("NP13Y", "Tool NP13Y", "0210", -1))
+        Dim messages As List(Of String) = RunOnDeck("Liquid Group Test",
+            String.Concat({0, 1, 2}.Select(Function(r) String.Format("<Rack ObjHeight=""40"" Index=""{0}"" ClassID=""0010"" Position=""{0}"" SetVolume=""2000"" />", r))),
+            String.Concat({1, 2, 3}.Select(Function(g) String.Format(
+                "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""0"" StartRack=""{1}"" EndRack=""{1}"" ObjCount=""1"" ObjCapped=""Yes""><Objects>{2}</Objects></DeckGroup>", g, g - 1, If(g = 2, "", "<Object Volume=""0:1000"" />")))),
+            "<Task TaskID=""TKD002"" Name=""Aliquot Sample"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""#0210"" ToolClass=""0210"" ToolType=""MC384_150ul"" InputGroupIndex=""1"" AuxGroupIndex=""-1"" OutputGroupIndex=""2"">" &
+            "<Variables><Variable Name=""VOLUME"" Value=""100"" /></Variables></Task>" &
+            "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""1"" ToolSerialNo=""#0200"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""3"" OutputGroupIndex=""2"">" &
+            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""200"" /></Variables></Task>" &
+            "</Tasks></TaskGroup><TaskGroup GroupNo=""1"" TaskType=""Separate""><Tasks>" &
+            "<Task TaskID=""TKD018"" Name=""Settle Pause"" GroupNo=""1"" TaskNo=""0"" InputGroupIndex=""-3"" AuxGroupIndex=""-3"" OutputGroupIndex=""-3"">" &
+            "<Variables><Variable Name=""PAUSE"" Value=""Pause Time"" /><Variable Name=""PAUSE_TIME"" Value=""0.02"" /><Variable Name=""PAUSE_MESSAGE"" Value=""Settle"" /></Variables></Task>",
+            "--rack 1=0010 --rack 2=0010 --rack 3=0010 --tool 2=0200:NP12Y --tool 3=0210:NP13Y --verbose")
+
+        Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
+        Assert.Equal({"1"}, TubesIn("from", 1))
+        Assert.Equal({"1", "1"}, TubesIn("µl into", 2))
+    End Sub
 End Class
