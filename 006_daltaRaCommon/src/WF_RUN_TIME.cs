@@ -212,10 +212,6 @@ namespace daltaRa.Common
             public static void Reset()
             {
                 entries.Clear();
-                runTime = 0;
-                remainTime = 0;
-                washPumpTime = 0;
-                totalObjectDetectionCountForWorkflow = 0;
             }
 
             public static void Add(int groupNo, string baseName, string name, int sourceGroup, int outputGroup, int srcRack, int outputRack,

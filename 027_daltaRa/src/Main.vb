@@ -2098,6 +2098,7 @@ Public Class Main
                 CommandBase.LoadSettings()
                 Dim failedTask = thisWorkFlow.TaskGroups.SelectMany(Function(g) g.Tasks).FirstOrDefault(Function(t) Not t.Completed)
                 If failedTask IsNot Nothing Then CommandBase.taskVariables = failedTask.LoadTaskVariables()
+                WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID = incompleteWFRun.WorkflowRunID
                 SysRecovery.Instance.DoCrashRecovery()
                 SysTools.WaitDisplay(Me, False)
 

@@ -128,7 +128,8 @@ Partial Public Class EditorTests
     ''' <summary>
     ''' Validate of a task group of Aliquot Sample (100 µL of each of 6 samples) then Add Reagent
     ''' (900 µL into each of the 6 aliquots, 5.4 mL, from reagent tubes holding 2 and 1.8 mL), opened
-    ''' in the editor: the reagent volume is refused; with 200 µL the same workflow validates.
+    ''' in the editor: the reagent volume is refused; with 200 µL the same workflow validates, with
+    ''' an estimated run time above that of the same workflow on 2 samples.
     ''' </summary>
     <Fact>
     Public Sub ValidateChecksTheVolumesOfTheTaskAfterAnAliquotSample()
@@ -138,32 +139,37 @@ Partial Public Class EditorTests
             "<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""{1}"" StartRack=""{2}"" EndRack=""{2}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""{3}"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects>{4}</Objects></DeckGroup>", g, count - 1, g - 1, count, objects)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.EditorTests." & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
-        File.WriteAllText(Path.Combine(folder, name & ".xml"),
-            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
-            "<Racks>" & String.Concat({0, 1, 2}.Select(Function(r) String.Format("<Rack ObjHeight=""40"" Index=""{0}"" ClassID=""0010"" Position=""{0}"" SetVolume=""2000"" />", r))) & "</Racks>" &
-            "<DeckGroups>" & group(1, 6, tubes(Enumerable.Repeat(1000, 6).ToArray())) & group(2, 6, "") & group(3, 2, tubes({2000, 1800})) & "</DeckGroups>" &
-            "<TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Sequential""><Tasks>" &
-            "<Task TaskID=""TKD002"" Name=""Aliquot Sample"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""#0210"" ToolClass=""0210"" ToolType=""MC384_150ul"" InputGroupIndex=""1"" AuxGroupIndex=""-1"" OutputGroupIndex=""2"">" &
-            "<Variables><Variable Name=""VOLUME"" Value=""100"" /></Variables></Task>" &
-            "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""1"" ToolSerialNo=""#0200"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""3"" OutputGroupIndex=""2"">" &
-            "<Variables><Variable Name=""TRANSFER_VOL"" Value=""900"" /></Variables></Task>" &
-            "</Tasks></TaskGroup></TaskGroups></Workflow>")
+        For Each samples As Integer In {6, 2}
+            File.WriteAllText(Path.Combine(folder, name & samples & ".xml"),
+                "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+                "<Racks>" & String.Concat({0, 1, 2}.Select(Function(r) String.Format("<Rack ObjHeight=""40"" Index=""{0}"" ClassID=""0010"" Position=""{0}"" SetVolume=""2000"" />", r))) & "</Racks>" &
+                "<DeckGroups>" & group(1, samples, tubes(Enumerable.Repeat(1000, samples).ToArray())) & group(2, samples, "") & group(3, 2, tubes({2000, 1800})) & "</DeckGroups>" &
+                "<TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Sequential""><Tasks>" &
+                "<Task TaskID=""TKD002"" Name=""Aliquot Sample"" GroupNo=""0"" TaskNo=""0"" ToolSerialNo=""#0210"" ToolClass=""0210"" ToolType=""MC384_150ul"" InputGroupIndex=""1"" AuxGroupIndex=""-1"" OutputGroupIndex=""2"">" &
+                "<Variables><Variable Name=""VOLUME"" Value=""100"" /></Variables></Task>" &
+                "<Task TaskID=""TKD001"" Name=""Add Reagent"" GroupNo=""0"" TaskNo=""1"" ToolSerialNo=""#0200"" ToolClass=""0200"" ToolType=""DISPOSABLE_TIP"" InputGroupIndex=""-3"" AuxGroupIndex=""3"" OutputGroupIndex=""2"">" &
+                "<Variables><Variable Name=""TRANSFER_VOL"" Value=""900"" /></Variables></Task>" &
+                "</Tasks></TaskGroup></TaskGroups></Workflow>")
+        Next
         Call New daltaRa.BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
         Directory.Delete(folder, True)
 
         Dim found As New List(Of String)
-        For Each volume As String In {"900", "200"}
+        Dim estimates As New List(Of Single)
+        For Each attempt As String() In {({"6", "900"}), ({"6", "200"}), ({"2", "200"})}
             Dim editor As New daltaRa.Editor_Workflow()
-            editor.LoadForm(name)
+            editor.LoadForm(name & attempt(0))
             editor.Show()
-            daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(1).Variables(EnumVarName.TRANSFER_VOL.ToString()).Value = volume
+            daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(1).Variables(EnumVarName.TRANSFER_VOL.ToString()).Value = attempt(1)
             ValidateOnInstrument(editor)
             Dim status = daltaRa.Workflow.wfValidator.Validation_Status(0)(1)
             found.Add(If(daltaRa.Validation.WorkflowValidationCompleted AndAlso Not daltaRa.Validation.Errorsfound, "Validated", "Refused: " & status.SourceErrorText))
+            estimates.Add(WF_RUN_TIME.remainTime)
         Next
 
         Assert.StartsWith("Refused: <point>Insufficient usable volume in the 'Tube Group 3' to complete the task(s).", found(0))
-        Assert.Equal("Validated", found(1))
+        Assert.Equal({"Validated", "Validated"}, found.Skip(1))
+        Assert.InRange(estimates(2), 1, estimates(1) - 1)
     End Sub
 
     ''' <summary>

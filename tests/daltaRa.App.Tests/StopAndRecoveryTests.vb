@@ -161,8 +161,8 @@ Partial Public Class RunTests
     ''' tip up from tool rack slot 2 (where its tool scan found it) for a task on the generic tool
     ''' of its class (#0200, the editor's choice before any tool scan) and drew its first reagent
     ''' leaves it: the next start offers to complete it and, answered Yes, empties the tip and
-    ''' parks it back in its slot, so the run's tool scan finds it there, and the run goes on to
-    ''' its end under the same record.
+    ''' parks it back in its slot (a park the broken run's report shows), so the run's tool scan
+    ''' finds it there, and the run goes on to its end under the same record.
     ''' </summary>
     <Fact>
     Public Sub ARunBrokenWithItsToolOnTheHeadIsRecoveredAtTheStart()
@@ -183,9 +183,10 @@ Partial Public Class RunTests
                      CommandBase.ProcessMode = EnumProcessMode.Run
                      CommandBase.TaskTool = SysData.UofW.Tools.GetSingle("#0200", False)
                      Assert.Equal(CompletionCode.Success, ToolManager.Instance.PickupController(CommandBase.TaskTool, False))
-                     ' The tip holds what the run's first aspirate drew; the next start's task settings are a new program's.
+                     ' The tip holds what the run's first aspirate drew; the next start's task settings and run id are a new program's.
                      AspirateCommands.Instance.AspirateAir(CommandBase.ActiveTool, 110)
                      CommandBase.taskVariables = New TaskVariables()
+                     WF_RUN_TIME.WorkflowRunTimeData.WorkflowRunID = String.Empty
                      NewMain().Startup()
                  End Sub)
 
@@ -194,6 +195,9 @@ Partial Public Class RunTests
         Assert.Contains(messages, Function(m) m.Contains("Workflow Completed"))
         Assert.True(WFData.UofW.WfRun.GetSingle(broken.WorkflowRunID).EndTime > 0)
         Assert.Equal({"1", "2", "3"}, TubesIn("µl into", 2))
+        ' The recovery's park is reported in the broken run's report, ahead of the restored run's rows.
+        Dim reported = Events(broken).Select(Function(e) If(e.WorkflowReportEventDetails = "Recovering Failed Workflow.", "Recovering", e.TaskProcedureAction)).ToList()
+        Assert.InRange(reported.IndexOf("Park Tool"), 0, reported.IndexOf("Recovering"))
     End Sub
 
     ''' <summary>
