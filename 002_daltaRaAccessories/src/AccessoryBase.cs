@@ -152,6 +152,7 @@ namespace daltaRa.Accessories
                         if (!usedPortIn.Contains(portIn))
                         {
                             foundOne = false;
+                            breakOut = false;
                             for (int address = 1; address <= 9; address++)
                             {
                                 // Any reply not starting with "~ERROR" counts as a module at this
@@ -404,6 +405,16 @@ namespace daltaRa.Accessories
             SamplerResponse result = SendAccessoryCommand(address, portOut, portIn, message, sac_retries);
 
             string retVal = new string(result == null ? DEFAULT_RESPONSE : result.Buffer);
+            if (retVal == METHOD_IN_USE)
+            {
+                do
+                {
+                    Thread.Sleep(COMMS_RETRY_SLEEP_FOR_METHOD_IN_USE);
+                    result = SendAccessoryCommand(address, portOut, portIn, message, sac_retries);
+
+                    retVal = new string(result == null ? DEFAULT_RESPONSE : result.Buffer);
+                } while (retVal == METHOD_IN_USE);
+            }
             // A badly formatted reply is only logged. The split below still runs and returns
             // whatever follows the EEPROM marker.
             if ((result != null) && (result.Message != null) && (result.Message[1] != acc.EEPROM))
@@ -518,7 +529,7 @@ namespace daltaRa.Accessories
                 return acc.COMPLETION_CODE.SUCCESS;
 
             // The module is expected to answer with the ping value plus one. The check below reads
-            // a single digit at position 1 after the PING marker.
+            // the digits of that value from position 1 after the PING marker.
             int newPingVal = pingVal + 1;
             string sc = "" + acc.PING + pingVal;
 
@@ -535,7 +546,7 @@ namespace daltaRa.Accessories
                     res = new string(result == null ? DEFAULT_RESPONSE : result.Buffer);
                 } while (res == METHOD_IN_USE);
             }
-            if (result != null && Convert.ToInt32(result.Message.Split(acc.PING)[1].Substring(1, 1)) == newPingVal)
+            if (result != null && Convert.ToInt32(result.Message.Split(acc.PING)[1].Substring(1, newPingVal.ToString().Length)) == newPingVal)
                 return acc.COMPLETION_CODE.SUCCESS;
 
             return (result == null) ? acc.COMPLETION_CODE.ACC_ERROR_RESPONSE_NULL : ((result.Message.Length == 0) ? acc.COMPLETION_CODE.ACC_ERROR_RESPONSE_INVALID : acc.COMPLETION_CODE.RET_MISC_ERROR);
@@ -917,6 +928,7 @@ namespace daltaRa.Accessories
                 else
                 {
                     address = AccessoryAddress(accessoryClass, portIn, portOut);
+                    accessory.Address = address;
                     repo.UofW.Accessories.SaveChanges();
                 }
 
@@ -924,7 +936,10 @@ namespace daltaRa.Accessories
                     return false;
                 else
                 {
-                    result = (int)AccessoryBase.GetStatus(address, portIn, portOut).CompletionCode;
+                    SamplerResponse status = AccessoryBase.GetStatus(address, portOut, portIn);
+                    if (status == null)
+                        return false;
+                    result = (int)status.CompletionCode;
                     if (result == 0)
                         return true;
                     else
@@ -946,7 +961,7 @@ namespace daltaRa.Accessories
         {
             for (int address = 1; address <= 20; address++)
             {
-                if (GetClassID(address, portIn, portOut, "", false) == accessoryClass || Mode.IsDemo)
+                if (GetClassID(address, portOut, portIn, "", false) == accessoryClass || Mode.IsDemo)
                     return address;
             }
 
