@@ -44,7 +44,7 @@ namespace daltaRa.Accessories
         /// </summary>
         public static float NEEDLE_Y = Data.SysData.UofW.RackClasses.GetSingle("7718").Objects[0].Y;
         //needle culet center relative to the 0,0 coordinate. Same as tip if no stylet offset.
-        public static float NEEDLE_X = Data.SysData.UofW.RackClasses.GetSingle("7718").Objects[0].Y;
+        public static float NEEDLE_X = Data.SysData.UofW.RackClasses.GetSingle("7718").Objects[0].X;
         public static float ACC_HEIGHT = Data.SysData.UofW.RackClasses.GetSingle("7718").Height;
         public static float HEIGHTOFFSET = 7;
         public static float NEEDLEOFFSET_X = NEEDLE_X + 15;//Just an estimate at first to get it out of the rack
@@ -139,7 +139,7 @@ namespace daltaRa.Accessories
             parkingAspNeedle = false;
 
             //Recovery is no longer needed, so park it completely (most importantly if going into the Washer)
-            if (cc == CompletionCode.OK)
+            if (cc == CompletionCode.OK && CommandBase.ActiveTool != null)
                 cc = LH_Luer.Instance.ParkCommand(CommandBase.ActiveTool.ParkPosition, true);
             return cc;
         }
