@@ -80,9 +80,8 @@ namespace daltaRa.Accessories
             // empty leading part and also throws.
             var _a = Convert.ToInt16(UnitID.Split(':')[0]);
 
-            // Indexing happens before the null check, so an index past the end of AccComms throws
-            // rather than falling through to configuration.
-            if (AccData.HeaterCooler.AccComms[_a] == null || AccData.HeaterCooler.AccComms[_a].portOut == -1)
+            // An index past the end of AccComms falls through to configuration like an empty slot.
+            if (AccData.HeaterCooler.AccComms.Count <= _a || AccData.HeaterCooler.AccComms[_a] == null || AccData.HeaterCooler.AccComms[_a].portOut == -1)
             {
                 aField = SysData.UofW.Accessories.GetSingleByClassAndID("7717", UnitID);
                 if (aField != null)
@@ -94,9 +93,10 @@ namespace daltaRa.Accessories
                     if (portIn == -1) oAcc.portIn = aField.InputPort; else oAcc.portIn = portIn;
                     if (address == -1) oAcc.address = aField.Address; else oAcc.address = address;
 
-                    // Insert shifts later entries up rather than replacing the slot, so the index
-                    // of every unit after this one moves by one.
-                    AccData.HeaterCooler.AccComms.Insert(_a, oAcc);
+                    // The slot is replaced in place, padding the list with empty slots as needed,
+                    // so every other unit keeps its index.
+                    while (AccData.HeaterCooler.AccComms.Count <= _a) AccData.HeaterCooler.AccComms.Add(null);
+                    AccData.HeaterCooler.AccComms[_a] = oAcc;
                     this.HeaterCoolerUnitID = _a;
 
 
@@ -131,7 +131,8 @@ namespace daltaRa.Accessories
                 if (portOut == -1) oAcc.portOut = SysData.UofW.Accessories.GetSingle("7720-" + UnitID).OutputPort; else oAcc.portOut = portOut;
                 if (address == -1) oAcc.address = SysData.UofW.Accessories.GetSingle("7720-" + UnitID).Address; else oAcc.address = address;
 
-                AccData.HeaterCooler.AccComms.Insert(UnitID, oAcc);
+                while (AccData.HeaterCooler.AccComms.Count <= UnitID) AccData.HeaterCooler.AccComms.Add(null);
+                AccData.HeaterCooler.AccComms[UnitID] = oAcc;
                 this.HeaterCoolerUnitID = UnitID;
 
 
@@ -153,11 +154,11 @@ namespace daltaRa.Accessories
             if (Mode.IsDemo) return;
 
 
-            // An unconfigured current unit triggers configuration of unit 1, and the values are
+            // An unconfigured current unit triggers its own configuration, and the values are
             // then read from the current index.
-            if (AccData.HeaterCooler.AccComms[this.HeaterCoolerUnitID] == null || AccData.HeaterCooler.AccComms[this.HeaterCoolerUnitID].address == -1)
+            if (AccData.HeaterCooler.AccComms.Count <= this.HeaterCoolerUnitID || AccData.HeaterCooler.AccComms[this.HeaterCoolerUnitID] == null || AccData.HeaterCooler.AccComms[this.HeaterCoolerUnitID].address == -1)
             {
-                SetPorts(1);
+                SetPorts(this.HeaterCoolerUnitID);
             }
             if (address == -1) address = AccData.HeaterCooler.AccComms[this.HeaterCoolerUnitID].address;
             if (portOut == -1) portOut = AccData.HeaterCooler.AccComms[this.HeaterCoolerUnitID].portOut;
@@ -184,14 +185,13 @@ namespace daltaRa.Accessories
             {
                 if (_returnCode <= 0)
                 {
-                    // The status is reread, after a 2 s wait, only when Initialise reports
-                    // COM_PORT; any other result leaves the old status and the loop just counts
-                    // on.
+                    // The status is reread after every Initialise, after a 2 s wait when
+                    // Initialise reports COM_PORT.
                     if (Initialise(address, portOut, portIn) == AccData.COMPLETION_CODE.COM_PORT) // reconnection required
                     {
                         Thread.Sleep(2000);
-                        _returnCode = Return_Status(address, portOut, portIn);
                     }
+                    _returnCode = Return_Status(address, portOut, portIn);
                 }
                 else break;
 
@@ -217,13 +217,13 @@ namespace daltaRa.Accessories
 
 
 
-            SamplerResponse _n = GetStatus(address, portIn, portOut);
+            SamplerResponse _n = GetStatus(address, portOut, portIn);
 
 
 
-            // The completion code is read before the null test on the next line, so a null
-            // response throws here instead of returning -1.
-            if (_n.CompletionCode == CompletionCode.NO_ERROR)
+            // The null test comes before the completion code is read, so a null response
+            // returns -1.
+            if (_n != null && _n.CompletionCode == CompletionCode.NO_ERROR)
                 if (_n != null && _n.Message.Length > 1 && _n.Message[1] == 'Q')
                 {
                     string _s = _n.Message.Split('Q')[1].Split((char)ASCII.EOT)[0];
@@ -312,9 +312,9 @@ namespace daltaRa.Accessories
             AdjustPorts(ref address, ref portOut, ref portIn);
 
 
-            // The cast binds before the multiply, so the stored value drops the fraction: 37.5
-            // stores 3700, while the command sent on the next line carries 3750.
-            Common.AccData.HeaterCooler.Temp1 = (int)t1 * 100;
+            // The stored value is in hundredths, matching the command sent on the next line:
+            // 37.5 stores 3750.
+            Common.AccData.HeaterCooler.Temp1 = (int)(t1 * 100);
 
             // The device receives hundredths of a degree, e.g. 37.5 is sent as A3750.
             SamplerResponse _n = SendAccessoryCommand(address, portOut, portIn, "A" + string.Format("{0}", t1 * 100));
@@ -331,9 +331,8 @@ namespace daltaRa.Accessories
 
             AdjustPorts(ref address, ref portOut, ref portIn);
 
-            // The same truncation as Temp1 applies: the stored Temp2 can differ from the value
-            // sent.
-            Common.AccData.HeaterCooler.Temp2 = (int)t2 * 100;
+            // As with Temp1, the stored Temp2 is in hundredths and matches the value sent.
+            Common.AccData.HeaterCooler.Temp2 = (int)(t2 * 100);
 
             SamplerResponse _n = SendAccessoryCommand(address, portOut, portIn, "B" + string.Format("{0}", t2 * 100));
             return _n.CompletionCode == CompletionCode.NO_ERROR;
@@ -406,7 +405,7 @@ namespace daltaRa.Accessories
             _resp = SendAccessoryCommand(address, portOut, portIn, "D" + string.Format("{0}", 2));
             string _reply = ResponseCheck(_resp);
             if (_reply == "OK")
-                return _resp.Message.Split((char)74)[1].Split((char)ASCII.EOT)[0];
+                return _resp.Message.Split('D')[1].Split((char)ASCII.EOT)[0];
 
             return _reply;
         }
@@ -422,7 +421,7 @@ namespace daltaRa.Accessories
             _resp = SendAccessoryCommand(address, portOut, portIn, "V" + string.Format("{0}", 1));
             string _reply = ResponseCheck(_resp);
             if (_reply == "OK")
-                return _resp.Message.Split((char)74)[1].Split((char)ASCII.EOT)[0];
+                return _resp.Message.Split('V')[1].Split((char)ASCII.EOT)[0];
 
             return _reply;
         }
