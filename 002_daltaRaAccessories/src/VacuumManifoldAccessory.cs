@@ -192,7 +192,7 @@ namespace daltaRa.Accessories
 
 			// Comms are built only when no usable entry exists at acc.Acc_Index, meaning none at
 			// all or portOut still -1.
-			if (AccData.VacManifold.AccComms.Count==0 || AccData.VacManifold.AccComms[index]==null || AccData.VacManifold.AccComms[index].portOut==-1)
+			if (AccData.VacManifold.AccComms.Count<=index || AccData.VacManifold.AccComms[index]==null || AccData.VacManifold.AccComms[index].portOut==-1)
 			{
 				if (acc != null)
 				{
@@ -226,7 +226,11 @@ namespace daltaRa.Accessories
 						accIO.address			= address;
 					}
 
-					AccData.VacManifold.AccComms.Insert(index, accIO);
+					while (AccData.VacManifold.AccComms.Count <= index)
+					{
+						AccData.VacManifold.AccComms.Add(null);
+					}
+					AccData.VacManifold.AccComms[index] = accIO;
 
 					// These static fields hold the address and ports that every later command
 					// uses, so they are shared by all instances.
@@ -429,6 +433,10 @@ namespace daltaRa.Accessories
 					digitalPortIn,
 					"M" + String.Format("{0}{1}", mode, value));
 			}
+			else
+			{
+				return daltaRa.Common.AccData.COMPLETION_CODE.CC_SUCCESS;
+			}
 
 			//== only if the response is valid!
 			if (response != null)
@@ -459,6 +467,11 @@ namespace daltaRa.Accessories
 					value = 100.0f;
 				}
 
+			}
+
+			if (Mode.IsDemo)
+			{
+				return daltaRa.Common.AccData.COMPLETION_CODE.CC_SUCCESS;
 			}
 
 			daltaRa.Common.AccData.COMPLETION_CODE scc = daltaRa.Common.AccData.COMPLETION_CODE.CC_ACC_UNKNOWN_RESPONSE_FROM_ACC;
@@ -521,9 +534,10 @@ namespace daltaRa.Accessories
 		{
 			// In demo, each call raises the simulated reading by one increment while it is below
 			// the demo setpoint.
-			if (Mode.IsDemo && SPEData.VacManifold.demoVacReading < SPEData.VacManifold.demoVacuum)
+			if (Mode.IsDemo)
 			{
-				SPEData.VacManifold.demoVacReading += SPEData.VacManifold.demoVacReadingIncrement;
+				if (SPEData.VacManifold.demoVacReading < SPEData.VacManifold.demoVacuum)
+					SPEData.VacManifold.demoVacReading += SPEData.VacManifold.demoVacReadingIncrement;
 				return SPEData.VacManifold.demoVacReading.ToString();
 			}
 
@@ -534,7 +548,7 @@ namespace daltaRa.Accessories
 				digitalPortIn,
 				"S" + (int)PRESSURE_REGULATOR_MODE.READ);
 			//== only if the response is valid!
-			if (response != null)
+			if (response != null && response.Message.IndexOf('S') >= 0)
 			{
 				// The reading is the text between the 'S' and the first EOT (0x04) character.
 				return response.Message.Split('S')[1].Split('\x04')[0];
@@ -600,10 +614,9 @@ namespace daltaRa.Accessories
 
 		public string GetCurrentVacuumSetpoint()
 		{
-			if (Mode.IsDemo && SPEData.VacManifold.demoVacReading < SPEData.VacManifold.demoVacuum)
+			if (Mode.IsDemo)
 			{
-				SPEData.VacManifold.demoVacReading += SPEData.VacManifold.demoVacReadingIncrement;
-				return SPEData.VacManifold.demoVacReading.ToString();
+				return SPEData.VacManifold.demoVacuum.ToString();
 			}
 
 			SamplerResponse response = null;
@@ -615,7 +628,7 @@ namespace daltaRa.Accessories
 
 			//== only if the response is valid!
 			if (response != null &&
-				response.Message.Length > 0)
+				response.Message.IndexOf('S') >= 0)
 			{
 				// Everything after the first 'S' is returned, with no EOT trimming.
 				return response.Message.Split('S')[1];
@@ -640,6 +653,9 @@ namespace daltaRa.Accessories
 
 		public void SetTimer(int sec)
 		{
+			timer.Stop();
+			timer.Tick						-= new EventHandler(StopVacuumEvent);
+			timer.Dispose();
 			Timer t							= new Timer();
 			// The field is pointed at the new timer so that StopVacuumEvent stops the most recent
 			// one.
