@@ -532,6 +532,10 @@ namespace daltaRa.Accessories
             // abort stays marked running.
             for (int i = 1; i != totalVortexMixersInstalled; i++)
             {
+                // AbortVortex sends only while an idle-check timer exists and releases it, so
+                // each running mixer is given one.
+                if (AppGlobals.VortexMixer.running[i] == 1)
+                    VortexIdleTimer = new System.Timers.Timer();
                 if ((AppGlobals.VortexMixer.running[i] == 1) && (AbortVortex(i))) //Only if running
                 {
                     AppGlobals.VortexMixer.running[i] = -1;
