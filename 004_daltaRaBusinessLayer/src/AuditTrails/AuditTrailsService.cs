@@ -93,12 +93,17 @@ namespace daltaRa.BusinessLayer.AuditTrails
                 };
                 m_dbUnitOfWorkAuditTrails.AuditTrails.Add(dbAuditTrail);
 
-                // On a failed save the entity is removed and the call recurses, which builds a new
-                // record with a fresh timestamp.
+                // On a failed save the entity is removed and the save is tried once more with a
+                // fresh timestamp.
                 if (!m_dbUnitOfWorkAuditTrails.AuditTrails.SaveChanges())
                 {
                     m_dbUnitOfWorkAuditTrails.AuditTrails.Delete(dbAuditTrail);
-                    AddAuditEventToDB(electronicRecord, action, description);
+                    dbAuditTrail.TimeStamp = DateTime.Now.ToUniversalTime().Ticks;
+                    m_dbUnitOfWorkAuditTrails.AuditTrails.Add(dbAuditTrail);
+                    if (!m_dbUnitOfWorkAuditTrails.AuditTrails.SaveChanges())
+                    {
+                        m_dbUnitOfWorkAuditTrails.AuditTrails.Delete(dbAuditTrail);
+                    }
                 }
             }
             catch (Exception)
