@@ -162,7 +162,9 @@ public class BackupService : IBackupService
 				// same path with the extension added.
 				m_destinationFolder = selectedFilename.Substring(0, selectedFilename.Length - EXTENSION.Length).Replace('\\', '/');
 
-				CreateFullSystemBackup(m_destinationFolder, databaseArchiveInfo, msiVersion);
+				string silentResult = CreateFullSystemBackup(m_destinationFolder, databaseArchiveInfo, msiVersion);
+				if (silentResult.Length > 0)
+				{ return $"{token}.\r\n{silentResult}"; }
 				return selectedFilename;
 			}
 
@@ -181,12 +183,12 @@ public class BackupService : IBackupService
 			// The interactive path passes "" for the archive info, so databaseArchiveInfo is used
 			// only by silent backups.
 			string result = CreateFullSystemBackup(m_destinationFolder, "", msiVersion);
-			// Errors are recognised only by the text "Exception" or "Error" in the result. Even
-			// then the folder path is returned, not the error token.
+			// Errors are recognised only by the text "Exception" or "Error" in the result. The
+			// returned text then starts with the error token.
 			if (result.Contains("Exception") || result.Contains("Error"))
 			{
 				ShowError(result, "Backup");
-				return m_destinationFolder;
+				return $"{token}.\r\n{result}";
 			}
 
 			if (!skipShowExplorerWithBackupData)
