@@ -2589,8 +2589,8 @@ namespace daltaRa.BusinessLayer.Import
 				// Set to default config if out of range
 				else if (!nullVals.Contains(settingFromCsv.High) && !nullVals.Contains(settingFromCsv.Low))
 				{
-					float hi = Convert.ToInt32(settingFromCsv.High);
-					float lo = Convert.ToInt32(settingFromCsv.Low);
+					float hi = float.Parse(settingFromCsv.High);
+					float lo = float.Parse(settingFromCsv.Low);
 					float val;
 					if (currentSetting.Value == settingFromCsv.DefaultValue)
 					{
@@ -2755,8 +2755,8 @@ namespace daltaRa.BusinessLayer.Import
 
 			if (!fromNotUpdatedSettingFile && !nullVals.Contains(settingFromCsv.High) && !nullVals.Contains(settingFromCsv.Low))
 			{
-				int hi = Convert.ToInt32(settingFromCsv.High);
-				int lo = Convert.ToInt32(settingFromCsv.Low);
+				float hi = float.Parse(settingFromCsv.High);
+				float lo = float.Parse(settingFromCsv.Low);
 				int val;
 				if (currentSetting.Value == currentSetting.DefaultValue)
 				{
