@@ -3,6 +3,7 @@ using System.Linq;
 using System.Windows.Forms;
 using System.IO;
 using System.Collections.Generic;
+using System.Globalization;
 using daltaRa.Database;
 using CsvHelper;
 using daltaRa.BusinessLayer.Debug;
@@ -106,7 +107,7 @@ namespace daltaRa.BusinessLayer.Import
                                     // Replaces a row only on a strictly higher version, e.g. "1.1"
                                     // over "1.0"; equal or lower versions leave the stored row
                                     // alone.
-                                    if (float.Parse(auditTrailDescriptionFromCsv.Version) > float.Parse(_unitOfWorkAuditTrails.AuditTrailDescriptions.GetSingle(auditTrailDescriptionFromCsv.Label).Version))
+                                    if (CompareVersions(auditTrailDescriptionFromCsv.Version, _unitOfWorkAuditTrails.AuditTrailDescriptions.GetSingle(auditTrailDescriptionFromCsv.Label).Version) > 0)
                                     {
                                         AddAuditDescriptionToDB(auditTrailDescriptionFromCsv);
                                     }
@@ -156,6 +157,20 @@ namespace daltaRa.BusinessLayer.Import
                 _unitOfWorkAuditTrails.AuditTrailDescriptions.Add(entity);
                 _unitOfWorkAuditTrails.AuditTrailDescriptions.SaveChanges();
             }
+        }
+
+        private static int CompareVersions(string a, string b)
+        {
+            string[] pa = a.Split('.');
+            string[] pb = b.Split('.');
+            for (int i = 0; i < Math.Max(pa.Length, pb.Length); i++)
+            {
+                int x = i < pa.Length ? int.Parse(pa[i], CultureInfo.InvariantCulture) : 0;
+                int y = i < pb.Length ? int.Parse(pb[i], CultureInfo.InvariantCulture) : 0;
+                if (x != y)
+                    return x.CompareTo(y);
+            }
+            return 0;
         }
 
         public bool UpdateRequired_AuditDescription(DbAuditTrailDescription entity, CheckUpdate check)
