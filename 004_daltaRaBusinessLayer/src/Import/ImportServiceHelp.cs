@@ -85,6 +85,7 @@ namespace daltaRa.BusinessLayer.Import
             string version = MyString.ExtractBetween(fileName, "[", "]");
 
             DbHelp entity = null;
+            bool deleteFile = false;
             try
             {
                 string fileContents = ReadFile(sr);
@@ -93,6 +94,7 @@ namespace daltaRa.BusinessLayer.Import
                 if (fileContents.Length < 2)
                 {
                     SysDebug.WriteDebugError($"Error importing Help file: {fileInfo}");
+                    deleteFile = true;
                     return;
                 }
 
@@ -101,6 +103,7 @@ namespace daltaRa.BusinessLayer.Import
                 entity.Version = version;
                 entity.HelpData = Encoding.ASCII.GetBytes(fileContents);
                 AddHelp(entity);
+                deleteFile = true;
             }
             finally
             {
@@ -112,8 +115,8 @@ namespace daltaRa.BusinessLayer.Import
                 }
 
                 entity = null;
-                // Deletion defaults to on and also runs for files that failed or were skipped.
-                if (_unitOfWork.Settings.GetBool("Delete_RTF_Files_After_Import", true) == true)
+                // Deletion defaults to on and also runs for files that were skipped.
+                if (deleteFile && _unitOfWork.Settings.GetBool("Delete_RTF_Files_After_Import", true) == true)
                 {
                     File.Delete(fileInfo.FullName);
                 }
