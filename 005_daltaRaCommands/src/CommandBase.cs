@@ -2340,32 +2340,29 @@ namespace daltaRa.Commands
         }
 
         /// <summary>
-        /// This shares the m_maxHeight cache with GetMaxInstalledRackHeight. Whichever method fills
-        /// it first decides the value the other one returns, and currentRackPos only matters on
-        /// that first scan.
+        /// Unlike GetMaxInstalledRackHeight, this is not cached: the racks up to currentRackPos
+        /// are scanned on every call. When tube-height reading is disabled, a flat 150 mm is used.
         /// </summary>
         public static float GetMaxInstalledRackHeightOnLeft(int currentRackPos)
         {
+            float maxHeight;
             if (!SysData.UofW.Settings.GetSingle("EnableGetTubeHeights").BoolValue)
             {
-                m_maxHeight = 150f;
+                maxHeight = 150f;
             }
             else
             {
-                if (m_maxHeight == -1f)
+                maxHeight = 0;
+                for (int i = 0; i <= (int)currentRackPos; i++)
                 {
-                    m_maxHeight = 0;
-                    for (int i = 0; i <= (int)currentRackPos; i++)
+                    if (DeckData.gWFRacks[i] != null)
                     {
-                        if (DeckData.gWFRacks[i] != null)
-                        {
-                            if (DeckData.gWFRacks[i].ObjHeight > m_maxHeight)
-                                m_maxHeight = DeckData.gWFRacks[i].ObjHeight;
-                        }
+                        if (DeckData.gWFRacks[i].ObjHeight > maxHeight)
+                            maxHeight = DeckData.gWFRacks[i].ObjHeight;
                     }
                 }
             }
-            return m_maxHeight;
+            return maxHeight;
         }
 
         public static float Optimized_Zpos(int rackIndex, bool tubeFound = true, bool detectTube = false, float fPos = -1)
