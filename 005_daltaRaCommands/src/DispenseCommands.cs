@@ -554,7 +554,7 @@ namespace daltaRa.Commands
                 throw new Exception("Error while trying to move to the object.");
 
             ToolCommands.Instance.MoveToolTo(EnumToolPosition.Dispense, outputGroup, varData.PiercerPos, varData.NeedlePos);
-            Dispense(aspDispType, outputGroup, dispenseVolume, varData.Flowrate, varData.Pause);
+            code = Dispense(aspDispType, outputGroup, dispenseVolume, varData.Flowrate, varData.Pause);
             ToolCommands.Instance.ExtractNeedle(false, true, false, false);
             return code;
         }
@@ -648,7 +648,7 @@ namespace daltaRa.Commands
                         ToolCommands.Instance.ExtractNeedle(false, true, false, false);
                 }
                 else
-                    DispenseToWasteGroup(holdUpDeckGroupSelected, holdUpVolume, 0, TaskData.AspDispType.Dispense_Touch_Discharge, 5);
+                    DispenseToWasteGroup(targetGroup, holdUpVolume, 0, TaskData.AspDispType.Dispense_Touch_Discharge, 5);
 
                 // Reached only after a successful dispense, so a failure leaves the prime volume
                 // unchanged.
