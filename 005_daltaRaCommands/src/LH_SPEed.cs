@@ -306,7 +306,6 @@ namespace daltaRa.Commands
 
 
                         ActiveTool.LastUsed = DateTime.Parse(ptime.GetStandardDateString(false)).ToUniversalTime().Ticks;
-                        ActiveTool.ExchangeCyclesIncrement();
                         ActiveTool.SaveChanges(SysData.UofW);
 
                         ActiveTool_DeckPos = -12;
@@ -522,7 +521,10 @@ namespace daltaRa.Commands
 
                 // A failed wash throws before any park motion.
                 if (retval != 0)
+                {
+                    Calibration.Instance.ApplyCalibration = true;
                     throw new Exception(String.Format("Failed to wash SPEed tool {0} before parking", ActiveTool));
+                }
                 try
                 {
                     CommandBase.CanPauseAfterThis(Status.Sys_Mode.Pause);
@@ -1902,6 +1904,7 @@ namespace daltaRa.Commands
                         }
                         sg.AllowSetNextObject = false;
                     }
+                    forceMove = true;
 
                     // Objects marked Fail by a failed engage are skipped.
                     if (((wfObj)sg.DeckObjects[sg.CurrentObjIndex]).ObjFound == wfObj.EnumObjFound.Fail)
