@@ -1842,7 +1842,7 @@ namespace daltaRa.Commands
             finally
             {
                 OnExecuted();
-                if (ProcessMode == EnumProcessMode.Simulation && sw != null)  //  WF_Simulate_TimeMode
+                if (ProcessMode == EnumProcessMode.Simulation && sw != null && sw.m_extraInfo is double)  //  WF_Simulate_TimeMode
                 {
                     double usebleRunTime = (double)sw.m_extraInfo;
                     sw.Stop(sw.Make_RealVsEstimate_ComparisonString("RinseCommand() in LH_Syringe.cs [Rinse]", (double)WF_RUN_TIME.GetProcessTime(EnumWFRunTime.SimDur_wf_Rinse), usebleRunTime), usebleRunTime);
