@@ -167,6 +167,8 @@ namespace daltaRa.Commands
                     GraphicStatus("Scanning the Racks...");
 
                     if (ProcessMode != EnumProcessMode.RUNONLINE) { return; }
+                    // Cleared before the setup moves, so an abort requested during them is kept.
+                    aborted = false;
                     ResetAcc();
 
                     daltaRaSampler.Instance.GetPosition(true);
@@ -214,9 +216,6 @@ namespace daltaRa.Commands
 
                     // start the scan move
                     MoveCommands.Instance.MultiMove(smNewY: scanEnd_Y, smSpeedY: scanSpeed, Foot: daltaRaSampler.FootMoveMode.MOVEONLYZ_FAST, ignorerack_and_barcode: "None");
-                    // Cleared only after the scan move has been issued. An abort requested before
-                    // this point is overwritten.
-                    aborted = false;
 
                     bool RackDetectSensorOffsetInUse = false;
                     rackDetect_Y = -1000;
@@ -432,11 +431,11 @@ namespace daltaRa.Commands
                 MoveCommands.Instance.MultiMove(smNewY: scanEnd_Y, smSpeedY: scanSpeed, Foot: daltaRaSampler.FootMoveMode.MOVEONLYZ_FAST, ignorerack_and_barcode: "None");
             }
 
-            else if (isRegistered)
+            else if (isRegistered && thisRFID.Index > 0)
             {
                 // Index is 1-based from GetAccIndexFromYpos, while ScannedAcc is 0-based. An index
-                // of -1 gives -2 here, and any index above 7 falls outside the seven entries
-                // ResetAcc creates, so both cases index past the list.
+                // of -1 does not reach here, but any index above 7 falls outside the seven entries
+                // ResetAcc creates, so that case indexes past the list.
                 int arrayPos = thisRFID.Index - 1;
                 ScannedAcc[arrayPos].ClassID = thisRFID.Class;
                 ScannedAcc[arrayPos].RackID = String.Format("{0}-{1}", ScannedAcc[arrayPos].ClassID, arrayPos);
