@@ -621,9 +621,9 @@ namespace daltaRa.Commands
                             Console.WriteLine("srRack.msg            : {0} {1}", samplerResponse.Message, isBadResponse ? " <-BAD" : " <-GOOD");
                         }
 
-                        if (samplerResponse.Message.Length <= 8)
+                        if (samplerResponse.Message.Length == 8)
                         {
-                            // Verification Two - Check the length <= 8 chars (longer responses are mangled)
+                            // Verification Two - Check the length is 8 chars (other lengths are mangled)
 
                             // Determine the Rack Class ID from the RFID Response
                             rfidStatus = GetRackClassIdFromSamplerResponse(ref samplerResponse);
@@ -821,11 +821,11 @@ namespace daltaRa.Commands
         // Determine if accessory is installed on the deck or not
         private bool FrontDeckAccessory(List<string> accList, string classId, int indexOnDeck)
         {
-            // A class counts as a front-deck accessory only at positions below 16. The caller
-            // passes 1-based positions, so position 16 is excluded.
+            // A class counts as a front-deck accessory only at positions up to 16. The caller
+            // passes 1-based positions, so position 16 is the last bay.
             for (int i = 0; i < accList.Count; i++)
             {
-                if (accList[i] == classId && indexOnDeck < 16)
+                if (accList[i] == classId && indexOnDeck <= 16)
                 {
                     return true;
                 }
@@ -1585,6 +1585,8 @@ namespace daltaRa.Commands
                         SetSmoothMove(initialMoveMultiplierValue);
                     }
                 }
+                Sampler.daltaRaSampler.Instance.SetHardware(12, 0); // disable RFID before the Foot rotates
+                daltaRaSampler.Instance.FootRotateEnable(true); // restore back orientation to align foot parallel to main diagonal
                 // This is checked again in finally so a bumper hit that raised no exception is
                 // still reported. The dialog can therefore appear twice, once here and once from
                 // the catch.
@@ -1897,7 +1899,7 @@ namespace daltaRa.Commands
             {
                 return "";
             }
-            if(sr_.Message == "00000000" || sr_.Message.Length > 8)
+            if(sr_.Message == "00000000" || sr_.Message.Length != 8)
             {
                 return "";
             }
@@ -2146,7 +2148,7 @@ namespace daltaRa.Commands
                     // i2 only advances when a rack is added, so if a RackID is skipped, the
                     // workflow slots stop lining up with the scanned ones. Only null workflow
                     // slots are filled.
-                    if (DeckData.gWFRacks[i2 = i2 + 1] == null)
+                    if ((i2 = i2 + 1) < DeckData.gWFRacks.Count && DeckData.gWFRacks[i2] == null)
                     {
                         DeckData.gWFRacks[i2] = new DbRack();
                         DeckData.gWFRacks[i2] = rack;
