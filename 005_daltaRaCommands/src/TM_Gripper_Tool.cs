@@ -1042,9 +1042,13 @@ namespace daltaRa.Commands
                                                 -1000.0F, 0.0F,
                                                 "All", FootMoveMode.ConstrainedHoriz);
                 // Releases with 1 mm more clearance than pickup used: cap + 5 rather than cap + 4.
-                // The 32 mm upper limit is not applied here, so wide caps reach OpenGripper
-                // unclamped.
-                OpenGripper(capOD + 5.0f);
+                // The opening is capped at 32 mm, as in pickup.
+                float mm_Release = capOD + 5.0f;
+                if (mm_Release > 32.0F)
+                {
+                    mm_Release = 32.0F;
+                }
+                OpenGripper(mm_Release);
 
                 // Same formula as PickUpTube's approach height, used here to bring the open jaws
                 // back up off the cap after release.
@@ -1176,9 +1180,9 @@ namespace daltaRa.Commands
         {
             CompletionCode myCompletionCode = CompletionCode.Succeed;
 
-            // Only openings strictly between 7.93 and 32 mm are mapped onto the lever. Anything
-            // else, including exactly 7.93 or 32, sends no move and returns ReachingMaxLimit.
-            if (mm_Open > 7.93F && mm_Open < 32.0F)
+            // Only openings above 7.93 and up to 32 mm are mapped onto the lever. Anything
+            // else, including exactly 7.93, sends no move and returns ReachingMaxLimit.
+            if (mm_Open > 7.93F && mm_Open <= 32.0F)
             {
 
                 // The opening is made relative to the 7.93 mm calibration point, where the lever
