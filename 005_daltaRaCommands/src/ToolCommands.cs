@@ -233,6 +233,10 @@ namespace daltaRa.Commands
                 AntiDripCommands.Instance.AspirateAntiDripVolume = false;
                 return extract;
             }
+            catch (StoppedException ex)
+            {
+                throw new StoppedException(ex.Message);
+            }
             catch (Exception ex)
             {
                 // Only the message is kept when the exception is rethrown here. The original type
@@ -1143,11 +1147,12 @@ namespace daltaRa.Commands
 
                                 tempHolderHeight = touchedTubeHeight;
                                 dg.DeckObjects[dg.CurrentObjIndex].ObjHeight = tempHolderHeight;
-                                needleOffset = rs.DefaultNeedleOffset;
+                                if (rs.DefaultNeedleOffset > -1)
+                                    needleOffset = rs.DefaultNeedleOffset;
                                 vialOffset = GetVialHeightOffset(Math.Abs(needleOffset), tempHolderHeight, rack.DefaultObjectHeight + accessoryHeight);
 
                                 comp = MoveCommands.Instance.MultiMove(-1000, -1000, -1000, -1000,
-                                    DeckInfo.BasePos - (tempHolderHeight - vialOffset) - daltaRaSampler.Instance.mm_F - needleOffset, Speed.Z,
+                                    DeckInfo.BasePos - (tempHolderHeight - vialOffset) - daltaRaSampler.Instance.mm_F - Math.Abs(needleOffset), Speed.Z,
                                     -1000, -1000, -1,
                                     -1000, -1000, -1,
                                     -1000, -1000, -1,
@@ -1498,8 +1503,8 @@ namespace daltaRa.Commands
             
             // Z places the F foot mm_aboveTube above the object top, with the needle offset taken
             // off. Z is only raised (smaller value), never lowered.
-            float pos = DeckInfo.BasePos - (rack.ObjHeight  - rack.RackClass.DefaultNeedleOffset 
-                - mm_aboveTube) - daltaRaSampler.Instance.mm_F;
+            float pos = DeckInfo.BasePos - (rack.ObjHeight  + rack.RackClass.DefaultNeedleOffset 
+                + mm_aboveTube) - daltaRaSampler.Instance.mm_F;
 
             if (daltaRaSampler.Instance.mm_Z > pos)
             {
@@ -2884,7 +2889,7 @@ namespace daltaRa.Commands
             finally
             {
                 OnExecuted();
-                if (ProcessMode == EnumProcessMode.Execute && sw1 != null)
+                if (ProcessMode == EnumProcessMode.Execute && sw1 != null && sw1.m_extraInfo is double)
                     sw1.Stop(sw1.Make_RealVsEstimate_ComparisonString("MoveToolToWash() in ToolCommands.cs", (double)WF_RUN_TIME.MOVE_TOOL_TO_WASH, (double)sw1.m_extraInfo), 0);
             }
         }
