@@ -1366,15 +1366,15 @@ namespace daltaRa.Commands
                     - daltaRaSampler.Instance.mm_F + 4;
 
 				MoveCommands.Instance.MultiMove(MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoMove, MoveCommands.NoSpeed, zto, Speed.Z, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, 0, MoveCommands.NoMove, 0, "All", daltaRaSampler.FootMoveMode.SetPos);
-				// Y moves back to the current tube's Y plus 5 while Z rises by 7 at a third of the
-				// Z speed, which swings the lid over; the Y target uses the current tube's Y even
-				// when all tubes are being closed.
-				MoveCommands.Instance.MultiMove(MoveCommands.NoMove, MoveCommands.NoSpeed, tubeYPos + 5, Speed.Z, zto + 7, Speed.Z / 3f, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, 0, MoveCommands.NoMove, 0, "All", daltaRaSampler.FootMoveMode.SetPos);
+				// Y moves back to the tube's Y plus 5 while Z rises by 7 at a third of the
+				// Z speed, which swings the lid over; the Y target is the Y of the tube being
+				// closed.
+				MoveCommands.Instance.MultiMove(MoveCommands.NoMove, MoveCommands.NoSpeed, tp.Ypos + 5, Speed.Z, zto + 7, Speed.Z / 3f, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, 0, MoveCommands.NoMove, 0, "All", daltaRaSampler.FootMoveMode.SetPos);
 
 				// -- move syringe above tube while holding cap
 				zto = DeckInfo.BasePos - tp.rack.RackClass.Height - daltaRaSampler.Instance.mm_F + 2.5f;
 
-                MoveCommands.Instance.MultiMove(MoveCommands.NoMove, MoveCommands.NoSpeed, tubeYPos + 5, Speed.Z, zto, Speed.Z, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, 0, MoveCommands.NoMove, 0, "All", daltaRaSampler.FootMoveMode.SetPos);
+                MoveCommands.Instance.MultiMove(MoveCommands.NoMove, MoveCommands.NoSpeed, tp.Ypos + 5, Speed.Z, zto, Speed.Z, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort, MoveCommands.NoMove, 0, MoveCommands.NoMove, 0, "All", daltaRaSampler.FootMoveMode.SetPos);
 				// The final Z leaves the tool MinSkimOffset above the object top before the next
 				// tube is handled.
 				zto = DeckInfo.BasePos - (tp.rack.ObjHeight + MinSkimOffset) - daltaRaSampler.Instance.mm_F;
@@ -1779,7 +1779,7 @@ namespace daltaRa.Commands
                         }
                         SysData.UofW.Racks.SaveChanges();
                         objTubeHeightRet.completionCode = CompletionCode.SUCCESS;
-                        dg.DeckObjects[dg.CurrentObjIndex].ObjHeight = objTubeHeight;
+                        dg.DeckObjects[objTubeIndex].ObjHeight = objTubeHeight;
                         if ((objTubeHeightRet.completionCode == CompletionCode.SUCCESS) & objRackChange.RackClass.TubeDetectOffset > -1)
                         {
                             //-- we are scanning for tubes too
@@ -2226,16 +2226,19 @@ namespace daltaRa.Commands
             if (objRack.RackClass.DefaultCapThickness <= 0)
             {
 				// -- if there is no cap then there is no need to do tube detect on the rack
+                dg.CurrentObjIndex = objTubeIndex;
                 return chkResults;
             }
 
             if (dg.GroupObjType == "SPEED" || dg.GroupObjType == "SPE_MX" || dg.ObjCapped == EnumCapped.Capped)
             {
+                dg.CurrentObjIndex = objTubeIndex;
                 return CompletionCode.SUCCESS;
             }
 
             if (ProcessMode != EnumProcessMode.PRODUCTIONReal)
             {
+                dg.CurrentObjIndex = objTubeIndex;
                 return CompletionCode.SUCCESS;
             }
 
