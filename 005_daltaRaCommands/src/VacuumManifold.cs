@@ -83,14 +83,13 @@ namespace daltaRa.Commands
 													digitalPortOut,
 													digitalPortIn,
 													"M" + String.Format("1{0}", dutyCycle)); 
-				// Any non-null response counts as success, so the branches after this one are
-				// never reached.
-				if (r != null)
-					cc = COMPLETION_CODE.COMPLETION_SUCCESSFUL;
-				else if (r == null)
+				// A missing or empty response is reported as such; a response with text counts as success.
+				if (r == null)
 					cc = COMPLETION_CODE.COMPLETION_UNKNOWN;
 				else if (r.Message.Length == 0)
 					cc = COMPLETION_CODE.COMPLETION_NO_ACCESSORY_RESPONSE;
+				else if (r.Message.Length > 0)
+					cc = COMPLETION_CODE.COMPLETION_SUCCESSFUL;
 				else
 					cc = COMPLETION_CODE.COMPLETION_INVALID_ACCESSORY_RESPONSE;
 
@@ -128,8 +127,7 @@ namespace daltaRa.Commands
 													digitalPortOut,
 													digitalPortIn,
 													"T" + String.Format("{0}", timer_sec)); 
-				// A response with text leaves cc at NONE_INIT on real hardware, and that is the
-				// value returned.
+				// A response with text counts as success on real hardware.
 				if (r == null)
 				{
 					return COMPLETION_CODE.COMPLETION_UNKNOWN;
@@ -138,6 +136,7 @@ namespace daltaRa.Commands
 				{
 					return COMPLETION_CODE.COMPLETION_NO_ACCESSORY_RESPONSE;
 				}
+				cc = COMPLETION_CODE.COMPLETION_SUCCESSFUL;
 			}else
 			{
 				cc = COMPLETION_CODE.COMPLETION_SUCCESSFUL;
