@@ -381,7 +381,7 @@ namespace daltaRa.Commands
                 ii = ii + 1;
                 // move to tool pickup position
                 MoveCommands.Instance.MultiMove(toolx, Speed.X, 0, Speed.Y, Speed.MOVE, Speed.MOVE, 15, Speed.F, -1, 0, Speed.G, -1, 90, Speed.R, -1, Speed.MOVE, Speed.MOVE, -1, Speed.MOVE, 0, Speed.MOVE, 0, FEET_TYPE_TO_MOVE, FootMoveMode.MoveTouch);
-                moveRes = ToolCommands.Instance.ToolAction(CommandBase.ActiveTool);
+                moveRes = ToolCommands.Instance.ToolAction(XCHANGE_Tool);
             } while (moveRes == CompletionCode.MOVE_EXTRACT_FAILED && ii < 1);
 
             // fast down over jump to zero foot to retain engagement
@@ -1049,8 +1049,8 @@ namespace daltaRa.Commands
                 throw new Exception(e.Message);
             }
 
-            // The result comes from the status passed in, not from the purge steps run here.
-            return currentStatus.CompletionCode;
+            // The result comes from the purge steps run here.
+            return result;
         }
 
         public CompletionCode ConnectToTarget(wfDeckGroup purgeToDeckGroup, bool asLuer = false, float piecerPos = Speed.MOVE, float needlePos = Speed.MOVE)
@@ -1180,13 +1180,13 @@ namespace daltaRa.Commands
                 if (CommandBase.ProcessMode == EnumProcessMode.NORMAL)
                 {
                     double realDuration_init = 0;
-                    if (probeRinseStopwatch_Init != null)
+                    if (probeRinseStopwatch_Init != null && probeRinseStopwatch_Init.m_extraInfo is double)
                     {
                         realDuration_init = (double)probeRinseStopwatch_Init.m_extraInfo;
                         probeRinseStopwatch_Init.Stop(probeRinseStopwatch_Init.Make_RealVsEstimate_ComparisonString("RinseCommand() in XT_Dispenser.cs [Moves]", WF_RUN_TIME.GetProcessTime(EnumWFRunTime.RinseCommand_MovesInit), realDuration_init), realDuration_init);
                     }
 
-                    if (probeRinseStopwatch_Rinse != null)
+                    if (probeRinseStopwatch_Rinse != null && probeRinseStopwatch_Rinse.m_extraInfo is double)
                     {
                         realDuration_init = (double)probeRinseStopwatch_Rinse.m_extraInfo;
                         probeRinseStopwatch_Rinse.Stop(probeRinseStopwatch_Rinse.Make_RealVsEstimate_ComparisonString("RinseCommand() in XT_Dispenser.cs [Rinse]", WF_RUN_TIME.GetProcessTime(EnumWFRunTime.RinseCommand_PauseOnly), realDuration_init), realDuration_init);
@@ -1247,7 +1247,7 @@ namespace daltaRa.Commands
                 //The maximum tool volume must not be exceeded,
                 //and the source must hold at least the volume to aspirate.
 
-                if (dg.AvailableInTubeVolume(0) < aspVols[alq])
+                if (remainingToolCapaity >= aspVols[alq] && dg.AvailableInTubeVolume(0) < data.totalVolume_Aliquots + aspVols[alq])
                     throw new StoppedException(string.Format("Insufficient volume in tube connected to port {0} of the probe dispenser", aspPort));
 
                 // Aliquots are counted in order and counting stops at the first one that no longer
