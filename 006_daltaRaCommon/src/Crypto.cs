@@ -13,7 +13,7 @@ namespace daltaRa.Common
 
         public static string CheckEncrypt(string toEncrypt, bool useHashing, bool forcedEncryption = false)
         {
-            if (!CommonSettings.DataEncrypt && !doEncryptOverride)
+            if (!CommonSettings.DataEncrypt && !doEncryptOverride && !forcedEncryption)
             {
                 return toEncrypt;
             }
