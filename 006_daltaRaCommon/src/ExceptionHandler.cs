@@ -31,7 +31,7 @@ namespace daltaRa.Common
 
         public static bool IsFunctionException(string msg)
         {
-            return msg.Trim().ToUpper().StartsWith("[OPERATOR:]");
+            return msg.Trim().ToUpper().StartsWith("[FUNCTION:]");
         }
 
         /// <summary>
