@@ -117,9 +117,9 @@ namespace daltaRa.Common
 
               
 
-                // If ActiveForm is null, this throws before anything is written and the entry is
-                // lost.
-                tw.WriteLine(string.Format("{0}{1}", new String(' ', padding), "Active Form: " + AppGlobals.ActiveForm.Name));
+                // If ActiveForm is null, the form name is left blank and the entry is still
+                // written.
+                tw.WriteLine(string.Format("{0}{1}", new String(' ', padding), "Active Form: " + (AppGlobals.ActiveForm != null ? AppGlobals.ActiveForm.Name : string.Empty)));
 
                 tw.WriteLine(string.Format("{0}{1}", auditTime.PadRight(padding, ' '), auditText));
 
