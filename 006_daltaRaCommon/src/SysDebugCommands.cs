@@ -65,7 +65,12 @@ namespace daltaRa.Common
 			// The code, the is in the Write(...) method can determine when to prepare
 			// the lines buffer to accept the number of lines needed...
 			//---------------------------------
-			if (m_numOfBufferedLines != CommonSettings.bufferedLines)
+			int wantedLines = CommonSettings.bufferedLines;
+			if (wantedLines > MAX_BUFFERED_LINES && wantedLines != 147147)
+			{
+				wantedLines = MAX_BUFFERED_LINES;
+			}
+			if (m_numOfBufferedLines != wantedLines)
 			{
 				//---------------------------------
 				// CommonSettings.bufferLines gets read once via the ReadLine(CommonApp-Settings.txt)
@@ -257,6 +262,8 @@ namespace daltaRa.Common
 				return;
 			}
 
+			lock (lock_obj)
+			{
 			TextWriter twOut = null;
 			try
 			{
@@ -372,6 +379,7 @@ namespace daltaRa.Common
 					twOut = null;
 				}
 			}	
+			}
 		}
 
         /// <summary>
@@ -384,12 +392,16 @@ namespace daltaRa.Common
             if (m_numOfBufferedLines > 0)
             {
                 // reset buffer memory...
-                for (int idx = 0; idx < m_numOfBufferedLines; idx++)
+                for (int idx = 0; m_debugLines != null && idx < m_numOfBufferedLines; idx++)
                 {
                     m_debugLines[idx] = "";
                 }
 
                 m_numOfBufferedLines = CommonSettings.bufferedLines;
+                if (m_numOfBufferedLines < 1)
+                {
+                    return;
+                }
 
                 // Protect against OutOfMemoryException's on the init of the buffer which may or may not be triggered if GC is not working correctly...
                 if (m_numOfBufferedLines > MAX_BUFFERED_LINES)	
