@@ -27,14 +27,14 @@ namespace daltaRa.Common
 			int count1 = list1.Count();
 			int count2 = list2.Count();
 
-			for (int i = 0; i < count1; i++)
+			for (int i = 0; i < Math.Max(count1, count2); i++)
 			{
 				int j = (i + 1);
 				
 				// The first 13 characters of each line are ignored, so every line must be at least
 				// that long.
-				line1 = list1[i].Substring(13);
-				line2 = list2[i].Substring(13);
+				line1 = i < count1 ? list1[i].Substring(13) : null;
+				line2 = i < count2 ? list2[i].Substring(13) : null;
 
                 if ((j >= count1 ^ j >= count2) || line1 != line2)
 				{
