@@ -596,7 +596,7 @@ namespace daltaRa.Common
         /// <summary>
         /// Builds a new VarData from this task's current settings. The result is a snapshot:
         /// changing properties later does not affect a VarData that was already returned. A varType
-        /// with no case below, such as PiercerDry or a value cast from an out-of-range int, falls
+        /// with no case below, such as a value cast from an out-of-range int, falls
         /// through the switch. It returns zero volume, flow and pause with both positions
         /// undefined, the same as None, and nothing is thrown or logged.
         /// </summary>
@@ -650,6 +650,14 @@ namespace daltaRa.Common
                 // the wash aspirate settings therefore also changes piercer wash behaviour.
                 case VarTypes.PiercerWash:
                     variables.Volume = PiercerWashVolume;
+                    variables.Flowrate = WashAspirateFlowrate;
+                    variables.Pause = WashAspiratePause;
+                    variables.NeedlePos = -1000;
+                    variables.PiercerPos = -1000;
+                    break;
+
+                case VarTypes.PiercerDry:
+                    variables.Volume = PiercerDryVolume;
                     variables.Flowrate = WashAspirateFlowrate;
                     variables.Pause = WashAspiratePause;
                     variables.NeedlePos = -1000;
