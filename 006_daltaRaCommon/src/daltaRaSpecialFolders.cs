@@ -85,7 +85,7 @@ namespace daltaRa.Common
 
         public static string DataArchiveFolder
 		{
-			get { return System.IO.Path.Combine(daltaRaSpecialFolders.RootFolder, "Data", "Backup");}
+			get { return System.IO.Path.Combine(daltaRaSpecialFolders.RootFolder, "Data", "Archive");}
 		}
 
         /// <summary>
