@@ -388,13 +388,13 @@ namespace daltaRa.CSPopup
                 if (auxtext)
                 {
                     int t_Height = Conversions.ToInteger(Top_v - ((pnl_SimplePanel)myObj).Top - ((pnl_SimplePanel)myObj).Bottom);
-                    t_width = Conversions.ToInteger(((pnl_SimplePanel)myObj).Width - ((pnl_SimplePanel)myObj).Left - ((pnl_SimplePanel)myObj).Right);
+                    t_width = Conversions.ToInteger(((pnl_SimplePanel)myObj).Width - ((pnl_SimplePanel)myObj).AuxTextMargin.Left - ((pnl_SimplePanel)myObj).AuxTextMargin.Right);
                     c.Font = ((pnl_SimplePanel)myObj).Font;
                 }
                 else
                 {
                     int t_Height = Conversions.ToInteger(((pnl_SimplePanel)myObj).Height - Top_v - ((pnl_SimplePanel)myObj).TextMargin.Top - ((pnl_SimplePanel)myObj).TextMargin.Bottom);
-                    t_width = Conversions.ToInteger(((pnl_SimplePanel)myObj).Width - ((pnl_SimplePanel)myObj).Left - ((pnl_SimplePanel)myObj).TextMargin.Right);
+                    t_width = Conversions.ToInteger(((pnl_SimplePanel)myObj).Width - ((pnl_SimplePanel)myObj).TextMargin.Left - ((pnl_SimplePanel)myObj).TextMargin.Right);
                     c.Font = ((pnl_SimplePanel)myObj).Font;
                 }
 
@@ -628,7 +628,7 @@ namespace daltaRa.CSPopup
             if (objSize.Width + sn(40) > _keycnt * sn(120))
                 mypanel.Width = (int)Math.Round(objSize.Width + sn(40));
             else
-                mypanel.Width = sn(400);
+                mypanel.Width = Math.Max(sn(400), _keycnt * sn(120));
 
             if (mypanel.Width < myWidth)
                 mypanel.Width = myWidth;
