@@ -1201,7 +1201,7 @@ namespace daltaRa.CSPopup
 			}
 
 
-			ImageSizeUse = new System.Drawing.Size(0, 0);
+			ImageSizeUse = this.ImageSize;
 
 			TextArea = Helpers.AdjustRect(ButtonArea_Inner, this._TextMargin);
 			ImageArea = ButtonArea_Inner;
@@ -1209,6 +1209,7 @@ namespace daltaRa.CSPopup
 			TextArea.Y += PressedOffset;
 			Imagept = ImageLocation(Helpers.DesignerRectTracker.GetStringFormat(this.ImageAlign), ButtonArea_Inner.Size, (System.Drawing.SizeF)ImageSizeUse);
 			Imagept.X += ButtonArea_Inner.X;
+			Imagept.Y += ButtonArea_Inner.Y;
 
 			// The caption takes the bottom AuxTextHeight band of the button area. Example: Height
 			// 60 with AuxTextHeight 14 gives a band starting at y 46.
@@ -1275,7 +1276,7 @@ namespace daltaRa.CSPopup
 		private void UpdateDimBlends()
 		{
 			this._ClickColorBlend = (System.Drawing.Color[])_ColorFillBlend.iColor.Clone();
-			_DisabledBlend = _ColorFillBlend;
+			_DisabledBlend = new DaltaraControlClass((System.Drawing.Color[])_ColorFillBlend.iColor.Clone(), (float[])_ColorFillBlend.iPoint.Clone());
 			{
 				System.Drawing.Color color;
 				int index = 0;
@@ -1441,7 +1442,7 @@ namespace daltaRa.CSPopup
 					this.ButMouseDown(this, e);
 				}
 
-				if (AutoScroll)
+				if (AutoScroll && ScrollPause > 0)
 				{
 					// The first repeat waits ScrollPause ms, and Timer_Tick then speeds up.
 					Timer.Interval = ScrollPause;
@@ -1504,8 +1505,11 @@ namespace daltaRa.CSPopup
 			{
 				Select();
 				// Alt plus the mnemonic key raises ButCLick with empty mouse data and
-				// MouseButtons.None.
-				ButCLick?.Invoke(this, new System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0));
+				// MouseButtons.None, unless the button or the session user is locked.
+				if (!(Locked | (CanLock & daltaRa.Common.ActiveSession.User.IsLocked)))
+				{
+					ButCLick?.Invoke(this, new System.Windows.Forms.MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, 0, 0, 0));
+				}
 				return true;
 			}
 			else
