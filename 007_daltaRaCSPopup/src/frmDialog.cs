@@ -81,10 +81,11 @@ namespace daltaRa.CSPopup
         {
             closeable = false;
 
-            // The parent is disabled here but not stored in MY_Parent. Only DisplayMessage stores
-            // MY_Parent, and ReplyBut_Click re-enables only that form.
+            // The parent is disabled here and stored in MY_Parent, so ReplyBut_Click re-enables
+            // it.
             if (DisableParent)
             {
+                MY_Parent = myParent;
                 myParent.Enabled = false;
             }
 
