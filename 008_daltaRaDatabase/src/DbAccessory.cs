@@ -192,7 +192,7 @@ namespace daltaRa.Database
             
             get
             {
-                if (IDNo != string.Empty)
+                if (!string.IsNullOrEmpty(IDNo))
                 {
                     string strVal = "";
                     if (IDNo.Contains(":"))
@@ -228,7 +228,7 @@ namespace daltaRa.Database
             {
                 // For Comms starting with A or B and longer than five characters, the single digit
                 // at index 5 is the address, e.g. "A1,2,3" gives 3.
-                if (m_comms.StartsWith("A") || m_comms.StartsWith("B"))
+                if (m_comms != null && (m_comms.StartsWith("A") || m_comms.StartsWith("B")))
                 {
                     if(m_comms.Length > 5)
                         return Convert.ToInt16(m_comms.Substring(5, 1));
@@ -249,7 +249,7 @@ namespace daltaRa.Database
             get
             {
                 // Same A/B form; the digit at index 3 is the input port, e.g. "A1,2,3" gives 2.
-                if (m_comms.StartsWith("A") || m_comms.StartsWith("B"))
+                if (m_comms != null && (m_comms.StartsWith("A") || m_comms.StartsWith("B")))
                 {
                     if (m_comms.Length > 5)
                         return Convert.ToInt16(m_comms.Substring(3, 1));
@@ -270,7 +270,7 @@ namespace daltaRa.Database
             get
             {
                 // Same A/B form; the digit at index 1 is the output port, e.g. "A1,2,3" gives 1.
-                if (m_comms.StartsWith("A") || m_comms.StartsWith("B"))
+                if (m_comms != null && (m_comms.StartsWith("A") || m_comms.StartsWith("B")))
                 {
                     if (m_comms.Length > 5)
                         return Convert.ToInt16(m_comms.Substring(1, 1));
@@ -295,7 +295,7 @@ namespace daltaRa.Database
             {
                 // Returns the number after the first comma-separated item starting with S, e.g.
                 // "A1,2,3, S4" gives 4; -1 when none exists.
-                foreach (string str in m_comms.Split(','))
+                foreach (string str in (m_comms ?? "").Split(','))
                 {
                     string val = str.Trim();
                     if (val.StartsWith("S"))
