@@ -75,9 +75,8 @@ namespace daltaRa.Database
         /// <returns></returns>
         public override DbElectronicSignatures GetSingle(string id, bool throwException)
         {
-            // The existence check is on ElectronicRecordID, but the fetch is on ID. A value that
-            // is only an ID and never a record ID returns null or throws.
-            if (Contains(id))
+            // The existence check and the fetch are both on ID.
+            if (Count(c => c.ID == id) > 0)
                 return base.GetSingle(c => c.ID == id);
 
             if (throwException)
