@@ -62,7 +62,7 @@ namespace daltaRa.Database
                 Console.WriteLine(e);
             }
 
-            return true;
+            return false;
         }
 
 
