@@ -143,9 +143,14 @@ namespace daltaRa.Database
         public int Number
         {
             get { return m_number; }
-            // Setting this raises no change notifications, so the change tracker may not see a
-            // change to Number.
-            set { m_number = value; }
+            // Setting this raises change notifications, so the change tracker sees a change to
+            // Number.
+            set
+            {
+                OnPropertyChanging("Number");
+                m_number = value;
+                RaisePropertyChanged("Number");
+            }
         }
 
         [Column(DbType = "nvarchar(10)")]
@@ -159,8 +164,13 @@ namespace daltaRa.Database
                     m_tubeTag = m_number.ToString();
                 return m_tubeTag;
             }
-            // No change notification is raised here either.
-            set { m_tubeTag = value; }
+            // Change notifications are raised here too.
+            set
+            {
+                OnPropertyChanging("TubeTag");
+                m_tubeTag = value;
+                RaisePropertyChanged("TubeTag");
+            }
         }
 
         [Column]
