@@ -128,13 +128,13 @@ namespace daltaRa.Database {
 			}
 		}
         public float RackTopAboveTubeValue {
-			// Returns 3.85 only for class "0264" while the field still holds -1. Every other case
-			// yields 0, whatever was set.
+			// Returns 3.85 only for class "0264" while the field still holds -1. Other classes
+			// yield 0 while the field holds -1; otherwise the stored value is returned.
 			get {
 				if (m_rackTopAboveTubeValue == -1 && m_ClassID == "0264")
 					return 3.85f;
                 else
-				return 0;
+				return m_rackTopAboveTubeValue == -1 ? 0 : m_rackTopAboveTubeValue;
 			}
 			set {
 				OnPropertyChanging("RackTopAboveTubeValue");
@@ -372,7 +372,7 @@ namespace daltaRa.Database {
 						}
 					} catch (Exception ex) {
 						SysDebug.WriteException("SetTubesToScanForHeight() Exception:\n" + ex.Message);
-						matSegs = new eVal(this.RackClass.MatSegments).ToInt16();
+						matSegs = 1;
 				}
 					int segSize = this.RackClass.Capacity / matSegs;
 					this.TubesToScanForHeight[index] = index * segSize;
