@@ -532,10 +532,10 @@ namespace daltaRa.Database
         [JsonIgnore]
         public float DefaultObjHeight_Max
         {
-            // This reads the list as it stands, without filling it, so it returns 0 until another
-            // member has parsed the range.
+            // This fills the list first, like DefaultObjHeight_Min.
             get
             {
+                SetupHeightsAndVolumes();
                 if (m_VolumesAndHeights.Count > 0)
                     return m_VolumesAndHeights[m_VolumesAndHeights.Count - 1].totalHeight;
                 else
@@ -1978,6 +1978,7 @@ namespace daltaRa.Database
             {
                 for (int i = 0; i < rackClassType.Length; i++)
                 {
+                    tube_PosList = string.Empty;
                     if (rackClassType[i].Contains("["))
                     {
                         tube_classType = MyString.GetSplit(0, rackClassType[i], "[").ToUpper().Trim();
@@ -2179,7 +2180,7 @@ namespace daltaRa.Database
 
                         for (int k = 0; k < specificPositions.Length; k++)
                         {
-                            if (k == objPos)
+                            if (new eVal(specificPositions[k]).ToInt16() == objPos)
                             {
                                 return tube_classType;
                             }
