@@ -361,6 +361,8 @@ namespace daltaRa.Database
         #region [ locks ]
         private bool contains_1_InUse = false;
         private bool contains_2_InUse = false;
+        private readonly object contains_1_Lock = new object();
+        private readonly object contains_2_Lock = new object();
         #endregion
 
         #region Constructors
@@ -382,6 +384,7 @@ namespace daltaRa.Database
             // Waits while another call to this overload is still running, then marks it busy. The
             // flag is cleared in finally, so a query that throws never leaves it set. The string
             // and item overloads use separate flags, so they never wait on each other.
+            System.Threading.Monitor.Enter(this.contains_1_Lock);
             if (this.contains_1_InUse)
             {  // Resolved locking issues (InvalidOperationException) --> Cannot use a DataContext as its own data source, Problem with SqlCe ToArray()
                 while (contains_1_InUse) { System.Threading.Thread.Sleep(20); }
@@ -407,6 +410,7 @@ namespace daltaRa.Database
             finally
             {  
                 this.contains_1_InUse = false;  
+                System.Threading.Monitor.Exit(this.contains_1_Lock);
             }
         }
 
@@ -417,6 +421,7 @@ namespace daltaRa.Database
         /// <returns></returns>
         public override bool Contains(DbSetting item)
         {
+            System.Threading.Monitor.Enter(this.contains_2_Lock);
             if (this.contains_2_InUse)
             {  // Resolved locking issues (InvalidOperationException) --> Cannot use a DataContext as its own data source, Problem with SqlCe ToArray()
                 while (contains_2_InUse) { System.Threading.Thread.Sleep(20); }
@@ -439,6 +444,7 @@ namespace daltaRa.Database
             finally
             {
                 this.contains_2_InUse = false;
+                System.Threading.Monitor.Exit(this.contains_2_Lock);
             }
         }
 
@@ -483,9 +489,12 @@ namespace daltaRa.Database
         public bool GetBool(string settingID, bool defaultValue)
         {
             if (!this.Contains(settingID)) { return defaultValue; }
-            // Any nonzero integer reads as true. Text that does not parse as an integer reads as 0
-            // and so as false.
-            if (this.GetSingle(settingID, true).IntegerValue == 0) { return false; }
+            // Any nonzero integer reads as true. The text True or False reads as that value; other
+            // text that does not parse as an integer reads as 0 and so as false.
+            DbSetting setting = this.GetSingle(settingID, true);
+            bool parsed;
+            if (bool.TryParse(setting.Value, out parsed)) { return parsed; }
+            if (setting.IntegerValue == 0) { return false; }
             return true;
 
         }
