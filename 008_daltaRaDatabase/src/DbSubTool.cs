@@ -24,16 +24,19 @@ namespace daltaRa.Database
         string m_subToolClassID;
         string m_name;
         int m_subToolParkPosition; 
+        [Column]
         public string SubToolClassID
         {
             get { return m_subToolClassID; }
             set { OnPropertyChanging("SubToolClassID"); m_subToolClassID = value; RaisePropertyChanged("SubToolClassID"); }
         }
+        [Column]
         public string Name
         {
             get { return m_name; }
             set { OnPropertyChanging("Name"); m_name = value; RaisePropertyChanged("Name"); }
         }
+        [Column]
         public int SubToolParkPosition
         {
             get { return m_subToolParkPosition; }
@@ -60,6 +63,7 @@ namespace daltaRa.Database
         }
 
         EnumWashState m_washState;
+        [Column]
         public EnumWashState WashState
         {
             get { return m_washState; }
