@@ -23,7 +23,7 @@ namespace daltaRa.Database
         /// </summary>
         DataContext m_dataContext = null;
         /// <summary>
-        /// Only the folder-and-name constructor sets this, and it is the only connection this class
+        /// Only the parameterless and folder-and-name constructors set this, and it is the only connection this class
         /// closes itself. Connections opened by the other constructors stay with their DataContext.
         /// </summary>
         DbConnection m_dbConnectionForTesting = null;
@@ -81,8 +81,8 @@ namespace daltaRa.Database
 
         public DbUnitOfWork()
         {
-            DbConnection conn = new daltaRaDatabase().Open();
-            m_dataContext = new DbDataContext(conn);
+            m_dbConnectionForTesting = new daltaRaDatabase().Open();
+            m_dataContext = new DbDataContext(m_dbConnectionForTesting);
         }
 
         /// <summary>
@@ -596,7 +596,7 @@ namespace daltaRa.Database
             // The context is only dereferenced and not disposed, because it may belong to the
             // caller.
             m_dataContext = null;
-            // Closes only the connection opened by the folder-and-name constructor.
+            // Closes only the connection opened by the parameterless or folder-and-name constructor.
             if (m_dbConnectionForTesting != null)
             {
                 m_dbConnectionForTesting.Dispose();
