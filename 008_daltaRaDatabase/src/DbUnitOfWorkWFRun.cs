@@ -35,8 +35,8 @@ namespace daltaRa.Database
         public DbUnitOfWorkWFRun()
         {
             // Opens the run database by the fixed name "WFRunDataBase".
-            DbConnection conn = new daltaRaWFRunDatabase().Open("WFRunDataBase");
-            m_dataContext = new DbDataContext(conn);
+            m_dbConnectionForTesting = new daltaRaWFRunDatabase().Open("WFRunDataBase");
+            m_dataContext = new DbDataContext(m_dbConnectionForTesting);
         }
 
         /// <summary>
@@ -136,7 +136,7 @@ namespace daltaRa.Database
 
             // Only dereferenced, because the context may belong to the caller.
             m_dataContext = null;
-            // Only the folder-and-name constructor sets this connection.
+            // Only the parameterless and folder-and-name constructors set this connection.
             if (m_dbConnectionForTesting != null)
             {
                 m_dbConnectionForTesting.Dispose();
@@ -166,6 +166,8 @@ namespace daltaRa.Database
         /// </summary>
         DataContext m_dataContext = null;
 
+        DbConnection m_dbConnection = null;
+
         DbHelpRepository m_helpRepository = null;
         DbVersionRepository m_helpVersionRepository = null;
 
@@ -185,8 +187,8 @@ namespace daltaRa.Database
 
         public DbUnitOfWorkHelp()
         {
-            DbConnection conn = new daltaRaHelpDatabase().Open("English");
-            m_dataContext = new DbDataContext(conn);
+            m_dbConnection = new daltaRaHelpDatabase().Open("English");
+            m_dataContext = new DbDataContext(m_dbConnection);
         }
 
         public void Refresh(RefreshMode mode, object entity)
@@ -234,6 +236,11 @@ namespace daltaRa.Database
 
             // Only dereferenced, because the context may belong to the caller.
             m_dataContext = null;
+            if (m_dbConnection != null)
+            {
+                m_dbConnection.Dispose();
+                m_dbConnection = null;
+            }
 
             if (m_helpRepository != null)
             {
@@ -253,8 +260,8 @@ namespace daltaRa.Database
         /// </summary>
         DataContext m_dataContext = null;
         /// <summary>
-        /// Only the single-string constructor sets this connection, so only that connection is
-        /// closed by Dispose.
+        /// Only the parameterless and single-string constructors set this connection, so only
+        /// those connections are closed by Dispose.
         /// </summary>
         DbConnection m_dbConnectionForTesting = null;
 
@@ -276,8 +283,8 @@ namespace daltaRa.Database
         }
         public DbUnitOfWorkAuditTrails()
         {
-            DbConnection conn = new daltaRaAuditTrailsDatabase().Open("English");
-            m_dataContext = new DbDataContext(conn);
+            m_dbConnectionForTesting = new daltaRaAuditTrailsDatabase().Open("English");
+            m_dataContext = new DbDataContext(m_dbConnectionForTesting);
         }
 
         /// <summary>
