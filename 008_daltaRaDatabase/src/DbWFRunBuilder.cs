@@ -51,11 +51,11 @@ namespace daltaRa.Database
                 }
                 catch (Exception e)
                 {
-                    // A failure is only written to the console, and true is still returned below.
+                    // A failure is only written to the console, and false is returned below.
                     Console.WriteLine(e);
                 }
 
-                return (true);
+                return (false);
             }
         }
     }
