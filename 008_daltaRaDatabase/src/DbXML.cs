@@ -42,13 +42,13 @@ namespace daltaRa.Database
             // Stored as raw bytes in an image column; the XML is not parsed or checked.
             cmd.Parameters.Add("@WorkflowXML", SqlDbType.Image, bin.Length).Value = bin;
 
-            // Insert errors are swallowed, so the caller cannot tell whether the row was written.
+            // Insert errors are passed on to the caller, so it can tell whether the row was written.
             try
             {
                 cmd.Connection.Open();
                 cmd.ExecuteNonQuery();
             }
-            catch (Exception) { }
+            catch (Exception) { throw; }
             finally
             {
                 cmd.Connection.Close();
@@ -210,7 +210,7 @@ namespace daltaRa.Database
                     try
                     {
                         // Create a file to write to.
-                        fs = new FileStream(szXmlFilenameWithPath, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write);
+                        fs = new FileStream(szXmlFilenameWithPath, System.IO.FileMode.Create, System.IO.FileAccess.Write);
                     }
                     catch
                     {
