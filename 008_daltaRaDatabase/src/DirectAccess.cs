@@ -305,7 +305,7 @@ namespace daltaRa.Database
 
         /// <summary>
         /// The first entry is the header line, followed by one quoted line per row; named columns
-        /// are left out. Fewer than two data rows returns null.
+        /// are left out. No data rows returns null.
         /// </summary>
         public static List<string> GetRecordsInCSVFormat(string query, bool throwException = false, string[] columnExclusions = null, bool useReportsDB = false)
         {
@@ -402,8 +402,8 @@ namespace daltaRa.Database
                 }
                 while (reader.Read());
 
-                // A single data row also returns null, not only an empty result.
-                if (lineCounter < 2)
+                // Only a result with no data rows returns null.
+                if (lineCounter < 1)
                 {
                     return null;
                 }
