@@ -139,8 +139,8 @@ namespace daltaRa.Database
         }
 
         /// <summary>
-        /// Returns false only when the file is missing or verification fails; any exception during
-        /// compaction is swallowed and still yields true.
+        /// Returns false when the file is missing, verification fails or any exception occurs
+        /// during compaction.
         /// </summary>
         public static bool CompactDB(string filePath, string newPassword)
         {
@@ -175,6 +175,7 @@ namespace daltaRa.Database
             }
             catch
             {
+                return false;
             }
             finally
             {
