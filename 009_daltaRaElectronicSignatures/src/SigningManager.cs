@@ -296,8 +296,9 @@ namespace daltaRa.ElectronicSignatures
                 case "Workflow":
                     electronicRecordType = ElectronicRecordType.Workflow;
                     break;
-                // ToolCalibration is stored under its enum name, so it does not match these two
-                // cases and throws when read back.
+                // ToolCalibration is stored under its enum name; the two other spellings are
+                // also accepted when read back.
+                case "ToolCalibration":
                 case "ToolConformance":
                 case "Tool Conformance": // support different ways to write tool calibration string
                     electronicRecordType = ElectronicRecordType.ToolCalibration;
