@@ -422,8 +422,8 @@ namespace daltaRa.PresentationLayer.Views
 
         private void StartDatePicker_CloseUp(object sender, EventArgs e)
         {
-            // In single-day mode the end date follows the start date. This runs when the drop-down
-            // closes.
+            // In single-day mode the end date follows the start date. This runs whenever the start
+            // value changes.
             if (singleDaySelected)
             {
                 endDatePicker.Value = startDatePicker.Value;
