@@ -840,15 +840,16 @@ namespace daltaRa.PresentationLayer.Views
                 // assignments depends on where the new range lies. If the new range is entirely
                 // after the current MaxDate, MaxDate is raised first; otherwise MinDate is set
                 // first.
+                DateTime rangeEnd = m_toDate;
                 if (m_fromDate > archiveDateTimePicker.MaxDate)
                 {
-                    archiveDateTimePicker.MaxDate = new DateTime(m_toDate.Ticks);
+                    archiveDateTimePicker.MaxDate = new DateTime(rangeEnd.Ticks);
                     archiveDateTimePicker.MinDate = new DateTime(m_fromDate.Ticks);
                 }
                 else
                 {
                     archiveDateTimePicker.MinDate = new DateTime(m_fromDate.Ticks);
-                    archiveDateTimePicker.MaxDate = new DateTime(m_toDate.Ticks);
+                    archiveDateTimePicker.MaxDate = new DateTime(rangeEnd.Ticks);
                 }
 
                 // The picker starts on the newest date, which selects every record (100%).
