@@ -310,6 +310,7 @@ namespace daltaRa.PresentationLayer.Views
 				updateLogTextbox.Refresh();
 
 				string targetedUpdateExceptionMsg = "";
+				string updateFilePath = updateFileTextbox.Text;
 				Thread thread = new Thread(() =>
 				{
 					try
@@ -317,7 +318,7 @@ namespace daltaRa.PresentationLayer.Views
 						// A false return and a thrown exception both set wasError. Only the
 						// exception supplies a message; otherwise the generic compatibility text
 						// below is shown.
-						if (!TargetedUpdatesModel.ExecuteTargetedUpdates ( updateFileTextbox.Text, ref logText) )
+						if (!TargetedUpdatesModel.ExecuteTargetedUpdates ( updateFilePath, ref logText) )
 							wasError = true;
 					}
 					catch (Exception exp)
