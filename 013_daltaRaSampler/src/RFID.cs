@@ -308,8 +308,9 @@ namespace daltaRa.Sampler
                     et.eSleep(100);
                     SamplerResponse rfidResponse = GetRFIDResponse();
                     // Success means the block read back matches txt exactly. A null read-back
-                    // throws, and that exception is rewrapped below.
-                    returnValue = GetRFID_BlocK(DataBlock).Message == txt;
+                    // counts as a failed write.
+                    SamplerResponse readBack = GetRFID_BlocK(DataBlock);
+                    returnValue = readBack != null && readBack.Message == txt;
                 }
                 catch (Exception e)
                 {
