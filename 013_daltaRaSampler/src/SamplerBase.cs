@@ -203,6 +203,7 @@ namespace daltaRa.Sampler
                         // the next call sends directly and clears it, and the call after that
                         // tries the mode update again.
                         CommonSettings.SimModeChanged = false;
+                        recursiveCall = false;
                     }
                 }
             }
@@ -1188,7 +1189,7 @@ namespace daltaRa.Sampler
                                                 intCommPort,
                                                 cmd));
 
-            if (response_a.CompletionCode != CompletionCode.SUCCESS)
+            if (response_a == null || response_a.CompletionCode != CompletionCode.SUCCESS)
             {
                 return null;
             }
