@@ -859,6 +859,7 @@ namespace daltaRa.Sampler
                         // of 10 polls.
                         RS232_TryToReconnect(port, cmd, eom, calleeDesc, msgOnError, printToConsole);
                         retryCount = 10;
+                        respStr = "";
                     }
                 }
                 return respStr;
@@ -2078,6 +2079,7 @@ namespace daltaRa.Sampler
         public EnumStateMachine ShowBumperErrorMessageWithChoiceToContinue()
         {
             string eMsg = string.Format("Bumper fault{0} Clear the deck of any obstacles{0}Click 'OK' to clear the fault and continue or 'Cancel' to close the application,OK|Cancel", Environment.NewLine);
+            Msg.dialogReply = DialogResult.None;
             wfGraphicRouter.FireCommand(EnumGraphicCommandID.ShowMessage, eMsg);
 
             do
@@ -3390,7 +3392,10 @@ namespace daltaRa.Sampler
 
             if (retResp != null && retResp.CompletionCode != CompletionCode.SUCCESS)
             {
-                this.DisConnect(true, false);
+                if (cmdid != "C")
+                {
+                    this.DisConnect(true, false);
+                }
                 debugService.WriteDebugInfo(string.Format("Comms not responding - RET_CODE:{0}", (retResp == null) ? "resp=NULL" : GetCompletionCodeAsString(retResp.CompletionCode)));
                 throw new Exception(string.Format("[SAMPLER:]Comms not responding - RET_CODE:{0}", (retResp == null) ? "resp=NULL" : GetCompletionCodeAsString(retResp.CompletionCode)));
             }
@@ -5410,7 +5415,7 @@ namespace daltaRa.Sampler
             SysSettings.TOOL_ENGAGEMENT_STATE toolEngagedValue = (SysSettings.TOOL_ENGAGEMENT_STATE)Convert.ToInt32(SysData.UofW.Settings.GetSingle("ActiveInfo_ToolEngaged").Value);
 
             if (toolEngagedValue == SysSettings.TOOL_ENGAGEMENT_STATE.FALSE) {
-                return true;
+                return false;
             }
             else if (toolEngagedValue == SysSettings.TOOL_ENGAGEMENT_STATE.TRUE) {
                 return true;
