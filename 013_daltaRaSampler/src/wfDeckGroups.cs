@@ -97,8 +97,8 @@ namespace daltaRa.Sampler
                     if (tubeGroup != null) tubeGroup.IsUsed = true;
 
                     // GroupIndex is used as the list position, so the list is padded with nulls up
-                    // to that index first; without the padding Insert would throw when groups are
-                    // missing or arrive out of order.
+                    // to that index first; without the padding the assignment would throw when groups
+                    // are missing or arrive out of order.
                     if (tubeGroup.GroupIndex > this.Count - 1)
                     {
                         for (int j = this.Count; j < tubeGroup.GroupIndex + 1; j++)
@@ -106,10 +106,8 @@ namespace daltaRa.Sampler
                             this.Add(null);
                         }
                     }
-                    // Insert shifts the padding slot and everything after it up by one rather than
-                    // replacing it, so nulls can remain ahead of later groups and Count grows by
-                    // one per group.
-                    this.Insert(tubeGroup.GroupIndex, tubeGroup);
+                    // The group replaces the slot at its index, so positions match GroupIndex.
+                    this[tubeGroup.GroupIndex] = tubeGroup;
                 }
 
             }
@@ -149,9 +147,8 @@ namespace daltaRa.Sampler
         /// <returns></returns>
         public wfDeckGroup Find(int groupNo)
         {
-            // Null padding slots in the list would throw here, because the predicate reads
-            // GroupIndex without a null check.
-            return Find(delegate(wfDeckGroup c) { return c.GroupIndex == groupNo; });
+            // Null padding slots in the list are skipped by the predicate.
+            return Find(delegate(wfDeckGroup c) { return c != null && c.GroupIndex == groupNo; });
         }
 
 
