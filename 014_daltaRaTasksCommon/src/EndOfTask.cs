@@ -24,6 +24,8 @@ namespace daltaRa.Tasks.Common
             TaskCompletion tc = IsEndOfExtraWashTasks(task);
             if (tc == TaskCompletion.EndOfTask || tc == TaskCompletion.EndOfTaskAndWorkflow)
                 return true;
+            if (tc == TaskCompletion.NoEndOfTask)
+                return false;
 
             tc = IsAtEndOfTask(task, EndingGroup, forcedEnd);
             if (tc == TaskCompletion.EndOfTask || tc == TaskCompletion.EndOfTaskAndWorkflow)
@@ -85,7 +87,7 @@ namespace daltaRa.Tasks.Common
                 }
                 // The group ended with objects still left before ValidationCount, so only this
                 // task ends.
-                if (EndingGroup.CurrentObjIndex < EndingGroup.ValidationCount)
+                if (EndingGroup.CurrentObjIndex < EndingGroup.ValidationCount - 1)
                 {
                     return TaskCompletion.EndOfTask;
                 }
