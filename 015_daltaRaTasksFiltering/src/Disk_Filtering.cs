@@ -417,10 +417,10 @@ public class Disk_Filtering : wfTaskBase, IDbXmlPersist {
                                 AuxDeckGroup.DeckObjects[intCurrentCnt].InTubeVolume -= intAspVol * sngMultiplier;
                                 // -1 means the output rack has no volume limit. The check runs
                                 // before the addition below, so it tests the volume already in the
-                                // tube.
+                                // tube plus the volume about to be added.
                                 if (OutputDeckGroup.CurrentRack.MaxTubeVolume != -1)
                                 {
-                                    if (OutputDeckGroup.DeckObjects[intCurrentCnt].InTubeVolume > OutputDeckGroup.CurrentRack.MaxTubeVolume)
+                                    if (OutputDeckGroup.DeckObjects[intCurrentCnt].InTubeVolume + intAspVol > OutputDeckGroup.CurrentRack.MaxTubeVolume)
                                     {
                                         Validate(string.Format("<point>Total volume added to the Output Tubes exceeds their {0} µL maximum volume", OutputDeckGroup.CurrentRack.MaxTubeVolume));
                                         return TaskCompletion.Failure;
