@@ -167,10 +167,10 @@ namespace daltaRa.Tasks.Filtering
                     else 
                         nomFilterLen = ActiveSubToolClass.SubToolLength;
 
-                    // On the first filter the class default length takes priority over a manual
-                    // entry. That manual value can still replace the stored length on later
+                    // On the first filter the class default length is used unless a manual
+                    // entry is available. That manual value can still replace the stored length on later
                     // filters, through the else-if branch below.
-                    if (dg.CurrentObjIndex == 0)
+                    if (dg.CurrentObjIndex == 0 && !(AppGlobals.useManualFilterEntry && dg.CurrentDeckObj.ObjLength > 0))
                         nomFilterLen = SysData.UofW.SubToolClasses.GetSingle(SUBTOOL_ID).SubToolLength;
 
                     // The time spent so far is stored in sw1's m_extraInfo before any touch-off,
