@@ -290,10 +290,10 @@ namespace daltaRa.Tasks.IO
 				if (ProcessMode == EnumProcessMode.EXECUTE)
 				{
 					// Only one action runs per execution, checked in this order: wait, then IO
-					// send, then relay. Each branch is chosen by a nonzero number, not by
-					// IO_Option, so a stale IO number left over from an earlier option wins over
-					// the relay settings.
-					if (waitForSignalNum > 0)
+					// send, then relay. The wait and IO send branches also require the matching
+					// IO_Option, so a stale IO number left over from an earlier option does not
+					// win over the relay settings.
+					if (waitForSignalNum > 0 && iO_Option == IOControlOption.ReceiveIOSignal)
 					{
 						//Wait might be needed if the signal was not already turned high by the previous step
 						new eTimer().eSleep(waitDelay);
@@ -306,7 +306,7 @@ namespace daltaRa.Tasks.IO
 						waitPortSrt = TaskProcedureAction.ReceiveIOSignal;
 						waitPortNum = "Digital IO " + waitForSignalNum.ToString();
 					}	
-					else if (sendIOSignalNum > 0)
+					else if (sendIOSignalNum > 0 && iO_Option == IOControlOption.SendIOSignal)
 					{
 						var sendSignalConst = HardwareConst.ReturnIOConstant(sendIOSignalNum);
 						// The line is driven to 0 first, so the timed pulse below always starts
