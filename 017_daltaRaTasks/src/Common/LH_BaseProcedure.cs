@@ -256,9 +256,9 @@ namespace daltaRa.Tasks.Common
                     }
                     else
                     {
-                        // AspirateNeedleInsert is read without the Contains check used above, so
-                        // this tube path needs that variable to be present.
-                        daltaRa.Commands.ToolCommands.Instance.MoveToolTo(daltaRa.Common.EnumToolPosition.Aspirate, dgIn, task.PiercerPos.Aspirate, task.Variables[daltaRa.Common.EnumVarName.AspirateNeedleInsert].SingleValue);
+                        // AspirateNeedleInsert comes from the Contains check above, so this tube
+                        // path uses the -1000 default when that variable is absent.
+                        daltaRa.Commands.ToolCommands.Instance.MoveToolTo(daltaRa.Common.EnumToolPosition.Aspirate, dgIn, task.PiercerPos.Aspirate, supplyPressure);
                     }
 
                     // Priming happens after the tool is at the source and before the aspirate,
