@@ -168,7 +168,7 @@ namespace daltaRa.Tasks.LH
             task.Variables.Add(new wfTaskVariable(EnumVarName.ToolWash_DispensePwm, EnumDataType.Single,
                         caption: "Tool Wash Dispense Flowrate",
                         minvalue: task.DefaultSingle("WashDispenseFlowrate", wfTaskBase.DefaultValue.LowValue),
-                        maxvalue: task.DefaultSingle("WashAspirateFlowrate", wfTaskBase.DefaultValue.HighValue),
+                        maxvalue: task.DefaultSingle("WashDispenseFlowrate", wfTaskBase.DefaultValue.HighValue),
                         defaultValue: task.DefaultSingle("WashDispenseFlowrate", wfTaskBase.DefaultValue.SingleValue), 
                         units: "µL/sec",
                         height: 2.4m));
@@ -1018,7 +1018,7 @@ namespace daltaRa.Tasks.LH
                                 // Magnetic Stirrer selected and both times zero it is null here.
                                 if ((TaskData.mixType == "Magnetic Stirrer") && (TaskData.mixMethod.ToUpper() == "EACH DISPENSE"))
                                 {
-                                    mag_stirrer.Stir(task, mag_stir);
+                                    mag_stirrer?.Stir(task, mag_stir);
 
                                     if (CommandBase.ActiveTool.ToolVolume > 0)
                                         WashCommands.Instance.EmptyTool_Wash(true, -1f, 0f, -1f, -1f, TaskVariables.VarTypes.NeedleRinsePos);
@@ -1037,7 +1037,7 @@ namespace daltaRa.Tasks.LH
                     // mag_stirrer is null here under the same condition as in the per-dispense
                     // branch.
                     if ((TaskData.mixType == "Magnetic Stirrer") && (TaskData.mixMethod.ToUpper() == "END OF TASK") && EndOfTask.IsEndOfTask(task, task.InputDeckGroup))
-                        mag_stirrer.Stir(task, mag_stir);
+                        mag_stirrer?.Stir(task, mag_stir);
 
 
                     WFRunTimers.AddCompleted();
