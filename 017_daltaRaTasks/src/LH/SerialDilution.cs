@@ -469,13 +469,11 @@ namespace daltaRa.Tasks.LH
 
                                     OutputDeckGroup.DeckObjects[i].InTubeVolume += aspirateVolume;
 
-                                    if (OutputDeckGroup.DeckObjects[i].InTubeVolume + aspirateVolume > OutputDeckGroup.MaxFillVolume())
+                                    if (OutputDeckGroup.DeckObjects[i].InTubeVolume > OutputDeckGroup.MaxFillVolume())
                                     {
                                         Validate(string.Format("<point>Total volume added to the Output Tubes exceedes their {0} µL maximum volume", OutputDeckGroup.CurrentRack.MaxTubeVolume));
                                         exitValidation = true;
                                     }
-                                    else
-                                        OutputDeckGroup.DeckObjects[i].InTubeVolume += aspirateVolume;
 
                                     string messageShown = "";
                                     // Check the dilution tube volumes
@@ -588,7 +586,7 @@ namespace daltaRa.Tasks.LH
                     #region Desination Check
 
                     TubeCommands.Instance.SetTubeDeadVolume(AuxDeckGroup, PiercerPos.Aspirate, soureDeadVolume, CommandBase.CurrentNeedleLength(base.SubtoolClassID_Aspirate, false), false);
-                    TubeCommands.Instance.SetTubeDeadVolume(OutputDeckGroup, PiercerPos.Aspirate, soureDeadVolume, CommandBase.CurrentNeedleLength(base.SubtoolClassID_Aspirate, false), false);
+                    TubeCommands.Instance.SetTubeDeadVolume(OutputDeckGroup, PiercerPos.Aspirate, destDeadVolume, CommandBase.CurrentNeedleLength(base.SubtoolClassID_Aspirate, false), false);
 
                     // ScanRacksForNextTubes returns 0 to end this stage at the end of the rack,
                     // and -1 when the run was cancelled.
