@@ -132,6 +132,8 @@ namespace daltaRa.Tasks.LH
       Single Start = Variables["StartVolume"].SingleValue;
       Single Increment = Variables["VolumeIncrement"].SingleValue;
 
+      if (OutputDeckGroup == null) return TaskCompletion.Valid;
+
       // How many destination tubes are there?
       Int32 count = OutputDeckGroup.ValidationCount; // SMT-7307
       Single[] VolumeSplit = new Single[count];
