@@ -451,8 +451,8 @@ namespace daltaRa.Tasks.LH
         /// <summary>
         /// This is a bisection on height between 0 and the given upper bound. Each step evaluates
         /// the polynomial until the volume lands inside the CompareSampleVolume tolerance. The loop
-        /// has no iteration cap, so it only ends if the target volume can be reached inside the
-        /// bound.
+        /// has no iteration cap. A target volume above the volume at the bound returns the bound
+        /// without searching.
         /// </summary>
         private float GetApproximateHeightByPolinomial(float remainingSamleVolume, DbRackClass sourceGroupRackClass, float totalTubeAspirationVolumeHeight)
         {
@@ -464,6 +464,10 @@ namespace daltaRa.Tasks.LH
             float high = currentHeight;
             float low = 0;
             bool isFirstTry = true;
+
+            if (this.CompareSampleVolume(Convert.ToSingle(
+                DbRackClass.SolvePolynomialStringEquation(Convert.ToDouble(high), sourceGroupRackClass.Tube_ul_Per_mm)), remainingSamleVolume, bufferPercentage) < 0)
+                return high;
 
             while (flag != EnumSampleComparison.Equal)
             {
