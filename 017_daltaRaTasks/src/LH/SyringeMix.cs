@@ -340,7 +340,7 @@ namespace daltaRa.Tasks.LH
                         // shortfall of the first tube.
                         if (nValid == 0)
                             Validate(string.Format("<point>Insufficient volume in 'Tube Group {0}' to complete this task - minimum volume required is {1} *", OutputDeckGroup.GroupIndex, fReq - OutputDeckGroup.DeckObjects[0].InTubeVolume));
-                        else
+                        else if (nInvalid > 0)
                             Validate(string.Format("<point>Insufficient volume in the tubes in 'Tube Group {0}' to complete this task - minimum volumes required are {1} *", OutputDeckGroup.GroupIndex, sVolNeeded));
 
                         // Note danger of dead volume to insufficient needle immersion
