@@ -223,10 +223,10 @@ namespace daltaRa.Tasks.LH
                     }
                     if (task.Variables.Contains(EnumVarName.WashTo) && !task.Variables[EnumVarName.WashTo].IsHidden)
                     {
-                        // The wash port list is rebuilt from DNI_PORT groups that work with the
+                        // The wash port list is rebuilt from WASH STATION and the DNI_PORT groups that work with the
                         // task's tool, and the auxiliary (source) group is then removed from it.
                         List<string> deckGroups = CommandBase.GetDeckGroupListByTool(task.DeckGroups, task.ToolClassID);
-                        task.Variables[EnumVarName.WashTo].ListData = CommandBase.GetDeckGroupListByObjectType("DNI_PORT", deckGroups);
+                        task.Variables[EnumVarName.WashTo].ListData = @"WASH STATION|" + CommandBase.GetDeckGroupListByObjectType("DNI_PORT", deckGroups);
                         if (task.AuxDeckGroup != null)
                             task.Variables[EnumVarName.WashTo].Data.RemoveAll(d => d == task.AuxDeckGroup.ToShortString());
 
