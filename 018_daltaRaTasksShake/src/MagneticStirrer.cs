@@ -69,6 +69,7 @@ namespace daltaRa.Tasks.Shake
         int outputDeckPositionForMixOption = -1; 
         decimal function_index = 0.2M;
         wfTaskBase requestingTaskForSyringeMix;
+        Exception stirCountdownError;
 
         /// <summary>
         /// Pulse is the default mode until AdjustVariables reads the Mode variable.
@@ -317,8 +318,8 @@ namespace daltaRa.Tasks.Shake
             // values are copied in.
             LoadVariables();
             
-            // stir_mode is whatever the last AdjustVariables call left, pulse by default. It is
-            // not read from the requesting task's Mode value, which is copied only afterwards.
+            // stir_mode is read from the requesting task's Mode value before its settings are copied.
+            stir_mode = (StirMode.standard.ToString().ToUpper() == requestingTask.Variables[EnumVarName.Mix_Speed_Mode].Value.ToUpper()) ? StirMode.standard : StirMode.pulse;
             if (stir_mode == StirMode.pulse)
             {
                 Variables[EnumVarName.Mix_Pulse_Time].IntegerValue = requestingTask.Variables[EnumVarName.Mix_Pulse_Time].IntegerValue; 
@@ -442,8 +443,11 @@ namespace daltaRa.Tasks.Shake
                 else
                     time = Variables[EnumVarName.Mix_Pulse_Time].IntegerValue;
                 AccessoryBase.MoveFootAwayFromMixer(time, "2 Pin");
+                stirCountdownError = null;
                 thread.Start(parameters);
                 thread.Join(); //need to sit on this for feedback purposes
+                if (stirCountdownError != null)
+                    throw new Exception(stirCountdownError.Message, stirCountdownError);
             }
             else
             {
@@ -486,10 +490,14 @@ namespace daltaRa.Tasks.Shake
             catch (Exception ex)
             {
                 // An exception is recorded in the shared threadError only when the caller did not
-                // wait for completion. In the waiting case the exception is dropped here.
+                // wait for completion. In the waiting case it is kept for the joining caller.
                 if (!this.Variables[EnumVarName.Mix_WFC].BoolValue)
                 {
                     MagneticStirrerComms.threadError = ex.Message;
+                }
+                else
+                {
+                    stirCountdownError = ex;
                 }
             }
         }
