@@ -165,10 +165,10 @@ namespace daltaRa.Tasks.Shake
                 // when the overall time runs out.
                 if (curryTicks >= stop || totalTime < 1)
                 {
-                    // Reaching here with totalTime still 0 or more means only this interval is
-                    // over, so control goes back to the loop in RunPulseMode. A negative total
-                    // means the whole run is over and the completion status is shown.
-                    if (totalTime >= 0)
+                    // Reaching here with totalTime still above 0 means only this interval is
+                    // over, so control goes back to the loop in RunPulseMode. A total of 0 or
+                    // less means the whole run is over and the completion status is shown.
+                    if (totalTime > 0)
                     {
                         break;
                     }
