@@ -179,6 +179,7 @@ namespace  daltaRa.Tasks.SPE_Base
                 if (CommandBase.ProcessMode == EnumProcessMode.VALIDATE) {
                     if ((retVal = ExecuteValidation()) != TaskCompletion.Success)
                         return retVal;
+                    return retVal;
                 }
 
                 return ExecuteTask();
