@@ -237,8 +237,7 @@ namespace daltaRa.Tasks.SPE_Base
             if (ProcessMode == EnumProcessMode.Real && OutputDeckGroup != null && OutputDeckGroup.GroupIndex > -1 && UnSkippedGroupIndex(EnumGroupType.OutputGroup) > -1)
             {
                 // Validation here means running the task in full. When Execute calls this in Real
-                // mode, ExecuteTask therefore runs once inside validation and a second time after
-                // it.
+                // mode, it returns this result and does not run ExecuteTask a second time.
                 TaskCompletion tcStatus = ExecuteTask();
                 Completed = true;
                 return tcStatus;
@@ -314,6 +313,7 @@ namespace daltaRa.Tasks.SPE_Base
                     {
                         return tcStatus;
                     }
+                    return tcStatus;
                 }
 
                 return ExecuteTask();
