@@ -1200,10 +1200,13 @@ namespace daltaRa.Tasks.SPE_Base
                     int xtIndex = TubeCommands.Instance.GetNextFoundIndex(InputDeckGroup, inputIndex, EnumGroupType.Output, false, true);
                     int spe_ptIndex = inputIndex;
                     // GetTotalAliquots decides between a direct transfer of the single aliquot and
-                    // a whole-cartridge preload transfer. Here aliquotVolumes must be non-null.
-                    // The call to DispensePreDispenseVolume passes null, so this branch cannot be
-                    // taken from there.
+                    // a whole-cartridge preload transfer. When aliquotVolumes is not given, each
+                    // cartridge uses dispenseVolume.
                     int maxAliquots = this.GetTotalAliquots();
+                    if (aliquotVolumes == null)
+                    {
+                        aliquotVolumes = Enumerable.Repeat(dispenseVolume, SPECartridgeGroup.DeckObjects.Count).ToArray();
+                    }
                     float spe_PT_Vol = aliquotVolumes[SPECartridgeGroup.CurrentObjIndex];
 
                     GraphicStatus(String.Format("Aspirate {0} from {1} and dispense {2} µL into {3}", CommandBase.LiquidID, AuxDeckGroup.TubeID(), spe_PT_Vol, SPECartridgeGroup.TubeID() , SPECartridgeGroup.GroupIndex));
