@@ -116,9 +116,7 @@ namespace daltaRa.Tasks.SPEed.Common
 
         public static void ManageDispenseSubTool(WFTaskBaseSPE task, string dispenseOption)
         {
-            // The dispenseOption parameter is not used; the task's own DispenseOption is passed
-            // on.
-            LH_SPEed.Instance.ManageDispenseSubTool(task.SPECartridgeGroup, task.SubtoolClassID_Dispense, task.DispenseOption);
+            LH_SPEed.Instance.ManageDispenseSubTool(task.SPECartridgeGroup, task.SubtoolClassID_Dispense, dispenseOption);
         }
         //===========================
         //wash control
