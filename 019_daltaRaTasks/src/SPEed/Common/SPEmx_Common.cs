@@ -386,7 +386,7 @@ namespace daltaRa.Tasks.SPEed.Common
 
 		public static void ManageDispenseSubTool(WFTaskBaseSPE task, string dispenseOption)
 		{
-			LH_SPEed.Instance.ManageDispenseSubTool(task.SPECartridgeGroup, task.SubtoolClassID_Dispense, task.DispenseOption);
+			LH_SPEed.Instance.ManageDispenseSubTool(task.SPECartridgeGroup, task.SubtoolClassID_Dispense, dispenseOption);
 		}
 
         public static void Wash_SPEed(WFTaskBaseSPE task)
