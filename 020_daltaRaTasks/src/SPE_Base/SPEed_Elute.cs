@@ -232,13 +232,14 @@ namespace daltaRa.Tasks.SPE_Base
                                     aspVol -= volToAspirate;
 
                                 } while (aspVol != 0);
+                                aspVol = AspirateVolume;
                             }
                         }
 
 
                         int curTube = 0;
-                        // After a multi-aspirate split aspVol has reached 0, so the per-tube check
-                        // below then asks for 0 µL.
+                        // After a multi-aspirate split aspVol is restored to the full aspirate
+                        // volume, so the per-tube check below asks for that volume.
                         float thisAspirate = aspVol;
                         int groupsToValidate = 0;
                         bool NeedToClearCommonInputGroup = false;
@@ -276,6 +277,7 @@ namespace daltaRa.Tasks.SPE_Base
                                     if (curTube == -1)
                                     {
                                         this.Validate(string.Format("<point>Insufficient {0} in {1} (Group {2}) to complete this task", this.AuxLiquidType, this.AuxGroupDesc, this.AuxGroupIndex));
+                                        if (NeedToClearCommonInputGroup) CommandBase.CommonInputGroup = null;
                                         return TaskCompletion.Failure;
                                     }
                                     // Takes the volume from the tube so that later groups see what
