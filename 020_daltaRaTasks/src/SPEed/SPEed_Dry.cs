@@ -105,12 +105,12 @@ namespace daltaRa.Tasks.SPEed
         }
 
         /// <summary>
-        /// Execute runs only in Execute mode when an output group is assigned and at least one
-        /// unskipped input group exists. Otherwise the result is Failure.
+        /// Execute runs only in Execute mode when at least one unskipped input group exists.
+        /// Otherwise the result is Failure.
         /// </summary>
         public override TaskCompletion ExecuteValidation()
         {
-            if (ProcessMode == EnumProcessMode.Execute && OutputDeckGroup != null && OutputDeckGroup.GroupIndex > -1 && UnSkippedGroupIndex(EnumGroupType.Input) > -1)
+            if (ProcessMode == EnumProcessMode.Execute && UnSkippedGroupIndex(EnumGroupType.Input) > -1)
             {
                 TaskCompletion result = Execute();
                 this.Completed = true;
@@ -148,9 +148,8 @@ namespace daltaRa.Tasks.SPEed
                 {
                     // GroupNo and TaskNo fill both {0} and {1} inside the placeholder markup.
                     Summary(string.Format("Dry each µSPEed cartridge in <[OutputGroup],{0},{1}> with [aspirateVolume]µL of air,{0},{1}>", GroupNo, TaskNo));
-                    // AuxDeckGroup is dereferenced here even though this task sets HasAuxGroup to
-                    // NoGroup.
-                    Description(string.Format("Move to the next tube in {0} that contains µSPEed conditioning solution", this.AuxDeckGroup.Name));
+                    // AuxDeckGroup may be null because this task sets HasAuxGroup to NoGroup.
+                    Description(string.Format("Move to the next tube in {0} that contains µSPEed conditioning solution", this.AuxDeckGroup != null ? this.AuxDeckGroup.Name : ""));
                     Description(string.Format("Aspirate {0} µL of air", aspVol));
                     Description(string.Format("Move to the next µSPEed cartidge in {0}", this.InputDeckGroup.Name));
                     Description(string.Format("Dispense {0} µL of air through the µSPEed cartridge", aspVol));
@@ -158,7 +157,7 @@ namespace daltaRa.Tasks.SPEed
                 else if (TaskType == EnumTaskType.Last)
                 {
                     Summary(string.Format("Dry each µSPEed cartridge in <[OutputGroup],{0},{1}> with [aspirateVolume]µL of air,{0},{1}>", GroupNo, TaskNo));
-                    Description(string.Format("Move to the next tube in {0} that contains µSPEed conditioning solution", this.AuxDeckGroup.Name));
+                    Description(string.Format("Move to the next tube in {0} that contains µSPEed conditioning solution", this.AuxDeckGroup != null ? this.AuxDeckGroup.Name : ""));
                     Description(string.Format("Aspirate {0} µL of air", aspVol));
                     Description(string.Format("Move to the next SMEmx cartidge in {0}", this.InputDeckGroup.Name));
                     Description(string.Format("Dispense {0} µL of air through the µSPEed cartridge", aspVol));
