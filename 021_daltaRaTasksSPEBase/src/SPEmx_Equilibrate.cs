@@ -414,7 +414,7 @@ namespace daltaRa.Tasks.SPE_Base
                         AuxDeckGroup.DeckObjects[auxIndex].InTubeVolume -= sampleLoadVol * primeConcurrent;
 
                         // ADD TO WASTE TUBES
-                        if (OutputDeckGroup.CurrentRack.MaxTubeVolume != -1 && OutputDeckGroup.DeckObjects[auxIndex].InTubeVolume > OutputDeckGroup.CurrentRack.MaxTubeVolume)
+                        if (OutputDeckGroup.CurrentRack.MaxTubeVolume != -1 && OutputDeckGroup.DeckObjects[auxIndex].InTubeVolume + sampleLoadVol > OutputDeckGroup.CurrentRack.MaxTubeVolume)
                         {
                             Validate(string.Format("<point>Total volume added to the Output Tubes exceedes their {0} µL maximum volume", OutputDeckGroup.CurrentRack.MaxTubeVolume));
                             return TaskCompletion.Error;
