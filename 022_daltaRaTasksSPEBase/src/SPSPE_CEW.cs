@@ -203,7 +203,7 @@ namespace daltaRa.Tasks.SPE_Base
 
             // -1000 means no aspirate position is set. The height check runs only on real
             // hardware. It pauses and stops the workflow but still returns Successful.
-            if (AspiratePos != -1000f && ProcessMode != EnumProcessMode.Simulation && !Mode.IsDemo && AuxDeckGroup.CurrentRack.ObjHeight < AspiratePos)
+            if (AspiratePos != -1000f && ProcessMode != EnumProcessMode.Simulation && !Mode.IsDemo && AuxDeckGroup != null && AuxDeckGroup.CurrentRack.ObjHeight < AspiratePos)
             {
                 CommandBase.Paused = true;
                 Graphic( EnumGraphicCommandID.ConfirmMessage, new string[] { String.Format("Needle position for aspirating the supernatant exceeds the height of the tube.{0}Workflow execution will be aborted", Environment.NewLine) });
