@@ -319,9 +319,9 @@ namespace daltaRa.Tasks.SPE_Base
                         // checked against what remains.
                         AuxDeckGroup.DeckObjects[t].InTubeVolume = AuxDeckGroup.DeckObjects[t].InTubeVolume - (volume * numAliquots);
 
-                        // The output limit is checked before this task's volume is added, and -1
+                        // The output limit is checked with this task's volume included, and -1
                         // means the rack has no limit.
-                        if (OutputDeckGroup.CurrentRack.MaxTubeVolume != -1.0f && OutputDeckGroup.DeckObjects[t].InTubeVolume > OutputDeckGroup.CurrentRack.MaxTubeVolume)
+                        if (OutputDeckGroup.CurrentRack.MaxTubeVolume != -1.0f && OutputDeckGroup.DeckObjects[t].InTubeVolume + reqdVol > OutputDeckGroup.CurrentRack.MaxTubeVolume)
                         {
                             Validate($"<point>Total volume added to the Output Tubes exceedes their {OutputDeckGroup.CurrentRack.MaxTubeVolume} µL maximum volume");
                             return TaskCompletion.FAILED;
