@@ -549,14 +549,14 @@ namespace daltaRa.Tasks.Support
                 // This function is used to verify the requested user task variables are supported and logical.
                 if (ProcessMode == EnumProcessMode.VALIDATE)
                 {
-                    if (PauseMessage == "*" || PauseMessage == String.Empty)
+                    if (Variables[EnumVarName.PAUSE].Value == "Pause Time" && (PauseMessage == "*" || PauseMessage == String.Empty))
                     {
                         Validate("<point>The Pause Message has not been entered");
                     }
 
                     // Only exactly 0 is rejected. In Scheduler mode estRunTime is -1, so this
-                    // check does not fire, but the PauseMessage check above does, because
-                    // PauseMessage stays empty in that mode.
+                    // check does not fire, and the PauseMessage check above is skipped because
+                    // no pause message is used in that mode.
                     if (estRunTime == 0)
                     {
                         Validate("<point>The Pause Time has not been entered");
@@ -729,7 +729,7 @@ namespace daltaRa.Tasks.Support
                     "", 0.2m));
 
                 // email message
-                Variables.Add(new wfTaskVariable(EnumVarName.STRING_EMAIL, EnumDataType.VAR_EMAIL, "Email message",
+                Variables.Add(new wfTaskVariable("PromptMessage", EnumDataType.VAR_STRING, "Email message",
                     "Use Prompt", 0.2m));
 
             }
