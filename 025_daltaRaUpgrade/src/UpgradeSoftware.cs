@@ -62,12 +62,13 @@ namespace daltaRa.Upgrade
 
             st.Close();
 
+            int result = 1;
 
             foreach (var item in NewFiles_tum)
             {
               if (!string.Equals(NewFiles_cum[Path.GetFileName(item)], "True")  )
                         {
-                           if (Comp_DIR(item, @"c:/daltaRa/Upgrade1_New/AUX_FILE.txt")){
+                           if (Comp_DIR(Path.GetFileName(item), @"c:/daltaRa/Upgrade1_New/AUX_FILE.txt")){
                                                        
                            Download_one_file(item, locDir);
                                      }
@@ -77,6 +78,7 @@ namespace daltaRa.Upgrade
                               if (!string.Equals(NewFiles_aum[Path.GetFileName(item)], oo_result, StringComparison.OrdinalIgnoreCase))
                               {
                                      File.Delete((locDir + '/' + Path.GetFileName(item)));
+                                     result = 0;
 
                                }
 
@@ -85,7 +87,7 @@ namespace daltaRa.Upgrade
                         else { Console.WriteLine(" Probably achieved file is doiwnlodaed *************" ); }
             }
 
-            return 1;
+            return result;
         }  
 
         
