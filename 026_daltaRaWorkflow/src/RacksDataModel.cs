@@ -170,13 +170,15 @@ namespace daltaRa.Workflow
 
             // StartRack and EndRack are 1-based, hence the -1. Only the upper bound is checked; a
             // zero or negative value passes.
-            if ((tubeGroup.StartRack - 1) >= racks.Count)
+            if ((tubeGroup.StartRack - 1) >= racks.Count ||
+                (tubeGroup.StartRack >= 1 && racks[tubeGroup.StartRack - 1].ClassID == "0000"))
             {
                 // empty position is selected
                 return false;
             }
 
-            if ((tubeGroup.EndRack - 1) >= racks.Count)
+            if ((tubeGroup.EndRack - 1) >= racks.Count ||
+                (tubeGroup.EndRack >= 1 && racks[tubeGroup.EndRack - 1].ClassID == "0000"))
             {
                 return false;
             }
