@@ -88,15 +88,14 @@ namespace daltaRa.Workflow
                         data.TaskName = base2.Name;
                         data.GroupNo = base2.GroupNo;
                         data.TaskNo = base2.TaskNo;
-                        // GetTaskQty can return 0. The per-sample divisions below then divide a
-                        // float by zero and give infinity or NaN rather than throwing.
+                        // GetTaskQty can return 0. The per-sample figures below then stay at zero.
                         data.ValidationCount = GetTaskQty(base2, m_workflow); //get size how many trays being passed in
                         data.SecPerSample = base2.SecPerSample;
                         
                         data.ToolChangeTime = base2.ToolChangeTime;
                         data.NoOfToolChanges = GetNoOfToolChanges(base2, m_workflow);
                         data.ToolChangeTimePerSample = 0f;
-                        if ((data.ToolChangeTime * data.NoOfToolChanges) > 0f)
+                        if ((data.ToolChangeTime * data.NoOfToolChanges) > 0f && data.ValidationCount > 0)
                         {
                             // Tool change time is spread over the samples, e.g. 30 s x 1 change /
                             // 10 samples = 3 s per sample.
@@ -135,7 +134,7 @@ namespace daltaRa.Workflow
                                         data.NoOfWashesRequired = 0;
                                         break;
                                 }
-                                if (data.NoOfWashesRequired > 0)
+                                if (data.NoOfWashesRequired > 0 && data.ValidationCount > 0)
                                 {
                                     // For example, 12 s wash x 10 washes / 10 samples = 12 s per
                                     // sample.
@@ -166,17 +165,16 @@ namespace daltaRa.Workflow
                                     data.NoOfPrimesRequired = 0;
                                     break;
                             }
-                            if (data.NoOfPrimesRequired > 0)
+                            if (data.NoOfPrimesRequired > 0 && data.ValidationCount > 0)
                             {
                                 data.PrimeTimePerSample = (data.PrimeTime * data.NoOfPrimesRequired) / data.ValidationCount;
                             }
                         }
                     }
-                    // This adds the full tool change time, NoOfToolChanges x ToolChangeTime,
-                    // rather than ToolChangeTimePerSample. For example, 5 + 12 + 0 + 1 x 30 = 47
-                    // s.
+                    // This adds the tool change time spread per sample, ToolChangeTimePerSample.
+                    // For example, 5 + 12 + 0 + 3 = 20 s.
                     data.Calc_SecPerSample = data.SecPerSample + data.WashTimePerSample + data.PrimeTimePerSample
-                                                 + data.NoOfToolChanges * data.ToolChangeTime;
+                                                 + data.ToolChangeTimePerSample;
                     
                     data.Completed = 0;
                     data.ElapsedTimer = new Stopwatch();
