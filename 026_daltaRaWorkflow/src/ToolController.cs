@@ -161,6 +161,7 @@ namespace daltaRa.Workflow
                                     if (wfTaskManager.previousToolTask.Variables[EnumVarName.WashType].Value == "AUTO" || wfTaskManager.previousToolTask.Variables[EnumVarName.WashType].Value == "ALWAYS")
                                     {
                                         DoPreParkWash();
+                                        taskVariables = wfTaskManager.previousToolTask.LoadTaskVariables();
                                     }
                                 }
                             }
