@@ -87,6 +87,7 @@ namespace daltaRa.Workflow
             {
                 toolPostion++;
                 InstallTool(gripperTool.SerialNo, toolPostion); 
+                toolSerialLogger.Add(gripperTool.SerialNo);
             }
 
             string serialNo = "";
