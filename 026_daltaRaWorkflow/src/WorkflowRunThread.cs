@@ -827,9 +827,9 @@ namespace daltaRa.Workflow
                     int HourNow = Convert.ToInt16(timenow.Split(delimiter)[0]);
                     int MinNow = Convert.ToInt16(timenow.Split(delimiter)[1]);
 
-                    // The prompt appears only when both the hour and the minute are at or past the
-                    // scheduled values.
-                    if (HourNow >= Hour && MinNow >= Min)
+                    // The prompt appears only when the current time of day is at or past the
+                    // scheduled time.
+                    if (HourNow > Hour || (HourNow == Hour && MinNow >= Min))
                     {
                         string timeRemaining = "";
                         double timeleftinSec = 0;
@@ -1935,6 +1935,7 @@ namespace daltaRa.Workflow
             catch (CommandException e)
             {
                 DebugHelper.WriteDebug("Command Error at " + e.StackTrace);
+                throw;
             }
             //3. return task offset information after eject...
             task.Asp_Positions = CommandBase.Asp_Positions;
