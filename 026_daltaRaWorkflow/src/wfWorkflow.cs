@@ -796,7 +796,7 @@ namespace daltaRa.Workflow
             //This code block will revert the deck index of those mentioned racks
             //This will happen only once.
 
-            if ((AppGlobals.SPEMX_RACKPOSITION_CUTOFF_VERSION.CompareTo(new Version(m_softVerLastEditedIn)) > 0))
+            if (!string.IsNullOrEmpty(m_softVerLastEditedIn) && (AppGlobals.SPEMX_RACKPOSITION_CUTOFF_VERSION.CompareTo(new Version(m_softVerLastEditedIn)) > 0))
             {
                 //list of positions for the decks, end position is included
                 Dictionary<int, List<int>> rackPosMatDictionary = new Dictionary<int, List<int>>();
@@ -1071,7 +1071,13 @@ namespace daltaRa.Workflow
                     // examined.
                     if (rack.DefaultObjHeight == -1 && rack.MaxTubeVolume == -1)
                     {
-                        GetMaxRackVolume(rack);
+                        float maxVolume = GetMaxRackVolume(rack);
+                        if (maxVolume > 0)
+                        {
+                            DbRackClass rackClass = SysData.UofW.RackClasses.GetSingle(rack.ClassID);
+                            rack.MaxTubeVolume = maxVolume;
+                            rack.DefaultObjHeight = rackClass.HasVolumeRange ? rackClass.GetHeightByVolume(maxVolume) : rackClass.DefaultObjHeight_Min;
+                        }
                     }
                 }
             }
@@ -1084,6 +1090,8 @@ namespace daltaRa.Workflow
             float retval = 0;
             foreach (wfDeckGroup dg in DeckGroups)
             {
+                if (dg == null)
+                    continue;
                 for (int i = dg.StartRack; i <= dg.EndRack; i++)
                 {
                     if (i == rack.Position)
@@ -1265,7 +1273,7 @@ namespace daltaRa.Workflow
                     bool warningdisplayed = false;
                     if (volume > 0)
                     {
-                        for (int r = dg.StartRack; r < dg.EndRack; r++)
+                        for (int r = dg.StartRack; r <= dg.EndRack; r++)
                         {
                             if (volume > WFRacks[r].MaxTubeVolume)
                             {
