@@ -357,13 +357,14 @@ namespace zenneLor
 
                 // Compress all files from that day
                 CompressFiles(folderName, folderName + ".zip");
+                bool zipCreated = File.Exists(folderName + ".zip");
                 UpdatePercentageLabel(5);
 
                 // delete all files from the parent folder, keep only the .zip package
-                foreach (FileInfo file in parentFolder.GetFiles()) file.Delete();
+                if (zipCreated) foreach (FileInfo file in parentFolder.GetFiles()) file.Delete();
 
                 // Delete the file that was seperatly stored in the workflows folder
-                if (includeWorkflows && System.IO.Directory.Exists(folderName + "/Workflows"))
+                if (zipCreated && includeWorkflows && System.IO.Directory.Exists(folderName + "/Workflows"))
                 {
                     string[] entries = System.IO.Directory.GetFiles(folderName + "/Workflows");
                     for (int i = 0; i < entries.Count(); i++) System.IO.File.Delete(entries[i]);
@@ -376,7 +377,7 @@ namespace zenneLor
                 DirectoryInfo oldDirectory = new DirectoryInfo(folderName);
                 // The ReadOnly attribute is cleared before the recursive delete of whatever
                 // remains.
-                if (oldDirectory != null) { oldDirectory.Attributes = oldDirectory.Attributes & ~FileAttributes.ReadOnly; oldDirectory.Delete(true); }
+                if (zipCreated && oldDirectory != null) { oldDirectory.Attributes = oldDirectory.Attributes & ~FileAttributes.ReadOnly; oldDirectory.Delete(true); }
                 UpdatePercentageLabel(5);
 
                 // delay thread for 200ms then reset the progress bar
@@ -430,6 +431,8 @@ namespace zenneLor
             {
                 // No separator is appended after this message.
                 log_file += e.Message;
+                MessageBox.Show("Error creating zip:\n" + e.Message);
+                Delete(compressedFileName);
             }
         }
 
