@@ -241,7 +241,7 @@ namespace daltaRa.Tasks.TempControl
             // The combo text is parsed as a number by removing "±" and " °C", so "±0.75 °C"
             // becomes 0.75. Tolerance options added later must keep this exact format, or
             // Convert.ToSingle throws before the try block is entered.
-            daltaRa.Common.AccData.HeaterCooler.TempTolerance = Convert.ToSingle(Variables["Tolerance"].Value.Replace("±", "").Replace(" °C", ""));
+            daltaRa.Common.AccData.HeaterCooler.TempTolerance = Convert.ToSingle(Variables["Tolerance"].Value.Replace("±", "").Replace(" °C", ""), System.Globalization.CultureInfo.InvariantCulture);
             // The value sent to the unit is the tolerance minus the stored probe error, in
             // hundredths of a degree. For example, a ±1.0 °C tolerance with a probe error of 0.25
             // gives 75. Convert.ToInt16 rounds to the nearest whole number and throws if the
