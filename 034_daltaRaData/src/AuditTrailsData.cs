@@ -64,14 +64,18 @@ namespace daltaRa.Data
                 // return true without checking the file again, even if the first check failed.
                 if (m_auditTrailsDatabase == null)
                 {
-                    // This call never creates a data context or unit of work, so
-                    // AuditTrailsDataContext and UofW stay null unless OpenDatabaseForTesting is
-                    // used.
+                    // The data context and unit of work are created once the database check
+                    // succeeds.
                     m_auditTrailsDatabase = new daltaRaAuditTrailsDatabase();
 
                     // CreateDatabase if it doesn't already exist
                     // Leaves database connection open
-                    if (CheckAuditTrailsDatabase() == "") return true;
+                    if (CheckAuditTrailsDatabase() == "")
+                    {
+                        m_auditTrailsDataContext = new DbDataContext(m_auditTrailsDatabase.GetConnection());
+                        m_unitOfWorkAuditTrails = new DbUnitOfWorkAuditTrails("");
+                        return true;
+                    }
                     else return false;
                 }
             }
