@@ -205,7 +205,7 @@ namespace TelroLix.Core
 
         public IList<T> GetAll(Expression<Func<T, bool>> whereCondition)
         {
-            return this.GetAll().ToList();
+            return this.GetAll().AsQueryable<T>().Where(whereCondition).ToList();
         }
 
         public IEnumerable<T> GetAll()
@@ -483,7 +483,7 @@ namespace TelroLix.Core
                 myChanges.Changes = changes;
 
                 //Appends the row to the CSV
-                using (StreamWriter sw = new StreamWriter(myFullPath, true, System.Text.Encoding.Unicode))
+                using (StreamWriter sw = new StreamWriter(myFullPath, true, System.Text.Encoding.UTF8))
                 {
                     // Only Changes is quoted. Its double quotes were already replaced, so the
                     // field holds none. Table name and change type are written unquoted.
@@ -684,7 +684,8 @@ namespace TelroLix.Core
                 {
                     while (true)
                     {
-                        // Deletes and submits one row per pass until Count reports none. Any
+                        // Deletes and submits one row per pass until Count reports none or a
+                        // submit fails. Any
                         // exception ends the loop silently.
                         if (Count() == 0)
                         {
@@ -695,7 +696,10 @@ namespace TelroLix.Core
                         // database values.
                         m_dataContext.Refresh(System.Data.Linq.RefreshMode.OverwriteCurrentValues, c);
                         Delete(c);
-                        SaveChanges();
+                        if (!SaveChanges())
+                        {
+                            break;
+                        }
                     }
                     return;
                 }
