@@ -775,10 +775,12 @@ namespace daltaRa
                     {
                         result.tubeIndex = tubeIndex;
 
-                        // Running past the last tube returns without dispensing and leaves
-                        // Output_CurrentTubeIndex on the last tube tried.
+                        // Running past the last tube flags the output as failed and returns
+                        // without dispensing, leaving Output_CurrentTubeIndex on the last tube tried.
                         if (tubeIndex > (vv.TubeData.Count - 1))
                         {
+                            vv.Output_Failed = true;
+                            Add_ErrGroupMarker(task, vv, type, eVolErr_Codes.OutOfTubes);
                             return result;
                         }
 
@@ -819,9 +821,9 @@ namespace daltaRa
 
                     while (true)
                     {
-                        // Uses Count - 1, so a virtual tube is inserted even while the index is
-                        // still on the last real tube, pushing that tube later in the list.
-                        if (vv.Source_CurrentTubeIndex >= vv.TubeData.Count - 1)
+                        // A virtual tube is inserted only once the index has moved past the
+                        // last tube in the list.
+                        if (vv.Source_CurrentTubeIndex >= vv.TubeData.Count)
                         {
                             //Add Virtual tube.
                             TubeData td = new TubeData();
@@ -829,6 +831,11 @@ namespace daltaRa
                             td.SetTubeVolume = 0;
                             td.Overfilled = false;
                             vv.TubeData.Insert(vv.Source_CurrentTubeIndex, td);
+                            if (dg.MaxFillVolume(-1) - td.InTubeVolume <= dispVol)
+                            {
+                                Add_ErrGroupMarker(task, vv, type, eVolErr_Codes.MaximumTubeFillVolumeExceeded);
+                                return result;
+                            }
 
                         }
 
