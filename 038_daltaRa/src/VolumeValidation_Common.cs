@@ -155,6 +155,10 @@ namespace daltaRa
                         // cyclesRemaining. The output index advances only when this reaches 0, on
                         // the last draw.
                         retVal = ValidateReagentAliquots(task, cyclesRemaining, task.AdditionSource, sourceTube, true, lastIteration, task.OutputDeckGroup, currentVolume, primeVols, (reagentIterations - i), eGroupType.Reagent);
+                        if (retVal != TaskCompletion.OK)
+                        {
+                            return retVal;
+                        }
 
                     }
                     // The deck group's object index moves on once, after all draws for this output
@@ -203,6 +207,7 @@ namespace daltaRa
                 System.Console.WriteLine(" ");
                 System.Console.WriteLine(ex.StackTrace);
                 System.Console.WriteLine(" ");
+                retVal = TaskCompletion.Failed;
             }
 
             return retVal;
@@ -226,8 +231,8 @@ namespace daltaRa
 
 
         /// <summary>
-        /// Returns OK after an exception as well as on success. It returns Failed only when no
-        /// aliquot fits and the source cannot be advanced.
+        /// Returns OK on success. It returns Failed after an exception, or when no aliquot fits
+        /// and the source cannot be advanced.
         /// </summary>
         public TaskCompletion ValidateReagentAliquots(wfTaskBase task, int targetAliquots, wfDeckGroup sourceGroup, int sourceTube, bool canIncrementSource, bool canIncrementOutput,
                                      wfDeckGroup dispenseToGroup, float[] reagentVolume, PrimeVolumes pv, int cyclesRemaining = -1, eGroupType type = eGroupType.NotSet)
@@ -373,7 +378,7 @@ namespace daltaRa
                 System.Console.WriteLine(ex.StackTrace);
                 System.Console.WriteLine(" ");
             }
-            return TaskCompletion.OK;
+            return TaskCompletion.Failed;
         }
 
     }
