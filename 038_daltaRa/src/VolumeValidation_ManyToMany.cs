@@ -66,7 +66,7 @@ namespace daltaRa
                 while ((retVal != TaskCompletion.SourceEmpty && retVal != TaskCompletion.UserCancel) && outputGrp.Output_CurrentTubeIndex <= task.OutputDeckGroup.ValidationCount - 1);
                 
             }
-            while (reagentGrp.Source_CurrentTubeIndex <= task.AdditionSource.ValidationCount - 1);
+            while (retVal != TaskCompletion.UserCancel && reagentGrp.Source_CurrentTubeIndex < task.AdditionSource.ValidationCount - 1);
 
             return retVal;
         }
