@@ -124,6 +124,7 @@ namespace daltaRa
                 System.Console.WriteLine(" ");
                 System.Console.WriteLine(ex.StackTrace);
                 System.Console.WriteLine(" ");
+                retVal = TaskCompletion.Failed;
             }
             return retVal;
         }
@@ -166,7 +167,6 @@ namespace daltaRa
             if (pv.PrimeWaste > 0)
             {
                 VolumeValidation_Prime.Instance.Manage_PrimeAspirate(task, sourceGroup, pv, -1);
-                VolumeValidation_Prime.Instance.Manage_PrimeDispense(task, CommandBase.PrimeTo_DeckGroup, pv);
             }
             if(pv.ResidualVolume > 0)
             {
