@@ -122,13 +122,13 @@ namespace daltaRa
         /// <summary>
         /// Sets the shared fields additionalPrimeVolumeRequired, interPrimeWasteRequired and
         /// additionalInterPrimeVolumeRequired, which AdditionalVolumeRequired then reads. These
-        /// fields are not reset on every path, so any earlier value stays.
+        /// fields are reset at the start of each call.
         /// </summary>
         public void SetPrimeVolumes(wfTaskBase task, wfDeckGroup dg, int objIndex, int repeat)
         {
             additionalPrimeVolumeRequired = 0f;
             interPrimeWasteRequired = 0;
-            additionalPrimeVolumeRequired = 0f;
+            additionalInterPrimeVolumeRequired = 0f;
             if (primeType == "ALWAYS")
             {
                 additionalPrimeVolumeRequired = VolumeValidation_Base.primeCyclesToWaste * primevolume;
