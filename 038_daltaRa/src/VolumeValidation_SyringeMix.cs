@@ -45,7 +45,7 @@ namespace daltaRa
                     }
                     VolumeValidation_Wash.Instance.Manage_WashVolume(task, CommandBase.WashSource, CommandBase.WashWaste, 0, "PRE PARK");
                 }
-                while (task.TaskType != EnumTaskType.eDispenseOnly);
+                while (true);
                 return done;
             }
             catch (Exception exception)
