@@ -58,7 +58,12 @@ namespace daltaRa
 
         public TaskCompletion ValidateVolumes(wfTaskBase task, float asp_Vol)
         {
-            return ValidateVolumes(task, null);
+            float[] vols = new float[task.OutputTarget == null ? 0 : task.OutputTarget.ValidationCount];
+            for (int n = 0; n < vols.Length; n++)
+            {
+                vols[n] = asp_Vol;
+            }
+            return ValidateVolumes(task, vols);
         }
 
         /// <summary>
