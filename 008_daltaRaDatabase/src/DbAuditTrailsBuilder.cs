@@ -44,8 +44,6 @@ namespace daltaRa.Database
                 try
                 {
                     this.CreateDatabase();
-                    // If creation throws, the error is written to the console and true is still
-                    // returned.
                     this.SubmitChanges();
 
                     this.m_isNewDatabase = true;
@@ -56,7 +54,7 @@ namespace daltaRa.Database
                     Console.WriteLine(e);
                 }
 
-                return (true);
+                return (false);
             }
         }
     }

@@ -81,8 +81,6 @@ namespace daltaRa.Database
                 try
                 {
                     this.CreateDatabase();
-                    // After the catch, true is still returned even when creation failed. Callers
-                    // cannot tell success from failure by the result alone.
                     this.SubmitChanges();
 
                     this.m_isNewDatabase = true;
@@ -94,7 +92,7 @@ namespace daltaRa.Database
                 }
 
 
-                return true;
+                return false;
             }
         }
 
