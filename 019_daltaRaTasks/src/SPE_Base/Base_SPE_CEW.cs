@@ -238,7 +238,7 @@ namespace  daltaRa.Tasks.SPE_Base
 
         /// <summary>
         /// Returns Abort when no task tool is set. In validate mode the task runs inside
-        /// ExecuteValidation, and a Success from it lets ExecuteTask run again. An exception is
+        /// ExecuteValidation only, and its result is returned. An exception is
         /// handled and the method returns retVal; Exit always runs.
         /// </summary>
         public override TaskCompletion Execute()
@@ -257,6 +257,7 @@ namespace  daltaRa.Tasks.SPE_Base
                 if (CommandBase.ProcessMode == EnumProcessMode.VALIDATE) {
                     if ((retVal = ExecuteValidation()) != TaskCompletion.Success)
                         return retVal;
+                    return retVal;
                 }
 
                 return ExecuteTask();
