@@ -70,6 +70,17 @@ namespace daltaRa.Tests
         }
 
         [Fact]
+        public void TheHeaterCoolerKeepsAFractionalSetPointAsItSendsIt()
+        {
+            // As the task sends them: unit 0 at address 2, out and in port 1.
+            Assert.Equal(1, (int)AccessoryBase.AccCommand(new object[] { 0, 2, 1, 1 }, "Initialize", "7720"));
+            Assert.True((bool)AccessoryBase.AccCommand(new object[] { 37.5f, 0, AccData.HeaterCooler.EnumEndMode.None, 2, 1, 1 }, "SetSingleTemperature", "7720"));
+
+            // The set point the temperature monitor waits for, in hundredths as sent.
+            Assert.Equal(3750, AccData.HeaterCooler.Temp1);
+        }
+
+        [Fact]
         public void TheVortexMixTaskFindsTheMixerIdleAndItShakesForItsTime()
         {
             Assert.True(new VortexMix().InitVortexMixer(1));

@@ -73,6 +73,37 @@ namespace daltaRa.Tests
         }
 
         [Fact]
+        public void TheGripperOpensToTheWidestOpeningPickupAndParkUse()
+        {
+            // 32 mm, the opening a wide cap is clamped to.
+            CompletionCode cc = TM_Gripper_Tool.Instance.OpenGripper(32f);
+
+            Assert.Equal(CompletionCode.SUCCESS, cc);
+            // The lever on the trendline: 60.87 + 0.18446 * (32 - 7.93) mm.
+            daltaRaSampler.Instance.GetPosition(true);
+            Assert.Equal(65.31, daltaRaSampler.Instance.mm_P, 1);
+        }
+
+        [Fact]
+        public void TheFootIsRaisedTheGivenDistanceAboveTheTube()
+        {
+            var rackClass = new DbRackClass { DefaultNeedleOffset = 2 };
+            rackClass.Objects.Add(new DbObject());
+            var rack = new DbRack { RackClass = rackClass, ObjHeight = 100 };
+            MoveCommands.Instance.MultiMove(MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoMove, MoveCommands.NoSpeed, 150, Speed.Z,
+                MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort,
+                MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort,
+                MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort,
+                MoveCommands.NoMove, MoveCommands.NoSpeed, MoveCommands.NoPort,
+                MoveCommands.NoMove, 0, MoveCommands.NoMove, 0, "All", daltaRaSampler.FootMoveMode.Smart);
+
+            Assert.Equal(CompletionCode.SUCCESS, ToolCommands.Instance.MoveZ_forFootAboveTube(rack, 5));
+
+            // The foot 5 mm above the 100 mm tube, the needle offset of 2 mm above that.
+            Assert.Equal(DeckInfo.BasePos - 107 - daltaRaSampler.Instance.mm_F, daltaRaSampler.Instance.mm_ZSet, 1);
+        }
+
+        [Fact]
         public void ADispenseTheInstrumentDoesNotAnswerIsNotBookedToTheTool()
         {
             var tool = new DbTool { SerialNo = "T0001", ToolVolume = 500 };

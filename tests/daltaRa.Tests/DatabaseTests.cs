@@ -57,6 +57,29 @@ namespace daltaRa.Tests
         }
 
         [Fact]
+        public void ABoolSettingStoredAsTrueReadsTrue()
+        {
+            var db = new daltaRaDatabase();
+            using (var builder = Builder(db))
+                builder.CreateTheDatabase();
+            using (var uofw = new DbUnitOfWork(db))
+            {
+                uofw.Settings.Add(new DbSetting { SettingID = "EnableGetTubeHeights", Name = "EnableGetTubeHeights", BoolValue = true });
+                Assert.True(uofw.Settings.SaveChanges());
+            }
+            using (var uofw = new DbUnitOfWork(db))
+                Assert.True(uofw.Settings.GetBool("EnableGetTubeHeights", false));
+        }
+
+        [Fact]
+        public void APlainRackTypeAfterABracketedOneFitsEveryPosition()
+        {
+            var rackClass = new DbRackClass { Type = "VIAL[0-3],TUBE" };
+            Assert.True(rackClass.IsType("TUBE", 10));
+            Assert.False(rackClass.IsType("VIAL", 10));
+        }
+
+        [Fact]
         public void AMissingAccessoryClassesTableIsRebuiltOnStart()
         {
             var db = new daltaRaDatabase();

@@ -142,6 +142,22 @@ namespace daltaRa.Tests
             Assert.Equal(shipped.SelectSingleNode("/Workflow/Header/@Description").Value, saved.SelectSingleNode("/Workflow/Header/@Description").Value);
         }
 
+        /// <summary>
+        /// An older file whose header does not name the version it was last edited in.
+        /// </summary>
+        [Fact]
+        public void AWorkflowWithoutItsLastEditedVersionLoads()
+        {
+            string xml = @"<Workflow><Header Name=""Older file"" Version=""1.1"" />
+  <Racks><Rack ObjHeight=""32"" Index=""0"" ClassID=""0010"" Position=""0"" SetVolume=""2000"" /></Racks>
+  <DeckGroups><DeckGroup GroupNo=""1"" ObjType=""TUBE"" StartPos=""0"" EndPos=""3"" StartRack=""0"" EndRack=""0"" ObjCount=""4"" Name=""Samples"" /></DeckGroups>
+  <TaskGroups /></Workflow>";
+            wfWorkflow workflow = wfWorkflow.Create();
+            workflow.LoadFromXMLStream(new MemoryStream(Encoding.UTF8.GetBytes(xml)), wfLoadOptions.All);
+            Assert.False(workflow.HasLoadErrors, workflow.LoadError);
+            Assert.Equal(4, workflow.DeckGroups[1].DeckObjects.Count);
+        }
+
         [Fact]
         public void TheValidatorReportsATaskWhoseInputGroupIsNotSelected()
         {
