@@ -187,6 +187,18 @@ namespace daltaRa.Tests
             Assert.All(workflow.GetTaskList(), task => Assert.True(task.Completed));
         }
 
+        [Fact]
+        public void AnUnattendedRunWithoutAValidationRunIsReportedDifferent()
+        {
+            // As the unattended run's end compares them: task lines in the run output only.
+            SysOutput.ClearLists();
+            SysOutput.runMode.AddLine("TaskGroup 0, Task 0, Task Name: IO Control");
+            SysOutput.CompareOutputs();
+
+            string output = Directory.GetFiles(daltaRaSpecialFolders.OutputFolder, "Workflow Output *.txt").Single();
+            Assert.Equal("COMPARISON RESULT: The workflow run output and the volume validation output are DIFFERENT in line 1.", File.ReadLines(output).Last());
+        }
+
         /// <summary>
         /// Validate of one task group (its tasks take each sample in turn): Aliquot Sample, then two
         /// addition tasks, each given its tool, tubes and volume.
