@@ -439,12 +439,12 @@ namespace daltaRa.Accessories
 			}
 
 			//== only if the response is valid!
-			if (response != null)
-				return daltaRa.Common.AccData.COMPLETION_CODE.CC_SUCCESS;
-			else if (response == null)
+			if (response == null)
 				return daltaRa.Common.AccData.COMPLETION_CODE.CC_COMMAND_FAILED;
 			else if (response.Message.Length == 0)
 				return daltaRa.Common.AccData.COMPLETION_CODE.CC_ACC_INVALID_RESPONSE_FROM_ACC;
+			else if (response.Message.Length > 0)
+				return daltaRa.Common.AccData.COMPLETION_CODE.CC_SUCCESS;
 			else
 				return daltaRa.Common.AccData.COMPLETION_CODE.CC_ACC_UNEXPECTED_RESPONSE_FROM_ACC;
 		}
@@ -484,12 +484,12 @@ namespace daltaRa.Accessories
 				"M" + String.Format("1{0}", value));
 
 			//== only if the response is valid!
-			if (response != null)
-				scc = daltaRa.Common.AccData.COMPLETION_CODE.CC_SUCCESS;
-			else if (response == null)
+			if (response == null)
 				scc = daltaRa.Common.AccData.COMPLETION_CODE.CC_COMMAND_FAILED;
 			else if (response.Message.Length == 0)
 				scc = daltaRa.Common.AccData.COMPLETION_CODE.CC_ACC_INVALID_RESPONSE_FROM_ACC;
+			else if (response.Message.Length > 0)
+				scc = daltaRa.Common.AccData.COMPLETION_CODE.CC_SUCCESS;
 			else
 				scc = daltaRa.Common.AccData.COMPLETION_CODE.CC_ACC_UNEXPECTED_RESPONSE_FROM_ACC;
 
