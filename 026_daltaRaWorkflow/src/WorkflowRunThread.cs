@@ -2175,7 +2175,7 @@ namespace daltaRa.Workflow
                                     catch (Exception ee)
                                     {
                                         DebugHelper.WriteException("SetTubeHeightScanInfo() WorkflowRunThread Exception:\n" + ee.Message);
-                                        rackVialSegments = new eVal(racks[j].RackClass.MatSegments).ToInt16();
+                                        rackVialSegments = cZERO_SEG;
                                     }
                                 }
 
