@@ -96,7 +96,8 @@ namespace daltaRa.Commands
 
                 // Tool change time is spread over ValidationCount samples, e.g. 30 s over 10
                 // samples gives 3 s per sample.
-                Common.RunTime.TimerData[CommandBase.TaskIndexInWorkflow].ToolChangeTimePerSample = (float)Common.RunTime.TimerData[CommandBase.TaskIndexInWorkflow].ToolChangeTimer.Elapsed.TotalSeconds / Common.RunTime.TimerData[CommandBase.TaskIndexInWorkflow].ValidationCount;
+                if (Common.RunTime.TimerData[CommandBase.TaskIndexInWorkflow].ValidationCount > 0)
+                    Common.RunTime.TimerData[CommandBase.TaskIndexInWorkflow].ToolChangeTimePerSample = (float)Common.RunTime.TimerData[CommandBase.TaskIndexInWorkflow].ToolChangeTimer.Elapsed.TotalSeconds / Common.RunTime.TimerData[CommandBase.TaskIndexInWorkflow].ValidationCount;
 
                 CalculateSampleTime();
             }
@@ -195,7 +196,7 @@ namespace daltaRa.Commands
                     index = CommandBase.TaskIndexInWorkflow;
             
                 // Wash time per sample.
-                if (Common.RunTime.TimerData[index].NoOfWashesDone > 0)
+                if (Common.RunTime.TimerData[index].NoOfWashesDone > 0 && Common.RunTime.TimerData[index].ValidationCount > 0)
                 {
                     // Average wash time times washes required, spread over ValidationCount; e.g.
                     // 60 s over 2 washes with 4 required and 8 samples gives 60/2*4/8 = 15 s per
@@ -204,7 +205,7 @@ namespace daltaRa.Commands
                 }
 
                 // Prime time per sample.
-                if (Common.RunTime.TimerData[index].NoOfPrimesDone > 0)
+                if (Common.RunTime.TimerData[index].NoOfPrimesDone > 0 && Common.RunTime.TimerData[index].ValidationCount > 0)
                 {
                     // Same scaling as washes: 20 s over 1 prime with 2 required and 8 samples
                     // gives 20/1*2/8 = 5 s per sample.
