@@ -24,8 +24,8 @@ namespace daltaRa.Tests
 {
     /// <summary>
     /// Debug lines go to the audit trail database of the first AuditTrailsService made in the
-    /// process (SysDebug.ReportAuditEventDebug), and a save that keeps failing there is retried
-    /// without end. A test that gives the program a new data folder unhooks it first, so that the
+    /// process (SysDebug.ReportAuditEventDebug), and a save that fails there is tried once more.
+    /// A test that gives the program a new data folder unhooks it first, so that the
     /// next service hooks the new folder's database, and again when it deletes its folder.
     /// </summary>
     public static class DebugAudits
@@ -97,6 +97,24 @@ namespace daltaRa.Tests
                 Assert.True(uofw.Workflows.ContainsByName("Example - Vial Rack"));
                 Assert.Equal(Directory.GetFiles(daltaRaSpecialFolders.WorkflowsFolder, "*.xml").Length, uofw.Workflows.Count());
             }
+        }
+
+        [Fact]
+        public void ANewerSettingWithDecimalLimitsIsImported()
+        {
+            new ImportController(new ImportService()).ImportAll(false);
+            string[] lines = File.ReadAllLines(Path.Combine(daltaRaSpecialFolders.SettingsFolder, "Settings.csv"));
+            for (int i = 0; i < lines.Length; i++)
+                if (lines[i].StartsWith("Wash_Height,"))
+                    lines[i] = "Wash_Height,Wash,Num,Height of the wash station.,200.5,0.5,Wash Height,100,mm,50,50,True,2";
+            string file = Path.Combine(daltaRaSpecialFolders.OutputFolder, "Settings.csv");
+            Directory.CreateDirectory(daltaRaSpecialFolders.OutputFolder);
+            File.WriteAllLines(file, lines);
+
+            new ImportService().ImportSettingsFromCSV(file);
+
+            using (var uofw = new DbUnitOfWork())
+                Assert.Equal("200.5", uofw.Settings.GetSingle("Wash_Height").High);
         }
 
         [Fact]
