@@ -54,8 +54,8 @@ Public Class FrmDialog
 
     ''' <summary>
     ''' The form is placed at offsets from the parent's Left and Top, and hgt = -1 sizes it to the
-    ''' message. MY_Parent is not set here, so ReplyBut_Click does not re-enable a parent disabled
-    ''' by DisableParent.
+    ''' message. A parent disabled by DisableParent is stored in MY_Parent, so ReplyBut_Click
+    ''' re-enables it.
     ''' </summary>
     Public Sub DisplayFixedMsg(ByVal myParent As Form,
                                ByVal Lft As Integer,
@@ -73,7 +73,10 @@ Public Class FrmDialog
         Dim replies As Integer = -1
 
         closeable = False
-        If DisableParent = True Then myParent.Enabled = False
+        If DisableParent = True Then
+            MY_Parent = myParent
+            myParent.Enabled = False
+        End If
 
         Me.StartPosition = FormStartPosition.Manual
         Me.Left = myParent.Left + Lft
@@ -782,7 +785,7 @@ Public Class FrmDialog
         End If
 
         Me.Hide()
-        ' MY_Parent is only set by DisplayMessage.
+        ' MY_Parent is set by DisplayMessage, and by DisplayFixedMsg when it disables the parent.
         If MY_Parent IsNot Nothing Then If Not MY_Parent.Enabled Then MY_Parent.Enabled = True
 
         Me.Close()

@@ -77,6 +77,7 @@ Public Class FrmDialog
     Public Sub DisplayFixedMsg(ByVal myParent As Form, ByVal Lft As Integer, ByVal tp As Integer, ByVal wdt As Integer, ByVal hgt As Integer, ByVal msg As String, ByVal keys As String, Optional ByVal txtAlign As System.Drawing.ContentAlignment = ContentAlignment.MiddleLeft, Optional ByVal DisableParent As Boolean = False, Optional ByVal AuxMsg As String = "")
         closeable = False
         If DisableParent Then
+            MY_Parent = myParent
             myParent.Enabled = False
         End If
         ' Manual start position lets the Left and Top set below take effect.
@@ -475,8 +476,8 @@ Public Class FrmDialog
                 Msg.dialogMessage = Unify(sender.Text)
         End Select
         Me.Hide()
-        ' MY_Parent is set only by DisplayMessage and ShowTag. A parent disabled by
-        ' DisplayFixedMsg, DisplayNote or ShowWaitMessage is not re-enabled here.
+        ' MY_Parent is set by DisplayMessage, ShowTag and DisplayFixedMsg. A parent disabled by
+        ' DisplayNote or ShowWaitMessage is not re-enabled here.
         If Not IsNothing(MY_Parent) Then
             If Not MY_Parent.Enabled Then
                 MY_Parent.Enabled = True
