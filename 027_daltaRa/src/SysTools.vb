@@ -1014,11 +1014,12 @@ DefaultReturn:
             Dim g As System.Drawing.Graphics = .CreateGraphics
             Dim s As SizeF = g.MeasureString(Msg, .Font)
             ' The panel widens to the message width plus sn(40) when that is larger than the room
-            ' the keys need. Otherwise it is set to sn(400).
+            ' the keys need. Otherwise it is set to sn(400) or the room the keys need, whichever is
+            ' larger.
             If s.Width + sn(40) > keysmissing * sn(120) Then
                 .Width = s.Width + sn(40)
             Else
-                .Width = sn(400)
+                .Width = Math.Max(sn(400), keysmissing * sn(120))
             End If
             ' The panel never shrinks below its width from Set_Dialog_New, and when wider than the
             ' page it is capped at page width minus sn(40).

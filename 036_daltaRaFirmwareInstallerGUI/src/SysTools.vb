@@ -664,12 +664,12 @@ Module SysTools
             Dim measureEvaluation As Graphics = .CreateGraphics()
             Dim mySize As SizeF = measureEvaluation.MeasureString(Msg, .Font)
             ' The panel is as wide as the text plus sn(40) if that is more than sn(120) per key,
-            ' and otherwise sn(400). With sn = 1, a 250-wide text and 3 keys give 290, which is
-            ' not above 360, so the width is 400.
+            ' and otherwise the larger of sn(400) and sn(120) per key. With sn = 1, a 250-wide text
+            ' and 3 keys give 290, which is not above 360, so the width is 400.
             If mySize.Width + sn(40) > mybuttonCount * sn(120) Then
                 .Width = mySize.Width + sn(40)
             Else
-                .Width = sn(400)
+                .Width = Math.Max(sn(400), mybuttonCount * sn(120))
             End If
             If .Width < pnlWidth Then .Width = pnlWidth
             ' The page cap is checked after the minimum, so the cap wins.
