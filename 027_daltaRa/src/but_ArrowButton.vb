@@ -979,7 +979,7 @@ Partial Public Class but_ArrowButton
         PressedOffset = 0
         ' While pressed, the text moves down one pixel.
         If MouseDrawState = eMouseDrawState.Down Then PressedOffset = 1
-        ImageSizeUse = New Size(0, 0)
+        ImageSizeUse = ImageSize
 
         TextArea = AdjustRect(ButtonArea_Inner, _TextMargin)
         ImageArea = ButtonArea_Inner
@@ -988,6 +988,7 @@ Partial Public Class but_ArrowButton
         Imagept = ImageLocation(GetStringFormat(ImageAlign), _
             ButtonArea_Inner.Size, ImageSizeUse)
         Imagept.X += ButtonArea_Inner.X
+        Imagept.Y += ButtonArea_Inner.Y
 
         ' The top padding is the full height less AuxTextHeight. With a height of 70 and
         ' AuxTextHeight 17, the padding is 53.
@@ -1042,7 +1043,7 @@ Partial Public Class but_ArrowButton
         _ClickColorBlend = CType(_ColorFillBlend.iColor.Clone, Color())
 
         'Make the disabled blend
-        _DisabledBlend = _ColorFillBlend
+        _DisabledBlend = New DaltaraControlClass(CType(_ColorFillBlend.iColor.Clone, Color()), CType(_ColorFillBlend.iPoint.Clone, Single()))
         Dim tmpcolor As Color
 
         ' iPoint is indexed with the same counter, so it must be at least as long as iColor.

@@ -708,7 +708,7 @@ Public Class but_ArrowButtonX
         ' Text drops 1 pixel while the button is drawn pressed.
         If MouseDrawState = eMouseDrawState.Down Then PressedOffset = 1
 
-        ImageSizeUse = New Size(0, 0)
+        ImageSizeUse = ImageSize
 
         TextArea = AdjustRect(ButtonArea_Inner, _TextMargin)
         ImageArea = ButtonArea_Inner
@@ -716,6 +716,7 @@ Public Class but_ArrowButtonX
         TextArea.Y += PressedOffset
         Imagept = ImageLocation(GetStringFormat(ImageAlign), ButtonArea_Inner.Size, ImageSizeUse)
         Imagept.X += ButtonArea_Inner.X
+        Imagept.Y += ButtonArea_Inner.Y
 
         TextArea2 = AdjustRect(ButtonArea, New Padding(0, ButtonArea.Height - AuxTextHeight, 0, 0))
     End Sub
@@ -757,7 +758,7 @@ Public Class but_ArrowButtonX
 
         _ClickColorBlend = _ColorFillBlend.iColor.Clone
 
-        _DisabledBlend = _ColorFillBlend
+        _DisabledBlend = New DaltaraControlClass(CType(_ColorFillBlend.iColor.Clone, Color()), CType(_ColorFillBlend.iPoint.Clone, Single()))
         Dim tempColor As Color
         For i As Integer = 0 To _ColorFillBlend.iColor.Length - 1
             tempColor = _ColorFillBlend.iColor(i)

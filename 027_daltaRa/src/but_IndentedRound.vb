@@ -229,7 +229,7 @@ Imports System.Resources
             RaiseEvent ButMouseDown(Me, e)
             ' With AutoScroll, the first repeat comes after ScrollPause ms (default 300);
             ' Timer_Tick then repeats ButCLick.
-            If AutoScroll Then
+            If AutoScroll AndAlso ScrollPause > 0 Then
                 Timer.Interval = ScrollPause
                 Timer.Enabled = True
             Else
@@ -294,12 +294,15 @@ Imports System.Resources
 
     ''' <summary>
     ''' Alt plus the mnemonic selects the button and raises ButCLick with a synthetic left click at
-    ''' 0,0. No ButMouseDown or ButMouseUp is raised.
+    ''' 0,0, unless the button or the session user is locked. No ButMouseDown or ButMouseUp is
+    ''' raised.
     ''' </summary>
     Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
         If MyBase.CanSelect And MyBase.IsMnemonic(charCode, Me.Text) Then
             MyBase.Select()
-            RaiseEvent ButCLick(Me, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+            If Not (Locked = True Or (CanLock = True And ActiveSession.User.IsLocked = True)) Then
+                RaiseEvent ButCLick(Me, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+            End If
             Return True
         Else
             Return False
@@ -1192,7 +1195,7 @@ Imports System.Resources
         If MouseDrawState = eMouseDrawState.Down Then
             PressedOffset = 1
         End If
-        ImageSizeUse = New Size(0, 0)
+        ImageSizeUse = Me.ImageSize
 
         TextArea = AdjustRect(ButtonArea_Inner, Me._TextMargin)
         ImageArea = ButtonArea_Inner
@@ -1201,6 +1204,7 @@ Imports System.Resources
         Imagept = ImageLocation(GetStringFormat(ImageAlign), ButtonArea_Inner.Size, ImageSizeUse)
 
         Imagept.X += ButtonArea_Inner.X
+        Imagept.Y += ButtonArea_Inner.Y
 
 
         TextArea2 = AdjustRect(ButtonArea, New Padding(0, CInt(ButtonArea.Height - AuxTextHeight), 0, 0))
@@ -1242,7 +1246,7 @@ Imports System.Resources
     Private Sub UpdateDimBlends()
 
         _ClickColorBlend = CType(_ColorFillBlend.iColor.Clone, Drawing.Color())
-        _DisabledBlend = _ColorFillBlend
+        _DisabledBlend = New DaltaraControlClass(CType(_ColorFillBlend.iColor.Clone, Color()), CType(_ColorFillBlend.iPoint.Clone, Single()))
 
         Dim c As Color
         For n As Integer = 0 To _ColorFillBlend.iColor.Length - 1

@@ -840,7 +840,7 @@ Property Imagelist() As ImageList
 
     'Image Size and Location
 
-    ImageSizeUse = New Size(0, 0)
+    ImageSizeUse = ImageSize
 
     'Text Area 
     TextArea = Global.daltaRa.FirmwareInstaller_GUI.Controls.AdjustRect(ButtonArea_Inner, _TextMargin)
@@ -855,8 +855,8 @@ Property Imagelist() As ImageList
 
     '-----------------------------------------------------------------------------------------------------------------------------------------------------------------------
     Imagept = ImageLocation(Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(ImageAlign), ButtonArea_Inner.Size, ImageSizeUse)
-    ' Only X is shifted into the inner circle; Y stays relative to it.
     Imagept.X += ButtonArea_Inner.X
+    Imagept.Y += ButtonArea_Inner.Y
 
     'This Text Area is used by the Aux Text Only and is OUTSIDE of the button
     TextArea2 = Global.daltaRa.FirmwareInstaller_GUI.Controls.AdjustRect(ButtonArea, New Padding(0, ButtonArea.Height - AuxTextHeight, 0, 0))

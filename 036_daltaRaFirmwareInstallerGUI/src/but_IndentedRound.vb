@@ -925,12 +925,13 @@ Public Class but_IndentedRound
         Me.PressedOffset = 0
         ' A pressed button shifts the text down one pixel to look pushed in.
         If Me.MouseDrawState = eMouseDrawState.Down Then PressedOffset = 1
-        ImageSizeUse = New Size(0, 0)
+        ImageSizeUse = Me.ImageSize
         TextArea = AdjustRect(Me.ButtonArea_Inner, Me._TextMargin)
         ImageArea = Me.ButtonArea_Inner
         TextArea.Y += Me.PressedOffset
         Imagept = Me.ImageLocation(GetStringFormat(Me.ImageAlign), Me.ButtonArea_Inner.Size, Me.ImageSizeUse)
         Imagept.X += Me.ButtonArea_Inner.X
+        Imagept.Y += Me.ButtonArea_Inner.Y
         Me.TextArea2 = AdjustRect(Me.ButtonArea, New Padding(0, Me.ButtonArea.Height - Me.AuxTextHeight, 0, 0))
 
     End Sub
@@ -976,7 +977,7 @@ Public Class but_IndentedRound
         ' keeps the fill's shape.
         Dim ColorItemUse As Color
         _ClickColorBlend = CType(Me._ColorFillBlend.iColor.Clone(), System.Drawing.Color())
-        _DisabledBlend = Me._ColorFillBlend
+        _DisabledBlend = New DaltaraControlClass(CType(Me._ColorFillBlend.iColor.Clone(), System.Drawing.Color()), CType(Me._ColorFillBlend.iPoint.Clone(), Single()))
         For i As Integer = 0 To Me._ColorFillBlend.iColor.Length - 1
             ColorItemUse = Me._ColorFillBlend.iColor(i)
             Me._DisabledBlend.iColor(i) = GroupColors.GrayTheColor(ColorItemUse)
@@ -1086,7 +1087,7 @@ Public Class but_IndentedRound
                 RaiseEvent ButMouseDown(Me, e)
                 ' The first repeat waits ScrollPause milliseconds, and Timer_Tick then
                 ' shortens the interval.
-                If Me.AutoScroll = True Then
+                If Me.AutoScroll = True AndAlso Me.ScrollPause > 0 Then
                     Timer.Interval = Me.ScrollPause
                     Timer.Enabled = True
                 Else
@@ -1132,8 +1133,10 @@ Public Class but_IndentedRound
     Protected Overrides Function ProcessMnemonic(ByVal charCode As System.Char) As Boolean
         If (Me.CanSelect = True) And Control.IsMnemonic(charCode, Me.Text) Then
             Me.Select()
-            ' Mnemonic activation also raises ButCLick with Nothing as e.
-            RaiseEvent ButCLick(Me, Nothing)
+            ' Mnemonic activation also raises ButCLick with Nothing as e, unless Locked.
+            If Me.Locked = False Then
+                RaiseEvent ButCLick(Me, Nothing)
+            End If
             Return True
         Else
             Return False
