@@ -401,7 +401,7 @@ Partial Public Class Editor_Tubes
             layers = New eVal(_EdRacks(iRack).RackClass.MatSegments).ToInt16
         Catch ex As Exception
             DebugHelper.WriteException("ShowLayers() Exception:\n" & ex.Message)
-            layers = New eVal(_EdRacks(iRack).RackClass.MatSegments).ToInt16
+            layers = 1
         End Try
         Dim newHeight As Integer = _EdRacks(iRack).RackClass.MatSpan * layers
 
