@@ -516,7 +516,7 @@ namespace daltaRa.Tasks.LH
                       task.Variables.Contains(EnumVarName.StirWaitForCompletion) ? (task.Variables[EnumVarName.StirWaitForCompletion].StringValue.Contains("Yes") ? true : false) : false);
 
                 // A stirrer is created only if a stir time or pulse total time is set. Stir calls
-                // later assume it exists whenever the stirrer mix type is chosen.
+                // later skip it when it was not created.
                 MagneticStirrer stirrer = null;
                 if (stirSettings.stir_time > 0 || stirSettings.stir_pulse_total_time > 0)
                 {
@@ -917,7 +917,7 @@ namespace daltaRa.Tasks.LH
                             }
                             if (TaskData.mixType == "Magnetic Stirrer" && TaskData.mixMethod.ToUpper() == "EACH DISPENSE")
                             {
-                                stirrer.Stir(task, stirSettings);
+                                stirrer?.Stir(task, stirSettings);
                             }
                             // Rinse between dispenses is skipped after the last output tube.
                             if (rinseTime > 0 && !task.OutputTarget.IsAtEndObj(true))
@@ -974,12 +974,12 @@ namespace daltaRa.Tasks.LH
                         if (task.AdditionSourceType == EnumGroupType.Auxillary)
                         {
                             if (EndOfTask.IsEndOfTask_BMTM(task, task.AdditionSource, task.OutputDeckGroup))
-                                stirrer.Stir(task, stirSettings);
+                                stirrer?.Stir(task, stirSettings);
                         }
                         else
                         {
                             if (EndOfTask.IsEndOfTask(task, task.OutputDeckGroup))
-                                stirrer.Stir(task, stirSettings);
+                                stirrer?.Stir(task, stirSettings);
                         }
                     }
 

@@ -228,6 +228,11 @@ namespace daltaRa.Tasks.LH
         #region ExecuteValidation
 		public override TaskCompletion ExecuteValidation()
 		{
+            if (OutputDeckGroup == null)
+            {
+                return TaskCompletion.SUCCESS;
+            }
+
             // Validation reads at most ValidationCount volumes; a tube with no VariableVolume_n
             // entry gets 0 µL, which ZeroVolumeAllowed permits.
             float[] fVariableVolumes = new float [ OutputDeckGroup.ValidationCount ];
