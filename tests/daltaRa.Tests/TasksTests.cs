@@ -172,5 +172,31 @@ namespace daltaRa.Tests
 
             Assert.Contains(reported, e => e.MessageID == EnumMessageID.Validation && e.Message.Contains("valid Digital IO number"));
         }
+
+        [Fact]
+        public void PauseValidationAsksForNoPauseMessageWhenScheduled()
+        {
+            wfTaskBase task = CreateTask("TKD018");
+            task.LoadVariables();
+            task.Variables["PAUSE"].Value = "Scheduler";
+            task.Variables["START_TIME"].Value = "08:30";
+
+            var reported = new List<wfMessageEventArgs>();
+            EventHandler<wfMessageEventArgs> listener = (sender, e) => reported.Add(e);
+            EnumProcessMode mode = CommandBase.ProcessMode;
+            wfMessageRouter.Messages += listener;
+            try
+            {
+                CommandBase.ProcessMode = EnumProcessMode.VALIDATE;
+                task.ExecuteValidation();
+            }
+            finally
+            {
+                wfMessageRouter.Messages -= listener;
+                CommandBase.ProcessMode = mode;
+            }
+
+            Assert.DoesNotContain(reported, e => e.MessageID == EnumMessageID.Validation && e.Message.Contains("Pause Message"));
+        }
     }
 }
