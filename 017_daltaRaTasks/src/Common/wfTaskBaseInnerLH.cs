@@ -792,8 +792,12 @@ namespace daltaRa.Tasks.Common
                     int origSPECartridgeIndex = origInputIndex;
                     int aliquots = GetTotalAliquots();
 
-                    // aliquotVolumes is indexed by the cartridge's current index, so this path
-                    // needs an array at least that long. The pre-dispense caller passes none.
+                    // aliquotVolumes is indexed by the cartridge's current index. When it is not
+                    // given, as by the pre-dispense caller, each cartridge uses dispenseVolume.
+                    if (aliquotVolumes == null)
+                    {
+                        aliquotVolumes = Enumerable.Repeat(dispenseVolume, SPECartridgeGroup.DeckObjects.Count).ToArray();
+                    }
                     float aspirateVolume = aliquotVolumes[SPECartridgeGroup.CurrentObjIndex];
 
                     GraphicStatus(string.Format("Aspirate {0} from {1} and dispense {2} µL into {3}", CommandBase.LiquidID, AuxDeckGroup.TubeID(), aspirateVolume
