@@ -5,7 +5,7 @@ Imports daltaRa.Data
 Imports daltaRa.Database
 
 ''' <summary>
-''' User accounts (issue 23): the access level chosen in the account editor's drop-down, and the
+''' User accounts: the access level chosen in the account editor's drop-down, and the
 ''' password history that a password change keeps.
 ''' </summary>
 <Collection("ProgramDataFolder")>

@@ -6,7 +6,7 @@ Imports daltaRa.Data
 Imports daltaRa.Sampler
 
 ''' <summary>
-''' The deck (issue 25) on the program started on an empty data folder, against the instrument
+''' The deck on the program started on an empty data folder, against the instrument
 ''' stand-in holding a deck set on its command line, reached as the program's port COM7.
 ''' </summary>
 <Collection("ProgramDataFolder")>

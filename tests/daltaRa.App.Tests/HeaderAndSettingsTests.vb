@@ -5,7 +5,7 @@ Imports daltaRa.Data
 Imports daltaRa.Database
 
 ''' <summary>
-''' The header's jobs (issue 16): user accounts made in System > Administration (Editor_Users) and
+''' The header's jobs: user accounts made in System > Administration (Editor_Users) and
 ''' the log-in that takes them, the settings of Options > Settings (Editor_Settings), and what an
 ''' access level without a permission is shown.
 ''' </summary>

@@ -3,7 +3,7 @@ Imports daltaRa.Data
 Imports daltaRa.Database
 
 ''' <summary>
-''' A run of a workflow with a liquid task on the instrument stand-in's deck (issue 25), through
+''' A run of a workflow with a liquid task on the instrument stand-in's deck, through
 ''' the program's run screens as RunAsUser drives them.
 ''' </summary>
 Partial Public Class RunTests
@@ -202,7 +202,7 @@ Partial Public Class RunTests
     End Sub
 
     ''' <summary>
-    ''' Workflow > Run of a task group of an Aliquot Sample and an Add Reagent (issue 41), then a
+    ''' Workflow > Run of a task group of an Aliquot Sample and an Add Reagent, then a
     ''' second group of a Pause: the first group's last task ends it, the Pause group runs from its
     ''' first task, and the run completes, the sample aliquoted and the reagent added to its output.
     ''' </summary>

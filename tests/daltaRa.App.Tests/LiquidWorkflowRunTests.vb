@@ -4,7 +4,7 @@ Imports daltaRa.Common
 
 ''' <summary>
 ''' A run of a workflow of several liquid tasks as the workflow editor makes them, on the instrument
-''' stand-in's deck (issue 25).
+''' stand-in's deck.
 ''' </summary>
 Partial Public Class RunTests
 

@@ -6,7 +6,7 @@ Imports daltaRa.Database
 Imports daltaRa.Sampler
 
 ''' <summary>
-''' Workflow runs (issue 12) on the program started on an empty data folder, against the
+''' Workflow runs on the program started on an empty data folder, against the
 ''' instrument stand-in as the demo dongle, reached as the program's port COM7.
 ''' </summary>
 <Collection("ProgramDataFolder")>

@@ -6,7 +6,7 @@ Imports daltaRa.Data
 Imports daltaRa.Database
 
 ''' <summary>
-''' Stop during a run, and the recovery of a broken run at the next start (issue 25), through the
+''' Stop during a run, and the recovery of a broken run at the next start, through the
 ''' program's run screens. With the other runs: the run's report service keeps the data folder of
 ''' the first run in the test process.
 ''' </summary>

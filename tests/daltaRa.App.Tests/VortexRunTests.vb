@@ -3,7 +3,7 @@ Imports daltaRa.Data
 Imports daltaRa.Database
 
 ''' <summary>
-''' A run of a workflow with a Vortex Mix task on the instrument stand-in's vortex mixer (issue 25),
+''' A run of a workflow with a Vortex Mix task on the instrument stand-in's vortex mixer,
 ''' through the program's run screens as RunAsUser drives them.
 ''' </summary>
 Partial Public Class RunTests
