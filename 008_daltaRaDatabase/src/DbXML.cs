@@ -48,7 +48,6 @@ namespace daltaRa.Database
                 cmd.Connection.Open();
                 cmd.ExecuteNonQuery();
             }
-            catch (Exception) { throw; }
             finally
             {
                 cmd.Connection.Close();

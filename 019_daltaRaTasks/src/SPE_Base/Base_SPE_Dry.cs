@@ -177,8 +177,7 @@ namespace  daltaRa.Tasks.SPE_Base
                 SetupVars();
 
                 if (CommandBase.ProcessMode == EnumProcessMode.VALIDATE) {
-                    if ((retVal = ExecuteValidation()) != TaskCompletion.Success)
-                        return retVal;
+                    retVal = ExecuteValidation();
                     return retVal;
                 }
 
