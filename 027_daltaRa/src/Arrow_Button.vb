@@ -16,6 +16,9 @@ Public Class Arrow_Button
     Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" _
                                   (ByVal hwnd As IntPtr, ByVal wMsg As Long, ByVal wParam As Long,
                                   ByVal lParam As IntPtr) As Long
+    Private Declare Function SendMessagePtr Lib "user32" Alias "SendMessageA" _
+                                  (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr,
+                                  ByVal lParam As IntPtr) As IntPtr
     Const WM_LBUTTONDBLCLK As Integer = 515  'Per MSDN page for windows messages.
 
     'Control Colors
@@ -140,6 +143,7 @@ Public Class Arrow_Button
 
         'This call is required by the Windows Form Designer.
         InitializeComponent()
+        UpdateDimColors()
 
         '
         'Force Double Buffering
@@ -596,8 +600,8 @@ Public Class Arrow_Button
         Select Case ArrowDir
             Case (eArrow_Dir.Up)
 
-                TempPt = {New PointF(ButtonArea.Width / 2, ButtonArea.Y),
-                          New PointF(ButtonArea.Width, ButtonArea.Y + ButtonArea.Height),
+                TempPt = {New PointF(ButtonArea.X + ButtonArea.Width / 2, ButtonArea.Y),
+                          New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y + ButtonArea.Height),
                           New PointF(ButtonArea.X, ButtonArea.Y + ButtonArea.Height)}
 
 
@@ -721,10 +725,11 @@ Public Class Arrow_Button
     End Function
 
     ''' <summary>
-    ''' Requires _ColorFillBlend to be set. The click and disabled arrays are rebuilt with the same
+    ''' Does nothing until _ColorFillBlend is set. The click and disabled arrays are rebuilt with the same
     ''' length as the fill blend, one entry per colour.
     ''' </summary>
     Private Sub UpdateDimBlends()
+        If _ColorFillBlend Is Nothing Then Exit Sub
         _ClickColorBlend = _ColorFillBlend.iColor.Clone
         _DisabledBlend = _ColorFillBlend.iColor.Clone
 
@@ -878,11 +883,13 @@ Public Class Arrow_Button
             ' The double-click is passed to the parent only when it lands outside the triangle and
             ' outside the side image rectangle, so clicks on the transparent corners behave as
             ' clicks on the parent.
-            If Not CType(GetPath(), GraphicsPath).IsVisible(e.X, e.Y) Then
-                If Not rectSideImage.Contains(e.Location) Then
-                    Call SendMessage(Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
+            Using hitPath As GraphicsPath = GetPath()
+                If Not hitPath.IsVisible(e.X, e.Y) Then
+                    If Not rectSideImage.Contains(e.Location) Then
+                        Call SendMessagePtr(Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
+                    End If
                 End If
-            End If
+            End Using
         End If
     End Sub
 
