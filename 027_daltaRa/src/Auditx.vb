@@ -19,6 +19,10 @@ Module Auditx
                 AuditWriter.Close()
             End If
         Catch ex As Exception
+            Try
+                If AuditWriter IsNot Nothing Then AuditWriter.Dispose()
+            Catch
+            End Try
         End Try
     End Sub
 
