@@ -65,6 +65,7 @@ Public Class Backup
         Catch
             Me.Close()
             Me.Dispose()
+            Throw
         End Try
 
         Me.Hide()
