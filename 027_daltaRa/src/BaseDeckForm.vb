@@ -742,6 +742,8 @@ Public Class BaseDeckForm
                         ' plus a needle of 50 is drawn at x 4, 70 wide and 346 high.
                         g.DrawImage(bmp1, CInt(scalefactor * 2.0), 0, CInt(scalefactor * 35), CInt(scalefactor * (toolLength + Needlelength + 23)))
                     End If
+                    bmp1.Dispose()
+                    g.Dispose()
                 End If
                 If Not dimTools Then
                     CassettHolder(index).BackgroundImage = backImage
@@ -807,6 +809,7 @@ Public Class BaseDeckForm
                 tool = RunCommands.GetBarcodeGripperTool(ActiveWorkFlow)
                 If Not Declarations.WF_Tools.Contains(tool) Then
                     parkPos += 1
+                    tool.ParkPosition = parkPos
                     Declarations.WF_Tools(parkPos) = tool
                 End If
             End If
@@ -990,17 +993,15 @@ Public Class BaseDeckForm
         Dim startTaskgroupIndex As Integer = 0, endTaskGroupIndex As Integer = 0, startTaskIndex As Integer = 0, endTaskIndex As Integer = -1
         Dim matSpan = defaultMatSpanWhenNotInWF
         Dim foundTask = False
-        ' A task group with no tasks, or a missing variable or rack, ends in the Catch and returns
-        ' the default span.
+        ' A missing variable or rack ends in the Catch and returns the default span.
         Try
             endTaskGroupIndex = ActiveWorkFlow.TaskGroups.Count - 1
 
             For tgIndex As Integer = startTaskgroupIndex To endTaskGroupIndex
                 If IsNothing(ActiveWorkFlow.TaskGroups(tgIndex)) Then Continue For
-                ' With both bounds at -1 the loop runs once and the increment makes taskIndex 0,
-                ' so only the first task of each task group is checked.
-                For taskIndex As Integer = startTaskIndex - 1 To endTaskIndex
-                    taskIndex += 1
+                ' Every task of each task group is checked in order.
+                endTaskIndex = ActiveWorkFlow.TaskGroups(tgIndex).Tasks.Count - 1
+                For taskIndex As Integer = startTaskIndex To endTaskIndex
                     ' AndAlso binds tighter than OrElse. A task matches on BaseName "Vortex Mix"
                     ' alone, or on a DEVICENAME variable whose value is "Vortex Mix".
                     foundTask = ActiveWorkFlow.TaskGroups(tgIndex).Tasks(taskIndex).BaseName = "Vortex Mix" _
