@@ -129,6 +129,7 @@ Public Class Battery_Meter
         Dim status As BatteryChargeStatus = pwr.BatteryChargeStatus
         Dim PowerState As PowerLineStatus = pwr.PowerLineStatus
         'Devuelve una ruta de gráficos en el medidor de batería.
+        AddButtonPath.Dispose()
         AddButtonPath = GetPowerMeterPath(ButtonArea, percent)
         Dim BorderColor As Color
         Using Background_brush As Brush = New SolidBrush(Color.Black)
@@ -169,8 +170,9 @@ Public Class Battery_Meter
                 RaiseEvent BatteryPowered(Me, False)
                 CurrentStatus = PowerState
             End If
+            Dim res As Image = My.Resources.Charging
             Dim bmp As Image
-            bmp = Images.SetBitmap(My.Resources.Charging, 1, 1)
+            bmp = Images.SetBitmap(res, 1, 1)
             Dim w, h, x1, y1 As Integer
             w = 20
             h = 20
@@ -180,6 +182,8 @@ Public Class Battery_Meter
             y1 = (Height / 2 - h / 2)
             Dim r As New Rectangle(x1, y1, w, h)
             If Enabled Then e.Graphics.DrawImage(bmp, x1, y1, w, h)
+            bmp.Dispose()
+            res.Dispose()
         ElseIf PowerState = PowerLineStatus.Offline Then
             If CurrentStatus <> PowerState Then
                 RaiseEvent BatteryPowered(Me, True)
