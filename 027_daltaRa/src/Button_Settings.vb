@@ -410,11 +410,9 @@ Module Button_Settings
             .SideImage = Nothing
             .SideImageAlign = ContentAlignment.MiddleLeft
             .SideImageSize = New Size(48, 48)
-            ' Every control passed here is renamed "Button1" and given TabIndex 0, replacing
-            ' whatever it had. After this call, several controls styled here can share the same
-            ' Name, and code that looks a control up by its old Name will not find it.
-            .Name = "Button1"
-            .TabIndex = 0
+            ' Every control passed here keeps its own Name and TabIndex.
+            .Name = sender.Name
+            .TabIndex = sender.TabIndex
         End With
     End Sub
     ''' <summary>
@@ -441,9 +439,9 @@ Module Button_Settings
             .ImageAlign = ContentAlignment.MiddleCenter
             .ImageIndex = 0
             .ImageSize = New Size(16, 16)
-            ' Renames the panel "Button1" and sets TabIndex 0, as Set_RedButton does.
-            .Name = "Button1"
-            .TabIndex = 0
+            ' Keeps the panel's own Name and TabIndex, as Set_RedButton does.
+            .Name = sender.Name
+            .TabIndex = sender.TabIndex
         End With
     End Sub
     ''' <summary>
@@ -478,9 +476,9 @@ Module Button_Settings
             .ImageAlign = ContentAlignment.MiddleCenter
             .ImageIndex = 0
             .ImageSize = New Size(16, 16)
-            ' Renames the button "Button1" and sets TabIndex 0, as Set_RedButton does.
-            .Name = "Button1"
-            .TabIndex = 0
+            ' Keeps the button's own Name and TabIndex, as Set_RedButton does.
+            .Name = sender.Name
+            .TabIndex = sender.TabIndex
         End With
     End Sub
     ''' <summary>
@@ -529,9 +527,9 @@ Module Button_Settings
             .SideImage = Nothing
             .SideImageAlign = ContentAlignment.MiddleLeft
             .SideImageSize = New Size(48, 48)
-            ' Renames the button "Button1" and sets TabIndex 0, as Set_RedButton does.
-            .Name = "Button1"
-            .TabIndex = 0
+            ' Keeps the button's own Name and TabIndex, as Set_RedButton does.
+            .Name = sender.Name
+            .TabIndex = sender.TabIndex
         End With
     End Sub
 
@@ -783,7 +781,8 @@ Module Button_Settings
             ' The check reads Height at the time of the call, so give the button its final size
             ' first.
             If rad > sender.Height / 2 Then rad = CInt(sender.Height / 2) - 1
-            If HPos = Declarations.StripButPos.SingleHorizontalBut Then
+            If HPos = Declarations.StripButPos.SingleHorizontalBut Or _
+                    HPos = Declarations.StripButPos.SingleVerticalBut Then
                 ' The CornersProperty arguments follow one pattern across these cases.
                 ' Horizontal_Left rounds the first and third, Horizontal_Right the second and
                 ' fourth, Vertical_Top the third and fourth, and Vertical_Bottom the first and
@@ -882,7 +881,8 @@ Module Button_Settings
             .BorderWidth = sn(2)
             .BorderShadeType = Drawing2D.LinearGradientMode.Vertical
             .BorderFillBlend = New DaltaraControlClass(New Color() {Color.Yellow, Color.Orange}, New Single() {0.0F, 1.0F})
-            If HPos = Declarations.StripButPos.SingleHorizontalBut Then
+            If HPos = Declarations.StripButPos.SingleHorizontalBut Or _
+                    HPos = Declarations.StripButPos.SingleVerticalBut Then
                 .Corners = New CornersProperty(rad, rad, rad, rad)
             ElseIf HPos = Declarations.StripButPos.Horizontal_Left Then
                 .Corners = New CornersProperty(rad, 0, rad, 0)
