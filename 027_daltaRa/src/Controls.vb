@@ -110,6 +110,7 @@ Partial Public Class Plunger
             e.Graphics.DrawPath(pen, Path)
         End Using
 
+        Path.Dispose()
         Path = Nothing
     End Sub
     Private Function GetPath() As GraphicsPath
@@ -143,15 +144,18 @@ Partial Public Class Plunger
                 .AddLine(stemLeft, plungerTop, stemLeft, 0)
             End With
         Else
+            ' Vertical mirror of the outline above: the block sits at the top and the stem ends
+            ' at the bottom.
+            Dim plungerBottom As Integer = ButtonH - plungerTop
             With Path
-                .AddLine(stemLeft, 0, stemRight, 0)
-                .AddLine(stemRight, 0, stemRight, plungerTop)
-                .AddLine(stemRight, plungerTop, ButtonW, plungerTop)
-                .AddLine(ButtonW, plungerTop, ButtonW, ButtonH)
-                .AddLine(ButtonW, ButtonH, ButtonX, ButtonH)
-                .AddLine(ButtonX, ButtonH, ButtonX, plungerTop)
-                .AddLine(ButtonX, plungerTop, stemLeft, plungerTop)
-                .AddLine(stemLeft, plungerTop, stemLeft, 0)
+                .AddLine(stemLeft, ButtonH, stemRight, ButtonH)
+                .AddLine(stemRight, ButtonH, stemRight, plungerBottom)
+                .AddLine(stemRight, plungerBottom, ButtonW, plungerBottom)
+                .AddLine(ButtonW, plungerBottom, ButtonW, 0)
+                .AddLine(ButtonW, 0, ButtonX, 0)
+                .AddLine(ButtonX, 0, ButtonX, plungerBottom)
+                .AddLine(ButtonX, plungerBottom, stemLeft, plungerBottom)
+                .AddLine(stemLeft, plungerBottom, stemLeft, ButtonH)
             End With
         End If
 
@@ -257,6 +261,7 @@ Partial Public Class xPage_Frame
         Me.BackColor = Color.Transparent
         Dim outline_Rect As New RectangleF(0, 0, Skin.Background.FrameSize_Width, Skin.Background.FrameSize_Height)
 
+        graphP.Dispose()
         graphP = GetRoundedRectPath(outline_Rect, Skin.Background.Frame_Corners, False)
 
         ' The two White colours are replaced by the blend below. Vertical mode runs the gradient
@@ -269,6 +274,7 @@ Partial Public Class xPage_Frame
             laBrush.InterpolationColors = colorblender
             e.Graphics.FillPath(laBrush, graphP)
         End Using
+        graphP.Dispose()
         graphP = Nothing
         colorblender = Nothing
     End Sub
