@@ -85,6 +85,10 @@ Module DeckDisplay
 
                     For objpos = 0 To gWFRacks(Rack).Objects.Count - 1      'for each object in the current rack
 
+                        If Rack >= graphic.Count OrElse IsNothing(graphic(Rack)) OrElse objpos >= graphic(Rack).Count OrElse IsNothing(graphic(Rack)(objpos)) Then
+                            Continue For
+                        End If
+
                         If gWFRacks(Rack).Objects(objpos).Compatible = True Then
 
                             graphic(Rack)(objpos).Visible = True
@@ -125,6 +129,9 @@ Module DeckDisplay
                                 borderHighlightColor = GroupColors.DimTheColor(borderHighlightColor, 80)
                                 swatchGroupColor = GroupColors.DimTheColor(borderHighlightColor, lightInt)
                                 swatchBorderColor = GroupColors.DimTheColor(borderHighlightColor, darkInt)
+                            Else
+                                swatchGroupColor = GroupColors.DimTheColor(graphicColor, lightInt)
+                                swatchBorderColor = GroupColors.DimTheColor(graphicColor, darkInt)
                             End If
                         End If
 
@@ -243,6 +250,7 @@ Module DeckDisplay
             Next Rack
 
         Catch ex As Exception
+            SysDebug.WriteDebugError(ex)
 
         Finally
 
@@ -364,7 +372,7 @@ Module DeckDisplay
                             ' MaxObjects is the last valid position, so rollover happens after it,
                             ' to position 0 of the next present rack.
                             If tubePos > racks(RackIndex).MaxObjects Then
-                                RackIndex = GetNextRackIndex(RackIndex)
+                                RackIndex = GetNextRackIndex(RackIndex, racks)
                                 If RackIndex = -1 Then
                                     Exit Do
                                 End If
@@ -391,7 +399,8 @@ Module DeckDisplay
                 End If
             End If
 
-        Catch
+        Catch ex As Exception
+            SysDebug.WriteDebugError(ex)
 
         Finally
 
@@ -438,6 +447,7 @@ Module DeckDisplay
             graphic(MatIndex)(TubePos) = New but_TubeButton
             Check = False
         ElseIf Reset Then
+            graphic(MatIndex)(TubePos).Dispose()
             graphic(MatIndex)(TubePos) = Nothing
             graphic(MatIndex)(TubePos) = New but_TubeButton
             Check = False
@@ -646,7 +656,9 @@ Module DeckDisplay
             ' section-3 tube moves 200 to the right.
             If ShowLayers Then
                 sectionSize = Val(rack.RackClass.MatSegments)
-                StackOffset = graphicRack(index).Width / sectionSize
+                If sectionSize > 0 Then
+                    StackOffset = graphicRack(index).Width / sectionSize
+                End If
 
             End If
             Try
@@ -871,8 +883,8 @@ Module DeckDisplay
                     End If
                     .ColorFillSolid = GroupColors.GetGroupColor(index)
 
-                    ' The displayed number is the object Number + 1.
-                    objectNo = racks(rackIndex).Objects(objectPosition).Number + 1
+                    ' The displayed number is the object Number.
+                    objectNo = racks(rackIndex).Objects(objectPosition).Number
                     tubeData.ObjPos = CStr(objectPosition)
                     tubeData.ObjNo = CStr(objectNo)
                     Check_TubeGraphicObject(graphicTube, rackIndex, objectPosition, False)
@@ -925,7 +937,7 @@ Module DeckDisplay
                 TubePos += 1
 
                 If TubePos > racks(RackIndex).MaxObjects Then
-                    RackIndex = DeckDisplay.GetNextRackIndex(RackIndex)
+                    RackIndex = DeckDisplay.GetNextRackIndex(RackIndex, racks)
                     ' Stops when no further rack is present or the next one lies past
                     ' GroupEndRack.
                     If RackIndex = -1 Or RackIndex > groupEndRAck Then
@@ -1158,6 +1170,12 @@ Module DeckDisplay
             .ColumnCount = 16
             .CellBorderStyle = TableLayoutPanelCellBorderStyle.None
 
+            For Each oldLabel As Control In .Controls.Cast(Of Control)().ToList()
+                oldLabel.Dispose()
+            Next
+            .RowStyles.Clear()
+            .ColumnStyles.Clear()
+
             .RowStyles.Add(New RowStyle(SizeType.Percent, 100))
 
             For i As Integer = 0 To 15      ' add rack disp label
@@ -1330,7 +1348,7 @@ Module DeckDisplay
                 ' the last position of the cluster's last rack.
                 RackStartIndex = deckGroupToSet.EndRack
                 RackIndex = RackStartIndex
-                tubePos = deckGroupToSet.StartPos - 1
+                tubePos = deckGroupToSet.EndPos
 
                 ' extend the end forwards to include all objects from the rack cluster
                 ' that belong to a group that were bypassed in sampling
@@ -1488,7 +1506,7 @@ Module DeckDisplay
         For i = refRackIndex - 1 To 0 Step -1 ' 'start spanning from current rack
             ' if the rack has been removed from deck objects leftover
             ' So check to see if the position is also -1
-            If (Not IsNothing(racks(i))) AndAlso (racks(i).Position > -1) And racks(i).ClusterNo > -1 Then
+            If (Not IsNothing(racks(i))) AndAlso (racks(i).Position > -1) AndAlso racks(i).ClusterNo > -1 Then
                 'should be careful here can be a rack position 0 if this is a multi span rack
                 ' 12.8.2017
                 Return i
