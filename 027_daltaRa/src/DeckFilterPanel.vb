@@ -50,7 +50,7 @@ Public Class DeckFilterPanel
         If controlSpacing < sn(1) Then controlSpacing = sn(1)
 
         Dim filterCount As Integer = gRackClasses.Count
-        If filterCount < 0 Then filterCount = 1
+        If filterCount < 1 Then filterCount = 1
         ReDim FiltersFailCount(filterCount - 1)
 
         For N = 0 To filterCount - 1
@@ -89,7 +89,7 @@ Public Class DeckFilterPanel
         Dim accessoriesFilter As DeckFilter
         Dim resetButton As but_SimpleButton
 
-        If gRackClasses.Count > 0 Then
+        If filterCount > 0 Then
             ' Each rack class starts with a single 0 entry for the favourites filter.
             int_FilterData.Add(New List(Of List(Of Integer)))
 
@@ -114,7 +114,7 @@ Public Class DeckFilterPanel
 
         pushControl(favouritesFilter)
 
-        If gRackClasses.Count > 0 Then
+        If filterCount > 0 Then
             str_FilterData.Add(New List(Of List(Of String)))
 
             For N = 0 To gRackClasses.Count - 1
@@ -129,7 +129,7 @@ Public Class DeckFilterPanel
 
         pushControl(assayFilter)
 
-        If gRackClasses.Count > 0 Then
+        If filterCount > 0 Then
             sng_FilterData.Add(New List(Of List(Of Single)))
 
             For N = 0 To gRackClasses.Count - 1
@@ -150,12 +150,12 @@ Public Class DeckFilterPanel
 
         pushControl(volumeFilter)
 
-        If gRackClasses.Count > 0 Then
+        If filterCount > 0 Then
             str_FilterData.Add(New List(Of List(Of String)))
             For N = 0 To gRackClasses.Count - 1
-                ' Rack classes with no Type add no entry, so this list can be shorter than
-                ' gRackClasses. Empty pieces are dropped, so "A,,B" gives {"A", "B"}.
-                If Not IsNothing(gRackClasses(N).Type) Then str_FilterData(str_FilterData.Count - 1).Add(gRackClasses(N).Type.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList())
+                ' Rack classes with no Type get an empty list, so entry N stays aligned with
+                ' rack class N. Empty pieces are dropped, so "A,,B" gives {"A", "B"}.
+                If Not IsNothing(gRackClasses(N).Type) Then str_FilterData(str_FilterData.Count - 1).Add(gRackClasses(N).Type.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).ToList()) Else str_FilterData(str_FilterData.Count - 1).Add(New List(Of String))
             Next
         End If
 
