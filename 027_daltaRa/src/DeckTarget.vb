@@ -158,11 +158,11 @@ Friend Module DeckTarget
 
     End Sub
     ''' <summary>
-    ''' Returns at once if the value equals the stored TargetDiameter. A hidden target keeps its old
+    ''' Returns at once if the scaled value equals the stored TargetDiameter. A hidden target keeps its old
     ''' size.
     ''' </summary>
     Public Sub ChangeTargetDiameter(NewDiameter As Integer)
-        If NewDiameter = wr.Target.TargetDiameter Then Return
+        If AdjustTargetDiameter(NewDiameter) = wr.Target.TargetDiameter Then Return
         If wr.Target.Visible Then
             wr.Target.TargetDiameter = AdjustTargetDiameter(NewDiameter)
             wr.Target.Left = T_X - CInt(wr.Target.Width / 2) + targetOffset + graphic_XOffset
@@ -246,12 +246,14 @@ Friend Module DeckTarget
             With wr.Target
                 ' Centre is placed at the origin and Pos is zeroed to match, so the next
                 ' Move_Topview measures from 0,0.
-                .Top = (0 - (.Height / 2) - targetOffset)
+                .Top = (0 - (.Height / 2) + targetOffset + graphic_YOffset)
                 .Pos_Y = 0
-                .Left = (0 - (.Width / 2) - targetOffset)
+                .Left = (0 - (.Width / 2) + targetOffset + graphic_XOffset)
                 .Pos_X = 0
+                T_X = 0
+                T_Y = 0
             End With
-            ChangeTargetDiameter(wr.Target.TargetDiameter)
+            ChangeTargetDiameter(diameter)
 
 
             ' With lines off, the line controls are not created.
