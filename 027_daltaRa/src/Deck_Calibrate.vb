@@ -715,7 +715,7 @@ Public Class Deck_Calibrate
             .Left = SysTools.sn(1)
             .ReadOnly = True
             .Visible = True
-            .Width = pnlCalibData.Width - Me.Left * 2 - SysTools.sn(2)
+            .Width = pnlCalibData.Width - .Left * 2 - SysTools.sn(2)
             .Top = pnlSerialNoHeader.Top + pnlSerialNoHeader.Height + SysTools.sn(1)
         End With
 
@@ -2047,9 +2047,9 @@ Public Class Deck_Calibrate
             If daltaRaSampler.Instance.GetInstrumentSerialNumber() <> SerialNo.Text Then
                 daltaRaSampler.Instance.WriteSysSerialNo(SerialNo.Text)
             End If
-            ' A value that fails to convert jumps to the Catch before SaveCalibData runs. Fields
-            ' assigned earlier in this list stay changed in Calibration.Instance, but nothing is
-            ' saved to the instrument.
+            ' A value that fails to convert jumps to the Catch before SaveCalibData runs. The
+            ' Catch reloads the stored values into Calibration.Instance, and nothing is saved to
+            ' the instrument.
             Calibration.Instance.XOffset = CSng(CalDat(enumCalib_Data.X_Offset).Text)
             Calibration.Instance.XGrad = CSng(CalDat(enumCalib_Data.X_Grad).Text)
             Calibration.Instance.YOffset = CSng(CalDat(enumCalib_Data.Y_Offset).Text)
@@ -2065,13 +2065,23 @@ Public Class Deck_Calibrate
             Calibration.Instance.Bumper_Offset = CSng(CalDat(enumCalib_Data.Bumper_Offset).Text)
             Calibration.Instance.Rotate_Offset = CSng(CalDat(enumCalib_Data.Rotate_Offset).Text)
             Calibration.Instance.ToolRackOffset_X = CSng(CalDat(enumCalib_Data.ToolRackOffset_X).Text)
-            ' CSng needs plain digits here, so the box must hold the raw YYMMDD number, not the
-            ' formatted "MMM dd, 20yy" or "NA" text. Six digits fit exactly in a Single, which is
-            ' exact up to 16,777,216.
-            Calibration.Instance.Calib_Date = CSng(CalDat(enumCalib_Data.Calib_Date).Text)
+            ' When the box still shows the formatted text of the stored date, that date is kept.
+            ' Otherwise CSng needs plain digits, so the box must hold the raw YYMMDD number. Six
+            ' digits fit exactly in a Single, which is exact up to 16,777,216.
+            If CalDat(enumCalib_Data.Calib_Date).Text <> FormatCalibDate(Calibration.Instance.Calib_Date.ToString()) Then
+                Calibration.Instance.Calib_Date = CSng(CalDat(enumCalib_Data.Calib_Date).Text)
+            End If
             Calibration.Instance.SaveCalibData()
         Catch ex As Exception
-            ' Any failure leaves the form silently, with no message and no save.
+            ' Any failure reloads the stored values and tells the user, with no save.
+            DebugHelper.WriteDebugError(ex)
+            Try
+                Calibration.Instance.LoadCalibData(True)
+            Catch reloadEx As Exception
+                DebugHelper.WriteDebugError(reloadEx)
+            End Try
+            FrmDialog.DisplayMessage("Could not write calibration data to the daltaRa" & vbCrLf & ex.Message)
+            FrmDialog.ShowDialog(Me)
             Exit Sub
         End Try
 
@@ -2146,12 +2156,14 @@ Public Class Deck_Calibrate
                 If Not daltaRa.Sampler.daltaRaSampler.Instance.IsConnected Then
                     Dim ReturnVal As Integer = RunCommands.ConnectToDaltara(True, True, False, True, True, True)
                     If ReturnVal = CalibLoad.Failed Then
+                        ResetCalibrateStart(sender)
                         Exit Sub
                     End If
                 End If
                 SysTools.WaitDisplay(Me, False)
                 Dim calRtn As CalibLoad = DirectCast(daltaRa.Sampler.Calibration.Instance, daltaRa.Sampler.Calibration).LoadCalibData()
                 If calRtn = CalibLoad.Failed Then
+                    ResetCalibrateStart(sender)
                     Exit Sub
                 End If
 
@@ -2183,9 +2195,9 @@ Public Class Deck_Calibrate
                 Dim instruction As String = ""
                 Dim ctp As DeckCalibration = New DeckCalibration
                 ' Repeats until the probe is detected. Each pass first asks the user to fit it and
-                ' then runs Init_R. ctp is reused across passes and is disposed only once the
-                ' probe is found. In demo mode the probe is marked as installed and the loop ends
-                ' at once.
+                ' then runs Init_R. ctp is reused across passes and is disposed once the probe is
+                ' found or the loop is left. In demo mode the probe is marked as installed and the
+                ' loop ends at once.
                 Do
                     CalibMode = Calib_Mode.None
                     If daltaRaSampler.Instance.ProbeInstalled <> daltaRaSampler.ProbeInstall.Yes Then
@@ -2196,10 +2208,12 @@ Public Class Deck_Calibrate
                         FrmDialog.DisplayFixedMsg(Me, pnl.Left, pnl.Top + pnl.Height + SysTools.sn(9), pnl.Width, SysTools.sn(150), instruction, "Cancel|Ok", ContentAlignment.TopCenter, False, btnReturn)
                         FrmDialog.ShowDialog(Me)
                         If Msg.dialogReply = Windows.Forms.DialogResult.Cancel Then
+                            ctp.Dispose()
                             ExitCalib()
                             Exit Sub
                         End If
                         If Not ctp.Init_R(True, True) Then
+                            ctp.Dispose()
                             ExitCalib()
                             Exit Sub
                         End If
@@ -2213,6 +2227,7 @@ Public Class Deck_Calibrate
                     but_Calibrate.Enabled = False
                     If Mode.IsDemo Then
                         daltaRaSampler.Instance.ProbeInstalled = daltaRaSampler.ProbeInstall.Yes
+                        If ctp IsNot Nothing Then ctp.Dispose()
                         Exit Do
                     End If
                 Loop While ProbeIsFitted = False
@@ -2249,6 +2264,16 @@ Public Class Deck_Calibrate
             _commandLogsService.WriteToCommandLogsCSVFile()
 
         End If
+    End Sub
+
+    Private Sub ResetCalibrateStart(sender As but_SimpleButton)
+        SysTools.WaitDisplay(Me, False)
+        Header_New.HeaderButtons_Enabled(True, but_back_new, but_help_new, but_user_new, but_bat_new, but_settings_new)
+        AxisButtons_Locked(False)
+        CalibMode = Calib_Mode.Start
+        sender.Text = "Calibrate Deck"
+        sender.Tag = "Start"
+        sender.Enabled = True
     End Sub
 
     Private Function checkCalibPostInstallation(testingPoints As Boolean) As Boolean
@@ -2438,6 +2463,7 @@ Public Class Deck_Calibrate
                 End If
                 daltaRa.Sampler.daltaRaSampler.Instance.GetStatus(True)
                 If Not daltaRa.Sampler.daltaRaSampler.Instance.IsInitialized Then
+                    ExitTesting()
                     Exit Sub
                 End If
                 daltaRa.Commands.CommandBase.ProcessMode = EnumProcessMode.Verbose
@@ -2449,6 +2475,7 @@ Public Class Deck_Calibrate
                 ' tested. Init_R raises the piercer before each prompt. checkingProbeInCalibration
                 ' must be cleared on every way out of this loop.
                 Do
+                    If IsNothing(ctp) Then ctp = New DeckCalibration
                     If daltaRaSampler.Instance.ProbeInstalled <> daltaRaSampler.ProbeInstall.No Then
                         Dim pnl As pnl_SimplePanel = DeckSpace
                         instruction = "Ensure Calibration Probe is removed to Test the calibration Points"
@@ -2492,8 +2519,15 @@ Public Class Deck_Calibrate
                 MoveCommands.Instance.MultiMove(-1000, -1000, -1000, -1000, 0, Speed.Z, , , , , , , , , , , , , , 0, , 0, "All", daltaRaSampler.FootMoveMode.CentreOfRotate)
 
             End If
-        Catch
-            but_Calibrate.Enabled = False
+        Catch ex As Exception
+            DebugHelper.WriteDebugError(ex)
+            AppGlobals.BumperVars.checkingProbeInCalibration = False
+            Messages.DispMsg("Test Calib Points halted due to the following" & System.Environment.NewLine & "Fault: " & ex.Message, "OK", Me)
+            Try
+                ExitTesting()
+            Catch exitEx As Exception
+                DebugHelper.WriteDebugError(exitEx)
+            End Try
 
         End Try
         but_Calibrate.Enabled = False
@@ -2524,11 +2558,13 @@ Public Class Deck_Calibrate
         Transition.fade_in(DirectCast(Me, Form), 3)
         Me.BringToFront()
         ' Header buttons stay disabled for the whole guided setup. The Finally re-enables them
-        ' even when ShowMessages throws, and that exception is swallowed.
+        ' even when ShowMessages throws, and that exception is logged and shown.
         Try
             Header_New.HeaderButtons_Enabled(False, but_back_new, but_help_new, but_user_new, but_bat_new, but_settings_new)
             ShowMessages()
         Catch ex As Exception
+            DebugHelper.WriteDebugError(ex)
+            Messages.DispMsg("Could not complete loading the calibration screen" & System.Environment.NewLine & ex.Message, "OK", Me)
 
         Finally
             Header_New.HeaderButtons_Enabled(True, but_back_new, but_help_new, but_user_new, but_bat_new, but_settings_new)
