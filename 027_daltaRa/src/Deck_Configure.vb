@@ -328,7 +328,9 @@ Public Class Deck_Configure
 
                     pnlInstalledRack(startMat).BackgroundImageLayout = ImageLayout.Stretch
                     Dim imgPath As String = Images.Rack_Image(MyRckCls, Images.Rack_View.Top)
-                    pnlInstalledRack(startMat).BackgroundImage = Images.SetBitmap(System.Drawing.Image.FromFile(imgPath), rackColorTransparent)
+                    Using srcImage As Image = System.Drawing.Image.FromFile(imgPath)
+                        pnlInstalledRack(startMat).BackgroundImage = Images.SetBitmap(srcImage, rackColorTransparent)
+                    End Using
                     Deck.Controls.Add(pnlInstalledRack(startMat), startMat, 0)
                     Deck.SetColumnSpan(pnlInstalledRack(startMat), endMat - startMat + 1)
                     pnlInstalledRack(startMat).Visible = True
@@ -454,6 +456,7 @@ Public Class Deck_Configure
         Dim DeckPos As Integer = 0
         Dim RackID As Integer = 0
 
+        DisposeAvailableControls()
         pnlAvailableRack = Nothing
         ' Setting the array to Nothing first means ReDim Preserve keeps nothing, so each load
         ' starts with fresh all-Nothing arrays sized to the class list.
@@ -537,6 +540,8 @@ Public Class Deck_Configure
                         Dim imgPath = Images.Rack_Image(gRackClasses(RackClassPos), Images.Rack_View.Top)
                         If imgPath = "" Then
                             'just continue
+                            .Dispose()
+                            pnlAvailableRack(RackPos) = Nothing
                             RackPos = RackPos + 1
                             Continue For
                         End If
@@ -546,6 +551,8 @@ Public Class Deck_Configure
                             rackImage = rackImages(imgPath)
                         Else
                             'also just continue
+                            .Dispose()
+                            pnlAvailableRack(RackPos) = Nothing
                             RackPos = RackPos + 1
                             Continue For
                         End If
@@ -680,9 +687,15 @@ Public Class Deck_Configure
                     Dim rackpanel As pnl_DragPanel = CType(o.Tag, pnl_DragPanel)
                     If Not IsNothing(rackpanel.Tag) Then
                         Dim RackData As Rack_Info.Rack_Data = CType(rackpanel.Tag, Rack_Info.Rack_Data)
-                        If savedFavRacks.ContainsKey(RackData.ClassID) Then
-                            ' Toggling flips the mark, so this relies on the rack not yet being
-                            ' marked when the saved list is applied.
+                        Dim favIdx As Integer = pnl_DeckFilterPanel.favouritesIndex
+                        Dim alreadyMarked As Boolean = favIdx >= 0 AndAlso favIdx < pnl_DeckFilterPanel.list_DeckFilters.Count - 1 AndAlso _
+                            pnl_DeckFilterPanel.list_DeckFilters(favIdx).filterData(RackData.Index)(0) >= 1
+                        If alreadyMarked Then
+                            pnl_DeckFilterPanel.list_DeckFilters(favIdx).filterData(RackData.Index)(0) = 0
+                        End If
+                        If alreadyMarked OrElse savedFavRacks.ContainsKey(RackData.ClassID) Then
+                            ' Toggling flips the mark, so a flag still set from an earlier load
+                            ' is cleared first and the toggle sets it again with its mark shown.
                             ToggleFavouriteRack(o, EventArgs.Empty)
                         End If
                     End If
@@ -703,6 +716,35 @@ Public Class Deck_Configure
         Catch ex As Exception
         End Try
 
+    End Sub
+
+    Private Sub DisposeAvailableControls()
+        If pnlAvailableRack IsNot Nothing Then
+            For Each p As pnl_DragPanel In pnlAvailableRack
+                If p IsNot Nothing Then
+                    If p.BackgroundImage IsNot Nothing Then p.BackgroundImage.Dispose()
+                    p.Dispose()
+                End If
+            Next
+        End If
+        If lblAvailableRack IsNot Nothing Then
+            For Each l As Label In lblAvailableRack
+                If l IsNot Nothing Then l.Dispose()
+            Next
+        End If
+        If pnlFavouriteRack IsNot Nothing Then
+            For Each f As pnl_SimplePanel In pnlFavouriteRack
+                If f IsNot Nothing Then
+                    If f.BackgroundImage IsNot Nothing AndAlso f.BackgroundImage IsNot favNoIconBitmap Then f.BackgroundImage.Dispose()
+                    f.Dispose()
+                End If
+            Next
+        End If
+        If pnlFavouriteRack_Padding IsNot Nothing Then
+            For Each pd As pnl_SimplePanel In pnlFavouriteRack_Padding
+                If pd IsNot Nothing Then pd.Dispose()
+            Next
+        End If
     End Sub
 
     Private Sub ScrollpanelText(ByVal text As String)
@@ -972,7 +1014,9 @@ Public Class Deck_Configure
             ' Index is the class position set in LoadAvailableRacks, which is why it can index
             ' gRackClasses directly.
             Dim imgPath As String = Images.Rack_Image(gRackClasses(RackIDIndex), Images.Rack_View.Top)
-            RackBackImage = Images.SetBitmap(System.Drawing.Image.FromFile(imgPath), rackColorTransparent)
+            Using srcImage As Image = System.Drawing.Image.FromFile(imgPath)
+                RackBackImage = Images.SetBitmap(srcImage, rackColorTransparent)
+            End Using
             MoveMode = eMoveMode.AvailableRacks
             ScrollpanelText(UofW.RackClasses.GetSingle(MyRackData.ClassID).Name & " (" & UofW.RackClasses.GetSingle(MyRackData.ClassID).Description & ")")
 
@@ -1171,6 +1215,8 @@ Public Class Deck_Configure
 
         If clashPoint = False Then
             frmMATPos.deckBox.Visible = False
+            Prevstartcol = -1
+            Prevendcol = -1
             CanLoad = False
         End If
 
@@ -1251,7 +1297,9 @@ Public Class Deck_Configure
                 ' RackIDIndex is the class position here, and the image is read from file rather
                 ' than from imageCache.
                 Dim imgPath As String = Images.Rack_Image(gRackClasses(RackIDIndex), Images.Rack_View.Top)
-                pnlInstalledRack(startMat).BackgroundImage = Images.SetBitmap(System.Drawing.Image.FromFile(imgPath), rackColorTransparent)
+                Using srcImage As Image = System.Drawing.Image.FromFile(imgPath)
+                    pnlInstalledRack(startMat).BackgroundImage = Images.SetBitmap(srcImage, rackColorTransparent)
+                End Using
             End If
 
             pnlInstalledRack(startMat).Visible = True
@@ -1602,8 +1650,9 @@ Public Class Deck_Configure
             If restrictedMats(e.Column) = Restriction.Interference Then
                 e.Graphics.FillRectangle(Brushes.DarkRed, e.CellBounds)
             Else
-                Dim b As New SolidBrush(Color.FromArgb(40, 40, 40))
-                e.Graphics.FillRectangle(b, e.CellBounds)
+                Using b As New SolidBrush(Color.FromArgb(40, 40, 40))
+                    e.Graphics.FillRectangle(b, e.CellBounds)
+                End Using
             End If
         End If
     End Sub
