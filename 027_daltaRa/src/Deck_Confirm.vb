@@ -218,9 +218,13 @@ Public Class Deck_Confirm
 
             DrawVortexMixerMsg()
 
-            ' pnlWarn must exist here, and it is created only by ShowTheWarning when show_Warning
-            ' is True. The deck sits 5 pixels below the warning panel.
-            DeckHolder.Top = pnlWarn.Top + pnlWarn.Height + sn(5)
+            ' pnlWarn is created only by ShowTheWarning when show_Warning is True. The deck sits
+            ' 5 pixels below the warning panel, or below the frame top when there is none.
+            If IsNothing(pnlWarn) Then
+                DeckHolder.Top = Skin.Background.FramePos_top + Skin.Background.Frame_BorderWidth + sn(5)
+            Else
+                DeckHolder.Top = pnlWarn.Top + pnlWarn.Height + sn(5)
+            End If
             DeckHolder.Left = Skin.Background.FramePos_left + Skin.Background.Frame_BorderWidth + sn(5)
 
             ' Order matters. ShowToolList sizes itself from DeckHolder and GroupDisplayHolder, so
@@ -797,7 +801,7 @@ Public Class Deck_Confirm
         Dim toolalreadyused As Boolean = False
         Dim tempTool As daltaRa.Database.DbTool = Nothing
         For i = 0 To Declarations.ActiveWorkFlow.TaskGroups.Count - 1
-            If RunCommands.BarcodeGripperRequired(Declarations.ActiveWorkFlow) Then
+            If i = 0 AndAlso RunCommands.BarcodeGripperRequired(Declarations.ActiveWorkFlow) Then
                 tempTool = RunCommands.GetBarcodeGripperTool(Declarations.ActiveWorkFlow)
 
                 toolcount += 1
@@ -1470,7 +1474,7 @@ Public Class Deck_Confirm
 
     Private Sub SetToolListArrows(topbut As Integer, NoOfVisibleButs As Integer, Totalbuts As Integer)
         ' The arrows are hidden when all tools fit in the window.
-        If Totalbuts > NoOfVisibleButs Then
+        If Totalbuts >= NoOfVisibleButs Then
             ToolUpArrow.Visible = True
             ToolDwnArrow.Visible = True
         Else
@@ -1834,7 +1838,7 @@ Public Class Deck_Confirm
         If sender.GetType Is GetType(but_TubeButton) Then
             RackPos = CInt(CType(sender, but_TubeButton).Parent.Tag)
         ElseIf sender.GetType Is GetType(pnl_SimplePanel) Then
-            If CType(sender, pnl_SimplePanel).Tag = Nothing Then Exit Sub
+            If IsNothing(CType(sender, pnl_SimplePanel).Tag) Then Exit Sub
             RackPos = CInt(CType(sender, pnl_SimplePanel).Tag)
         End If
 
@@ -2178,7 +2182,7 @@ Public Class Deck_Confirm
             pnlGroupInfo.Text = Declarations.ActiveWorkFlow.DeckGroups(SelectedViewGroup).Description
         End If
 
-        For Ind = 0 To DeckGroupWhereUsed(SelectedViewGroup).Count - 1
+        For Ind = 1 To DeckGroupWhereUsed(SelectedViewGroup).Count - 1
             If DeckGroupWhereUsed(SelectedViewGroup)(Ind) > String.Empty Then
                 pnlGroupInfo.AuxText &= DeckGroupWhereUsed(SelectedViewGroup)(Ind) & vbCrLf
             End If
@@ -2269,6 +2273,7 @@ Public Class Deck_Confirm
     ''' </summary>
     Private Sub GenTimer_Tick(sender As Object, e As EventArgs) Handles GenTimer.Tick
         ShowDesc(RackDescActive, False)
+        RackDescActive = -1
         GenTimer.Enabled = False
     End Sub
 
@@ -2366,6 +2371,7 @@ Public Class Deck_Confirm
                         If Common.Msg.dialogReply <> DialogResult.OK Then
                             Me.Close()
                             Me.Dispose()
+                            Exit Sub
                         End If
                     End If
 
