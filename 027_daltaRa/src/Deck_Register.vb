@@ -449,8 +449,10 @@ Public Class Deck_Register
                 End If
                 EnterToolname(tName)  'This writes the chosen tool into the edit box ToolName
 
-                ' This records the offered name tName, before the keyboard result is checked.
-                _auditTrailsService.AddAuditEvent("Tool Resources", BusinessLayer.AuditTrails.EnumAuditEventLabel.ToolCreated.ToString, serialNo, tName)
+                ' This records the accepted name only when EnterToolname found it unique.
+                If ToolRegBut.Tag.ToString() = "ToolReg" Then
+                    _auditTrailsService.AddAuditEvent("Tool Resources", BusinessLayer.AuditTrails.EnumAuditEventLabel.ToolCreated.ToString, serialNo, Toolname.Text)
+                End If
 
             Case "ToolReg"
                 'Register an existing Tool
