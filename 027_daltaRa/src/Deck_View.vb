@@ -193,7 +193,7 @@ Public Class Deck_View
 
             ' A new run starts unless this rack begins where the previous one ended. Position 2
             ' with span 2 sets nextpos to 4.
-            If Index = 1 Or Not RPos = nextpos Then
+            If Index = 0 Or Not RPos = nextpos Then
                 mIndex += 1
                 counter = 0
 
