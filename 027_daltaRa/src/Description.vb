@@ -507,7 +507,7 @@ Public Class Description
                             ' Info is always buried data in the summary so it doesn't interfer with the lines
                             _Desc += "\par\pard\f0\li360\cf3\i\b0\fs" & sn(15).ToString & " " & Str & " \li0\i0\fs" & sn(24).ToString & "\pard"
                         Else
-                            _Desc += "\par\pard\f0\li360\cf2\i0\b0 " & Msg & " \li0"
+                            _Desc += "\par\pard\f0\li360\cf2\i0\b0 " & Msg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}") & " \li0"
                         End If
                     End If
                 Next
@@ -633,6 +633,7 @@ Public Class Description
         '--------------------------------------------------------------------------------
         ' Function to format the data into an RTF description
         '--------------------------------------------------------------------------------
+        If Not IsNothing(mRtfPrint) Then mRtfPrint.Dispose()
         mRtfPrint = New RTFForm
         mRtfPrint.SettingUp = True
         mRtfPrint.Visible = False
@@ -673,7 +674,7 @@ Public Class Description
                     '       Get the details of the task
                     Dim ln = thisTask.Tasks.Item(tasklistindex)
                     If (thisTask.Tasks.Count - 1 > 0) Then
-                        _Desc += "\par\par\pard\cf2\ul\b\i0\f0\fs24" & (groupind + 1).ToString & Helpers.GetSequentialTaskLetter(tasklistindex) & "  " & ln.Name & "\b0\ul0"
+                        _Desc += "\par\par\pard\cf2\ul\b\i0\f0\fs24 " & (groupind + 1).ToString & Helpers.GetSequentialTaskLetter(tasklistindex) & "  " & ln.Name & "\b0\ul0"
                     Else
                         _Desc += "\par\par\pard\cf2\ul\b\i0\f0\fs24 " & (groupind + 1).ToString & "  " & ln.Name & "\b0\ul0"
                     End If
@@ -744,6 +745,7 @@ Public Class Description
         ' DrawLines runs again after every zoom click.
         For i = 0 To NoOfLines
             mLines(i).Visible = False
+            mLines(i).Dispose()
             mLines(i) = Nothing
         Next
         NoOfLines = -1
@@ -752,9 +754,9 @@ Public Class Description
         Dim FindString As String = ":-"
         Do
             ' Each search starts five characters past the previous hit. The first search starts at
-            ' index 4, because nop begins at -1. A hit at index 0 ends the loop, so a ":-" marker
+            ' index 0, because nop begins at -1. A hit at index 0 ends the loop, so a ":-" marker
             ' must never be the very first character.
-            nop = mRtfDialog.Find(FindString, nop + 5, RichTextBoxFinds.WholeWord)
+            nop = mRtfDialog.Find(FindString, If(nop < 0, 0, nop + 5), RichTextBoxFinds.WholeWord)
 
             If nop > 0 Then
 
@@ -841,7 +843,7 @@ Public Class Description
 
                     If InStr(FullFindTxt, ",") > 0 Then ' Tis is input group
                         ' Indices are parsed with CInt. Text that is not a number raises an
-                        ' exception, and the empty Catch ends the whole pass without a message.
+                        ' exception, and the Catch logs it and ends the whole pass.
                         If Authority.IsAuthorised(EnumPermission.Operator) Then
                             WholeTextSplit = Split(WholeTag, ",")
                             wf_GroupIndex = CInt(WholeTextSplit(1))
@@ -851,6 +853,7 @@ Public Class Description
                             FindText = WholeTextSplit(0)
                             insertText = ""
                         Else
+                            WholeTextSplit = Split(WholeTag, ",")
                             FindText = WholeTextSplit(0)
                             ReplaceText = WholeTag
                             FullReplaceText = ReplaceText
@@ -865,6 +868,8 @@ Public Class Description
                         newcode = False
 
                     End If
+                Else
+                    Exit Sub
                 End If
                 ' always check for input / output / Reagent group
                 Dim IndxStart As Integer = InStr(FindText, "[")
@@ -980,6 +985,7 @@ Public Class Description
                 End If
             Loop
         Catch ex As Exception
+            DebugHelper.WriteDebugError(ex)
         End Try
     End Sub
 
