@@ -74,11 +74,10 @@ Partial Public Class Editor_Workflow
                         'UnHighlight previous taskgroup button
                         HighlightTaskGroup(SystemSettings.Prev_ActiveEditGroup, False)
                     End If
-                    Task(Taskgroup).BorderShow = True
-                    ' Both Taskgroup and Prev_ActiveEditGroup must be valid Task indexes here,
-                    ' because this runs before the >= 0 checks. Any exception ends the method in
-                    ' the empty Catch, so the new group is then not highlighted or locked.
-                    Task(SystemSettings.Prev_ActiveEditGroup).ColorFillSolid = Skin.Editor.TaskGroup
+                    If Taskgroup >= 0 Then Task(Taskgroup).BorderShow = True
+                    ' Each of these two lines is skipped when its index is -1. Any exception ends
+                    ' the method in the empty Catch, so the new group is then not highlighted or locked.
+                    If SystemSettings.Prev_ActiveEditGroup >= 0 Then Task(SystemSettings.Prev_ActiveEditGroup).ColorFillSolid = Skin.Editor.TaskGroup
                     If Taskgroup >= 0 Then
                         Dim a As Integer = SysGroupData.Item(Taskgroup).MaxTasks
                         ' A re-selection made while editing uses the SelectedEdit colours.
@@ -538,9 +537,11 @@ Partial Public Class Editor_Workflow
                 ' Old category panels are hidden and released before the list is built again.
                 For i As Integer = 0 To pnlTasks.Count - 1
                     pnlTasks(i).Visible = False
-                    pnlTasks(i) = Nothing
+                    pnlTasks(i).Dispose()
                 Next
                 pnlTasks.Clear()
+                categories.Clear()
+                categoryOrder.Clear()
                 For j As Integer = 0 To tasks.Count - 1
                     foundBefore = False
                     ' Hidden tasks are skipped completely, so a category whose tasks are all
@@ -569,6 +570,7 @@ Partial Public Class Editor_Workflow
             End If
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message, "Task List", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
