@@ -79,7 +79,7 @@ Public Module Editor
         If IsEmptyList(deckGroups) Then Exit Function
         Try
             ' Starts at 1, so the entry at index 0 is never cleared here.
-            For i As Integer = 1 To EditWorkFlow.DeckGroups.Count - 1
+            For i As Integer = 1 To deckGroups.Count - 1
                 If Not IsNothing(deckGroups.Item(i)) Then
                     deckGroups.Item(i).IsUsed = False
                 End If
@@ -621,7 +621,7 @@ Public Module Editor
             Next
 
             ' MaxTasks is inclusive, so the last task of the group is included in the search.
-            For i = ReturnCombinedGroups.StartTask To SysGroupData(Group).MaxTasks
+            For i = System.Math.Max(ReturnCombinedGroups.StartTask, 0) To SysGroupData(Group).MaxTasks
                 If EditWorkFlow.TaskGroups(Group).Tasks(i).CommonTool And EditWorkFlow.TaskGroups(Group).Tasks.Item(i).OutputGroupIndex > -1 Then
                     ReturnCombinedGroups.EndTask = i
                     Exit For
@@ -948,6 +948,10 @@ Public Module Editor
                     rNum = DeckDisplay.GetNextRackIndex(rNum)
                     If rNum = -1 Then Exit Do
                     pNum = 0
+                    rx = SystemSettings.RackDatum_X(racks(rNum).Position)
+                    ry = SystemSettings.RackDatum_Y(racks(rNum).Position)
+                    rOffx = racks(rNum).RackClass.OffsetX
+                    rOffy = racks(rNum).RackClass.OffsetY
                 End If
                 cnt += 1
 
@@ -999,8 +1003,10 @@ Public Module Editor
 
 
                 For i = 0 To num
-                    If i > deckGroup.DeckObjects.Count - 1 OrElse IsNothing(deckGroup.DeckObjects(i)) Then
+                    If i > deckGroup.DeckObjects.Count - 1 Then
                         deckGroup.DeckObjects.Insert(i, New wfObj)
+                    ElseIf IsNothing(deckGroup.DeckObjects(i)) Then
+                        deckGroup.DeckObjects(i) = New wfObj
                     End If
                 Next
                 Try
@@ -1060,11 +1066,11 @@ Public Module Editor
     Public Function ToolsExist(ByVal toolType As Tool_List) As Boolean
         Select Case toolType
             Case daltaRa.Tool_List.Registered
-                If Not IsNothing(WF_Tools) And WF_Tools.Count > 0 Then
+                If Not IsNothing(WF_Tools) AndAlso WF_Tools.Count > 0 Then
                     Return True
                 End If
             Case daltaRa.Tool_List.Scanned
-                If Not IsNothing(WF_Tools) And WF_Tools.Count > 0 Then
+                If Not IsNothing(WF_Tools) AndAlso WF_Tools.Count > 0 Then
                     For i As Integer = 0 To WF_Tools.Count - 1
                         If WF_Tools.Item(i).ParkPosition <> -1 Then
                             Return True
@@ -1072,7 +1078,7 @@ Public Module Editor
                     Next
                 End If
             Case daltaRa.Tool_List.Workflow
-                If Not IsNothing(WF_Tools) And WF_Tools.Count > 0 Then
+                If Not IsNothing(WF_Tools) AndAlso WF_Tools.Count > 0 Then
                     For i As Integer = 0 To WF_Tools.Count - 1
                         If WF_Tools.Item(i).IsUsed Then
                             Return True
@@ -1085,8 +1091,8 @@ Public Module Editor
 
     Public Function ToolsExistfromDB(ByVal toolType As Tool_List) As Boolean
         Dim toolList As List(Of DbTool) = CreateToolList(toolType)
-        Dim rvalue As Boolean = toolList.Count > 0
-        toolList.Clear()
+        Dim rvalue As Boolean = Not IsNothing(toolList) AndAlso toolList.Count > 0
+        If Not IsNothing(toolList) Then toolList.Clear()
         Return rvalue
     End Function
 
@@ -1132,7 +1138,7 @@ Public Module Editor
     ''' </summary>
     Public Sub SetRacksUsed(ByVal wf As wfWorkflow, ByVal racks As List(Of DbRack))
         For i As Integer = 0 To 15
-            racks(i).IsUsedByWorkflow = False
+            If Not IsNothing(racks(i)) Then racks(i).IsUsedByWorkflow = False
         Next
 
         For i As Integer = 0 To wf.DeckGroups.Count - 1
