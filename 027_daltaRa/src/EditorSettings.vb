@@ -702,11 +702,11 @@ Module EditorSettings
             Else
                 category = setting.Category
             End If
-            ' Exit Sub ends the whole draw, not just this category. Settings that sort after it
-            ' are not drawn, and the arrow update at the end is skipped.
+            ' Continue For skips only the settings of this category. Settings that sort after it
+            ' are still drawn, and the arrow update at the end still runs.
             If category = "User Accounts / 21 CFR Part 11" Then
                 If Not Data.Authority.IsAuthorised(EnumPermission.EditUserAccounts) Then
-                    Exit Sub
+                    Continue For
                 End If
             End If
 
@@ -937,7 +937,7 @@ Module EditorSettings
         ' before the next draw.
         Settings = Nothing
 
-        If IsNothing(Owner) Then SetListArrows(ListTopBut, NumberOfVisibleSettingsButs, NumberOfSettingsButs)
+        If Not IsNothing(Owner) AndAlso Not IsNothing(ListUpArrow) AndAlso Not IsNothing(ListDownArrow) Then SetListArrows(ListTopBut, NumberOfVisibleSettingsButs, NumberOfSettingsButs)
 
     End Sub
 
