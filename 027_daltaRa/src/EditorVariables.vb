@@ -93,9 +93,9 @@ Module EditorVariables
                 .Name = "List Holder Panel"
                 .Width = pnlVarsEditor.Width - sn(51.6) - .Left
                 ' Rows that fit equal the free height divided by the row pitch (button height plus
-                ' scaled spacer). VB rounds the Double when storing it in Int32, so 500 / 51 = 9.8
-                ' becomes 10, not 9.
-                VisibleVarsButs = ((SystemSettings.frmPageHeight - pnlVarsEditor.Top - .Top - CInt(Page_Menus_New.sbheight * 0.9)) / (VarsButHeight + sn(VarsSpacer)))
+                ' scaled spacer). The quotient is rounded down, so 500 / 51 = 9.8 gives 9 rows, not
+                ' 10.
+                VisibleVarsButs = CInt(Math.Floor((SystemSettings.frmPageHeight - pnlVarsEditor.Top - .Top - CInt(Page_Menus_New.sbheight * 0.9)) / (VarsButHeight + sn(VarsSpacer))))
                 ' Covers the visible rows without the spacer after the last one, then trims sn(19)
                 ' on 3:2 screens or sn(4) on others.
                 .Height = (VisibleVarsButs * (VarsButHeight + sn(VarsSpacer))) - sn(VarsSpacer) - IIf(SystemSettings.AspectRatio = "3:2", sn(19), sn(4))
@@ -188,7 +188,7 @@ Module EditorVariables
                 PrevVarsTopBut = VarsTopBut
                 ' Moves the scroll panel up so that the chosen button sits at the top edge of the
                 ' holder.
-                pnlVarsScroll.Top = -1 * (butVars(VarsTopBut).Top)
+                pnlVarsScroll.Top = -1 * VarsRowTop(VarsTopBut)
             End If
 
             SetVarsArrows(VarsTopBut)
@@ -204,7 +204,7 @@ Module EditorVariables
             If VarsTopBut > 1 Then
                 VarsTopBut = VarsTopBut - 1
                 PrevVarsTopBut = VarsTopBut
-                pnlVarsScroll.Top = -1 * (butVars(VarsTopBut).Top)
+                pnlVarsScroll.Top = -1 * VarsRowTop(VarsTopBut)
             End If
 
             SetVarsArrows(VarsTopBut)
@@ -213,6 +213,19 @@ Module EditorVariables
 
         End Try
     End Sub
+
+    Private Function VarsRowTop(ByVal row As Int32) As Int32
+        Dim count As Int32 = 0
+        For j As Int32 = 0 To Variables.Count - 1
+            Dim splitFI() As String = Variables(j).FunctionIndex.ToString.Split(".")
+            If Variables(j).DataType = EnumDataType.Header OrElse splitFI.Count = 1 _
+                OrElse splitFI(0) = "0" OrElse splitFI(1) = "0" OrElse Variables(j).IsExpanded Then
+                count = count + 1
+                If count = row Then Return butVars(j).Parent.Top + butVars(j).Top
+            End If
+        Next
+        Return 0
+    End Function
 
     Public Sub SetVarsArrows(ByVal topbut As Int32)
 
@@ -266,11 +279,11 @@ Module EditorVariables
 
                 Dim Header As Boolean = False
 
-                ' A row always counts if it is a header type, has no "." part, or its part after
-                ' the dot is "0" (for example "3" or "3.0"). A row like "3.2" counts only while it
-                ' is expanded.
+                ' A row always counts if it is a header type, has no "." part, or either part
+                ' around the dot is "0" (for example "3", "3.0" or "0.2"). A row like "3.2" counts
+                ' only while it is expanded.
                 If Variables(j).DataType = EnumDataType.Header Or splitFI.Count = 1 _
-                    Or (splitFI.Count > 1 AndAlso splitFI(1) = "0") Then
+                    Or (splitFI.Count > 1 AndAlso (splitFI(0) = "0" Or splitFI(1) = "0")) Then
                     Header = True
                 End If
 
@@ -444,8 +457,12 @@ Module EditorVariables
 
                 Dim classIndex As String = ""
                 'We need to reset the Panels
+                For Each b As but_ListButton In butVars
+                    If b IsNot Nothing Then b.Parent = Nothing
+                Next
                 For J As Int32 = 0 To pnlVars.Count - 1
                     pnlVars(J).Visible = False
+                    pnlVars(J).Dispose()
                     pnlVars(J) = Nothing
                 Next
                 pnlVars.Clear()
@@ -803,6 +820,9 @@ Module EditorVariables
             ' Returns the list to its start after a collapse, because the old offset may now lie
             ' past the end.
             pnlVarsScroll.Top = 0
+            VarsTopBut = 1
+            PrevVarsTopBut = VarsTopBut
+            SetVarsArrows(VarsTopBut)
 
         Catch ex As Exception
         End Try
