@@ -279,7 +279,7 @@ Partial Public Class Editor_Groups
     Private Sub ScrollAccReleased(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
         If SelectedGroup < 1 Then
             AccScrollreleased()
-            SetGroupArrows()
+            SetAccArrows()
         End If
     End Sub
 
