@@ -34,9 +34,8 @@ Partial Class Editor_Groups
 #Region "Scan"
 
 	Private Sub Perform_Scan(ByRef ownerForm As Form, ByVal ShowDeck As Boolean)
-		' dh takes SelectedGroup only the first time this runs for this form instance; later scans
-		' redisplay using that first stored value.
-		Static dh As Integer = SelectedGroup
+		' dh takes SelectedGroup each time this runs, so every scan redisplays the current group.
+		Dim dh As Integer = SelectedGroup
 		If SelectedGroup > 0 Then
 			SelectGroup(SelectedGroup)
 		End If
@@ -156,7 +155,9 @@ Partial Class Editor_Groups
 					sPath = Rack_Image(rack, Rack_View.Top)
 				End If
 				If Not IsNothing(sPath) And sPath <> String.Empty Then
-					InstalledRack(Index).BackgroundImage = CType(Images.SetBitmap(Image.FromFile(sPath), Declarations.rackColorTransparent), Bitmap)
+					Using srcImage As Image = Image.FromFile(sPath)
+						InstalledRack(Index).BackgroundImage = CType(Images.SetBitmap(srcImage, Declarations.rackColorTransparent), Bitmap)
+					End Using
 				End If
 
 				Dim showDimRack As Boolean = False
@@ -294,6 +295,7 @@ Partial Class Editor_Groups
 					InstalledRack(rackPos).Tag = RackData
 					RackData = Nothing
 					InstalledRack(rackPos).AuthTask = EnumPermission.CanMove
+					RemoveHandler InstalledRack(rackPos).ButCLick, AddressOf RackSelect_Click
 					AddHandler InstalledRack(rackPos).ButCLick, AddressOf RackSelect_Click
 					DeckDisplay.DrawAccObjects(Me, InstalledRack, GraphicTopViewObj, rackPos, racks(rackIndex))
 				Catch ex As Exception
