@@ -330,7 +330,7 @@ Partial Public Class Editor_Groups
         End If
 
         ' When the same group is requested again, the block above has just hidden its tubes and
-        ' this block is skipped, so the group stays hidden.
+        ' this block is skipped, so the group is toggled off.
         If prevTubeGroupViewed <> Index Then
             Rack = EditWorkFlow.DeckGroups(Index).StartRack
             Pos = EditWorkFlow.DeckGroups(Index).StartPos - 1
@@ -351,6 +351,10 @@ Partial Public Class Editor_Groups
                 End If
             Loop Until Rack = EditWorkFlow.DeckGroups(Index).EndRack And Pos = EditWorkFlow.DeckGroups(Index).EndPos
             prevTubeGroupViewed = Index
+        Else
+            prevTubeGroupViewed = 0
+            ButFunc(4).Text = "Show deck groups"
+            Return
         End If
         ' ButFunc must hold at least five buttons.
         ButFunc(4).Text = "Hide deck groups"
