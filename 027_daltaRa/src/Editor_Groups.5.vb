@@ -35,7 +35,7 @@ Partial Public Class Editor_Groups
 
                 DeckDisplay.PaintRange(Me, SelectedGroup, GraphicTopViewObj, EditWorkFlow.DeckGroups(SelectedGroup).GroupStartRack, EditWorkFlow.DeckGroups(SelectedGroup).GroupEndRack, False, Nothing)
                 Dim t As Integer = NoOfSelectedRacks
-                NoOfSelectedRacks = EditWorkFlow.DeckGroups(SelectedGroup).StartRack - EditWorkFlow.DeckGroups(SelectedGroup).EndRack + 1
+                NoOfSelectedRacks = EditWorkFlow.DeckGroups(SelectedGroup).EndRack - EditWorkFlow.DeckGroups(SelectedGroup).StartRack + 1
             End If
             UpdateButtons()
         Catch ex As Exception
@@ -396,7 +396,7 @@ Partial Public Class Editor_Groups
                                 ' set Group_End and end as last rack to have groups
                                 EditWorkFlow.DeckGroups(SelectedGroup).EndRack = prev_rackindex
                                 EditWorkFlow.DeckGroups(SelectedGroup).EndPos = EditWorkFlow.DeckGroups(SelectedGroup).EndPos
-                                EditWorkFlow.DeckGroups(SelectedGroup).GroupEndRack -= 1
+                                EditWorkFlow.DeckGroups(SelectedGroup).GroupEndRack = prev_rackindex
                                 EditWorkFlow.DeckGroups(SelectedGroup).GroupEndPos = DeckData.gWFRacks(prev_rackindex).MaxObjects
                             ElseIf RackIndex = EditWorkFlow.DeckGroups(SelectedGroup).GroupStartRack Then
                                 EditWorkFlow.DeckGroups(SelectedGroup).StartRack = next_rackindex
