@@ -128,7 +128,7 @@ Partial Public Class Editor_Groups
                 StartPos += 1
                 ' Past the last position the walk moves to the next rack; -1 ends it even if the
                 ' end position was not reached.
-                If StartPos > maxPos Then
+                If StartPos > DeckDisplay.GetMaxObjects(RackIndex, Nothing) Then
                     RackIndex = GetNextRackIndex(RackIndex)
                     If RackIndex = -1 Then
                         Exit Do
@@ -341,6 +341,7 @@ Partial Public Class Editor_Groups
             ' The header is hidden while the modal editor is open and shown again afterwards.
             Header_new.Hide()
             te.ShowDialog(Me)
+            te.Dispose()
             te = Nothing
             Header_new.Show()
 
