@@ -404,7 +404,7 @@ Partial Public Class Editor_Groups
             .Font = eFont.Font("Arial Narrow", sn(10), FontStyle.Regular)
             ' A radius of half the height gives rounded ends. The text margins match the radius so
             ' text keeps clear of the curves.
-            Dim Corners As Integer = sn(.Height / 2)
+            Dim Corners As Integer = CInt(.Height / 2)
             .TextAlign = ContentAlignment.MiddleCenter
             .TextMargin = New Padding(Corners, sn(2), Corners, sn(2))
             .Corners.All = Corners
