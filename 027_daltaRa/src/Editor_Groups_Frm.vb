@@ -476,8 +476,8 @@ Partial Public Class Editor_Groups
                         InstalledRack(rackIndex).BackgroundImage = Images.SetBitmap(Image.FromFile(imagePath), rackColorTransparent)
                     End If
 
-                    ' This runs after the green fill, so interference always shows red.
-                    If DeckData.gWFRacks(rackIndex).IsInterference Then Pos(rackIndex).ColorFillSolid = Color.Red
+                    ' This runs after the green fill, so interference on a deck position always shows red.
+                    If rackIndex < 16 AndAlso DeckData.gWFRacks(rackIndex).IsInterference Then Pos(rackIndex).ColorFillSolid = Color.Red
                 End If
             Next
         End If
