@@ -207,6 +207,7 @@ Public Class Editor_Permissions
             .BackColor = Color.Transparent
         End With
 
+        If Not IsNothing(LevelsUpArrow) Then LevelsUpArrow.Dispose()
         LevelsUpArrow = New but_IndentedRound
         With LevelsUpArrow
             .Parent = pnlLevelsEditor
@@ -221,6 +222,7 @@ Public Class Editor_Permissions
             AddHandler .ButCLick, AddressOf UpListArrow_Click
         End With
 
+        If Not IsNothing(LevelsDwnArrow) Then LevelsDwnArrow.Dispose()
         LevelsDwnArrow = New but_IndentedRound
         With LevelsDwnArrow
             .Parent = pnlLevelsEditor
@@ -349,7 +351,9 @@ Public Class Editor_Permissions
                         End If
 
                     End If
-                Catch
+                Catch ex As Exception
+                    FrmDialog.DisplayMessage("The new Access Level could not be created: " & ex.Message, "OK", Nothing, "", -1, -1, True, False, False, "", Nothing, True, False, ContentAlignment.TopCenter)
+                    FrmDialog.ShowDialog()
                 End Try
             Case "DELETE"
                 ' The permissions panels are hidden first because the level they show is being
