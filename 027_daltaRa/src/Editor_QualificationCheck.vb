@@ -406,6 +406,8 @@ Public Class CustomCheckBox
         Else
             g.FillRectangle(brush, rect)
         End If
+        brush.Dispose()
+        bgBrush.Dispose()
 
         If Checked Then
             Dim pen As Pen = New Pen(Color.Orange, 4)
