@@ -80,6 +80,7 @@ Partial Public Class Editor_SampleGroups
         Catch
             Close()
             Dispose()
+            Throw
         End Try
 
         Me.Hide()
@@ -191,7 +192,7 @@ Partial Public Class Editor_SampleGroups
         '****************************************************************
         InitializeGroupItems(numOfListItems, inProcessOfDeleting)
         ' ReCreateRelationshipsList sets this again afterwards from the actual row count.
-        selectAllBtn.Enabled = IIf(numOfListItems > 1, True, False)
+        selectAllBtn.Enabled = IIf(numberOfButtons > 1, True, False)
     End Sub
 
 
@@ -1300,7 +1301,8 @@ Partial Public Class Editor_SampleGroups
         'Removes Up Arrow button entry
         '*****************************************************************
         If Not IsNothing(upArrow) Then
-            RemoveHandler upArrow.Click, AddressOf UpArrow_Click
+            RemoveHandler upArrow.ButCLick, AddressOf UpArrow_Click
+            upArrow.Dispose()
             upArrow = Nothing
         End If
 
@@ -1308,7 +1310,8 @@ Partial Public Class Editor_SampleGroups
         'Removes Down Arrow button entry
         '*****************************************************************
         If Not IsNothing(downArrow) Then
-            RemoveHandler downArrow.Click, AddressOf DownArrow_Click
+            RemoveHandler downArrow.ButCLick, AddressOf DownArrow_Click
+            downArrow.Dispose()
             downArrow = Nothing
         End If
 
@@ -1324,7 +1327,8 @@ Partial Public Class Editor_SampleGroups
         'Removes Delete Relationships button entry
         '*****************************************************************
         If Not IsNothing(deleteSelectedBtn) Then
-            RemoveHandler deleteSelectedBtn.Click, AddressOf DeleteSelectedBtn_Click
+            RemoveHandler deleteSelectedBtn.ButMouseUp, AddressOf DeleteSelectedBtn_Click
+            deleteSelectedBtn.Dispose()
             deleteSelectedBtn = Nothing
         End If
 
@@ -1332,7 +1336,8 @@ Partial Public Class Editor_SampleGroups
         'Remove Select All Relationships button entry
         '*****************************************************************
         If Not IsNothing(selectAllBtn) Then
-            RemoveHandler selectAllBtn.Click, AddressOf SelectAllBtn_Click
+            RemoveHandler selectAllBtn.ButMouseUp, AddressOf SelectAllBtn_Click
+            selectAllBtn.Dispose()
             selectAllBtn = Nothing
         End If
 
