@@ -890,6 +890,9 @@ Public Class Editor_Settings
                 End With
             End If
         Catch ex As Exception
+            sender.HLState = False
+            daltaRaSampler.Instance.ShowMessage_UsingDialogInstance("Setting Change Error..." & Environment.NewLine & Environment.NewLine & _
+                                                                  "The setting could not be changed." & Environment.NewLine & ex.Message & Environment.NewLine, "Ok")
         End Try
     End Sub
 
