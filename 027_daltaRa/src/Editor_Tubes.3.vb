@@ -78,6 +78,7 @@ Partial Public Class Editor_Tubes
                 .BringToFront()
                 .Text = String.Format("{0} mm", tempNeedleToBaseOffset)
                 .AuthTask = EnumPermission.EWS_Reagents_Prime_Tube
+                RemoveHandler .ButCLick, AddressOf SetNeedleBaseOffset
                 AddHandler .ButCLick, AddressOf SetNeedleBaseOffset
             End With
         Catch ex As Exception
@@ -280,6 +281,7 @@ Partial Public Class Editor_Tubes
             For i As Integer = 0 To MaxObjects(_EdDeckGroup, _EdRacks)
                 If pnlVol(i).HLState Then
                     pnlVol(i).HLState = False
+                    pnlVol(i).Tag = False
                 End If
             Next
             ButSameVol.Text = String.Format("Set All {0}", ObjName)
@@ -341,7 +343,7 @@ Partial Public Class Editor_Tubes
     ''' </summary>
     Private Function SetVolumeRange() As String
         Dim theRackclass = _EdRacks(_EdDeckGroup.GroupStartRack).RackClass
-        If theRackclass.ClassID = "7716" Or theRackclass.ClassID = "7726" And theRackclass.HasVolumeRange = False Then
+        If (theRackclass.ClassID = "7716" Or theRackclass.ClassID = "7726") And theRackclass.HasVolumeRange = False Then
             Return "9999999" 'if the rack is a self standing tube rack don't set the limit
         Else
             If theRackclass.HasVolumeRange = True Then
@@ -405,7 +407,7 @@ Partial Public Class Editor_Tubes
             End If
 
         ElseIf Unify(sender.Text) = "SET SELECTED" Then
-            KB_Numeric.Display(Me, sender, False, String.Concat("Volume for selected tubes ", ObjName), "", String.Format("0 - {0}", Layout), SetUnitText(), EnumDataType.Dbl, eEntryMode.FromBottom, False, "", Title, tempDecimal, Nothing, False, Nothing)
+            KB_Numeric.Display(Me, sender, False, String.Concat("Volume for selected tubes ", ObjName), "", Range, SetUnitText(), EnumDataType.Dbl, eEntryMode.FromBottom, False, "", Title, tempDecimal, Nothing, False, Nothing)
             KB_Numeric.ShowDialog(Me)
             If Msg.dialogMessage <> "" And IsNumeric(Msg.dialogMessage) Then
                 number = ConvertTo_UL(CSng(Msg.dialogMessage))
@@ -422,10 +424,12 @@ Partial Public Class Editor_Tubes
 
                         End If
                         pnlVol(i).HLState = False
+                        pnlVol(i).Tag = False
                     End If
                 Next
             End If
             ButSameVol.Text = String.Format("Set All {0}", sender.Tag)
+            SetSelectedVolumes = False
         End If
         If VolChanged Then
             but_Menu(0).Enabled = True
@@ -460,6 +464,7 @@ Partial Public Class Editor_Tubes
         If m_data.GroupIsType = EnumGroupIs.Tubes Then
             If count = -1 Then
                 If IsAccessory And isPorts Then
+                    VolWarning.Visible = True
                     If _EdDeckGroup.DeckObjects.Count = 1 Then
                         VolWarning.Text = String.Format("Starting volume of {0} must be set for this port", m_data.GroupID.Replace(" Tube", ""))
                     Else
