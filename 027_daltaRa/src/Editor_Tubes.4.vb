@@ -12,6 +12,7 @@ Partial Public Class Editor_Tubes
     ''' </summary>
     Private Sub Install_Racks()
         Dim xpos As Integer
+        Dim prevSpan As Integer
         Dim tmppath As String = ""
 
         ' The array is dropped so ReDim Preserve below rebuilds it from empty. It is indexed by
@@ -21,10 +22,10 @@ Partial Public Class Editor_Tubes
         Deck.Controls.Clear()
         For n = _EdDeckGroup.GroupStartRack To _EdDeckGroup.GroupEndRack
             If DeckDisplay.RackExists(n, _EdRacks) Then
-                ' The first existing rack sits in column 0; each later rack adds its own MatSpan
-                ' to the column.
+                ' The first existing rack sits in column 0; each later rack starts after the
+                ' previous rack's MatSpan columns.
                 If n > _EdDeckGroup.GroupStartRack Then
-                    xpos += _EdRacks(n).RackClass.MatSpan
+                    xpos += prevSpan
                 End If
                 ReDim Preserve EditRack(n)
 
@@ -44,6 +45,7 @@ Partial Public Class Editor_Tubes
                 End With
 
                 Deck.SetColumnSpan(EditRack(n), _EdRacks(n).RackClass.MatSpan)
+                prevSpan = _EdRacks(n).RackClass.MatSpan
 
                 EditRack(n).BackgroundImageLayout = ImageLayout.Stretch
                 ' The blank top view is preferred; the plain top view is the fallback when no
@@ -103,11 +105,15 @@ Partial Public Class Editor_Tubes
     Private Sub Install_Acccessory()
         Dim tmppath As String = ""
         Dim rack_data As Rack_Info.Rack_Data
-        ' Panels from an earlier layout are hidden before new ones are built at the same indices.
+        ' Panels from an earlier layout are hidden, removed and disposed before new ones are built at the same indices.
         If Not IsNothing(EditRack) Then
             For n As Integer = 0 To EditRack.Count - 1
                 If Not IsNothing(EditRack(n)) Then
                     EditRack(n).Visible = False
+                    RemoveHandler EditRack(n).GestureMove, AddressOf DoGesture
+                    RemoveHandler EditRack(n).GestureStop, AddressOf GestureReleased
+                    Deck.Controls.Remove(EditRack(n))
+                    EditRack(n).Dispose()
                     EditRack(n) = Nothing
                 End If
             Next
@@ -220,7 +226,7 @@ Partial Public Class Editor_Tubes
                     MyYPos = -1 * (backpanel.Height - Deckframe.Height)
                 End If
             Else
-                MyYPos = backpanel.Height + YVal
+                MyYPos = backpanel.Top + YVal
                 If MyYPos < 0 Then
                     MyYPos = 0
                 ElseIf MyYPos > -1 * (backpanel.Height - Deckframe.Height) Then
@@ -554,7 +560,7 @@ Partial Public Class Editor_Tubes
                 End If
 
             Case SetState.EndObj ' End position is selected....
-                If SelRack <= _EdDeckGroup.StartRack And SelObj < _EdDeckGroup.StartPos Then
+                If SelRack <= _EdDeckGroup.StartRack And tempPos < _EdDeckGroup.StartPos Then
                     ' An end placed before the current start moves the start back to the group's
                     ' first rack and position.
                     _EdDeckGroup.StartRack = _EdDeckGroup.GroupStartRack ' Force the start possition to be <= the end possition
