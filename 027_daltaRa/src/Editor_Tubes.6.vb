@@ -85,7 +85,7 @@ Partial Public Class Editor_Tubes
 #Region "Functions Buttons"
     Private Function AllVolumesSet() As Boolean
         ' A single object with a zero starting volume makes the result False.
-        For I1 = 1 To Editor.MaxObjects(_EdDeckGroup, _EdRacks)
+        For I1 = 0 To Editor.MaxObjects(_EdDeckGroup, _EdRacks)
             If _EdDeckGroup.DeckObjects(I1).SetTubeVolume = 0 Then
                 Return False
             End If
@@ -110,8 +110,9 @@ Partial Public Class Editor_Tubes
             If Common.Msg.dialogReply = System.Windows.Forms.DialogResult.Yes Then
                 ' Saving closes the form itself, so the form is only disposed here. Answering No
                 ' falls through and closes without saving.
+                UpdateChanges(Editor_Tubes.ChangeType.All, True)
                 SaveUnsavedChanges()
-                Me.Dispose()
+                If Not Me.Visible Then Me.Dispose()
                 Exit Sub
             End If
         End If
@@ -128,7 +129,7 @@ Partial Public Class Editor_Tubes
                 ' Passing True writes one audit entry for each changed setting before saving.
                 If UpdateChanges(Editor_Tubes.ChangeType.All, True) Then
                     SaveUnsavedChanges()
-                    Me.Dispose()
+                    If Not Me.Visible Then Me.Dispose()
                     Exit Sub
                 End If
                 ' When nothing changed, the caller is told so and the form closes without saving.
@@ -153,7 +154,10 @@ Partial Public Class Editor_Tubes
         ' The cluster is only built when the tube type changed. Otherwise the list stays empty and
         ' the loop below updates no other group.
         If UpdateChanges(Editor_Tubes.ChangeType.TubeType, False) Then
-            If Not UpdateDeckGroupClusterRacksVolumes(deckGroupCluster, selectedTubeVolume) Then Exit Sub
+            If Not UpdateDeckGroupClusterRacksVolumes(deckGroupCluster, selectedTubeVolume) Then
+                WaitDisplay(Me)
+                Exit Sub
+            End If
         End If
         ' This compares against the workflow's stored group before the clone below replaces it.
         ' Moving this check after the clone would always find the volumes equal.
@@ -173,7 +177,7 @@ Partial Public Class Editor_Tubes
         For I1 = 0 To _EdRacks.Count - 1
             ' Only racks that exist, have a position and are marked changed are written back to
             ' the deck data. Their edit panels are hidden and released so they are not reused.
-            If (DeckDisplay.RackExists(I1, _EdRacks) And _EdRacks(I1).Position > -1 And _EdRacks(I1).Changed = True) Then
+            If (DeckDisplay.RackExists(I1, _EdRacks) AndAlso _EdRacks(I1).Position > -1 AndAlso _EdRacks(I1).Changed = True) Then
                 DeckData.gWFRacks(I1) = _EdRacks(I1).Clone()
                 If I1 < EditRack.Length AndAlso EditRack(I1) IsNot Nothing Then
                     EditRack(I1).Visible = False
