@@ -324,6 +324,7 @@ Partial Public Class Editor_Tubes
             End If
             If Not IsAccessory Then
                 pnlBut_Capped.Enabled = True
+                pnlBut_Capped.Visible = True
 
                 ' NotCapped hides the capped choice entirely. NotSet is shown as "Yes", the same
                 ' as Capped.
@@ -403,6 +404,7 @@ Partial Public Class Editor_Tubes
                 If RackClass.CanBarcode Then
 
                     pnlBut_Barcode.Enabled = True
+                    pnlBut_Barcode.Visible = SysData.UofW.Tools.ContainsToolType(ToolData.EnumToolType.BARCODE)
 
                     If _EdDeckGroup.RecordBarCodes Then
                         ButFunc(9).HLState = True
