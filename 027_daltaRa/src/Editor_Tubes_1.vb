@@ -226,7 +226,7 @@ Partial Public Class Editor_Tubes
             Header_New.HeaderText(pnlHeader_new, "Tube Editor")
             ' The test is > 0, not > -1, so group 0 gets an empty sub-header. It also keeps
             ' task.Name from being read when task was never resolved.
-            If data.GroupIndex > 0 Then
+            If data.GroupIndex > 0 AndAlso data.TaskIndex > -1 Then
                 Header_New.SubHeaderText(pnlHeader_new, String.Format("{0}s for Task {1} - {2}", _GroupID, daltaRa.Editor.GetTaskNo(data.GroupIndex, data.TaskIndex), task.Name))
             Else
                 Header_New.SubHeaderText(pnlHeader_new, "")
@@ -269,6 +269,7 @@ Partial Public Class Editor_Tubes
 
 
         Catch
+            Throw
         End Try
     End Sub
     Private Sub drawAllDeckObjects()
