@@ -383,6 +383,7 @@ Public Class Editor_Users
         pnlUserEditor.Enabled = False
         but_Menu(5).Enabled = False
         ' Create the Format Pane Panel
+        If Not IsNothing(pnlFormatEditor) Then pnlFormatEditor.Dispose()
         pnlFormatEditor = New pnl_SimplePanel
         With pnlFormatEditor
             .Visible = True
@@ -852,9 +853,9 @@ Public Class Editor_Users
             Set_activeBut(sender) ' user pressed the users name, so highlight it
             ' Make a copy of the user and load it to the global selected user
             mSelectedUser = New DbUser
-            ' Only the fields copied by CloneUserTo reach the working copy. Password is not among
-            ' them, so the "~" test below reads whatever a new DbUser holds.
+            ' CloneUserTo does not copy the password, so it is copied here for the "~" test below.
             CloneUserTo(mSelectedUser, user)
+            mSelectedUser.Password = user.Password
 
             mSelectedUserIndex = index  ' the user
 
@@ -915,7 +916,7 @@ Public Class Editor_Users
 
                 ' A stored password wrapped in "~" at both ends counts as reset, so Reset Password
                 ' stays disabled.
-                If .Password.StartsWith("~") And .Password.EndsWith("~") Then 'If passwords is reset set buttons
+                If .Password IsNot Nothing AndAlso .Password.StartsWith("~") And .Password.EndsWith("~") Then 'If passwords is reset set buttons
                     lblPWordStatus.Text = "Password has been reset"
                     lblPWordStatus.Visible = True
                     MyButFunc(EnumFuncButtons.ResetPW).Enabled = False
@@ -1159,6 +1160,14 @@ Public Class Editor_Users
 
     Private Sub ClearButtonList()
         If Not IsNothing(UserList) Then
+            For Each b In UserList
+                RemoveHandler b.GestureMove, AddressOf ScrollGesture
+                RemoveHandler b.ButDoubleCLick, AddressOf ButList_DoubleClick
+                RemoveHandler b.ButCLick, AddressOf ButList_Click
+                RemoveHandler b.GestureStop, AddressOf Scrollreleased
+                b.Parent = Nothing
+                b.Dispose()
+            Next
             UserList.Clear()
         End If
     End Sub
@@ -1518,13 +1527,13 @@ Public Class Editor_Users
     End Sub
 
     ''' <summary>
-    ''' Example: top 0, 7 visible and 8 in total gives 0 + 7 - 1 = 6 &lt; 8, so the down arrow is
+    ''' Example: top 0, 7 visible and 8 in total gives 0 + 7 = 7 &lt; 8, so the down arrow is
     ''' enabled.
     ''' </summary>
     Private Sub SetListArrows(topbut As Integer, NoOfVisibleButs As Integer, Totalbuts As Integer)
 
         If topbut > 0 Then LevelsUpArrow.Enabled = True Else LevelsUpArrow.Enabled = False
-        If topbut + NoOfVisibleButs - 1 < Totalbuts Then
+        If topbut + NoOfVisibleButs < Totalbuts Then
             LevelsDwnArrow.Enabled = True
         Else
             LevelsDwnArrow.Enabled = False
@@ -1811,17 +1820,27 @@ Public Class Editor_Users
         If UserModel.IsAdmin(mSelectedUser.AccessLevelID) Then mSelectedUser.ExpiryDate = Date.Parse("1/Jun/5001 11:15:30 AM").ToUniversalTime.Ticks
 
         Dim userName As String = mSelectedUser.Username
+        Dim origName As String = userName
+        If mSelectedUserIndex <> -1 AndAlso Not IsNothing(UserList(mSelectedUserIndex).TagEx) Then
+            origName = CType(UserList(mSelectedUserIndex).TagEx, DbUser).Username
+        End If
 
         ' A new account changes from being created to Created and is added. Any other account
-        ' updates the stored record with the same user name, which is added again if it is gone.
+        ' updates the stored record with its original user name, which is added again if it is gone.
         If mSelectedUser.Status = DbUser.EnumStatus.Creating Then
             ' Complete the initial create of this user.
             mSelectedUser.Status = DbUser.EnumStatus.Created
             ' Add the user to the user repository.
             SysData.UofW.UserRepository.Add(mSelectedUser)
         Else
-            ' Find the user with this user name.
-            Dim did As DbUser = SysData.UofW.UserRepository.GetSingle(userName)
+            ' Find the user with the original user name.
+            Dim did As DbUser = SysData.UofW.UserRepository.GetSingle(origName)
+            Dim listIndex As Integer = CInt(GetIndexForUserAccountsByUserName(origName))
+            If Not IsNothing(did) AndAlso origName <> userName Then
+                ' The user name is the record's key, so a renamed account replaces its old record.
+                SysData.UofW.UserRepository.Delete(did)
+                did = Nothing
+            End If
             If IsNothing(did) Then
                 ' The user might have been removed/deleted already?
                 did = UserModel.NewAccount
@@ -1829,6 +1848,7 @@ Public Class Editor_Users
                 CloneUserTo(did, mSelectedUser)
                 ' Add the user details via the User Repository
                 SysData.UofW.UserRepository.Add(did)
+                If listIndex <> -1 AndAlso origName <> userName Then mUsers(listIndex) = did
             Else
                 ' Copy the details of the selected user into the record with this user name.
                 CloneUserTo(did, mSelectedUser)
@@ -1869,7 +1889,8 @@ Public Class Editor_Users
         Catch ex As Exception
             ' On failure the entry is removed by its current user name. CloseUserInfo then reloads
             ' the list from the database.
-            mUsers.RemoveAt(CInt(GetIndexForUserAccountsByUserName(mSelectedUser.Username)))
+            Dim failedIndex As Integer = CInt(GetIndexForUserAccountsByUserName(mSelectedUser.Username))
+            If failedIndex <> -1 Then mUsers.RemoveAt(failedIndex)
             ShowMessage(String.Format("Failed to save changes to user '{0}'." & vbCrLf & "Error: {1}", mSelectedUser.Username, ex.Message))
         End Try
     End Sub
@@ -1970,6 +1991,7 @@ Public Class Editor_Users
                         mSelectedUserIndex = -1
                         SetUserInfoDisplay()
                         pnlButNewUser.Enabled = True
+                        but_Menu(eMenuButs.FormatPW).Enabled = True
                     End If
             End Select
             ' Any action that leaves an account selected rechecks whether Save can be enabled.
@@ -2227,7 +2249,7 @@ Public Class Editor_Users
                         If relevantDate = "1/Jun/5001 11:15:30 AM".Split(" ")(0) Then
                             Dim expDate = Date.Now.AddDays(7).ToLocalTime
                             butUserexpiry.AuxText = New daltaRaDateTime(expDate.ToString).GetDateOnlyString
-                            mSelectedUser.ExpiryDate = expDate.Ticks
+                            mSelectedUser.ExpiryDate = expDate.ToUniversalTime.Ticks
                         Else
                             butUserexpiry.AuxText = New daltaRaDateTime(New Date(mSelectedUser.ExpiryDate).ToLocalTime.ToString).GetDateOnlyString
                         End If
