@@ -20,9 +20,9 @@ Partial Public Class Editor_Workflow
         For i As Integer = 0 To pnlTasks.Count - 1
             If categoryOrder(i).visible Then visibleCount += 1
         Next
-        ' With only one category marked visible, any leftover scroll offset is reset so the list
+        ' With at most one category marked visible, any leftover scroll offset is reset so the list
         ' is not left scrolled past its content.
-        If visibleCount = 1 And pnlListScroll.Top < 0 Then pnlListScroll.Top = 0
+        If visibleCount <= 1 And pnlListScroll.Top < 0 Then pnlListScroll.Top = 0
     End Sub
 
     Private Sub LoadTaskHeaderBut(ByVal counter As Integer, ByVal headertext As String)
