@@ -110,6 +110,7 @@ Partial Public Class Editor_Workflow
                 Dim previousToolRequiresRegistrationVariable = CurrentTask.Variables(EnumVarName.Requires_Registered_Tool).Value
                 If previousToolRequiresRegistrationVariable = "Yes" Then
                     previousToolRequiresRegistration = True
+                    If Not IsNothing(CurrentTool) Then
                     ExpiredToolSiWarningMessage = String.Format(
                     "{2}Registered Tool Replacement Warning{2}________________________________________________________{2}{2}" &
                     "The currently selected Task requires a Serial Numbered Tool.{2}{2}" &
@@ -119,6 +120,7 @@ Partial Public Class Editor_Workflow
                             GetToolTypeDescriptionFromEnum(Database.UofW.UofWork.ToolClasses.GetSingle(CurrentTool.ToolClassID).ToolType),
                             Database.UofW.UofWork.ToolClasses.GetSingle(CurrentTool.ToolClassID).MaxVolume, Environment.NewLine)
                     Messages.ShowMessage(ExpiredToolSiWarningMessage, "OK", Me)
+                    End If
                 End If
             End If
             Form = New Deck_Tools
@@ -126,6 +128,7 @@ Partial Public Class Editor_Workflow
             ' The header is hidden only while the modal tool dialog is open.
             Header_new.Hide()
             Form.ShowDialog()
+            Form.Dispose()
             Form = Nothing
             Header_new.Show()
             ToolInfo = Common.Msg.dialogMessage
@@ -139,7 +142,7 @@ Partial Public Class Editor_Workflow
             ElseIf Common.Msg.dialogMessage <> "" Then
                 NewToolSerialNo = Common.Msg.dialogMessage
                 NewToolClassID = ""
-                If NewToolSerialNo <> "" Then NewToolClassID = UofW.Tools.GetSingle(NewToolSerialNo).ToolClassID
+                If NewToolSerialNo <> "" AndAlso UofW.Tools.ContainsSerialNo(NewToolSerialNo) Then NewToolClassID = UofW.Tools.GetSingle(NewToolSerialNo).ToolClassID
             Else  '' NO Change
                 NewToolSerialNo = CurrentToolSN
                 NewToolClassID = CurrentToolClass
@@ -266,6 +269,7 @@ Partial Public Class Editor_Workflow
                     ' rewritten. It stops after the sibling marked IsLast or at MaxTasks. Only
                     ' serial, class and name are copied; siblings are re-checked and reloaded only
                     ' when the tool class changed.
+                    If ActiveEditTask < SysGroupData(ActiveEditGroup).MaxTasks Then
                     Do
                         i += 1
                         Dim nextTaskIndex As Integer = ActiveEditTask + i 'Participates in condition checking
@@ -291,6 +295,7 @@ Partial Public Class Editor_Workflow
                         End With
                         ' Exit loop when last common tool has been updated  TFS 148
                     Loop Until (EditWorkFlow.TaskGroups(ActiveEditGroup).Tasks(ActiveEditTask + i).CommonToolStatus = EnumCommonToolStatus.IsLast OrElse ActiveEditTask + i = SysGroupData(ActiveEditGroup).MaxTasks)
+                    End If
 #End Region
 
                 End If
