@@ -458,7 +458,7 @@ Partial Class Editor_Workflow
 
         ' Duplicates pass False as the third argument, unlike plain inserts.
         UpdateTaskGroup(ActiveEditGroup, True, editType <> WFlowEditType.DuplicateTask, False)
-        LoadTaskVariables(ActiveEditGroup, SysGroupData(ActiveEditGroup).MaxTasks, False)
+        LoadTaskVariables(ActiveEditGroup, insert_Task, False)
         Display_TaskButton_Variable(ActiveEditGroup, insert_Task)
 
         ClearHighlight(ClearHighlightMode.Both)
