@@ -450,6 +450,7 @@ Partial Public Class Editor_Workflow
         ' The visit is audited before the dialog opens. The note is for ActiveEditTask within
         ' ActiveEditGroup, and sender must expose Text.
         Call AuditTrailsModel.ReportAction("Navigate", "Workflow", EnumAuditEventLabel.Notes.ToString, sender.Text)
+        If GlobalForms.nt IsNot Nothing Then GlobalForms.nt.Dispose()
         GlobalForms.nt = New Note
         GlobalForms.nt.LoadForm(Me, EditWorkFlow.TaskGroups.Item(SystemSettings.ActiveEditGroup).Tasks.Item(SystemSettings.ActiveEditTask))
         GlobalForms.nt.ShowDialog(Me)
