@@ -257,6 +257,9 @@ Partial Public Class Editor_Workflow
         If Not IsNothing(UndoList) AndAlso Not IsNothing(UndoList(SystemSettings.ActiveEditGroup)) Then
             UndoList(SystemSettings.ActiveEditGroup) = Nothing
         End If
+        If Not IsNothing(EditWorkFlow.TaskGroups(SystemSettings.ActiveEditGroup).Tasks(SystemSettings.ActiveEditTask).Undolist) Then
+            EditWorkFlow.TaskGroups(SystemSettings.ActiveEditGroup).Tasks(SystemSettings.ActiveEditTask).Undolist.Clear()
+        End If
         butUndo.Enabled = False
         ButRestoreAll.Enabled = False
 
