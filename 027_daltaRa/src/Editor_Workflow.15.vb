@@ -34,9 +34,10 @@ Partial Public Class Editor_Workflow
                 ' share the index.
                 For index = 0 To TaskVariables.Count - 1
                     If TaskVariables(index).DataType = Common.EnumDataType.Subgroup Then
+                        Dim wasExpanded As Boolean = TaskVariables(index).IsExpanded
                         EditorVariables.ExpandSubgroup(butVars(index))
-                        ' The counter rises once per subgroup, whether or not it was already open.
-                        expanded_VariableGoups += 1
+                        ' The counter rises only for subgroups that were not already open.
+                        If Not wasExpanded Then expanded_VariableGoups += 1
                     End If
                 Next
             Case "COLLAPSE"
