@@ -61,9 +61,8 @@ Partial Public Class Editor_Workflow
                             Dim vIndex As Integer = TaskVariables.Count
                             For i As Integer = 0 To vIndex - 1
                                 If TaskVariables(i).Name = Common.EnumVarName.DESIRED_SAMPLE_VOLUME.ToString Then
-                                    ' Single.Parse throws on an empty or non-numeric desired
-                                    ' volume, and nothing in this method catches it.
-                                    desiredVolumeValue = Single.Parse(TaskVariables(i).Value)
+                                    ' An empty or non-numeric desired volume is read as 0.
+                                    Single.TryParse(TaskVariables(i).Value, desiredVolumeValue)
                                     Exit For
                                 End If
                             Next
@@ -207,7 +206,7 @@ Partial Public Class Editor_Workflow
                         End Try
                         ' desiredVolumeValue is a String, so VB converts it to a number for this
                         ' comparison.
-                        If desiredVolumeValue > 0 Then
+                        If Not String.IsNullOrEmpty(desiredVolumeValue) AndAlso desiredVolumeValue > 0 Then
                             ' VarRange is split on "-" and both parts are parsed. This only works
                             ' while VarRange still has the "low - high" form built above.
                             Dim desiredVolumeMaxValue As Single = Single.Parse(VarRange.Split(CChar("-"))(0))
@@ -250,6 +249,7 @@ Partial Public Class Editor_Workflow
                     lastIndex = -1
                 End If
             Case Common.EnumDataType.DateTime
+                VarDesc = TaskVariables(iTaskIndex).Label
                 VarSelection = TaskVariables(iTaskIndex).Value
                 If String.IsNullOrEmpty(VarSelection) Then
                     ' An empty time defaults to six hours from now, in short time format.
