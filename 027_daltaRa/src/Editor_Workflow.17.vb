@@ -239,18 +239,17 @@ Partial Public Class Editor_Workflow
                         If Workflow.wfValidator.Validation_Status(tgIndex)(tkIndex).HasWarnings Then
                             ButErr.Text = "Warn"
                         End If
+                        ' The scan stops at the first task with an error and labels the button
+                        ' "Error". If no task has an error, the label is "Warn".
                         If Workflow.wfValidator.Validation_Status(tgIndex)(tkIndex).HasErrors Then
                             ButErr.Text = "Error"
+                            Return True
                         End If
-                        ' The scan stops at the first flagged task. Its label is "Error" if that
-                        ' task has any error, even when it also has warnings, and "Warn"
-                        ' otherwise.
-                        Return True
                     End If
                 Next
             Next
         End If
-        Return False
+        Return ButErr.Enabled
     End Function
 
 
