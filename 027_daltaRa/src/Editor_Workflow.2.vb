@@ -58,6 +58,7 @@ Partial Public Class Editor_Workflow
                         Messages.DispMsg("Recovered Workflow could not be loaded or was not found", "OK|Configure Accessories", Nothing)
                         While dialogMessage = String.Empty And dialogReply = DialogResult.None
                             ' stop here until reply is clicked
+                            System.Windows.Forms.Application.DoEvents()
                         End While
                         ' The reply is compared with the upper-cased label, so it only matches an
                         ' upper-case reply.
@@ -113,6 +114,7 @@ Partial Public Class Editor_Workflow
                             Messages.DispMsg("Active Workflow could not be loaded or was not found", "OK|Configure Accessories", Nothing)
                             While dialogMessage = String.Empty And dialogReply = DialogResult.None
                                 ' stop here until reply is clicked
+                                System.Windows.Forms.Application.DoEvents()
                             End While
                             If dialogMessage = "Configure Accessories".ToUpper Then
 
