@@ -371,6 +371,8 @@ Partial Public Class Editor_Workflow
         'set up/down arrow visible or not visible
         If pnlScroll.Height > pnlScrollHolder.Height Then
             DwnArrow.Enabled = True
+        Else
+            DwnArrow.Enabled = False
         End If
 
     End Sub
@@ -502,6 +504,7 @@ Partial Public Class Editor_Workflow
 
             If Not IsNothing(obj(gIndex)(tIndex)) Then
                 obj(gIndex)(tIndex).Visible = False
+                obj(gIndex)(tIndex).Dispose()
                 obj(gIndex)(tIndex) = Nothing
             End If
         End If
