@@ -18,10 +18,10 @@ Partial Public Class Editor_Workflow : Inherits System.Windows.Forms.Form : Impl
     ''' <summary>
     ''' Copies an aux button's look and data into another group and task slot, creating and wiring
     ''' the target if needed. KillFrom hides and drops the source. If the source group has no aux
-    ''' button at the target task index, the target is removed or initialised empty.
+    ''' button at the source task index, the target is removed or initialised empty.
     ''' </summary>
     Private Sub MoveAuxBut(ByVal fromTaskNo As Integer, ByVal toTaskNo As Integer, ByVal fromGroupNo As Integer, ByVal toGroupNo As Integer, ByVal tasktype As EnumTaskType, ByVal KillFrom As Boolean)
-        If ButtonUsed(AuxBut, fromGroupNo, toTaskNo) Then
+        If ButtonUsed(AuxBut, fromGroupNo, fromTaskNo) Then
 
             If Not ButtonUsed(AuxBut, toGroupNo, toTaskNo) Then
                 Init_ListButton(AuxBut, toGroupNo, toTaskNo)
@@ -34,7 +34,7 @@ Partial Public Class Editor_Workflow : Inherits System.Windows.Forms.Form : Impl
                 End With
             End If
             With AuxBut(toGroupNo)(toTaskNo)
-                .Top = TaskBut(toGroupNo)(fromTaskNo).Top
+                .Top = TaskBut(toGroupNo)(toTaskNo).Top
                 .Text = AuxBut(fromGroupNo)(fromTaskNo).Text
                 .AuxText = AuxBut(fromGroupNo)(fromTaskNo).AuxText
                 .AuxSpacePercent = AuxBut(fromGroupNo)(fromTaskNo).AuxSpacePercent
@@ -44,14 +44,14 @@ Partial Public Class Editor_Workflow : Inherits System.Windows.Forms.Form : Impl
                 ' slot.
                 .Tag = Editor.SetGroupData(toGroupNo, toTaskNo, EnumGroupType.Aux)
                 .Item(0) = AuxBut(fromGroupNo)(fromTaskNo).Item(0)
-                .Name = AuxBut(fromGroupNo)(toTaskNo).Name
-                .Font = AuxBut(fromGroupNo)(toTaskNo).Font
-                .AuxFont = AuxBut(fromGroupNo)(toTaskNo).AuxFont
+                .Name = AuxBut(fromGroupNo)(fromTaskNo).Name
+                .Font = AuxBut(fromGroupNo)(fromTaskNo).Font
+                .AuxFont = AuxBut(fromGroupNo)(fromTaskNo).AuxFont
                 Skin.Editor.HighLightTaskButton(AuxBut(toGroupNo)(toTaskNo), False)
             End With
             If KillFrom Then
-                AuxBut(fromGroupNo)(toTaskNo).Visible = False
-                AuxBut(fromGroupNo)(toTaskNo) = Nothing
+                AuxBut(fromGroupNo)(fromTaskNo).Visible = False
+                AuxBut(fromGroupNo)(fromTaskNo) = Nothing
             End If
         Else
             If ButtonUsed(AuxBut, toGroupNo, toTaskNo) Then
@@ -79,7 +79,7 @@ Partial Public Class Editor_Workflow : Inherits System.Windows.Forms.Form : Impl
                 End With
             End If
             With OutputBut(toGroupNo)(toTaskNo)
-                .Top = TaskBut(toGroupNo)(fromTaskNo).Top
+                .Top = TaskBut(toGroupNo)(toTaskNo).Top
                 .Text = OutputBut(fromGroupNo)(fromTaskNo).Text
                 .AuxText = OutputBut(fromGroupNo)(fromTaskNo).AuxText
                 .AuxSpacePercent = OutputBut(fromGroupNo)(fromTaskNo).AuxSpacePercent
