@@ -223,13 +223,14 @@ Partial Class Editor_Workflow
                     SetToolDataBase()
                 Catch ex As Exception
                     DebugHelper.WriteDebug(ex.Message)
+                    Return False
                 End Try
             Finally
             End Try
         End If
 
-        ' Once a name is set, True is returned even when the run file, recovery or SaveAs write
-        ' failed, since those errors are only logged. QuickSave writes nothing in this method; it
+        ' Once a name is set, True is returned even when the run file or recovery write failed,
+        ' since those errors are only logged. QuickSave writes nothing in this method; it
         ' only updates the name and the rack list in memory.
         Return True
     End Function
