@@ -37,7 +37,7 @@ Partial Public Class Editor_Workflow
 
         Do_MoveTaskGroups(SystemSettings.TaskGroup_Max + 1, Task_From, True)
         EditWorkFlow.TaskGroups(Task_From) = EditWorkFlow.TaskGroups(SystemSettings.TaskGroup_Max + 1)
-        UpdateSelButs(SelButHLight.None, Task_To, -1, -1)
+        UpdateSelButs(SelButHLight.None, Task_From, -1, -1)
 
         Task(Task_To).Update()
         Task(Task_From).Update()
@@ -171,11 +171,11 @@ Partial Public Class Editor_Workflow
 
                 Init_Buttons(EnumGroupType.Task, G, T)
 
-                ' A task with a message gets only its input button. Exit Sub then ends the whole
-                ' call, so later tasks, RenumberSelButs and UpdatePageMenu are not reached.
+                ' A task with a message gets only its input button. Continue For then moves on to
+                ' the next task, so later tasks, RenumberSelButs and UpdatePageMenu are still reached.
                 If EditWorkFlow.TaskGroups(G).Tasks(T).TaskMsg > "" Then
                     AddInputBut(G, T)
-                    Exit Sub
+                    Continue For
                 End If
 
                 If DeckGroupRequired(EnumGroupType.Input, G, T, False) Then
