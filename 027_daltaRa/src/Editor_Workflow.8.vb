@@ -147,7 +147,7 @@ Partial Public Class Editor_Workflow
                 t2 = task_index
                 t3 = task_index
             End If
-            If Not IsNothing(EditWorkFlow) And Not IsNothing(EditWorkFlow.DeckGroups) Then
+            If Not IsNothing(EditWorkFlow) AndAlso Not IsNothing(EditWorkFlow.DeckGroups) Then
                 For addr_index As Integer = t2 To t3
                     ' Tasks with no variable list, or an empty one, are skipped.
                     If Not IsNothing(EditWorkFlow.TaskGroups(g_index).Tasks(addr_index).Variables) Then
@@ -484,6 +484,7 @@ Partial Public Class Editor_Workflow
         ' Non-numeric messages leave both the task and the button unchanged.
         If IsNumeric(message) Then
             Dim inputGrpIndx = CInt(message)
+            Dim prevInputGrpIndx As Integer = EditWorkFlow.TaskGroups(grpIndex).Tasks(TskIndex).InputGroupIndex
             EditWorkFlow.TaskGroups(grpIndex).Tasks(TskIndex).InputGroupIndex = inputGrpIndx
             ' -3 means no group: the button is hidden, its slot cleared, and the task keeps -3 as
             ' its index.
@@ -506,10 +507,10 @@ Partial Public Class Editor_Workflow
                     ' inputGrpIndx; a value below -100 shows the step as skipped.
                     If EditWorkFlow.TaskGroups(grpIndex).Tasks(TskIndex).InputGroupIndex < -100 Then
                         DisplayGroupButtonText(grpIndex, TskIndex, EnumGroupType.Input, EditWorkFlow.TaskGroups(grpIndex).Tasks(TskIndex).InputGroupIndex)
-                        ' A disabled-step audit entry is written on every call that finds the step
-                        ' skipped, including the full passes in UpdateDeletedGroups and
-                        ' UpdateRenamedGroups.
-                        AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.Work_Flow_Step_Disabled.ToString, EditWorkFlow.TaskGroups(grpIndex).Tasks(TskIndex).InputGroupID, EditWorkFlow.TaskGroups(grpIndex).Tasks(TskIndex).Name)
+                        ' A disabled-step audit entry is written only when the step was not
+                        ' already skipped, so the full passes in UpdateDeletedGroups and
+                        ' UpdateRenamedGroups do not repeat it.
+                        If prevInputGrpIndx >= -100 Then AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.Work_Flow_Step_Disabled.ToString, EditWorkFlow.TaskGroups(grpIndex).Tasks(TskIndex).InputGroupID, EditWorkFlow.TaskGroups(grpIndex).Tasks(TskIndex).Name)
                     Else
                         DisplayGroupButtonText(grpIndex, TskIndex, EnumGroupType.Input, inputGrpIndx)
                     End If
@@ -533,6 +534,7 @@ Partial Public Class Editor_Workflow
 
         If IsNumeric(message) Then
             Dim outputGrp = CInt(message)
+            Dim prevOutputGrp As Integer = EditWorkFlow.TaskGroups(grpindex).Tasks(tskindex).OutputGroupIndex
             EditWorkFlow.TaskGroups(grpindex).Tasks(tskindex).OutputGroupIndex = outputGrp
             If outputGrp = -3 Then  'No group selected
                 If Not IsNothing(OutputBut(grpindex)(tskindex)) Then
@@ -549,9 +551,9 @@ Partial Public Class Editor_Workflow
                     ' shows the step as skipped.
                     If EditWorkFlow.TaskGroups(grpindex).Tasks(tskindex).OutputGroupIndex < -100 Then
                         DisplayGroupButtonText(grpindex, tskindex, EnumGroupType.Output, EditWorkFlow.TaskGroups(grpindex).Tasks(tskindex).OutputGroupIndex)
-                        ' Logged on every call that finds the step skipped, so repeated refreshes
-                        ' log it again.
-                        AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.Work_Flow_Step_Disabled.ToString, EditWorkFlow.TaskGroups(grpindex).Tasks(tskindex).OutputGroupID, EditWorkFlow.TaskGroups(grpindex).Tasks(tskindex).Name)
+                        ' Logged only when the step was not already skipped, so repeated
+                        ' refreshes do not log it again.
+                        If prevOutputGrp >= -100 Then AuditTrailsModel.ReportAction("Edit Record", EditWorkFlow.Name, EnumAuditEventLabel.Work_Flow_Step_Disabled.ToString, EditWorkFlow.TaskGroups(grpindex).Tasks(tskindex).OutputGroupID, EditWorkFlow.TaskGroups(grpindex).Tasks(tskindex).Name)
                     Else
                         DisplayGroupButtonText(grpindex, tskindex, EnumGroupType.Output, outputGrp)
                     End If
