@@ -395,7 +395,7 @@ Partial Public Class Editor_Workflow
             ' The previous selection drops back to HLEdit highlighting before the new task is
             ' marked VarsSelected.
             If Not selected_WFTask Is Nothing Then
-                Skin.Editor.Set_TaskButton_Unselected(sender)
+                Skin.Editor.Set_TaskButton_Unselected(selected_WFTask)
                 selected_WFTask.HLState = False
                 UpdateSelButs(SelButHLight.HLEdit, Editor.GetGroupIndex(selected_WFTask.Tag), Editor.GetTaskIndex(selected_WFTask.Tag), -1)
 
@@ -470,7 +470,6 @@ Partial Public Class Editor_Workflow
                 HelpForm = New frmHelp
                 HelpForm.LoadForm(EditWorkFlow.TaskGroups(SystemSettings.ActiveEditGroup).Tasks(SystemSettings.ActiveEditTask).BaseName, Declarations.enumHelpType.Task)
 
-                ButTaskInfo.HLState = False
                 HelpForm.Show(Me)
             Else
                 HelpForm.CloseHelpInfo()
