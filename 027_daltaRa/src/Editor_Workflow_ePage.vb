@@ -169,7 +169,7 @@ Partial Public Class Editor_Workflow
         If (String.IsNullOrEmpty(workflowName)) OrElse (workflowName.StartsWith("RECOVERY-80164A98788C")) Then
             Global.daltaRa.Header_New.HeaderText(Header_new, "Workflow//New Workflow")
         Else
-            Global.daltaRa.Header_New.HeaderText(Header_new, String.Format("Workflow Editor//{0}", m_workflowName))
+            Global.daltaRa.Header_New.HeaderText(Header_new, String.Format("Workflow Editor//{0}", workflowName))
         End If
     End Sub
 
@@ -444,11 +444,15 @@ Partial Public Class Editor_Workflow
     Private Function LoadWorkflow(dbWf As DbWorkflow, Optional ByRef avoidMsg As Boolean = False) As Boolean
         CommandBase.ProcessMode = EnumProcessMode.wfProcSample
         ' While Load runs, graphic commands go to OnGraphicCommand and ProcessMode is the sample
-        ' mode. Both are put back to default straight after Load returns.
+        ' mode. Both are put back to default straight after Load returns or throws.
         AddHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
-        Dim wf = m_viewController.Load(dbWf.WorkflowID)
-        RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
-        CommandBase.ProcessMode = EnumProcessMode.wfProcDefault
+        Dim wf As wfWorkflow
+        Try
+            wf = m_viewController.Load(dbWf.WorkflowID)
+        Finally
+            RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
+            CommandBase.ProcessMode = EnumProcessMode.wfProcDefault
+        End Try
 
         ' On load errors no editor controls are built. EditWorkFlow still gets the partly loaded
         ' workflow and False is returned. avoidMsg is set True when registered tools are missing,
