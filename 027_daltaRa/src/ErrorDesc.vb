@@ -475,7 +475,7 @@ Public Class ErrorDesc
                         t_info = t_info & Me.FormatError(err_Type.eInfo, V.InfoText)
                     Else
                         t_info = t_info & Me.lineRFT
-
+                        t_info = t_info & FormatError(err_Type.eHeader, V.TaskHeader)
                         t_info = t_info & FormatError(err_Type.eInfo, V.InfoText)
                     End If
 
@@ -856,6 +856,7 @@ Public Class ErrorDesc
         If NoOfLines > -1 Then
             For N As Integer = 0 To NoOfLines
                 mLines(N).Visible = False
+                mLines(N).Dispose()
                 mLines(N) = Nothing
             Next
         End If
@@ -912,7 +913,7 @@ Public Class ErrorDesc
             'Find the markup text in the test.
             Dim st As Integer = mRtfDialog.Find("[<")
             Dim en As Integer
-            If (st > 0 And st <> Len(Me.Text)) Then
+            If (st > 0 And st <> Len(mRtfDialog.Text)) Then
                 en = mRtfDialog.Find(">]")
             Else
                 Exit Do
@@ -1080,8 +1081,8 @@ Public Class ErrorDesc
 
     Private Sub ButSelect(ByVal errType As err_Type)
         Try
-            ' The box stays hidden while its text and lines are rebuilt. The empty Catch swallows
-            ' any error, so a failure here leaves the text hidden.
+            ' The box stays hidden while its text and lines are rebuilt. The Catch logs any error
+            ' and shows the box again.
             mRtfDialog.Hide()
 
             If errType = err_Type.eError Then
@@ -1118,7 +1119,9 @@ Public Class ErrorDesc
             SetArrows()
             mRtfDialog.SettingUp = False
         Catch ex As Exception
-
+            PresentationLayer.Debug.DebugHelper.WriteDebugError(ex)
+            mRtfDialog.Show()
+            mRtfDialog.SettingUp = False
         End Try
     End Sub
 
