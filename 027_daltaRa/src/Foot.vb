@@ -182,7 +182,7 @@ Partial Public Class Foot
 
     'This is the height in the drive shaft at a 45 degree angle from the top of the pusher to the foot.
 
-    <System.ComponentModel.DefaultValue(1)> _
+    <System.ComponentModel.DefaultValue(10)> _
     Public Property AngleHeight() As Integer
         Get
             Return _AngleHeight
@@ -272,9 +272,9 @@ Partial Public Class Foot
             e.Graphics.DrawPath(p, pPath)
         End Using
 
-        eFootPath = Nothing
-        pFootPath = Nothing
-        pPath = Nothing
+        eFootPath.Dispose()
+        pFootPath.Dispose()
+        pPath.Dispose()
 
         'if rotation < 4 then use empty path
         If FootRotation < 4 Then
@@ -284,7 +284,7 @@ Partial Public Class Foot
                 e.Graphics.DrawPath(p, eFootPath_Hidden)
             End Using
 
-            eFootPath_Hidden = Nothing
+            eFootPath_Hidden.Dispose()
         End If
 
 
@@ -312,7 +312,7 @@ Partial Public Class Foot
             ' neither branch runs, and the value from the previous paint is kept.
             newFootlength = FootLength * (FootRotation_temp / 90)
         ElseIf FootRotation_temp > 90 And FootRotation_temp < 180 Then
-            newFootlength = FootLength * ((180 - FootRotation_temp) / 180)
+            newFootlength = FootLength * ((180 - FootRotation_temp) / 90)
         End If
 
         left = FootLeft
