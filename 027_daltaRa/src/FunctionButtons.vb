@@ -120,7 +120,9 @@ Module FunctionButtons
         but.Add(New List(Of but_SimpleButton))
 
         For i As Integer = startIndex To endIndex
-            but(ArrayIndex).Add(New but_SimpleButton)
+            While but(ArrayIndex).Count < i
+                but(ArrayIndex).Add(Nothing)
+            End While
             but(ArrayIndex).Add(New but_SimpleButton)
 
             Dim PButProps As ButtonProperties = butArray(i)
@@ -689,7 +691,7 @@ Module FunctionButtons
                     .Enabled = False
                 End If
                 If UBound(butProp, 1) > 3 Then
-                    If IsNumeric(butProp(4)) Then .AuthTask = CInt(butProp(5))
+                    If IsNumeric(butProp(4)) Then .AuthTask = CInt(butProp(4))
                 End If
                 yPosn = yPosn + .Height
 
@@ -766,7 +768,7 @@ Module FunctionButtons
                     .Enabled = False
                 End If
                 If UBound(butProp, 1) > 3 Then
-                    If IsNumeric(butProp(4)) Then .AuthTask = CInt(butProp(5))
+                    If IsNumeric(butProp(4)) Then .AuthTask = CInt(butProp(4))
                 End If
                 yPosn = yPosn + .Height
 
@@ -803,7 +805,7 @@ Module FunctionButtons
                 Else
                     If i = startInt Then
                         VPos = StripButPos.Vertical_Top
-                        yPosn = startpointx
+                        yPosn = startpointy
                     ElseIf i = endInt Then
                         VPos = StripButPos.Vertical_Bottom
                     Else
@@ -847,7 +849,7 @@ Module FunctionButtons
                     .Enabled = False
                 End If
                 If UBound(butProp, 1) > 3 Then
-                    If IsNumeric(butProp(4)) Then .AuthTask = CInt(butProp(5))
+                    If IsNumeric(butProp(4)) Then .AuthTask = CInt(butProp(4))
                 End If
                 yPosn = yPosn + .Height
 
