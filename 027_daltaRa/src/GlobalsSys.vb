@@ -224,10 +224,10 @@ Module SystemSettings
             Dim h2w As Single = hi / wi
 
 
-            ' Search down from just past the scaled width for the widest page whose height, at the
+            ' Search down from the scaled width for the widest page whose height, at the
             ' chosen ratio, fits Screen_Height. At 1920x1080 and 100%, "16:9" (0.5625) gives
             ' 1920x1080 and "3:2" (0.6667) gives 1620x1080.
-            For i As Single = Screen_Width + 1 To 1 Step -1
+            For i As Single = Screen_Width To 1 Step -1
                 If CInt(i * h2w) <= Screen_Height Then
                     frmPageWidth = i
                     frmPageHeight = i * h2w
