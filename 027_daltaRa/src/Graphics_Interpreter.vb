@@ -1061,10 +1061,10 @@ Module Graphics_Interpreter
 
             Case Common.EnumGraphicCommandID.Aspirate ' Aspirate
                 If IsNothing(wr) Then Return True
-                ' An aspiration still in progress is drawn once with TargetSteps before its state
-                ' is replaced.
+                ' An aspiration still in progress is drawn once with its full volume (start minus
+                ' target steps) before its state is replaced.
                 If LHMode = LH_Mode.Aspirate Then
-                    AspirateVolume(AspirateSource, TargetSteps)
+                    AspirateVolume(AspirateSource, StartPSteps - TargetSteps)
                 End If
                 LHMode = LH_Mode.Aspirate
                 TargetSteps = CSng(arg(1))
@@ -1075,7 +1075,7 @@ Module Graphics_Interpreter
             Case Common.EnumGraphicCommandID.Dispense ' Dispense
                 If IsNothing(wr) Then Return True
                 If LHMode = LH_Mode.Dispense Then
-                    DispenseVolume(TargetSteps)
+                    DispenseVolume(TargetSteps - StartPSteps)
                 End If
                 LHMode = LH_Mode.Dispense
                 TargetSteps = CSng(arg(0))
@@ -1186,6 +1186,7 @@ Module Graphics_Interpreter
 
             msg(0) = msg1 'so that regex can be applied
             dlgWIthImage.ShowDialog(Active_Form)
+            If Not IsNothing(pnl_DlgWithImage) AndAlso Not IsNothing(pnl_DlgWithImage.BackgroundImage) Then pnl_DlgWithImage.BackgroundImage.Dispose()
             dlgWIthImage.Dispose()
             dlgWIthImage = Nothing
             Return True
@@ -1317,6 +1318,7 @@ Module Graphics_Interpreter
                     ScanWait.Hide()
                     ScanWait.Close()
                     ScanWait.Dispose()
+                    ScanWait = Nothing
                 End If
                 If Not IsNothing(arg(1)) Then
                     DialogMsg_1 = arg(0)
@@ -1325,6 +1327,7 @@ Module Graphics_Interpreter
                     hTask = arg(2).ToBoolean
                 End If
 
+                If Not ShowForm Then Return OpStatus
                 ScanWait = New FrmDialog
                 ScanWait.ShowCommsMsg(arg(0), 5000)
                 ScanWait.Show()
@@ -1397,6 +1400,7 @@ Module Graphics_Interpreter
 
 
                 F_Help.ShowDialog()
+                F_Help.Dispose()
 
             Case Common.EnumGraphicCommandID.StirrerBypass
                 ' StirrerBypass takes a flag and four integers. MixerBypass below takes one
@@ -1593,7 +1597,7 @@ Module Graphics_Interpreter
             Case Common.EnumGraphicCommandID.ScanTool
                 If IsNothing(dscan) Then Return True
                 dscan.Loadform(dscan, Declarations.RegType.Tools, , Deck_Scan.Checking.NoChecking, , , False)
-                dscan.ShowDialog(dscan)
+                dscan.ShowDialog(wr)
 
             Case Common.EnumGraphicCommandID.RackIDByBar
                 ' Does not check dscan. Under On Error Resume Next a missing form makes this a
@@ -1627,6 +1631,7 @@ Module Graphics_Interpreter
                     Dim NewToolForm As New Deck_Register
                     NewToolForm.LoadForm(Declarations.RegType.Tools, CInt(arg(0)), arg(1), arg(2))
                     NewToolForm.ShowDialog(dscan)
+                    NewToolForm.Dispose()
 
                     NewToolForm = Nothing
                 End If
@@ -1888,7 +1893,7 @@ Module Graphics_Interpreter
                 msg &= "_ "
             End If
 
-            If RTarget <> -1000 And R <> RTarget And RSpeed <> 0 Then
+            If RTarget <> -1000 And R <> CInt(RTarget) And RSpeed <> 0 Then
                 R = oldR + RDir * ((watch.ElapsedMilliseconds / 1000) * RSpeed)
                 FrontMoveFlag = True
                 msg &= "R "
@@ -1897,7 +1902,7 @@ Module Graphics_Interpreter
                 msg &= "_ "
             End If
 
-            If PTarget <> -1000 And P <> PTarget And PSpeed <> 0 Then
+            If PTarget <> -1000 And P <> CInt(PTarget) And PSpeed <> 0 Then
                 P = oldP + PDir * ((watch.ElapsedMilliseconds / 1000) * PSpeed)
                 FrontMoveFlag = True
                 msg &= "P "
@@ -2155,7 +2160,7 @@ Module Graphics_Interpreter
                 GradientColor = GroupColors.GetGroupColor(SourceGroup)
         End Select
 
-        If SourceGroup = PrevSourceGroup Then
+        If SourceGroup = PrevSourceGroup AndAlso Segment <> -1 Then
             NewSource = False
         Else
             NewSource = True
@@ -2374,6 +2379,7 @@ Module Graphics_Interpreter
                         Else
                             VolumeSegment = Nothing
                         End If
+                        Exit For
                     ElseIf segmentVolume(X) > VolDisp Then
 
                         segmentVolume(X) = segmentVolume(X) - VolDisp
