@@ -10,8 +10,8 @@ Imports daltaRa.Common
 ''' </summary>
 Friend Module GroupColors
 
-  Private m_nextColorIndex As Integer = 0
-  Private m_nextAccColorIndex As Integer = 0
+  Private m_nextColorIndex As Integer = -1
+  Private m_nextAccColorIndex As Integer = -1
   ''' <summary>
   ''' Item2 holds the score written after ':' on an RGB line. It is 0 for named colours and for RGB
   ''' lines without a score.
@@ -74,7 +74,7 @@ Friend Module GroupColors
           ' accessory colours included.
           If apiCall.Contains(",") Then
             Dim args As String() = Split(apiCall, ",")
-            If args.Count < 2 Then
+            If args.Count < 3 Then
               SysDebug.WriteDebugError($"Unknown RGB color '{apiCall}' found in '{Colfile.FullName}'")
             Else
               Dim col As Color
