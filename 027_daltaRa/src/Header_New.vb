@@ -62,9 +62,10 @@ Module Header_New
 
         ' Measured only once per run. At 96 dpi this gives CInt(37.8) = 38 dots per cm.
         If DotsPer_CM_X = 0 Then
-            Dim grfx As Graphics = frm.CreateGraphics()
-            DotsPer_CM_X = CInt(grfx.DpiX / 2.54) ' 1 inch = 2.54cm
-            DotsPer_CM_Y = CInt(grfx.DpiY / 2.54)
+            Using grfx As Graphics = frm.CreateGraphics()
+                DotsPer_CM_X = CInt(grfx.DpiX / 2.54) ' 1 inch = 2.54cm
+                DotsPer_CM_Y = CInt(grfx.DpiY / 2.54)
+            End Using
         End If
 
         If SystemSettings.frmPageWidth = 0 Then ' if setting system size then only set the width/height for the frame
@@ -294,6 +295,7 @@ Module Header_New
 
             e.Graphics.FillPath(brush, gp)
         End Using
+        gp.Dispose()
     End Sub
 
 
@@ -379,6 +381,7 @@ Module Header_New
 
         Dim frmBattery = New frmPowerStatus
         frmBattery.ShowDialog()
+        frmBattery.Dispose()
         frmBattery = Nothing
 
     End Sub
