@@ -826,8 +826,9 @@ Partial Public Class Help_Button
         Dim tTextShadow As Color
         Dim BorderColorBlend As DaltaraControlClass = Me.BorderFillBlend
 
-        'Grab a local copy of the current settings weather the button is enabled or not
+        'Grab a local copy of the current settings, using the disabled text colour when the button is disabled
         tForeColor = Me.ForeColor
+        If Not Me.Enabled Then tForeColor = _DisabledTextCol
         tAuxForeColor = _AuxForeColor
         tTextShadow = _TextShadow
         ' The fill type is read again on every paint, so a change made through _FillType alone
@@ -943,7 +944,9 @@ Partial Public Class Help_Button
             Else
                 ' ControlPaint.DrawImageDisabled has no size argument, so the side image is first
                 ' scaled into a new Bitmap of SideImageSize.
-                ControlPaint.DrawImageDisabled(e.Graphics, New Bitmap(Me.SideImage, SideImageSize.Width, SideImageSize.Height), SideImagePT.X, SideImagePT.Y, Me.BackColor)
+                Using sideBmp As New Bitmap(Me.SideImage, SideImageSize.Width, SideImageSize.Height)
+                    ControlPaint.DrawImageDisabled(e.Graphics, sideBmp, SideImagePT.X, SideImagePT.Y, Me.BackColor)
+                End Using
             End If
         End If
 
@@ -957,9 +960,11 @@ Partial Public Class Help_Button
                 If BackgroundImageLayout = ImageLayout.Stretch Then
                     'Stretch the image with the background
                     Dim Xg As Drawing.Graphics
-                    Xg = Me.CreateGraphics
-                    Xg.SetClip(ButtonPath)
+                    Xg = e.Graphics
+                    Dim XgState As GraphicsState = Xg.Save()
+                    Xg.SetClip(ButtonPath, CombineMode.Intersect)
                     Xg.DrawImage(Image, _BorderWidth, _BorderWidth, Me.Width - (_BorderWidth * 2), Me.Height - (_BorderWidth * 2))
+                    Xg.Restore(XgState)
                 Else
                     e.Graphics.DrawImage(Me.Image, Imagept.X, Imagept.Y, ImageSize.Width, ImageSize.Height)
                 End If
@@ -971,17 +976,21 @@ Partial Public Class Help_Button
         '**********************************
         ButtonPath.Dispose()
         'draw text
-        e.Graphics.DrawString(Me.Text, _
+        Using textBrush As New SolidBrush(tForeColor)
+            e.Graphics.DrawString(Me.Text, _
                               Me.Font, _
-                              New SolidBrush(tForeColor), _
+                              textBrush, _
                               TextArea, _
                               daltaRa.Controls.GetStringFormat(TextAlign))
+        End Using
 
         If Not Me.SideImageBehindText AndAlso Me.SideImage IsNot Nothing Then
             If Me.Enabled = True Then
                 e.Graphics.DrawImage(Me.SideImage, SideImagePT.X, SideImagePT.Y, SideImageSize.Width, SideImageSize.Height)
             Else
-                ControlPaint.DrawImageDisabled(e.Graphics, New Bitmap(Me.SideImage, SideImageSize.Width, SideImageSize.Height), SideImagePT.X, SideImagePT.Y, Me.BackColor)
+                Using sideBmp As New Bitmap(Me.SideImage, SideImageSize.Width, SideImageSize.Height)
+                    ControlPaint.DrawImageDisabled(e.Graphics, sideBmp, SideImagePT.X, SideImagePT.Y, Me.BackColor)
+                End Using
             End If
         End If
     End Sub
@@ -1030,8 +1039,8 @@ Partial Public Class Help_Button
                 p = GetListPanelPath(ButtonArea)
 
             Case eShape.TriangleUp
-                Dim points() As PointF = {New PointF(ButtonArea.Width / 2, ButtonArea.Y), _
-                 New PointF(ButtonArea.Width, ButtonArea.Y + ButtonArea.Height), _
+                Dim points() As PointF = {New PointF(ButtonArea.X + ButtonArea.Width / 2, ButtonArea.Y), _
+                 New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y + ButtonArea.Height), _
                  New PointF(ButtonArea.X, ButtonArea.Y + ButtonArea.Height)}
                 p.AddPolygon(points)
             Case eShape.TriangleDown
@@ -1219,7 +1228,8 @@ Partial Public Class Help_Button
             Return If(MouseDrawState = eMouseDrawState.Down Or _HLState = True, _HLColorCLick.iColor, _ColorFillBlend.iColor)
         Else
             ' _DisabledBlend is filled only by UpdateDimBlends, which runs from the fill blend,
-            ' border blend, disabled blend and DimFactorClick setters.
+            ' border blend, disabled blend and DimFactorClick setters, and here if none has run yet.
+            If _DisabledBlend Is Nothing Then UpdateDimBlends()
             Return _DisabledBlend
         End If
     End Function
