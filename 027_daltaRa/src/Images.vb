@@ -282,6 +282,7 @@ Module Images
                 img = DimImageByPercentage(CType(img, Bitmap), Skin.DeckGraphics.UnusedAccDimFactor)
                 ' Writes into the accessory image folder, so that folder must be writable.
                 img.Save(file, ImageFormat.Png)
+                img.Dispose()
             End If
         End If
         Return file
@@ -347,6 +348,7 @@ Module Images
         g.RotateTransform(angle)
         g.TranslateTransform(-offset.X, -offset.Y)
         g.DrawImage(image, New PointF(0, 0))
+        g.Dispose()
         Return rotatedImage
     End Function
 
@@ -381,7 +383,9 @@ Module Images
                 If fTypes(i) = ".bmp" Then
                     ' Bitmaps have no alpha channel, so the colour at pixel (1,1) is made
                     ' transparent as the background.
-                    Return (SetBitmap(CType(Image.FromFile(info.FullName), Bitmap), 1, 1))
+                    Using src As Image = Image.FromFile(info.FullName)
+                        Return (SetBitmap(CType(src, Bitmap), 1, 1))
+                    End Using
                 Else
                     ' Image.FromFile keeps the file locked until the returned image is disposed.
                     Return (Image.FromFile(info.FullName))
@@ -395,7 +399,9 @@ Module Images
             If IO.File.Exists(file) Then
                 info = New IO.FileInfo(file)
                 If fTypes(x) = ".bmp" Then
-                    Return (SetBitmap(CType(Image.FromFile(info.FullName), Bitmap), 1, 1))
+                    Using src As Image = Image.FromFile(info.FullName)
+                        Return (SetBitmap(CType(src, Bitmap), 1, 1))
+                    End Using
                 Else
                     Return (Image.FromFile(info.FullName))
                 End If
@@ -454,7 +460,9 @@ Module Images
         End If
         ' The constructor copies into a new bitmap. This allows SetPixel, which fails on indexed
         ' pixel formats.
-        Return New Bitmap(Image.FromFile(info.FullName))
+        Using src As Image = Image.FromFile(info.FullName)
+            Return New Bitmap(src)
+        End Using
     End Function
 
     ''' <summary>
@@ -572,6 +580,7 @@ Module Images
         Dim bc As Color = bmp.GetPixel(1, 1)
         Dim pixel As Color
         For y As Integer = 0 To bmp.Height - 1
+            switchFirst = True
             For x As Integer = 0 To bmp.Width - 1
                 'take pixel pair at image position
                 pixel = bmp.GetPixel(x, y)
@@ -681,7 +690,7 @@ Module Images
         For x As Integer = 0 To Bmp.Width - 1
             For y As Integer = 0 To Bmp.Height - 1
                 pc = Bmp.GetPixel(x, y)
-                If pc <> Color.Transparent And pc <> Color.Black Then
+                If pc.A <> 0 And pc.ToArgb <> Color.Black.ToArgb Then
                     Dim r As Integer = CInt(pc.R + Dimfactor)
                     Dim g As Integer = CInt(pc.G + Dimfactor)
                     Dim b As Integer = CInt(pc.B + Dimfactor)
@@ -712,7 +721,7 @@ Module Images
         For x As Integer = 0 To Bmp.Width - 1
             For y As Integer = 0 To Bmp.Height - 1
                 pc = Bmp.GetPixel(x, y)
-                If pc <> Color.Transparent And pc <> Color.Black Then
+                If pc.A <> 0 And pc.ToArgb <> Color.Black.ToArgb Then
                     Dim r As Integer = CInt(pc.R * DimPercent / 100)
                     Dim g As Integer = CInt(pc.G * DimPercent / 100)
                     Dim b As Integer = CInt(pc.B * DimPercent / 100)
