@@ -73,8 +73,8 @@ Partial Public Class List_Button
 
 #End Region
 #Region "DLL Declarations"
-    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Long, _
-            ByVal wParam As Long, ByVal lParam As IntPtr) As Long
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, _
+            ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
 
     Private Const WM_LBUTTONDBLCLK As Integer = &H203
 
@@ -1069,7 +1069,11 @@ Partial Public Class List_Button
                         ' Each colour from setFillBlend is repeated, giving flat bands. Positions
                         ' 0, 0.8, 0.8, 1 fill the first 80% with the button colour and the last
                         ' 20% with FlagColor, with a hard edge between them.
-                        Cb.Positions = ColorFillBlend.iPoint
+                        If ShowFlagColor AndAlso ColorFillBlend.iPoint.Length <> Cb.Colors.Length Then
+                            Cb.Positions = New Single() {0.0F, 0.8F, 0.8F, 1.0F}
+                        Else
+                            Cb.Positions = ColorFillBlend.iPoint
+                        End If
                         ShadeBrush.InterpolationColors = Cb
                         e.Graphics.FillPath(ShadeBrush, gp)
                     End Using
@@ -1089,7 +1093,7 @@ Partial Public Class List_Button
                     Using brush2 As New SolidBrush(Color.White)
                         e.Graphics.FillPath(brush2, trianglePath3)
                     End Using
-                    trianglePath3 = Nothing
+                    trianglePath3.Dispose()
 
 
                 ElseIf _SkipStatus = eSkip.Skipped Then
@@ -1184,34 +1188,38 @@ Partial Public Class List_Button
         If Me.TextShadowShow = True Then
             ' The shadow is drawn one pixel down and right. The rectangle is moved back because
             ' the same field is used for the real text below.
-            TextArea.Offset(1, 1)
-            e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(_TextShadowUse), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            TextArea.Offset(-1, -1)
-            TextArea2.Offset(1, 1)
-            e.Graphics.DrawString(Me.AuxText, _AuxFont, New SolidBrush(_AuxForeColorUse), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            TextArea2.Offset(-1, -1)
-            If Me.Aux2Hide = False Then
+            Using shadowBrush As New SolidBrush(_TextShadowUse)
+                TextArea.Offset(1, 1)
+                e.Graphics.DrawString(Me.Text, Me.Font, shadowBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                TextArea.Offset(-1, -1)
+                TextArea2.Offset(1, 1)
+                e.Graphics.DrawString(Me.AuxText, _AuxFont, shadowBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                TextArea2.Offset(-1, -1)
+                If Me.Aux2Hide = False Then
 
-                TextArea3.Offset(1, 1)
-                e.Graphics.DrawString(Me.Aux2Text, _Aux2Font, New SolidBrush(_AuxForeColorUse), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
-                TextArea3.Offset(-1, -1)
-            End If
+                    TextArea3.Offset(1, 1)
+                    e.Graphics.DrawString(Me.Aux2Text, _Aux2Font, shadowBrush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+                    TextArea3.Offset(-1, -1)
+                End If
+            End Using
         End If
 #End Region
 #Region "SubTextAndPaint"
         ' Button and Panel draw only Text, Vars adds AuxText, and Task adds AuxText plus Aux2Text
         ' when Aux2Hide is False.
-        If _Style = eStyle.Button Or _Style = eStyle.Panel Then
-            e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(_TextForeColorUse), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-        ElseIf _Style = eStyle.Task Then
-            e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(_TextForeColorUse), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(Me.AuxText, _AuxFont, New SolidBrush(_AuxForeColorUse), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            If Not Me.Aux2Hide Then e.Graphics.DrawString(Me.Aux2Text, _Aux2Font, New SolidBrush(_Aux2ForeColorUse), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
-        ElseIf _Style = eStyle.Vars Then
-            e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(_TextForeColorUse), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(Me.AuxText, _AuxFont, New SolidBrush(_AuxForeColorUse), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+        Using textBrush As New SolidBrush(_TextForeColorUse), auxBrush As New SolidBrush(_AuxForeColorUse), aux2Brush As New SolidBrush(_Aux2ForeColorUse)
+            If _Style = eStyle.Button Or _Style = eStyle.Panel Then
+                e.Graphics.DrawString(Me.Text, Me.Font, textBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+            ElseIf _Style = eStyle.Task Then
+                e.Graphics.DrawString(Me.Text, Me.Font, textBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(Me.AuxText, _AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                If Not Me.Aux2Hide Then e.Graphics.DrawString(Me.Aux2Text, _Aux2Font, aux2Brush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+            ElseIf _Style = eStyle.Vars Then
+                e.Graphics.DrawString(Me.Text, Me.Font, textBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(Me.AuxText, _AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
 
-        End If
+            End If
+        End Using
 #End Region
 
     End Sub
@@ -1434,6 +1442,7 @@ Partial Public Class List_Button
                 Return _ColorFillBlend.iColor
             End If
         Else
+            UpdateDimBlends()
             Return _DisabledBlend
         End If
 
@@ -1594,7 +1603,7 @@ Partial Public Class List_Button
                     ' rectSideImage, so double-clicks in transparent corners reach the parent.
                     If Not gp.IsVisible(e.X, e.Y) AndAlso Not rectSideImage.Contains(e.Location) Then
 
-                        SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
+                        SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
                     End If
                 End If
             End If
@@ -1644,11 +1653,13 @@ Partial Public Class List_Button
 
                 Else
 
-                    If GetPath.IsVisible(e.X, e.Y) Then
-                        mybool = True
-                    Else
-                        mybool = False
-                    End If
+                    Using hitPath As GraphicsPath = GetPath()
+                        If hitPath.IsVisible(e.X, e.Y) Then
+                            mybool = True
+                        Else
+                            mybool = False
+                        End If
+                    End Using
                 End If
                 ' ButPressed is set even when the press misses the shape, and MouseUp requires it
                 ' before raising any event.
@@ -1811,8 +1822,9 @@ Partial Public Class List_Button
 
     Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
         ' IsMnemonic looks for the &-prefixed character in Text. As with PerformClick, ButCLick is
-        ' raised with Nothing as the args and without the lock checks.
+        ' raised with Nothing as the args; a locked or unauthorised button does not raise it.
         If CanSelect And IsMnemonic(charCode, Text) Then
+            If Me.Locked Or Me.Authlock Or (Me.CanLock And ActiveSession.User.IsLocked) Then Return True
             Me.Select()
             RaiseEvent ButCLick(Me, Nothing)
             Return True
