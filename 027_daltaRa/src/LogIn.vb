@@ -194,7 +194,7 @@ Public Class LogIn
             ShowDefaultUserLogin()
         Else
             DisplayOptionsList()
-            If Not IsNothing(daltaRa.Common.ActiveSession.User.Username) Then
+            If Not String.IsNullOrEmpty(daltaRa.Common.ActiveSession.User.Username) Then
                 mLoginUser = GetUserAccount(daltaRa.Common.ActiveSession.User.Username)
                 Me.pnlUser.Text = mLoginUser.Username
             End If
@@ -476,7 +476,7 @@ Public Class LogIn
 
         With es_Comment_Label
             .Parent = Me.pnlLogIn
-            Set_SimplePanel_New(pnlHeader)
+            Set_SimplePanel_New(es_Comment_Label)
             .Left = left_gutter
             .Top = Me.es_Comment_TextBox.Location.Y - sn(20)
             .ForeColor = Color.White
@@ -495,7 +495,7 @@ Public Class LogIn
 
         With es_Comment_FakeTextBox
             .Parent = Me.pnlLogIn
-            Set_SimplePanel_New(pnlHeader)
+            Set_SimplePanel_New(es_Comment_FakeTextBox)
             .Left = left_gutter
             .Top = Me.es_Comment_TextBox.Location.Y
             .ForeColor = Color.White
@@ -1011,7 +1011,7 @@ Public Class LogIn
             End If
 
             If minutes > 0 Then
-                result = result + String.Format("{0}{1} minute{2}", If(hours >= 1, " and ", ""), minutes, If(minutes > 1, "s", ""))
+                result = result + String.Format("{0}{1} minute{2}", If(hours >= 1 OrElse days >= 1, " and ", ""), minutes, If(minutes > 1, "s", ""))
             End If
 
             Return result
@@ -2743,7 +2743,7 @@ Public Class LogIn
 
             If newLogin Then
                 Common.ActiveSession.User.LoginTime = Now
-            ElseIf Common.ActiveSession.User.LoginTime.ToString = "01/01/01 12:00:00 AM" Then
+            ElseIf Common.ActiveSession.User.LoginTime = Date.MinValue Then
                 Common.ActiveSession.User.LoginTime = Now
             End If
 
@@ -2766,6 +2766,7 @@ Public Class LogIn
             Common.AppGlobals.ActiveForm_AsObject.Refresh()
         Catch ex As Exception
             DebugHelper.WriteDebugError(ex)
+            Return False
         End Try
         Return True
     End Function
