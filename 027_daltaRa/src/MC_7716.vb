@@ -88,6 +88,7 @@ Public Module MC_7716
       .TextAlign = ContentAlignment.MiddleCenter
       .Tag = "INIT"
       .Visible = True
+      RemoveHandler .ButCLick, AddressOf ButClick
       AddHandler .ButCLick, AddressOf ButClick
     End With
 
@@ -115,6 +116,7 @@ Public Module MC_7716
       aspSpeed = CSng(.AuxText)
       .Visible = True
       .Enabled = init
+      RemoveHandler .ButCLick, AddressOf ButClick
       AddHandler .ButCLick, AddressOf ButClick
     End With
 
@@ -138,6 +140,7 @@ Public Module MC_7716
       .Tag = "ASPPAUSE"
       .Visible = True
       .Enabled = init
+      RemoveHandler .ButCLick, AddressOf ButClick
       AddHandler .ButCLick, AddressOf ButClick
     End With
 
@@ -160,6 +163,7 @@ Public Module MC_7716
       .Tag = "DISPSPEED"
       .Visible = True
       .Enabled = init
+      RemoveHandler .ButCLick, AddressOf ButClick
       AddHandler .ButCLick, AddressOf ButClick
     End With
 
@@ -182,6 +186,7 @@ Public Module MC_7716
       .Tag = "DISPPAUSE"
       .Visible = True
       .Enabled = init
+      RemoveHandler .ButCLick, AddressOf ButClick
       AddHandler .ButCLick, AddressOf ButClick
     End With
 
@@ -204,6 +209,7 @@ Public Module MC_7716
       .Tag = "SETPORT"
       .Visible = True
       .Enabled = init
+      RemoveHandler .ButCLick, AddressOf ButClick
       AddHandler .ButCLick, AddressOf ButClick
     End With
 
@@ -226,6 +232,7 @@ Public Module MC_7716
       .Tag = "SETVOL"
       .Visible = True
       .Enabled = init
+      RemoveHandler .ButCLick, AddressOf ButClick
       AddHandler .ButCLick, AddressOf ButClick
     End With
 
@@ -251,6 +258,7 @@ Public Module MC_7716
       .Enabled = init
       ' Function buttons go to ButClick_Func, which sends the command at once without locking the
       ' other controls.
+      RemoveHandler .ButCLick, AddressOf ButClick_Func
       AddHandler .ButCLick, AddressOf ButClick_Func
     End With
 
@@ -272,6 +280,7 @@ Public Module MC_7716
       .Tag = "DISP"
       .Visible = True
       .Enabled = init
+      RemoveHandler .ButCLick, AddressOf ButClick_Func
       AddHandler .ButCLick, AddressOf ButClick_Func
     End With
 
@@ -293,6 +302,7 @@ Public Module MC_7716
       .Tag = "PURGE"
       .Visible = True
       .Enabled = init
+      RemoveHandler .ButCLick, AddressOf ButClick_Func
       AddHandler .ButCLick, AddressOf ButClick_Func
     End With
 
@@ -486,14 +496,15 @@ Public Module MC_7716
       Case "SETVOL"
         Dim oldVal As Integer = 0
         Try
-          oldVal = New eVal(but_7716_SetVol.Text).ToInt16()
+          oldVal = New eVal(but_7716_SetVol.AuxText).ToInt16()
         Catch ex As Exception
           SysDebug.WriteException("ButClick() Exception E:\n" & ex.Message)
-          oldVal = New eVal(but_7716_SetVol.Text).ToInt16()
+          oldVal = New eVal(but_7716_SetVol.AuxText).ToInt16()
         End Try
 
-        KB_Numeric.Display(AppGlobals.ActiveForm, but_7716_SetVol, False, "Enter Volume", oldVal.ToString, "1 - 5000", "µL")
+        KB_Numeric.Display(AppGlobals.ActiveForm, but_7716_SetVol, True, "Enter Volume", oldVal.ToString, "1 - 5000", "µL")
         KB_Numeric.ShowDialog(AppGlobals.ActiveForm)
+        vol = CSng(but_7716_SetVol.AuxText)
 
     End Select
     EnableManualControl(True)
