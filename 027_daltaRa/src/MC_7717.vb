@@ -15,7 +15,7 @@ Public Module MC_7717
     Private tempTimer As Timer
 
     ''' <summary>
-    ''' This is set by CheckInit and by the Initialize button, and it gates every button through
+    ''' This is set by CheckInit and by the Initialize button, and it gates the action buttons through
     ''' EnableManualControl.
     ''' </summary>
     Private init As Boolean = False
@@ -75,19 +75,23 @@ Public Module MC_7717
             ' Status 8 is treated as active temperature control and status 1 as off. Any other
             ' status leaves AuxText empty.
             If vStatus = 8 Then
-                ' This repeats until the parameter read returns text. A non-numeric reply leaves
-                ' the loop without changing SetTemp.
+                ' This makes up to five reads, 100 ms apart, until the parameter read returns text.
+                ' A non-numeric reply leaves the loop without changing SetTemp.
+                intCnt = 0
                 Do
+                    intCnt += 1
                     temp = CStr(Accessories.AccessoryBase.AccCommand(New Object() {0, 22, -1, -1, -1}, "Read_Write_Parameter", "7720"))
                     If temp <> String.Empty Then
                         If IsNumeric(temp) Then
                             ' The stored parameter is in hundredths of a degree, so a reply of
                             ' "2550" shows as 25.5 °C.
-                            SetTemp = CSng(temp) / 100
-                            Owner.AuxText = String.Format("Rack temperature control set to: {0} °C", SetTemp)
+                            SetTemp = CSng(temp)
+                            Owner.AuxText = String.Format("Rack temperature control set to: {0} °C", SetTemp / 100)
                         End If
                         Exit Do
                     End If
+                    If intCnt >= 5 Then Exit Do
+                    System.Threading.Thread.Sleep(100)
                 Loop
                 If temp = String.Empty Then
                     Throw New Exception(String.Format("FAILED TO READ THE HEATER-COOLER RACK TEMPERATURE"))
@@ -221,10 +225,11 @@ Public Module MC_7717
     End Sub
 
     ''' <summary>
-    ''' A button is enabled only when status and init are both True.
+    ''' The Initialize button follows status; the other buttons are enabled only when status and
+    ''' init are both True.
     ''' </summary>
     Public Sub EnableManualControl(ByVal status As Boolean)
-        but_7717_Init.Enabled = status And init
+        but_7717_Init.Enabled = status
         but_7717_1.Enabled = status And init
         but_7717_2.Enabled = status And init
         but_7717_3.Enabled = status And init
@@ -294,6 +299,7 @@ Public Module MC_7717
                         If actionPerformed Then actionPerformed = CBool(Accessories.AccessoryBase.AccCommand(New Object() {-1, -1, -1}, "Start", "7720"))
                     Loop While Not actionPerformed AndAlso intCnt < 5
                     If Not actionPerformed Then
+                        EnableManualControl(True)
                         Throw New Exception(String.Format("FAILED TO SET THE HEATER-COOLER TEMPERATURE"))
                     End If
 
@@ -303,6 +309,8 @@ Public Module MC_7717
                     ' status line.
                     If Not IsNothing(tempTimer) Then
                         RemoveHandler tempTimer.Tick, AddressOf DisplayRackTemp
+                        tempTimer.Stop()
+                        tempTimer.Dispose()
                         tempTimer = Nothing
                     End If
                     tempTimer = New Timer
@@ -324,6 +332,7 @@ Public Module MC_7717
                     temperature = Convert.ToSingle(Sampler.daltaRaSampler.Instance.GetHardware(Sampler.daltaRaSampler.EnumHardware.Temperature)) * 100
                     If temperature > -1 Then
                         AccData.HeaterCooler.RoomTemp = Convert.ToInt16(temperature)
+                        temp = AccData.HeaterCooler.RoomTemp
                         Exit Do
                     Else
                         intCnt += 1
@@ -354,6 +363,7 @@ Public Module MC_7717
                     SetTemp = -1
                 Loop While Not actionPerformed AndAlso intCnt < 5
                 If Not actionPerformed Then
+                    EnableManualControl(True)
                     Throw New Exception(String.Format("FAILED TO SET THE HEATER-COOLER FAST-COOL TEMPERATURE"))
                 End If
                 Owner.AuxText = String.Format("Fast cooling to Room Temperature (approx {0} °C)", CDbl(AccData.HeaterCooler.RoomTemp) / 100)
@@ -363,6 +373,8 @@ Public Module MC_7717
 
                 If Not IsNothing(tempTimer) Then
                     RemoveHandler tempTimer.Tick, AddressOf DisplayRackTemp
+                    tempTimer.Stop()
+                    tempTimer.Dispose()
                     tempTimer = Nothing
                 End If
                 tempTimer = New Timer
@@ -379,6 +391,7 @@ Public Module MC_7717
                     actionPerformed = CBool(Accessories.AccessoryBase.AccCommand(New Object() {-1, -1, -1}, "Abort", "7720"))
                 Loop While Not actionPerformed AndAlso intCnt < 5
                 If Not actionPerformed Then
+                    EnableManualControl(True)
                     Throw New Exception(String.Format("FAILED TO ShHUT DOWN THE HEATER-COOLER"))
                 End If
                 ' Polling stops once control is off, so the OFF text is not overwritten.
