@@ -91,16 +91,20 @@ Public Module MC_7720
             If res = 8 Then             ' READ tHE HEATER-COOLER STATUS AND THER TEMPERATURE IF SET - status=5 IF NO PLATE AT SPINDLE, 13=temperature reached
                 ' Parameter 22 is returned in hundredths of °C, e.g. "2500" gives 25 °C. A
                 ' non-numeric reply leaves SetTemp unchanged but still ends the loop.
+                cnt = 0
                 Do
                     ' Get Rack Temperatue - Command 0022=Rack Temperature
                     strReply = AccCommand(HardwareCommand:="Read_Write_Parameter", deviceID:="7720", CmdId:=0, CmdParm:=22)
                     If Not strReply = String.Empty Then
                         If IsNumeric(strReply) Then
-                            SetTemp = CSng(strReply) / 100
-                            Owner.AuxText = String.Format("Rack temperature control set to: {0} °C", SetTemp)
+                            SetTemp = CSng(strReply)
+                            Owner.AuxText = String.Format("Rack temperature control set to: {0} °C", SetTemp / 100)
                         End If
                         Exit Do
                     End If
+                    cnt += 1
+                    If cnt >= 5 Then Exit Do
+                    System.Threading.Thread.Sleep(100)
                 Loop
                 If strReply = String.Empty Then Throw New Exception(String.Format("FAILED TO READ THE HEATER-COOLER RACK TEMPERATURE"))
             ElseIf res = 1 Then
@@ -250,15 +254,23 @@ Public Module MC_7720
         ' together. Clearing them makes the next ManualControls build new ones.
         If Not IsNothing(but_7720_Init) Then
             but_7720_Init.Hide()
+            RemoveHandler but_7720_Init.ButCLick, AddressOf ButClick
+            but_7720_Init.Dispose()
             but_7720_Init = Nothing
 
             but_7720_1.Hide()
+            RemoveHandler but_7720_1.ButCLick, AddressOf ButClick
+            but_7720_1.Dispose()
             but_7720_1 = Nothing
 
             but_7720_2.Hide()
+            RemoveHandler but_7720_2.ButCLick, AddressOf ButClick
+            but_7720_2.Dispose()
             but_7720_2 = Nothing
 
             but_7720_3.Hide()
+            RemoveHandler but_7720_3.ButCLick, AddressOf ButClick
+            but_7720_3.Dispose()
             but_7720_3 = Nothing
 
         End If
@@ -269,9 +281,9 @@ Public Module MC_7720
     ' Enable Manual control commands
     '-----------------------------------------------------------------------------------------------
     Public Sub EnableManualControl(ByVal status As Boolean)
-        ' Requires ManualControls to have run first. A button is enabled only when both status and
-        ' init are True, so this also applies to Initialize.
-        but_7720_Init.Enabled = status And init
+        ' Requires ManualControls to have run first. The other buttons are enabled only when both
+        ' status and init are True; Initialize follows status alone.
+        but_7720_Init.Enabled = status
         but_7720_1.Enabled = status And init
         but_7720_2.Enabled = status And init
         but_7720_3.Enabled = status And init
@@ -351,6 +363,8 @@ Public Module MC_7720
                     ' DisplayRackTemp poll is attached.
                     If Not IsNothing(tempTimer) Then
                         RemoveHandler tempTimer.Tick, AddressOf DisplayRackTemp
+                        tempTimer.Stop()
+                        tempTimer.Dispose()
                         tempTimer = Nothing
                     End If
                     tempTimer = New Timer
@@ -416,6 +430,8 @@ Public Module MC_7720
 
                 If Not IsNothing(tempTimer) Then
                     RemoveHandler tempTimer.Tick, AddressOf DisplayRackTemp
+                    tempTimer.Stop()
+                    tempTimer.Dispose()
                     tempTimer = Nothing
                 End If
                 tempTimer = New Timer
