@@ -1339,10 +1339,12 @@ Public Class Main
                             .ImageAlign = ContentAlignment.TopCenter
                             .HelpIndex = SubHelpIndex(subMenu, i)
                             .AuthTask = SubAuthLevel(subMenu, i)
-                            ' New stays disabled while no tools are registered. Nothing in this
-                            ' method enables it again.
+                            ' New stays disabled while no tools are registered. Otherwise the
+                            ' shared button is enabled again here.
                             If (SubAuthLevel(subMenu, i) = EnumPermission.WOO_New) And (SysData.UofW.Tools.Count = 0) Then
                                 .Enabled = False
+                            Else
+                                .Enabled = True
                             End If
                             .HLStyle = SubHlstyle(subMenu, i)
                             ' A None highlight style locks the button.
@@ -1576,6 +1578,7 @@ Public Class Main
                         .LoadForm()
                         If Header_new IsNot Nothing Then Header_new.Hide()
                         .ShowDialog()
+                        If Header_new IsNot Nothing Then Header_new.Show()
                     End With
                 Case SubText(2, 0)
                     'service
@@ -1999,6 +2002,7 @@ Public Class Main
                         stringMessages = DoWorkflowValidation()
 
                     Catch ex As Exception
+                        RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
                         ' DoVolumeValidation sets Errorsfound before it rethrows. A failure inside
                         ' validation therefore lands in the error dialog below instead of
                         ' escaping. Any other exception, thrown while Errorsfound is still False,
@@ -2505,6 +2509,7 @@ Public Class Main
                 .LoadForm()
                 If Header_new IsNot Nothing Then Header_new.Hide()
                 .ShowDialog()
+                If Header_new IsNot Nothing Then Header_new.Show()
             End With
         End If
 
