@@ -21,6 +21,7 @@ Module Messages
         FrmDispMsg.ShowDialog(myparent)
       End If
 
+      FrmDispMsg.Dispose()
       FrmDispMsg = Nothing
     Catch ex As Exception
 
