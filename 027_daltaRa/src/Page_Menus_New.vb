@@ -75,6 +75,7 @@ Module Page_Menus_New
                 mA = Strings.Split(MyArray(i), ",")
 
                 If mA(0).Trim = "#" Then
+                    buts(i).Visible = False
                     Continue For
                 End If
                 ' The first field must convert to Boolean ("True", "False" or a number), or CBool
@@ -114,7 +115,7 @@ Module Page_Menus_New
                     .AuthDisabled = True
                     .HelpIndex = HelpIndex
                     .AuthShowWarn = False
-                    .HelpIndex = .Text
+                    If HelpIndex = String.Empty Then .HelpIndex = .Text
                     .BringToFront()
                     .Visible = True
                     .Invalidate()
