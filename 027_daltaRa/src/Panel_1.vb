@@ -95,6 +95,7 @@ Partial Public Class Panel_1
 
 
         Me.Font = eFont.Font("Arial", 10, FontStyle.Bold)
+        UpdateDimColors()
 
     End Sub
 
@@ -473,7 +474,9 @@ Partial Public Class Panel_1
         SetImageAndText(e.Graphics)
         GraphPage.Dispose()
 
-        e.Graphics.DrawString(Me.Text, MyBase.Font, New SolidBrush(disText), TextArea, GetStringFormat(TextAlign))
+        Using TextBrush As New SolidBrush(disText), TextFormat As StringFormat = GetStringFormat(TextAlign)
+            e.Graphics.DrawString(Me.Text, MyBase.Font, TextBrush, TextArea, TextFormat)
+        End Using
 
     End Sub
 
@@ -800,6 +803,7 @@ Partial Public Class Panel_1
                 RaiseEvent ButCLick(Me, e)
                 RaiseEvent ButDrag(Me, e)
             End If
+            p.Dispose()
 
         End If
 
@@ -890,6 +894,7 @@ Partial Public Class Panel_1
 
         ' Reset on every unblocked release so a later move cannot continue a finished press.
         ButPressed = False
+        If MouseDrawState = eMouseDrawState.Selected Then MouseDrawState = eMouseDrawState.Up
         SysAudit.WriteAuditButton(TempDat)
 
     End Sub
