@@ -603,7 +603,7 @@ Partial Public Class RCTextDisp
 
     <Category("Appearance RCTextDisp")> _
     <Description("Get or Set if the Text has a shadow")> _
-    <DefaultValue(False)> _
+    <DefaultValue(True)> _
     Public Property TextShadowShow() As Boolean
         Get
             Return _TextShadowShow
@@ -826,7 +826,7 @@ Partial Public Class RCTextDisp
 
     <Category("Appearance RCTextDisp")>
     <Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key.")>
-    <DefaultValue(False)> _
+    <DefaultValue(True)> _
     Public Property UseMnemonic() As Boolean
         Get
             Return _UseMnemonic
@@ -946,7 +946,7 @@ Partial Public Class RCTextDisp
 
         If BorderShow And BorderWidth > 0 Then
             ' Draw the button border
-            Using blnd As New LinearGradientBrush(ButtonArea, Color.White, Color.White, FillTypeLinear)
+            Using blnd As New LinearGradientBrush(ButtonArea, Color.White, Color.White, BorderShadeType)
                 Dim cb As New ColorBlend
                 cb.Colors = bd.iColor
                 cb.Positions = bd.iPoint
@@ -1149,12 +1149,11 @@ Partial Public Class RCTextDisp
                                         SetCurrentFont(FontIndex)
                                         ' Switching fonts also replaces the text color with that
                                         ' font's color, discarding an earlier \COL.
-                                        If Not IsNothing(fcolor) Then tcolor = fcolor(FontIndex)
+                                        If Not IsNothing(fcolor) AndAlso FontIndex <= UBound(fcolor) Then tcolor = fcolor(FontIndex)
 
                                     Case "B"
                                         ' An argument of 1 (the default) adds the style. Any other
-                                        ' value flips it with Xor, which removes it only when it
-                                        ' is already set.
+                                        ' value removes it.
                                         ChangeFontStyle(FontStyle.Bold, CInt(GetSplitAlphaNumeric(Format(Index2), AlphaNumeric.Numeric)))
 
                                     Case "R"
@@ -1249,10 +1248,11 @@ Partial Public Class RCTextDisp
                         ' text width.
                         If ButText = "-" Then
                             TextArea.Offset(Tab, LineOffset + 5)
-                            Dim LineP As New GraphicsPath
+                            Using LineP As New GraphicsPath
                             LineP.AddLine(0, TextArea.Y, TextArea.Width, TextArea.Y)
                             Using myPen As Pen = New Pen(Brushes.LightGray, 2)
                                 e.Graphics.DrawPath(myPen, LineP)
+                            End Using
                             End Using
                             ' The net vertical move is 10: down LineOffset+5, then up
                             ' LineOffset-5. With LineOffset 18 that is +23, then -13.
@@ -1366,8 +1366,10 @@ Partial Public Class RCTextDisp
 
                                 'Draw the text in the Area
                                 If Not changed Then
-                                    e.Graphics.DrawString(ButText1, CurrentFont, New SolidBrush(tcolor), TextArea,
-                                                    GetStringFormat(TextAlign))
+                                    Using tBrush As New SolidBrush(tcolor)
+                                        e.Graphics.DrawString(ButText1, CurrentFont, tBrush, TextArea,
+                                                        GetStringFormat(TextAlign))
+                                    End Using
                                 ElseIf changed Then
                                     ' NoOfButs is the highest index in ButData, or -1 when no
                                     ' button was laid out.
@@ -1385,7 +1387,7 @@ Partial Public Class RCTextDisp
                                         ' This is the whole "name;size;style;color" spec from the
                                         ' header block, valid only when FontIndex was defined in
                                         ' the current text.
-                                        .Font = Fonts(FontIndex)
+                                        .Font = If(FontIndex <= UBound(Fonts), Fonts(FontIndex), "")
                                         .GroupIndex = GroupNum
                                         .TaskIndex = TaskNum
                                         .VarType = VariableType
@@ -1441,6 +1443,8 @@ Partial Public Class RCTextDisp
                                 If VariableTypeName > "" Then
                                     ' Replace swaps every copy of the same placeholder at once.
                                     ButText = Replace(ButText, Value1, VariableTypeName)
+                                Else
+                                    ButText = Replace(ButText, Value1, "")
                                 End If
 
                             End While
@@ -1452,8 +1456,10 @@ Partial Public Class RCTextDisp
                             ' them.
                             linNo = linNo + 1
 
-                            e.Graphics.DrawString(ButText, CurrentFont, New SolidBrush(tcolor), TextArea,
-                                                         GetStringFormat(TextAlign))
+                            Using tBrush As New SolidBrush(tcolor)
+                                e.Graphics.DrawString(ButText, CurrentFont, tBrush, TextArea,
+                                                             GetStringFormat(TextAlign))
+                            End Using
 
                             r = e.Graphics.MeasureString(ButText, CurrentFont, TextArea.Width)
                             LineOffset = r.Height
@@ -1575,7 +1581,7 @@ Partial Public Class RCTextDisp
         Else
             ''REMOVE the Style
             CurrentFont = eFont.Font(CurrentFont.Name,
-                                CurrentFont.SizeInPoints, CurrentFont.Style Xor FStyle)
+                                CurrentFont.SizeInPoints, CurrentFont.Style And Not FStyle)
         End If
     End Sub
 
@@ -1851,7 +1857,7 @@ Partial Public Class RCTextDisp
     '''<param name="charCode">The character to process. </param>
     Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
         ' The mnemonic is matched against Text, format codes included.
-        If Me.CanSelect And IsMnemonic(charCode, Me.Text) Then
+        If _UseMnemonic And Me.CanSelect And IsMnemonic(charCode, Me.Text) Then
             Me.Select()
 
             ' No mouse is involved, so a left click at 0,0 is reported.
