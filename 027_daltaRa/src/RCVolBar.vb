@@ -433,7 +433,7 @@ Public Shadows Property Bcolor() As Drawing.Color
 #End Region
 #Region "Text Shadow, ShowShadow"
 #Region "Text ShowShadow"
-    <Category("Appearance RCVolBar"), Description("Get or Set if the Text has a shadow"), DefaultValue(False)> _
+    <Category("Appearance RCVolBar"), Description("Get or Set if the Text has a shadow"), DefaultValue(True)> _
     Public Property TextShadowShow() As Boolean
         Get
             Return _TextShadowShow
@@ -750,7 +750,7 @@ Public Shadows Property Bcolor() As Drawing.Color
         End If
         'Now draw the Border Color over the Top
         If BorderShow And BorderWidth > 0 Then
-            Using lgb As LinearGradientBrush = New LinearGradientBrush(ButtonArea, Color.White, Color.White, FillTypeLinear)
+            Using lgb As LinearGradientBrush = New LinearGradientBrush(ButtonArea, Color.White, Color.White, BorderShadeType)
 
                 Dim cb As New ColorBlend
                 cb.Colors = bcp.iColor
@@ -776,11 +776,12 @@ Public Shadows Property Bcolor() As Drawing.Color
                 e.Graphics.DrawImage(SideImage, v.X, v.Y, SideImageSize.Width, SideImageSize.Height)
             Else
                 'determine disabled Side-Image drawing
-                Dim _dummyBitmap As New System.Drawing.Bitmap(SideImage, SideImageSize.Width, SideImageSize.Height)
-                ' DrawImageDisabled draws at the image's own size, so the side image is first
-                ' scaled into a bitmap of SideImageSize. The main Image below is drawn disabled at
-                ' its own size, ignoring ImageSize.
-                ControlPaint.DrawImageDisabled(e.Graphics, _dummyBitmap, v.X, v.Y, BackColor)
+                Using _dummyBitmap As New System.Drawing.Bitmap(SideImage, SideImageSize.Width, SideImageSize.Height)
+                    ' DrawImageDisabled draws at the image's own size, so the side image is first
+                    ' scaled into a bitmap of SideImageSize. The main Image below is drawn disabled at
+                    ' its own size, ignoring ImageSize.
+                    ControlPaint.DrawImageDisabled(e.Graphics, _dummyBitmap, v.X, v.Y, BackColor)
+                End Using
             End If
         End If
 
@@ -967,14 +968,17 @@ Public Shadows Property Bcolor() As Drawing.Color
                     ' entry is recorded for the rule.
                     If tst = "-" Then
                         TextArea.Offset(0, 5)
-                        Dim GP As Drawing.Drawing2D.GraphicsPath = New Drawing.Drawing2D.GraphicsPath
-                        GP.AddLine(0, TextArea.Y, TextArea.Width, TextArea.Y)
-                        Using pn As Pen = New Pen(Brushes.Yellow, 2)
-                            e.Graphics.DrawPath(pn, GP)
+                        Using GP As Drawing.Drawing2D.GraphicsPath = New Drawing.Drawing2D.GraphicsPath
+                            GP.AddLine(0, TextArea.Y, TextArea.Width, TextArea.Y)
+                            Using pn As Pen = New Pen(Brushes.Yellow, 2)
+                                e.Graphics.DrawPath(pn, GP)
+                            End Using
                         End Using
                         TextArea.Offset(0, -LineOffset + 5)
                     Else
-                        e.Graphics.DrawString(tst, CurrentFont, New SolidBrush(DrawColor), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                        Using textBrush As New SolidBrush(DrawColor)
+                            e.Graphics.DrawString(tst, CurrentFont, textBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                        End Using
                         Dim tsz As SizeF = New SizeF
                         tsz = e.Graphics.MeasureString(tst, CurrentFont, TextArea.Width)
                         ' The height is measured with wrapping at TextArea.Width, so a wrapped
@@ -982,9 +986,11 @@ Public Shadows Property Bcolor() As Drawing.Color
                         LineOffset = tsz.Height
                         ' The LinePos and Lineheight setters grow the arrays to LineCount. A
                         ' paragraph holding only a \P code and no "~" text arrives here with
-                        ' LineCount -1, and the write to index -1 throws.
-                        Me.LinePos(LineCount) = TextArea.Y
-                        Me.Lineheight(LineCount) = LineOffset
+                        ' LineCount -1 and records no entry.
+                        If LineCount >= 0 Then
+                            Me.LinePos(LineCount) = TextArea.Y
+                            Me.Lineheight(LineCount) = LineOffset
+                        End If
                     End If
                     ' Only the horizontal indent is undone; the vertical offset stays in
                     ' TextArea.Y, so positions accumulate down the control.
@@ -1007,8 +1013,9 @@ Public Shadows Property Bcolor() As Drawing.Color
                 e.Graphics.DrawImage(SideImage, v.X, v.Y, SideImageSize.Width, SideImageSize.Height)
             Else
                 'determine disabled Side-Image drawing
-                Dim _dummyBitmap As New System.Drawing.Bitmap(SideImage, SideImageSize.Width, SideImageSize.Height)
-                ControlPaint.DrawImageDisabled(e.Graphics, _dummyBitmap, v.X, v.Y, BackColor)
+                Using _dummyBitmap As New System.Drawing.Bitmap(SideImage, SideImageSize.Width, SideImageSize.Height)
+                    ControlPaint.DrawImageDisabled(e.Graphics, _dummyBitmap, v.X, v.Y, BackColor)
+                End Using
             End If
         End If
     End Sub
@@ -1049,7 +1056,7 @@ Public Shadows Property Bcolor() As Drawing.Color
     End Function
 #Region "Get Gradient paths"
     Private Function GetPath() As GraphicsPath
-        Dim GraphPath As New GraphicsPath
+        Dim GraphPath As GraphicsPath
         GraphPath = daltaRa.Controls.GetRoundedRectPath(ButtonArea, Corners, True)
         Return GraphPath
     End Function
@@ -1333,7 +1340,7 @@ L0:
     Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
         ' Raises ButCLick with a synthetic single left click at (0, 0), since a key press brings
         ' no mouse event.
-        If Me.CanSelect And IsMnemonic(charCode, Me.Text) Then
+        If Me.UseMnemonic And Me.CanSelect And IsMnemonic(charCode, Me.Text) Then
             Me.Select()
             RaiseEvent ButCLick(Me, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
             Return True
