@@ -65,7 +65,7 @@ Partial Public Class RC_Line
     End Set
   End Property
 
-  Private _LineWidth As Integer = 0
+  Private _LineWidth As Integer = 1
   Public Property LineWidth() As Integer
     Get
       Return Me._LineWidth
@@ -112,13 +112,14 @@ Partial Public Class RC_Line
 
     ' Draw Line
     Dim penstyle As Pen = New Drawing.Pen(Me._Color, Me._LineWidth)
+    Dim half As Single = Me._LineWidth / 2.0F
     If LineDirection = Line_Direction.Horizontal Then
-      e.Graphics.DrawLine(penstyle, 0, 0, Me.Width, 0)
+      e.Graphics.DrawLine(penstyle, 0.0F, half, CSng(Me.Width), half)
       ' Resizing inside paint makes the control hug the line; with ResizeRedraw set this queues
       ' one more paint, which finds the size unchanged.
       Me.Height = Me._LineWidth
     ElseIf LineDirection = Line_Direction.Vertical Then
-      e.Graphics.DrawLine(penstyle, 0, 0, 0, Me.Height)
+      e.Graphics.DrawLine(penstyle, half, 0.0F, half, CSng(Me.Height))
       ' The width follows LineWidth, so LineWidth 4 gives a 4-pixel-wide control whatever size was
       ' set.
       Me.Width = Me._LineWidth
