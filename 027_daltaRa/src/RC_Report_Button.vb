@@ -89,7 +89,7 @@ Imports daltaRa.Common
 #End Region
 
     Private Const WM_LBUTTONDBLCLK As Integer = &H203
-    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Long, ByVal wParam As Long, ByVal lParam As IntPtr) As Long
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
 
     Private ButPressed As Boolean = False
     ''' <summary>
@@ -281,7 +281,7 @@ Imports daltaRa.Common
             Invalidate()
         End Set
     End Property
-    <Category("Contol Button"), DefaultValue(1), Description("Get or Set the Access Level for this button")>
+    <Category("Contol Button"), DefaultValue(0), Description("Get or Set the Access Level for this button")>
     Public Property AuthTask() As EnumPermission
         Get
             Return _AuthTask
@@ -623,7 +623,7 @@ Imports daltaRa.Common
         End Set
     End Property
 
-    <Category("Appearance Button"), DefaultValue(True), Description("Get or Set if the Text has a shadow")>
+    <Category("Appearance Button"), DefaultValue(False), Description("Get or Set if the Text has a shadow")>
     Public Property TextShadowShow() As Boolean
         Get
             Return _TextShadowShow
@@ -813,7 +813,7 @@ Imports daltaRa.Common
             Invalidate()
         End Set
     End Property
-    <DefaultValue(False),
+    <DefaultValue(True),
     Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key."),
     Category("Appearance Button")>
     Public Property UseMnemonic() As Boolean
@@ -853,7 +853,7 @@ Imports daltaRa.Common
                 TextShadowColor = _TextShadow
                 DefaultFillType = eFillType.Solid
             End If
-            If ListLocked = False Then
+            If ListLocked = False And Not Authlock Then
                 BorderFillUse = _BorderFillBlend
                 ForeColorUse = ForeColor
                 AuxForeColorUse = _AuxForeColor
@@ -976,21 +976,27 @@ Imports daltaRa.Common
             ' TextArea and TextArea2 are fields shared with the pass below. Each offset is undone
             ' straight away so the main text is drawn at the unshifted position.
             TextArea.Offset(1, 1)
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextShadowColor), TextArea, GetStringFormat(TextAlign))
+            DrawTextUsing(e.Graphics, Text, Font, TextShadowColor, TextArea, TextAlign)
             TextArea.Offset(-1, -1)
             TextArea2.Offset(1, 1)
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(TextShadowColor), TextArea2, GetStringFormat(AuxTextAlign))
+            DrawTextUsing(e.Graphics, AuxText, _AuxFont, TextShadowColor, TextArea2, AuxTextAlign)
             TextArea2.Offset(-1, -1)
         End If
         If _Style = eStyle.Button Or _Style = eStyle.Panel Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(ForeColorUse), TextArea, GetStringFormat(TextAlign))
+            DrawTextUsing(e.Graphics, Text, Font, ForeColorUse, TextArea, TextAlign)
         ElseIf _Style = eStyle.Task Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(ForeColorUse), TextArea, GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(AuxForeColorUse), TextArea2, GetStringFormat(AuxTextAlign))
+            DrawTextUsing(e.Graphics, Text, Font, ForeColorUse, TextArea, TextAlign)
+            DrawTextUsing(e.Graphics, AuxText, _AuxFont, AuxForeColorUse, TextArea2, AuxTextAlign)
         ElseIf _Style = eStyle.Vars Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(ForeColorUse), TextArea, GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(AuxForeColorUse), TextArea2, GetStringFormat(AuxTextAlign))
+            DrawTextUsing(e.Graphics, Text, Font, ForeColorUse, TextArea, TextAlign)
+            DrawTextUsing(e.Graphics, AuxText, _AuxFont, AuxForeColorUse, TextArea2, AuxTextAlign)
         End If
+    End Sub
+
+    Private Sub DrawTextUsing(ByVal g As Graphics, ByVal s As String, ByVal f As Font, ByVal c As Color, ByVal r As RectangleF, ByVal align As ContentAlignment)
+        Using br As New SolidBrush(c), sf As StringFormat = GetStringFormat(align)
+            g.DrawString(s, f, br, r, sf)
+        End Using
     End Sub
 
     Private Function GetShadeColor(ByVal C As Color, Optional ByVal DisShadeFactor As Integer = -1) As Color
@@ -1018,7 +1024,11 @@ Imports daltaRa.Common
             Case eShape.Ellipse
                 ButPath.AddEllipse(ButtonArea)
             Case eShape.Rectangle
+                ButPath.Dispose()
                 ButPath = GetRoundedRectPath(ButtonArea)
+            Case eShape.ListPanel
+                ButPath.Dispose()
+                ButPath = GetListPanelPath(ButtonArea)
         End Select
         Return ButPath
     End Function
@@ -1238,6 +1248,7 @@ Imports daltaRa.Common
                 Return _ColorFillBlend.iColor
             End If
         Else
+            If _DisabledBlend Is Nothing Then UpdateDimBlends()
             Return _DisabledBlend
         End If
 
@@ -1433,9 +1444,11 @@ Imports daltaRa.Common
                         ' image is passed on to the parent as a left double click. wParam and
                         ' lParam are zero, so the parent sees no modifier keys and the position
                         ' (0, 0).
-                        If Not GetPath().IsVisible(e.X, e.Y) AndAlso Not rectSideImage.Contains(e.Location) Then
-                            SendMessage(Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
-                        End If
+                        Using HitPath As Drawing2D.GraphicsPath = GetPath()
+                            If Not HitPath.IsVisible(e.X, e.Y) AndAlso Not rectSideImage.Contains(e.Location) Then
+                                SendMessage(Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
+                            End If
+                        End Using
 
                     End If
                 End If
@@ -1473,11 +1486,13 @@ Imports daltaRa.Common
             If Me.Shape = eShape.Ellipse Then
                 ClickMouse = True
             Else
-                If GetPath().IsVisible(e.X, e.Y) Then
-                    ClickMouse = True
-                Else
-                    ClickMouse = False
-                End If
+                Using HitPath As Drawing2D.GraphicsPath = GetPath()
+                    If HitPath.IsVisible(e.X, e.Y) Then
+                        ClickMouse = True
+                    Else
+                        ClickMouse = False
+                    End If
+                End Using
             End If
             ' ButPressed is set even when the press misses the path, so MouseUp can still run the
             ' List or Normal branch for such a press.
