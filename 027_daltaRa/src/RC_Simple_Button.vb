@@ -149,6 +149,8 @@ Partial Public Class RC_Simple_Button
         Me.ForeColor = Color.White
         Me.BackColor = Color.Transparent
         Me.Font = eFont.Font("Arial", 10, FontStyle.Bold)
+        UpdateDimBlends()
+        UpdateDimColors()
     End Sub
 
 #Region "Designer Properties Definitions"
@@ -551,7 +553,7 @@ Partial Public Class RC_Simple_Button
 
     <Category("Appearance Button")> _
      <Description("Get or Set if the Text has a shadow")> _
-    <DefaultValue(True)> _
+    <DefaultValue(False)> _
     Property TextShadowShow As Boolean
         Get
             Return _TextShadowShow
@@ -617,7 +619,7 @@ Partial Public Class RC_Simple_Button
 
     <Category("Appearance Button")> _
      <Description("Get or Set the color of the disabled button Text")> _
-    <DefaultValue(GetType(Color), "DimGray")> _
+    <DefaultValue(GetType(Color), "50, 50, 50")> _
     Public Property DisabledTextCol As Color
         Get
             Return _DisabledTextCol
@@ -687,7 +689,7 @@ Partial Public Class RC_Simple_Button
 
     <Category("Appearance Button")> _
      <Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key.")> _
-     <DefaultValue(False)> _
+     <DefaultValue(True)> _
     Public Property UseMnemonic As Boolean
         Get
             Return _UseMnemonic
@@ -788,24 +790,28 @@ Partial Public Class RC_Simple_Button
         SetImageAndText(e.Graphics)
         GP.Dispose()
 
-        If TextShadowShow Then
-            ' The offset is undone right after, because the main text is drawn into the same
-            ' TextArea field below.
-            TextArea.Offset(1, 1)
-            e.Graphics.DrawString(Text, Font, New SolidBrush(MyTextShadow), TextArea, GetStringFormat(TextAlign))
-            TextArea.Offset(-1, -1)
-            TextArea2.Offset(1, 1)
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(MyAuxForeColor), TextArea2, GetStringFormat(AuxTextAlign))
-            TextArea2.Offset(-1, -1)
-        End If
+        Using ShadowBrush As New SolidBrush(MyTextShadow), ForeBrush As New SolidBrush(MyForeColor), AuxBrush As New SolidBrush(MyAuxForeColor), MainFormat As StringFormat = GetStringFormat(TextAlign), AuxFormat As StringFormat = GetStringFormat(AuxTextAlign)
+            If TextShadowShow Then
+                ' The offset is undone right after, because the main text is drawn into the same
+                ' TextArea field below.
+                TextArea.Offset(1, 1)
+                e.Graphics.DrawString(Text, Font, ShadowBrush, TextArea, MainFormat)
+                TextArea.Offset(-1, -1)
+                If _Style = eStyle.Task Then
+                    TextArea2.Offset(1, 1)
+                    e.Graphics.DrawString(AuxText, _AuxFont, ShadowBrush, TextArea2, AuxFormat)
+                    TextArea2.Offset(-1, -1)
+                End If
+            End If
 
-        ' DualFormat2 draws no caption here, and Panel ignores AuxText.
-        If _Style = eStyle.Panel Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(MyForeColor), TextArea, GetStringFormat(TextAlign))
-        ElseIf _Style = eStyle.Task Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(MyForeColor), TextArea, GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(MyAuxForeColor), TextArea2, GetStringFormat(AuxTextAlign))
-        End If
+            ' DualFormat2 draws no caption here, and Panel ignores AuxText.
+            If _Style = eStyle.Panel Then
+                e.Graphics.DrawString(Text, Font, ForeBrush, TextArea, MainFormat)
+            ElseIf _Style = eStyle.Task Then
+                e.Graphics.DrawString(Text, Font, ForeBrush, TextArea, MainFormat)
+                e.Graphics.DrawString(AuxText, _AuxFont, AuxBrush, TextArea2, AuxFormat)
+            End If
+        End Using
     End Sub
 
 
@@ -865,8 +871,7 @@ Partial Public Class RC_Simple_Button
     ''' The caller owns the returned path and must dispose it, as OnPaint does.
     ''' </summary>
     Private Function GetPath() As System.Drawing.Drawing2D.GraphicsPath
-        Dim GP As New Drawing2D.GraphicsPath
-        GP = GetRoundedRectPath(ButtonArea, Corners, True)
+        Dim GP As Drawing2D.GraphicsPath = GetRoundedRectPath(ButtonArea, Corners, True)
         Return GP
     End Function
 
@@ -1045,9 +1050,8 @@ Partial Public Class RC_Simple_Button
                 Return _ColorFillBlend.iColor
             End If
         Else
-            ' _DisabledBlend is filled only by UpdateDimBlends. That runs from the ColorFillBlend,
-            ' BorderFillBlend, DisBorderFillBlend and DimFactor setters, so it stays Nothing until
-            ' one of them has run.
+            ' _DisabledBlend is filled only by UpdateDimBlends. That runs from the constructor and
+            ' the ColorFillBlend, BorderFillBlend, DisBorderFillBlend and DimFactor setters.
             Return _DisabledBlend
         End If
     End Function
@@ -1060,8 +1064,8 @@ Partial Public Class RC_Simple_Button
                 Return _ColorFillSolid
             End If
         Else
-            ' _DisabledSolid is set only by UpdateDimColors, which runs from the ColorFillSolid
-            ' and DimFactor setters. Until then it is Color.Empty.
+            ' _DisabledSolid is set only by UpdateDimColors, which runs from the constructor and
+            ' the ColorFillSolid and DimFactor setters.
             Return _DisabledSolid
         End If
     End Function
