@@ -170,6 +170,8 @@ Partial Public Class RC_Target
 
             End If
 
+            _pen.Dispose()
+            _Path.Dispose()
             _pen = Nothing
 
         Else
