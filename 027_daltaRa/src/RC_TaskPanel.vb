@@ -494,7 +494,9 @@ Public Property TextAlign As ContentAlignment
         ' above; moving it later would draw the text in the previous paint's area.
         SetImageAndText(e.Graphics)
         tpath.Dispose()
-        e.Graphics.DrawString(Text, Font, New SolidBrush(ColText), TextArea, GetStringFormat(TextAlign))
+        Using TextBrush As Brush = New SolidBrush(ColText)
+            e.Graphics.DrawString(Text, Font, TextBrush, TextArea, GetStringFormat(TextAlign))
+        End Using
     End Sub
 
     ''' <summary>
@@ -606,13 +608,15 @@ Public Property TextAlign As ContentAlignment
             Focus()
             ' Only a press inside the rounded path starts a drag, so a press in a cut-away corner
             ' never becomes a gesture.
-            If GetPath.IsVisible(e.X, e.Y) Then
-                MouseDrawState = eMouseDrawState.Selected
-                'Set DragStart
-                StartYVal = e.Y
-                StartXVal = e.X
-                TempDat = TempDat & vbTab & " (Set Drag start)"
-            End If
+            Using HitPath As GraphicsPath = GetPath()
+                If HitPath.IsVisible(e.X, e.Y) Then
+                    MouseDrawState = eMouseDrawState.Selected
+                    'Set DragStart
+                    StartYVal = e.Y
+                    StartXVal = e.X
+                    TempDat = TempDat & vbTab & " (Set Drag start)"
+                End If
+            End Using
         End If
         SysAudit.WriteAuditButton(TempDat)
 
@@ -685,6 +689,8 @@ Public Property TextAlign As ContentAlignment
                     RaiseEvent ButMouseUp(Me, e)
                     TempMoving = False
                     TempDat = TempDat & vbTab & " (GestureStop Event)"
+                ElseIf MouseDrawState = eMouseDrawState.Selected Then
+                    MouseDrawState = eMouseDrawState.Up
                 End If
             End If
 
