@@ -126,8 +126,8 @@ Public Class RTFForm
         Dim moveTop As Integer = Me.Top + (moveAmt - StartScroll)
         If moveTop > 0 Then
             Me.Top = 0
-        ElseIf Math.Abs(moveTop) > (Me.Height - Parent.Height) Then
-            Me.Top = -1 * (Me.Height - Parent.Height)
+        ElseIf Math.Abs(moveTop) > Math.Max(0, Me.Height - Parent.Height) Then
+            Me.Top = -1 * Math.Max(0, Me.Height - Parent.Height)
         Else
             Me.Top = moveTop
         End If
