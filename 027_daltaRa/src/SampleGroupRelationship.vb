@@ -324,9 +324,9 @@ Class SampleGroupRelationship
     ''' </summary>
     ''' <param name="newName"></param>
     Public Sub Update_InputButton_GroupName(newName As String)
-        ' Only the button text changes. wfGroupNameIn keeps the previous name, so
-        ' GetRelationshipData still returns it.
+        ' The button text and wfGroupNameIn both change, so GetRelationshipData returns the new name.
         inputGroupButton.Text = newName
+        wfGroupNameIn = newName
     End Sub
 
     ''' <summary>
@@ -453,25 +453,25 @@ Class SampleGroupRelationship
 
             RemoveHandler container.GestureMove, AddressOf esg.ScrollGesture
             RemoveHandler container.GestureStop, AddressOf esg.ScrollReleased
-            RemoveHandler container.Click, AddressOf esg.Container_Click
+            RemoveHandler container.ButCLick, AddressOf esg.Container_Click
         End If
         ' remove the events handlers
         If Not IsNothing(outputGroupButton) Then
             RemoveHandler outputGroupButton.GestureMove, AddressOf esg.ScrollGesture
             RemoveHandler outputGroupButton.GestureStop, AddressOf esg.ScrollReleased
-            RemoveHandler outputGroupButton.Click, AddressOf esg.OutputGroupButton_Click
+            RemoveHandler outputGroupButton.ButMouseUp, AddressOf esg.OutputGroupButton_Click
         End If
 
         If Not IsNothing(inputGroupButton) Then
             RemoveHandler inputGroupButton.GestureMove, AddressOf esg.ScrollGesture
             RemoveHandler inputGroupButton.GestureStop, AddressOf esg.ScrollReleased
-            RemoveHandler inputGroupButton.Click, AddressOf esg.InputGroupButton_Click
+            RemoveHandler inputGroupButton.ButMouseUp, AddressOf esg.InputGroupButton_Click
         End If
 
         If Not IsNothing(arrowImageButton) Then
             RemoveHandler arrowImageButton.GestureMove, AddressOf esg.ScrollGesture
             RemoveHandler arrowImageButton.GestureStop, AddressOf esg.ScrollReleased
-            RemoveHandler arrowImageButton.Click, AddressOf esg.Container_Click
+            RemoveHandler arrowImageButton.ButCLick, AddressOf esg.Container_Click
         End If
         ' dispose of the buttons
         Helpers.SafeDispose(container)
