@@ -85,7 +85,7 @@ Module Scanner
 
     On Error Resume Next
     Dim racks() As DbRack = Nothing
-    DeckData.gWFRacks = Nothing
+    DeckData.gWFRacks = New List(Of DbRack)()
     On Error GoTo 0
 
     RackInfo = Split(Data, ",")
@@ -146,6 +146,8 @@ Module Scanner
       index = Split(RackInfo(i), ",")(0)
       RackID = Split(RackInfo(i), ",")(1)
       Pos = Split(RackInfo(i), ",")(2)
+      span = 0
+      If SysData.UofW.RackClasses.Contains(RackID) Then span = SysData.UofW.RackClasses.GetSingle(RackID).MatSpan
       If span = 0 Then
         RackError = True
       ElseIf CheckPosAndSpan(deckpos, Pos, span) = False Then
@@ -206,8 +208,8 @@ Module Scanner
             End If
           Catch ex As Exception
             Messages.ShowMsg(String.Format("Error '{0}'{1},loading tool: {2} (Tool Class: {3})",
-                                           ex.Message, vbCrLf, WF_Tools(index).Name_SafeGet(),
-                                           WF_Tools(index).ToolClassID))
+                                           ex.Message, vbCrLf, tool.Name_SafeGet(),
+                                           tool.ToolClassID))
           End Try
 
         Next
@@ -376,6 +378,18 @@ Module Scanner
           RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
           CommandBase.ProcessMode = PreviousMode
         End If
+      Else
+        WriteDebug(ex.ToString())
+        If dscan IsNot Nothing Then
+          dscan.Hide()
+          dscan.Close()
+          dscan.Dispose()
+          dscan = Nothing
+        End If
+        AddHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
+        LockCommands.Instance.LockSystem()
+        RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
+        CommandBase.ProcessMode = PreviousMode
       End If
     End Try
   End Sub
