@@ -95,7 +95,7 @@ Public Class Selector_Instructions
         Me.SendToBack()
         Header_New.SetSize_New(Me, False, True, True, True)
         Me.Visible = False
-        DrawHeader_New("Instructions Selector//" & InstructionsName)
+        DrawHeader_New(InstructionsName)
     End Sub
 
     Private Sub DrawHeader_New(ByVal header_Text As String)
@@ -148,9 +148,9 @@ Public Class Selector_Instructions
             .Left = PanelLeft
             .Width = PanelWidth
             Dim maxHeight As Integer = Skin.Background.FrameSize_Height - BackPanel.Top - SysTools.sn(3)
-            ' CInt rounds to nearest rather than down. With 600 scaled units of room and 50-unit
-            ' rows plus 5-unit gaps, (600 - 5) / 55 = 10.8, which gives 11 rows.
-            m_numberOfVisibleButs = CInt((maxHeight - SysTools.sn(5)) / (butHeight + SysTools.sn(5)))
+            ' Rounds down after taking off the list header and function button space, so the list
+            ' and the function button stay inside the frame.
+            m_numberOfVisibleButs = CInt(Math.Floor((maxHeight - SysTools.sn(5) - SysTools.sn(30) - SysTools.sn(8) - SysTools.sn(20) - SysTools.sn(40) - SysTools.sn(10)) / (butHeight + SysTools.sn(5))))
             .Height = (m_numberOfVisibleButs * butHeight) + (SysTools.sn(96))
             .Font = eFont.Font("Arial", SysTools.sn(24), FontStyle.Bold)
             .Name = "BackPanel"
@@ -271,8 +271,8 @@ Public Class Selector_Instructions
         Next
 
         WaitDisplay(Me, False)
-        ' Uses the fixed 6 that is also passed to DoScrollReleasedFile, not m_numberOfVisibleButs.
-        ListDownArrow.Enabled = m_fileData.Count > 6
+        ' Enabled only when there are more rows than fit in the visible area.
+        ListDownArrow.Enabled = m_fileData.Count > m_numberOfVisibleButs
         BackPanel.Update()
     End Sub
 
@@ -436,8 +436,8 @@ Public Class Selector_Instructions
 
     Private Sub ShowInstructions(ByVal sender As Object, ByVal e As System.EventArgs)
         Dim instrname As String = ""
-        If sender.Equals(GetType(but_ListButton)) Then
-            instrname = sender.name
+        If TypeOf sender Is but_ListButton Then
+            instrname = DirectCast(sender, but_ListButton).Text
         Else
             ' With no highlighted row, nothing opens.
             If m_selectedItemIndex > -1 Then
