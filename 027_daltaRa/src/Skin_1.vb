@@ -11,7 +11,7 @@ Public Module Skin_1
     ''' <summary>
     ''' Maps a colour code to a colour. "B" and "G" pick the page-menu blue and green, and both "O"
     ''' and "Y" give orange. Any other string is passed to Color.FromName as a colour name such as
-    ''' "Red", with white used if that call throws.
+    ''' "Red", with white used if the name is not a known colour or that call throws.
     ''' </summary>
     Private Function ConvertToColor(ByVal myColor As String) As Color
         Dim c As Color
@@ -25,6 +25,7 @@ Public Module Skin_1
             Case Else
                 Try
                     c = Color.FromName(myColor)
+                    If Not c.IsKnownColor Then c = Color.White
                 Catch ex As Exception
                     c = Color.White
                 End Try
@@ -401,7 +402,7 @@ Public Module Skin_1
             .TextSmoothingMode = Drawing.Text.TextRenderingHint.ClearTypeGridFit
 
             .Font = eFont.Font("Arial", sn(10), FontStyle.Bold)
-            .ForeColor = Color.White
+            .ForeColor = fColor
         End With
     End Sub
     Public Sub Set_HeaderButton_New(ByVal sender As but_SimpleButton, ByVal HPos As StripButPos, ByVal VPos As StripButPos, ByVal rad As Integer)
@@ -547,7 +548,7 @@ Public Module Skin_1
             .TextMargin = New Padding(sn(2), sn(2), sn(2), sn(4))
             .TextSmoothingMode = Drawing.Text.TextRenderingHint.ClearTypeGridFit
             .Font = eFont.Font("Arial", sn(12), FontStyle.Regular)
-            .ForeColor = Color.White
+            .ForeColor = fColor
             .AuxSpacePercent = 0
             .Padding = New Padding(0, 0, 0, 0)
             .Margin = New Padding(0)
@@ -788,7 +789,7 @@ Public Module Skin_1
 
             .TextShadowShow = False
             .Text = ""
-            .Font = eFont.Font("Arial Narow", sn(10), FontStyle.Regular)
+            .Font = eFont.Font("Arial Narrow", sn(10), FontStyle.Regular)
             .ForeColor = Color.White
 
             .TextAlign = ContentAlignment.MiddleLeft
@@ -796,7 +797,7 @@ Public Module Skin_1
 
 
             .AuxText = ""
-            .AuxFont = eFont.Font("Arial Narow", sn(10), FontStyle.Bold)
+            .AuxFont = eFont.Font("Arial Narrow", sn(10), FontStyle.Bold)
             .AuxForeColor = Color.White
 
             .AuxTextAlign = ContentAlignment.MiddleRight
@@ -1162,7 +1163,7 @@ Public Module Skin_1
             .FocalPoints.FocusPointX = 0.9729729
             .FocalPoints.FocusPointY = 0.7096774
 
-            .HLColorClick = New DaltaraControlClass(New Color() {Color.DarkTurquoise, Color.DarkTurquoise, Color.RoyalBlue}, New Single() {0.0!, 1.0!})
+            .HLColorClick = New DaltaraControlClass(New Color() {Color.DarkTurquoise, Color.DarkTurquoise, Color.RoyalBlue}, New Single() {0.0!, 0.5!, 1.0!})
 
             .Text = ""
             .AuxText = ""
@@ -1869,7 +1870,7 @@ Public Module Skin_1
                 .AuxForeColor = Skin.LightBlack
                 .ForeColor = Skin.DarkestGray
                 .BorderShow = True
-                .HLState = True
+                .HLState = False
                 ' LowerRight copies LowerLeft after LowerLeft has just been set, so both lower
                 ' corners end up with the upper-left radius; the other branch sets both to 0.
                 ' Swapping the two lines would copy the old value instead.
@@ -1881,7 +1882,7 @@ Public Module Skin_1
                 .AuxForeColor = Skin.LightestWhite
                 .ForeColor = Skin.LightWhite
                 .BorderShow = False
-                .HLState = False
+                .HLState = True
                 .Corners.LowerLeft = 0
                 .Corners.LowerRight = .Corners.LowerLeft
 
@@ -2351,6 +2352,7 @@ Public Module Skin_1
                                    Skin.Background.FrameSize_Width, Skin.Background.FrameSize_Height)
 
 
+        path.Dispose()
         path = Nothing
 
         path = New Drawing2D.GraphicsPath
@@ -2359,9 +2361,10 @@ Public Module Skin_1
 
         paint = New Drawing2D.ColorBlend
         ' With hideCenterFrame set, only the background above is painted.
-        If hideCenterFrame Then Exit Sub
+        If hideCenterFrame Then path.Dispose() : Exit Sub
 
         If Not IsNothing(recta) Then
+            path.Dispose()
             path = Controls.GetRoundedRectPath(recta, Skin.Background.Frame_Corners, False)
 
             ' The edge brush covers the whole frame first. The inner fill below then covers all
@@ -2382,6 +2385,7 @@ Public Module Skin_1
         End If
 
 
+        path.Dispose()
         path = Nothing
 
         paint = Nothing
@@ -2394,6 +2398,7 @@ Public Module Skin_1
         path = New Drawing2D.GraphicsPath
         paint = New Drawing2D.ColorBlend
 
+        path.Dispose()
         path = Controls.GetRoundedRectPath(rectb, Skin.Background.Frame_Corners, False)
 
         ' The two White arguments are replaced once InterpolationColors is set. An empty rectangle
@@ -2408,6 +2413,7 @@ Public Module Skin_1
 
         End Using
 
+        path.Dispose()
         path = Nothing
 
         paint = Nothing
