@@ -179,6 +179,7 @@ Public Class Update_Manager
         ListUpArrow = Nothing
         ListDwnArrow = Nothing
         ListTopbut = Nothing
+        RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
     End Sub
     Private Sub dates()
         Me.Update()
@@ -350,8 +351,10 @@ Public Class Update_Manager
             Catch ex As Exception
                 ' Any exception in the offline path ends here: "Failed" is shown, the wait display
                 ' is closed and False is returned.
-                SysTools.WaitDisplay(Me, True, "Failed")
                 SysTools.WaitDisplay(Me, False)
+                PresentationLayer.Debug.DebugHelper.WriteDebug(ex.ToString())
+                FrmDialog.DisplayMessage("Failed", "OK", Me)
+                FrmDialog.ShowDialog(Me)
                 Exit Function
 
             End Try
@@ -714,7 +717,7 @@ Public Class Update_Manager
 
     Private Sub UpListArrow_Click(sender As but_IndentedRound, e As EventArgs)
 
-        If ListTopbut - 1 > 0 Then
+        If ListTopbut - 1 >= 0 Then
             ListTopbut -= 1
             pnlListScroll.Top = -1 * UpgradeList(ListTopbut).Top + sn(6)
             pnlListScroll.Update()
