@@ -622,7 +622,7 @@ Public Class Arrow_Button
             Case (eArrow_Dir.Down)
 
                 TempPt = {New PointF(ButtonArea.X, ButtonArea.Y),
-                          New PointF(ButtonArea.Width / 2, ButtonArea.Y + ButtonArea.Height),
+                          New PointF(ButtonArea.X + ButtonArea.Width / 2, ButtonArea.Y + ButtonArea.Height),
                           New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y)}
 
 
@@ -643,8 +643,8 @@ Public Class Arrow_Button
             Case (eArrow_Dir.Left)
 
                 TempPt = {New PointF(ButtonArea.X, ButtonArea.Y + (ButtonArea.Height / 2)),
-                          New PointF(ButtonArea.Width, ButtonArea.Y),
-                          New PointF(ButtonArea.Width, ButtonArea.Y + ButtonArea.Height)}
+                          New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y),
+                          New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y + ButtonArea.Height)}
 
 
                 If BorderFillBlend Is Nothing Then
@@ -664,7 +664,7 @@ Public Class Arrow_Button
             Case (eArrow_Dir.Right)
 
                 TempPt = {New PointF(ButtonArea.X, ButtonArea.Y),
-                          New PointF(ButtonArea.Width, ButtonArea.Y + (ButtonArea.Height / 2)),
+                          New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y + (ButtonArea.Height / 2)),
                           New PointF(ButtonArea.X, ButtonArea.Y + ButtonArea.Height)}
 
 
