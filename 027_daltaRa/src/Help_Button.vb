@@ -1045,17 +1045,17 @@ Partial Public Class Help_Button
                 p.AddPolygon(points)
             Case eShape.TriangleDown
                 Dim points() As PointF = {New PointF(ButtonArea.X, ButtonArea.Y),
-                 New PointF(ButtonArea.Width / 2, ButtonArea.Y + ButtonArea.Height),
+                 New PointF(ButtonArea.X + ButtonArea.Width / 2, ButtonArea.Y + ButtonArea.Height),
                  New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y)}
                 p.AddPolygon(points)
             Case eShape.TriangleLeft
                 Dim points() As PointF = {New PointF(ButtonArea.X, ButtonArea.Y + (ButtonArea.Height / 2)),
-                 New PointF(ButtonArea.Width, ButtonArea.Y),
-                 New PointF(ButtonArea.Width, ButtonArea.Y + ButtonArea.Height)}
+                 New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y),
+                 New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y + ButtonArea.Height)}
                 p.AddPolygon(points)
             Case eShape.TriangleRight
                 Dim points() As PointF = {New PointF(ButtonArea.X, ButtonArea.Y),
-                 New PointF(ButtonArea.Width, ButtonArea.Y + (ButtonArea.Height / 2)),
+                 New PointF(ButtonArea.X + ButtonArea.Width, ButtonArea.Y + (ButtonArea.Height / 2)),
                  New PointF(ButtonArea.X, ButtonArea.Y + ButtonArea.Height)}
                 p.AddPolygon(points)
         End Select
