@@ -496,14 +496,14 @@ Public Class Description
                     ' A note starting with "+" continues the previous line. Here the "+" itself
                     ' stays in the text.
                     If Msg.StartsWith("+") Then
-                        _Desc += " " & Msg
+                        _Desc += " " & Msg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
                     Else
 
                         ' "/INFO/" is six characters, so Mid(Msg, 7) keeps the rest; "/INFO/check
                         ' seals" gives "check seals". Matching ignores case. \li360 indents by 360
                         ' twips, a quarter inch.
                         If Msg.ToUpper.StartsWith("/INFO/") Then
-                            Dim Str As String = Mid(Msg, 7)
+                            Dim Str As String = Mid(Msg, 7).Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
                             ' Info is always buried data in the summary so it doesn't interfer with the lines
                             _Desc += "\par\pard\f0\li360\cf3\i\b0\fs" & sn(15).ToString & " " & Str & " \li0\i0\fs" & sn(24).ToString & "\pard"
                         Else
