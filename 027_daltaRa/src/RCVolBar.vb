@@ -660,7 +660,7 @@ Public Shadows Property Bcolor() As Drawing.Color
 #End Region
 #Region "Mnemonic"
 #Region "UseMnemonic"
-    <Category("Appearance RCVolBar"), Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key."), DefaultValue(False)> _
+    <Category("Appearance RCVolBar"), Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key."), DefaultValue(True)> _
     Public Property UseMnemonic As Boolean
         Get
             Return _UseMnemonic
