@@ -66,7 +66,7 @@ Partial Public Class Editor_Workflow : Inherits System.Windows.Forms.Form : Impl
     ''' Same as MoveAuxBut, for output buttons.
     ''' </summary>
     Private Sub MoveOutputBut(ByVal fromTaskNo As Integer, ByVal toTaskNo As Integer, ByVal fromGroupNo As Integer, ByVal toGroupNo As Integer, ByVal tasktype As EnumTaskType, ByVal KillFrom As Boolean)
-        If ButtonUsed(OutputBut, fromGroupNo, toTaskNo) Then
+        If ButtonUsed(OutputBut, fromGroupNo, fromTaskNo) Then
 
             If Not ButtonUsed(OutputBut, toGroupNo, toTaskNo) Then
                 Init_ListButton(OutputBut, toGroupNo, toTaskNo)
