@@ -401,7 +401,7 @@ Partial Public Class Editor_Groups
                             ElseIf RackIndex = EditWorkFlow.DeckGroups(SelectedGroup).GroupStartRack Then
                                 EditWorkFlow.DeckGroups(SelectedGroup).StartRack = next_rackindex
                                 EditWorkFlow.DeckGroups(SelectedGroup).StartPos = EditWorkFlow.DeckGroups(SelectedGroup).StartPos
-                                EditWorkFlow.DeckGroups(SelectedGroup).GroupStartRack += 1
+                                EditWorkFlow.DeckGroups(SelectedGroup).GroupStartRack = next_rackindex
                                 EditWorkFlow.DeckGroups(SelectedGroup).GroupStartPos = 1
                             End If
                         End If
