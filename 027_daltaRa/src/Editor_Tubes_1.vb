@@ -281,7 +281,7 @@ Partial Public Class Editor_Tubes
     End Sub
     Private Sub Loadform_AccEditor(ByVal owner As Form, ByVal data As Deck_Data)
         Try
-            If data.GroupIndex > 0 Then
+            If data.GroupIndex > 0 AndAlso data.TaskIndex > -1 Then
                 Header_New.SubHeaderText(pnlHeader_new, String.Format("{0}s for Task {1} - {2}", _GroupID, daltaRa.Editor.GetTaskNo(data.GroupIndex, data.TaskIndex), task.Name))
             Else
                 Header_New.SubHeaderText(pnlHeader_new, "")
