@@ -335,6 +335,7 @@ Class SampleGroupRelationship
     ''' <param name="newName"></param>
     Public Sub Update_OutputButton_GroupName(newName As String)
         outputGroupButton.Text = newName
+        wfGroupNameOut = newName
     End Sub
 
     ''' <summary>
