@@ -296,8 +296,8 @@ Public Module MC_7720
 
         Dim colSettletemp As Integer
 
-        ' The buttons are disabled while a command runs. They are re-enabled on keypad cancel and
-        ' at the end, but an exception thrown below skips that.
+        ' The buttons are disabled while a command runs. They are re-enabled on keypad cancel,
+        ' before a failure is thrown and at the end.
         EnableManualControl(False)
         Dim offline As Object = False
         Dim cmd As Boolean = False
@@ -355,7 +355,10 @@ Public Module MC_7720
                         cmd = AccCommand(SetTemp, 0, EnumEndMode.closeLoop, HardwareCommand:="Set_Isocratic_Temp", deviceID:="7720")
                         If cmd = True Then cmd = AccCommand(HardwareCommand:="Start", deviceID:="7720")
                     Loop While cmd = False AndAlso cnt < 5
-                    If cmd = False Then Throw New Exception(String.Format("FAILED TO SET THE HEATER-COOLER TEMPERATURE"))
+                    If cmd = False Then
+                        EnableManualControl(True)
+                        Throw New Exception(String.Format("FAILED TO SET THE HEATER-COOLER TEMPERATURE"))
+                    End If
 
                     Owner.AuxText = String.Format("Rack temperature control set to: {0} °C", SetTemp / 100)
 
@@ -418,7 +421,10 @@ Public Module MC_7720
                     ' Clearing SetTemp means the poll shows no set point during fast-cool.
                     SetTemp = -1
                 Loop While cmd = False AndAlso cnt < 5
-                If cmd = False Then Throw New Exception(String.Format("FAILED TO SET THE HEATER-COOLER FAST-COOL TEMPERATURE"))
+                If cmd = False Then
+                    EnableManualControl(True)
+                    Throw New Exception(String.Format("FAILED TO SET THE HEATER-COOLER FAST-COOL TEMPERATURE"))
+                End If
 
                 ' The text shows the room temperature, not the overshoot target actually sent.
                 Owner.AuxText = String.Format("Fast cooling to Room Temperature (approx {0} °C)", RoomTemp / 100)
@@ -447,7 +453,10 @@ Public Module MC_7720
                     cnt += 1
                     cmd = AccCommand(HardwareCommand:="Abort", deviceID:="7720")
                 Loop While cmd = False AndAlso cnt < 5
-                If cmd = False Then Throw New Exception(String.Format("FAILED TO ShHUT DOWN THE HEATER-COOLER"))
+                If cmd = False Then
+                    EnableManualControl(True)
+                    Throw New Exception(String.Format("FAILED TO ShHUT DOWN THE HEATER-COOLER"))
+                End If
                 ' turn off access of the current rack temperature
                 If Not IsNothing(tempTimer) Then
                     RemoveHandler tempTimer.Tick, AddressOf DisplayRackTemp
