@@ -1791,6 +1791,7 @@ Public Class Main
                             .LoadForm()
                             If Header_new IsNot Nothing Then Header_new.Hide()
                             .ShowDialog()
+                            If Header_new IsNot Nothing Then Header_new.Show()
                         End With
                     End If
 
