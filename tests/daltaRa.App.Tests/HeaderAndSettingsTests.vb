@@ -79,7 +79,8 @@ Public Class HeaderAndSettingsTests
 
     ''' <summary>
     ''' The settings list leaves out the user account and 21 CFR Part 11 settings for an access
-    ''' level without Edit_UserAccounts (the seed's Operator), and shows them to one with it.
+    ''' level without Edit_UserAccounts (the seed's Operator), but not the categories after them,
+    ''' and shows them to one with it.
     ''' </summary>
     <Fact>
     Public Sub AnAccessLevelWithoutThePermissionIsNotShownTheEntriesItGuards()
@@ -90,6 +91,8 @@ Public Class HeaderAndSettingsTests
         Dim operatorSettings As New daltaRa.Editor_Settings()
         operatorSettings.Loadform_panel(Nothing, EnumPermission.Edit_Settings)
         Assert.DoesNotContain(SettingsRows(), Function(b) CStr(b.Tag) = "User_Accounts_Access_Levels")
+        ' The categories after the guarded one are still listed.
+        Assert.Contains(SettingsRows(), Function(b) CStr(b.Tag) = "ValidateVolumes")
 
         Authority.LoadPermissions(2)
         Dim adminSettings As New daltaRa.Editor_Settings()
