@@ -72,6 +72,41 @@ Public Class AccountsTests
     End Sub
 
     ''' <summary>
+    ''' A new account is saved, then picked again in the list, given another user name and saved:
+    ''' it is stored under the new name only, and the old name is gone.
+    ''' </summary>
+    <Fact>
+    Public Sub ANewAccountRenamedBeforeItsFirstLogInIsStoredUnderTheNewNameOnly()
+        ActiveSession.User.Username = "Admin"
+        ActiveSession.User.LoginTime = DateTime.Now
+        Authority.LoadPermissions(SysData.UofW.UserRepository.GetSingle("Admin").AccessLevelID)
+        Dim editor As New daltaRa.Editor_Users()
+        editor.LoadForm(New Form())
+        Using New DialogCloser()
+            editor.ButFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "Create New User Account"}, EventArgs.Empty)
+            ' What the keyboard entries and the access level list of the account panel set.
+            Dim account As DbUser = CType(GetField(editor, "mSelectedUser"), DbUser)
+            account.FullName = "Rita Renamed"
+            account.Username = "rold"
+            account.TemporaryPassword = "temp1234"
+            account.AccessLevelID = SysData.UofW.UserAccessLevels.GetAll().Single(Function(l) l.AccessLevelTitle.Trim() = "Operator").AccessLevelID
+            editor.ButFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "Save"}, EventArgs.Empty)
+
+            ' The account's button in the list is pressed and its User Name entered anew.
+            Dim listed = CType(GetField(editor, "UserList"), List(Of daltaRa.but_ListButton))
+            editor.ButList_Click(listed.Single(Function(b) b.AuxText = "rold"), EventArgs.Empty)
+            CType(GetField(editor, "mSelectedUser"), DbUser).Username = "rnew"
+            editor.ButFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "Save"}, EventArgs.Empty)
+        End Using
+        editor.Dispose()
+
+        Using uofw As New DbUnitOfWork(SysData.Database())
+            Assert.Equal("Rita Renamed", uofw.UserRepository.GetSingle("rnew")?.FullName)
+            Assert.Null(uofw.UserRepository.GetSingle("rold"))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' User > Change Password keeps the password it replaces, so changing back to it is refused
     ''' with the log-in's message; the first save of each change succeeds.
     ''' </summary>
