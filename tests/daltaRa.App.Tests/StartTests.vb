@@ -162,4 +162,28 @@ Public Class StartTests
         Assert.False(Invoke(again, "CheckUserPassword", "Daltara02", False))
         Assert.True(Invoke(again, "CheckUserPassword", "Daltara01", False))
     End Sub
+
+    ''' <summary>
+    ''' On the main menu, Resources > Accessories, then Back on the accessories page: the main menu
+    ''' comes back with its header, titled Main Menu, shown again.
+    ''' </summary>
+    <Fact>
+    Public Sub BackFromTheAccessoriesPageShowsTheMainMenuHeaderAgain()
+        ' Logged in: the main menu's start asks for no log-in.
+        ActiveSession.User.Username = "Admin"
+        Dim main As New daltaRa.Main()
+        Using New DialogCloser()
+            main.LoadForm(Nothing)
+            main.Show()
+            Invoke(main, "MainMenu_Click", CType(GetField(main, "but_Main"), Array).GetValue(1), Nothing)
+            Dim back As Timer = WhenOpen(Of daltaRa.Deck_Accessories)(Sub(page) page.Back_Click(page.but_back_new, EventArgs.Empty))
+            Invoke(main, "SubMenu_Click", CType(GetField(main, "But_SubMenu"), Array).GetValue(2), EventArgs.Empty)
+            back.Dispose()
+        End Using
+        Dim shown As Boolean = main.Header_new.Visible
+        main.Dispose()
+        ActiveSession.User.Username = String.Empty
+        Assert.True(shown)
+        Assert.Equal("Main Menu", main.Header_new.Text)
+    End Sub
 End Class
