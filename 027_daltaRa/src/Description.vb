@@ -491,23 +491,23 @@ Public Class Description
                 _Desc += "\par\pard\cf1\ul\i0\f0\fs" & sn(24).ToString & " Pre-Run:\ul0"
                 For ctr = 0 To summarymsgs.Count - 1
                     Dim pMsgData As wfMessageEventArgs = summarymsgs.Item(ctr)
-                    Dim Msg = pMsgData.Message.Trim
+                    Dim Msg = RichTextBoxEx.EscapeRtf(pMsgData.Message.Trim)
 
                     ' A note starting with "+" continues the previous line. Here the "+" itself
                     ' stays in the text.
                     If Msg.StartsWith("+") Then
-                        _Desc += " " & Msg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+                        _Desc += " " & Msg
                     Else
 
                         ' "/INFO/" is six characters, so Mid(Msg, 7) keeps the rest; "/INFO/check
                         ' seals" gives "check seals". Matching ignores case. \li360 indents by 360
                         ' twips, a quarter inch.
                         If Msg.ToUpper.StartsWith("/INFO/") Then
-                            Dim Str As String = Mid(Msg, 7).Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
+                            Dim Str As String = Mid(Msg, 7)
                             ' Info is always buried data in the summary so it doesn't interfer with the lines
                             _Desc += "\par\pard\f0\li360\cf3\i\b0\fs" & sn(15).ToString & " " & Str & " \li0\i0\fs" & sn(24).ToString & "\pard"
                         Else
-                            _Desc += "\par\pard\f0\li360\cf2\i0\b0 " & Msg.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}") & " \li0"
+                            _Desc += "\par\pard\f0\li360\cf2\i0\b0 " & Msg & " \li0"
                         End If
                     End If
                 Next

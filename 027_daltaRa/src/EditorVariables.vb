@@ -217,9 +217,7 @@ Module EditorVariables
     Private Function VarsRowTop(ByVal row As Int32) As Int32
         Dim count As Int32 = 0
         For j As Int32 = 0 To Variables.Count - 1
-            Dim splitFI() As String = Variables(j).FunctionIndex.ToString.Split(".")
-            If Variables(j).DataType = EnumDataType.Header OrElse splitFI.Count = 1 _
-                OrElse splitFI(0) = "0" OrElse splitFI(1) = "0" OrElse Variables(j).IsExpanded Then
+            If IsVarsRowShown(j) Then
                 count = count + 1
                 If count = row Then Return butVars(j).Parent.Top + butVars(j).Top
             End If
@@ -272,22 +270,8 @@ Module EditorVariables
 
         Try
 
-            Dim splitFI() As String
-
             For j As Integer = 0 To Variables.Count - 1
-                splitFI = Variables(j).FunctionIndex.ToString.Split(".")
-
-                Dim Header As Boolean = False
-
-                ' A row always counts if it is a header type, has no "." part, or either part
-                ' around the dot is "0" (for example "3", "3.0" or "0.2"). A row like "3.2" counts
-                ' only while it is expanded.
-                If Variables(j).DataType = EnumDataType.Header Or splitFI.Count = 1 _
-                    Or (splitFI.Count > 1 AndAlso (splitFI(0) = "0" Or splitFI(1) = "0")) Then
-                    Header = True
-                End If
-
-                If Header = True Or Variables(j).IsExpanded Then
+                If IsVarsRowShown(j) Then
                     result = result + 1
                 End If
 
@@ -297,6 +281,16 @@ Module EditorVariables
         End Try
         Return result
 
+    End Function
+
+    ''' <summary>
+    ''' A row always counts if it is a header type, has no "." part, or either part around the dot
+    ''' is "0" (for example "3", "3.0" or "0.2"). A row like "3.2" counts only while it is expanded.
+    ''' </summary>
+    Private Function IsVarsRowShown(ByVal j As Int32) As Boolean
+        Dim splitFI() As String = Variables(j).FunctionIndex.ToString.Split(".")
+        Return Variables(j).DataType = EnumDataType.Header OrElse splitFI.Count = 1 _
+            OrElse splitFI(0) = "0" OrElse splitFI(1) = "0" OrElse Variables(j).IsExpanded
     End Function
 
     ''' <summary>

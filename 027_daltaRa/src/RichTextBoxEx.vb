@@ -84,7 +84,7 @@ Public Class RichTextBoxEx
         End Try
     End Sub
 
-    Private Shared Function EscapeRtf(ByVal s As String) As String
+    Friend Shared Function EscapeRtf(ByVal s As String) As String
         Return s.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
     End Function
 
