@@ -89,6 +89,8 @@ Public Class Viewer_Reports
         MenuArray(2) = "1,Export Tab Delimited,Tab,Blue," & 23.ToString
         MenuArray(3) = "1,View Workflow,ViewWorkflow,Blue," & 22.ToString
         If SysData.UofW.Settings.GetSingle("Electronic_Signatures").BoolValue = True Then
+            MenuArray(4) = "1,Show Signatures,ShowSignatures,Blue," & 22.ToString
+            MenuArray(5) = "1,Sign,Sign,Blue," & 22.ToString
         End If
         Page_Menus_New.DrawMenu_New(Me, butMenu, pnlMenu, MenuArray)
         ManageMenuButtonState()
@@ -570,7 +572,7 @@ Public Class Viewer_Reports
                     setY = -1 * (dgv.Height - dgScrollHolder.Height)
                 End If
 
-                If setX <> dgv.Top Or setY <> dgv.Left Then
+                If setX <> dgv.Left Or setY <> dgv.Top Then
                     dgv.Top = setY
                     dgv.Left = setX
                     dgv.Refresh()
