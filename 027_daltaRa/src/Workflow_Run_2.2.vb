@@ -58,7 +58,7 @@ Partial Public Class Workflow_Run_2
             _FileInfo = New FileInfo(Path.Combine(daltaRaSpecialFolders.SubToolImagesFolder, subToolClass.Icon))
 
             If _FileInfo.Exists = True Then
-                pnlActiveSubTool.BackgroundImage = SetImage(GetSubToolImage($"{subToolClassIndex}.bmp"), 1, 1)
+                pnlActiveSubTool.BackgroundImage = SetImage(GetSubToolImage(subToolClass.Icon), 1, 1)
             End If
 
             pnlActiveSubTool.Visible = True 'Set visible after set image to avoid rasterized waveform
@@ -132,7 +132,7 @@ Partial Public Class Workflow_Run_2
                   .ColorFillSolid = Color.Black
                   .Text = "-"
                   .Font = eFont.Font("Arial Narrow", FontSize_ToFit(
-                                     GraphicTopViewRunObj(rackIndex)(tubeIndex + 1), _
+                                     GraphicTopViewRunObj(rackIndex)(tubeIndex), _
                                      .TextMargin, .Text, 4, 30, -1, -1), FontStyle.Regular)
                   .BorderWidth = 1
                   .Tag = "found"
@@ -155,7 +155,7 @@ Partial Public Class Workflow_Run_2
                   .CenterDotDiameter = 0
                   .Text = "*"
                   .Font = eFont.Font("Arial Narrow", FontSize_ToFit(
-                                         GraphicTopViewRunObj(rackIndex)(tubeIndex + 1), _
+                                         GraphicTopViewRunObj(rackIndex)(tubeIndex), _
                                          .TextMargin, .Text, 4, 30, -1, -1), FontStyle.Regular)
                   .Tag = "suspect"
                Case enum_TubeStatus.UsedUp
@@ -369,8 +369,8 @@ Partial Public Class Workflow_Run_2
       HeaderText(Header_new, header_Text)
    End Sub
    Private Sub SetHeaderText(ByRef workflowName As String)
-      ' This clears the header text. workflowName does not affect the result.
-      HeaderText(Header_new, "")
+      ' This sets the header text to workflowName.
+      HeaderText(Header_new, workflowName)
    End Sub
 
    Private Sub DrawControlPanelHolder()
@@ -420,6 +420,7 @@ Partial Public Class Workflow_Run_2
          FrmDialog.DisplayMessage("An error occured opening this form please try running the selected workflow again", "OK", Me, "", -1, -1, True, False, False, "", Nothing, True, False, ContentAlignment.TopCenter)
          Me.Close()
          Me.Dispose()
+         Exit Sub
       End If
       GlobalForms.wrb.Load_WFTools(True, False)
       SetWorkflowController()
@@ -450,6 +451,8 @@ Partial Public Class Workflow_Run_2
          DispMsg(Return_WF_ErrorMsg(m_workflowName, ActiveWorkFlow.LoadError), "OK", Me)
          Me.Hide()
          Me.Close()
+         WaitDisplay(Me, False, "", "", New Point, New Size, Nothing, Nothing, -1)
+         Exit Sub
       End If
       SetHeaderText($"Run Workflow//{m_workflowName}")
       DisplayRacks(False, True)
@@ -707,15 +710,15 @@ Partial Public Class Workflow_Run_2
             reportRun = Nothing
 
             workflowList = Nothing
-            ' has workflow run ended based on a system error and need to set page back to recovery page
-            If AppGlobals.RAN_FROM_RECOVERY Then
-               RunCommands.GetStatus_ON(False, Nothing)
-               Me.Hide()
-               Close()
-               Dispose()
-               ' The recovery flag is cleared only after this form has been closed.
-               AppGlobals.RAN_FROM_RECOVERY = False
-            End If
+         End If
+         ' has workflow run ended based on a system error and need to set page back to recovery page
+         If AppGlobals.RAN_FROM_RECOVERY Then
+            RunCommands.GetStatus_ON(False, Nothing)
+            Me.Hide()
+            Close()
+            Dispose()
+            ' The recovery flag is cleared only after this form has been closed.
+            AppGlobals.RAN_FROM_RECOVERY = False
          End If
 
       End If
