@@ -286,6 +286,7 @@ Partial Class Workflow_Run_2
             ' Short racks get an RFID tag graphic ds(31) high standing on the deck top next to
             ' them.
             If Rack_Height <= ds(31) Then
+                If IsNothing(FrontRFID_Tags(x)) = False Then FrontRFID_Tags(x).Dispose()
                 FrontRFID_Tags(x) = New pnl_SimplePanel
                 With FrontRFID_Tags(x)
                     .Parent = Me
@@ -474,8 +475,7 @@ Partial Class Workflow_Run_2
                             ' Times over 180 seconds are shown in minutes, e.g. 300 gives "5.00
                             ' min"; 180 still shows as "180 sec".
                             If data > 180 Then
-                                data = data / 60
-                                rackTempPanel.AuxText = String.Format("{0:0.00} min ", data)
+                                rackTempPanel.AuxText = String.Format("{0:0.00} min ", data / 60)
 
                             Else
 
@@ -548,6 +548,7 @@ Partial Class Workflow_Run_2
         ' at once; a negative time changes nothing.
         If washTime > 0 Then
             WashPump_Timer.Interval = washTime
+            RemoveHandler WashPump_Timer.Tick, AddressOf WashPumpTimer_Tick
             AddHandler WashPump_Timer.Tick, AddressOf WashPumpTimer_Tick
             WashPump_Timer.Enabled = True
         ElseIf washTime = 0 Then
@@ -557,6 +558,7 @@ Partial Class Workflow_Run_2
 
         If drainTime > 0 Then
             DrainPump_Timer.Interval = drainTime
+            RemoveHandler DrainPump_Timer.Tick, AddressOf DrainPumpTimer_Tick
             AddHandler DrainPump_Timer.Tick, AddressOf DrainPumpTimer_Tick
             DrainPump_Timer.Enabled = True
         ElseIf drainTime = 0 Then
