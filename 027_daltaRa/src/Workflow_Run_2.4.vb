@@ -276,7 +276,7 @@ Partial Class Workflow_Run_2
                                 Old_D1X = D1X
                                 frontViewIndex += 1
 
-                                ReDim GraphicFrontViewObj(frontViewIndex)
+                                ReDim Preserve GraphicFrontViewObj(frontViewIndex)
                                 GraphicFrontViewObj(frontViewIndex) = New RC_Simple_Button
 
                                 With GraphicFrontViewObj(frontViewIndex)
@@ -324,7 +324,7 @@ Partial Class Workflow_Run_2
                                         Dim subToolInstalledHeight As Single = Data.SysData.UofW.SubToolClasses.GetSingle(DeckData.gWFRacks(rIndex).InstalledSubTool).InstalledHeight
 
                                         .Width = ds(Data.SysData.UofW.SubToolClasses.GetSingle(DeckData.gWFRacks(rIndex).InstalledSubTool).Diameter)
-                                        .Left = FrontViewRacks(rIndex).Left + ds(rackOffsetX + D1X - (.Width / 2))
+                                        .Left = FrontViewRacks(rIndex).Left + ds(rackOffsetX + D1X - (Data.SysData.UofW.SubToolClasses.GetSingle(DeckData.gWFRacks(rIndex).InstalledSubTool).Diameter / 2))
 
                                         Dim subToolImageKey As String = Images.SubTool_Image(Data.SysData.UofW.SubToolClasses.GetSingle(DeckData.gWFRacks(rIndex).InstalledSubTool).SubToolClassID)
 
@@ -359,9 +359,10 @@ Partial Class Workflow_Run_2
 
                 Check_TubeGraphicObject(GraphicTopViewRunObj, rIndex, pos, False)
 
-                ' The old button is hidden before its slot is replaced, so it no longer shows on
-                ' the rack panel.
+                ' The old button is hidden and disposed before its slot is replaced, so it no longer
+                ' shows on the rack panel.
                 GraphicTopViewRunObj(rIndex)(pos).Visible = False
+                GraphicTopViewRunObj(rIndex)(pos).Dispose()
 
                 GraphicTopViewRunObj(rIndex)(pos) = Nothing
 
@@ -486,7 +487,7 @@ Partial Class Workflow_Run_2
 
                         pos = 0
 
-                    Else
+                    End If
 
                         ' Stops once the rack has no row of top-view graphics.
                         If RackIndex > GraphicTopViewRunObj.Count - 1 Then Exit Do
@@ -537,8 +538,6 @@ Partial Class Workflow_Run_2
                             End With
 
                         End If
-
-                    End If
 
                 Loop Until RackIndex = ActiveWorkFlow.DeckGroups(groupindex).EndRack And pos = ActiveWorkFlow.DeckGroups(groupindex).EndPos
 
