@@ -191,6 +191,9 @@ Partial Public Class Workflow_Run_2
         Dim tempTaskColor = Skin.DarkestGray
 
         If Not ButWFTask Is Nothing Then
+            For Each oldBut As Control In ButWFTask
+                If oldBut IsNot Nothing Then oldBut.Dispose()
+            Next
             ' Emptying the array makes every LoadTaskBut call below create a new button.
             ReDim ButWFTask(-1)
         End If
