@@ -65,13 +65,14 @@ Partial Public Class Workflow_Run_2
                 Dim d As wfMessageEventDelegate
                 d = New wfMessageEventDelegate(AddressOf DoWorkflowMessage)
                 ' Invoke blocks the worker until the message has been handled on the UI thread.
-                ' Any exception is swallowed by the empty Catch.
+                ' Any exception is logged by the Catch below.
                 Me.Invoke(d, args)
             Else
                 DoWorkflowMessage(args)
             End If
 
-        Catch
+        Catch ex As Exception
+            DebugHelper.WriteDebug(ex.ToString)
         End Try
 
     End Sub
@@ -384,9 +385,14 @@ Partial Public Class Workflow_Run_2
                     ' or graphics stop updating or get drawn twice.
                     RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
 
-                    dscan.Loadform(Me, registrationTypeRequired, ActiveWorkFlow, Deck_Scan.Checking.Workflow, True, Nothing, True)
+                    Try
+                        dscan.Loadform(Me, registrationTypeRequired, ActiveWorkFlow, Deck_Scan.Checking.Workflow, True, Nothing, True)
 
-                    dscan.ShowDialog(Me)
+                        dscan.ShowDialog(Me)
+                    Catch
+                        AddHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
+                        Throw
+                    End Try
 
                     ' Reloaded because the scan may have registered tools that were not in the
                     ' list taken before it.
@@ -473,6 +479,8 @@ Partial Public Class Workflow_Run_2
                     & ex.Message, "OK", Nothing)
             End Try
 
+            If exceptionHandled Then Exit Sub
+
             Try
                 ' MultiThreadMode must be set before the run thread starts, so OnGraphicCommand
                 ' marshals graphic events onto the UI thread with BeginInvoke instead of drawing
@@ -509,8 +517,12 @@ Partial Public Class Workflow_Run_2
                 Exit Sub
             End Try
 
-        Catch
+        Catch ex As Exception
             exceptionHandled = True
+            m_workflowController.CompletionMessage = ex.Message
+            m_workflowController.State = EnumRunState.SystemFault
+            DispMsg("The execution was stopped due to the following system fault:" & vbCrLf _
+                & ex.Message, "OK", Nothing)
         Finally
             ' Finally also runs on every Exit Sub above, so the init stopwatch is always stopped
             ' and the command log always written, whatever the outcome.
