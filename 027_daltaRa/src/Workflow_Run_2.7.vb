@@ -67,7 +67,7 @@ Partial Public Class Workflow_Run_2
         If portNumber = -1 Then
             If Not reconnect Then
                 Dim msg As String = "Could not communicate with the daltaRa Workstation"
-                If reconnect Then msg &= vbCrLf & vbCrLf & "Try turning the daltaRa off and on to reset the communications"
+                msg &= vbCrLf & vbCrLf & "Try turning the daltaRa off and on to reset the communications"
                 NoComms(msg, Nothing)
                 pnlStatusDetails.Text = "        Press 'COMMS' button to establish communications with the daltaRa System ----->"
             End If
@@ -138,8 +138,10 @@ Partial Public Class Workflow_Run_2
                 pillColor = RunCommands.m_color
             End If
         End If
+        Dim oldImage As Image = logoHolder.BackgroundImage
         logoHolder.BackgroundImage = Nothing
         logoHolder.BackgroundImage = Images.ChangeImageColor(Images.SetBitmap(My.Resources.daltaRa_Status_Pill, 1, 1), 20, 20, pillColor)
+        If oldImage IsNot Nothing Then oldImage.Dispose()
     End Sub
 
     Public Sub Show_Locked(status As Boolean) Implements Interfaces_C.iShowConnect.Show_Locked
