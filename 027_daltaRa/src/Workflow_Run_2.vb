@@ -346,6 +346,7 @@ Partial Public Class Workflow_Run_2
             Case ""
                 If MsgDisplay IsNot Nothing Then
                     MsgDisplay.Visible = False
+                    MsgDisplay.Dispose()
                     MsgDisplay = Nothing
                 End If
                 Exit Sub
