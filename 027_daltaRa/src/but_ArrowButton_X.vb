@@ -67,7 +67,7 @@ Imports System.Drawing.Drawing2D
     Private Const WM_RBUTTONDOWN As Integer = &H204
     Private Const WM_RBUTTONUP As Integer = &H205
 
-    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Long, ByVal wParam As Long, ByVal lParam As IntPtr) As Long
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
     Private fnt() As Font
     Private fcolor() As Color
 
@@ -561,7 +561,7 @@ Imports System.Drawing.Drawing2D
         Dim pn As [Pen]
 
         Dim GrPathBut As System.Drawing.Drawing2D.GraphicsPath
-        If Not IsNothing(ButtonArea_Outer) Then
+        If BorderWidth > 0 Then
             'Draw the border
             GrPathBut = GetPath_Border()
             ' The White start and end colours are replaced by InterpolationColors. Only the
@@ -574,6 +574,7 @@ Imports System.Drawing.Drawing2D
                 brBorder.InterpolationColors = clrbld
                 e.Graphics.FillPath(brBorder, GrPathBut)
             End Using
+            GrPathBut.Dispose()
         End If
 
         'Draw the Button
@@ -648,7 +649,11 @@ Imports System.Drawing.Drawing2D
                 Me.Text = "R"
         End Select
 
-        If Me.Text <> "" Then e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(textColor), TextArea, daltaRa.Controls.GetStringFormat(ContentAlignment.MiddleCenter))
+        If Me.Text <> "" Then
+            Using brText As New SolidBrush(textColor)
+                e.Graphics.DrawString(Me.Text, Me.Font, brText, TextArea, daltaRa.Controls.GetStringFormat(ContentAlignment.MiddleCenter))
+            End Using
+        End If
 
     End Sub
 
@@ -851,19 +856,21 @@ Imports System.Drawing.Drawing2D
             ' A double-click on the border stays with this button; anywhere else it is also sent
             ' on to the parent as WM_LBUTTONDBLCLK with no coordinates. Parent must not be Nothing
             ' here.
-            If GetPath_Border.IsVisible(e.X, e.Y) = True Then Exit Sub
-            SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
+            Using gpBorder As Drawing2D.GraphicsPath = GetPath_Border()
+                If gpBorder.IsVisible(e.X, e.Y) = True Then Exit Sub
+            End Using
+            SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
             Exit Sub
         End If
     End Sub
     Private Sub Button_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
-        ' Timer_Click is started on every press, ahead of the lock and help checks below.
-        Timer_Click.Enabled = True
+        ' Timer_Click is started only once the lock and help checks below have passed.
         If Me.Locked Or (Me.CanLock And daltaRa.Common.ActiveSession.User.IsLocked) Then Exit Sub
         daltaRa.Common.ActiveSession.SetNextLogoff(0)
         ' In help mode a press does nothing, so that MouseUp can open help without raising any
         ' click.
         If Declarations.Help_ButMode = True Then Exit Sub
+        Timer_Click.Enabled = True
         ButPressed = True
         DoublePressed = False
 
@@ -911,6 +918,8 @@ Imports System.Drawing.Drawing2D
             ButPressed = False
             Me.MouseDrawState = eMouseDrawState.Up
             Timer1.Enabled = False
+            Timer_Click.Enabled = False
+            HLState = False
         End If
     End Sub
 
