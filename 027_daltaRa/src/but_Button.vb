@@ -99,6 +99,8 @@ Public Class but_Button
         ForeColor = System.Drawing.Color.White
         BackColor = System.Drawing.Color.Transparent
         Font = eFont.Font("Arial", 10, FontStyle.Bold)
+        UpdateDimBlends()
+        UpdateDimColors()
 
     End Sub
 
@@ -985,8 +987,10 @@ Public Class but_Button
                 e.Graphics.DrawImage(SideImage, ImagePos.X, ImagePos.Y, _
                                SideImageSize.Width, SideImageSize.Height)
             Else
-                ControlPaint.DrawImageDisabled(e.Graphics, New Bitmap(SideImage, SideImageSize.Width, SideImageSize.Height), _
+                Using disBmp As New Bitmap(SideImage, SideImageSize.Width, SideImageSize.Height)
+                    ControlPaint.DrawImageDisabled(e.Graphics, disBmp, _
                                 ImagePos.X, ImagePos.Y, BackColor)
+                End Using
             End If
         End If
 
@@ -996,10 +1000,11 @@ Public Class but_Button
         If Me.Image IsNot Nothing Then
             If Me.Enabled = True Then
                 If BackgroundImageLayout = ImageLayout.Stretch Then
-                    graph = Me.CreateGraphics
+                    graph = e.Graphics
                     graph.SetClip(drawPath)
                     graph.DrawImage(Me.Image, Me._BorderWidth, Me._BorderWidth, _
                                     Me.Width - Me._BorderWidth * 2, Me.Height - Me._BorderWidth * 2)
+                    graph.ResetClip()
                 Else
                     e.Graphics.DrawImage(Me.Image, Imagept.X, Imagept.Y, Me.ImageSize.Width, Me.ImageSize.Height)
                 End If
@@ -1012,38 +1017,46 @@ Public Class but_Button
         If TextShadowShow Then
             ' TextArea and TextArea2 are fields reused by the main text drawing below, so each
             ' shadow offset is undone straight after its draw.
-            TextArea.Offset(1, 1)
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextShadowCol), _
-                            TextArea, GetStringFormat(TextAlign))
-            TextArea.Offset(-1, -1)
-            TextArea2.Offset(1, 1)
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(AuxTextColor), _
-                            TextArea2, GetStringFormat(AuxTextAlign))
-            TextArea2.Offset(-1, -1)
+            Using shadowBrush As New SolidBrush(TextShadowCol)
+                TextArea.Offset(1, 1)
+                e.Graphics.DrawString(Text, Font, shadowBrush, _
+                                TextArea, GetStringFormat(TextAlign))
+                TextArea.Offset(-1, -1)
+                If _Style = eStyle.Task Or _Style = eStyle.Vars Then
+                    TextArea2.Offset(1, 1)
+                    e.Graphics.DrawString(AuxText, _AuxFont, shadowBrush, _
+                                    TextArea2, GetStringFormat(AuxTextAlign))
+                    TextArea2.Offset(-1, -1)
+                End If
+            End Using
         End If
 
         'Drawing Text 
-        If _Style = eStyle.Button Or _Style = eStyle.Panel Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextColor), _
-                        TextArea, GetStringFormat(TextAlign))
-        ElseIf _Style = eStyle.Task Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextColor), _
+        Using textBrush As New SolidBrush(TextColor), auxBrush As New SolidBrush(AuxTextColor)
+            If _Style = eStyle.Button Or _Style = eStyle.Panel Then
+                e.Graphics.DrawString(Text, Font, textBrush, _
                             TextArea, GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(AuxTextColor), _
-                            TextArea2, GetStringFormat(AuxTextAlign))
-        ElseIf _Style = eStyle.Vars Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextColor), _
-                            TextArea, GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(AuxTextColor), _
-                            TextArea2, GetStringFormat(AuxTextAlign))
-        End If
+            ElseIf _Style = eStyle.Task Then
+                e.Graphics.DrawString(Text, Font, textBrush, _
+                                TextArea, GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, _AuxFont, auxBrush, _
+                                TextArea2, GetStringFormat(AuxTextAlign))
+            ElseIf _Style = eStyle.Vars Then
+                e.Graphics.DrawString(Text, Font, textBrush, _
+                                TextArea, GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, _AuxFont, auxBrush, _
+                                TextArea2, GetStringFormat(AuxTextAlign))
+            End If
+        End Using
 
 
         If Not SideImageBehindText AndAlso SideImage IsNot Nothing Then
             If Me.Enabled = True Then
                 e.Graphics.DrawImage(SideImage, ImagePos.X, ImagePos.Y, SideImageSize.Width, SideImageSize.Height)
             Else
-                ControlPaint.DrawImageDisabled(e.Graphics, New Bitmap(SideImage, SideImageSize.Width, SideImageSize.Height), ImagePos.X, ImagePos.Y, BackColor)
+                Using disBmp As New Bitmap(SideImage, SideImageSize.Width, SideImageSize.Height)
+                    ControlPaint.DrawImageDisabled(e.Graphics, disBmp, ImagePos.X, ImagePos.Y, BackColor)
+                End Using
             End If
         End If
     End Sub
@@ -1095,9 +1108,9 @@ Public Class but_Button
             Case eShape.ListPanel
                 drawPath = GetListPanelPath(ButtonArea)
             Case eShape.TriangleUp
-                Dim oPtsF() As PointF = New PointF() {New PointF(CSng(ButtonArea.Width / 2), _
+                Dim oPtsF() As PointF = New PointF() {New PointF(CSng(ButtonArea.X + ButtonArea.Width / 2), _
                 ButtonArea.Y), _
-                New PointF(ButtonArea.Width, _
+                New PointF(ButtonArea.X + ButtonArea.Width, _
                 ButtonArea.Y + ButtonArea.Height), _
                 New PointF(ButtonArea.X, _
                 ButtonArea.Y + ButtonArea.Height)}
@@ -1105,7 +1118,7 @@ Public Class but_Button
             Case eShape.TriangleDown
                 Dim oPtsF() As PointF = New PointF() {New PointF(ButtonArea.X, _
                     ButtonArea.Y), _
-                    New PointF(CSng((ButtonArea.Width / 2)), _
+                    New PointF(CSng(ButtonArea.X + (ButtonArea.Width / 2)), _
                     ButtonArea.Y + ButtonArea.Height), _
                     New PointF(ButtonArea.X + ButtonArea.Width, _
                     ButtonArea.Y)}
@@ -1113,15 +1126,15 @@ Public Class but_Button
             Case eShape.TriangleLeft
                 Dim oPtsF() As PointF = New PointF() {New PointF(ButtonArea.X, _
                     CSng((ButtonArea.Y + (ButtonArea.Height / 2)))), _
-                    New PointF(ButtonArea.Width, _
+                    New PointF(ButtonArea.X + ButtonArea.Width, _
                     ButtonArea.Y), _
-                    New PointF(ButtonArea.Width, _
+                    New PointF(ButtonArea.X + ButtonArea.Width, _
                     ButtonArea.Y + ButtonArea.Height)}
                 drawPath.AddPolygon(oPtsF)
             Case eShape.TriangleRight
                 Dim oPtsF() As PointF = New PointF() {New PointF(ButtonArea.X, _
                     ButtonArea.Y), _
-                    New PointF(ButtonArea.Width, _
+                    New PointF(ButtonArea.X + ButtonArea.Width, _
                     CSng((ButtonArea.Y + (ButtonArea.Height / 2)))), _
                     New PointF(ButtonArea.X, _
                     ButtonArea.Y + ButtonArea.Height)}
@@ -1215,7 +1228,7 @@ Public Class but_Button
             Dim HeightHalf As Integer = CInt(ButtonArea.Height * _AuxSpacePercent)
             With Me._TextMargin
                 TextSize = g.MeasureString(Me.Text, Me.Font)
-                TextArea = AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, .Right, HeightHalf - .Bottom))
+                TextArea = AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, .Right, HeightHalf + .Bottom))
                 TextArea.Y += Me.PressedOffset
             End With
             Dim TheAuxArea As Integer = CInt(ButtonArea.Height - ButtonArea.Height * _AuxSpacePercent)
@@ -1231,7 +1244,7 @@ Public Class but_Button
             Dim HalfWidth As Integer = CInt(ButtonArea.Width * _AuxSpacePercent)
             With Me._TextMargin
                 TextSize = g.MeasureString(Me.Text, Me.Font)
-                TextArea = AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, HalfWidth - .Right, .Bottom))
+                TextArea = AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, HalfWidth + .Right, .Bottom))
                 TextArea.Y += Me.PressedOffset
             End With
             Dim TheAuxArea As Integer = CInt(ButtonArea.Width - ButtonArea.Width * _AuxSpacePercent)
@@ -1432,9 +1445,11 @@ Public Class but_Button
 
         ' A double-click outside the shape and outside the side image is passed on to the parent.
         ' lParam is zero, so the parent receives coordinates (0, 0), not the real click position.
-        If Not GetPath.IsVisible(e.X, e.Y) AndAlso Not rectSideImage.Contains(e.Location) Then
-            SendMessage(Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
-        End If
+        Using hitPath As Drawing2D.GraphicsPath = GetPath()
+            If Not hitPath.IsVisible(e.X, e.Y) AndAlso Not rectSideImage.Contains(e.Location) Then
+                SendMessage(Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
+            End If
+        End Using
     End Sub
 
     Private Sub Button_MouseDown(ByVal sender As System.Object, _
@@ -1470,11 +1485,13 @@ Public Class but_Button
         If Shape = eShape.Ellipse Then
             OkToGo = True
         Else
-            If GetPath.IsVisible(e.X, e.Y) Then
-                OkToGo = True
-            Else
-                OkToGo = False
-            End If
+            Using hitPath As Drawing2D.GraphicsPath = GetPath()
+                If hitPath.IsVisible(e.X, e.Y) Then
+                    OkToGo = True
+                Else
+                    OkToGo = False
+                End If
+            End Using
         End If
         If OkToGo Then
             ' KeyBoard style acts on the press only. MouseUp does nothing for it, so holding and
@@ -1664,7 +1681,7 @@ Public Class but_Button
                         End If
                     End If
                 ElseIf _HLStyle = eHLStyle.Scroll Then
-                    If MouseDrawState = eMouseDrawState.Move Then
+                    If MouseDrawState = eMouseDrawState.Move Or MouseDrawState = eMouseDrawState.Selected Then
                         MouseDrawState = eMouseDrawState.Up
                     End If
                 End If
@@ -1686,7 +1703,7 @@ Public Class but_Button
 
     End Sub
     Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
-        If CanSelect And IsMnemonic(charCode, Me.Text) Then
+        If CanSelect AndAlso IsMnemonic(charCode, Me.Text) AndAlso Not (Locked Or AuthLock Or (CanLock And Common.ActiveSession.User.IsLocked)) Then
             Me.Select()
             ' The mnemonic path raises ButCLick with synthesized left-button args at (0, 0) with
             ' one click. It skips MouseDown's hit test and state changes. Returning True marks the
@@ -1726,8 +1743,7 @@ Public Class but_Button
             ' Repeat clicks pass Nothing as the MouseEventArgs, so every ButCLick handler must
             ' accept a null e.
             RaiseEvent ButCLick(Me, ClickArgs)
-            Timer2.Interval -= Me._ScrollAccelRate
-            If Timer2.Interval < 100 Then Timer2.Interval = 100
+            Timer2.Interval = Math.Max(100, Timer2.Interval - Me._ScrollAccelRate)
             ClickArgs = Nothing
         Else
             Timer2.Enabled = False
