@@ -81,6 +81,7 @@ Public Class but_KB_Button
         Me.ForeColor = Color.White
         Me.BackColor = Color.Transparent
         Me.Font = eFont.Font("Arial", 10, FontStyle.Bold)
+        UpdateDimBlends(0)
 
         DCTimer.Enabled = False
         ' The hold threshold is the system double-click time plus 50 ms. With the Windows default
@@ -220,10 +221,12 @@ Public Class but_KB_Button
         End Get
         Set(ByVal value As Boolean)
             _Locked = value
+            _AuthLocked = False
             Me.Invalidate()
         End Set
     End Property
     Private _Locked As Boolean = False
+    Private _AuthLocked As Boolean = False
 
     Public Property AuthTask() As Common.EnumPermission
         Get
@@ -602,13 +605,14 @@ Public Class but_KB_Button
         Dim AuxColor As Color
         Dim BorderWScaled As Integer
 
-        If Me.Enabled = True And Me.Locked = False Then
+        If Me.Enabled = True And (Me.Locked = False Or _AuthLocked) Then
             ' Authority is checked on every paint, and an unauthorised user turns the button
             ' Locked as a side effect. Do_MouseDown ignores presses only after at least one paint
             ' has done this. The field is written instead of the Locked property so that
             ' Invalidate is not called from inside OnPaint.
             If daltaRa.Data.Authority.IsAuthorised(_AuthTask) Then 'Authorised
                 Me._Locked = False
+                _AuthLocked = False
                 BorderColor = _BorderColor
                 textcolor = ForeColor
                 AuxColor = _AuxForeColor
@@ -617,6 +621,7 @@ Public Class but_KB_Button
 
             Else 'Not Authorised
                 Me._Locked = True
+                _AuthLocked = True
                 BorderColor = _DisabledSolid
                 textcolor = ForeColor
                 AuxColor = _AuxForeColor
@@ -703,7 +708,9 @@ Public Class but_KB_Button
         iBorderFromPath.Dispose()
 
         'Draw the Text
-        e.Graphics.DrawString(Me.Text, Font, New SolidBrush(textcolor), TextArea, GetStringFormat(Me.TextAlign))
+        Using textBrush As New SolidBrush(textcolor), textFormat As StringFormat = GetStringFormat(Me.TextAlign)
+            e.Graphics.DrawString(Me.Text, Font, textBrush, TextArea, textFormat)
+        End Using
     End Sub
     
     ''' <summary>
@@ -734,6 +741,7 @@ Public Class but_KB_Button
             Case eShape.Ellipse
                 thePath.AddEllipse(ButtonArea)
             Case eShape.Rectangle
+                thePath.Dispose()
                 thePath = GetRoundedRectPath(ButtonArea)
         End Select
         Return thePath
@@ -877,7 +885,7 @@ Public Class but_KB_Button
                 Return Me._ColorFillBlend.iColor
             End If
         Else
-            Me.Enabled = blnTemp Or Me.Locked
+            blnTemp = Me.Enabled Or Me.Locked
             Return Me._DisabledBlend
 
         End If
