@@ -1219,7 +1219,7 @@ Partial Public Class but_ListButton
 
         End If
 
-        Dim pth As New Drawing2D.GraphicsPath
+        Dim pth As Drawing2D.GraphicsPath
         pth = Me.GetPath()
 
         ' A skipped button is always filled solid. GetFill returns Transparent for it unless it is
@@ -1287,7 +1287,7 @@ Partial Public Class but_ListButton
                     Using b As New SolidBrush(_SkipGraphicColor)
                         e.Graphics.FillPath(b, graphPath)
                     End Using
-                    graphPath = Nothing
+                    graphPath.Dispose()
                 ElseIf _SkipStatus = eSkip.Skipped Then
                     Dim graphPath As New System.Drawing.Drawing2D.GraphicsPath
                     Dim pointGraph() As PointF = {New PointF(CSng(_CanSkipLocation.X), CSng(_CanSkipLocation.Y)),
@@ -1428,18 +1428,20 @@ Partial Public Class but_ListButton
         If TextShadowShow Then
             ' The shadow is drawn one pixel down and right before the main text, so the text lands
             ' on top. The area is moved back so the text itself is not shifted.
-            TextArea.Offset(1, 1)
-            e.Graphics.DrawString(Text, Font, New SolidBrush(Shad), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            TextArea.Offset(-1, -1)
-            TextArea2.Offset(1, 1)
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            TextArea2.Offset(-1, -1)
+            Using shadBrush As New SolidBrush(Shad)
+                TextArea.Offset(1, 1)
+                e.Graphics.DrawString(Text, Font, shadBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                TextArea.Offset(-1, -1)
+                TextArea2.Offset(1, 1)
+                e.Graphics.DrawString(AuxText, AuxFont, shadBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                TextArea2.Offset(-1, -1)
 
-            If Not Aux2Hide Then
-                TextArea3.Offset(1, 1)
-                e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(AuxFore), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
-                TextArea3.Offset(-1, -1)
-            End If
+                If Not Aux2Hide Then
+                    TextArea3.Offset(1, 1)
+                    e.Graphics.DrawString(Aux2Text, Aux2Font, shadBrush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+                    TextArea3.Offset(-1, -1)
+                End If
+            End Using
         End If
 
         ' The authority warning line depends only on authority and AuthShowWarn, not on Enabled or
@@ -1459,35 +1461,37 @@ Partial Public Class but_ListButton
         ' Button and Panel draw only the main text. Task hides Aux2 when Aux2Hide is set. Vars
         ' never draws Aux2. VarsHeader and both TriText styles draw all three texts whatever
         ' Aux2Hide says.
-        If _Style = eStyle.Button Or _Style = eStyle.Panel Then ' Button and panel Only--we accept that offset cannot be used
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+        Using foreBrush As New SolidBrush(fore), auxBrush As New SolidBrush(AuxFore), aux2Brush As New SolidBrush(Aux2Fore)
+            If _Style = eStyle.Button Or _Style = eStyle.Panel Then ' Button and panel Only--we accept that offset cannot be used
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
 
-        ElseIf _Style = eStyle.Task Then 'Task has a secondary text item
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            If Not Aux2Hide Then
+            ElseIf _Style = eStyle.Task Then 'Task has a secondary text item
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                If Not Aux2Hide Then
 
-                e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(Aux2Fore), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+                    e.Graphics.DrawString(Aux2Text, Aux2Font, aux2Brush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+                End If
+
+
+            ElseIf _Style = eStyle.Vars Then
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+
+            ElseIf _Style = eStyle.VarsHeader Then
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                e.Graphics.DrawString(Aux2Text, Aux2Font, aux2Brush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+
+            ElseIf _Style = eStyle.TriText Or _Style = eStyle.TriTextDeckGroupConfirmation Then
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                e.Graphics.DrawString(Aux2Text, Aux2Font, aux2Brush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+
             End If
-
-
-        ElseIf _Style = eStyle.Vars Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-
-        ElseIf _Style = eStyle.VarsHeader Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(Aux2Fore), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
-
-        ElseIf _Style = eStyle.TriText Or _Style = eStyle.TriTextDeckGroupConfirmation Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(AuxFore), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
-
-        End If
+        End Using
 
     End Sub
 
@@ -1753,12 +1757,12 @@ Partial Public Class but_ListButton
                 End With
 
                 ' VarsHeader puts the aux text between the right edge of the main area and
-                ' TextArea2.Left.
+                ' TextArea3.Left.
                 With _AuxTextMargin
                     szf = g.MeasureString(AuxText, AuxFont)
                     TextArea2 = daltaRa.Controls.AdjustRect(ButtonArea,
                                                                          New Padding(CInt(TextArea.Right) + .Left, .Top,
-                                                                                     CInt(TextArea2.Left) - .Right, .Bottom))
+                                                                                     CInt(ButtonArea.Right - TextArea3.Left) + .Right, .Bottom))
 
                     TextArea2.Y += PressedOffset
 
@@ -1846,8 +1850,8 @@ Partial Public Class but_ListButton
     ''' <summary>
     ''' _ClickColorBlend and _DisabledBlend are only filled here, from ColorFillBlend, element by
     ''' element, so they keep its length. The setters for ColorFillBlend, BorderFillBlend,
-    ''' DisBorderFillBlend, DisColorFillSolid and the two dim factors call this. A disabled gradient
-    ''' button needs one of them to have run before it paints.
+    ''' DisBorderFillBlend, DisColorFillSolid and the two dim factors call this. GetFillBlend also
+    ''' calls it for a disabled button if it has not yet run.
     ''' </summary>
     Private Sub UpdateDimBlends() 'dim the button by dimfactor
         _ClickColorBlend = DirectCast(_ColorFillBlend.iColor.Clone, Drawing.Color())
@@ -1881,6 +1885,7 @@ Partial Public Class but_ListButton
                 Return _ColorFillBlend.iColor
             End If
         Else
+            If _DisabledBlend Is Nothing Then UpdateDimBlends()
             Return _DisabledBlend
         End If
     End Function
@@ -2063,11 +2068,13 @@ Partial Public Class but_ListButton
 
         ' The audit line above is written before this hit test, so a double click outside the path
         ' is still logged. It does not raise ButDoubleCLick.
-        If GetPath.IsVisible(e.X, e.Y) Then
+        Using hitPath As Drawing2D.GraphicsPath = GetPath()
+            If hitPath.IsVisible(e.X, e.Y) Then
 
-            RaiseEvent ButDoubleCLick(Me, e)
+                RaiseEvent ButDoubleCLick(Me, e)
 
-        End If
+            End If
+        End Using
 
 
     End Sub
@@ -2107,12 +2114,14 @@ Partial Public Class but_ListButton
             If Shape = eShape.Ellipse Then
                 flg = True
             Else
-                If GetPath().IsVisible(e.X, e.Y) Then
-                    flg = True
+                Using hitPath As Drawing2D.GraphicsPath = GetPath()
+                    If hitPath.IsVisible(e.X, e.Y) Then
+                        flg = True
 
-                Else
-                    flg = False
-                End If
+                    Else
+                        flg = False
+                    End If
+                End Using
 
             End If
 
