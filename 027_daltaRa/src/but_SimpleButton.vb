@@ -41,7 +41,7 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
    Private DefaultFillType As eFillType
 
    Private Const WM_LBUTTONDBLCLK As Integer = 515
-   Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Long, ByVal wParam As Long, ByVal lParam As IntPtr) As Long
+   Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
 
 #End Region
 
@@ -83,6 +83,8 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
       Me.Font = eFont.Font("Arial", 10, FontStyle.Bold)
       Me.Timer1.Interval = 200
       Me.Timer1.Enabled = False
+      UpdateDimBlends()
+      UpdateDimColors()
    End Sub
 
 #Region "New Button"
@@ -942,9 +944,10 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
             If Me.BackgroundImageLayout = ImageLayout.Stretch Then
                ' A stretched image is clipped to the rounded button path and inset by the border
                ' width on every side, so it does not cover the corners or the border.
-               Using g As Drawing.Graphics = Me.CreateGraphics, clipPath As Drawing2D.GraphicsPath = GetPath()
-                  g.SetClip(clipPath)
-                  g.DrawImage(Me.Image, _BorderWidth, _BorderWidth, Me.Width - _BorderWidth * 2, Me.Height - _BorderWidth * 2)
+               Using clipPath As Drawing2D.GraphicsPath = GetPath()
+                  e.Graphics.SetClip(clipPath)
+                  e.Graphics.DrawImage(Me.Image, _BorderWidth, _BorderWidth, Me.Width - _BorderWidth * 2, Me.Height - _BorderWidth * 2)
+                  e.Graphics.ResetClip()
                End Using
             Else
                ' Drawing uses ImageSize, while the layout in SetImageAndText measures the image's
@@ -958,11 +961,15 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
 
       ' The Button style draws only the main text. AuxText appears only in the Task style.
       If _Style = eStyle.Button Then
-         e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(bColor), TextArea, GetStringFormat(Me.TextAlign))
+         Using textBrush As New SolidBrush(bColor)
+            e.Graphics.DrawString(Me.Text, Me.Font, textBrush, TextArea, GetStringFormat(Me.TextAlign))
+         End Using
 
       ElseIf _Style = eStyle.Task Then
-         e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(bColor), TextArea, GetStringFormat(Me.TextAlign))
-         e.Graphics.DrawString(_AuxText, _AuxFont, New SolidBrush(auxColor), TextArea2, GetStringFormat(_AuxTextAlign))
+         Using textBrush As New SolidBrush(bColor), auxBrush As New SolidBrush(auxColor)
+            e.Graphics.DrawString(Me.Text, Me.Font, textBrush, TextArea, GetStringFormat(Me.TextAlign))
+            e.Graphics.DrawString(_AuxText, _AuxFont, auxBrush, TextArea2, GetStringFormat(_AuxTextAlign))
+         End Using
       End If
 
       '#End Region
@@ -1028,7 +1035,7 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
    End Function
 
    Private Function GetPath() As Drawing2D.GraphicsPath
-      Dim myPath As New Drawing2D.GraphicsPath
+      Dim myPath As Drawing2D.GraphicsPath
       myPath = GetRoundedRectPath(ButtonArea, Corners, True)
       '------------------------------------------------------------------
       Return myPath
@@ -1270,9 +1277,11 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
          RaiseEvent ButDoubleCLick(Me, e)
          ' A double click on the rounded corners, outside the drawn path, is passed to the parent
          ' as its own double click.
-         If Not GetPath.IsVisible(e.X, e.Y) Then
-            SendMessage(Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
-         End If
+         Using hitPath As Drawing2D.GraphicsPath = GetPath()
+            If Not hitPath.IsVisible(e.X, e.Y) Then
+               SendMessage(Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
+            End If
+         End Using
       End If
    End Sub
 
