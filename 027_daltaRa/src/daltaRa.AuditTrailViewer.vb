@@ -321,6 +321,7 @@ Partial Public Class Viewer_AuditTrails
                 ' Opens modally for the selected day and blocks until closed.
                 Dim exporterForm = New PresentationLayer.Views.AuditTrailsExporterForm(dtp.Value.Date)
                 exporterForm.ShowDialog()
+                exporterForm.Dispose()
                 Exit Sub
             Case eMenuButs.search.ToString.ToUpper
                 PresentationLayer.Models.AuditTrailsModel.ReportAction(EnumAuditEventCategory.Navigate.ToString, "", EnumAuditEventLabel.widget_viewer_exportAuditTrails.ToString, {sender.Text})
