@@ -5,8 +5,8 @@ Imports daltaRa.Data
 Public Class frmPowerStatus
     Dim Include_GetVoltage As Boolean = False
     ''' <summary>
-    ''' These values are read once, when the form is created; UpdatePowerStatus uses them, not the
-    ''' PowerStatus object.
+    ''' These values are read when the form is created and read again on each UpdatePowerStatus
+    ''' call.
     ''' </summary>
     Dim power As PowerReading = PowerReading.Read()
     Dim status As PowerLineStatus = power.PowerLineStatus
@@ -291,6 +291,11 @@ Public Class frmPowerStatus
             End If
 
         End If
+
+        power = PowerReading.Read()
+        Me.status = power.PowerLineStatus
+        Me.percent = power.BatteryLifePercent
+        Me.charging = power.PowerLineStatus
 
         ' Here `charging` is the PowerLineStatus field, because the string declared above is only
         ' in scope inside the If block.
