@@ -407,7 +407,9 @@ Public Overloads Property Corners() As CornersProperty
 
         ' Draw text
         TextArea = daltaRa.Controls.AdjustRect(ButtonArea, _TextMargin)
-        e.Graphics.DrawString(Text, Font, New SolidBrush(TextColor), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+        Using TextBrush As New SolidBrush(TextColor)
+            e.Graphics.DrawString(Text, Font, TextBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+        End Using
     End Sub
 
     ' Returns the GraphicsPath of our custom button
@@ -507,7 +509,9 @@ Public Overloads Property Corners() As CornersProperty
                 ' The hit test uses ButtonArea from the last paint. A press in a rounded-off
                 ' corner leaves the state as it was, so the release raises no click or drop but
                 ' still raises ButMouseUp.
-                If (GetPath().IsVisible(e.X, e.Y)) Then flag = True Else flag = False
+                Using hitPath As GraphicsPath = GetPath()
+                    If (hitPath.IsVisible(e.X, e.Y)) Then flag = True Else flag = False
+                End Using
                 If flag Then
                     MouseDrawState = eMouseDrawState.Selected
                     StartYVal = e.Y
