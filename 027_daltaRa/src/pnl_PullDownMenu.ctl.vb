@@ -774,7 +774,7 @@ Public Class pnl_PullDownMenu
 
         Dim framePath As Drawing2D.GraphicsPath = GetFramePath()
         If _FrameShow And _FrameWidth > 0 Then
-            Using gradBrush As LinearGradientBrush = New Drawing2D.LinearGradientBrush(ButtonArea, Color.White, Color.White, BorderShadeType)
+            Using gradBrush As LinearGradientBrush = New Drawing2D.LinearGradientBrush(ButtonArea, Color.White, Color.White, FrameShadeType)
                 Dim ci As New ColorBlend
                 ci.Colors = _FrameBlend.iColor()
                 ci.Positions = _FrameBlend.iPoint
@@ -871,7 +871,9 @@ Public Class pnl_PullDownMenu
         LinePath.Dispose()
         ' The text is drawn last so that it sits above the fills, frame and pointer lines. The
         ' disabled colour is chosen at the top of OnPaint.
-        e.Graphics.DrawString(Text, Font, New SolidBrush(Clr1), TextArea, GetStringFormat(_TextAlign))
+        Using textBrush As New SolidBrush(Clr1), textFormat As StringFormat = GetStringFormat(_TextAlign)
+            e.Graphics.DrawString(Text, Font, textBrush, TextArea, textFormat)
+        End Using
 
     End Sub
 
@@ -943,7 +945,7 @@ Public Class pnl_PullDownMenu
     ''' <remarks></remarks>
     Private Function GetPath() As Drawing2D.GraphicsPath
         'Declare variables
-        Dim RetPath As New Drawing2D.GraphicsPath
+        Dim RetPath As Drawing2D.GraphicsPath
         RetPath = daltaRa.Controls.GetRoundedRectPath(ButtonArea, Corners, True)
         Return RetPath
     End Function
@@ -954,13 +956,13 @@ Public Class pnl_PullDownMenu
 
         Dim PathWidth As Int32 = 0
         Dim pathHeight As Int32 = 0
-        ' Example: with ButtonArea (0,0,89,24) and all offsets at 1, the frame runs from x 1 to 89
-        ' and from y 1 to 24. The right edge is ButtonArea's width minus only the left offset,
-        ' measured from the shifted X.
+        ' Example: with ButtonArea (0,0,89,24) and all offsets at 1, the frame runs from x 1 to 88
+        ' and from y 1 to 23. The width and height are ButtonArea's minus both offsets on that
+        ' axis, measured from the shifted X and Y.
         Dim XPathLoc As Int32 = CInt(Me.ButtonArea.X + _frameOffsetLeft)
         Dim YPathLoc As Int32 = CInt(Me.ButtonArea.Y + _frameOffsetTop)
-        Dim pathNewWidth As Int32 = CInt(Me.ButtonArea.Width - _frameOffsetLeft)
-        Dim pathNewHeight As Int32 = CInt(Me.ButtonArea.Height - _frameOffsetBottom)
+        Dim pathNewWidth As Int32 = CInt(Me.ButtonArea.Width - _frameOffsetLeft - _frameOffsetRight)
+        Dim pathNewHeight As Int32 = CInt(Me.ButtonArea.Height - _frameOffsetTop - _frameOffsetBottom)
         Dim Cut As Int32
         Dim tmpRadius As Int32
         ' Corner radii are checked against the whole ButtonArea, not against the smaller frame
@@ -1144,8 +1146,9 @@ Public Class pnl_PullDownMenu
     End Function
 
     ''' <summary>
-    ''' When disabled, this returns _DisabledBlend whatever HLState is. When enabled, HLState
-    ''' (toggled by Timer1) chooses between the click blend and the normal blend.
+    ''' When disabled, this returns _DisabledBlend (the normal blend while none is set) whatever
+    ''' HLState is. When enabled, HLState (toggled by Timer1) chooses between the click blend and
+    ''' the normal blend.
     ''' </summary>
     Private Function GetFillBlend() As Color()
         If Me.Enabled = True Then
@@ -1154,6 +1157,8 @@ Public Class pnl_PullDownMenu
             Else
                 Return Me._ColorFillBlend.iColor()
             End If
+        ElseIf _DisabledBlend Is Nothing Then
+            Return Me._ColorFillBlend.iColor()
         Else
             Return _DisabledBlend
         End If
