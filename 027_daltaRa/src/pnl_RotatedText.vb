@@ -56,7 +56,7 @@ Public Class pnl_RotatedText
             Invalidate()
         End Set
     End Property
-    <Category("Appearance RCTextDisp"), Description("Get or Set whether to show the Border"), DefaultValue(True)> _
+    <Category("Appearance RCTextDisp"), Description("Get or Set whether to show the Border"), DefaultValue(False)> _
     Public Shadows Property BorderShow() As Boolean
         Get
             Return _BorderShow
@@ -66,7 +66,7 @@ Public Class pnl_RotatedText
             Invalidate()
         End Set
     End Property
-    <Category("Appearance RCTextDisp"), Description("Get or Set the Border width"), DefaultValue(1)> _
+    <Category("Appearance RCTextDisp"), Description("Get or Set the Border width"), DefaultValue(0)> _
     Public Shadows Property BorderWidth() As Integer
         Get
             Return _BorderWidth
@@ -282,7 +282,7 @@ Public Class pnl_RotatedText
             _FocusPtTracker = value
         End Set
     End Property
-    <Category("Appearance RCTextDisp"), Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key."), DefaultValue(False)> _
+    <Category("Appearance RCTextDisp"), Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key."), DefaultValue(True)> _
     Public Property UseMnemonic() As Boolean
         Get
             Return _UseMnemonic
@@ -322,11 +322,6 @@ Public Class pnl_RotatedText
             TextPen = _DisabledTextCol
         End If
 
-        Dim thePath As GraphicsPath = GetPath()
-        ' ColorFillSolid defaults to Transparent, so no background shows until it is set.
-        Using FillBrush As Brush = New SolidBrush(ColorFillSolid)
-            e.Graphics.FillPath(FillBrush, thePath)
-        End Using
         ' A pen drawn along Width or Height falls one pixel outside the client area. The area is
         ' shrunk by one pixel when a border is drawn so the stroke stays visible.
         If BorderShow And BorderWidth > 0 Then
@@ -334,6 +329,12 @@ Public Class pnl_RotatedText
         Else
             ButtonArea = AdjustRect(New RectangleF(0, 0, Size.Width, Size.Height), Padding)
         End If
+        Using thePath As GraphicsPath = GetPath()
+            ' ColorFillSolid defaults to Transparent, so no background shows until it is set.
+            Using FillBrush As Brush = New SolidBrush(ColorFill)
+                e.Graphics.FillPath(FillBrush, thePath)
+            End Using
+        End Using
         With e.Graphics
             Dim thefont As Font = Font
             Dim ForeCol As Color = ForeColor
@@ -363,9 +364,9 @@ Public Class pnl_RotatedText
                 ' the bottom-left corner.
                 .TranslateTransform(0, Height - 5)
                 .RotateTransform(_RotateAngle)
-                ' The caption always uses the ForeColor and Font properties. The per-item font and
-                ' colour above do not affect it.
-                Using TextBrush As Brush = New SolidBrush(ForeColor)
+                ' The caption uses TextPen (ForeColor, or DisabledTextCol when disabled) and the
+                ' Font property. The per-item font and colour above do not affect it.
+                Using TextBrush As Brush = New SolidBrush(TextPen)
                     .DrawString(Text, Font, TextBrush, 0, 0)
                 End Using
                 .ResetTransform()
@@ -373,7 +374,7 @@ Public Class pnl_RotatedText
         End With
     End Sub
     Private Function GetPath() As Drawing2D.GraphicsPath
-        Dim gPath As New Drawing2D.GraphicsPath()
+        Dim gPath As Drawing2D.GraphicsPath
         gPath = GetRoundedRectPath(ButtonArea, Corners, True)
         Return gPath
     End Function
