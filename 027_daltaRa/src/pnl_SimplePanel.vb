@@ -776,7 +776,8 @@ Public Class pnl_SimplePanel
                     End If
                     imageX = imageX * Scl
                     imageY = imageY * Scl
-                    e.Graphics.DrawImage(Image, TextArea.X + (TextArea.Width / 2) - CSng(imageX / 2), TextArea.Y + (TextArea.Width / 2) - CSng(imageY / 2), imageX, imageY)
+                    e.Graphics.DrawImage(Image, TextArea.X + (TextArea.Width / 2) - CSng(imageX / 2), TextArea.Y + (TextArea.Height / 2) - CSng(imageY / 2), imageX, imageY)
+                    gr.Dispose()
                 Else
                     e.Graphics.DrawImage(Image, Imagept.X, Imagept.Y, ImageSize.Width, ImageSize.Height)
                 End If
@@ -788,8 +789,16 @@ Public Class pnl_SimplePanel
         End If
         ' Text is drawn only when there is no image, so an image always replaces the main text.
         ' AuxText is drawn either way.
-        If Image Is Nothing Then e.Graphics.DrawString(Text, Font, New SolidBrush(textColor), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-        If AuxText <> String.Empty Then e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(auxTextColor), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+        If Image Is Nothing Then
+            Using tb As New SolidBrush(textColor)
+                e.Graphics.DrawString(Text, Font, tb, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+            End Using
+        End If
+        If AuxText <> String.Empty Then
+            Using ab As New SolidBrush(auxTextColor)
+                e.Graphics.DrawString(AuxText, _AuxFont, ab, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+            End Using
+        End If
         buttonPath.Dispose()
     End Sub
 
@@ -1034,7 +1043,8 @@ Public Class pnl_SimplePanel
             End If
             ' Only presses inside the painted outline select the panel, so taps in the rounded-off
             ' corners start no click and no drag.
-            If GetPath.IsVisible(e.X, e.Y) Then
+            Using hitPath As GraphicsPath = GetPath()
+            If hitPath.IsVisible(e.X, e.Y) Then
                 MouseDrawState = eMouseDrawState.Selected
                 'Drag Stuff
                 StartYVal = e.Y
@@ -1046,6 +1056,7 @@ Public Class pnl_SimplePanel
                 RaiseEvent ButCLick(Me, e)
                 RaiseEvent ButDrag(Me, e)
             End If
+            End Using
         End If
         ' Refresh repaints at once, before the audit write, rather than waiting for the message
         ' queue.
