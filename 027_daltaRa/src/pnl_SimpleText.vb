@@ -324,9 +324,11 @@ Partial Public Class pnl_SimpleText
         ' draw the button 
         Dim BackBrush As New SolidBrush(ColorFillSolid)
         e.Graphics.FillPath(BackBrush, myPath)
+        BackBrush.Dispose()
 
 
         ' The path is only needed for the fill, so it is released before the text is drawn.
+        myRegion.Dispose()
         myPath.Dispose()
 
         ' set the text colour
@@ -339,15 +341,19 @@ Partial Public Class pnl_SimpleText
 
         ' none draws only the main text, inset by TextMargin over the whole button. topBottom and
         ' leftRight draw the same way and differ only in the areas SetImageAndText computed.
+        Dim ForeBrush As New SolidBrush(GaugeForegroundColor)
+        Dim AuxBrush As New SolidBrush(GaugeForegroundColor2)
         If _TextStyle = eTextStyle.none Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(GaugeForegroundColor), TextArea, GetStringFormat(TextAlign))
+            e.Graphics.DrawString(Text, Font, ForeBrush, TextArea, GetStringFormat(TextAlign))
         ElseIf TextStyle = eTextStyle.topBottom Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(GaugeForegroundColor), TextArea, GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(GaugeForegroundColor2), TextArea2, GetStringFormat(AuxTextAlign))
+            e.Graphics.DrawString(Text, Font, ForeBrush, TextArea, GetStringFormat(TextAlign))
+            e.Graphics.DrawString(AuxText, _AuxFont, AuxBrush, TextArea2, GetStringFormat(AuxTextAlign))
         ElseIf TextStyle = eTextStyle.leftRight Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(GaugeForegroundColor), TextArea, GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, _AuxFont, New SolidBrush(GaugeForegroundColor2), TextArea2, GetStringFormat(AuxTextAlign))
+            e.Graphics.DrawString(Text, Font, ForeBrush, TextArea, GetStringFormat(TextAlign))
+            e.Graphics.DrawString(AuxText, _AuxFont, AuxBrush, TextArea2, GetStringFormat(AuxTextAlign))
         End If
+        ForeBrush.Dispose()
+        AuxBrush.Dispose()
     End Sub
     Private Sub SetImageAndText(ByVal g As Graphics)
         Dim X As Integer
@@ -533,6 +539,7 @@ Partial Public Class pnl_SimpleText
                 RaiseEvent GestureStop(Me, e)
 
             Else
+                MouseDrawState = eMouseDrawState.Up
                 RaiseEvent ButCLick(Me, e)
             End If
 
