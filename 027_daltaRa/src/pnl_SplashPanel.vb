@@ -186,7 +186,7 @@ Public Class pnl_SplashPanel
         GradientPath = 2
     End Enum
 
-    Private DefaultFillType As eFillType
+    Private DefaultFillType As eFillType = eFillType.GradientLinear
 #Region "Event Declarations"
 
     ''' <summary>
@@ -403,7 +403,7 @@ Public Class pnl_SplashPanel
         ' Text wins over Tag, and Tag wins over the base class name.
         If (Not String.IsNullOrEmpty(Text)) Then
             Return Text
-        ElseIf Not String.IsNullOrEmpty(Tag) Then
+        ElseIf Tag IsNot Nothing AndAlso Not String.IsNullOrEmpty(Tag.ToString) Then
             Return Tag.ToString
         Else
             Return MyBase.ToString
@@ -648,8 +648,7 @@ Public Class pnl_SplashPanel
         If Me.BackgroundImage Is Nothing Then
 
             ' Painting reads DefaultFillType rather than _FillType. Only the FillType setter
-            ' copies the value across, so until FillType is assigned this field keeps its Integer
-            ' default of 0, which is Solid.
+            ' copies the value across, and both fields start as GradientLinear.
             Select Case DefaultFillType
                 Case eFillType.Solid
                     Using BrushFill = New SolidBrush(GetFill())
@@ -736,13 +735,15 @@ Public Class pnl_SplashPanel
         If Me.Image IsNot Nothing Then
             If Me.Enabled = True Then
                 If Me.BackgroundImageLayout = ImageLayout.Stretch Then
-                    Dim g = Me.CreateGraphics()
+                    Dim g = e.Graphics
+                    Dim state = g.Save()
                     g.SetClip(ToDraw)
                     ' The image is stretched over the whole control, inset by the border width on
                     ' every side and clipped to the rounded outline. On 90 by 25 with a 1 pixel
                     ' border it fills 88 by 23 starting at 1, 1.
                     g.DrawImage(Me.Image, _BorderWidth, _BorderWidth, Me.Width - _BorderWidth*2,
                                 Me.Height - _BorderWidth*2)
+                    g.Restore(state)
                 Else
                     e.Graphics.DrawImage(Me.Image, Imagept.X, Imagept.Y, ImageSize.Width, ImageSize.Height)
                 End If
@@ -879,7 +880,7 @@ Public Class pnl_SplashPanel
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function GetFillBlend() As Color()
-        If Me.Enabled Then
+        If Me.Enabled OrElse _DisabledBlend Is Nothing Then
             Return ColorFillBlend.iColor
         Else : Return _DisabledBlend
         End If
@@ -928,7 +929,7 @@ Public Class pnl_SplashPanel
     ''' To show the click use RaiseEvent ButCLick(Me, New MouseEventArgs(MouseButtons.None, 1, 1, 1, 1)) if you want to raise the click event
     ''' </summary>
     ''' <remarks></remarks>
-    <Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key."), Category("Appearance Button"), DefaultValue(False)>
+    <Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key."), Category("Appearance Button"), DefaultValue(True)>
     Public Property UseMnemonic() As Boolean
         Get
             Return _UseMnemonic
@@ -942,7 +943,7 @@ Public Class pnl_SplashPanel
     Protected Overrides Function ProcessMnemonic(charCode As Char) As Boolean
         ' IsMnemonic matches the character after an ampersand in Text. Returning True marks the
         ' key as handled so it is not passed on.
-        If CanSelect And IsMnemonic(charCode, Text) Then
+        If UseMnemonic AndAlso CanSelect And IsMnemonic(charCode, Text) Then
             [Select]()
             ' No mouse is involved, so the event carries no button, one click and position 1, 1.
             RaiseEvent ButCLick(Me, New MouseEventArgs(MouseButtons.None, 1, 1, 1, 1))
