@@ -63,8 +63,8 @@ Public Class Exporter
             ' The panel sits slightly below true centre because only 0.45 of its height is taken
             ' off the midpoint. For example, with a page height of 600 and a panel height of 400,
             ' the top is 300 - 180 = 120 instead of 100.
-            frmExport.Top = Me.Top + (Me.Height * 0.5F - frmExport.Height * 0.45F)
-            frmExport.Left = Me.Left + (Me.Width * 0.5F - frmExport.Width * 0.5F)
+            frmExport.Top = (Me.ClientSize.Height * 0.5F - frmExport.Height * 0.45F)
+            frmExport.Left = (Me.ClientSize.Width * 0.5F - frmExport.Width * 0.5F)
             frmExport.SetDateButtonsFontSizeAndBorder(eFont.Font("Calibri", sn(14), FontStyle.Regular), Skin.Orange, sn(1))
             frmExport.SetExportButtonFontSizeAndBorder(eFont.Font("Calibri", sn(16), FontStyle.Regular), Skin.Orange, sn(1))
             frmExport.SetDateBoxesSize(sn(285), sn(26))
@@ -147,7 +147,7 @@ Public Class GridList
     ''' </summary>
     Public Event insertRow(ByVal sender As Object, ByVal rowIndex As Integer)
     Private Sub GridList_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
-        If e.KeyCode = Keys.Insert Then
+        If e.KeyCode = Keys.Insert AndAlso Me.CurrentRow IsNot Nothing Then
             RaiseEvent insertRow(sender, Me.CurrentRow.Index)
         End If
     End Sub
