@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.IO.Ports
 Imports Newtonsoft.Json
+Imports System.Globalization
 Imports System.Threading
 Imports System.Reflection
 Imports System.Runtime.Serialization
@@ -101,11 +102,11 @@ Public Class Comms
         serialPort.Write(bytes, 0, intStreamPos)
         strmWriteBuffer.Dispose()
 
-        ' Any error while reading leaves the result Nothing, so callers may get Nothing back.
+        ' Any error while reading gives an empty response, as a read timeout does.
         Try
             _samplerResp = GetResponse()
         Catch ex As Exception
-
+            _samplerResp = New SamplerResponse(String.Empty)
         End Try
         Return _samplerResp
     End Function
@@ -160,10 +161,10 @@ Public Class Comms
     ''' </summary>
     Public Shared Function WriteEEPROM(ByVal eAddress As Integer, ByVal value As Single) As Boolean
         ' The leading 1 selects a write on the "W" command; ReadEEPROM_asFloat sends 0 for a read.
-        Dim args As String = String.Format("1,{0},{1}", eAddress, value)
-        sendcommand("W", args)
-        ' Always returns True; the response is not examined.
-        Return True
+        Dim args As String = String.Format(CultureInfo.InvariantCulture, "1,{0},{1}", eAddress, value)
+        Dim samplerResp As SamplerResponse = sendcommand("W", args)
+        ' Returns True only when the device replies SUCCESS.
+        Return samplerResp IsNot Nothing AndAlso samplerResp.CompletionCode = daltaRaCommon.CompletionCode.SUCCESS
     End Function
 
     ''' <summary>
@@ -283,7 +284,7 @@ Public Class Comms
     Public Shared Function Ping_daltaRa_ON(ByVal timeoutSeconds As Integer) As Boolean
 
         ' Returns True on the first SUCCESS reply, with no pause between attempts; a Nothing reply
-        ' throws on the next access and ends the wait with False.
+        ' is skipped and the wait goes on.
         Dim status As Boolean = False
         Dim st As Stopwatch = New Stopwatch()
         st.Start()
@@ -295,6 +296,7 @@ Public Class Comms
                 Dim _samplerResp As SamplerResponse = sendcommand("S", CStr(1))
                 If (_samplerResp Is Nothing) Then
                     Beep()
+                    Continue Do
                 End If
                 Console.WriteLine("Sampler Ping response: {0}", _samplerResp.CompletionCode.ToString)
                 If _samplerResp.CompletionCode = daltaRaCommon.CompletionCode.SUCCESS Then
