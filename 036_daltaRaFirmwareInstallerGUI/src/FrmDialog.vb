@@ -99,6 +99,7 @@ Public Class FrmDialog
         Dim prombuts As String() = Split(keys, "|")
         Dialog.TextAlign = txtAlign
         Dialog.Text = msg
+        ClearReplyButtons()
         Replybut = Nothing
         Dim i As Integer = -1
         ' Keys are read from last to first and placed from right to left. So the first key ends up
@@ -206,14 +207,14 @@ Public Class FrmDialog
                 .Dock = DockStyle.Fill
             End With
         End If
-        Me.BackColor = Color.Red
+        Me.BackColor = Color.Lime
         Me.TransparencyKey = Color.Lime
         Me.StartPosition = FormStartPosition.Manual
         Me.Width = wdt
-        Me.Width = wdt
+        Me.Height = hgt
         If wdt = -1 Or hgt = -1 Then
             Dim Sizes As SizeF
-            Sizes = Dialog.CreateGraphics.MeasureString(msg, Dialog.Font)
+            Sizes = MeasureOn(Dialog, msg, Dialog.Font)
             If wdt = -1 Then
                 Me.Width = Sizes.Width + sn(40)
                 ' Width is kept at least sn(500). If it passes the frame width, it is set to the
@@ -259,6 +260,20 @@ Public Class FrmDialog
     Public Sub DisplayMessage_Run(ByVal Keys As String, ByVal Msg As String)
         DisplayMessage(Msg, Keys, Nothing)
     End Sub
+    Private Function MeasureOn(ByVal ctl As Control, ByVal txt As String, ByVal fnt As Font) As SizeF
+        Using g As Graphics = ctl.CreateGraphics
+            Return g.MeasureString(txt, fnt)
+        End Using
+    End Function
+    Private Sub ClearReplyButtons()
+        If IsNothing(Replybut) Then Exit Sub
+        For Each b As but_SimpleButton In Replybut
+            If Not IsNothing(b) Then
+                RemoveHandler b.ButCLick, AddressOf ReplyBut_Click
+                b.Dispose()
+            End If
+        Next
+    End Sub
     Public Sub DisplayMessage(ByVal Msg As String, ByVal Keys As String, Optional myparent As Form = Nothing, Optional ByVal AuxMsg As String = "")
 
         MY_Parent = myparent
@@ -287,13 +302,13 @@ Public Class FrmDialog
             nbuts = UBound(prombuts) + 1
         End If
         Dim Sizes As SizeF
-        Sizes = Dialog.CreateGraphics.MeasureString(Msg, Dialog.Font)
+        Sizes = MeasureOn(Dialog, Msg, Dialog.Font)
         ' The width follows the text plus sn(40) when that is wider than sn(120) per button. It is
         ' then clamped to at least sn(500) and to the page width.
         If Sizes.Width + sn(40) > nbuts * sn(120) Then
             Me.Width = Sizes.Width + sn(40)
         Else
-            Me.Width = sn(400)
+            Me.Width = nbuts * sn(120)
         End If
         If Me.Width < sn(500) Then Me.Width = sn(500)
         If Me.Width > frmPageWidth Then Me.Width = frmPageWidth - sn(40)
@@ -303,6 +318,7 @@ Public Class FrmDialog
         Me.Height = textheight + sn(80)
         Dialog.Height = Me.Height
         Dialog.Text = Msg
+        ClearReplyButtons()
         If nbuts > 0 Then
             prombuts = Split(Keys, "|")
             Replybut = Nothing
@@ -393,7 +409,9 @@ Public Class FrmDialog
     Public Sub CloseMessage()
         Try
             Me.Hide()
+            If Not IsNothing(Dialog) Then Dialog.Dispose()
             Dialog = Nothing
+            AuxDialog = Nothing
         Catch ex As Exception
             Beep()
         End Try
@@ -422,7 +440,7 @@ Public Class FrmDialog
             End With
         End If
         If size.Width = -1 Or size = New Size Then
-            Sizes = Dialog.CreateGraphics.MeasureString(msg, Dialog.Font)
+            Sizes = MeasureOn(Dialog, msg, Dialog.Font)
             Me.Width = Sizes.Width + sn(40)
             If Me.Width < sn(100) Then Me.Width = sn(100)
             If Me.Width > frmPageWidth Then Me.Width = frmPageWidth - sn(40)
@@ -430,7 +448,7 @@ Public Class FrmDialog
         If size.Height = -1 Or size = New Size Then
             Me.Height = Sizes.Height
         End If
-        If size.Width <> -1 And size.Height <> -1 Then
+        If size.Width <> -1 And size.Height <> -1 And size <> New Size Then
             Me.Size = size
         End If
         ' An empty point means the default, so the tag is centred on screen. A tag at exactly (0,
@@ -502,7 +520,7 @@ Public Class FrmDialog
             Me.TransparencyKey = Me.BackColor
             Me.StartPosition = FormStartPosition.Manual
             Me.Width = wdt
-            Me.Width = wdt
+            Me.Height = hgt
             With WaitDialog
                 .Parent = Me
                 Set_WaitDisplay_New(WaitDialog)
@@ -542,6 +560,7 @@ Public Class FrmDialog
                     ' least sn(100) and within the frame height.
                     Me.Height = Grfx.MeasureString(txt, WaitDialog.Font).Height + Grfx.MeasureString(AuxTxt, WaitDialog.AuxFont).Height + sn(40)
                 End If
+                Grfx.Dispose()
                 If Me.Height < sn(100) Then Me.Height = sn(100)
                 If Me.Height > Skin.Background.FrameSize_Height Then Me.Height = Skin.Background.FrameSize_Height - sn(40)
                 If Lft = -1 Or tp = -1 Then
