@@ -40,6 +40,7 @@ Module Header_New
             GraphObj = frm.CreateGraphics
             DotsPer_CM_X = GraphObj.DpiX / 2.54  '2.54 cm = 1 inch 
             DotsPer_CM_Y = GraphObj.DpiY / 2.54
+            GraphObj.Dispose()
         End If
 
         'only for output 
@@ -184,6 +185,7 @@ Module Header_New
             e.Graphics.FillPath(brush, FramePath)
 
         End Using 'Dispose the not needed brush
+        FramePath.Dispose()
         '-------------------
 
     End Sub
@@ -287,14 +289,18 @@ Module Header_New
         ' second "//" is ignored, and without "//" the existing subheader is left as it is.
         TextArr = Split(text, "//")
 
+        Dim oldFont As Font = header.Font
         header.Font = New Font("Calibri", SysTools.FontSize_ToFit_Auto(header, TextArr(0), 4, 30, False), FontStyle.Regular)
+        If oldFont IsNot Nothing AndAlso oldFont IsNot header.Font AndAlso oldFont IsNot Control.DefaultFont AndAlso (header.Parent Is Nothing OrElse oldFont IsNot header.Parent.Font) Then oldFont.Dispose()
         header.Text = TextArr(0)
 
         If TextArr.Count > 1 Then SubHeaderText(header, TextArr(1))
 
     End Sub
     Public Sub SubHeaderText(ByRef header As pnl_SimplePanel, ByVal subtext As String)
+        Dim oldAuxFont As Font = header.AuxFont
         header.AuxFont = New Font("Calibri", SysTools.FontSize_ToFit_Auto(header, subtext, 4, 20, True), FontStyle.Regular)
+        If oldAuxFont IsNot Nothing Then oldAuxFont.Dispose()
         header.AuxText = subtext
 
     End Sub
