@@ -42,6 +42,7 @@ Module Images
         '	Draw passed in image onto graphics object
 
         g.DrawImage(image, New PointF(0, 0))
+        g.Dispose()
         Return rotatedImage
     End Function 'RotateImage
 
@@ -75,7 +76,9 @@ Module Images
         If Not info.Exists Then
             Return Nothing
         Else
-            Return New Bitmap(Image.FromFile(info.FullName))
+            Using img As Image = Image.FromFile(info.FullName)
+                Return New Bitmap(img)
+            End Using
         End If
     End Function
     ''' <summary>
@@ -186,6 +189,7 @@ Module Images
         Dim backcolor As Color = bmp.GetPixel(1, 1)
         Dim c As Color
         For j As Integer = 0 To bmp.Height - 1
+            isLight = True
             For i As Integer = 0 To bmp.Width - 1
                 c = bmp.GetPixel(i, j)
                 If c.R <> backcolor.R Or c.G <> backcolor.G Or c.B <> backcolor.B Then
