@@ -70,12 +70,18 @@ Public Class KB_Numeric
 
     End Sub
     ''' <summary>
-    ''' In non-modal use, losing activation counts as Enter: the value is committed and the form is
-    ''' closed.
+    ''' In non-modal use, losing activation counts as Enter: a value Enter would accept is committed,
+    ''' otherwise the opening value is restored, and the form is closed.
     ''' </summary>
     Private Sub KB_Numeric_Deactivate(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Deactivate
         If non_modal Then
-            DoEnter()
+            If kb_BUT(16).Locked Then
+                Entry.Text = Entry_Value
+                DisplayTextOnTarget()
+                SysTools.Msg.dialogMessage = ""
+            Else
+                DoEnter()
+            End If
             Me.Close()
         End If
     End Sub
@@ -142,11 +148,13 @@ Public Class KB_Numeric
         ElseIf Entry_Type = Declarations.EnumDataType.ValidDate Or range = "" Then
             Entry_Range = Units
         ElseIf range <> "" Then
-            ' SetRange also fills MinVal and MaxVal. Both must be numeric text here, because CSng
-            ' rejects anything else.
+            ' SetRange also fills MinVal and MaxVal. MinVal must be numeric text here, and MaxVal
+            ' numeric or empty, because CSng rejects anything else.
             Entry_Range = SetRange(range, Units)
             MinRange = CSng(MinVal)
-            MaxRange = CSng(MaxVal)
+            If MaxVal <> "" Then
+                MaxRange = CSng(MaxVal)
+            End If
             ' Equal limits mean no usable range, so only the units are shown; CheckRange skips the
             ' limit test for the same reason.
             If MinVal = MaxVal Then
@@ -636,18 +644,29 @@ finished:
     Private Sub CheckRange()
         ' exit if is a valid date entry
         If Entry_Type = Declarations.EnumDataType.ValidDate Then
-            Entry.ForeColor = Color.Red
-            kb_BUT(16).Locked = True
-            EntryRange.ForeColor = Color.Red
-            EntryRange.Text = Entry_Range & "(Invalid Date)"
+            If IsDate(Entry.Text) Then
+                Entry.ForeColor = Color.Black
+                kb_BUT(16).Locked = False
+                EntryRange.ForeColor = Color.White
+                EntryRange.Text = Entry_Range
+            Else
+                Entry.ForeColor = Color.Red
+                kb_BUT(16).Locked = True
+                EntryRange.ForeColor = Color.Red
+                EntryRange.Text = Entry_Range & "(Invalid Date)"
+            End If
             Me.Refresh()
             Exit Sub
         End If
 
         Select Case Entry.Text
             ' A lone "-" is a negative number still being typed. Returning here keeps colours and
-            ' key locks as they were, and keeps the cycle count conversion below from seeing it.
+            ' the edit key locks as they were, locks Enter outside cycle count mode, and keeps the
+            ' cycle count conversion below from seeing it.
             Case "-"
+                If ToolVol = 0 Then
+                    kb_BUT(16).Locked = True
+                End If
                 Exit Sub
             Case "."
                 Entry.Text = "0."
@@ -664,7 +683,10 @@ finished:
             ' Commas and points are stripped before dividing, then the result is rounded up:
             ' "1000" with ToolVol 250 gives 4 cycles, and "1001" gives 5. This branch does no
             ' min/max check and leaves the Enter lock as it was.
-            Cycles = CInt(Math.Ceiling(Convert.ToSingle(Replace(Replace(Entry.Text, ",", ""), ".", "")) / ToolVol))
+            Dim Amount As Single
+            If Single.TryParse(Replace(Replace(Entry.Text, ",", ""), ".", ""), Amount) Then
+                Cycles = CInt(Math.Ceiling(Amount / ToolVol))
+            End If
             If Cycles > 1 Then
                 EntryRange.Text = String.Format("{0} ({1} cycle(s) required)", Entry_Units, Cycles)
             Else
@@ -710,6 +732,9 @@ finished:
                 EntryRange.ForeColor = Color.White
                 EntryRange.Text = Entry_Range
             End If
+        Else
+            Entry.ForeColor = Color.Red
+            kb_BUT(16).Locked = True
         End If
 
         ' Edit key locks: all four lock on empty text. Left locks with the caret at the start, and
