@@ -38,7 +38,7 @@ Module Page_Menus_New
 		For AI As Integer = 0 To MyArray.Count - 1S
 			If IsNothing(MyArray(AI)) Then GoTo SkipBlankRow
 			If MyArray(AI).StartsWith("#") Then GoTo SkipBlankRow
-			arrCount += 1S
+			arrCount = AI + 1S
 		SkipBlankRow:
 		Next
 
@@ -65,7 +65,7 @@ Module Page_Menus_New
 				' Each row needs at least five fields, s(0) must convert with CBool and s(4) with
 				' CInt.
 				s = Split(MyArray(I), ",")
-				If s(0) = "#" Then GoTo Skip
+				If MyArray(I).StartsWith("#") Then GoTo Skip
 				WriteTo = CBool(s(0)) : IName = s(1) : Tag = s(2)
 				If Tag = String.Empty Then Tag = IName
 				ImagePath = s(3) : ShowWarning = CInt(s(4))
@@ -98,6 +98,7 @@ Module Page_Menus_New
 					.HL_LineColor = Color.Transparent
 					.HL_LineWidth = sn(4)
 
+					RemoveHandler .ButMouseUp, AddressOf sender.PageMenu_Click_New
 					AddHandler .ButMouseUp, AddressOf sender.PageMenu_Click_New
 					pnl.Controls.Add(buts(I))
 				End With
@@ -136,7 +137,7 @@ Module Page_Menus_New
 		For AI As Integer = 0 To MyArray.Count - 1S
 			If IsNothing(MyArray(AI)) Then GoTo SkipBlankRow
 			If MyArray(AI).StartsWith("#") Then GoTo SkipBlankRow
-			arrCount += 1S
+			arrCount = AI + 1S
 		SkipBlankRow:
 		Next
 
@@ -159,7 +160,7 @@ Module Page_Menus_New
 				If IsNothing(buts(I)) Then buts(I) = New but_IndentedRound : buts(I).Parent = pnl
 
 				s = Split(MyArray(I), ",")
-				If s(0) = "#" Then GoTo Skip
+				If MyArray(I).StartsWith("#") Then GoTo Skip
 				WriteTo = CBool(s(0)) : IName = s(1) : Tag = s(2)
 				If Tag = String.Empty Then Tag = IName
 				ImagePath = s(3) : ShowWarning = CInt(s(4))
