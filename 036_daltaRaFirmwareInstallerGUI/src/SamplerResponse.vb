@@ -65,6 +65,7 @@ Public Class SamplerResponse
         ' Resets these so a parse that exits early does not keep results from an earlier message.
         m_cc = CompletionCode.UNDEFINED
         m_message = String.Empty
+        m_buffer = Nothing
 
         If String.IsNullOrEmpty(message) Then
             m_cc = CompletionCode.EMPTY_RESPONSE
