@@ -27,7 +27,7 @@ Public Module Skin_1
             Case "B"
                 c = Skin.PageMenu.Border_Blue
             Case "G"
-                c = Skin.PageMenu.Border_Blue
+                c = Skin.PageMenu.Border_Green
             Case "O", "Y"
                 c = Skin.PageMenu.Border_Orange
             Case Else
@@ -261,7 +261,7 @@ Public Module Skin_1
             .TextMargin = New Padding(2)
             .TextSmoothingMode = TextRenderingHint.ClearTypeGridFit
             .Font = New Font("Arial", sn(10.0F), FontStyle.Bold)
-            .ForeColor = Color.White
+            .ForeColor = fColor
         End With
     End Sub
 
@@ -418,7 +418,7 @@ Public Module Skin_1
             .TextMargin = New Padding(sn(2), sn(2), sn(2), sn(4))
             .TextSmoothingMode = TextRenderingHint.ClearTypeGridFit
             .Font = New Font("Arial", sn(12.0), FontStyle.Regular)
-            .ForeColor = Color.White
+            .ForeColor = fColor
             .AuxSpacePercent = 0
             .Padding = New Padding(0)
             .Margin = New Padding(0)
@@ -849,7 +849,7 @@ Public Module Skin_1
                     blend.Positions = New Single() {0.0F, 1.0F}
                     Dim focalPoints As New cFocalPoints(0.5F, 0.5F, 0.99F, 0.97F)
                     edgeBrush.FocusScales = focalPoints.FocusScales()
-                    edgeBrush.CenterPoint = New PointF(frameRect.Width * focalPoints.CenterPoint().X, frameRect.Height * focalPoints.CenterPoint().Y)
+                    edgeBrush.CenterPoint = New PointF(frameRect.X + frameRect.Width * focalPoints.CenterPoint().X, frameRect.Y + frameRect.Height * focalPoints.CenterPoint().Y)
                     edgeBrush.InterpolationColors = blend
                     e.Graphics.FillPath(edgeBrush, path)
                 End Using
@@ -945,7 +945,7 @@ Public Module Skin_1
                     blend.Positions = New Single() {0.0F, 1.0F}
                     Dim focalPoints As New cFocalPoints(0.5F, 0.5F, 0.99F, 0.97F)
                     edgeBrush.FocusScales = focalPoints.FocusScales()
-                    edgeBrush.CenterPoint = New PointF(frameRect.Width * focalPoints.CenterPoint().X, frameRect.Height * focalPoints.CenterPoint().Y)
+                    edgeBrush.CenterPoint = New PointF(frameRect.X + frameRect.Width * focalPoints.CenterPoint().X, frameRect.Y + frameRect.Height * focalPoints.CenterPoint().Y)
                     edgeBrush.InterpolationColors = blend
                     e.Graphics.FillPath(edgeBrush, path)
                 End Using
