@@ -66,6 +66,7 @@ Imports System.ComponentModel
 
   Public Sub New()
     InitializeComponent()
+    UpdateDimColors()
     ' SupportsTransparentBackColor must be set before BackColor is made Transparent, because
     ' Windows Forms refuses a transparent back color without it. UserPaint, AllPaintingInWmPaint
     ' and DoubleBuffer put all drawing in OnPaint on a buffer, which stops flicker while flashing.
@@ -97,8 +98,8 @@ Imports System.ComponentModel
   ''' This is used only to forward double clicks to the parent.
   ''' </summary>
   Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" _
-  (ByVal hwnd As IntPtr, ByVal wMsg As Long, ByVal wParam As Long, _
-  ByVal lParam As IntPtr) As Long
+  (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr, _
+  ByVal lParam As IntPtr) As IntPtr
   Private Const WM_LBUTTONDBLCLK = &H203
   Private Const WM_LBUTTONDOWN = &H201
   Private Const WM_LBUTTONUP = &H202
@@ -622,7 +623,7 @@ Property Imagelist() As ImageList
     Dim TextColor As Color
     Dim TextColor2 As Color
     If Me.Enabled Then
-      _Locked = True
+      DefaultFillType = _FillType
       TextColor = Me.ForeColor
       TextColor2 = Me.AuxForeColor
     Else    'Disabled version to be drawn 
@@ -668,7 +669,7 @@ Property Imagelist() As ImageList
     '-----------------------------------------------------------------------------------------------------------------------
     '                                  Drawing to the control begins here ..
     'Draw Outer Edge
-    If Not IsNothing(ButtonArea_Outer) Then
+    If Not ButtonArea_Outer.IsEmpty Then
       myPath = GetPath_Border()
       ' The two colors given here are placeholders that InterpolationColors replaces. GDI+
       ' requires Positions to start at 0, end at 1, and have as many entries as Colors, otherwise
@@ -744,9 +745,10 @@ Property Imagelist() As ImageList
     If Not Me.Image Is Nothing Then
       If Enabled Then
         If Me.BackgroundImageLayout = ImageLayout.Stretch Then
-          Dim GRF As Graphics = Me.CreateGraphics
-          GRF.SetClip(Me.ButtonArea_Inner)
-          GRF.DrawImage(Me.Image, Me.BorderWidth, Me.BorderWidth, Me.Width - (Me.BorderWidth * 2), Me.Height - Me.BorderWidth * 2)
+          Dim GrState As GraphicsState = e.Graphics.Save()
+          e.Graphics.SetClip(Me.ButtonArea_Inner)
+          e.Graphics.DrawImage(Me.Image, Me.BorderWidth, Me.BorderWidth, Me.Width - (Me.BorderWidth * 2), Me.Height - Me.BorderWidth * 2)
+          e.Graphics.Restore(GrState)
         Else
           e.Graphics.DrawImage(Me.Image, Imagept.X, Imagept.Y, Me.ImageSize.Width, Me.ImageSize.Height)
         End If
@@ -768,10 +770,14 @@ Property Imagelist() As ImageList
     If Me.Text <> "" Or Me.AuxText <> "" Then
       'Get the String Format for Text
       If Me.Text <> "" Then
-        e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(TextColor), Me.TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Me.TextAlign))
+        Using TextBrush As New SolidBrush(TextColor)
+          e.Graphics.DrawString(Me.Text, Me.Font, TextBrush, Me.TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Me.TextAlign))
+        End Using
       End If
       If Me.AuxText <> "" Then
-        e.Graphics.DrawString(Me.AuxText, _AuxFont, New SolidBrush(TextColor2), Me.TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Me.AuxTextAlign))
+        Using AuxBrush As New SolidBrush(TextColor2)
+          e.Graphics.DrawString(Me.AuxText, _AuxFont, AuxBrush, Me.TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Me.AuxTextAlign))
+        End Using
       End If
     End If
   End Sub
@@ -939,7 +945,7 @@ Property Imagelist() As ImageList
         Return _ColorFillSolid
       End If
     Else
-      Return _ColorFillBlend.iColor(1)
+      Return _DisabledSolid
     End If
   End Function
 
@@ -959,7 +965,7 @@ Property Imagelist() As ImageList
     ' Double clicks outside the border circle, on the square corners or the AuxText strip, are
     ' passed on to the parent as WM_LBUTTONDBLCLK.
     If Not Me.GetPath_Border.IsVisible(e.X, e.Y) Then  'This is where the Sizing Events need to be caught 
-      SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
+      SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
     End If
   End Sub
 
@@ -991,6 +997,7 @@ Property Imagelist() As ImageList
     ' ButPressed is cleared on release.
     ButPressed = False 'A disabled button will not have repeat behavior
     Me.MouseDrawState = eMouseDrawState.Up
+    Timer.Enabled = True
   End Sub
 #End Region
 
@@ -1002,6 +1009,7 @@ Property Imagelist() As ImageList
   ''' </summary>
   Private Sub Timer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer.Tick 'Disabling the HL
     Timer1.Enabled = False
+    Timer.Enabled = False
     _HLState = False
     Me.Invalidate(Rectangle.Round(ButtonArea_Inner))
   End Sub
