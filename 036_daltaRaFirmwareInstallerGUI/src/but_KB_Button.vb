@@ -312,6 +312,7 @@ Public Class but_KB_Button
         End Get
         Set(ByVal value As DaltaraControlClass)
             _HLColorCLick = value
+            Invalidate()
         End Set
     End Property
 
@@ -530,7 +531,7 @@ Public Class but_KB_Button
     End Property
 
     Private _UseMnemonic As Boolean = True
-    <Category("Appearance Button"), DefaultValue(False), _
+    <Category("Appearance Button"), DefaultValue(True), _
     Description("If true, the first character proceeded by an ampersand (&) will be used as the button's mnemonic key.")> _
      Public Property UseMnemonic() As Boolean
         Get
@@ -561,12 +562,11 @@ Public Class but_KB_Button
         Dim DisShadow As Color
 
         If Enabled And Locked = False Then
-            _Locked = True
-            DrawColor = _DisabledSolid
+            DrawColor = BorderColor
             DrawStrColor = ForeColor
             Cacenter = _AuxForeColor
             DisShadow = _TextShadow
-            DefaultFillType = eFillType.Solid
+            DefaultFillType = _FillType
             DrawBoderSize = BorderWidth
         ElseIf Enabled = False Or Locked = True Then
             DrawColor = _DisabledSolid
@@ -641,7 +641,9 @@ Public Class but_KB_Button
         SetImageAndText(e.Graphics)
 
         RButtonPath.Dispose()
-        e.Graphics.DrawString(Text, Font, New SolidBrush(DrawStrColor), TextArea, GetStringFormat(TextAlign))
+        Using TextBrush As New SolidBrush(DrawStrColor), TextFormat As StringFormat = GetStringFormat(TextAlign)
+            e.Graphics.DrawString(Text, Font, TextBrush, TextArea, TextFormat)
+        End Using
 
     End Sub
 
@@ -677,6 +679,7 @@ Public Class but_KB_Button
             Case eShape.Ellipse
                 PPath.AddEllipse(ButtonArea)
             Case eShape.Rectangle
+                PPath.Dispose()
                 PPath = GetRoundedRectPath(ButtonArea)
         End Select
         Return PPath
@@ -827,7 +830,6 @@ Public Class but_KB_Button
                 thiscolor = _ColorFillBlend.iColor
             End If
         Else
-            Enabled = origenable Or Locked
             thiscolor = _DisabledBlend
         End If
 
@@ -885,8 +887,8 @@ Public Class but_KB_Button
     ''' </summary>
     Private Function GetRoundedRectPath(ByVal BaseRect As RectangleF) As Drawing2D.GraphicsPath
         Dim rectPath As New Drawing2D.GraphicsPath
-        Dim x As Integer = 0
-        Dim y As Integer = 0
+        Dim x As Integer = CInt(BaseRect.X)
+        Dim y As Integer = CInt(BaseRect.Y)
         Dim pathWidth As Integer = CInt(BaseRect.Width)
         Dim pathHeight As Integer = CInt(BaseRect.Height)
         Dim c As CornersProperty = CheckCorners(Corners, BaseRect)
@@ -1055,6 +1057,7 @@ Public Class but_KB_Button
     Public Sub New()
         MyBase.new()
         InitializeComponent()
+        UpdateDimBlends()
         ' SupportsTransparentBackColor must be on before the BackColor = Color.Transparent
         ' assignment below. Control rejects a transparent back color with an ArgumentException
         ' unless this style is set.
