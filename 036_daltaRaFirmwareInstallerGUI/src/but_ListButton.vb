@@ -1104,6 +1104,7 @@ Imports System.Drawing.Drawing2D
         Dim AuxColor As Color
         Dim Aux2Color As Color
         Dim ShadowColor As Color
+        Dim HLLineColor As Color = _HL_LineColor
         ' An enabled item takes the normal border, or the disabled border when ListLocked, with
         ' normal text colours either way. A disabled item also grays its text and shadow.
         If Enabled = True Then 'Normal and Defined
@@ -1131,7 +1132,7 @@ Imports System.Drawing.Drawing2D
             AuxColor = _DisabledTextCol
             Aux2Color = _DisabledTextCol
             ShadowColor = GroupColors.GrayTheColor(_TextShadow)
-            GroupColors.DimTheColorByFactor(_HL_LineColor, 30)
+            HLLineColor = GroupColors.DimTheColorByFactor(_HL_LineColor, 30)
         End If
 
         ' With a border the rectangle is one pixel smaller, so the right and bottom edges stay
@@ -1209,7 +1210,7 @@ Imports System.Drawing.Drawing2D
                     Using pathBrush As Brush = New SolidBrush(_SkipGraphicColor)
                         e.Graphics.FillPath(pathBrush, gPath)
                     End Using
-                    gPath = Nothing
+                    gPath.Dispose()
                 ElseIf _SkipStatus = eSkip.Skipped Then
                     Dim gPath As New Drawing2D.GraphicsPath
                     Dim gPts() As PointF = {New PointF(_CanSkipLocation.X, _CanSkipLocation.Y),
@@ -1250,7 +1251,7 @@ Imports System.Drawing.Drawing2D
             Dim VGap As Integer = _hl_VLineGap
             Dim HGap As Integer = _hl_HLineGap
 
-            Using HLPen As New Pen(HL_LineColor, HL_LineWidth)
+            Using HLPen As New Pen(HLLineColor, HL_LineWidth)
                 HLPen.StartCap = LineCap.Round
                 HLPen.EndCap = LineCap.Round
                 ' VGap is the inset from the left and right edges and HGap from the top and
@@ -1344,40 +1345,42 @@ Imports System.Drawing.Drawing2D
             _aux2TextChanged = False
         End If
 
-        If TextShadowShow = True Then
-            ' The shadow is the same text drawn one pixel right and down. It is drawn before the
-            ' main text so the main text covers it. The areas are fields reused on the next paint,
-            ' so each offset is undone straight after.
-            TextArea.Offset(1, 1)
-            e.Graphics.DrawString(Text, Font, New SolidBrush(ShadowColor), TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
-            TextArea.Offset(-1, -1)
-            TextArea2.Offset(1, 1)
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxColor), TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(AuxTextAlign))
-            TextArea2.Offset(-1, -1)
-            If Not Aux2Hide = True Then 'show
-                TextArea3.Offset(1, 1)
-                e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(AuxColor), TextArea3, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Aux2TextAlign))
-                TextArea3.Offset(-1, -1)
+        Using textBrush As New SolidBrush(TextColor), auxBrush As New SolidBrush(AuxColor), aux2Brush As New SolidBrush(Aux2Color), shadowBrush As New SolidBrush(ShadowColor)
+            If TextShadowShow = True Then
+                ' The shadow is the same text drawn one pixel right and down. It is drawn before the
+                ' main text so the main text covers it. The areas are fields reused on the next paint,
+                ' so each offset is undone straight after.
+                TextArea.Offset(1, 1)
+                e.Graphics.DrawString(Text, Font, shadowBrush, TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
+                TextArea.Offset(-1, -1)
+                TextArea2.Offset(1, 1)
+                e.Graphics.DrawString(AuxText, AuxFont, shadowBrush, TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(AuxTextAlign))
+                TextArea2.Offset(-1, -1)
+                If Not Aux2Hide = True Then 'show
+                    TextArea3.Offset(1, 1)
+                    e.Graphics.DrawString(Aux2Text, Aux2Font, shadowBrush, TextArea3, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Aux2TextAlign))
+                    TextArea3.Offset(-1, -1)
+                End If
             End If
-        End If
-        If _Style = eStyle.Button Or _Style = eStyle.Panel Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextColor), TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
-        ElseIf _Style = eStyle.Task Then  'Used for the home page Nav Buttons
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextColor), TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxColor), TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(AuxTextAlign))
-            If Not Aux2Hide = True Then 'show
-                e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(Aux2Color), TextArea3, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Aux2TextAlign))
+            If _Style = eStyle.Button Or _Style = eStyle.Panel Then
+                e.Graphics.DrawString(Text, Font, textBrush, TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
+            ElseIf _Style = eStyle.Task Then  'Used for the home page Nav Buttons
+                e.Graphics.DrawString(Text, Font, textBrush, TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(AuxTextAlign))
+                If Not Aux2Hide = True Then 'show
+                    e.Graphics.DrawString(Aux2Text, Aux2Font, aux2Brush, TextArea3, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Aux2TextAlign))
+                End If
+            ElseIf _Style = eStyle.Vars Then  'used  for the page Variables
+                e.Graphics.DrawString(Text, Font, textBrush, TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(AuxTextAlign))
+            ElseIf _Style = eStyle.TriText Then
+                e.Graphics.DrawString(Text, Font, textBrush, TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(AuxTextAlign))
+                ' TriText draws all three lines whatever Aux2Hide says. Only Task and the shadow pass
+                ' honour it.
+                e.Graphics.DrawString(Aux2Text, Aux2Font, aux2Brush, TextArea3, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Aux2TextAlign))
             End If
-        ElseIf _Style = eStyle.Vars Then  'used  for the page Variables
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextColor), TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxColor), TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(AuxTextAlign))
-        ElseIf _Style = eStyle.TriText Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(TextColor), TextArea, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxColor), TextArea2, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(AuxTextAlign))
-            ' TriText draws all three lines whatever Aux2Hide says. Only Task and the shadow pass
-            ' honour it.
-            e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(AuxColor), TextArea3, Global.daltaRa.FirmwareInstaller_GUI.Controls.GetStringFormat(Aux2TextAlign))
-        End If
+        End Using
 
     End Sub
 
@@ -1480,7 +1483,7 @@ Imports System.Drawing.Drawing2D
 
             With _TextMargin
                 FontTest = g.MeasureString(Text, Font)
-                TextArea = Global.daltaRa.FirmwareInstaller_GUI.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right + LeftMargin, TextGap - .Bottom))
+                TextArea = Global.daltaRa.FirmwareInstaller_GUI.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right + LeftMargin, TextGap + .Bottom))
                 TextArea.Y += PressedOffset
             End With
 
@@ -1505,12 +1508,12 @@ Imports System.Drawing.Drawing2D
 
         ElseIf Style = eStyle.Vars Then
             ' In Vars layout, AuxSpacePercent is the share of width given to AuxText on the right.
-            ' 30 percent of 200 gives Text a right inset of 60, less its margin, and AuxText a
+            ' 30 percent of 200 gives Text a right inset of 60, plus its margin, and AuxText a
             ' left inset of 140.
             LeftMargin = CInt(ButtonArea.Width * _AuxSpacePercent)
             With _TextMargin
                 FontTest = g.MeasureString(Text, Font)
-                TextArea = Global.daltaRa.FirmwareInstaller_GUI.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, LeftMargin - .Right, .Bottom))
+                TextArea = Global.daltaRa.FirmwareInstaller_GUI.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, LeftMargin + .Right, .Bottom))
                 TextArea.Y += PressedOffset
             End With
 
@@ -1590,6 +1593,7 @@ Imports System.Drawing.Drawing2D
                 Return _ColorFillBlend.iColor
             End If
         Else
+            If _DisabledBlend Is Nothing Then UpdateDimBlends()
             Return _DisabledBlend
         End If
 
@@ -1747,7 +1751,9 @@ Imports System.Drawing.Drawing2D
             If Shape = eShape.Ellipse Then
                 isHit = True
             Else
-                isHit = GetPath().IsVisible(e.X, e.Y)
+                Using hitPath As GraphicsPath = GetPath()
+                    isHit = hitPath.IsVisible(e.X, e.Y)
+                End Using
             End If
             ' Set even when the press misses the shape, so MouseUp still runs its style branch for
             ' a press outside the face.
