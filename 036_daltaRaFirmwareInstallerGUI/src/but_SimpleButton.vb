@@ -104,6 +104,8 @@ Partial Public Class but_SimpleButton
         ' 200 ms is how long the highlight lingers after a Normal-style release.
         Timer1.Interval = 200
         Timer1.Enabled = False
+        UpdateDimBlends()
+        UpdateDimColors()
     End Sub
 
     ''' <summary>
@@ -901,9 +903,11 @@ Partial Public Class but_SimpleButton
                 ' Stretch fills the control inside the border width and is clipped to the button
                 ' shape, ignoring ImageSize and ImageAlign.
                 If BackgroundImageLayout = ImageLayout.Stretch Then
-                    Dim Gr As Graphics = Me.CreateGraphics()
+                    Dim Gr As Graphics = e.Graphics
+                    Dim GrState As GraphicsState = Gr.Save()
                     Gr.SetClip(PathWays)
                     Gr.DrawImage(Me.Image, Me._BorderWidth, Me._BorderWidth, Me.Width - (Me._BorderWidth * 2), Me.Height - (Me._BorderWidth * 2))
+                    Gr.Restore(GrState)
                 Else
                     e.Graphics.DrawImage(Me.Image, Me.Imagept.X, Me.Imagept.Y, Me.ImageSize.Width, Me.ImageSize.Height)
                 End If
@@ -918,10 +922,14 @@ Partial Public Class but_SimpleButton
 
         ' Button style draws only Text. Task style also draws AuxText in the second area.
         If _Style = eStyle.Button Then
-            e.Graphics.DrawString(Text, Me.Font, (New System.Drawing.SolidBrush(UseFontColor)), TextArea, GetStringFormat(TextAlign))
+            Using TextBrush As New System.Drawing.SolidBrush(UseFontColor)
+                e.Graphics.DrawString(Text, Me.Font, TextBrush, TextArea, GetStringFormat(TextAlign))
+            End Using
         ElseIf _Style = eStyle.Task Then
-            e.Graphics.DrawString(Text, Me.Font, (New System.Drawing.SolidBrush(UseFontColor)), TextArea, GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, _AuxFont, (New System.Drawing.SolidBrush(UseAuxFontColor)), TextArea2, GetStringFormat(AuxTextAlign))
+            Using TextBrush As New System.Drawing.SolidBrush(UseFontColor), AuxBrush As New System.Drawing.SolidBrush(UseAuxFontColor)
+                e.Graphics.DrawString(Text, Me.Font, TextBrush, TextArea, GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, _AuxFont, AuxBrush, TextArea2, GetStringFormat(AuxTextAlign))
+            End Using
         End If
     End Sub
 
@@ -985,8 +993,8 @@ Partial Public Class but_SimpleButton
     End Function
 
     Private Function GetPath() As System.Drawing.Drawing2D.GraphicsPath
-        Dim PathWays As System.Drawing.Drawing2D.GraphicsPath = New System.Drawing.Drawing2D.GraphicsPath
-        Return GetRoundedRectPath(ButtonArea, Corners, True)
+        Dim PathWays As System.Drawing.Drawing2D.GraphicsPath = GetRoundedRectPath(ButtonArea, Corners, True)
+        Return PathWays
     End Function
 
     ''' <summary>
@@ -1079,7 +1087,7 @@ Partial Public Class but_SimpleButton
             Dim Yoffset As Integer = ButtonArea.Height * _AuxSpacePercent
             Dim padT As Padding = _TextMargin
             Dim TextSize As SizeF = g.MeasureString(Text, Font)
-            TextArea = AdjustRect(ButtonArea, New Padding(padT.Left, padT.Top, padT.Right, Yoffset - padT.Bottom))
+            TextArea = AdjustRect(ButtonArea, New Padding(padT.Left, padT.Top, padT.Right, Yoffset + padT.Bottom))
 
             Yoffset = ButtonArea.Height - (ButtonArea.Height * _AuxSpacePercent)
             Dim AuxPadT As Padding = _AuxTextMargin
