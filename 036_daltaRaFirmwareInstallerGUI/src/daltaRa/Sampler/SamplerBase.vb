@@ -477,8 +477,8 @@ TryAgain:
                     Return False
                 End If
 
-                ' An empty line makes Substring throw ArgumentOutOfRangeException.
-                lineSector = line.Substring(0, 1).Trim
+                ' An empty line gives an empty lineSector and is skipped.
+                lineSector = If(line.Length > 0, line.Substring(0, 1).Trim, "")
 
                 If lineSector = ":" Then
 
@@ -589,9 +589,10 @@ TryAgain:
 checksumBytes:
                 ' Intel HEX checksum: the two's complement of the byte sum. For example, a sum of
                 ' 0x1F3 gives (-0x1F3 And &HFF) = 0x0D. Lines that are not stored data keep both
-                ' values at 0 and pass. A mismatch only shows a dialog, and parsing goes on.
+                ' values at 0 and pass. A mismatch shows a dialog and fails the load.
                 If CByte(-checksumField And &HFF) <> checksumFile Then
                     FrmDialog.DisplayMessage(String.Format("Preliminary checksum validation failed at address {0}", hexConfigAddress), "OK", Nothing, "")
+                    Return False
                 End If
 
             Next
@@ -660,7 +661,8 @@ checksumBytes:
                 ' The first echoed byte is the number of progress bytes that follow. A value of 0
                 ' makes the width Infinity, CInt throws, and the result is False.
                 returnVerify = CByte(Comms.serialPort.ReadByte)
-                While Not (readVerifyN = CByte(Comms.serialPort.ReadByte) = 75)
+                readVerifyN = CByte(Comms.serialPort.ReadByte)
+                While readVerifyN <> 75
                     countBytes += 1
                     ' countBytes is a Byte and overflows past 255. The loop returns once it equals
                     ' returnVerify.
@@ -670,15 +672,19 @@ checksumBytes:
                     'This is a temporal secure method. The PicBoot seems to lose synchronisation
                     'in the second firmware update when the Flash is erasing.
                     If countBytes = returnVerify Then Return True
+                    readVerifyN = CByte(Comms.serialPort.ReadByte)
                 End While
 
                 Return True
             Catch
                 Return False
             Finally
-                ' This runs after both returns and reads one more byte. A timeout here throws out
-                ' of eraseFlash in place of the return value.
-                readToVerify = Comms.serialPort.ReadByte
+                ' This runs after both returns and reads one more byte. A timeout here is
+                ' ignored, so the return value stands.
+                Try
+                    readToVerify = Comms.serialPort.ReadByte
+                Catch
+                End Try
             End Try
 
         End Function
@@ -825,8 +831,8 @@ checksumBytes:
                         foundVersion = CInt(dataToSample(0))
                     End If
 
-                    ' Readiness depends only on a nonzero idCode, not on the reply bytes.
-                    If selectedPicInfos.idCode <> 0 Then
+                    ' Readiness depends on the second reply byte being "K".
+                    If dataToSample(1) = Asc("K") Then
                         picComReady = True
                         verifyInitConnection = True
                     End If
