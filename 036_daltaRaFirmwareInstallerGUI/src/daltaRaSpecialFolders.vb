@@ -182,7 +182,7 @@ Module daltaRaSpecialFolders
             Dim terms() As String = System.AppDomain.CurrentDomain.BaseDirectory.Split("\")
 
             ' Wanted to use this for testing only, but in release version, it is not accessable by average user. Else, substitute with ProgramDataFolder
-            If terms(0).StartsWith("Program Files (x86)") Then
+            If terms(1).StartsWith("Program Files (x86)") Then
                 ' The result is cached in the override, so later reads skip the path walk.
                 m_rootFolderOverride = ProgramDataFolder
                 Return m_rootFolderOverride
