@@ -129,7 +129,10 @@ Public Class frmFirmwareUpdate
             closeSerial()
 
             If CheckStatus() Then
-                Update_firmware()
+                If Not Update_firmware() Then
+                    FrmDialog.DisplayMessage("The firmware update did not complete", "OK", Nothing, "")
+                    FrmDialog.ShowDialog(Me)
+                End If
             End If
         End If
 
@@ -138,7 +141,7 @@ Public Class frmFirmwareUpdate
     ''' <summary>
     ''' Gets the instrument into bootloader mode. Returns False on Cancel or Skip, when no
     ''' connection can be made, when the bootloader ping is neither found nor faulted, when the
-    ''' EEPROM write fails, or when the power-off wait times out. Otherwise returns True.
+    ''' EEPROM write fails, or when the power-off wait or the bootloader wait times out. Otherwise returns True.
     ''' </summary>
     Public Function CheckStatus() As Boolean
 
@@ -262,6 +265,10 @@ Public Class frmFirmwareUpdate
                     System.Threading.Thread.Sleep(100)
                     bootHold = Comms.Bootloader_Ping()
                 Loop Until bootHold = BootloaderFound.isTrue Or sw.ElapsedMilliseconds >= (60 * 60000)
+                If bootHold <> BootloaderFound.isTrue Then
+                    WaitDisplay_2(Nothing, False)
+                    Return False
+                End If
 
                 Dim strVer As String = Comms.Bootloader_VersionNumber()
 
@@ -281,6 +288,10 @@ Public Class frmFirmwareUpdate
                     System.Threading.Thread.Sleep(100)
                     bootHold = Comms.Bootloader_Ping()
                 Loop Until bootHold = BootloaderFound.isTrue Or sw.ElapsedMilliseconds >= (60 * 60000)
+                If bootHold <> BootloaderFound.isTrue Then
+                    WaitDisplay_2(Nothing, False)
+                    Return False
+                End If
 
                 Dim strVer As String = Comms.Bootloader_VersionNumber()
 
@@ -308,12 +319,19 @@ Public Class frmFirmwareUpdate
         strVarPIC1 = Replace(strVarPIC1, "-", ".")
         strVarPIC2 = Replace(strVarPIC2, "-", ".")
 
-        If CSng(strVarPIC1) >= 1.17F And CSng(strVarPIC2) >= 1.19F Then
+        If VersionAtLeast(strVarPIC1, 1, 17) And VersionAtLeast(strVarPIC2, 1, 19) Then
             CanDoSoftReset = True
         Else
             CanDoSoftReset = False
         End If
     End Sub
+
+    Private Function VersionAtLeast(ByVal ver As String, ByVal major As Integer, ByVal minor As Integer) As Boolean
+        Dim parts() As String = ver.Split("."c)
+        Dim verMajor As Integer = CInt(parts(0))
+        Dim verMinor As Integer = If(parts.Length > 1, CInt(parts(1)), 0)
+        Return verMajor > major OrElse (verMajor = major AndAlso verMinor >= minor)
+    End Function
 
     ''' <summary>
     ''' Flashes the main processor, then the secondary, then sets EEPROM 403 to 1 and resets. Any
