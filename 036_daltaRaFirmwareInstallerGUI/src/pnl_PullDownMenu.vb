@@ -814,7 +814,7 @@ Imports System.Drawing.Text
         FramePath = Me.GetFramePath
         If FrameShow And FrameWidth > 0 Then
             Using Lgbrush As New Drawing2D.LinearGradientBrush(ButtonArea, _
-                   Color.White, Color.White, BorderShadeType)
+                   Color.White, Color.White, FrameShadeType)
                 'Draw ColorBlend on LinearGradientBrush.
                 Dim ColorB2 As New ColorBlend
                 ColorB2.Colors = FrameBlend.iColor
@@ -888,8 +888,10 @@ Imports System.Drawing.Text
         PathFill.Dispose()
         FramePath.Dispose()
         Gp.Dispose()
-        e.Graphics.DrawString(Text, Font, New SolidBrush(foreC), TextArea, _
-                              Me.GetStringFormat(TextAlign))
+        Using TextBrush As New SolidBrush(foreC), TextFormat As StringFormat = Me.GetStringFormat(TextAlign)
+            e.Graphics.DrawString(Text, Font, TextBrush, TextArea, _
+                                  TextFormat)
+        End Using
     End Sub
     ''' <summary>
     ''' Any failure, such as an unset font array or an index out of range, falls back to Calibri 12
@@ -958,8 +960,8 @@ Imports System.Drawing.Text
         Dim x, y, w, h As Integer
         x = CType(ButtonArea.X + _frameOffsetLeft, Integer)
         y = CType(ButtonArea.Y + _frameOffsetTop, Integer)
-        w = CType(ButtonArea.Width - _frameOffsetLeft, Integer)
-        h = CType(ButtonArea.Height - _frameOffsetBottom, Integer)
+        w = CType(ButtonArea.Width - _frameOffsetLeft - _frameOffsetRight, Integer)
+        h = CType(ButtonArea.Height - _frameOffsetTop - _frameOffsetBottom, Integer)
         ' Corner radii are clamped against ButtonArea, not against the smaller frame rectangle.
         Dim c As CornersProperty = CheckCorners(FrameCorners, ButtonArea)
         Dim cr1, cr2 As Integer
