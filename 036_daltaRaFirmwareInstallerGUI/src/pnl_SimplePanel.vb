@@ -133,9 +133,9 @@ Public Class pnl_SimplePanel
             Me.Focus()
 
             rectClicked = False
-            ' ClickRectangle's Width and Height are compared as the right and bottom edges, not as
-            ' sizes. With X=10 and Width=50, presses from x=10 to x=50 count as area clicks.
-            If e.X >= _clickRect.X And e.Y >= _clickRect.Y And e.X <= _clickRect.Width And e.Y <= _clickRect.Height Then
+            ' ClickRectangle's Width and Height are compared as sizes from its X and Y. With X=10
+            ' and Width=50, presses from x=10 to x=60 count as area clicks.
+            If e.X >= _clickRect.X And e.Y >= _clickRect.Y And e.X <= _clickRect.Right And e.Y <= _clickRect.Bottom Then
                 rectClicked = True
             End If
 
@@ -151,6 +151,7 @@ Public Class pnl_SimplePanel
                 RaiseEvent ButCLick(Me, e)
                 RaiseEvent ButDrag(Me, e)
             End If
+            pth.Dispose()
         End If
         Me.Refresh()
     End Sub
@@ -798,9 +799,17 @@ Public Class pnl_SimplePanel
 
         SetImageAndText(e.Graphics)
 
-        e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(CurForeColor), Me.TextArea, GetStringFormat(Me.TextAlign))
+        If Me.Image IsNot Nothing And Me.Style = eStyle.Panel Then
+            e.Graphics.DrawImage(Me.Image, New RectangleF(Me.Imagept, ImageSizeUse))
+        End If
+
+        Using textBrush As New SolidBrush(CurForeColor)
+            e.Graphics.DrawString(Me.Text, Me.Font, textBrush, Me.TextArea, GetStringFormat(Me.TextAlign))
+        End Using
         If Me.AuxText <> String.Empty Then
-            e.Graphics.DrawString(Me.AuxText, Me._AuxFont, New SolidBrush(CurAuxForeColor), Me.TextArea2, GetStringFormat(Me.AuxTextAlign))
+            Using auxBrush As New SolidBrush(CurAuxForeColor)
+                e.Graphics.DrawString(Me.AuxText, Me._AuxFont, auxBrush, Me.TextArea2, GetStringFormat(Me.AuxTextAlign))
+            End Using
         End If
 
         pth.Dispose()
@@ -895,12 +904,12 @@ Public Class pnl_SimplePanel
         ElseIf Me.Style = eStyle.Task Then
             ' Task style stacks the captions: the main text gets the top part and AuxText the
             ' bottom fraction. With a height of 40, a fraction of 0.25 and margins of 2, the main
-            ' text spans y 2 to 32 and AuxText spans y 32 to 38.
+            ' text spans y 2 to 28 and AuxText spans y 32 to 38.
             AuxHeight = CInt(Me.ButtonArea.Height * Me._AuxSpacePercent)
 
             With Me._TextMargin
                 WordLen = g.MeasureString(Me.Text, Me.Font).Width
-                Me.TextArea = AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, .Right, AuxHeight - .Bottom))
+                Me.TextArea = AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, .Right, AuxHeight + .Bottom))
             End With
 
             AuxHeight = CInt(Me.ButtonArea.Height - Me.ButtonArea.Height * Me._AuxSpacePercent)
@@ -919,7 +928,7 @@ Public Class pnl_SimplePanel
 
             With Me._TextMargin
                 WordLen = g.MeasureString(Me.Text, Me.Font).Width
-                Me.TextArea = AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, TextHeight - .Right, .Bottom))
+                Me.TextArea = AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, TextHeight + .Right, .Bottom))
             End With
 
             TextHeight = CInt(Me.ButtonArea.Width - Me.ButtonArea.Width * Me._AuxSpacePercent)
