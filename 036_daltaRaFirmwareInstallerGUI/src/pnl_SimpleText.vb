@@ -350,22 +350,24 @@ Public Class pnl_SimpleText : Implements ICloneable : Implements Interfaces_VB.i
 
         ' In the none style only the main text is drawn. TextArea2 keeps whatever the last stacked
         ' or side-by-side layout gave it.
+        Using fb As New SolidBrush(ForeC), ab As New SolidBrush(AuxForeC)
         If _TextStyle = eTextStyle.none Then
-            e.Graphics.DrawString(Me.Text, Font, New SolidBrush(ForeC), TextArea,
+            e.Graphics.DrawString(Me.Text, Font, fb, TextArea,
             GetStringFormat(Me.TextAlign))
         ElseIf _TextStyle = eTextStyle.topBottom Then
-            e.Graphics.DrawString(Me.Text, Font, New SolidBrush(ForeC), TextArea,
+            e.Graphics.DrawString(Me.Text, Font, fb, TextArea,
             GetStringFormat(Me.TextAlign))
-            e.Graphics.DrawString(Me.AuxText, _AuxFont, New SolidBrush(AuxForeC), TextArea2,
+            e.Graphics.DrawString(Me.AuxText, _AuxFont, ab, TextArea2,
             GetStringFormat(Me.AuxTextAlign))
 
         ElseIf _TextStyle = eTextStyle.leftRight Then
-            e.Graphics.DrawString(Me.Text, Font, New SolidBrush(ForeC), TextArea,
+            e.Graphics.DrawString(Me.Text, Font, fb, TextArea,
             GetStringFormat(Me.TextAlign))
-            e.Graphics.DrawString(Me.AuxText, _AuxFont, New SolidBrush(AuxForeC), TextArea2,
+            e.Graphics.DrawString(Me.AuxText, _AuxFont, ab, TextArea2,
             GetStringFormat(Me.AuxTextAlign))
 
         End If
+        End Using
     End Sub
 
     Private Sub SetImageAndText(ByVal g As Graphics)
@@ -384,7 +386,7 @@ Public Class pnl_SimpleText : Implements ICloneable : Implements Interfaces_VB.i
 
                 Dim TextSizeT As SizeF = g.MeasureString(Me.Text, Me.Font)
                 TextArea = AdjustRect(ButtonArea,
-                    New Padding(.Left, .Top, .Right, AuxWidth - .Bottom))
+                    New Padding(.Left, .Top, .Right, AuxWidth + .Bottom))
                 TextArea.Y += Posy
             End With
 
@@ -407,7 +409,7 @@ Public Class pnl_SimpleText : Implements ICloneable : Implements Interfaces_VB.i
                 Dim TextSizeL As SizeF = g.MeasureString(Me.Text, Me.Font)
 
                 TextArea = AdjustRect(ButtonArea,
-                    New Padding(.Left, .Top, AuxWidth - .Right, .Bottom))
+                    New Padding(.Left, .Top, AuxWidth + .Right, .Bottom))
                 TextArea.Y += Posy
             End With
 
@@ -428,10 +430,9 @@ Public Class pnl_SimpleText : Implements ICloneable : Implements Interfaces_VB.i
 
     Private Function GetPath(ByVal baseRect As RectangleF) As GraphicsPath
         Dim gp As New GraphicsPath
-        Dim CorX As Integer = 0
-        Dim CorY As Integer = 0
-        ' Only the size of baseRect is used here, and the path always starts at the control's
-        ' origin.
+        Dim CorX As Integer = baseRect.X
+        Dim CorY As Integer = baseRect.Y
+        ' The path starts at the top-left corner of baseRect and takes its size.
         Dim CorW As Integer = baseRect.Width
         Dim CorH As Integer = baseRect.Height
         ' CornerSize acts as the arc radius, since each arc's bounding square is twice it. The
