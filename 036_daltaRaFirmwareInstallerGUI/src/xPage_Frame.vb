@@ -104,6 +104,7 @@ Partial Public Class xPage_Frame
 
 		' The path spans the full skin frame size, not the border-reduced w and h.
 		Dim rectseg As RectangleF = New RectangleF(0, 0, Skin.Background.FrameSize_Width, Skin.Background.FrameSize_Height)
+		gp.Dispose()
 		gp = Global.daltaRa.FirmwareInstaller_GUI.Controls.GetRoundedRectPath(rectseg, Skin.Background.Frame_Corners, False)
 		' The White endpoints are placeholders; InterpolationColors below replaces them.
 		Using lgbrush As Drawing2D.LinearGradientBrush = New Drawing2D.LinearGradientBrush(rectseg, Color.White, Color.White, Drawing2D.LinearGradientMode.Vertical)
@@ -114,6 +115,7 @@ Partial Public Class xPage_Frame
 			e.Graphics.FillPath(lgbrush, gp)
 		End Using
 
+		gp.Dispose()
 		gp = Nothing
 		br = Nothing
 	End Sub
