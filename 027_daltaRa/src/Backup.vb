@@ -58,8 +58,8 @@ Public Class Backup
             backupForm.Font = eFont.Font("Calibri", sn(12), FontStyle.Regular)
             ' 0.45 instead of 0.5 puts the form slightly below centre. A 1000 px page with a 400
             ' px form gives an offset of 500 - 180 = 320 rather than 300.
-            backupForm.Top = Me.Top + ((Me.Height * 0.5F) - (backupForm.Height * 0.45F))
-            backupForm.Left = Me.Left + ((Me.Width * 0.5F) - (backupForm.Width * 0.5F))
+            backupForm.Top = ((Me.ClientSize.Height * 0.5F) - (backupForm.Height * 0.45F))
+            backupForm.Left = ((Me.ClientSize.Width * 0.5F) - (backupForm.Width * 0.5F))
             backupForm.Show()
 
         Catch
