@@ -19,7 +19,7 @@ Public Class Viewer_WorkflowReports
 
 	''' <summary>
 	''' Values index both MenuArray and butMenu, so slot 0 is unused. ShowSignatures and Sign take 5
-	''' and 6 implicitly. DisplayPageMenu fills no entry for them, so their buttons may be absent.
+	''' and 6 implicitly. DisplayPageMenu fills them only with electronic signatures on.
 	''' </summary>
 	Private Enum eMenuButs
 		CSV = 1
@@ -189,6 +189,10 @@ Public Class Viewer_WorkflowReports
         ' Without the feature flag no Recover Workflow entry is added.
         If AppGlobals.ENABLE_WORKFLOW_RESTORE_FEATURE Then
             MenuArray(eMenuButs.Run) = "1,Recover Workflow,Run,Blue," & CInt(EnumPermission.AllowRunWorkflow).ToString()
+        End If
+        If SysData.UofW.Settings.GetSingle("Electronic_Signatures").BoolValue Then
+            MenuArray(eMenuButs.ShowSignatures) = "1,Show Signatures,ShowSignatures,Blue," & CInt(EnumPermission.View_WF_Signatures).ToString()
+            MenuArray(eMenuButs.Sign) = "1,Sign,Sign,Blue," & CInt(EnumPermission.Sign_WF_Reports).ToString()
         End If
 
         Page_Menus_New.DrawMenu_New(Me, butMenu, pnlMenu, MenuArray)
