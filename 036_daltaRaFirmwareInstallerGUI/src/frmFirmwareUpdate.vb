@@ -207,7 +207,7 @@ Public Class frmFirmwareUpdate
                 If strVerHold <> "" Then
                     ' A version below 1.6, e.g. "1.5", selects the old bootloader handling. An
                     ' empty reply leaves the mode as set above.
-                    OldBootloaderMode = CSng(strVerHold) < 1.6
+                    OldBootloaderMode = Not VersionAtLeast(strVerHold, 1, 6)
                 End If
 
             ElseIf bootHold = BootloaderFound.isFault Then
@@ -274,7 +274,7 @@ Public Class frmFirmwareUpdate
 
                 'New Check for Old Bootloader
                 If strVer <> "" Then
-                    OldBootloaderMode = CSng(strVer) < 1.6
+                    OldBootloaderMode = Not VersionAtLeast(strVer, 1, 6)
                 End If
 
             Else
@@ -297,7 +297,7 @@ Public Class frmFirmwareUpdate
 
                 'New Check for Old Bootloader
                 If strVer <> "" Then
-                    OldBootloaderMode = CSng(strVer) < 1.6
+                    OldBootloaderMode = Not VersionAtLeast(strVer, 1, 6)
                 End If
 
             End If
