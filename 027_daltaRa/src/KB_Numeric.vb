@@ -174,11 +174,13 @@ Public Class KB_Numeric
         ElseIf Entry_Type = EnumDataType.ValidDate Or range = "" Then
             Entry_Range = Units
         ElseIf range <> "" Then
-            ' SetRange also fills MinVal and MaxVal. Both must be numeric text here, because CSng
-            ' rejects anything else.
+            ' SetRange also fills MinVal and MaxVal. MinVal must be numeric text here, and MaxVal
+            ' numeric or empty, because CSng rejects anything else.
             Entry_Range = SetRange(range, Units)
             MinRange = CSng(MinVal)
-            MaxRange = CSng(MaxVal)
+            If MaxVal <> "" Then
+                MaxRange = CSng(MaxVal)
+            End If
             ' Equal limits mean no usable range, so only the units are shown; CheckRange skips the
             ' limit test for the same reason.
             If MinVal = MaxVal Then
@@ -690,8 +692,12 @@ finished:
 
         Select Case Entry.Text
             ' A lone "-" is a negative number still being typed. Returning here keeps colours and
-            ' key locks as they were, and keeps the cycle count conversion below from seeing it.
+            ' the edit key locks as they were, locks Enter outside cycle count mode, and keeps the
+            ' cycle count conversion below from seeing it.
             Case "-"
+                If ToolVol = 0 Then
+                    kb_BUT(16).Locked = True
+                End If
                 Exit Sub
             Case "."
                 Entry.Text = "0."
@@ -764,6 +770,9 @@ finished:
                 EntryRange.ForeColor = Color.White
                 EntryRange.Text = Entry_Range
             End If
+        Else
+            Entry.ForeColor = Color.Red
+            kb_BUT(16).Locked = True
         End If
 
         ' Edit key locks: all four lock on empty text. Left locks with the caret at the start, and
