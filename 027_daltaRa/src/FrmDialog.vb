@@ -325,12 +325,13 @@ Public Class FrmDialog
 
         frmGraphic = Me.Dialog.CreateGraphics
         sFont = frmGraphic.MeasureString(Msg, Me.Dialog.Font)
+        frmGraphic.Dispose()
 
         'adjust size of form and message based where replies are not displayed (Run mode)
         If sFont.Width + sn(40) > isKeys * sn(120) Then
             Me.Width = CInt(sFont.Width + sn(40))
         Else
-            Me.Width = sn(400)
+            Me.Width = isKeys * sn(120)
         End If
         If Me.Width < sn(500) Then Me.Width = sn(500)
         If Me.Width > frmPageWidth Then Me.Width = frmPageWidth - sn(40)
@@ -688,6 +689,7 @@ Public Class FrmDialog
         End If
         frmGraphic = Me.Dialog.CreateGraphics
         sFont = frmGraphic.MeasureString(msg, Dialog.Font)
+        frmGraphic.Dispose()
 
         Me.Width = CInt(sFont.Width + sn(40))
         If Me.Width < sn(100) Then Me.Width = sn(100)
@@ -867,6 +869,7 @@ Public Class FrmDialog
                 hgt = CInt(frmGraphic.MeasureString(txt, WaitDialog.Font).Height + frmGraphic.MeasureString(AuxTxt, WaitDialog.AuxFont).Height + sn(40))
                 leadingFactor = True
             End If
+            frmGraphic.Dispose()
             ' The sn(100) floor applies only when the height is measured here. A height passed by
             ' the caller is only capped.
             If leadingFactor = True Then
