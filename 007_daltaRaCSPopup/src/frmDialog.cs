@@ -364,7 +364,8 @@ namespace daltaRa.CSPopup
 
             // The longer of the footer and the message, by character count, decides the width.
             // Both strings must be non-null because Length is read on each.
-            var dialogSize = Dialog.CreateGraphics().MeasureString(footerMsg.Length > Msg.Length ? footerMsg : Msg, Dialog.Font);
+            SizeF dialogSize;
+            using (var g = Dialog.CreateGraphics()) dialogSize = g.MeasureString(footerMsg.Length > Msg.Length ? footerMsg : Msg, Dialog.Font);
 
             // The text needs its width plus sn(40). Each button is allowed sn(120), and the larger
             // of the two is used.
@@ -374,7 +375,7 @@ namespace daltaRa.CSPopup
             }
             else
             {
-                Width = SysTools.sn(400);
+                Width = ky * SysTools.sn(120);
             }
 
             // Width never drops below sn(500) unless the page width cap below applies.
@@ -724,7 +725,8 @@ namespace daltaRa.CSPopup
                 Dialog.Text = msg;
             }
 
-            var dialogSize = Dialog.CreateGraphics().MeasureString(msg, Dialog.Font);
+            SizeF dialogSize;
+            using (var g = Dialog.CreateGraphics()) dialogSize = g.MeasureString(msg, Dialog.Font);
 
             Width = (int)Math.Round(dialogSize.Width + SysTools.sn(40d));
 
@@ -981,6 +983,7 @@ namespace daltaRa.CSPopup
                     hgt = (int)Math.Round(g.MeasureString(txt, WaitDialog.Font).Height + g.MeasureString(AuxTxt, WaitDialog.AuxFont).Height + SysTools.sn(40));
                     mode = true;
                 }
+                g.Dispose();
 
                 // The sn(100) minimum applies only when the height was computed here, not when the
                 // caller passed one.
