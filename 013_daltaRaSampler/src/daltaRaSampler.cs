@@ -3113,7 +3113,7 @@ namespace daltaRa.Sampler
         /// </summary>
         public bool WriteEEPROM(int eAddress, Single value)
         {
-            string realvalue = string.Format("{0},{1},{2}", 1, eAddress, value);
+            string realvalue = string.Format(System.Globalization.CultureInfo.InvariantCulture, "{0},{1},{2}", 1, eAddress, value);
             this.SendCommand("W", realvalue);
 
             // Read the value back to ensure it has been written correctly
