@@ -2246,7 +2246,7 @@ Public Module Skin_1
                 paint.Positions = New Single() {0.0, 1.0}
                 Dim EdgeFocalPoints As New cFocalPoints(0.5, 0.5, 0.99, 0.97)
                 pgb.FocusScales = EdgeFocalPoints.FocusScales
-                pgb.CenterPoint = New PointF(recta.Width * (EdgeFocalPoints.CenterPoint.X), recta.Height * EdgeFocalPoints.CenterPoint.Y)
+                pgb.CenterPoint = New PointF(recta.X + recta.Width * (EdgeFocalPoints.CenterPoint.X), recta.Y + recta.Height * EdgeFocalPoints.CenterPoint.Y)
                 pgb.InterpolationColors = paint
                 e.Graphics.FillPath(pgb, path)
             End Using
@@ -2377,7 +2377,7 @@ Public Module Skin_1
                 paint.Positions = New Single() {0.0, 1.0}
                 Dim EdgeFocalPoints As New cFocalPoints(0.5, 0.5, 0.99, 0.97)
                 pgb.FocusScales = EdgeFocalPoints.FocusScales
-                pgb.CenterPoint = New PointF(recta.Width * (EdgeFocalPoints.CenterPoint.X), recta.Height * EdgeFocalPoints.CenterPoint.Y)
+                pgb.CenterPoint = New PointF(recta.X + recta.Width * (EdgeFocalPoints.CenterPoint.X), recta.Y + recta.Height * EdgeFocalPoints.CenterPoint.Y)
                 pgb.InterpolationColors = paint
                 e.Graphics.FillPath(pgb, path)
 
