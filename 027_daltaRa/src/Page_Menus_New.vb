@@ -43,7 +43,7 @@ Module Page_Menus_New
         For i As Integer = 0 To MyArray.Count - 1
             If Not IsNothing(MyArray(i)) Then
                 If Not MyArray(i).StartsWith("#") Then
-                    totButs += 1
+                    totButs = i + 1
                 End If
             End If
         Next
@@ -74,7 +74,7 @@ Module Page_Menus_New
                 End If
                 mA = Strings.Split(MyArray(i), ",")
 
-                If mA(0).Trim = "#" Then
+                If mA(0).Trim.StartsWith("#") Then
                     buts(i).Visible = False
                     Continue For
                 End If
@@ -163,7 +163,7 @@ Module Page_Menus_New
         For i As Integer = 0 To MyArray.Count - 1
             If Not IsNothing(MyArray(i)) Then
                 If Not MyArray(i).StartsWith("#") Then
-                    totButs += 1
+                    totButs = i + 1
                 End If
             End If
         Next
@@ -185,7 +185,7 @@ Module Page_Menus_New
                 End If
                 mA = Strings.Split(MyArray(i), ",")
 
-                If mA(0).Trim = "#" Then
+                If mA(0).Trim.StartsWith("#") Then
                     Continue For
                 End If
                 blnVisible = CBool(mA(0).Trim)
