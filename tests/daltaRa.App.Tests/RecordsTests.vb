@@ -211,6 +211,28 @@ Public Class RecordsTests
         Assert.Contains("Relay 2 sent", PdfText(pdf))
     End Sub
 
+    ''' <summary>
+    ''' With electronic signatures on, a run's report offers Show Signatures and Sign.
+    ''' </summary>
+    <Fact>
+    Public Sub WithElectronicSignaturesOnAReportOffersShowSignaturesAndSign()
+        Dim run As New FileList.WorkflowRunListItem With {.WorkflowRunID = RecordsDatabase.RunID, .WorkflowName = "Records Run"}
+        Dim signatures As DbSetting = SysData.UofW.Settings.GetSingle("Electronic_Signatures")
+        signatures.BoolValue = True
+        Try
+            Using viewer As New daltaRa.Viewer_WorkflowReports()
+                viewer.Loadform(Nothing, run)
+                viewer.Show()
+                Dim captions As List(Of String) = viewer.butMenu.Where(Function(b) b IsNot Nothing).Select(Function(b) b.Text).ToList()
+                Assert.Contains("Show Signatures", captions)
+                Assert.Contains("Sign", captions)
+                viewer.Back_Click(viewer.but_back_new, EventArgs.Empty)
+            End Using
+        Finally
+            signatures.BoolValue = False
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AnAuditSearchByPhraseShowsOnlyTheMatchingRowsOfTheDay()
         Using viewer As New daltaRa.Viewer_AuditTrails()
