@@ -49,4 +49,44 @@ Public Class FirmwareTests
             Directory.Delete(folder, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub CheckStatus_TakesBootloader1_10AsNewerThan1_6()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "firmware-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim link As String = Path.Combine(folder, "COM9")
+        Dim instrument As Process = StandIns.Start("InstrumentStub.exe", $"--link ""{link}"" --bootloader-version 1.10")
+        Try
+            Global.daltaRa.FirmwareInstaller_GUI.My.MySettings.Default("DefaultSerialPort") = link
+            Comms.Default_CommsType = daltaRaCommon.EnumCommsType.USB
+
+            Assert.True(New frmFirmwareUpdate().CheckStatus())
+
+            ' From 1.6 on each block carries its two check bytes.
+            Assert.False(Comms.OldBootloaderMode)
+        Finally
+            Comms.closeSerial()
+            StandIns.Finish(instrument)
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SetSoftReset_TakesSecondaryFirmware1_9AsOlderThan1_19()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "firmware-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim link As String = Path.Combine(folder, "COM9")
+        Dim instrument As Process = StandIns.Start("InstrumentStub.exe", $"--link ""{link}"" --p-version 1-9")
+        Try
+            Comms.openSerial(link)
+
+            GetType(frmFirmwareUpdate).GetMethod("SetSoftReset", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(New frmFirmwareUpdate, Nothing)
+
+            Assert.False(Comms.CanDoSoftReset)
+        Finally
+            Comms.closeSerial()
+            StandIns.Finish(instrument)
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
 End Class
