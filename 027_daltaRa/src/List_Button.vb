@@ -1342,7 +1342,7 @@ Partial Public Class List_Button
 
                 Dim Tsize As SizeF = g.MeasureString(Me.Text, Me.Font)
 
-                TextArea = daltaRa.Controls.AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, .Right + DestWidth, DestHeight - .Bottom))
+                TextArea = daltaRa.Controls.AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, .Right + DestWidth, DestHeight + .Bottom))
 
                 TextArea.Y += PressedOffset
 
@@ -1378,12 +1378,12 @@ Partial Public Class List_Button
 
             ' In Vars the split runs across instead: _AuxSpacePercent is the share of the width
             ' given to AuxText at the right. With width 200 and AuxSpacePercent 30, Text's right
-            ' padding is 60 minus Right, and AuxText starts at 140 plus Left.
+            ' padding is 60 plus Right, and AuxText starts at 140 plus Left.
             With _TextMargin
                 Dim DestWidth As Integer = CInt(ButtonArea.Width * _AuxSpacePercent)
                 Dim Tsize As SizeF = g.MeasureString(Me.Text, Me.Font)
 
-                TextArea = daltaRa.Controls.AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, DestWidth - .Right, .Bottom))
+                TextArea = daltaRa.Controls.AdjustRect(Me.ButtonArea, New Padding(.Left, .Top, DestWidth + .Right, .Bottom))
                 TextArea.Y += PressedOffset
 
             End With

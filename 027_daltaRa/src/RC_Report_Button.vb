@@ -1131,11 +1131,11 @@ Imports daltaRa.Common
                 With _TextMargin
                     ' _AuxSpacePercent is a fraction. For Task style the aux text gets the lower
                     ' part of the height and the main text the upper part. Height 60 at 0.25 gives
-                    ' 15: the main text gets bottom padding 15 - 2 = 13, and the aux text gets top
+                    ' 15: the main text gets bottom padding 15 + 2 = 17, and the aux text gets top
                     ' padding 60 - 15 + 2 = 47.
                     AuxHeightSpacing = ButtonArea.Height() * _AuxSpacePercent
                     s = g.MeasureString(Text, Font)
-                    TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right, (AuxHeightSpacing - .Bottom)))
+                    TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right, (AuxHeightSpacing + .Bottom)))
                     TextArea.Y += PressedOffset
                 End With
                 With _AuxTextMargin
@@ -1151,7 +1151,7 @@ Imports daltaRa.Common
                     ' the aux text on the right share.
                     AuxHeightSpacing = ButtonArea.Width() * _AuxSpacePercent
                     s = g.MeasureString(Text, Font)
-                    TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, (AuxHeightSpacing - .Right), .Bottom))
+                    TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, (AuxHeightSpacing + .Right), .Bottom))
                     TextArea.Y += PressedOffset
                 End With
                 With _AuxTextMargin

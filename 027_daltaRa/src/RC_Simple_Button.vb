@@ -953,11 +953,11 @@ Partial Public Class RC_Simple_Button
             Dim areaHeight As Integer
             ' For Task style, the lower _AuxSpacePercent of the height goes to AuxText and the
             ' rest to Text. With a height of 24, AuxSpacePercent 25 and margins of 2, areaHeight
-            ' becomes 6, so Text gets bottom padding 4. AuxText then gets top padding 18 + 2 = 20.
+            ' becomes 6, so Text gets bottom padding 8. AuxText then gets top padding 18 + 2 = 20.
             areaHeight = ButtonArea.Height * _AuxSpacePercent
             ' Assigning a Single to the Integer areaHeight rounds to the nearest whole number,
             ' with halves going to the even number.
-            TextArea = AdjustRect(ButtonArea, New Padding(_TextMargin.Left, _TextMargin.Top, _TextMargin.Right, areaHeight - _TextMargin.Bottom))
+            TextArea = AdjustRect(ButtonArea, New Padding(_TextMargin.Left, _TextMargin.Top, _TextMargin.Right, areaHeight + _TextMargin.Bottom))
             areaHeight = ButtonArea.Height - (ButtonArea.Height * _AuxSpacePercent)
             TextArea2 = AdjustRect(ButtonArea, New Padding(_AuxTextMargin.Left, (areaHeight + _AuxTextMargin.Top), _AuxTextMargin.Right, _AuxTextMargin.Bottom))
         End If

@@ -1634,7 +1634,7 @@ Partial Public Class but_ListButton
                 ' Task layout: main text top left, aux text in the bottom AuxSpacePercent of the
                 ' height, Aux2 in a right-hand column of Aux2SpacePercent of the width. On a
                 ' 200x60 area with shares 30 and 25 and margins of 2, w = 50 and h = 18. Main text
-                ' gets padding (2, 2, 52, 16). Aux text gets (2, 44, 52, 2). Aux2 gets (152, 2, 2,
+                ' gets padding (2, 2, 52, 20). Aux text gets (2, 44, 52, 2). Aux2 gets (152, 2, 2,
                 ' 2).
                 If Me.Aux2SpacePercent >= 0 Then
 
@@ -1644,7 +1644,7 @@ Partial Public Class but_ListButton
                     With _TextMargin
                         szf = g.MeasureString(Text, Font)
 
-                        TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right + w, h - .Bottom))
+                        TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right + w, h + .Bottom))
 
                         ' Widens the main text area by 30% after the margins are applied, so a 120
                         ' px area becomes 156 px.
@@ -1683,7 +1683,7 @@ Partial Public Class but_ListButton
                     With _TextMargin
                         szf = g.MeasureString(Text, Font)
 
-                        TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(w + .Left, .Top, .Right, h - .Bottom))
+                        TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(w + .Left, .Top, .Right, h + .Bottom))
 
                         TextArea.Y += PressedOffset
 
@@ -1703,7 +1703,7 @@ Partial Public Class but_ListButton
                                 w = CInt(ButtonArea.Width - ButtonArea.Width * _Aux2SpacePercent)
                                 szf = g.MeasureString(Aux2Text, Aux2Font)
 
-                                TextArea3 = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w - .Right, .Bottom))
+                                TextArea3 = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w + .Right, .Bottom))
 
                                 TextArea3.Y += PressedOffset
                             End With
@@ -1714,13 +1714,13 @@ Partial Public Class but_ListButton
 
             ElseIf _Style = eStyle.Vars Then
                 ' Vars layout: main text on the left, aux text in the right-hand AuxSpacePercent
-                ' of the width. Width 200 with share 40 gives w = 80. That means right padding 78
+                ' of the width. Width 200 with share 40 gives w = 80. That means right padding 82
                 ' for the main text and left padding 122 for the aux text.
                 w = CInt(ButtonArea.Width * _AuxSpacePercent)
                 With _TextMargin
                     szf = g.MeasureString(Text, Font)
 
-                    TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w - .Right, .Bottom))
+                    TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w + .Right, .Bottom))
                     TextArea.Y += PressedOffset
 
                 End With
@@ -1741,7 +1741,7 @@ Partial Public Class but_ListButton
                 With _TextMargin
                     szf = g.MeasureString(Text, Font)
 
-                    TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w - .Right, .Bottom))
+                    TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w + .Right, .Bottom))
                     TextArea.Y += PressedOffset
 
                 End With

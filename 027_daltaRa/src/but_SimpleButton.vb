@@ -1139,7 +1139,7 @@ Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
          With _TextMargin
             ' resize for the text and set the margins for the text
             SF = g.MeasureString(Text, Font)
-            TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right, (line - .Bottom)))
+            TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right, (line + .Bottom)))
          End With
 
          'Set the area for the auxillary text if applicable

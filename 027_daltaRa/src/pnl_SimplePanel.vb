@@ -885,11 +885,11 @@ Public Class pnl_SimplePanel
         ElseIf _Style = eStyle.Task Then
             ' Task style splits the height, and AuxSpacePercent is the share left for AuxText at
             ' the bottom. With height 100, AuxSpacePercent 30 and margins of 2, the text area
-            ' spans Y 2..72 and the AuxText area spans Y 72..98.
+            ' spans Y 2..68 and the AuxText area spans Y 72..98.
             ImageSpacing = ButtonArea.Height * _AuxSpacePercent
             With _TextMargin
                 stringsize = g.MeasureString(Text, Font)
-                TextArea = AdjustRect(ButtonArea, New System.Windows.Forms.Padding(.Left, .Top, .Right + TextSpacing, ImageSpacing - .Bottom))
+                TextArea = AdjustRect(ButtonArea, New System.Windows.Forms.Padding(.Left, .Top, .Right + TextSpacing, ImageSpacing + .Bottom))
                 ImageArea = TextArea
                 Imagept = ImageLocation(daltaRa.Controls.GetStringFormat(ImageAlign), TextArea.Size, ImageSizeUse)
                 Imagept.X += TextArea.X
@@ -907,11 +907,11 @@ Public Class pnl_SimplePanel
             ImageSpacing = ButtonArea.Width * _AuxSpacePercent
 
             ' Vars style splits the width the same way, with AuxText on the right. With width 100,
-            ' AuxSpacePercent 30 and margins of 2, the text spans X 2..72 and AuxText spans X
+            ' AuxSpacePercent 30 and margins of 2, the text spans X 2..68 and AuxText spans X
             ' 72..98.
             With _TextMargin
                 stringsize = g.MeasureString(Text, Font)
-                TextArea = AdjustRect(ButtonArea, New System.Windows.Forms.Padding(.Left, .Top, ImageSpacing - (.Right), .Bottom))
+                TextArea = AdjustRect(ButtonArea, New System.Windows.Forms.Padding(.Left, .Top, ImageSpacing + (.Right), .Bottom))
             End With
             ImageSpacing = ButtonArea.Width - (ButtonArea.Width * _AuxSpacePercent)
 

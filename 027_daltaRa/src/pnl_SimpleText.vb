@@ -380,7 +380,7 @@ Partial Public Class pnl_SimpleText
 
             ' get the text areas based on it's size
             With _TextMargin
-                TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right, X - .Bottom))
+                TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right, X + .Bottom))
                 TextArea.Y += StartYVal
             End With
 
@@ -405,7 +405,7 @@ Partial Public Class pnl_SimpleText
 
             ' get the text areas based on it's size
             With _TextMargin
-                TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, X - .Right, .Bottom))
+                TextArea = AdjustRect(ButtonArea, New Padding(.Left, .Top, X + .Right, .Bottom))
                 TextArea.Y += StartYVal
             End With
 
