@@ -1103,9 +1103,11 @@ Public Class but_Button
             Case eShape.Ellipse
                 drawPath.AddEllipse(ButtonArea)
             Case eShape.Rectangle
+                drawPath.Dispose()
                 drawPath = GetRoundedRectPath(ButtonArea, Corners, True)
 
             Case eShape.ListPanel
+                drawPath.Dispose()
                 drawPath = GetListPanelPath(ButtonArea)
             Case eShape.TriangleUp
                 Dim oPtsF() As PointF = New PointF() {New PointF(CSng(ButtonArea.X + ButtonArea.Width / 2), _

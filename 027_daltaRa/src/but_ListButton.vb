@@ -1513,6 +1513,7 @@ Partial Public Class but_ListButton
             Case eShape.Ellipse
                 pth.AddEllipse(Me.ButtonArea)
             Case eShape.Rectangle
+                pth.Dispose()
                 pth = daltaRa.Controls.GetRoundedRectPath(Me.ButtonArea, Me.Corners, True)
             Case Else
 
