@@ -2351,8 +2351,8 @@ Partial Public Class but_ListButton
     Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
 
         ' CanSelect is false for hidden or disabled controls. The mnemonic raises ButCLick with
-        ' Nothing, with no lock or authority check and no audit entry.
-        If CanSelect AndAlso IsMnemonic(charCode, Me.Text) Then
+        ' Nothing, after the same lock and authority checks as a press, and no audit entry.
+        If CanSelect AndAlso IsMnemonic(charCode, Me.Text) AndAlso Not (Me.Locked Or (Me.CanLock And ActiveSession.User.IsLocked)) AndAlso Data.Authority.IsAuthorised(AuthTask) Then
 
             Me.Select()
 
