@@ -73,11 +73,11 @@ Partial Public Class but_ArrowButton
     Private Const WM_RBUTTONUP As Int32 = &H205
 
 
-    Private Declare Function SendMessage& Lib "user32" _
+    Private Declare Function SendMessage Lib "user32" _
         Alias "SendMessageA" (ByVal hwnd As IntPtr, _
-         ByVal wMsg As Long, _
-         ByVal wParam As Long, _
-         ByVal lParam As IntPtr)
+         ByVal wMsg As Integer, _
+         ByVal wParam As IntPtr, _
+         ByVal lParam As IntPtr) As IntPtr
 
 #End Region
 
@@ -799,7 +799,7 @@ Partial Public Class but_ArrowButton
         Dim pth As Drawing2D.GraphicsPath
 
         'Draw Background
-        If Not IsNothing(ButtonArea_Outer) Then
+        If BorderWidth > 0 Then
             pth = GetPath_Border()
             Using lngrBrush As New Drawing2D.LinearGradientBrush(ButtonArea_Outer, Color.White, Color.White, FillTypeLinear)
                 Dim lngrCBlend As New Drawing2D.ColorBlend
@@ -808,6 +808,7 @@ Partial Public Class but_ArrowButton
                 lngrBrush.InterpolationColors = lngrCBlend
                 e.Graphics.FillPath(lngrBrush, pth)
             End Using
+            pth.Dispose()
         End If
         pth = Nothing
 
@@ -1106,7 +1107,9 @@ Partial Public Class but_ArrowButton
             RaiseEvent ButDoubleCLick(Me, e)
             ' A double click outside the round border path, in the square corners or the aux
             ' strip, is passed to the parent as a left double-click message.
-            If Not GetPath_Border().IsVisible(e.X, e.Y) Then SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
+            Using hitPath As Drawing2D.GraphicsPath = GetPath_Border()
+                If Not hitPath.IsVisible(e.X, e.Y) Then SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
+            End Using
         End If
     End Sub
 

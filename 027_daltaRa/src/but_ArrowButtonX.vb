@@ -567,7 +567,7 @@ Public Class but_ArrowButtonX
         Dim p As Pen
         Dim gp2 As Drawing2D.GraphicsPath
 
-        If Not IsNothing(ButtonArea_Outer) Then
+        If BorderWidth > 0 Then
             gp2 = GetPath_Border()
             Using gb As New Drawing2D.LinearGradientBrush(ButtonArea_Outer, Color.White, Color.White, FillTypeLinear)
                 Dim cb As New Drawing2D.ColorBlend
@@ -579,6 +579,7 @@ Public Class but_ArrowButtonX
                 gb.InterpolationColors = cb
                 e.Graphics.FillPath(gb, gp2)
             End Using
+            gp2.Dispose()
         End If
         gp2 = Nothing
         gp2 = GetPath_Inner()
@@ -877,8 +878,7 @@ Public Class but_ArrowButtonX
             RaiseEvent ButCLick(Me, Nothing)
             ' Each repeat shortens the gap by ScrollAccelRate ms, down to 100 ms. With the
             ' defaults the gaps are 1000, 970, 940 and so on, reaching 100 after 30 ticks.
-            Timer.Interval -= ScrollAccelRate 'Code to accelerate the speed at which the arrow goes up.
-            If Timer.Interval < 100 Then Timer.Interval = 100 'Put the upper speed limit
+            Timer.Interval = Math.Max(100, Timer.Interval - ScrollAccelRate) 'Code to accelerate the speed at which the arrow goes up, up to the upper speed limit.
 
             Exit Sub
         End If

@@ -934,8 +934,7 @@ Imports System.Drawing.Drawing2D
             ' Each tick shortens the interval by ScrollAccelRate, down to a floor of 100 ms. For
             ' example, an interval of 300 with a rate of 30 gives 270, 240 and so on, and reaches
             ' 100 on the seventh tick.
-            Timer_Click.Interval = Timer_Click.Interval - _ScrollAccelRate
-            If Timer_Click.Interval < 100 Then Timer_Click.Interval = 100
+            Timer_Click.Interval = Math.Max(100, Timer_Click.Interval - _ScrollAccelRate)
             MeMouseArgs = Nothing
         Else
             Timer_Click.Enabled = False
