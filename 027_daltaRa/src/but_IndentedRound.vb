@@ -142,7 +142,7 @@ Imports System.Resources
     ''' <summary>
     ''' Used only to forward double-clicks outside the circle to the parent window.
     ''' </summary>
-    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Long, ByVal wParam As Long, ByVal lParam As IntPtr) As Long
+    Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
 
     Private fnt() As Font
     Private fcolor() As Color
@@ -163,9 +163,11 @@ Imports System.Resources
                 ' A double-click landing outside the circular border, in the control's corners, is
                 ' passed to the parent window as a left double-click. It carries no key or
                 ' position data.
-                If Not Me.GetPath_Border.IsVisible(e.X, e.Y) Then
-                    SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
-                End If
+                Using hitPath As GraphicsPath = Me.GetPath_Border()
+                    If Not hitPath.IsVisible(e.X, e.Y) Then
+                        SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
+                    End If
+                End Using
             End If
 
         Else
@@ -1005,7 +1007,7 @@ Imports System.Resources
         Dim Pen As Pen
 
 
-        If IsNothing(ButtonArea_Outer) = False Then
+        If BorderWidth > 0 Then
 
             If Style = eStyle.Round Then
                 gfxPath = GetPath_Border()
@@ -1034,6 +1036,7 @@ Imports System.Resources
                 e.Graphics.FillPath(pthGrBrush, gfxPath)
 
             End Using
+            gfxPath.Dispose()
         End If
         ' Draw inner button surface ----------------------------------------
         gfxPath = Nothing

@@ -1034,9 +1034,11 @@ Public Class but_IndentedRound
                     RaiseEvent ButDoubleCLick(Me, e)
                     ' A double click on the round button's corners falls outside the ellipse,
                     ' so it is also passed to the parent as a left double click.
-                    If Me.GetPath_Border.IsVisible(e.X, e.Y) = False Then
-                        SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, 0, IntPtr.Zero)
-                    End If
+                    Using hitPath As Drawing2D.GraphicsPath = Me.GetPath_Border()
+                        If hitPath.IsVisible(e.X, e.Y) = False Then
+                            SendMessage(Me.Parent.Handle, WM_LBUTTONDBLCLK, IntPtr.Zero, IntPtr.Zero)
+                        End If
+                    End Using
                 End If
             End If
         Else
@@ -1182,8 +1184,8 @@ Public Class but_IndentedRound
     ''' </summary>
     Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" ( _
         ByVal hwnd As IntPtr, _
-        ByVal wMsg As Long, _
-        ByVal wParam As Long, _
-        ByVal lParam As IntPtr) As Long
+        ByVal wMsg As Integer, _
+        ByVal wParam As IntPtr, _
+        ByVal lParam As IntPtr) As IntPtr
 
 End Class
