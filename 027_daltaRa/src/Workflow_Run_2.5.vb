@@ -357,6 +357,11 @@ Partial Public Class Workflow_Run_2
             Next
         Next
 
+        If ButWFTool IsNot Nothing Then
+            For Each oldBut As Control In ButWFTool
+                If oldBut IsNot Nothing Then oldBut.Dispose()
+            Next
+        End If
         ReDim Preserve ButWFTool(-1)
 
         ' Slot 0 is the "NoTool" placeholder, so tool i goes in slot i + 1.
