@@ -16,6 +16,11 @@ Partial Public Class Workflow_Run_2
     Private Sub Workflow_Run_2_Load(sender As Object, e As EventArgs) Handles Me.Load
         SysTools.SetPos(Me)
         SetupDisplay()
+        ' SetupDisplay closes the screen when its deck target cannot be drawn.
+        If IsDisposed Then
+            SysTools.WaitDisplay(Me, False)
+            Return
+        End If
         MyBase.Show()
         Transition.fade_in(Me, 3)
         Me.BringToFront()
