@@ -154,4 +154,19 @@ Public Class RunTests
         End SyncLock
         Assert.Empty(PlungerMoves())
     End Sub
+
+    ''' <summary>
+    ''' A remaining time over 180 s sent to the run screen's temperature panels shows in minutes on
+    ''' each of them: 300 s is "5.00 min" on the second panel as on the first.
+    ''' </summary>
+    <Fact>
+    Public Sub EachTemperaturePanelShowsARemainingTimeInMinutes()
+        Dim screen As New daltaRa.Workflow_Run_2()
+        screen.RackTempData.Add(New daltaRa.pnl_SimplePanel)
+        screen.RackTempData.Add(New daltaRa.pnl_SimplePanel)
+        screen.DisplayTempData(0, "300")
+        Dim texts As String() = screen.RackTempData.Select(Function(p) p.AuxText).ToArray()
+        screen.Dispose()
+        Assert.Equal({"5.00 min ", "5.00 min "}, texts)
+    End Sub
 End Class
