@@ -191,6 +191,9 @@ Partial Public Class Workflow_Run_2
         Dim tempTaskColor = Skin.DarkestGray
 
         If Not ButWFTask Is Nothing Then
+            For Each oldBut As Control In ButWFTask
+                If oldBut IsNot Nothing Then oldBut.Dispose()
+            Next
             ' Emptying the array makes every LoadTaskBut call below create a new button.
             ReDim ButWFTask(-1)
         End If
@@ -354,6 +357,11 @@ Partial Public Class Workflow_Run_2
             Next
         Next
 
+        If ButWFTool IsNot Nothing Then
+            For Each oldBut As Control In ButWFTool
+                If oldBut IsNot Nothing Then oldBut.Dispose()
+            Next
+        End If
         ReDim Preserve ButWFTool(-1)
 
         ' Slot 0 is the "NoTool" placeholder, so tool i goes in slot i + 1.

@@ -1219,7 +1219,7 @@ Partial Public Class but_ListButton
 
         End If
 
-        Dim pth As New Drawing2D.GraphicsPath
+        Dim pth As Drawing2D.GraphicsPath
         pth = Me.GetPath()
 
         ' A skipped button is always filled solid. GetFill returns Transparent for it unless it is
@@ -1287,7 +1287,7 @@ Partial Public Class but_ListButton
                     Using b As New SolidBrush(_SkipGraphicColor)
                         e.Graphics.FillPath(b, graphPath)
                     End Using
-                    graphPath = Nothing
+                    graphPath.Dispose()
                 ElseIf _SkipStatus = eSkip.Skipped Then
                     Dim graphPath As New System.Drawing.Drawing2D.GraphicsPath
                     Dim pointGraph() As PointF = {New PointF(CSng(_CanSkipLocation.X), CSng(_CanSkipLocation.Y)),
@@ -1428,18 +1428,20 @@ Partial Public Class but_ListButton
         If TextShadowShow Then
             ' The shadow is drawn one pixel down and right before the main text, so the text lands
             ' on top. The area is moved back so the text itself is not shifted.
-            TextArea.Offset(1, 1)
-            e.Graphics.DrawString(Text, Font, New SolidBrush(Shad), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            TextArea.Offset(-1, -1)
-            TextArea2.Offset(1, 1)
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            TextArea2.Offset(-1, -1)
+            Using shadBrush As New SolidBrush(Shad)
+                TextArea.Offset(1, 1)
+                e.Graphics.DrawString(Text, Font, shadBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                TextArea.Offset(-1, -1)
+                TextArea2.Offset(1, 1)
+                e.Graphics.DrawString(AuxText, AuxFont, shadBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                TextArea2.Offset(-1, -1)
 
-            If Not Aux2Hide Then
-                TextArea3.Offset(1, 1)
-                e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(AuxFore), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
-                TextArea3.Offset(-1, -1)
-            End If
+                If Not Aux2Hide Then
+                    TextArea3.Offset(1, 1)
+                    e.Graphics.DrawString(Aux2Text, Aux2Font, shadBrush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+                    TextArea3.Offset(-1, -1)
+                End If
+            End Using
         End If
 
         ' The authority warning line depends only on authority and AuthShowWarn, not on Enabled or
@@ -1459,35 +1461,37 @@ Partial Public Class but_ListButton
         ' Button and Panel draw only the main text. Task hides Aux2 when Aux2Hide is set. Vars
         ' never draws Aux2. VarsHeader and both TriText styles draw all three texts whatever
         ' Aux2Hide says.
-        If _Style = eStyle.Button Or _Style = eStyle.Panel Then ' Button and panel Only--we accept that offset cannot be used
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+        Using foreBrush As New SolidBrush(fore), auxBrush As New SolidBrush(AuxFore), aux2Brush As New SolidBrush(Aux2Fore)
+            If _Style = eStyle.Button Or _Style = eStyle.Panel Then ' Button and panel Only--we accept that offset cannot be used
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
 
-        ElseIf _Style = eStyle.Task Then 'Task has a secondary text item
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            If Not Aux2Hide Then
+            ElseIf _Style = eStyle.Task Then 'Task has a secondary text item
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                If Not Aux2Hide Then
 
-                e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(Aux2Fore), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+                    e.Graphics.DrawString(Aux2Text, Aux2Font, aux2Brush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+                End If
+
+
+            ElseIf _Style = eStyle.Vars Then
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+
+            ElseIf _Style = eStyle.VarsHeader Then
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                e.Graphics.DrawString(Aux2Text, Aux2Font, aux2Brush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+
+            ElseIf _Style = eStyle.TriText Or _Style = eStyle.TriTextDeckGroupConfirmation Then
+                e.Graphics.DrawString(Text, Font, foreBrush, TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
+                e.Graphics.DrawString(AuxText, AuxFont, auxBrush, TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
+                e.Graphics.DrawString(Aux2Text, Aux2Font, aux2Brush, TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
+
             End If
-
-
-        ElseIf _Style = eStyle.Vars Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-
-        ElseIf _Style = eStyle.VarsHeader Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(Aux2Fore), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
-
-        ElseIf _Style = eStyle.TriText Or _Style = eStyle.TriTextDeckGroupConfirmation Then
-            e.Graphics.DrawString(Text, Font, New SolidBrush(fore), TextArea, daltaRa.Controls.GetStringFormat(TextAlign))
-            e.Graphics.DrawString(AuxText, AuxFont, New SolidBrush(AuxFore), TextArea2, daltaRa.Controls.GetStringFormat(AuxTextAlign))
-            e.Graphics.DrawString(Aux2Text, Aux2Font, New SolidBrush(AuxFore), TextArea3, daltaRa.Controls.GetStringFormat(Aux2TextAlign))
-
-        End If
+        End Using
 
     End Sub
 
@@ -1509,6 +1513,7 @@ Partial Public Class but_ListButton
             Case eShape.Ellipse
                 pth.AddEllipse(Me.ButtonArea)
             Case eShape.Rectangle
+                pth.Dispose()
                 pth = daltaRa.Controls.GetRoundedRectPath(Me.ButtonArea, Me.Corners, True)
             Case Else
 
@@ -1630,7 +1635,7 @@ Partial Public Class but_ListButton
                 ' Task layout: main text top left, aux text in the bottom AuxSpacePercent of the
                 ' height, Aux2 in a right-hand column of Aux2SpacePercent of the width. On a
                 ' 200x60 area with shares 30 and 25 and margins of 2, w = 50 and h = 18. Main text
-                ' gets padding (2, 2, 52, 16). Aux text gets (2, 44, 52, 2). Aux2 gets (152, 2, 2,
+                ' gets padding (2, 2, 52, 20). Aux text gets (2, 44, 52, 2). Aux2 gets (152, 2, 2,
                 ' 2).
                 If Me.Aux2SpacePercent >= 0 Then
 
@@ -1640,7 +1645,7 @@ Partial Public Class but_ListButton
                     With _TextMargin
                         szf = g.MeasureString(Text, Font)
 
-                        TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right + w, h - .Bottom))
+                        TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, .Right + w, h + .Bottom))
 
                         ' Widens the main text area by 30% after the margins are applied, so a 120
                         ' px area becomes 156 px.
@@ -1679,7 +1684,7 @@ Partial Public Class but_ListButton
                     With _TextMargin
                         szf = g.MeasureString(Text, Font)
 
-                        TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(w + .Left, .Top, .Right, h - .Bottom))
+                        TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(w + .Left, .Top, .Right, h + .Bottom))
 
                         TextArea.Y += PressedOffset
 
@@ -1699,7 +1704,7 @@ Partial Public Class but_ListButton
                                 w = CInt(ButtonArea.Width - ButtonArea.Width * _Aux2SpacePercent)
                                 szf = g.MeasureString(Aux2Text, Aux2Font)
 
-                                TextArea3 = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w - .Right, .Bottom))
+                                TextArea3 = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w + .Right, .Bottom))
 
                                 TextArea3.Y += PressedOffset
                             End With
@@ -1710,13 +1715,13 @@ Partial Public Class but_ListButton
 
             ElseIf _Style = eStyle.Vars Then
                 ' Vars layout: main text on the left, aux text in the right-hand AuxSpacePercent
-                ' of the width. Width 200 with share 40 gives w = 80. That means right padding 78
+                ' of the width. Width 200 with share 40 gives w = 80. That means right padding 82
                 ' for the main text and left padding 122 for the aux text.
                 w = CInt(ButtonArea.Width * _AuxSpacePercent)
                 With _TextMargin
                     szf = g.MeasureString(Text, Font)
 
-                    TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w - .Right, .Bottom))
+                    TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w + .Right, .Bottom))
                     TextArea.Y += PressedOffset
 
                 End With
@@ -1737,7 +1742,7 @@ Partial Public Class but_ListButton
                 With _TextMargin
                     szf = g.MeasureString(Text, Font)
 
-                    TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w - .Right, .Bottom))
+                    TextArea = daltaRa.Controls.AdjustRect(ButtonArea, New Padding(.Left, .Top, w + .Right, .Bottom))
                     TextArea.Y += PressedOffset
 
                 End With
@@ -1753,12 +1758,12 @@ Partial Public Class but_ListButton
                 End With
 
                 ' VarsHeader puts the aux text between the right edge of the main area and
-                ' TextArea2.Left.
+                ' TextArea3.Left.
                 With _AuxTextMargin
                     szf = g.MeasureString(AuxText, AuxFont)
                     TextArea2 = daltaRa.Controls.AdjustRect(ButtonArea,
                                                                          New Padding(CInt(TextArea.Right) + .Left, .Top,
-                                                                                     CInt(TextArea2.Left) - .Right, .Bottom))
+                                                                                     CInt(ButtonArea.Right - TextArea3.Left) + .Right, .Bottom))
 
                     TextArea2.Y += PressedOffset
 
@@ -1846,8 +1851,8 @@ Partial Public Class but_ListButton
     ''' <summary>
     ''' _ClickColorBlend and _DisabledBlend are only filled here, from ColorFillBlend, element by
     ''' element, so they keep its length. The setters for ColorFillBlend, BorderFillBlend,
-    ''' DisBorderFillBlend, DisColorFillSolid and the two dim factors call this. A disabled gradient
-    ''' button needs one of them to have run before it paints.
+    ''' DisBorderFillBlend, DisColorFillSolid and the two dim factors call this. GetFillBlend also
+    ''' calls it for a disabled button if it has not yet run.
     ''' </summary>
     Private Sub UpdateDimBlends() 'dim the button by dimfactor
         _ClickColorBlend = DirectCast(_ColorFillBlend.iColor.Clone, Drawing.Color())
@@ -1881,6 +1886,7 @@ Partial Public Class but_ListButton
                 Return _ColorFillBlend.iColor
             End If
         Else
+            If _DisabledBlend Is Nothing Then UpdateDimBlends()
             Return _DisabledBlend
         End If
     End Function
@@ -2063,11 +2069,13 @@ Partial Public Class but_ListButton
 
         ' The audit line above is written before this hit test, so a double click outside the path
         ' is still logged. It does not raise ButDoubleCLick.
-        If GetPath.IsVisible(e.X, e.Y) Then
+        Using hitPath As Drawing2D.GraphicsPath = GetPath()
+            If hitPath.IsVisible(e.X, e.Y) Then
 
-            RaiseEvent ButDoubleCLick(Me, e)
+                RaiseEvent ButDoubleCLick(Me, e)
 
-        End If
+            End If
+        End Using
 
 
     End Sub
@@ -2107,12 +2115,14 @@ Partial Public Class but_ListButton
             If Shape = eShape.Ellipse Then
                 flg = True
             Else
-                If GetPath().IsVisible(e.X, e.Y) Then
-                    flg = True
+                Using hitPath As Drawing2D.GraphicsPath = GetPath()
+                    If hitPath.IsVisible(e.X, e.Y) Then
+                        flg = True
 
-                Else
-                    flg = False
-                End If
+                    Else
+                        flg = False
+                    End If
+                End Using
 
             End If
 
@@ -2341,8 +2351,8 @@ Partial Public Class but_ListButton
     Protected Overrides Function ProcessMnemonic(ByVal charCode As Char) As Boolean
 
         ' CanSelect is false for hidden or disabled controls. The mnemonic raises ButCLick with
-        ' Nothing, with no lock or authority check and no audit entry.
-        If CanSelect AndAlso IsMnemonic(charCode, Me.Text) Then
+        ' Nothing, after the same lock and authority checks as a press, and no audit entry.
+        If CanSelect AndAlso IsMnemonic(charCode, Me.Text) AndAlso Not (Me.Locked Or (Me.CanLock And ActiveSession.User.IsLocked)) AndAlso Data.Authority.IsAuthorised(AuthTask) Then
 
             Me.Select()
 
