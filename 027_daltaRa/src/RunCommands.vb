@@ -320,9 +320,7 @@ Public Module RunCommands
     End Sub
 
     Private Sub DrawLogo(ByVal pillColor As Color)
-        Dim oldImage As Image = wr.logoHolder.BackgroundImage
-        wr.logoHolder.BackgroundImage = Images.ChangeImageColor(Images.SetBitmap(My.Resources.daltaRa_Status_Pill, 1, 1), 20, 20, pillColor)
-        If oldImage IsNot Nothing Then oldImage.Dispose()
+        wr.DrawLogo(pillColor)
     End Sub
 
     ''' <summary>

@@ -138,6 +138,13 @@ Partial Public Class Workflow_Run_2
                 pillColor = RunCommands.m_color
             End If
         End If
+        DrawLogo(pillColor)
+    End Sub
+
+    ''' <summary>
+    ''' Shows the status pill in pillColor, and disposes the pill it replaces.
+    ''' </summary>
+    Friend Sub DrawLogo(ByVal pillColor As Color)
         Dim oldImage As Image = logoHolder.BackgroundImage
         logoHolder.BackgroundImage = Nothing
         logoHolder.BackgroundImage = Images.ChangeImageColor(Images.SetBitmap(My.Resources.daltaRa_Status_Pill, 1, 1), 20, 20, pillColor)
