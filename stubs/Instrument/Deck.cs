@@ -30,6 +30,9 @@ namespace InstrumentStub
         private const float AreaTagX = 20f, AreaFirstTagY = 39.4f;
         // How far from a tag the reader reads it, and from a magnet the HED sensor sees it.
         private const float TagReach = 6f, TagReachY = 40f, MagnetReach = 3f;
+        // A tool's tag is read up to 10 mm away: the tool scan reads it again at slot * 39.75 + 100
+        // when the head braked past it.
+        private const float ToolTagReach = 10f;
         // How far above the deck the head reads the tag of a rack on another (on a vortex mixer):
         // the deck scan's foot rides 3 mm over it, the read over a mixer 10 mm higher.
         private const float CarriedTagAbove = 8f;
@@ -111,7 +114,7 @@ namespace InstrumentStub
             }
             foreach (var tool in m_tools)
             {
-                if (Math.Abs(x - ToolX(tool.Key)) <= TagReach && Math.Abs(y - m_toolRackY) <= TagReachY)
+                if (Math.Abs(x - ToolX(tool.Key)) <= ToolTagReach && Math.Abs(y - m_toolRackY) <= TagReachY)
                 {
                     string serial = tool.Value.Length > 1 ? tool.Value[1] : "";
                     string locked = tool.Value.Length > 2 ? tool.Value[2] : "00";
@@ -202,10 +205,11 @@ namespace InstrumentStub
             return true;
         }
 
-        /// <summary>Whether the head's HED sensor sees a tool's magnet at X, Y.</summary>
-        public bool SeesToolMagnet(float x, float y)
+        /// <summary>Whether the head's HED sensor saw a tool's magnet on its way from X fromX to X toX, at Y.</summary>
+        public bool SeesToolMagnet(float fromX, float toX, float y)
         {
-            return m_tools.Keys.Any(slot => Math.Abs(x - ToolX(slot)) <= MagnetReach) && Math.Abs(y - m_toolRackY) <= TagReachY;
+            return m_tools.Keys.Any(slot => ToolX(slot) >= Math.Min(fromX, toX) - MagnetReach && ToolX(slot) <= Math.Max(fromX, toX) + MagnetReach)
+                && Math.Abs(y - m_toolRackY) <= TagReachY;
         }
 
         #endregion

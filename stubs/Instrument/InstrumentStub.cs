@@ -11,7 +11,7 @@
 // polling (v,3,1) sees a rack tag, or when braked or aborted (C). The coupling (j) takes the tool from
 // the slot under the head when closing down on its top and leaves it there again when opening; the encoder (O) tells whether one is held. Other moves (t, L, e, r) finish
 // at once. The positions it reports (Y, in steps) follow them. The RFID reader (v) reads the tag
-// within its reach; the HED sensor reports a tool's magnet (state TOOLFOUND while moving). On its
+// within its reach; the HED sensor reports a tool's magnet passed since the last status (state TOOLFOUND while moving). On its
 // accessory bus (M) the accessories that --bus places answer (a vortex mixer, a temperature controller).
 using System;
 using System.Collections.Generic;
@@ -116,6 +116,9 @@ namespace InstrumentStub
         // m_moveStart; a move that ends against something ends in the bumper fault.
         private readonly float[] m_from = new float[7], m_to = new float[7], m_speed = new float[7];
         private DateTime m_moveStart;
+        // X where the last status found the head (or the move started): the HED sensor's find is
+        // kept until a status asks for it, as a magnet passed between two polls counts.
+        private float m_sensedFromX;
         private bool m_endsInContact;
         private int m_fault;
         // The tool in the coupling (class, serial, lock), taken from the tool rack.
@@ -519,6 +522,7 @@ namespace InstrumentStub
                 m_speed[axis] = speed > 0 && !dongle ? speed : 0;
             }
             m_moveStart = DateTime.Now;
+            m_sensedFromX = m_from[0];
             if (dongle)
             {
                 m_endsInContact = false;
@@ -610,7 +614,8 @@ namespace InstrumentStub
             int moving = 0;
             for (int axis = 0; axis < 7; axis++) if (Now(axis) != m_to[axis]) moving |= 1 << axis;
             float x = m_position[0] / StepsPerUnit[0], y = m_position[1] / StepsPerUnit[1];
-            int state = moving != 0 ? (m_deck.SeesToolMagnet(x, y) ? StateToolFound : StateBusy) : m_fault != 0 ? StateFault : StateIdle;
+            int state = moving != 0 ? (m_deck.SeesToolMagnet(m_sensedFromX, x, y) ? StateToolFound : StateBusy) : m_fault != 0 ? StateFault : StateIdle;
+            m_sensedFromX = x;
             Reply(letter, 0, ((char)('0' + state)).ToString(), ((char)('0' + moving)).ToString(), ((char)('0' + m_fault)).ToString(),
                 ((char)('0' + SensorMainsPower)).ToString(), "@");
         }
