@@ -6,8 +6,8 @@
 # files, and 029's build, which Restore starts from there.
 # Run once after the build, from the repository root: sh stubs/Installer/install.sh
 set -e
-app=027_daltaRa/src/bin/Debug
-restore=029_priveTor/src/bin/Debug
+app=src/daltaRa/bin/Debug
+restore=src/priveTor/bin/Debug
 current=/daltaRa/Current
 
 # The version as GetVersionFromManifest reads it: the assemblyIdentity line after <entryPoint>.
