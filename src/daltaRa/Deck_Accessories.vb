@@ -423,7 +423,7 @@ Partial Public Class Deck_Accessories
     Private Sub DoGraphicCommand(ByVal args As wfGraphicEventArgs)
         If args.GraphicMessageID <> EnumGraphicCommandID.ptlUpdateAccessoryDisplay Then
             Graphics_Interpreter.Active_Form = Me
-            Graphics_Interpreter.er(args)
+            Graphics_Interpreter.Graphic_Handler(args)
             Exit Sub
         End If
         Dim index As Integer = CInt(GetSplit(0, args.GetArgs, ","))

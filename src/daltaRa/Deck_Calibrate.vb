@@ -220,10 +220,10 @@ Public Class Deck_Calibrate
             ' before the interpreter draws. Active_Form is set first so the interpreter draws on
             ' this form. Failures are only logged.
             If Me.InvokeRequired Then
-                Dim d As New Declarations.wfGraphicEventDelegate(AddressOf Graphics_Interpreter.er)
+                Dim d As New Declarations.wfGraphicEventDelegate(AddressOf Graphics_Interpreter.Graphic_Handler)
                 Me.Invoke(d, New Object() {args})
             Else
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
             End If
         Catch ex As Exception
             DebugHelper.WriteDebug(ex.ToString)

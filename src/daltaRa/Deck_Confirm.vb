@@ -307,10 +307,10 @@ Public Class Deck_Confirm
             ' When the event is raised off the UI thread, it is forwarded to the UI thread with
             ' Invoke.
             If Me.InvokeRequired Then
-                Dim d As New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.er)
+                Dim d As New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.Graphic_Handler)
                 Me.Invoke(d, New Object() {args})
             Else
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
             End If
         Catch ex As Exception
             WriteDebug(ex.ToString)

@@ -266,7 +266,7 @@ Public Class Deck_Scan
                 If arg.Length >= 3 Then AddToolID(arg(1), arg(2), CInt(arg(0)), If(arg.Length > 3, CInt(arg(3)), 0))
             Case Else
                 Graphics_Interpreter.Active_Form = Me
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
         End Select
     End Sub
 

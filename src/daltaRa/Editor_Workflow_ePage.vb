@@ -645,10 +645,10 @@ Partial Public Class Editor_Workflow
             ' interpreter to finish. Exceptions are only logged, so a failing draw does not stop
             ' the load.
             If Me.InvokeRequired Then
-                Dim da = New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.er)
+                Dim da = New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.Graphic_Handler)
                 Me.Invoke(da, New Object() {args})
             Else
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
             End If
 
         Catch ex As Exception

@@ -218,13 +218,6 @@ Module Graphics_Interpreter
     End Sub
 
     ''' <summary>
-    ''' The name the pages' graphic command handlers call Graphic_Handler by.
-    ''' </summary>
-    Public Sub er(ByVal args As Common.wfGraphicEventArgs)
-        Graphic_Handler(args)
-    End Sub
-
-    ''' <summary>
     ''' Splits at the first comma: "A,B,C" gives ("A","B,C"). Without a comma both items are
     ''' Nothing.
     ''' </summary>

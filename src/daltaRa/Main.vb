@@ -693,10 +693,10 @@ Public Class Main
 
         Try
             If Me.InvokeRequired Then
-                Dim d As New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.er)
+                Dim d As New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.Graphic_Handler)
                 Me.Invoke(d, New Object() {args})
             Else
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
             End If
         Catch ex As Exception
             Debug.WriteDebug(ex.ToString)

@@ -400,13 +400,13 @@ Module Scanner
     Active_Form = dscan
     If showOnGraphics Then Console.WriteLine("OnGraphics = " & Active_Form.Name & ": " & args.GraphicMessageID.ToString())
     Try
-      ' Graphic commands can arrive off the UI thread. Invoke runs er on the form's thread and
+      ' Graphic commands can arrive off the UI thread. Invoke runs Graphic_Handler on the form's thread and
       ' waits for it.
       If dscan.InvokeRequired Then 'and the helpform here is added here explicitly
-        Dim d As New wfGraphicEventDelegate(AddressOf er)
+        Dim d As New wfGraphicEventDelegate(AddressOf Graphic_Handler)
         dscan.Invoke(d, New Object() {args})
       Else
-        er(args)
+        Graphic_Handler(args)
       End If
     Catch ex As Exception
       ' Errors are logged and not rethrown, so one failed graphic update does not stop the caller.

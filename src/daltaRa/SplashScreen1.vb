@@ -277,10 +277,10 @@ Public NotInheritable Class SplashScreen1
             ' Router commands may be raised off the UI thread. Invoke marshals them to the form's
             ' thread and blocks the caller until the interpreter returns.
             If Me.InvokeRequired Then
-                Dim d As New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.er)
+                Dim d As New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.Graphic_Handler)
                 Me.Invoke(d, New Object() {args})
             Else
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
             End If
 
         Catch ex As Exception

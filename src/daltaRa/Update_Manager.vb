@@ -252,10 +252,10 @@ Public Class Update_Manager
             ' Commands may arrive on another thread. Invoke runs the interpreter on the UI thread
             ' and blocks until it returns. Exceptions are only logged.
             If Me.InvokeRequired Then
-                Dim del As New Declarations.wfGraphicEventDelegate(AddressOf Graphics_Interpreter.er)
+                Dim del As New Declarations.wfGraphicEventDelegate(AddressOf Graphics_Interpreter.Graphic_Handler)
                 Me.Invoke(del, args)
             Else
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
             End If
         Catch exc As Exception
             PresentationLayer.Debug.DebugHelper.WriteDebug(exc.ToString())

@@ -20,10 +20,10 @@ Partial Public Class Workflow_Run_2
             ' mode; otherwise the interpreter runs on whichever thread raised the event.
             If Me.InvokeRequired And Status.MultiThreadMode Then
                 Dim d As wfGraphicEventDelegate
-                d = New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.er)
+                d = New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.Graphic_Handler)
                 Me.BeginInvoke(d, args)
             Else
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
             End If
         Catch ex As Exception
             DebugHelper.WriteDebug(ex.ToString)

@@ -377,10 +377,10 @@ Partial Public Class Viewer_AuditTrails
 
         Try
             If Me.InvokeRequired = True Then
-                Dim d As New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.er)
+                Dim d As New wfGraphicEventDelegate(AddressOf Graphics_Interpreter.Graphic_Handler)
                 Me.Invoke(d, New Object() {args})
             Else
-                Graphics_Interpreter.er(args)
+                Graphics_Interpreter.Graphic_Handler(args)
             End If
         Catch e As Exception
             PresentationLayer.Debug.DebugHelper.WriteDebug(e.ToString)
