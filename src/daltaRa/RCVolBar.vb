@@ -1056,9 +1056,7 @@ Public Shadows Property Bcolor() As Drawing.Color
     End Function
 #Region "Get Gradient paths"
     Private Function GetPath() As GraphicsPath
-        Dim GraphPath As GraphicsPath
-        GraphPath = daltaRa.Controls.GetRoundedRectPath(ButtonArea, Corners, True)
-        Return GraphPath
+        Return daltaRa.Controls.GetRoundedRectPath(ButtonArea, Corners, True)
     End Function
     ''' <summary>
     ''' The handler covers an unset fnt array, an index past its bound and an empty slot; all of

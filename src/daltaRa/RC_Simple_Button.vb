@@ -871,8 +871,7 @@ Partial Public Class RC_Simple_Button
     ''' The caller owns the returned path and must dispose it, as OnPaint does.
     ''' </summary>
     Private Function GetPath() As System.Drawing.Drawing2D.GraphicsPath
-        Dim GP As Drawing2D.GraphicsPath = GetRoundedRectPath(ButtonArea, Corners, True)
-        Return GP
+        Return GetRoundedRectPath(ButtonArea, Corners, True)
     End Function
 
     Private Function CheckCorners(ByVal c As CornersProperty, ByVal butRect As RectangleF) As CornersProperty

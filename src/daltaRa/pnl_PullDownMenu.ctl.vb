@@ -944,10 +944,7 @@ Public Class pnl_PullDownMenu
     ''' <returns>Graphics path</returns>
     ''' <remarks></remarks>
     Private Function GetPath() As Drawing2D.GraphicsPath
-        'Declare variables
-        Dim RetPath As Drawing2D.GraphicsPath
-        RetPath = daltaRa.Controls.GetRoundedRectPath(ButtonArea, Corners, True)
-        Return RetPath
+        Return daltaRa.Controls.GetRoundedRectPath(ButtonArea, Corners, True)
     End Function
 
     Public Function GetFramePath() As Drawing2D.GraphicsPath

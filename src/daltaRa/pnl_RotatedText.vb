@@ -374,9 +374,7 @@ Public Class pnl_RotatedText
         End With
     End Sub
     Private Function GetPath() As Drawing2D.GraphicsPath
-        Dim gPath As Drawing2D.GraphicsPath
-        gPath = GetRoundedRectPath(ButtonArea, Corners, True)
-        Return gPath
+        Return GetRoundedRectPath(ButtonArea, Corners, True)
     End Function
     Private Function GetSplitAlphaNumeric(ByVal Text As String, ByVal an As SysTools.AlphaNumeric) As String
         'do the mixed alpha numeric thingy 
