@@ -2964,9 +2964,7 @@ Public Class LogIn
 
     Private Sub ElectronicSignatureControls_Dispose()
 
-        Dim ded As Boolean = Not IsNothing(Me.es_PredefinedComments_Button)
-
-        If (ded) Then RemoveHandler Me.es_PredefinedComments_Button.ButCLick, AddressOf Me.ShowElectronicSigningPredefinedReasons_Click
+        If Not IsNothing(Me.es_PredefinedComments_Button) Then RemoveHandler Me.es_PredefinedComments_Button.ButCLick, AddressOf Me.ShowElectronicSigningPredefinedReasons_Click
 
         SafeDispose(Me.es_Comment_FakeTextBox)
         SafeDispose(Me.es_Comment_Label)

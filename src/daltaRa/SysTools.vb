@@ -1027,8 +1027,7 @@ DefaultReturn:
             If .Width > SystemSettings.frmPageWidth Then .Width = SystemSettings.frmPageWidth - sn(40)
             ' The height is measured after the width is settled so the wrapping matches the final
             ' width.
-            Dim bbb As Integer = GetTextHeight(Msg, mypanel, .Font)
-            .Height = bbb + sn(80)
+            .Height = GetTextHeight(Msg, mypanel, .Font) + sn(80)
         End With
         mypanel.Text = Msg
 
