@@ -524,8 +524,6 @@ Partial Public Class Editor_Workflow
 
             Dim pcTg As Boolean = False
 
-            Dim tgh As Boolean = False
-
             ' Groups whose Tasks list is Nothing are skipped without using up a tgIndex, so
             ' tgIndex (the screen and SysGroupData index) can run behind tg (the workflow index)
             ' once a group is skipped.

@@ -1659,7 +1659,6 @@ Module Graphics_Interpreter
         Dim TopVar As Integer = wr.TaskScroller.Top
         Dim ScrollSpeed As Integer = 1
         Dim change As Integer
-        Dim abc As Drawing.Color = Color.FromArgb(50, 50, 50)
 
         If Not IsNothing(wr.ButWFTask) Then
             For j As Integer = 0 To wr.ButWFTask.Length - 1
@@ -1733,7 +1732,6 @@ Module Graphics_Interpreter
         Dim TopVar As Integer = wr.ToolScroller.Top
         Dim ScrollSpeed As Integer
         Dim change As Integer = 1
-        Dim abc As Drawing.Color = Color.FromArgb(50, 50, 50)
 
         If Not IsNothing(wr.ButWFTool) Then
 

@@ -15,7 +15,6 @@ Public Class RTFForm
     ''' </summary>
     Public Event ScrollValue(ByVal sender As Object, ByVal ScrollTop As Single)
     Public ignoreMouseDown As Boolean = False
-    Private elc As System.Windows.Forms.LinkClickedEventArgs = Nothing
     Private _SettingUp As Boolean
     Private ButDown As Boolean
     Private StartScroll As Single
