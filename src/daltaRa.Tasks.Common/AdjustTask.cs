@@ -555,7 +555,7 @@ namespace daltaRa.Tasks.Common
 										// The group index is read from the second ":" field of the
 										// wash group value, for example "Group:3" gives index 3.
 										var washStationValue = Convert.ToInt16 ( MyString.GetSplit(1, task.Variables[EnumVarName.gWashGroup].Value, ":") );
-										var wfDeckGrp = ((List<wfDeckGroup>)task.DeckGroups)[washStationValue];
+										var wfDeckGrp = task.DeckGroups[washStationValue];
 
 										if (wfDeckGrp != null && wfDeckGrp.CurrentRack.isPortType())
 										{
@@ -597,7 +597,7 @@ namespace daltaRa.Tasks.Common
 									var assocWashMethodVarRackIndex = -1;
 									if (washMethodVarAssociatedObject.Contains(":"))
 									{
-										var startRackIndex = ((List<wfDeckGroup>)task.DeckGroups)[(int)Convert.ToInt16(MyString.GetSplit(1, washMethodVarAssociatedObject, ":"))].StartRack;
+										var startRackIndex = task.DeckGroups[Convert.ToInt16(MyString.GetSplit(1, washMethodVarAssociatedObject, ":"))].StartRack;
 										assocWashMethodVarRackIndex = startRackIndex;
 
 										// Port racks never offer an empty-waste step, so that
