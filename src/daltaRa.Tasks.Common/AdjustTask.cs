@@ -465,8 +465,8 @@ namespace daltaRa.Tasks.Common
 										break;
 									task.Variables[EnumVarName.gWashEmptyWasteBefore].IsHidden = false;
 
-									var deckG = SysData.UofW.ToolClasses.GetSingle(task.ToolClassID);
-									var anyWasetBeforBreakComments = AllowPiercerWash(task.ToolType, ref deckG);
+									var toolClass = SysData.UofW.ToolClasses.GetSingle(task.ToolClassID);
+									var anyWasetBeforBreakComments = AllowPiercerWash(task.ToolType, ref toolClass);
 
 									// A non-empty text means the piercer cannot be washed here.
 									// The "YES" option is replaced by that text, and a current
