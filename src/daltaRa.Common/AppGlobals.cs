@@ -623,8 +623,7 @@ namespace daltaRa.Common
 
         public static int GetProgressBarAnimationDelayForTargetedUpdate(string updateFile, bool isFolder)
         {
-            long size = isFolder ? FolderSize(updateFile) : new FileInfo(updateFile).Length;
-            return DelayForBytes(size);
+            return DelayForBytes(isFolder ? FolderSize(updateFile) : new FileInfo(updateFile).Length);
         }
 
         private static int DelayForBytes(long bytes)
