@@ -5,9 +5,8 @@ Imports daltaRa.PresentationLayer.Models
 Imports daltaRa.PresentationLayer.Debug
 
 ''' <summary>
-''' Members of the workflow editor that its other files call and none of them holds: the drawing
-''' of the editor, the page menu's dispatcher and Back, and the updates of task groups, tasks and
-''' variables.
+''' Members of the workflow editor: the drawing of the editor, the page menu's dispatcher and
+''' Back, and the updates of task groups, tasks and variables.
 ''' </summary>
 Partial Public Class Editor_Workflow
 

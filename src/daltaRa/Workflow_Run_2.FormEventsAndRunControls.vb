@@ -2,10 +2,9 @@ Imports daltaRa.Common
 Imports daltaRa.Sampler
 
 ''' <summary>
-''' Members of the run screen that its other files call and none of them holds: its Load,
-''' Activated, FormClosing and KeyDown handlers and the LED flash timer's tick, the drawing of the
-''' footer, deck, run controls, warnings and accessories, the tablet power handlers, the run's
-''' states and messages and the position readouts.
+''' Members of the run screen: its Load, Activated, FormClosing and KeyDown handlers and the LED
+''' flash timer's tick, the drawing of the footer, deck, run controls, warnings and accessories,
+''' the tablet power handlers, the run's states and messages and the position readouts.
 ''' </summary>
 Partial Public Class Workflow_Run_2
 
