@@ -597,7 +597,7 @@ namespace daltaRa.Commands
                 float init_Speed = 100;
                 float over_Volume_perc = ((float)ActiveTool.ToolClass.MaxVolume / 10);
 
-                over_Volume = ActiveTool.ConvertVolumeTo_mm((float)over_Volume_perc < init_Volume ? init_Volume : over_Volume_perc);
+                over_Volume = ActiveTool.ConvertVolumeTo_mm(over_Volume_perc < init_Volume ? init_Volume : over_Volume_perc);
                 begin_Speed = ActiveTool.ConvertVolumeTo_mm(init_Speed);
                 // The set flowrate is the HighHigh limit of the tool's default dispense flowrate
                 // parameter, not the requested aspirate flowrate.

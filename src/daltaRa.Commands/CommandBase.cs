@@ -2353,7 +2353,7 @@ namespace daltaRa.Commands
             else
             {
                 maxHeight = 0;
-                for (int i = 0; i <= (int)currentRackPos; i++)
+                for (int i = 0; i <= currentRackPos; i++)
                 {
                     if (DeckData.gWFRacks[i] != null)
                     {

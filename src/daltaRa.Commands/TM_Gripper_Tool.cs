@@ -1238,7 +1238,7 @@ namespace daltaRa.Commands
         }
         private float ConvertToSteps(float mm_Open)
         {
-            return (float)mm_Open;
+            return mm_Open;
         }
 
         public CompletionCode Grip(int capOutsideDiameter)

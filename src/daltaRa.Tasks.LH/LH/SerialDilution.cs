@@ -424,7 +424,7 @@ namespace daltaRa.Tasks.LH
                                         // µL is printed as 1.5 mL.
                                         if (tubeSenseStart > 1000)
                                         {
-                                            tubeSenseStart = (float)tubeSenseStart / 1000;
+                                            tubeSenseStart = tubeSenseStart / 1000;
                                             zseekVolUnit = "mL";
                                         }
                                         string seekPos = FormatNeedlePos(soureDeadVolume);
@@ -488,7 +488,7 @@ namespace daltaRa.Tasks.LH
                                             zseekVolUnit = "µL";
                                             if (tubeSenseStart > 1000)
                                             {
-                                                tubeSenseStart = (float)tubeSenseStart / 1000;
+                                                tubeSenseStart = tubeSenseStart / 1000;
                                                 zseekVolUnit = "mL";
                                             }
                                             string seekPos = FormatNeedlePos(soureDeadVolume);
@@ -513,7 +513,7 @@ namespace daltaRa.Tasks.LH
                                             zseekVolUnit = "µL";
                                             if (tubeSenseStart > 1000)
                                             {
-                                                tubeSenseStart = (float)tubeSenseStart / 1000;
+                                                tubeSenseStart = tubeSenseStart / 1000;
                                                 zseekVolUnit = "mL";
                                             }
                                             string seekPos = FormatNeedlePos(soureDeadVolume);
@@ -619,7 +619,7 @@ namespace daltaRa.Tasks.LH
                     // unaspiratedVolume reaches 0 only on the final pass. The mix checks below
                     // rely on that to run once per tube, after the last partial load has been
                     // dispensed.
-                    pipInc = ((aspirateVolume > CommandBase.TaskTool.ToolClass.MaxVolume) ? (int)(Math.Ceiling((float)aspirateVolume / CommandBase.TaskTool.ToolClass.MaxVolume)) : 1);
+                    pipInc = ((aspirateVolume > CommandBase.TaskTool.ToolClass.MaxVolume) ? (int)(Math.Ceiling(aspirateVolume / CommandBase.TaskTool.ToolClass.MaxVolume)) : 1);
 
                     for (int p = 1; p <= pipInc; p++)
                     {
