@@ -177,8 +177,7 @@ namespace  daltaRa.Tasks.SPE_Base
                 SetupVars();
 
                 if (CommandBase.ProcessMode == EnumProcessMode.VALIDATE) {
-                    retVal = ExecuteValidation();
-                    return retVal;
+                    return ExecuteValidation();
                 }
 
                 return ExecuteTask();
