@@ -20,7 +20,7 @@ namespace daltaRa
         /// </summary>
         public PrimeVolumes GetPrimeVolumes(bool refillingSyringe, bool toolEmpty)
         {
-            var num = 0f;
+            var residual = 0f;
             // A tool that reports zero volume is treated as empty whatever the caller passed, so
             // the residual volume must be drawn again.
             if (CommandBase.TaskTool.ToolVolume == 0f)
@@ -29,15 +29,15 @@ namespace daltaRa
             }
             if (toolEmpty)
             {
-                // Residual volume is only added when the tool must be refilled; otherwise num
-                // stays 0.
-                num = residualVolume;
+                // Residual volume is only added when the tool must be refilled; otherwise
+                // residual stays 0.
+                residual = residualVolume;
             }
             else if (((CommandBase.ProcessMode == EnumProcessMode.DecisionTree) || (CommandBase.ProcessMode == EnumProcessMode.SmartMethod)) && Compare.IsSame(CommandBase.ActiveTool.ToolVolume, residualVolume))
             {
                 // In DecisionTree and SmartMethod modes a tool that holds exactly the residual
                 // volume is handled as if it still needs that residual.
-                num = residualVolume;
+                residual = residualVolume;
             }
             var primeVolumes = new PrimeVolumes();
             primeVolumes.OverASpirateVolume = overAspirateVolume;
@@ -57,13 +57,13 @@ namespace daltaRa
                     {
                         primeVolumes.PrimeVolume = primeCycles_Required[0] * primevolume;
                         primeVolumes.PrimeWaste = primeCycles_ToWaste[0] * primevolume;
-                        primeVolumes.ResidualVolume = num;
+                        primeVolumes.ResidualVolume = residual;
                     }
                     else
                     {
                         primeVolumes.PrimeVolume = primeCycles_Required[1] * primevolume;
                         primeVolumes.PrimeWaste = primeCycles_ToWaste[1] * primevolume;
-                        primeVolumes.ResidualVolume = num;
+                        primeVolumes.ResidualVolume = residual;
                     }
                     // Under AUTO the prime may be skipped later, so it is marked optional.
                     primeVolumes.PrimeOptional = true;
@@ -73,13 +73,13 @@ namespace daltaRa
                 // refilling, and the prime is mandatory.
                 primeVolumes.PrimeVolume = primeCycles_Required[0] * primevolume;
                 primeVolumes.PrimeWaste = (primeCycles_ToWaste[0] * primevolume);
-                primeVolumes.ResidualVolume = num;
+                primeVolumes.ResidualVolume = residual;
                 primeVolumes.PrimeOptional = false;
                 return primeVolumes;
             }
             primeVolumes.PrimeVolume = 0f;
             primeVolumes.PrimeWaste = 0f;
-            primeVolumes.ResidualVolume = num;
+            primeVolumes.ResidualVolume = residual;
             return primeVolumes;
         }
 
@@ -210,17 +210,17 @@ namespace daltaRa
                 else
                 {
                     task.Validate(string.Format("<point>Insufficient volume in tube to complete the {0} µL prime to tube required", task.Variables[EnumVarName.PrimeToTube_Volume].SingleValue));
-                    var num2 = task.AdditionSource.TubeDeadVolume;
-                    string str = "µL";
+                    var deadVolume = task.AdditionSource.TubeDeadVolume;
+                    string unit = "µL";
                     // Above 1000 µL the dead volume is shown in mL, so 1500 µL is reported as 1.5
                     // mL.
-                    if (num2 > 1000f)
+                    if (deadVolume > 1000f)
                     {
-                        num2 /= 1000f;
-                        str = "mL";
+                        deadVolume /= 1000f;
+                        unit = "mL";
                     }
-                    var str2 = task.FormatNeedlePos(VolumeValidation_Base.aspiratePos);
-                    task.Validate(string.Format(@"\Line (NOTE: * Due to Aspirate Needle Position [{3}] the minimum (unreachable) volume for the {0} is approximately {1:0.0} {2})", new object[] { task.AdditionSourceDesc, num2, str, str2 }));
+                    var needlePos = task.FormatNeedlePos(VolumeValidation_Base.aspiratePos);
+                    task.Validate(string.Format(@"\Line (NOTE: * Due to Aspirate Needle Position [{3}] the minimum (unreachable) volume for the {0} is approximately {1:0.0} {2})", new object[] { task.AdditionSourceDesc, deadVolume, unit, needlePos }));
                     return false;
                 }
             }

@@ -38,8 +38,8 @@ namespace daltaRa
                         return TaskCompletion.Completed;
                     }
                     VolumeValidation_Wash.Instance.Manage_WashVolume(task, CommandBase.WashSource, task.OutputDeckGroup, 1, "PRE ASPIRATION");
-                    float num = GetAvailableVolume(task, valDataObject, -1, true, eGroupType.eSyringeMix).availableAspVolume;
-                    if (((float)num) < task.Variables[EnumVarName.AspirateVolume].SingleValue)
+                    float availableVolume = GetAvailableVolume(task, valDataObject, -1, true, eGroupType.eSyringeMix).availableAspVolume;
+                    if (((float)availableVolume) < task.Variables[EnumVarName.AspirateVolume].SingleValue)
                     {
                         AdjustSingleSourceTube(task, valDataObject, task.OutputDeckGroup, task.Variables[EnumVarName.AspirateVolume].SingleValue, eGroupType.eSyringeMix);
                     }

@@ -39,22 +39,22 @@ namespace daltaRa
                     // volume again, because the previous cycle's dispense reduced it.
                     ValData data = GetAvailableVolume(task, valDataObject, tubeIndex, true, eGroupType.eIntakeWash);
                     tubeIndex = data.tubeIndex;
-                    int num4 = 0;
+                    int cycle = 0;
                     while (true)
                     {
-                        if (num4 > (VolumeValidation_Base.washCycles - 1))
+                        if (cycle > (VolumeValidation_Base.washCycles - 1))
                         {
                             break;
                         }
-                        float num5 = GetAvailableVolume(task, valDataObject, tubeIndex, false, eGroupType.eIntakeWash).availableAspVolume;
-                        if (((float)num5) < VolumeValidation_Base.washVolume)
+                        float availableVolume = GetAvailableVolume(task, valDataObject, tubeIndex, false, eGroupType.eIntakeWash).availableAspVolume;
+                        if (((float)availableVolume) < VolumeValidation_Base.washVolume)
                         {
                             // The tube is moved on before dispensing so that the cycle draws from
                             // a tube that can supply washVolume.
                             IncrementSourceTube_2(task, valDataObject, CommandBase.WashSource, -1, -1f, eGroupType.eIntakeWash, eVolErr_Codes.eWashingVolume);
                         }
                         Manage_DispVolume(task, valDataObject, CommandBase.WashSource, VolumeValidation_Base.washVolume, true, eGroupType.eIntakeWash_Dispense);
-                        num4++;
+                        cycle++;
                     }
                 }
             }
