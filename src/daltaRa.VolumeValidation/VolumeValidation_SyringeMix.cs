@@ -39,7 +39,7 @@ namespace daltaRa
                     }
                     VolumeValidation_Wash.Instance.Manage_WashVolume(task, CommandBase.WashSource, task.OutputDeckGroup, 1, "PRE ASPIRATION");
                     float availableVolume = GetAvailableVolume(task, valDataObject, -1, true, eGroupType.eSyringeMix).availableAspVolume;
-                    if (((float)availableVolume) < task.Variables[EnumVarName.AspirateVolume].SingleValue)
+                    if (availableVolume < task.Variables[EnumVarName.AspirateVolume].SingleValue)
                     {
                         AdjustSingleSourceTube(task, valDataObject, task.OutputDeckGroup, task.Variables[EnumVarName.AspirateVolume].SingleValue, eGroupType.eSyringeMix);
                     }

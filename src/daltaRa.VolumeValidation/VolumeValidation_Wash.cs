@@ -47,7 +47,7 @@ namespace daltaRa
                             break;
                         }
                         float availableVolume = GetAvailableVolume(task, valDataObject, tubeIndex, false, eGroupType.eIntakeWash).availableAspVolume;
-                        if (((float)availableVolume) < VolumeValidation_Base.washVolume)
+                        if (availableVolume < VolumeValidation_Base.washVolume)
                         {
                             // The tube is moved on before dispensing so that the cycle draws from
                             // a tube that can supply washVolume.
