@@ -44,9 +44,9 @@ namespace daltaRa.Validator
                 return CheckHour1(str);
             else if (len == 2)
             {
-                string str1 = str.Substring(0, 1);
-                string str2 = str.Substring(1, 1);
-                return CheckHour1(str1) && CheckHour2(str1, str2);
+                string firstDigit = str.Substring(0, 1);
+                string secondDigit = str.Substring(1, 1);
+                return CheckHour1(firstDigit) && CheckHour2(firstDigit, secondDigit);
             }
             else
                 return false;
@@ -62,9 +62,9 @@ namespace daltaRa.Validator
                 return CheckMinute1(str);
             else if (len == 2)
             {
-                string str1 = str.Substring(0, 1);
-                string str2 = str.Substring(1, 1);
-                return CheckMinute1(str1) && CheckMinute2(str2);
+                string firstDigit = str.Substring(0, 1);
+                string secondDigit = str.Substring(1, 1);
+                return CheckMinute1(firstDigit) && CheckMinute2(secondDigit);
             }
             else
                 return false;
