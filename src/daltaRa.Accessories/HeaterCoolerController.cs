@@ -78,10 +78,10 @@ namespace daltaRa.Accessories
             DbAccessory aField = null;
             // Throws if the leading part is not a number in Int16 range; an empty UnitID gives an
             // empty leading part and also throws.
-            var _a = Convert.ToInt16(UnitID.Split(':')[0]);
+            var unitIndex = Convert.ToInt16(UnitID.Split(':')[0]);
 
             // An index past the end of AccComms falls through to configuration like an empty slot.
-            if (AccData.HeaterCooler.AccComms.Count <= _a || AccData.HeaterCooler.AccComms[_a] == null || AccData.HeaterCooler.AccComms[_a].portOut == -1)
+            if (AccData.HeaterCooler.AccComms.Count <= unitIndex || AccData.HeaterCooler.AccComms[unitIndex] == null || AccData.HeaterCooler.AccComms[unitIndex].portOut == -1)
             {
                 aField = SysData.UofW.Accessories.GetSingleByClassAndID("7717", UnitID);
                 if (aField != null)
@@ -95,9 +95,9 @@ namespace daltaRa.Accessories
 
                     // The slot is replaced in place, padding the list with empty slots as needed,
                     // so every other unit keeps its index.
-                    while (AccData.HeaterCooler.AccComms.Count <= _a) AccData.HeaterCooler.AccComms.Add(null);
-                    AccData.HeaterCooler.AccComms[_a] = oAcc;
-                    this.HeaterCoolerUnitID = _a;
+                    while (AccData.HeaterCooler.AccComms.Count <= unitIndex) AccData.HeaterCooler.AccComms.Add(null);
+                    AccData.HeaterCooler.AccComms[unitIndex] = oAcc;
+                    this.HeaterCoolerUnitID = unitIndex;
 
 
                     return this.HeaterCoolerUnitID;
@@ -217,19 +217,19 @@ namespace daltaRa.Accessories
 
 
 
-            SamplerResponse _n = GetStatus(address, portOut, portIn);
+            SamplerResponse response = GetStatus(address, portOut, portIn);
 
 
 
             // The null test comes before the completion code is read, so a null response
             // returns -1.
-            if (_n != null && _n.CompletionCode == CompletionCode.NO_ERROR)
-                if (_n != null && _n.Message.Length > 1 && _n.Message[1] == 'Q')
+            if (response != null && response.CompletionCode == CompletionCode.NO_ERROR)
+                if (response != null && response.Message.Length > 1 && response.Message[1] == 'Q')
                 {
-                    string _s = _n.Message.Split('Q')[1].Split((char)ASCII.EOT)[0];
-                    if (_s != string.Empty)
+                    string statusText = response.Message.Split('Q')[1].Split((char)ASCII.EOT)[0];
+                    if (statusText != string.Empty)
                     {
-                        return Convert.ToInt16(_s.Substring(0, 1));
+                        return Convert.ToInt16(statusText.Substring(0, 1));
                     }
                 }
 
@@ -317,8 +317,8 @@ namespace daltaRa.Accessories
             Common.AccData.HeaterCooler.Temp1 = (int)(t1 * 100);
 
             // The device receives hundredths of a degree, e.g. 37.5 is sent as A3750.
-            SamplerResponse _n = SendAccessoryCommand(address, portOut, portIn, "A" + string.Format("{0}", t1 * 100));
-            return _n.CompletionCode == CompletionCode.NO_ERROR;
+            SamplerResponse response = SendAccessoryCommand(address, portOut, portIn, "A" + string.Format("{0}", t1 * 100));
+            return response.CompletionCode == CompletionCode.NO_ERROR;
         }
 
         /// <summary>
@@ -334,8 +334,8 @@ namespace daltaRa.Accessories
             // As with Temp1, the stored Temp2 is in hundredths and matches the value sent.
             Common.AccData.HeaterCooler.Temp2 = (int)(t2 * 100);
 
-            SamplerResponse _n = SendAccessoryCommand(address, portOut, portIn, "B" + string.Format("{0}", t2 * 100));
-            return _n.CompletionCode == CompletionCode.NO_ERROR;
+            SamplerResponse response = SendAccessoryCommand(address, portOut, portIn, "B" + string.Format("{0}", t2 * 100));
+            return response.CompletionCode == CompletionCode.NO_ERROR;
 
         }
 
@@ -347,8 +347,8 @@ namespace daltaRa.Accessories
             if (Mode.IsDemo) return true;
 
             AdjustPorts(ref address, ref portOut, ref portIn);
-            SamplerResponse _n = SendAccessoryCommand(address, portOut, portIn, "K" + string.Format("{0}", holdTime));
-            return _n.CompletionCode == CompletionCode.NO_ERROR;
+            SamplerResponse response = SendAccessoryCommand(address, portOut, portIn, "K" + string.Format("{0}", holdTime));
+            return response.CompletionCode == CompletionCode.NO_ERROR;
         }
         /// <summary>
         /// Sets the end mode
@@ -358,8 +358,8 @@ namespace daltaRa.Accessories
             if (Mode.IsDemo) return true;
 
             AdjustPorts(ref address, ref portOut, ref portIn);
-            SamplerResponse _n = SendAccessoryCommand(address, portOut, portIn, "L" + string.Format("{0}", (int)endMode));
-            return _n.CompletionCode == CompletionCode.NO_ERROR;
+            SamplerResponse response = SendAccessoryCommand(address, portOut, portIn, "L" + string.Format("{0}", (int)endMode));
+            return response.CompletionCode == CompletionCode.NO_ERROR;
         }
 
         /// <summary>
@@ -372,8 +372,8 @@ namespace daltaRa.Accessories
             AdjustPorts(ref address, ref portOut, ref portIn);
 
             // Writes parameter 14 with read/write flag 1, e.g. a tolerance of 2 is sent as O1142.
-            SamplerResponse _n = SendAccessoryCommand(address, portOut, portIn, "O" + string.Format("{0}{1}{2}", 1, 14, tolerance));
-            return _n.CompletionCode == CompletionCode.NO_ERROR;
+            SamplerResponse response = SendAccessoryCommand(address, portOut, portIn, "O" + string.Format("{0}{1}{2}", 1, 14, tolerance));
+            return response.CompletionCode == CompletionCode.NO_ERROR;
         }
         public string Get_Rack_Temp(int address = -1, int portOut = -1, int portIn = -1)
         {
@@ -465,8 +465,8 @@ namespace daltaRa.Accessories
             if (Mode.IsDemo) return true;
 
             AdjustPorts(ref address, ref portOut, ref portIn);
-            SamplerResponse _n = SendAccessoryCommand(address, portOut, portIn, "X" + string.Format("{0}", ""));
-            return _n.CompletionCode == CompletionCode.NO_ERROR;
+            SamplerResponse response = SendAccessoryCommand(address, portOut, portIn, "X" + string.Format("{0}", ""));
+            return response.CompletionCode == CompletionCode.NO_ERROR;
         }
         #endregion
         #region Task commands
