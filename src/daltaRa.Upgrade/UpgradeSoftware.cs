@@ -269,24 +269,24 @@ namespace daltaRa.Upgrade
             string x = f1;
             string y = f2;
 
-            string[] o1 = new string[4];
-            string[] o2 = new string[4];
-            o1 = Parser_in(x);
-            o2 = Parser_in(y);
+            string[] newFields = new string[4];
+            string[] oldFields = new string[4];
+            newFields = Parser_in(x);
+            oldFields = Parser_in(y);
 
-            if (o1[0].Equals(o2[0]))
+            if (newFields[0].Equals(oldFields[0]))
             {
-                if (o1[1].Equals(o2[1]))
+                if (newFields[1].Equals(oldFields[1]))
                 {
-                    if (o1[2].Equals(o2[2]))
+                    if (newFields[2].Equals(oldFields[2]))
                     {
-                        if (String.CompareOrdinal(o1[3], o2[3]) > 0)
+                        if (String.CompareOrdinal(newFields[3], oldFields[3]) > 0)
                         { return true; }
                         else { return false; }
                     }
                     else
                     {
-                        if (String.CompareOrdinal(o1[2], o2[2]) > 0)
+                        if (String.CompareOrdinal(newFields[2], oldFields[2]) > 0)
                         { return true; }
                         else { return false; }
                     }
@@ -302,12 +302,12 @@ namespace daltaRa.Upgrade
         {
             StringBuilder st = new StringBuilder();
             int z = 0;
-            string[] iskom = new string[4];
+            string[] fields = new string[4];
 
 
-            char[] name1 = name.ToCharArray();
+            char[] chars = name.ToCharArray();
 
-            foreach (var item in name1)
+            foreach (var item in chars)
             {
                 if (item >= '0' && item <= '9')
                 {
@@ -320,36 +320,36 @@ namespace daltaRa.Upgrade
             }
             st.Clear();
 
-            for (int o_1 = 0; o_1 < 2; o_1++)
-            { st.Append(name1[o_1]); }
+            for (int i = 0; i < 2; i++)
+            { st.Append(chars[i]); }
 
             string y1 = st.ToString();
             st.Clear();
 
-            for (int o_1 = 3; o_1 < 8; o_1++)
-            { st.Append(name1[o_1]); }
+            for (int i = 3; i < 8; i++)
+            { st.Append(chars[i]); }
 
             string y2 = st.ToString();
             st.Clear();
 
-            for (int o_1 = 9; o_1 < 11; o_1++)
-            { st.Append(name1[o_1]); }
+            for (int i = 9; i < 11; i++)
+            { st.Append(chars[i]); }
 
             string y3 = st.ToString();
             st.Clear();
 
-            for (int o_1 = 12; o_1 < 14; o_1++)
-            { st.Append(name1[o_1]); }
+            for (int i = 12; i < 14; i++)
+            { st.Append(chars[i]); }
 
             string y4 = st.ToString();
             st.Clear();
 
-            iskom[0] = y1;
-            iskom[1] = y2;
-            iskom[2] = y3;
-            iskom[3] = y4;
+            fields[0] = y1;
+            fields[1] = y2;
+            fields[2] = y3;
+            fields[3] = y4;
 
-            return iskom;
+            return fields;
 
         }
 
