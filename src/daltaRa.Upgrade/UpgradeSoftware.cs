@@ -266,13 +266,8 @@ namespace daltaRa.Upgrade
         //Check is it new?
         public static bool New_version_string(string f1, string f2)
         {
-            string x = f1;
-            string y = f2;
-
-            string[] newFields = new string[4];
-            string[] oldFields = new string[4];
-            newFields = Parser_in(x);
-            oldFields = Parser_in(y);
+            string[] newFields = Parser_in(f1);
+            string[] oldFields = Parser_in(f2);
 
             if (newFields[0].Equals(oldFields[0]))
             {
