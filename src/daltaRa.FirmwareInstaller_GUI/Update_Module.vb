@@ -445,11 +445,8 @@ N:
 #Region "For JSON files"
 
     Function New_version_string(f1 As String, f2 As String) As Boolean
-        Dim new_file = f1
-        Dim old_file = f2
-
-        Dim fnew As String() = Parser_in(new_file)
-        Dim fold As String() = Parser_in(old_file)
+        Dim fnew As String() = Parser_in(f1)
+        Dim fold As String() = Parser_in(f2)
 
         If fnew(0).Equals(fold(0)) Then
             If fnew(1).Equals(fold(1)) Then
