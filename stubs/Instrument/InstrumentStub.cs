@@ -351,7 +351,7 @@ namespace InstrumentStub
                 case 'j':   // tool coupling: j,1 opens it (a tool held is left in the slot under the head), j,0 closes it (on the tool in the slot under it, the head down on its top)
                     Settle();
                     if (Arg(f, 1) == "1" && m_heldTool != null && m_deck.PutTool(Now(0), Now(1), m_heldTool)) m_heldTool = null;
-                    else if (Arg(f, 1) == "0" && m_heldTool == null) m_heldTool = m_deck.TakeTool(Now(0), Now(1), Now(2));
+                    else if (Arg(f, 1) == "0" && m_heldTool == null) m_heldTool = m_deck.TakeTool(Now(0), Now(1), Now(Z));
                     Reply("j", 0);
                     break;
 
