@@ -231,8 +231,8 @@ namespace InstrumentStub
             // The frame holds ',' body ','.
             string body = content.StartsWith(",") ? content.Substring(1) : content;
             if (body.EndsWith(",")) body = body.Substring(0, body.Length - 1);
-            string[] f = body.Split(',');
-            string letter = f[0];
+            string[] fields = body.Split(',');
+            string letter = fields[0];
             Log("<- " + body);
 
             if (letter.Length != 1 || Commands.IndexOf(letter[0]) < 0)
@@ -244,7 +244,7 @@ namespace InstrumentStub
             switch (letter[0])
             {
                 case 'S':   // memory data: 1 main firmware version, 2 secondary processor version, 3 serial number
-                    string which = Arg(f, 1);
+                    string which = Arg(fields, 1);
                     if (which == "1") Reply("S", 0, m_mainVersion);
                     else if (which == "2") Reply("S", 0, m_pVersion);
                     else if (which == "3") Reply("S", 0, ((int)Read(SerialNumberAddress)).ToString(CultureInfo.InvariantCulture));
@@ -252,9 +252,9 @@ namespace InstrumentStub
                     break;
 
                 case 'W':   // EEPROM: W,0,address reads, W,1,address,value writes
-                    if (!int.TryParse(Arg(f, 2), out int address) || address < 0) { Reply("W", 3); break; }
-                    if (Arg(f, 1) == "0") Reply("W", 0, Text(Read(address)));
-                    else if (Arg(f, 1) == "1" && float.TryParse(Arg(f, 3), NumberStyles.Float, CultureInfo.InvariantCulture, out float value))
+                    if (!int.TryParse(Arg(fields, 2), out int address) || address < 0) { Reply("W", 3); break; }
+                    if (Arg(fields, 1) == "0") Reply("W", 0, Text(Read(address)));
+                    else if (Arg(fields, 1) == "1" && float.TryParse(Arg(fields, 3), NumberStyles.Float, CultureInfo.InvariantCulture, out float value))
                     {
                         m_eeprom[address] = value;
                         Reply("W", 0);
@@ -276,9 +276,9 @@ namespace InstrumentStub
                     break;
 
                 case 'f':   // write calibration: the values in EEPROM order
-                    for (int i = 1; i < f.Length && i <= CalibrationValues; i++)
+                    for (int i = 1; i < fields.Length && i <= CalibrationValues; i++)
                     {
-                        if (float.TryParse(f[i], NumberStyles.Float, CultureInfo.InvariantCulture, out float cal)) m_eeprom[i - 1] = cal;
+                        if (float.TryParse(fields[i], NumberStyles.Float, CultureInfo.InvariantCulture, out float cal)) m_eeprom[i - 1] = cal;
                     }
                     Reply("f", 0);
                     break;
@@ -297,7 +297,7 @@ namespace InstrumentStub
                     break;
 
                 case 'F':   // move all: F,mode,X,Xs,Y,Ys,Z,Zs,F,Fs,G,Gs,R,Rs,P,Ps (mm, -1000 keeps an axis; speeds mm/s)
-                    StartMove(f);
+                    StartMove(fields);
                     Reply("F", 0);
                     break;
 
@@ -314,13 +314,13 @@ namespace InstrumentStub
                     break;
 
                 case 'v':   // RFID: v,1,<reader command> CR; v,0 the reader's reply; v,2 buffer blocking; v,3 firmware tag polling
-                    Rfid(Arg(f, 1), Arg(f, 2));
+                    Rfid(Arg(fields, 1), Arg(fields, 2));
                     break;
 
                 case 't':   // foot/Z move: t,mode,FZ,FZG,speed,skim; Z drops by FZ, the foot (mode 0/2) and guide (1/2) follow
                     Settle();
-                    float fz = Number(f, 2), fzg = Number(f, 3), skim = Number(f, 5);
-                    int mode = (int)Number(f, 1), up = fz < 0 ? -1 : 1;
+                    float fz = Number(fields, 2), fzg = Number(fields, 3), skim = Number(fields, 5);
+                    int mode = (int)Number(fields, 1), up = fz < 0 ? -1 : 1;
                     MoveBy(Z, -fz - up * skim);
                     if (mode == 0 || mode == 2) MoveBy(F, fz);
                     if (mode == 1 || mode == 2) MoveBy(G, fz);
@@ -330,8 +330,8 @@ namespace InstrumentStub
 
                 case 'L':   // plunger: L,0,steps,... to a step position; L,1,mm,... by a distance
                     Settle();
-                    if (Arg(f, 1) == "0") m_position[P] = Number(f, 2);
-                    else MoveBy(P, Number(f, 2));
+                    if (Arg(fields, 1) == "0") m_position[P] = Number(fields, 2);
+                    else MoveBy(P, Number(fields, 2));
                     Hold(P);
                     Reply("L", 0);
                     break;
@@ -344,14 +344,14 @@ namespace InstrumentStub
 
                 case 'r':   // set the positions: r,X,Y,Z,F,G,R,P (mm)
                     Settle();
-                    for (int axis = 0; axis < 7; axis++) MoveTo(axis, Number(f, 1 + axis));
+                    for (int axis = 0; axis < 7; axis++) MoveTo(axis, Number(fields, 1 + axis));
                     Reply("r", 0);
                     break;
 
                 case 'j':   // tool coupling: j,1 opens it (a tool held is left in the slot under the head), j,0 closes it (on the tool in the slot under it, the head down on its top)
                     Settle();
-                    if (Arg(f, 1) == "1" && m_heldTool != null && m_deck.PutTool(Now(0), Now(1), m_heldTool)) m_heldTool = null;
-                    else if (Arg(f, 1) == "0" && m_heldTool == null) m_heldTool = m_deck.TakeTool(Now(0), Now(1), Now(Z));
+                    if (Arg(fields, 1) == "1" && m_heldTool != null && m_deck.PutTool(Now(0), Now(1), m_heldTool)) m_heldTool = null;
+                    else if (Arg(fields, 1) == "0" && m_heldTool == null) m_heldTool = m_deck.TakeTool(Now(0), Now(1), Now(Z));
                     Reply("j", 0);
                     break;
 
@@ -366,11 +366,11 @@ namespace InstrumentStub
 
                 case 'w':   // download mode: w,1 hands the line to the secondary processor's bootloader
                     Reply("w", 0);
-                    if (Arg(f, 1) == "1") EnterBootloader('P');
+                    if (Arg(fields, 1) == "1") EnterBootloader('P');
                     break;
 
                 case 'M':   // accessory pass-through: M,out port,in port,<address><command> EOT
-                    Accessory(Arg(f, 1) + "," + Arg(f, 2), string.Join(",", f.Skip(3)));
+                    Accessory(Arg(fields, 1) + "," + Arg(fields, 2), string.Join(",", fields.Skip(3)));
                     break;
 
                 default:    // moves, pumps, switches, LEDs...: accepted
@@ -508,7 +508,7 @@ namespace InstrumentStub
         /// deck (or, upwards past it, the foot rotation's home flag), or where armed RFID polling
         /// brings a rack tag within the reader's reach.
         /// </summary>
-        private void StartMove(string[] f)
+        private void StartMove(string[] fields)
         {
             Settle();
             m_fault = 0;
@@ -516,7 +516,7 @@ namespace InstrumentStub
             bool dongle = Read(OfflineAddress) == 1;
             for (int axis = 0; axis < 7; axis++)
             {
-                float target = Number(f, 2 + 2 * axis), speed = Number(f, 3 + 2 * axis);
+                float target = Number(fields, 2 + 2 * axis), speed = Number(fields, 3 + 2 * axis);
                 m_from[axis] = m_position[axis] / StepsPerUnit[axis];
                 m_to[axis] = target == Keep ? m_from[axis] : target;
                 m_speed[axis] = speed > 0 && !dongle ? speed : 0;
@@ -532,7 +532,7 @@ namespace InstrumentStub
             // The share of the way (0..1) at which the move ends.
             float end = 1, length = new[] { 0, 1, Z, F }.Max(a => Math.Abs(m_to[a] - m_from[a]));
             // The rack scan's moves (foot mode NORMALSPEEDONBEAR) run the foot bearing on the deck.
-            bool bearing = Number(f, 1) == FootBearing;
+            bool bearing = Number(fields, 1) == FootBearing;
             bool touching = m_deck.Touches(m_from[0], m_from[1], m_from[Z], m_from[F], bearing);
             int steps = (int)Math.Ceiling(length / 0.01f);
             for (int i = 1; i <= steps; i++)
