@@ -91,8 +91,7 @@ Public Class RunTests
         File.WriteAllText(Path.Combine(folder, "Pause Not Set.xml"),
             "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
             "<Racks /><SampleTable /><DeckGroups /><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks><Task TaskID=""TKD018"" Name=""Pause"" GroupNo=""0"" TaskNo=""0""><Variables><Variable Name=""PAUSE"" Value=""*"" /></Variables></Task></Tasks></TaskGroup></TaskGroups></Workflow>")
-        Dim import As New BusinessLayer.Import.ImportService()
-        import.ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
         Directory.Delete(folder, True)
 
         Dim runsBefore As Integer = WFData.UofW.WfRun.GetAll().Count()

@@ -24,8 +24,7 @@ Partial Public Class RunTests
         File.WriteAllText(Path.Combine(folder, name & ".xml"),
             "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
             "<Racks /><SampleTable /><DeckGroups /><TaskGroups>" & groups & "</TaskGroups></Workflow>")
-        Dim import As New BusinessLayer.Import.ImportService()
-        import.ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Call New BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
         Directory.Delete(folder, True)
     End Sub
 
