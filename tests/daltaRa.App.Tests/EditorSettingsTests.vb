@@ -200,8 +200,7 @@ Partial Public Class EditorTests
         task.Variables(EnumVarName.PAUSE.ToString()).Value = "Pause Time"
         task.Variables(EnumVarName.PAUSE_TIME.ToString()).Value = "5"
         editor.PageMenu_Click_New(MenuButton(editor, "Validate"), EventArgs.Empty)
-        Dim listed As String = ErrorsListed(editor)
-        Assert.Contains("Error Detected while validating volumes", listed)
+        Assert.Contains("Error Detected while validating volumes", ErrorsListed(editor))
     End Sub
 
     ''' <summary>

@@ -122,8 +122,7 @@ Public Class RunTests
         Dim instrument As Process = StartInstrument()
         answer.Start()
         Try
-            Dim main As New daltaRa.Main()
-            main.PerformOperation(daltaRa.Main.enumOperation.Run, "Pause Not Set")
+            Call New daltaRa.Main().PerformOperation(daltaRa.Main.enumOperation.Run, "Pause Not Set")
         Finally
             answer.Stop()
             ActiveSession.User.Username = String.Empty

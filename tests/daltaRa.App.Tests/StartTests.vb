@@ -150,8 +150,7 @@ Public Class StartTests
         SetField(login, "PassWord", "admin")
         SetField(login, "PassWord_new", "Daltara01")
         SetField(login, "PassWord_confirm", "Daltara01")
-        Dim logInButton As New daltaRa.but_SimpleButton With {.Tag = "LogIn"}
-        login.ButMainFunc_Click(logInButton, EventArgs.Empty)
+        login.ButMainFunc_Click(New daltaRa.but_SimpleButton With {.Tag = "LogIn"}, EventArgs.Empty)
         Assert.Equal("Admin", ActiveSession.User.Username)
         Assert.Equal(CInt(EnumUserStatus.ActiveUser), SysData.UofW.UserRepository.GetSingle("Admin").Status)
 
