@@ -100,7 +100,7 @@ Public Class StartTests
         Dim uofw = SysData.UofW
         ' The shipped settings, users and classes.
         Assert.True(uofw.Settings.GetAll().Count() > 100)
-        Assert.Equal("1", uofw.Settings.GetSingle("User_Accounts_Access_Levels").Value.ToString())
+        Assert.Equal("1", uofw.Settings.GetSingle("User_Accounts_Access_Levels").Value)
         Assert.True(uofw.UserRepository.ContainsUserName("Admin"))
         Assert.True(uofw.UserRepository.ContainsUserName("DefaultUser"))
         Assert.True(uofw.Permissions.GetAll().Any())
@@ -116,7 +116,7 @@ Public Class StartTests
             Assert.True(audits.AuditTrails.GetAll().Any())
         End Using
         ' This version is recorded as the last run.
-        Assert.Equal(AppGlobals.softwareVersionNumber, uofw.Settings.GetSingle("LastRunSoftwareVersion").Value.ToString())
+        Assert.Equal(AppGlobals.softwareVersionNumber, uofw.Settings.GetSingle("LastRunSoftwareVersion").Value)
     End Sub
 
     <Fact>
