@@ -302,7 +302,7 @@ Public Class Deck_Calibrate
             SysTools.WaitDisplay(Me, True, "Loading Calibration Data from the" & vbCrLf & "daltaRa Sample Preparation Workstation" & vbCrLf & "Connecting to daltaRa...")
             ' Outside demo mode, the calibration is not applied while the data is loaded and
             ' shown. TestThePoint switches it on only for its own moves.
-            DirectCast(daltaRa.Sampler.Calibration.Instance, daltaRa.Sampler.Calibration).ApplyCalibration = False
+            daltaRa.Sampler.Calibration.Instance.ApplyCalibration = False
         End If
         Dim rtn As CalibLoad = RunCommands.ConnectToDaltara(False, False, False, True, True, True)
 
@@ -1768,7 +1768,7 @@ Public Class Deck_Calibrate
             'and the judgement of z point must come from the 'csv' log file.
 
             daltaRa.Sampler.Calibration.Instance.LoadCalibData(True)
-            DirectCast(daltaRa.Sampler.Calibration.Instance, daltaRa.Sampler.Calibration).ApplyCalibration = True
+            daltaRa.Sampler.Calibration.Instance.ApplyCalibration = True
             CommandBase.ProcessMode = EnumProcessMode.Verbose
             MoveCommands.Instance.MultiMove(-1000, -1000, -1000, -1000, 0, Speed.Z, footpos, Speed.F, , footpos - goffset, Speed.G, , , , , , , , , 0, , 0, "All", daltaRaSampler.FootMoveMode.CentreOfRotate)
 
@@ -1834,7 +1834,7 @@ Public Class Deck_Calibrate
             End If
         Finally
             daltaRa.Commands.CommandBase.ProcessMode = EnumProcessMode.NonVerbose
-            DirectCast(daltaRa.Sampler.Calibration.Instance, daltaRa.Sampler.Calibration).ApplyCalibration = applycalibApplyCalib
+            daltaRa.Sampler.Calibration.Instance.ApplyCalibration = applycalibApplyCalib
         End Try
     End Sub
 
@@ -2143,7 +2143,7 @@ Public Class Deck_Calibrate
                     st &= "0"
                 End If
             Next
-            DirectCast(daltaRa.Sampler.Calibration.Instance, daltaRa.Sampler.Calibration).SetCalibAxis(st)
+            daltaRa.Sampler.Calibration.Instance.SetCalibAxis(st)
             AxisButtons_Locked(True)
             sender.Refresh()
             Try
@@ -2161,7 +2161,7 @@ Public Class Deck_Calibrate
                     End If
                 End If
                 SysTools.WaitDisplay(Me, False)
-                Dim calRtn As CalibLoad = DirectCast(daltaRa.Sampler.Calibration.Instance, daltaRa.Sampler.Calibration).LoadCalibData()
+                Dim calRtn As CalibLoad = daltaRa.Sampler.Calibration.Instance.LoadCalibData()
                 If calRtn = CalibLoad.Failed Then
                     ResetCalibrateStart(sender)
                     Exit Sub

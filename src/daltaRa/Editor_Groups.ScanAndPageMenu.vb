@@ -156,7 +156,7 @@ Partial Class Editor_Groups
 				End If
 				If Not IsNothing(sPath) And sPath <> String.Empty Then
 					Using srcImage As Image = Image.FromFile(sPath)
-						InstalledRack(Index).BackgroundImage = CType(Images.SetBitmap(srcImage, Declarations.rackColorTransparent), Bitmap)
+						InstalledRack(Index).BackgroundImage = Images.SetBitmap(srcImage, Declarations.rackColorTransparent)
 					End Using
 				End If
 
@@ -279,7 +279,7 @@ Partial Class Editor_Groups
 					AccMarker(accPos).Height = InstalledRack(rackPos).Height
 					' Image.FromFile throws on an empty or missing path. The per-accessory Catch
 					' then skips only this accessory.
-					InstalledRack(rackPos).BackgroundImage = CType(Images.SetBitmap(Image.FromFile(imgAccPath), Declarations.rackColorTransparent), Bitmap)
+					InstalledRack(rackPos).BackgroundImage = Images.SetBitmap(Image.FromFile(imgAccPath), Declarations.rackColorTransparent)
 					InstalledRack(rackPos).Name = imgAccPath
 
 					'Display Left Deck as disabled if the carousel is not included in the picklist
@@ -330,7 +330,7 @@ Partial Class Editor_Groups
 				If DeckDisplay.RackExists(rackIndex, racks) Then
 					loFromRackPos = racks(rackIndex).Position
 					imgAccPath = Acc_Image(racks(rackIndex), Rack_View.Top)
-					InstalledRack(loFromRackPos).BackgroundImage = CType(Images.SetBitmap(Image.FromFile(imgAccPath), Declarations.rackColorTransparent), Bitmap)
+					InstalledRack(loFromRackPos).BackgroundImage = Images.SetBitmap(Image.FromFile(imgAccPath), Declarations.rackColorTransparent)
 					InstalledRack(loFromRackPos).ImageName(0) = daltaRa.Common.ImageInfo.enumGraphicDimmed.Image1
 				End If
 			Next rackIndex
