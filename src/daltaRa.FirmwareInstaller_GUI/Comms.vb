@@ -472,11 +472,14 @@ Public Class Comms
         'This is required to ensure we read the correct response from GCC
         'Discard this response, We only need the next
         response = GetResponse()
-        ' Waits 100 ms between reads while the response is EMPTY_RESPONSE; there is no time limit.
+        ' Waits 100 ms between reads while the response is EMPTY_RESPONSE, for at most 30 seconds,
+        ' so a device that never replies does not hang the installer.
+        Dim st As Stopwatch = New Stopwatch()
+        st.Start()
         Do
             response = GetResponse()
             Thread.Sleep(100)
-        Loop While response.CompletionCode = daltaRaCommon.CompletionCode.EMPTY_RESPONSE
+        Loop While response.CompletionCode = daltaRaCommon.CompletionCode.EMPTY_RESPONSE AndAlso st.ElapsedMilliseconds < 30000
 
     End Sub
 
