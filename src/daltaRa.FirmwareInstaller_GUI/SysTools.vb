@@ -541,15 +541,15 @@ Module SysTools
     End Sub
 
     Public Sub WaitDisplay_2(Owner As Form, STATUS As Boolean, Optional Txt As String = "", Optional AuxTxt As String = "", Optional pos As Point = Nothing, Optional size As Size = Nothing, Optional Bold As Boolean = True)
-        Dim pp As Integer
-        Dim pp2 As Integer
-        Dim ss As Integer
-        Dim ss2 As Integer
+        Dim pp As Integer = pos.X
+        Dim pp2 As Integer = pos.Y
+        Dim ss As Integer = size.Width
+        Dim ss2 As Integer = size.Height
         If STATUS = True Then
             ' Only one wait dialog exists. Calling again while it is shown reuses the same
             ' instance.
             If IsNothing(frmNotes) Then frmNotes = New FrmDialog
-            ' -1 is passed for position and size when these are omitted.
+            ' The given position and size are passed on; -1 is passed for them when omitted.
             If pos = Nothing Then pp = -1 : pp2 = -1
             If size = Nothing Then ss = -1 : ss2 = -1
 

@@ -89,4 +89,15 @@ Public Class FirmwareTests
             Directory.Delete(folder, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub WaitDisplay_ShowsTheWaitMessageAtTheGivenPosition()
+        WaitDisplay_2(Nothing, True, "Update Firmware", "", New Drawing.Point(30, 40), Nothing, True)
+        Try
+            Dim notes As Windows.Forms.Form = GetType(FrmDialog).Assembly.GetType("daltaRa.FirmwareInstaller_GUI.SysTools").GetField("frmNotes", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
+            Assert.Equal(New Drawing.Point(30, 40), notes.Location)
+        Finally
+            WaitDisplay_2(Nothing, False)
+        End Try
+    End Sub
 End Class
