@@ -354,7 +354,8 @@ Again:
                 Next
             End If
         Catch ex As Exception
-
+            FrmDialog.DisplayMessage(String.Format("An error occured while downloading updates: {0}", resource), "OK", Nothing, ex.Message)
+            FrmDialog.ShowDialog()
         End Try
         FilesInstalled.Clear()
         FilesInstalled = Nothing

@@ -97,6 +97,26 @@ Public Class UpdatesManagerTests
         Assert.False(File.Exists(Path.Combine(ToolClassesFolder, "Tool-New.tcls")))
     End Sub
 
+    <Fact>
+    Public Sub DownloadAll_TellsOfADownloadThatFails()
+        ' Listed, but the server has no such file.
+        List(Entry("Tools", "A tool", False, FileEntry("Tool-Missing.tcls", $"http://127.0.0.1:{port}/files/Tool-Missing.tcls", HashOf("missing"))))
+        Update_Module.UpdateType = Update_Module.eUpdateType.All
+        Dim told As String = Nothing
+        Using answer As New Windows.Forms.Timer With {.Interval = 500}
+            AddHandler answer.Tick, Sub()
+                                        Dim dialog As FrmDialog = Windows.Forms.Application.OpenForms.OfType(Of FrmDialog)().FirstOrDefault(Function(f) f.Modal)
+                                        If dialog Is Nothing Then Return
+                                        told = String.Join(vbLf, dialog.Controls.OfType(Of pnl_SimplePanel)().Select(Function(p) p.Text))
+                                        dialog.Close()
+                                    End Sub
+            answer.Start()
+            DownloadFiles_JSON(resource, UpdatesFolder_Available, 2)
+        End Using
+
+        Assert.Contains(resource, told)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         StandIns.Finish(server)
         File.Delete(InstalledList)
