@@ -689,11 +689,12 @@ Public Class but_IndentedRound
         If Me.Enabled = True Then
             TextColUse = Me.ForeColor
             AuxTextColUse = Me.AuxForeColor
+            Me.DefaultFillType = Me.FillType
         Else
             TextColUse = Me._DisabledTextCol
             AuxTextColUse = Me._DisabledAuxTextCol
 
-            ' Disabled painting switches to a solid fill.
+            ' Disabled painting switches to a solid fill; enabled painting takes FillType again.
             Me.DefaultFillType = eFillType.Solid
         End If
         BorderBlend = SetEdgeBlend(Me.SurroundColor)

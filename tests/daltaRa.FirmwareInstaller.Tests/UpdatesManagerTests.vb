@@ -117,6 +117,23 @@ Public Class UpdatesManagerTests
         Assert.Contains(resource, told)
     End Sub
 
+    <Fact>
+    Public Sub IndentedRoundButton_PaintsItsGradientAgainOnceEnabledAfterBeingDisabled()
+        Dim button As New but_IndentedRound With {.FillType = but_IndentedRound.eFillType.GradientLinear}
+        Dim look = Function()
+                       Using shot As New Drawing.Bitmap(button.Width, button.Height)
+                           button.DrawToBitmap(shot, New Drawing.Rectangle(0, 0, button.Width, button.Height))
+                           Return Enumerable.Range(0, shot.Width * shot.Height).Select(Function(i) shot.GetPixel(i Mod shot.Width, i \ shot.Width)).ToArray()
+                       End Using
+                   End Function
+        Dim enabled = look()
+        button.Enabled = False
+        look()
+        button.Enabled = True
+
+        Assert.Equal(enabled, look())
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         StandIns.Finish(server)
         File.Delete(InstalledList)
