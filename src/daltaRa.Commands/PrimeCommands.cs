@@ -55,8 +55,8 @@ namespace daltaRa.Commands
 		}
 
 		/// <summary>
-		/// With GetPrimingStatusOnly, the result is ToolPrimingNotRequired, Success (priming due),
-		/// or ToolPrimingMandatory (reached when no branch returned earlier), and nothing moves.
+		/// With GetPrimingStatusOnly, the result is ToolPrimingNotRequired (also when no branch
+		/// returned earlier) or Success (priming due), and nothing moves.
 		/// </summary>
 		public CompletionCode PrimeController(bool refillingSyringe, wfDeckGroup primeSourceGroup, wfDeckGroup primeToDeckGroup, bool GetPrimingStatusOnly = false, bool extractNeedle = false)
 		{
@@ -154,9 +154,9 @@ namespace daltaRa.Commands
 					break;
 				}
 
-				// Status-only callers falling through here, for example NEVER or AUTO without any
-				// priming due, get ToolPrimingMandatory.
-				if (GetPrimingStatusOnly) return CompletionCode.ToolPrimingMandatory;
+				// Status-only callers falling through here, AUTO without any priming due, get
+				// ToolPrimingNotRequired.
+				if (GetPrimingStatusOnly) return CompletionCode.ToolPrimingNotRequired;
 
 				return code;
 			}

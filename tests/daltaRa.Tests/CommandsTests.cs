@@ -119,5 +119,23 @@ namespace daltaRa.Tests
             Assert.Equal(CompletionCode.ModuleNotResponding, cc);
             Assert.Equal(500, tool.ToolVolume);
         }
+
+        [Fact]
+        public void AnAutoPrimeStatusWithNothingDueSaysNoPrimingIsRequired()
+        {
+            // The tool primed and refilling at the same place, no inter-prime cycles left.
+            CommandBase.ActiveTool = new DbTool { ToolInitPrimed = true, ToolClass = new DbToolClass { ToolType = ToolData.EnumToolType.LH_Syringe } };
+            TaskVariables variables = CommandBase.taskVariables;
+            CommandBase.taskVariables = new TaskVariables { PrimeVolume = 50, PrimeType = "AUTO" };
+            CommandBase.InterPrimeCycles = 0;
+            try
+            {
+                Assert.Equal(CompletionCode.ToolPrimingNotRequired, PrimeCommands.Instance.PrimeController(true, null, null, true));
+            }
+            finally
+            {
+                CommandBase.taskVariables = variables;
+            }
+        }
     }
 }
