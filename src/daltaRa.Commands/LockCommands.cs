@@ -149,9 +149,8 @@ namespace daltaRa.Commands
         return;
       }
       daltaRaSampler.Instance.Check_For_And_Handle_daltaRa_Errors(false);
-      // The caller's process mode is saved here and restored once the lock completes. If a move
-      // throws, the mode is not restored, because the restore sits inside the try rather than in
-      // the finally.
+      // The caller's process mode is saved here and restored in the finally, also when a move
+      // throws.
       EnumProcessMode processMode = ProcessMode;
       CommandBase.ProcessMode = EnumProcessMode.RFID_Scan;
 
@@ -166,13 +165,13 @@ namespace daltaRa.Commands
           sw = new WF_RUN_TIME.eStopWatch("LockSystem()");
           sw.Start();
       }
+      // The caller's calibration setting is saved and restored in the finally, so an exception
+      // does not leave calibration turned off.
+      Boolean calApply = daltaRa.Sampler.Calibration.Instance.ApplyCalibration;
       try
       {
           SysDebugCommandsRaw.enabled = false;
           CommandBase.CanPauseAfterThis(Status.Sys_Mode.Stop); //dont allow pause while locking
-          // The caller's calibration setting is saved and restored after locking. It is not
-          // restored in the finally, so an exception leaves calibration turned off.
-          Boolean calApply = daltaRa.Sampler.Calibration.Instance.ApplyCalibration;
           daltaRa.Sampler.Calibration.Instance.ApplyCalibration = false;
           InitCalibratedPositions();
 
@@ -289,12 +288,12 @@ namespace daltaRa.Commands
           // -13 is the deck position recorded for the locked state. The unlock path records -100
           // instead.
           CommandBase.ActiveTool_DeckPos = -13;
-          CommandBase.ProcessMode = processMode;
-          CommandBase.CanPauseHere();
-          Sampler.Calibration.Instance.ApplyCalibration = calApply;
       }
       finally
       {
+        CommandBase.ProcessMode = processMode;
+        CommandBase.CanPauseHere();
+        Sampler.Calibration.Instance.ApplyCalibration = calApply;
         // sw stays null when the stopwatch was never started. Checking it here stops the finally
         // block from throwing over the real error.
         if (ProcessMode == EnumProcessMode.RFID_Scan && sw != null)

@@ -35,6 +35,8 @@ namespace daltaRa.Tests
             {
                 UseShellExecute = false,
                 RedirectStandardOutput = true,
+                // The deck settings may be typed on its input while it runs.
+                RedirectStandardInput = true,
             };
             m_instrument = Process.Start(start);
             Assert.Contains(link, m_instrument.StandardOutput.ReadLine());
@@ -136,6 +138,21 @@ namespace daltaRa.Tests
             {
                 CommandBase.taskVariables = variables;
             }
+        }
+
+        [Fact]
+        public void ALockThatMeetsTheDeckGivesBackCalibrationModeAndPausing()
+        {
+            // The deck 50 mm under the head: its drop to the pre-pickup Z of 80 mm meets it.
+            m_instrument.StandardInput.WriteLine("surface 50");
+            Assert.StartsWith("deck:", m_instrument.StandardOutput.ReadLine());
+            EnumProcessMode mode = CommandBase.ProcessMode;
+
+            Assert.ThrowsAny<Exception>(() => LockCommands.Instance.LockSystem());
+
+            Assert.True(Calibration.Instance.ApplyCalibration);
+            Assert.Equal(mode, CommandBase.ProcessMode);
+            Assert.Equal(Status.Sys_Mode.SYS_IDLE, Status.SystemMode);
         }
     }
 }
