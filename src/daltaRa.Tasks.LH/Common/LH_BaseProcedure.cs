@@ -380,7 +380,8 @@ namespace daltaRa.Tasks.Common
                             }
                             else
                             {
-                                hr = daltaRa.Commands.DispenseCommands.Instance.Dispense(daltaRa.Common.TaskData.AspDispType.TubeDisp, deckGroup, dispVol, dispFlowrate, pause, n, true, true, true, 0f, true, true);
+                                daltaRa.Common.CompletionCode dispenseCode = daltaRa.Commands.DispenseCommands.Instance.Dispense(daltaRa.Common.TaskData.AspDispType.TubeDisp, deckGroup, dispVol, dispFlowrate, pause, n, true, true, true, 0f, true, true);
+                                if (hr == daltaRa.Common.CompletionCode.OK) hr = dispenseCode;
                             }
                         }
                         else if (dispVol > 0f)
@@ -389,7 +390,8 @@ namespace daltaRa.Tasks.Common
                             // differs from the Variable Dispense call only in the eleventh
                             // argument.
                             daltaRa.Commands.AntiDripCommands.Instance.DispenseAntiDrip(deckGroup);
-                            hr = daltaRa.Commands.DispenseCommands.Instance.Dispense(daltaRa.Common.TaskData.AspDispType.TubeDisp, deckGroup, dispVol, dispFlowrate, pause, n, true, true, true, 0f, false, true);
+                            daltaRa.Common.CompletionCode dispenseCode = daltaRa.Commands.DispenseCommands.Instance.Dispense(daltaRa.Common.TaskData.AspDispType.TubeDisp, deckGroup, dispVol, dispFlowrate, pause, n, true, true, true, 0f, false, true);
+                            if (hr == daltaRa.Common.CompletionCode.OK) hr = dispenseCode;
                         }
 
                         // ObjCompleted and the run timers count every pass, including tubes
@@ -403,9 +405,10 @@ namespace daltaRa.Tasks.Common
                         }
 
                         daltaRa.Commands.TubeCommands.Instance.DisconnectFromObject(deckGroup);
-                        // hr is overwritten by the tube-close result, so a failed dispense code
-                        // above is not what this method returns unless that close also reports it.
-                        hr = daltaRa.Commands.TubeCommands.Instance.CLoseEppendorfTube(task.OutputDeckGroup);
+                        // A result is kept only while hr is still OK, so the first failed dispense
+                        // or tube close, not a later success, is what this method returns.
+                        daltaRa.Common.CompletionCode closeCode = daltaRa.Commands.TubeCommands.Instance.CLoseEppendorfTube(task.OutputDeckGroup);
+                        if (hr == daltaRa.Common.CompletionCode.OK) hr = closeCode;
 
                         if (daltaRa.Common.TaskData.mixType == "Vortex Mix" && daltaRa.Common.TaskData.mixMethod.ToUpper() == "EACH DISPENSE")
                         {
