@@ -122,10 +122,10 @@ namespace daltaRa.Tasks.SPE_Base
 
         public override void SetUpTaskSpecificVars()
         {
-            // "0000" means no aspirate subtool, which fits the AspiratesOnly type being set here.
+            // "0000" means no aspirate subtool: air is drawn, as in the spSPE air-dry task.
             this.SubtoolClassID_Aspirate = "0000";  // not aspirating in AIR-DRY procedure
             this.SubtoolClassID_Dispense = "0801";// TASK_ID_SPE_MICRO_CARTRIDGE_BIDIRECTIONAL;
-            this.AspirateDispenseType = TaskData.AspDispType.AspiratesOnly;
+            this.AspirateDispenseType = TaskData.AspDispType.FromAir;
         }
 
         public override TaskCompletion Validate()
