@@ -395,9 +395,9 @@ Partial Public Class Deck_Accessories
                 ScanAccessoriesCommands.Instance.StartAccessoryScan(20.0F, 145.0F, 50.0F)
             Finally
                 RemoveHandler wfGraphicRouter.Commands, AddressOf OnGraphicCommand
+                CommandBase.ProcessMode = pm
             End Try
             If dialogMessage.StartsWith("SCAN.ABORTED") Then Exit Sub
-            CommandBase.ProcessMode = pm
         Catch ex As Exception
             PresentationLayer.Debug.DebugHelper.WriteDebugError(ex)
         Finally
@@ -472,7 +472,7 @@ Partial Public Class Deck_Accessories
         ' on the button.
         If dialogMessage <> "" And dialogMessage <> msg Then
             sender.AuxText = dialogMessage
-            Dim setting As DbSetting = rep.GetSingle(Owner.Tag.ToString)
+            Dim setting As DbSetting = rep.GetSingle(sender.Tag.ToString)
             setting.Value = dialogMessage
             rep.SaveChanges()
             setting = Nothing
