@@ -449,8 +449,9 @@ Public Class Deck_Configure
     End Sub
 
     ''' <summary>
-    ''' Rebuilds all available-rack controls from gRackClasses, restores saved favourites and shows
-    ''' the list. An error while setting up one class skips only that class.
+    ''' Rebuilds the available-rack controls from gRackClasses, of the classes whose name holds
+    ''' textFilter (all when it is empty), restores saved favourites and shows the list. An error
+    ''' while setting up one class skips only that class.
     ''' </summary>
     Private Sub LoadAvailableRacks(Optional ByVal textFilter As String = "")
         Dim DeckPos As Integer = 0
@@ -523,7 +524,8 @@ Public Class Deck_Configure
             For RackClassPos As Integer = 0 To gRackClasses.Count - 1
 
                 If Not gRackClasses(RackClassPos).Zones.Contains("D") OrElse _
-                   Not gRackClasses(RackClassPos).IsVisible Then
+                   Not gRackClasses(RackClassPos).IsVisible OrElse _
+                   gRackClasses(RackClassPos).Name.IndexOf(textFilter, StringComparison.OrdinalIgnoreCase) < 0 Then
                     RackPos = RackPos + 1
                     Continue For
                 End If
