@@ -256,8 +256,8 @@ Public Module MC_7716
       .Tag = "ASP"
       .Visible = True
       .Enabled = init
-      ' Function buttons go to ButClick_Func, which sends the command at once without locking the
-      ' other controls.
+      ' Function buttons go to ButClick_Func, which asks for the reservoir, then sends the command
+      ' without locking the other controls.
       RemoveHandler .ButCLick, AddressOf ButClick_Func
       AddHandler .ButCLick, AddressOf ButClick_Func
     End With
@@ -346,6 +346,11 @@ Public Module MC_7716
   ''' Each command uses the volume, flowrates, pauses and port currently held in the module fields.
   ''' </summary>
   Private Sub ButClick_Func(ByVal sender As but_SimpleButton, ByVal e As System.EventArgs)
+    'Volume Guard
+    FrmDialog.DisplayMessage("Carefully remove the probe dispenser from its holder and place/hold it in a suitable reservoir with sufficient available volume", "Cancel|OK")
+    FrmDialog.ShowDialog()
+    If Msg.dialogReply = Windows.Forms.DialogResult.Cancel Then Exit Sub
+
     Select Case CStr(sender.Tag)
       Case "ASP"
         Dim tempAspType As TaskData.AspDispType = TaskData.AspDispType.XT_PrimeRoute
