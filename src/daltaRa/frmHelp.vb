@@ -274,8 +274,10 @@ Public Class frmHelp
                     LoadHTMLHelp(helpID, topic, helpData)
                 End If
             Else
-                ' Also reached when the record holds no data. The empty string makes LoadRTFHelp
-                ' load "Not Available.rtf" from the help folder instead of DB text.
+                ' With no record, the Not Available record's text is shown. Also reached when the
+                ' record holds no data. The empty string makes LoadRTFHelp load "Not Available.rtf"
+                ' from the help folder instead of DB text.
+                If IsNothing(helpRecord) Then helpRecord = Data.HelpData.UofW.Help.GetSingle(HELP_NOT_AVAILABLE)
                 Dim helpData As String = System.Text.Encoding.ASCII.GetString(helpRecord.HelpData)
                 LoadRTFHelp(HELP_NOT_AVAILABLE, topic, helpData)
             End If
