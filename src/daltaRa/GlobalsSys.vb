@@ -265,7 +265,7 @@ Module SystemSettings
         Speed.FZ = SD.GetSingle("Speed_Move_FZ").SingleValue
 
         If IsNothing(SD.GetSingle("UPWFormat")) Then
-            SD.GetSingle("UPWFormat").Value = "8-aA0@"
+            SD.Add(New Database.DbSetting With {.SettingID = "UPWFormat", .Category = "User Accounts / 21 CFR Part 11", .EditType = "ReadOnly", .Name = "UPWFormat", .Value = "8-aA0@"})
         End If
         ' An audit entry is written on every call, even when no value changed.
         AuditTrailsModel.ReportAction("Save Record", "Settings", EnumAuditEventLabel.SETTINGS_SAVED.ToString)
