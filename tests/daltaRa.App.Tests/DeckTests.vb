@@ -200,10 +200,57 @@ Public Class DeckTests
     End Sub
 
     ''' <summary>
-    ''' Opens Resources > Accessories as Main opens it and, once shown, presses Scan, then Accept
-    ''' (which closes it), answering each dialog with OK; gives the time Accept took.
+    ''' Resources > Accessories: a scan stopped (AbortScan) once it finds the accessory in the area
+    ''' gives back the process mode it was started in.
     ''' </summary>
-    Private Shared Function ScanAndAccept(messages As List(Of String), instrument As Process) As TimeSpan
+    <Fact>
+    Public Sub AnAbortedAccessoryScanGivesBackTheProcessMode()
+        Dim abort As EventHandler(Of wfGraphicEventArgs) =
+            Sub(sender, e)
+                If e.GraphicMessageID = EnumGraphicCommandID.ptlUpdateAccessoryDisplay Then ScanAccessoriesCommands.Instance.AbortScan()
+            End Sub
+        Dim mode As EnumProcessMode = CommandBase.ProcessMode
+        CommandBase.ProcessMode = EnumProcessMode.EditWorkflow
+        AddHandler wfGraphicRouter.Commands, abort
+        Try
+            ScanAndAccept(New List(Of String), StartInstrument("--accessory 2=7505"), False)
+            Assert.Equal(EnumProcessMode.EditWorkflow, CommandBase.ProcessMode)
+        Finally
+            RemoveHandler wfGraphicRouter.Commands, abort
+            CommandBase.ProcessMode = mode
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The deck group editor's rack layout (Deck_Configure): Search lists only the rack classes
+    ''' whose name holds the text entered.
+    ''' </summary>
+    <Fact>
+    Public Sub ARackSearchListsOnlyTheClassesWhoseNameHoldsTheText()
+        ' The rack classes as the program's start reads them (Scanner.CreateRackClassData).
+        Declarations.gRackClasses = SysData.UofW.RackClasses.GetAll().ToList()
+        ' The workflow's deck, empty (its 16 mats, as Scanner.UpdateWFRacks makes it).
+        daltaRa.Database.DeckData.gWFRacks = Enumerable.Range(0, 16).Select(Function(i) New daltaRa.Database.DbRack()).ToList()
+        Dim instrument As Process = StartInstrument("")
+        Try
+            Using page As New daltaRa.Deck_Configure()
+                page.Loadform(New Form())
+                page.ReloadHorizontalRackList("vortex")
+                Dim listed = CType(GetField(page, "lblAvailableRack"), Label()).Where(Function(l) l IsNot Nothing).Select(Function(l) l.Text).ToList()
+                Assert.NotEmpty(listed)
+                Assert.All(listed, Sub(name) Assert.Contains("Vortex", name))
+            End Using
+        Finally
+            RunTests.StopInstrument(instrument)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Opens Resources > Accessories as Main opens it and, once shown, presses Scan, then Accept
+    ''' (which closes it; with thenAccept False, Back), answering each dialog with OK; gives the time
+    ''' Accept took.
+    ''' </summary>
+    Private Shared Function ScanAndAccept(messages As List(Of String), instrument As Process, Optional thenAccept As Boolean = True) As TimeSpan
         Dim answer As Timer = Answering(messages)
         Dim accept As New Stopwatch()
         answer.Start()
@@ -223,6 +270,10 @@ Public Class DeckTests
                 Sub() page.BeginInvoke(New MethodInvoker(
                     Sub()
                         page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Scan"}, EventArgs.Empty)
+                        If Not thenAccept Then
+                            page.Back_Click(page.but_back_new, EventArgs.Empty)
+                            Return
+                        End If
                         accept.Start()
                         page.PageMenu_Click_New(New daltaRa.but_SimpleButton With {.Tag = "Accept"}, EventArgs.Empty)
                         accept.Stop()

@@ -102,6 +102,45 @@ Public Class HeaderAndSettingsTests
     End Sub
 
     ''' <summary>
+    ''' Saving the settings on a database made without the password format setting (UPWFormat)
+    ''' adds it, with the default format.
+    ''' </summary>
+    <Fact>
+    Public Sub SavingTheSettingsAddsAMissingPasswordFormat()
+        Dim settings As DbSettingRepository = SysData.UofW.Settings
+        Dim format As DbSetting = settings.GetSingle("UPWFormat")
+        Dim saved As New DbSetting()
+        For Each column As PropertyInfo In GetType(DbSetting).GetProperties().Where(Function(p) p.IsDefined(GetType(System.Data.Linq.Mapping.ColumnAttribute), True))
+            column.SetValue(saved, column.GetValue(format))
+        Next
+        settings.Delete(format)
+        settings.SaveChanges()
+        Try
+            GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.SystemSettings").GetMethod("UpdateCommonSettings").Invoke(Nothing, Nothing)
+            Assert.Equal("8-aA0@", settings.GetSingle("UPWFormat").Value)
+        Finally
+            If settings.GetSingle("UPWFormat") IsNot Nothing Then settings.Delete(settings.GetSingle("UPWFormat"))
+            settings.SaveChanges()
+            settings.Add(saved)
+            settings.SaveChanges()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Help for a topic the help database does not hold, asked while the help form's current
+    ''' page is one it does not hold either (as Home leaves it, "Menu"), shows the Not Available
+    ''' page.
+    ''' </summary>
+    <Fact>
+    Public Sub HelpOnATopicNotHeldShowsTheNotAvailablePage()
+        Using help As New daltaRa.frmHelp()
+            SetField(help, "CurrentHelpName", "Menu")
+            help.LoadForm("No Such Topic")
+            Assert.Contains("Information on the above subject is not available", CType(GetField(help, "mRtfDialog"), RichTextBox).Text)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The rows the settings list holds (the module EditorSettings keeps them).
     ''' </summary>
     Private Shared Function SettingsRows() As List(Of daltaRa.but_ListButton)

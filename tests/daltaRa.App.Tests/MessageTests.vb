@@ -50,4 +50,22 @@ Public Class MessageTests
         press.Dispose()
         Assert.Same(ok, pressed)
     End Sub
+
+    ''' <summary>
+    ''' The probe dispenser's Aspirate (the manual controls of accessory 7716) first asks for the
+    ''' dispenser to be held in a reservoir; Cancel there sends nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub AspirateOfTheProbeDispenserFirstAsksForTheReservoir()
+        Dim shown As String = Nothing
+        Dim cancel As Windows.Forms.Timer = WhenOpen(Of daltaRa.FrmDialog)(Sub(dialog)
+                                                                              shown = AllText(dialog)
+                                                                              daltaRa.Common.Msg.dialogReply = Windows.Forms.DialogResult.Cancel
+                                                                              dialog.Close()
+                                                                          End Sub)
+        Dim aspirate As New daltaRa.but_SimpleButton With {.Tag = "ASP"}
+        GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.MC_7716").GetMethod("ButClick_Func", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {aspirate, EventArgs.Empty})
+        cancel.Dispose()
+        Assert.Contains("reservoir", shown)
+    End Sub
 End Class
