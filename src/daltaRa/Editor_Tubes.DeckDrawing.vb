@@ -332,7 +332,7 @@ Partial Public Class Editor_Tubes
             ' unscaled values.
             .Size = New Size(yy * ScaleFactor, .Parent.Height * ScaleFactor)
 
-            .Location = New Point(MyXPos, sn(0))
+            .Location = New Point(sn(0), sn(0))
             .BringToFront()
 
             StartWidth = yy

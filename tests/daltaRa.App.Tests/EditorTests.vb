@@ -186,6 +186,37 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' The Tube Editor of a group of vial racks at deck positions 1-9, more mats than its deck
+    ''' frame shows: the deck starts at its first mat, at the frame's left edge.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTubeEditorsWideDeckStartsAtItsFirstMat()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample")
+        PlaceVialRacks()
+        For position As Integer = 3 To 8
+            Dim rack As daltaRa.Database.DbRack = daltaRa.Database.DeckData.gWFRacks(position)
+            rack.Position = position
+            rack.ClassID = "0010"
+            rack.IsInstalled = True
+            rack.RackClass = SysData.UofW.RackClasses.GetSingle("0010")
+        Next
+        Dim left As Integer = -1
+        SetDeckGroup(editor, 0, EnumGroupType.Input,
+            Sub(ge)
+                For position As Integer = 0 To 8
+                    Invoke(ge, "RackSelect", position)
+                Next
+                WhenOpen(Of daltaRa.Editor_Tubes)(Sub(te)
+                                                      left = CType(GetField(te, "backpanel"), daltaRa.pnl_SimplePanel).Left
+                                                      te.Close()
+                                                  End Sub)
+                Invoke(ge, "Do_EditTubes", True)
+            End Sub)
+        editor.Dispose()
+        Assert.Equal(0, left)
+    End Sub
+
+    ''' <summary>
     ''' Workflow > Open of a shipped workflow with a vortex mixer and a temperature controller in
     ''' the accessories area (as Resources > Accessories' Accept saves them): the load turns each
     ''' into a rack of its class, and the editor opens with the workflow.
