@@ -595,8 +595,9 @@ Partial Public Class Editor_Tubes
                 .Font = eFont.Font("Arial", sn(10.0F), FontStyle.Regular)
                 .Text = SetUnitText()
                 .AuthTask = EnumPermission.Recipe_WriteVolumes
-                ' Unlike ButSameVol, this handler and the arrow handlers are added on every call,
-                ' including when the control is reused.
+                ' This handler and the arrow handlers are removed before being added, so a
+                ' reused control keeps one of each.
+                RemoveHandler .ButCLick, AddressOf ChangeUnits
                 AddHandler .ButCLick, AddressOf ChangeUnits
             End With
 
@@ -687,6 +688,7 @@ Partial Public Class Editor_Tubes
                 ' midpoint, leaving a 40-unit gap between them.
                 .Top = (VolScrollHolder.Top + (VolScrollHolder.Height / 2)) - .Height - sn(20)
                 .AuthTask = EnumPermission.None
+                RemoveHandler .ButCLick, AddressOf UpArrow_Click
                 AddHandler .ButCLick, AddressOf UpArrow_Click
             End With
 
@@ -702,6 +704,7 @@ Partial Public Class Editor_Tubes
                 .Left = volEditor.Width - .Width - sn(5)
                 .Top = (VolScrollHolder.Top + (VolScrollHolder.Height / 2)) + sn(20)
                 .AuthTask = EnumPermission.None
+                RemoveHandler .ButCLick, AddressOf DWNArrow_Click
                 AddHandler .ButCLick, AddressOf DWNArrow_Click
             End With
 

@@ -217,6 +217,33 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' The Tube Editor drawn again (LoadForm a second time on the same editor): each press of its
+    ''' units button changes the units once, mL to µL and back.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTubeEditorDrawnAgainChangesItsUnitsOncePerPress()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample")
+        PlaceVialRacks()
+        Dim shown As New List(Of String)
+        SetDeckGroup(editor, 0, EnumGroupType.Input,
+            Sub(ge)
+                Invoke(ge, "RackSelect", 0)
+                WhenOpen(Of daltaRa.Editor_Tubes)(Sub(te)
+                                                      te.LoadForm(ge, CType(GetField(ge, "group_data"), daltaRa.Declarations.Deck_Data), daltaRa.Declarations.SelectedGroup)
+                                                      Dim units = CType(GetField(te, "butVolUnits"), daltaRa.but_SimpleButton)
+                                                      For time As Integer = 1 To 2
+                                                          Press(units)
+                                                          shown.Add(units.Text)
+                                                      Next
+                                                      te.Close()
+                                                  End Sub)
+                Invoke(ge, "Do_EditTubes", True)
+            End Sub)
+        editor.Dispose()
+        Assert.Equal({" µL", " mL"}, shown)
+    End Sub
+
+    ''' <summary>
     ''' Workflow > Open of a shipped workflow with a vortex mixer and a temperature controller in
     ''' the accessories area (as Resources > Accessories' Accept saves them): the load turns each
     ''' into a rack of its class, and the editor opens with the workflow.
