@@ -472,7 +472,7 @@ Partial Public Class Editor_Tubes
         Next
         r = 0
 
-        For i = endrack To startrack Step -1
+        For i = endrack To startrack
 
 
             If DeckDisplay.RackExists(i, _EdRacks) Then
