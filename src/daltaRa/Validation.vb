@@ -1076,7 +1076,7 @@ Public Module Validation
                         End If
                     End If
                 End If
-            Loop While Batch < -1
+            Loop While Batch < EditWorkFlow.TaskGroups(Group).Tasks.Count - 1
         Next
         ' Racks from every task's output, input and aux groups are recorded, whether or not the
         ' task uses a vortex mixer.

@@ -173,6 +173,32 @@ Partial Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' The Errors page of a workflow of two Vortex Mix tasks, the first on a 2 Pin mixer at deck
+    ''' position 4, the second on a 4 Pin mixer at deck position 14, where it would need deck
+    ''' positions 14 to 17: the second mixer's place is listed.
+    ''' </summary>
+    <Fact>
+    Public Sub ASecondVortexMixHasItsMixerPlaceChecked()
+        Dim name As String = "Two vortex mixes " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.EditorTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        File.WriteAllText(Path.Combine(folder, name & ".xml"),
+            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+            "<Racks>" & String.Concat({3, 13}.Select(Function(r) String.Format("<Rack ObjHeight=""40"" Index=""{0}"" ClassID=""0030"" Position=""{0}"" SetVolume=""2000"" />", r))) & "</Racks><DeckGroups>" &
+            String.Concat({3, 13}.Select(Function(r, g) String.Format("<DeckGroup GroupNo=""{0}"" ObjType=""TUBE"" StartPos=""0"" EndPos=""23"" StartRack=""{1}"" EndRack=""{1}"" RecordBarcodes=""False"" ObjCapped=""Yes"" ObjCount=""24"" Description="""" Name="""" NeedleToBaseOffset=""-1"" EnableVolumeValidation=""Enabled""><Objects /></DeckGroup>", g + 1, r))) &
+            "</DeckGroups><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Separate""><Tasks>" &
+            String.Concat({"2 Pin", "4 Pin"}.Select(Function(pins, t) String.Format("<Task TaskID=""TKD016"" Name=""Vortex Mix"" GroupNo=""0"" TaskNo=""{0}"" InputGroupIndex=""-3"" AuxGroupIndex=""-3"" OutputGroupIndex=""{1}""><Variables><Variable Name=""MIX_TYPE"" Value=""{2}"" /></Variables></Task>", t, t + 1, pins))) &
+            "</Tasks></TaskGroup></TaskGroups></Workflow>")
+        Call New daltaRa.BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Directory.Delete(folder, True)
+
+        Dim editor As New daltaRa.Editor_Workflow()
+        editor.LoadForm(name)
+        editor.Show()
+        Assert.Contains("Vortex mixers cannot be installed at deck position 14", ErrorsListed(editor))
+    End Sub
+
+    ''' <summary>
     ''' The editor's Validate with the instrument stand-in connected (Validate reads its
     ''' calibration); the editor is closed after.
     ''' </summary>
