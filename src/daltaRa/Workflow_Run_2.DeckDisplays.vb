@@ -706,7 +706,7 @@ Partial Class Workflow_Run_2
         If AccDeckPos > 15 And AccDeckPos < 22 Then
             AccDeckPos = AccDeckPos - 15
             HideAcc()
-            For I As Integer = 0 To 5
+            For I As Integer = 0 To 6
                 If IsNothing(FrontViewAccs(I)) = False Then
                     If I = AccDeckPos Then
                         FrontViewAccs(I).Visible = True
@@ -726,7 +726,7 @@ Partial Class Workflow_Run_2
     End Sub
 
     Private Sub HideAcc()
-        For i As Integer = 0 To 5
+        For i As Integer = 0 To 6
 
             If IsNothing(FrontViewAccs(i)) = False Then
 

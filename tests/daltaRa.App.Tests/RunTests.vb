@@ -167,4 +167,22 @@ Public Class RunTests
         screen.Dispose()
         Assert.Equal({"5.00 min ", "5.00 min "}, texts)
     End Sub
+
+    ''' <summary>
+    ''' The run screen's front view of the accessories at deck positions 17 and 22 (indices 16 and
+    ''' 21): the one at 22 shows while a task uses it, and hides when the one at 17 shows.
+    ''' </summary>
+    <Fact>
+    Public Sub TheAccessoryAtDeckPosition22ShowsWhileInUse()
+        Dim screen As New daltaRa.Workflow_Run_2()
+        screen.FrontViewWashStation = New daltaRa.pnl_SimplePanel
+        screen.FrontViewAccs(1) = New daltaRa.pnl_SimplePanel With {.Visible = False}
+        screen.FrontViewAccs(6) = New daltaRa.pnl_SimplePanel With {.Visible = False}
+        screen.ShowAcc(21)
+        Dim shown As Boolean = screen.FrontViewAccs(6).Visible
+        screen.ShowAcc(16)
+        Dim hidden As Boolean = Not screen.FrontViewAccs(6).Visible
+        screen.Dispose()
+        Assert.Equal({True, True}, {shown, hidden})
+    End Sub
 End Class
