@@ -797,8 +797,8 @@ namespace priveTor
             try
             {
                 string scriptContentPermissions = "@echo on\n" +
-                    "C:\\daltaRa\\subinacl.exe /subdirectories C:\\ProgramData\\daltaRa\\* /grant=Users=F >NUL\n" +
-                    "C:\\daltaRa\\subinacl.exe /subdirectories \"C:\\Program Files (x86)\\daltaRa\\Updates\\*\" /grant=Users=F >NUL\n" +
+                    "C:\\daltaRa\\subinacl.exe /subdirectories C:\\ProgramData\\daltaRa\\* /grant=Users=C >NUL\n" +
+                    "C:\\daltaRa\\subinacl.exe /subdirectories \"C:\\Program Files (x86)\\daltaRa\\Updates\\*\" /grant=Users=RX >NUL\n" +
                     "@echo off\n" +
                     "ECHO SET PERMISSIONS COMPLETE\n" +
                     "PING localhost -n 2 > NUL\n" +

@@ -211,5 +211,28 @@ namespace daltaRa.Tests
                 File.Delete("ui.bat");
             }
         }
+
+        [Fact]
+        public void RestoreGivesOrdinaryUsersNoFullControlOfTheProgramsFolders()
+        {
+            // The unzipped backup the tool is started with, as in the restore above.
+            foreach (string file in new[] { Path.Combine("DALTARA", "daltaRaApp.exe.manifest"), Path.Combine("DATA", "Data.txt"), Path.Combine("INSTALLER", "setup.exe"), Path.Combine("INSTALLER", "Setup.msi") })
+                Write(Path.Combine(m_root, file), "");
+            using (var form = new priveTor.MainForm(new[] { m_root, "false" }))
+            {
+                try
+                {
+                    // The script it writes where it runs; running it needs Windows, which fails here.
+                    Assert.ThrowsAny<Exception>(() => Call(form, "SetPermissions"));
+                    string script = File.ReadAllText("perm.bat");
+                    Assert.Contains("/grant=Users=", script);
+                    Assert.DoesNotContain("/grant=Users=F", script);
+                }
+                finally
+                {
+                    File.Delete("perm.bat");
+                }
+            }
+        }
     }
 }
