@@ -5,6 +5,7 @@ using System.Linq;
 using System.Text;
 using System.Threading;
 using System.Xml;
+using daltaRa.BusinessLayer.AuditTrails;
 using daltaRa.BusinessLayer.Debug;
 using daltaRa.BusinessLayer.Import;
 using daltaRa.BusinessLayer.WorkflowReports;
@@ -281,6 +282,32 @@ namespace daltaRa.Tests
             Assert.True(record.EndTime > 0);
             var events = new WorkflowReportsService().GetWorkflowReportEvents(record.WorkflowRunID).ToList();
             Assert.Contains(events, e => e.TaskName == "IO Control" && e.TaskProcedureAction == TaskProcedureAction.SendRelaySignal);
+        }
+
+        [Fact]
+        public void ARunLogsItsOwnStartAndCompletionInTheAuditTrail()
+        {
+            ConnectInstrument();
+            wfWorkflow workflow = SaveAndLoad("Audit IO", Relay(1));
+            using (var run = new WorkflowRunViewController(SysData.DataContext))
+            using (var ended = new ManualResetEventSlim())
+            {
+                run.RunStateChanged += (sender, e) =>
+                {
+                    if (run.State != EnumRunState.Starting) ended.Set();
+                };
+                // As the run screen leaves it after an earlier run that was aborted.
+                run.CompletionMessage = "[ABORTED] Workflow stopped by the user";
+                run.Workflow = workflow;
+                run.Start(EnumProcessMode.RUN);
+                Assert.True(ended.Wait(TimeSpan.FromMinutes(2)));
+                Assert.True(run.State == EnumRunState.Completed, run.State + ": " + run.CompletionMessage);
+            }
+
+            var audits = new AuditTrailsService().GetAllAudits().Where(a => a.ElectronicRecord == "Audit IO").Select(a => a.Description).ToList();
+            Assert.Contains("Audit Starting Workflow: Audit IO", audits);
+            Assert.Contains("Audit Workflow Complete: Audit IO", audits);
+            Assert.DoesNotContain("Audit Workflow Stopped: Audit IO", audits);
         }
     
         [Fact]

@@ -297,9 +297,9 @@ namespace daltaRa.Presentation.Views
 
         public void Start(EnumProcessMode mode)
         {
-            OutputCurrentVoltageToTextFile();
-
             m_processMode = mode;
+
+            OutputCurrentVoltageToTextFile();
 
             // Are we the right mode?
             if (mode == EnumProcessMode.RUN && m_workflow.HasErrors)
@@ -576,8 +576,8 @@ namespace daltaRa.Presentation.Views
                 return;
             }
 
-            // Reads m_completionMessage before e.Text replaces it below.
-            OutputCurrentVoltageToTextFile("End", m_completionMessage.Contains("[ABORTED") ? true : false);
+            // Reads this run's own message, e.Text, which replaces m_completionMessage below.
+            OutputCurrentVoltageToTextFile("End", e.Text.Contains("[ABORTED") ? true : false);
 
             m_completionMessage = e.Text;
 
