@@ -191,6 +191,9 @@ Public Class EditorTests
     ''' </summary>
     <Fact>
     Public Sub TheTubeEditorsWideDeckStartsAtItsFirstMat()
+        ' The group editor that an earlier editor left, drawn for fewer racks (closing a workflow
+        ' editor disposes it, as its FormClosing does).
+        CType(GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.GlobalForms").GetField("ge").GetValue(Nothing), Form)?.Dispose()
         Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Aliquot Sample")
         PlaceVialRacks()
         For position As Integer = 3 To 8
