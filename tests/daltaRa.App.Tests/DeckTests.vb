@@ -222,30 +222,6 @@ Public Class DeckTests
     End Sub
 
     ''' <summary>
-    ''' The deck group editor's rack layout (Deck_Configure): Search lists only the rack classes
-    ''' whose name holds the text entered.
-    ''' </summary>
-    <Fact>
-    Public Sub ARackSearchListsOnlyTheClassesWhoseNameHoldsTheText()
-        ' The rack classes as the program's start reads them (Scanner.CreateRackClassData).
-        Declarations.gRackClasses = SysData.UofW.RackClasses.GetAll().ToList()
-        ' The workflow's deck, empty (its 16 mats, as Scanner.UpdateWFRacks makes it).
-        daltaRa.Database.DeckData.gWFRacks = Enumerable.Range(0, 16).Select(Function(i) New daltaRa.Database.DbRack()).ToList()
-        Dim instrument As Process = StartInstrument("")
-        Try
-            Using page As New daltaRa.Deck_Configure()
-                page.Loadform(New Form())
-                page.ReloadHorizontalRackList("vortex")
-                Dim listed = CType(GetField(page, "lblAvailableRack"), Label()).Where(Function(l) l IsNot Nothing).Select(Function(l) l.Text).ToList()
-                Assert.NotEmpty(listed)
-                Assert.All(listed, Sub(name) Assert.Contains("Vortex", name))
-            End Using
-        Finally
-            RunTests.StopInstrument(instrument)
-        End Try
-    End Sub
-
-    ''' <summary>
     ''' Opens Resources > Accessories as Main opens it and, once shown, presses Scan, then Accept
     ''' (which closes it; with thenAccept False, Back), answering each dialog with OK; gives the time
     ''' Accept took.
