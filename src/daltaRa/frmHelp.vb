@@ -1410,6 +1410,12 @@ Public Class frmHelp
             'print routine
             With New Drawing.Printing.PrintDocument
                 PrintDialog1.PrinterSettings = .PrinterSettings
+                ' Each page draws the help text from the first character the last page left out.
+                Dim charFrom As Integer = 0
+                AddHandler .PrintPage, Sub(s As Object, pe As Drawing.Printing.PrintPageEventArgs)
+                                           charFrom = mRtfDialog.Print(charFrom, mRtfDialog.TextLength, pe)
+                                           pe.HasMorePages = charFrom < mRtfDialog.TextLength
+                                       End Sub
 
                 If Not PrintDialog1.ShowDialog = Windows.Forms.DialogResult.Cancel Then
                     .DocumentName = HelpID
