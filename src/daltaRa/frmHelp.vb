@@ -1194,8 +1194,8 @@ Public Class frmHelp
     End Sub
     Private Sub SetArrows()
         ' Scrolling works by moving the whole control up inside HelpScroller, so Top is 0 at the
-        ' start and negative further down.
-        If mRtfDialog.Top >= 0 Then
+        ' start and negative further down. An HTML page has no RTF control: both stay disabled.
+        If IsNothing(mRtfDialog) OrElse mRtfDialog.Top >= 0 Then
             UpArrow.Enabled = False
         Else
             UpArrow.Enabled = True
@@ -1203,7 +1203,7 @@ Public Class frmHelp
 
         ' Down stays enabled while text is still hidden below. E.g. height 1000, viewport 400: Top
         ' -500 enables it, Top -600 disables it.
-        If Math.Abs(mRtfDialog.Top) < ((mRtfDialog.Height - HelpScroller.Height)) Then
+        If Not IsNothing(mRtfDialog) AndAlso Math.Abs(mRtfDialog.Top) < ((mRtfDialog.Height - HelpScroller.Height)) Then
             dwnArrow.Enabled = True
         Else
             dwnArrow.Enabled = False
@@ -1242,6 +1242,8 @@ Public Class frmHelp
         ' RichTextBox.ZoomFactor must lie strictly between 1/64 and 64, so a zero setting, e.g. an
         ' unset user value, would throw.
         If ZoomSetting = 0 Then ZoomSetting = 1 'Prevent possible load error
+        ' An HTML page has no RTF control to zoom.
+        If IsNothing(mRtfDialog) Then Exit Sub
 
         'ensure that zoom does not allow paste below bottom of screen
         mRtfDialog.ZoomFactor = ZoomSetting
@@ -1254,8 +1256,9 @@ Public Class frmHelp
 
     Private Sub SetZoombuts()
         ' Limits are 0.7 and 2.0, matching the clamp in Dialog_ContentsResized. Three "_" clicks
-        ' from 1.0 reach 0.7 and disable the minus button.
-        If mRtfDialog.ZoomFactor = 1.0 Then
+        ' from 1.0 reach 0.7 and disable the minus button. An HTML page, with no RTF control,
+        ' disables all three.
+        If IsNothing(mRtfDialog) OrElse mRtfDialog.ZoomFactor = 1.0 Then
             ButZoom(1).Enabled = False
             ButZoom(1).HLState = False
             ButZoom(1).Refresh()
@@ -1264,7 +1267,7 @@ Public Class frmHelp
             ButZoom(1).Refresh()
         End If
 
-        If mRtfDialog.ZoomFactor <= 0.7 Then
+        If IsNothing(mRtfDialog) OrElse mRtfDialog.ZoomFactor <= 0.7 Then
             ButZoom(2).Enabled = False
             ButZoom(2).HLState = False
             ButZoom(2).Refresh()
@@ -1273,7 +1276,7 @@ Public Class frmHelp
             ButZoom(2).Refresh()
         End If
 
-        If mRtfDialog.ZoomFactor >= 2.0 Then
+        If IsNothing(mRtfDialog) OrElse mRtfDialog.ZoomFactor >= 2.0 Then
             ButZoom(0).Enabled = False
             ButZoom(0).HLState = False
             ButZoom(0).Refresh()

@@ -141,6 +141,25 @@ Public Class HeaderAndSettingsTests
     End Sub
 
     ''' <summary>
+    ''' An HTML help page is shown in a web page, not in the RTF page the zoom buttons zoom: they
+    ''' can't be pressed on it.
+    ''' </summary>
+    <Fact>
+    Public Sub AnHtmlHelpPageCannotBeZoomed()
+        HelpData.UofW.Help.Add(New DbHelp With {.HelpKey = "HTML Page", .HelpData = System.Text.Encoding.ASCII.GetBytes("<HTML><body>An HTML help page</body></HTML>")})
+        HelpData.UofW.Help.SaveChanges()
+        Try
+            Using help As New daltaRa.frmHelp()
+                help.LoadForm("HTML Page")
+                Assert.All(CType(GetField(help, "ButZoom"), daltaRa.but_SimpleButton()), Sub(zoom) Assert.False(zoom.Enabled))
+            End Using
+        Finally
+            HelpData.UofW.Help.Delete("HTML Page")
+            HelpData.UofW.Help.SaveChanges()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' The rows the settings list holds (the module EditorSettings keeps them).
     ''' </summary>
     Private Shared Function SettingsRows() As List(Of daltaRa.but_ListButton)
