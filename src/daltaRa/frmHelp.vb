@@ -507,6 +507,7 @@ Public Class frmHelp
             .BringToFront()
             AddHandler .ScrollValue, AddressOf Changescroll
             AddHandler .LinkClicked, AddressOf LinkClicked
+            AddHandler .ContentsResized, AddressOf Dialog_ContentsResized
         End With
         Try
             mRtfDialog.ZoomFactor = 1.0

@@ -141,6 +141,29 @@ Public Class HeaderAndSettingsTests
     End Sub
 
     ''' <summary>
+    ''' A help page taller than the help window grows its page to the height the text control
+    ''' reports for its content, so the scroll buttons can move it. (Windows' rich edit control
+    ''' reports it on its own; Mono's never does, so it is reported here.)
+    ''' </summary>
+    <Fact>
+    Public Sub ALongHelpPageGrowsToItsContent()
+        Dim lines As String = String.Concat(Enumerable.Range(1, 80).Select(Function(i) "Line " & i & "\par "))
+        HelpData.UofW.Help.Add(New DbHelp With {.HelpKey = "Long Page", .HelpData = System.Text.Encoding.ASCII.GetBytes("{\rtf1\ansi\deff0{\fonttbl{\f0\fswiss Arial;}}\pard\f0\fs20 " & lines & "}")})
+        HelpData.UofW.Help.SaveChanges()
+        Try
+            Using help As New daltaRa.frmHelp()
+                help.LoadForm("Long Page")
+                Dim page As RichTextBox = CType(GetField(help, "mRtfDialog"), RichTextBox)
+                Invoke(page, "OnContentsResized", New ContentsResizedEventArgs(New Drawing.Rectangle(0, 0, page.Width, 1600)))
+                Assert.True(page.Height > CType(GetField(help, "HelpScroller"), Control).Height)
+            End Using
+        Finally
+            HelpData.UofW.Help.Delete("Long Page")
+            HelpData.UofW.Help.SaveChanges()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' An HTML help page is shown in a web page, not in the RTF page the zoom buttons zoom: they
     ''' can't be pressed on it.
     ''' </summary>
