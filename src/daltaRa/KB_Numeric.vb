@@ -188,13 +188,15 @@ Public Class KB_Numeric
             End If
         End If
 
-        ' Entry_note, Entry, EntryRange and the keys are created only in this branch, and the
+        ' Entry_note, Entry, EntryRange and the keys are created only in these branches, and the
         ' lines after the Select use them.
         Select Case AppearDirection
             Case Declarations.eEntryMode.FromBottom, Declarations.eEntryMode.FromTop
                 LoadNumeric_Horizontal()
                 DrawNumeric_Horizontal()
             Case Declarations.eEntryMode.FromLeft, Declarations.eEntryMode.FromRight
+                LoadNumeric_Horizontal()
+                DrawNumeric_Horizontal()
         End Select
         Entry_note.Text = Note
         If variableDispenseTool IsNot Nothing AndAlso Entry_Range <> "" Then Entry_Range &= " (" & variableDispenseTool.Name & ")"

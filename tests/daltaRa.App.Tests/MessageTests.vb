@@ -68,4 +68,18 @@ Public Class MessageTests
         cancel.Dispose()
         Assert.Contains("reservoir", shown)
     End Sub
+
+    ''' <summary>
+    ''' The number keypad offers to slide in from the left or right as well as from the bottom or
+    ''' top; from the left it shows the value it was given.
+    ''' </summary>
+    <Fact>
+    Public Sub TheNumberKeypadShowsItsValueWhenItComesInFromTheLeft()
+        Using parent As New Windows.Forms.Form With {.Width = 800, .Height = 600}, keypad As New daltaRa.KB_Numeric
+            keypad.Display(parent, Nothing, False, "Volume", "25", DispDirection:=daltaRa.Declarations.eEntryMode.FromLeft)
+
+            Dim keys As daltaRa.pnl_SimplePanel = keypad.Controls.OfType(Of daltaRa.pnl_SimplePanel)().Single()
+            Assert.Equal("25", keys.Controls.OfType(Of Windows.Forms.TextBox)().Single().Text)
+        End Using
+    End Sub
 End Class
