@@ -561,10 +561,10 @@ N:
 
             '2 == is the string empty, null or "null"?
             If strLine = "null" Then Return "0"
-            If strLine.Length = 0 Then Return "0"
+            If strLine.Length = 0 Then Continue While
 
             '3 == does the line start with "";""
-            If strLine.StartsWith(";") Then Return "0"
+            If strLine.StartsWith(";") Then Continue While
 
             '3.1 == which section are we in?
             Dim sectionName As String
@@ -629,10 +629,10 @@ N:
 
             '2 == is the string empty, null or "null"?
             If strLine = "null" Then Return "0"
-            If strLine.Length = 0 Then Return "0"
+            If strLine.Length = 0 Then Continue While
 
             '3 == does the line start with "";""
-            If strLine.StartsWith(";") Then Return "0"
+            If strLine.StartsWith(";") Then Continue While
 
             '3.1 == which section are we in?
             Dim sectionName As String
@@ -697,10 +697,10 @@ N:
 
             '2 == is the string empty, null or "null"?
             If strLine = "null" Then Return "0"
-            If strLine.Length = 0 Then Return "0"
+            If strLine.Length = 0 Then Continue While
 
             '3 == does the line start with "";""
-            If strLine.StartsWith(";") Then Return "0"
+            If strLine.StartsWith(";") Then Continue While
 
             '3.1 == which section are we in?
             Dim sectionName As String
@@ -765,10 +765,10 @@ N:
 
             '2 == is the string empty, null or "null"?
             If strLine = "null" Then Return "0"
-            If strLine.Length = 0 Then Return "0"
+            If strLine.Length = 0 Then Continue While
 
             '3 == does the line start with "";""
-            If strLine.StartsWith(";") Then Return "0"
+            If strLine.StartsWith(";") Then Continue While
 
             '3.1 == which section are we in?
             Dim sectionName As String

@@ -118,6 +118,14 @@ Public Class UpdatesManagerTests
     End Sub
 
     <Fact>
+    Public Sub ReadFile_FindsAToolClassPropertyAfterACommentAndABlankLine()
+        Dim toolClass As String = Path.Combine(site, "Tool-1000ul.tcls")
+        File.WriteAllText(toolClass, "[TOOLCLASS]" & vbLf & "; 1000 ul syringe" & vbLf & vbLf & "CLASS=1000" & vbLf & "*END" & vbLf)
+
+        Assert.Equal("1000", Read_file(toolClass, "CLASS"))
+    End Sub
+
+    <Fact>
     Public Sub IndentedRoundButton_PaintsItsGradientAgainOnceEnabledAfterBeingDisabled()
         Dim button As New but_IndentedRound With {.FillType = but_IndentedRound.eFillType.GradientLinear}
         Dim look = Function()
