@@ -549,65 +549,66 @@ N:
         Dim inSection As Boolean = False
 
         Dim filePath As String = fileInfo.FullName
-        Dim textReader As IO.StreamReader = New IO.StreamReader(filePath)
-        Dim strLine As String = textReader.ReadLine()
+        Using textReader As IO.StreamReader = New IO.StreamReader(filePath)
+            Dim strLine As String = textReader.ReadLine()
 
-        While Not (strLine Is Nothing)
+            While Not (strLine Is Nothing)
 
-            '1 == get next line
-            strLine = NextLine(textReader)
-            If strLine Is Nothing Then Exit While
+                '1 == get next line
+                strLine = NextLine(textReader)
+                If strLine Is Nothing Then Exit While
 
 
-            '2 == is the string empty, null or "null"?
-            If strLine = "null" Then Return "0"
-            If strLine.Length = 0 Then Continue While
+                '2 == is the string empty, null or "null"?
+                If strLine = "null" Then Return "0"
+                If strLine.Length = 0 Then Continue While
 
-            '3 == does the line start with "";""
-            If strLine.StartsWith(";") Then Continue While
+                '3 == does the line start with "";""
+                If strLine.StartsWith(";") Then Continue While
 
-            '3.1 == which section are we in?
-            Dim sectionName As String
+                '3.1 == which section are we in?
+                Dim sectionName As String
 
-            sectionName = String.Empty
-            If strLine.StartsWith("[") Then
-                sectionName = GetSectionName(strLine)
-                If sectionName.ToUpper = "ACCESSORYCLASS" Then
-                    inSection = True
+                sectionName = String.Empty
+                If strLine.StartsWith("[") Then
+                    sectionName = GetSectionName(strLine)
+                    If sectionName.ToUpper = "ACCESSORYCLASS" Then
+                        inSection = True
+                    End If
                 End If
-            End If
-            Dim keyword1 As String = GetKeyword(strLine)
-            Dim value1 As String = GetValue(strLine).Trim
+                Dim keyword1 As String = GetKeyword(strLine)
+                Dim value1 As String = GetValue(strLine).Trim
 
 
-            If keyword1.ToUpper = KW_END Then Return "0"
+                If keyword1.ToUpper = KW_END Then Return "0"
 
-            If waiting Then
-                If Proper = keyword1 Then
-                    Return value1
+                If waiting Then
+                    If Proper = keyword1 Then
+                        Return value1
+                    End If
                 End If
-            End If
 
 
-            If inSection Then
-                Select Case keyword1.ToUpper
+                If inSection Then
+                    Select Case keyword1.ToUpper
 
 
-                    Case KW_SIGNATURE
-                        Return keyword1.ToString
+                        Case KW_SIGNATURE
+                            Return keyword1.ToString
 
-                    Case KW_ID
-                        Return value1
-                    Case KW_TYPE
-                        Return value1
-                End Select
-            End If
-            If startLooking = True Then
-                Return "0"
-            End If
+                        Case KW_ID
+                            Return value1
+                        Case KW_TYPE
+                            Return value1
+                    End Select
+                End If
+                If startLooking = True Then
+                    Return "0"
+                End If
 
 
-        End While
+            End While
+        End Using
         Return "0"
 
     End Function
@@ -617,65 +618,66 @@ N:
         Dim inSection As Boolean = False
 
         Dim filePath As String = fileInfo.FullName
-        Dim textReader As IO.StreamReader = New IO.StreamReader(filePath)
-        Dim strLine As String = textReader.ReadLine()
+        Using textReader As IO.StreamReader = New IO.StreamReader(filePath)
+            Dim strLine As String = textReader.ReadLine()
 
-        While Not (strLine Is Nothing)
+            While Not (strLine Is Nothing)
 
-            '1 == get next line
-            strLine = NextLine(textReader)
-            If strLine Is Nothing Then Exit While
+                '1 == get next line
+                strLine = NextLine(textReader)
+                If strLine Is Nothing Then Exit While
 
 
-            '2 == is the string empty, null or "null"?
-            If strLine = "null" Then Return "0"
-            If strLine.Length = 0 Then Continue While
+                '2 == is the string empty, null or "null"?
+                If strLine = "null" Then Return "0"
+                If strLine.Length = 0 Then Continue While
 
-            '3 == does the line start with "";""
-            If strLine.StartsWith(";") Then Continue While
+                '3 == does the line start with "";""
+                If strLine.StartsWith(";") Then Continue While
 
-            '3.1 == which section are we in?
-            Dim sectionName As String
+                '3.1 == which section are we in?
+                Dim sectionName As String
 
-            sectionName = String.Empty
-            If strLine.StartsWith("[") Then
-                sectionName = GetSectionName(strLine)
-                If sectionName.ToUpper = "SUBTOOLCLASS" Then
-                    inSection = True
+                sectionName = String.Empty
+                If strLine.StartsWith("[") Then
+                    sectionName = GetSectionName(strLine)
+                    If sectionName.ToUpper = "SUBTOOLCLASS" Then
+                        inSection = True
+                    End If
                 End If
-            End If
-            Dim keyword1 As String = GetKeyword(strLine)
-            Dim value1 As String = GetValue(strLine).Trim
+                Dim keyword1 As String = GetKeyword(strLine)
+                Dim value1 As String = GetValue(strLine).Trim
 
 
-            If keyword1.ToUpper = KW_END Then Return "0"
+                If keyword1.ToUpper = KW_END Then Return "0"
 
-            If waiting Then
-                If Proper = keyword1 Then
-                    Return value1
+                If waiting Then
+                    If Proper = keyword1 Then
+                        Return value1
+                    End If
                 End If
-            End If
 
 
-            If inSection Then
-                Select Case keyword1.ToUpper
+                If inSection Then
+                    Select Case keyword1.ToUpper
 
 
-                    Case KW_SIGNATURE
-                        Return keyword1.ToString
+                        Case KW_SIGNATURE
+                            Return keyword1.ToString
 
-                    Case KW_ID
-                        Return value1
-                    Case KW_TYPE
-                        Return value1
-                End Select
-            End If
-            If startLooking = True Then
-                Return "0"
-            End If
+                        Case KW_ID
+                            Return value1
+                        Case KW_TYPE
+                            Return value1
+                    End Select
+                End If
+                If startLooking = True Then
+                    Return "0"
+                End If
 
 
-        End While
+            End While
+        End Using
         Return "0"
 
     End Function
@@ -685,65 +687,66 @@ N:
         Dim inSection As Boolean = False
 
         Dim filePath As String = fileInfo.FullName
-        Dim textReader As IO.StreamReader = New IO.StreamReader(filePath)
-        Dim strLine As String = textReader.ReadLine()
+        Using textReader As IO.StreamReader = New IO.StreamReader(filePath)
+            Dim strLine As String = textReader.ReadLine()
 
-        While Not (strLine Is Nothing)
+            While Not (strLine Is Nothing)
 
-            '1 == get next line
-            strLine = NextLine(textReader)
-            If strLine Is Nothing Then Exit While
+                '1 == get next line
+                strLine = NextLine(textReader)
+                If strLine Is Nothing Then Exit While
 
 
-            '2 == is the string empty, null or "null"?
-            If strLine = "null" Then Return "0"
-            If strLine.Length = 0 Then Continue While
+                '2 == is the string empty, null or "null"?
+                If strLine = "null" Then Return "0"
+                If strLine.Length = 0 Then Continue While
 
-            '3 == does the line start with "";""
-            If strLine.StartsWith(";") Then Continue While
+                '3 == does the line start with "";""
+                If strLine.StartsWith(";") Then Continue While
 
-            '3.1 == which section are we in?
-            Dim sectionName As String
+                '3.1 == which section are we in?
+                Dim sectionName As String
 
-            sectionName = String.Empty
-            If strLine.StartsWith("[") Then
-                sectionName = GetSectionName(strLine)
-                If sectionName.ToUpper = "RACKCLASS" Then
-                    inSection = True
+                sectionName = String.Empty
+                If strLine.StartsWith("[") Then
+                    sectionName = GetSectionName(strLine)
+                    If sectionName.ToUpper = "RACKCLASS" Then
+                        inSection = True
+                    End If
                 End If
-            End If
-            Dim keyword1 As String = GetKeyword(strLine)
-            Dim value1 As String = GetValue(strLine).Trim
+                Dim keyword1 As String = GetKeyword(strLine)
+                Dim value1 As String = GetValue(strLine).Trim
 
 
-            If keyword1.ToUpper = KW_END Then Return "0"
+                If keyword1.ToUpper = KW_END Then Return "0"
 
-            If waiting Then
-                If Proper = keyword1 Then
-                    Return value1
+                If waiting Then
+                    If Proper = keyword1 Then
+                        Return value1
+                    End If
                 End If
-            End If
 
 
-            If inSection Then
-                Select Case keyword1.ToUpper
+                If inSection Then
+                    Select Case keyword1.ToUpper
 
 
-                    Case KW_SIGNATURE
-                        Return keyword1.ToString
+                        Case KW_SIGNATURE
+                            Return keyword1.ToString
 
-                    Case KW_ID
-                        Return value1
-                    Case KW_TYPE
-                        Return value1
-                End Select
-            End If
-            If startLooking = True Then
-                Return "0"
-            End If
+                        Case KW_ID
+                            Return value1
+                        Case KW_TYPE
+                            Return value1
+                    End Select
+                End If
+                If startLooking = True Then
+                    Return "0"
+                End If
 
 
-        End While
+            End While
+        End Using
         Return "0"
 
     End Function
@@ -753,65 +756,66 @@ N:
         Dim inSection As Boolean = False
 
         Dim filePath As String = fileInfo.FullName
-        Dim textReader As IO.StreamReader = New IO.StreamReader(filePath)
-        Dim strLine As String = textReader.ReadLine()
+        Using textReader As IO.StreamReader = New IO.StreamReader(filePath)
+            Dim strLine As String = textReader.ReadLine()
 
-        While Not (strLine Is Nothing)
+            While Not (strLine Is Nothing)
 
-            '1 == get next line
-            strLine = NextLine(textReader)
-            If strLine Is Nothing Then Exit While
+                '1 == get next line
+                strLine = NextLine(textReader)
+                If strLine Is Nothing Then Exit While
 
 
-            '2 == is the string empty, null or "null"?
-            If strLine = "null" Then Return "0"
-            If strLine.Length = 0 Then Continue While
+                '2 == is the string empty, null or "null"?
+                If strLine = "null" Then Return "0"
+                If strLine.Length = 0 Then Continue While
 
-            '3 == does the line start with "";""
-            If strLine.StartsWith(";") Then Continue While
+                '3 == does the line start with "";""
+                If strLine.StartsWith(";") Then Continue While
 
-            '3.1 == which section are we in?
-            Dim sectionName As String
+                '3.1 == which section are we in?
+                Dim sectionName As String
 
-            sectionName = String.Empty
-            If strLine.StartsWith("[") Then
-                sectionName = GetSectionName(strLine)
-                If sectionName.ToUpper = "TOOLCLASS" Then
-                    inSection = True
+                sectionName = String.Empty
+                If strLine.StartsWith("[") Then
+                    sectionName = GetSectionName(strLine)
+                    If sectionName.ToUpper = "TOOLCLASS" Then
+                        inSection = True
+                    End If
                 End If
-            End If
-            Dim keyword1 As String = GetKeyword(strLine)
-            Dim value1 As String = GetValue(strLine).Trim
+                Dim keyword1 As String = GetKeyword(strLine)
+                Dim value1 As String = GetValue(strLine).Trim
 
 
-            If keyword1.ToUpper = KW_END Then Return "0"
+                If keyword1.ToUpper = KW_END Then Return "0"
 
-            If waiting Then
-                If Proper = keyword1 Then
-                    Return value1
+                If waiting Then
+                    If Proper = keyword1 Then
+                        Return value1
+                    End If
                 End If
-            End If
 
 
-            If inSection Then
-                Select Case keyword1.ToUpper
+                If inSection Then
+                    Select Case keyword1.ToUpper
 
 
-                    Case KW_SIGNATURE
-                        Return keyword1.ToString
+                        Case KW_SIGNATURE
+                            Return keyword1.ToString
 
-                    Case KW_ID
-                        Return value1
-                    Case KW_TYPE
-                        Return value1
-                End Select
-            End If
-            If startLooking = True Then
-                Return "0"
-            End If
+                        Case KW_ID
+                            Return value1
+                        Case KW_TYPE
+                            Return value1
+                    End Select
+                End If
+                If startLooking = True Then
+                    Return "0"
+                End If
 
 
-        End While
+            End While
+        End Using
         Return "0"
 
     End Function

@@ -126,6 +126,17 @@ Public Class UpdatesManagerTests
     End Sub
 
     <Fact>
+    Public Sub ReadFile_LeavesTheRackClassFileFreeToWrite()
+        Dim rackClass As String = Path.Combine(site, "Rack-96Well.rcls")
+        File.WriteAllText(rackClass, "[RACKCLASS]" & vbLf & "CLASS=0096" & vbLf & "*END" & vbLf)
+        Read_file(rackClass, "CLASS")
+
+        ' Opening it alone, as a program that writes it does, finds no reader still holding it.
+        Using New FileStream(rackClass, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IndentedRoundButton_PaintsItsGradientAgainOnceEnabledAfterBeingDisabled()
         Dim button As New but_IndentedRound With {.FillType = but_IndentedRound.eFillType.GradientLinear}
         Dim look = Function()
