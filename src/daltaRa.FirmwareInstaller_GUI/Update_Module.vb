@@ -156,6 +156,7 @@ Module Update_Module
             If Not IsNothing(s) Then FilesInstalled.Add(s)
         Loop Until s Is Nothing
 
+        runner.Close()
         runner = Nothing
         '*******************************************************
         Dim data1 As New UpdateData
@@ -217,6 +218,7 @@ Module Update_Module
 
         Loop Until s Is Nothing
 
+        runner.Close()
         runner = Nothing
         '*******************************************************
 

@@ -118,6 +118,18 @@ Public Class UpdatesManagerTests
     End Sub
 
     <Fact>
+    Public Sub DownloadSelected_LeavesTheInstalledListFreeToWrite()
+        List(Entry("New tool", "A new tool", False, FileEntry("Tool-New.tcls", Serve("Tool-New.tcls", "new"), HashOf("new"))))
+        Update_Module.UpdateType = Update_Module.eUpdateType.Selected
+
+        DownloadFiles_JSON(resource, UpdatesFolder_Available, 2)
+
+        ' Opening it alone, as the list's writer does, finds no reader still holding it.
+        Using New FileStream(InstalledList, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReadFile_FindsAToolClassPropertyAfterACommentAndABlankLine()
         Dim toolClass As String = Path.Combine(site, "Tool-1000ul.tcls")
         File.WriteAllText(toolClass, "[TOOLCLASS]" & vbLf & "; 1000 ul syringe" & vbLf & vbLf & "CLASS=1000" & vbLf & "*END" & vbLf)
