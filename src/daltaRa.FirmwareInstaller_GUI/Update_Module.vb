@@ -259,7 +259,7 @@ Module Update_Module
                         For j = 0 To jLevel2.Count - 1
                             tc = tc + 1
 
-                            Main.progressBar.Width = tc / Tcounter * Main.progressBar_Holder.Width
+                            If Tcounter > 0 Then Main.progressBar.Width = tc / Tcounter * Main.progressBar_Holder.Width
                             Main.progressBar_Holder.Refresh()
 
 

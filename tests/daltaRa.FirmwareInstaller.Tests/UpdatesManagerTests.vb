@@ -118,6 +118,25 @@ Public Class UpdatesManagerTests
     End Sub
 
     <Fact>
+    Public Sub DownloadAll_TellsOfNoErrorWhenEveryUpdateIsInstalled()
+        List(Entry("Installed", "Installed", False, FileEntry("Tool-Installed.tcls", Serve("Tool-Installed.tcls", "in"), HashOf("in"))))
+        Update_Module.UpdateType = Update_Module.eUpdateType.All
+        Dim told As String = Nothing
+        Using answer As New Windows.Forms.Timer With {.Interval = 500}
+            AddHandler answer.Tick, Sub()
+                                        Dim dialog As FrmDialog = Windows.Forms.Application.OpenForms.OfType(Of FrmDialog)().FirstOrDefault(Function(f) f.Modal)
+                                        If dialog Is Nothing Then Return
+                                        told = String.Join(vbLf, dialog.Controls.OfType(Of pnl_SimplePanel)().Select(Function(p) p.Text))
+                                        dialog.Close()
+                                    End Sub
+            answer.Start()
+            Assert.Equal(0, DownloadFiles_JSON(resource, UpdatesFolder_Available, 2).Count)
+        End Using
+
+        Assert.Null(told)
+    End Sub
+
+    <Fact>
     Public Sub DownloadSelected_LeavesTheInstalledListFreeToWrite()
         List(Entry("New tool", "A new tool", False, FileEntry("Tool-New.tcls", Serve("Tool-New.tcls", "new"), HashOf("new"))))
         Update_Module.UpdateType = Update_Module.eUpdateType.Selected
