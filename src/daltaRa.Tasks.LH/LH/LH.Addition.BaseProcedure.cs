@@ -924,10 +924,6 @@ namespace daltaRa.Tasks.LH
                             {
                                 WashCommands.Instance.Rinse(rinseTime);
                             }
-                            // In Run mode the loop stops after one pass, so only the first load is
-                            // dispensed per call even when dispenseCount is above 1.
-                            if (ProcessMode == EnumProcessMode.Run)
-                                break;
                         }
                         #endregion
                         WFRunTimers.AddCompleted();
