@@ -554,8 +554,6 @@ namespace daltaRa.Database {
             db.DefaultObjectHeight = DefaultObjectHeight;
             db.ObjHeight = ObjHeight;
             db.MaxTubeVolume = MaxTubeVolume;
-            // This later assignment decides the clone's ObjHeight.
-            db.ObjHeight = RackClass.ObjHeight_Min;
             db.HeightOffset = HeightOffset;
             db.IsUsedByWorkflow = IsUsedByWorkflow;
             db.IsTubeTypeSelected = IsTubeTypeSelected;

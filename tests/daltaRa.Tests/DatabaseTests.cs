@@ -80,6 +80,17 @@ namespace daltaRa.Tests
         }
 
         [Fact]
+        public void ACloneOfARackKeepsItsObjectHeight()
+        {
+            // A rack class for 1.5 mL and 2 mL tubes, 32 and 45 mm tall, holding 2 mL tubes.
+            var rackClass = new DbRackClass { DefaultObjVolumeRange = "1500:32,2000:45" };
+            rackClass.Objects.Add(new DbObject());
+            var rack = new DbRack { RackClass = rackClass, ObjHeight = 45 };
+
+            Assert.Equal(45f, rack.Clone().ObjHeight);
+        }
+
+        [Fact]
         public void AMissingAccessoryClassesTableIsRebuiltOnStart()
         {
             var db = new daltaRaDatabase();
