@@ -148,6 +148,27 @@ namespace daltaRa.Tests
         }
 
         [Fact]
+        public void SPEedDryOnItsToolEndsInSuccess()
+        {
+            wfTaskBase task = CreateTask("TKD209");
+            task.ToolClassID = "0280";
+            task.LoadVariables();
+            task.Variables["SUPPMIX_VOL"].Value = "100";
+
+            DbTool active = CommandBase.ActiveTool;
+            try
+            {
+                // The task's tool taken up, as a run leaves it before the task.
+                CommandBase.ActiveTool = CommandBase.TaskTool;
+                Assert.Equal(TaskCompletion.Success, task.Execute());
+            }
+            finally
+            {
+                CommandBase.ActiveTool = active;
+            }
+        }
+
+        [Fact]
         public void IOControlValidationReportsASendSignalWithoutDigitalIONumber()
         {
             wfTaskBase task = CreateTask("TKD017");

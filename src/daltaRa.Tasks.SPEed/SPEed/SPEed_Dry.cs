@@ -121,8 +121,8 @@ namespace daltaRa.Tasks.SPEed
         }
 
         /// <summary>
-        /// Writes the summary and description text for the first or last task type. No branch
-        /// changes the result, so the return value is always Failure.
+        /// Writes the summary and description text for the first or last task type. Without an
+        /// active tool the result is Failure, otherwise Success.
         /// </summary>
         public override TaskCompletion Execute()
         {
@@ -139,7 +139,7 @@ namespace daltaRa.Tasks.SPEed
                     return completion;
 
                 //Collect variables
-                aspVol = Variables[EnumVarName.UsedVol].IntegerValue;
+                aspVol = Variables[EnumVarName.SUPPMIX_VOL].IntegerValue;
                 // This value is read but not used by the text below.
                 dryCycles = Variables[EnumVarName.SPE_Air_Dry_Cycles].IntegerValue;
 
@@ -163,6 +163,7 @@ namespace daltaRa.Tasks.SPEed
                     Description(string.Format("Dispense {0} µL of air through the µSPEed cartridge", aspVol));
                 }
 
+                completion = TaskCompletion.Success;
                 return completion;
             }
             catch (Exception ex) { throw new Exception(string.Format("[TASK:] {0}|{1}", this.Name, ex.Message), ex); }
