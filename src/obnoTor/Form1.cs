@@ -293,7 +293,8 @@ namespace obnoTor
             }
             catch (IOException ex)
             {
-                Console.WriteLine("An error occurred while creatig the update file: " + ex.Message);
+                MessageBox.Show("An error occurred while creating the update file: " + ex.Message);
+                return;
             }
             MessageBox.Show("Compression completed. \nYou can find the update file (daltaRaUpdate.eupdate) in '" + updateFilePath + "." + updateFileExtension + "'");
         }

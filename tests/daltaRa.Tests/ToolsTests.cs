@@ -49,16 +49,20 @@ namespace daltaRa.Tests
         }
 
         /// <summary>
-        /// Runs the action while a timer closes the message boxes it shows (Mono's MessageBox is a form).
+        /// Runs the action while a timer closes the message boxes it shows (Mono's MessageBox is a form),
+        /// adding their texts to shown when given.
         /// </summary>
-        private static T ClosingMessageBoxes<T>(Func<T> action)
+        private static T ClosingMessageBoxes<T>(Func<T> action, List<string> shown = null)
         {
             using (var timer = new Timer { Interval = 100 })
             {
                 timer.Tick += (s, e) =>
                 {
                     foreach (Form box in Application.OpenForms.Cast<Form>().Where(f => f.GetType().Name == "MessageBoxForm").ToList())
+                    {
+                        shown?.Add((string)box.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(box));
                         box.Close();
+                    }
                 };
                 timer.Start();
                 return action();
@@ -101,6 +105,34 @@ namespace daltaRa.Tests
                 obnoTor.Form1.UPDATE_RACK_CLASS_FILES.Clear();
                 obnoTor.Form1.UPDATE_TOOL_CLASS_FILES.Clear();
                 obnoTor.Form1.UPDATE_SETTINGS_FILES.Clear();
+            }
+        }
+
+        [Fact]
+        public void UpdateCreatorReportsAnArchiveItCouldNotMakeInsteadOfCompletion()
+        {
+            obnoTor.Form1.updateFolderLocation = Path.Combine(m_root, "daltaRaUpdates");
+            obnoTor.Form1.updateFilePath = Path.Combine(obnoTor.Form1.updateFolderLocation, "daltaRaUpdate");
+            obnoTor.Form1.updateFileDestination = Path.Combine(m_root, "daltaRaUpdate");
+            try
+            {
+                var shown = new List<string>();
+                using (var form = new obnoTor.Form1())
+                {
+                    // The archive of an earlier Create Update that stopped before moving it.
+                    Write(obnoTor.Form1.updateFileDestination + ".zip", "old");
+                    obnoTor.Form1.UPDATE_RACK_CLASS_FILES.Add(Write(Path.Combine(m_root, "seeds", "96 Well.rcls"), "rack"));
+
+                    ClosingMessageBoxes(() => Call(form, "buttonCreateUpdate_Click", null, EventArgs.Empty), shown);
+                }
+
+                Assert.False(File.Exists(obnoTor.Form1.updateFilePath + ".eupdate"));
+                Assert.Contains(shown, m => m.StartsWith("An error occurred while creating the update file"));
+                Assert.DoesNotContain(shown, m => m.StartsWith("Compression completed"));
+            }
+            finally
+            {
+                obnoTor.Form1.UPDATE_RACK_CLASS_FILES.Clear();
             }
         }
 
