@@ -282,15 +282,14 @@ namespace daltaRa.Database
         {
             List<DbWorkflowReport> DbWFreport = new List<DbWorkflowReport>();
 
-            // This string is used only in the log message; the actual filter is the LINQ Contains
+            // This string is used only in the log message; the actual filter is the LINQ match
             // below.
-            string query = "Select * From [WorkflowReports] Where Reference like '%" + wfRunID + "%';";
+            string query = "Select * From [WorkflowReports] Where Reference = '" + wfRunID + "';";
 
 
             try
             {
-                // A substring match, so run "1" also matches references such as "10" and "21".
-                DbWFreport = myTable.Where(t => t.Reference.Contains(wfRunID)).ToList();
+                DbWFreport = myTable.Where(t => t.Reference == wfRunID).ToList();
 
             }
             catch (Exception ex)

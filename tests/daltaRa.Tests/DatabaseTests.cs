@@ -144,5 +144,20 @@ namespace daltaRa.Tests
             using (var uofw = new DbUnitOfWorkWFRun(runs, "WFRunDataBase"))
                 Assert.Equal("WFR0002", uofw.WfRun.GetLastWFRun().WorkflowRunID);
         }
+
+        [Fact]
+        public void ARunsReportsLeaveOutThoseOfRunsWhoseIDContainsIt()
+        {
+            var runs = new daltaRaWFRunDatabase { Name = "WFRunDataBase" };
+            using (var builder = new DbWFRunBuilder(runs.GetConnection()))
+            {
+                Assert.True(builder.CreateTheDatabase());
+                builder.WorkflowReports.InsertOnSubmit(new DbWorkflowReport { Reference = "WFR1000" });
+                builder.WorkflowReports.InsertOnSubmit(new DbWorkflowReport { Reference = "WFR10000" });
+                builder.SubmitChanges();
+
+                Assert.Equal(new[] { "WFR1000" }, DirectAccess.RunQuery_GetResultsAsListOfWFRunObjects("WFR1000", builder.WorkflowReports).Select(r => r.Reference));
+            }
+        }
     }
 }
