@@ -385,9 +385,10 @@ Partial Public Class Foot
         Dim endpointoflineY As Integer = y22
 
         ' This is AngleHeight divided by the angled length, for example 10 / 5 = 2. With zero
-        ' angled length the division gives an infinite grad and x1, x2 equal x11. If AngleHeight
-        ' is also 0, grad is NaN and the Integer conversions below throw OverflowException.
+        ' angled length the division gives an infinite grad and x1, x2 equal x11. A flat foot
+        ' (AngleHeight 0) has no angled edge either, so its grad is infinite too.
         grad = (y11 - endpointoflineY) / (x11 - endpointoflineX)
+        If AngleHeight = 0 Then grad = Single.PositiveInfinity
 
         y1 = FootDriveTop + FootDriveHeight + pFootoffset - Footheight
 

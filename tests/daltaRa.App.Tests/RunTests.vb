@@ -185,4 +185,17 @@ Public Class RunTests
         screen.Dispose()
         Assert.Equal({True, True}, {shown, hidden})
     End Sub
+
+    ''' <summary>
+    ''' The run screen's pusher drive (Foot) with a flat foot (AngleHeight 0), not turned (rotation
+    ''' 0): it paints.
+    ''' </summary>
+    <Fact>
+    Public Sub AFlatFootNotTurnedPaints()
+        Using foot As New daltaRa.Foot With {.AngleHeight = 0}
+            Using bitmap As New Drawing.Bitmap(foot.Width, foot.Height)
+                Assert.Null(Record.Exception(Sub() foot.DrawToBitmap(bitmap, New Drawing.Rectangle(0, 0, foot.Width, foot.Height))))
+            End Using
+        End Using
+    End Sub
 End Class
