@@ -828,6 +828,8 @@ Public Class but_ArrowButtonX
             ' Timer_Tick.
             Timer.Interval = 1000
             MouseDrawState = eMouseDrawState.Down
+            ' The first click is raised on the press; the timer only supplies the repeats.
+            RaiseEvent ButCLick(Me, e)
         End If
     End Sub
 

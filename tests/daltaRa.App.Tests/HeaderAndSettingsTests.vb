@@ -183,6 +183,22 @@ Public Class HeaderAndSettingsTests
     End Sub
 
     ''' <summary>
+    ''' The round arrow button (but_ArrowButtonX), of the kind of the settings list's arrows: a
+    ''' press released at once clicks it once.
+    ''' </summary>
+    <Fact>
+    Public Sub AShortPressOfTheRoundArrowButtonClicksItOnce()
+        Dim clicks As Integer = 0
+        Using arrow As New daltaRa.but_ArrowButtonX()
+            AddHandler arrow.ButCLick, Sub(sender, e) clicks += 1
+            Dim press As New MouseEventArgs(MouseButtons.Left, 1, 20, 20, 0)
+            Invoke(arrow, "OnMouseDown", press)
+            Invoke(arrow, "OnMouseUp", press)
+        End Using
+        Assert.Equal(1, clicks)
+    End Sub
+
+    ''' <summary>
     ''' The rows the settings list holds (the module EditorSettings keeps them).
     ''' </summary>
     Private Shared Function SettingsRows() As List(Of daltaRa.but_ListButton)
