@@ -865,9 +865,10 @@ Partial Public Class but_ArrowButton
         If Image IsNot Nothing Then
             If Enabled Then
                 If BackgroundImageLayout = ImageLayout.Stretch Then
-                    Dim g As Graphics = CreateGraphics()
-                    g.SetClip(ButtonArea_Inner)
-                    g.DrawImage(Image, _BorderWidth, _BorderWidth, Width - (_BorderWidth * 2), Height - (_BorderWidth * 2))
+                    Dim state As Drawing2D.GraphicsState = e.Graphics.Save()
+                    e.Graphics.SetClip(ButtonArea_Inner)
+                    e.Graphics.DrawImage(Image, _BorderWidth, _BorderWidth, Width - (_BorderWidth * 2), Height - (_BorderWidth * 2))
+                    e.Graphics.Restore(state)
                 Else
                     e.Graphics.DrawImage(Image, Imagept.X, Imagept.Y, ImageSize.Width, ImageSize.Height)
                 End If

@@ -635,9 +635,10 @@ Public Class but_ArrowButtonX
         If Me.Image IsNot Nothing Then
             If Enabled Then
                 If Me.BackgroundImageLayout = ImageLayout.Stretch Then
-                    Dim g As Graphics = Me.CreateGraphics
-                    g.SetClip(ButtonArea_Inner)
-                    g.DrawImage(Me.Image, BorderWidth, BorderWidth, Width - BorderWidth * 2, Height - BorderWidth * 2)
+                    Dim state As Drawing2D.GraphicsState = e.Graphics.Save()
+                    e.Graphics.SetClip(ButtonArea_Inner)
+                    e.Graphics.DrawImage(Me.Image, BorderWidth, BorderWidth, Width - BorderWidth * 2, Height - BorderWidth * 2)
+                    e.Graphics.Restore(state)
                 Else
                     e.Graphics.DrawImage(Me.Image, Me.Imagept.X, Me.Imagept.Y, Me.ImageSize.Width, Me.ImageSize.Height)
                 End If

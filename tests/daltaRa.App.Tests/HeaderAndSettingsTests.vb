@@ -199,6 +199,23 @@ Public Class HeaderAndSettingsTests
     End Sub
 
     ''' <summary>
+    ''' The round arrow button with an image laid out stretched shows the image on its face.
+    ''' </summary>
+    <Fact>
+    Public Sub TheRoundArrowButtonShowsItsStretchedImage()
+        Using image As New Drawing.Bitmap(4, 4), arrow As New daltaRa.but_ArrowButtonX With {.BackgroundImageLayout = ImageLayout.Stretch}
+            Using g As Drawing.Graphics = Drawing.Graphics.FromImage(image)
+                g.Clear(Drawing.Color.Red)
+            End Using
+            arrow.Image = image
+            Using shown As New Drawing.Bitmap(arrow.Width, arrow.Height)
+                arrow.DrawToBitmap(shown, New Drawing.Rectangle(0, 0, arrow.Width, arrow.Height))
+                Assert.Equal(Drawing.Color.Red.ToArgb(), shown.GetPixel(arrow.Width \ 2, arrow.Height \ 2).ToArgb())
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The rows the settings list holds (the module EditorSettings keeps them).
     ''' </summary>
     Private Shared Function SettingsRows() As List(Of daltaRa.but_ListButton)
