@@ -1086,7 +1086,7 @@ namespace daltaRa.CSPopup
 			{
 				if (this.BackgroundImageLayout == System.Windows.Forms.ImageLayout.Stretch)
 				{
-					this.CreateGraphics();
+					this.CreateGraphics().Dispose();
 					int width = Image.Width;
 					int height = Image.Height;
 					float scale = 1;

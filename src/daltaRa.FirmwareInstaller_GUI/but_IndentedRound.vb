@@ -849,6 +849,7 @@ Public Class but_IndentedRound
                 height = Image.Height * Factor
                 e.Graphics.DrawImage(Image, _
                                      Me.ButtonArea_Inner.X + CInt(Me.ButtonArea_Inner.Width / 2 - Width / 2), Me.ButtonArea_Inner.Y + CInt(Me.ButtonArea_Inner.Width / 2 - height / 2), Width, height)
+                g.Dispose()
             Else
                 e.Graphics.DrawImage(Image, Imagept.X, Imagept.Y, Me.ImageSize.Width, Me.ImageSize.Height)
             End If

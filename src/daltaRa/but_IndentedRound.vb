@@ -1128,6 +1128,7 @@ Imports System.Resources
                 ' The vertical centre also uses the inner width, because the round inner area is
                 ' square.
                 e.Graphics.DrawImage(Image, ButtonArea_Inner.X + CInt(ButtonArea_Inner.Width / 2 - (w / 2)), ButtonArea_Inner.Y + CInt(ButtonArea_Inner.Width / 2 - (h / 2)), w, h)
+                g.Dispose()
 
             Else
                 e.Graphics.DrawImage(Me.Image, Me.Imagept.X, Me.Imagept.Y, Me.ImageSize.Width, Me.ImageSize.Height)
