@@ -564,9 +564,8 @@ namespace daltaRa.CSPopup
 
         public static bool IsValidFileName(string FileName)
         {
-            // Checks only invalid path characters, not the wider set of invalid file-name
-            // characters.
-            foreach (char c in Path.GetInvalidPathChars())
+            // Checks the invalid file-name characters.
+            foreach (char c in Path.GetInvalidFileNameChars())
                 if (FileName.IndexOf(c) >= 0)
                     return false;
             return true;

@@ -618,8 +618,8 @@ Module SysTools
     End Function
 
     Public Function IsValidFileName(ByVal FileName As String) As Boolean
-        ' Only the set of invalid path characters is checked.
-        For Each invalidPathChar As Char In System.IO.Path.GetInvalidPathChars
+        ' The set of invalid file name characters is checked.
+        For Each invalidPathChar As Char In System.IO.Path.GetInvalidFileNameChars
             If FileName.IndexOf(invalidPathChar) >= 0 Then
                 Return False
             End If

@@ -964,9 +964,9 @@ DefaultReturn:
     End Function
 
     Public Function IsValidFileName(ByVal FileName As String) As Boolean
-        ' Only the characters in Path.GetInvalidPathChars are rejected. An empty name returns
+        ' The characters in Path.GetInvalidFileNameChars are rejected. An empty name returns
         ' True, and Nothing throws.
-        For Each ic As Char In Path.GetInvalidPathChars()
+        For Each ic As Char In Path.GetInvalidFileNameChars()
             Select Case FileName.IndexOf(ic)
                 Case Is >= 0
                     Return False

@@ -433,6 +433,15 @@ Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' A name with a slash in it (SysTools.IsValidFileName) is not a valid file name.
+    ''' </summary>
+    <Fact>
+    Public Sub ANameWithASlashIsNotAValidFileName()
+        Dim sysTools As Type = GetType(daltaRa.LogIn).Assembly.GetType("daltaRa.SysTools")
+        Assert.False(CBool(sysTools.GetMethod("IsValidFileName").Invoke(Nothing, {"Run 1/2"})))
+    End Sub
+
+    ''' <summary>
     ''' The page menu's Save: Selector_Workflow asks for the name, which is given.
     ''' </summary>
     Private Shared Sub SaveAs(editor As daltaRa.Editor_Workflow, name As String)
