@@ -756,7 +756,7 @@ Public Module Validation
 
                         If task.Variables.Contains(EnumVarName.RegisteredTool) Then
                             If task.Variables(EnumVarName.RegisteredTool).Value = "Yes" Then
-                                If sToolSerial.isGeneric Then
+                                If Not IsNothing(sToolSerial) AndAlso sToolSerial.isGeneric Then
                                     Dim maxToolVolume As Int32 = Database.UofW.UofWork.ToolClasses.GetSingle(task.ToolClassID).MaxVolume
                                     wfValidator.Validation_Status(j)(t).ErrorText = "<point> " & String.Format(AppGlobals.REGISTERED_TOOL_REQUIRED, maxToolVolume, "Requires Serial No. Tool")
                                 End If
