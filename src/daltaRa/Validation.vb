@@ -754,8 +754,8 @@ Public Module Validation
                             End If
                         End If
 
-                        If task.Variables.Contains(EnumVarName.RegisteredTool) Then
-                            If task.Variables(EnumVarName.RegisteredTool).Value = "Yes" Then
+                        If task.Variables.Contains(EnumVarName.REQUIRE_SERIAL_NO_TOOL) Then
+                            If task.Variables(EnumVarName.REQUIRE_SERIAL_NO_TOOL).Value = "Yes" Then
                                 If Not IsNothing(sToolSerial) AndAlso sToolSerial.isGeneric Then
                                     Dim maxToolVolume As Int32 = Database.UofW.UofWork.ToolClasses.GetSingle(task.ToolClassID).MaxVolume
                                     wfValidator.Validation_Status(j)(t).ErrorText = "<point> " & String.Format(AppGlobals.REGISTERED_TOOL_REQUIRED, maxToolVolume, "Requires Serial No. Tool")

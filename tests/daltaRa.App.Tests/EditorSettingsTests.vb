@@ -199,6 +199,20 @@ Partial Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' An Add Reagent on the shipped (generic) 1mL disposable tip, its Requires Serial No. Tool
+    ''' set to Yes on its row: the Errors page lists that a registered tool is required.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAddReagentRequiringASerialNumberedToolOnAGenericToolIsListed()
+        Dim editor As daltaRa.Editor_Workflow = NewWorkflow("Add Reagent")
+        ChooseTool(editor, "Add Reagent")
+        WhenOpen(Of daltaRa.DropDownList)(Sub(list) Invoke(list, "Item_Click", Find(Of daltaRa.but_ListButton)(list, "Yes"), Nothing))
+        Press(SettingRow(editor, "Requires Serial No. Tool"))
+        Assert.Equal("Yes", daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks(0).Variables(EnumVarName.REQUIRE_SERIAL_NO_TOOL.ToString()).Value)
+        Assert.Contains("A registered tool of up to 1000uL is required (Requires Serial No. Tool)", ErrorsListed(editor))
+    End Sub
+
+    ''' <summary>
     ''' The editor's Validate with the instrument stand-in connected (Validate reads its
     ''' calibration); the editor is closed after.
     ''' </summary>
