@@ -343,17 +343,16 @@ Partial Public Class Editor_Workflow
             If currentTask.InheritTool = ToolData.EnumInheritToolData.Machine Or currentTask.InheritTool = ToolData.EnumInheritToolData.MachineOverride Then
                 expandCommonTool = True
             End If
-            ' Only the run's first task supplies the tool. A later status 1 met while a run is
-            ' open keeps the earlier tool.
+            ' The run's first task supplies the tool. A status 1 met while a run is open starts
+            ' a new run (its tool type changed), so its tool replaces the earlier one. Only a
+            ' start met with no run open reloads its settings, as before.
             If currentTask.CommonToolStatus = 1 Then
-                If Not inToolClass Then
-                    tol_ID = currentTask.ToolSerialNo
-                    tolName = currentTask.ToolName
-                    tolClassId = currentTask.ToolClassID
-                    toolType = currentTask.ToolType
-                    inToolClass = True
-                    If newToolClass Then LoadTaskVariables(groupIndex, t, True)
-                End If
+                tol_ID = currentTask.ToolSerialNo
+                tolName = currentTask.ToolName
+                tolClassId = currentTask.ToolClassID
+                toolType = currentTask.ToolType
+                If newToolClass AndAlso Not inToolClass Then LoadTaskVariables(groupIndex, t, True)
+                inToolClass = True
             ElseIf currentTask.CommonToolStatus = 2 Then
                 If inToolClass Then
                     If currentTask.ToolSerialNo <> tol_ID Then

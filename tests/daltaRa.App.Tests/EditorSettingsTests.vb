@@ -213,6 +213,39 @@ Partial Public Class EditorTests
     End Sub
 
     ''' <summary>
+    ''' A task group of µSPEed Condition on the generic multisampler syringe, Load on the µSPEed
+    ''' syringe, then Wash on a registered multisampler syringe and Elute on the generic one, opened
+    ''' in the editor: the tool type changes at Load and again at Wash, so Wash starts the run of
+    ''' common tool tasks that Elute ends, and Elute takes Wash's syringe.
+    ''' </summary>
+    <Fact>
+    Public Sub ATaskTakesTheToolOfTheCommonToolRunItIsIn()
+        Dim register As New daltaRa.Deck_Register()
+        register.LoadForm(daltaRa.Declarations.RegType.Tools, 5, "MS-4712", "0280")
+        register.Toolname.Text = "Multisampler 4712"
+        Invoke(register, "RegTool_Click", New daltaRa.but_SimpleButton With {.Tag = "ToolReg"}, EventArgs.Empty)
+        Dim name As String = "Common tool runs " & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "daltaRa.EditorTests." & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim tasks = {({"TKD208", "µSPEed Condition", "#0280", "0280", "MULTISAMPLER"}), ({"TKD212", "µSPEed Load", "#0290", "0290", "µSPEed"}),
+                     ({"TKD207", "µSPEed Wash", "MS-4712", "0280", "MULTISAMPLER"}), ({"TKD211", "µSPEed Elute", "#0280", "0280", "MULTISAMPLER"})}
+        File.WriteAllText(Path.Combine(folder, name & ".xml"),
+            "<?xml version=""1.0"" standalone=""yes""?><Workflow><Header WorkflowID="""" Name="""" CreatedDate="""" Timezone=""UTC"" CreatedBy=""Admin"" ModifiedDate="""" ModifiedBy="""" Status=""Draft"" HasErrors=""False"" HasWarnings=""False"" Version=""1"" Description="""" SoftwareVersionLastEditedIn=""1.0.0.0"" SoftwareVersionCreatedIn=""1.0.0.0"" />" &
+            "<Racks /><DeckGroups /><TaskGroups><TaskGroup GroupNo=""0"" TaskType=""Sequential""><Tasks>" &
+            String.Concat(tasks.Select(Function(task, t) String.Format("<Task TaskID=""{0}"" Name=""{1}"" GroupNo=""0"" TaskNo=""{5}"" ToolSerialNo=""{2}"" ToolClass=""{3}"" ToolType=""{4}"" InputGroupIndex=""-1"" AuxGroupIndex=""-1"" OutputGroupIndex=""-1""><Variables /></Task>", task(0), task(1), task(2), task(3), task(4), t))) &
+            "</Tasks></TaskGroup></TaskGroups></Workflow>")
+        Call New daltaRa.BusinessLayer.Import.ImportService().ImportDefaultWorkflows(New DirectoryInfo(folder))
+        Directory.Delete(folder, True)
+
+        Dim editor As New daltaRa.Editor_Workflow()
+        editor.LoadForm(name)
+        editor.Show()
+        Dim tools As String() = daltaRa.Declarations.EditWorkFlow.TaskGroups(0).Tasks.Select(Function(t) t.ToolSerialNo).ToArray()
+        editor.Dispose()
+        Assert.Equal({"#0280", "#0290", "MS-4712", "MS-4712"}, tools)
+    End Sub
+
+    ''' <summary>
     ''' The editor's Validate with the instrument stand-in connected (Validate reads its
     ''' calibration); the editor is closed after.
     ''' </summary>
