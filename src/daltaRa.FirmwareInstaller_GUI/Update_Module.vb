@@ -299,6 +299,7 @@ Again:
                                                 Main.DownloadDetails_Holder.AuxText = String.Format("{0} of {1}", tc, Tcounter)
                                             Else
                                                 If tries = 4 Then
+                                                    If File.Exists(Local_Path_File) Then File.Delete(Local_Path_File)
                                                     FrmDialog.DisplayMessage(String.Format("An error occured while downloading graphics file: {0}", IO.Path.GetFileName(downloadURL)), "OK", Nothing, "Downloaded file appears to be corrupted")
                                                     FrmDialog.ShowDialog()
                                                 Else
@@ -343,6 +344,8 @@ Again:
                                                     UpdateReadData.Add(ListedUpdate(ClassID, counter2, downloadURL, jLevel1(i), hash))
                                                     Main.DownloadDetails_Holder.AuxText = String.Format("{0} of {1}", tc, Tcounter)
                                                     Main.DownloadDetails_Holder.Refresh()
+                                                ElseIf File.Exists(FullPath) Then
+                                                    File.Delete(FullPath)
                                                 End If
 
                                             End If

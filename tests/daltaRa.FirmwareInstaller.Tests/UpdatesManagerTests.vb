@@ -77,8 +77,23 @@ Public Class UpdatesManagerTests
 
         Assert.Equal(1, result.Count)
         Assert.Equal("[TOOLCLASS]" & vbLf & "ID=7" & vbLf, File.ReadAllText(Path.Combine(ToolClassesFolder, "Tool-Good.tcls")))
+        ' The corrupt one is not kept, so the next download fetches it again.
+        Assert.False(File.Exists(Path.Combine(ToolClassesFolder, "Tool-Corrupt.tcls")))
         ' The class list shows what was downloaded.
         Assert.Equal(good, Assert.Single(UpdateReadData).DownloadURL)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadAll_KeepsNoGraphicsFileWhoseHashFails()
+        List(Entry("Tools", "A tool picture", False, FileEntry("Tool-Picture.bmp", Serve("Tool-Picture.bmp", "picture"), HashOf("something else"))))
+        Update_Module.UpdateType = Update_Module.eUpdateType.All
+        Using answer As New Windows.Forms.Timer With {.Interval = 500}
+            AddHandler answer.Tick, Sub() Windows.Forms.Application.OpenForms.OfType(Of FrmDialog)().FirstOrDefault(Function(f) f.Modal)?.Close()
+            answer.Start()
+            DownloadFiles_JSON(resource, UpdatesFolder_Available, 2)
+        End Using
+
+        Assert.False(File.Exists(Path.Combine(UpdatesFolder_Graphics, "Tool-Picture.bmp")))
     End Sub
 
     <Fact>
