@@ -932,9 +932,10 @@ namespace daltaRa.CSPopup
 				// A square round button with a caption grows taller once, to leave room for the
 				// caption under the circle. After that Height no longer equals Width, so it does
 				// not grow again.
+				if (!string.IsNullOrEmpty(this.AuxText))
+					AuxTextHeight = (int)Math.Round(e.Graphics.MeasureString(this.AuxText, this.AuxFont).Height);
 				if (!string.IsNullOrEmpty(this.AuxText) & this.Height == this.Width)
 				{
-					AuxTextHeight = (int)Math.Round(e.Graphics.MeasureString(this.AuxText, this.AuxFont).Height);
 					this.Height += this.AuxTextHeight + this.TextSpaceUnderButton;
 				}
 

@@ -636,12 +636,12 @@ Property Imagelist() As ImageList
     Dim ButtonEdgeBlend As DaltaraControlClass = SetEdgeBlend(Me.SurroundColor)
 
     'Resize the Control during the design time 
+    If Me.AuxText <> "" Then AuxTextHeight = CInt(SysTools.sn(3) + e.Graphics.MeasureString(Me.AuxText, Me.AuxFont).Height)
     If Me.AuxText <> "" And Me.Height = Me.Width Then
       ' This runs only while the control is square, so it grows the control once and not on every
       ' paint. The gap is counted twice: AuxTextHeight already holds one SysTools.sn(3), and the
       ' new height adds another. A 40 pixel square with gap g and text height h becomes 40 + 2g +
       ' h tall.
-      AuxTextHeight = CInt(SysTools.sn(3) + e.Graphics.MeasureString(Me.AuxText, Me.AuxFont).Height)
       Me.Height = CInt(Me.Height + SysTools.sn(3) + AuxTextHeight)
     End If
 

@@ -701,9 +701,9 @@ Public Class but_IndentedRound
         If Me.Style = eStyle.Round Then
             ' The caption band is added only while the control is square. After growing,
             ' Height no longer equals Width, so later paints do not add it again.
+            If Me.AuxText <> "" Then AuxTextHeight = e.Graphics.MeasureString(Me.AuxText, Me.AuxFont).Height
             If Me.AuxText <> "" And Me.Height = Me.Width Then
                 'only do this when a setup with a bottom cation
-                AuxTextHeight = e.Graphics.MeasureString(Me.AuxText, Me.AuxFont).Height
                 ' The added height is the measured caption height plus TextSpaceUnderButton.
                 Me.Height = Me.Height + AuxTextHeight + TextSpaceUnderButton
 

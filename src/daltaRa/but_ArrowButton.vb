@@ -776,8 +776,8 @@ Partial Public Class but_ArrowButton
         ' and the test fails, so later paints do not grow it again. Changing Height inside OnPaint
         ' causes another repaint through ResizeRedraw. Nothing compares equal to "" in Visual
         ' Basic, so a Nothing AuxText counts as empty.
+        If AuxText <> "" Then AuxTextHeight = CInt(sn(3) + e.Graphics.MeasureString(AuxText, AuxFont).Height)
         If AuxText <> "" And Me.Height = Me.Width Then
-            AuxTextHeight = CInt(sn(3) + e.Graphics.MeasureString(AuxText, AuxFont).Height)
             Me.Height = Me.Height + sn(3) + AuxTextHeight
         End If
 

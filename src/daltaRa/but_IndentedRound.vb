@@ -967,10 +967,10 @@ Imports System.Resources
         ' A square round-style button with aux text grows taller by the caption height plus
         ' TextSpaceUnderButton, so the caption sits below the circle. For example, 60x60 with a
         ' 14-pixel caption and a gap of 2 becomes 60x76. After that Height differs from Width, so
-        ' this runs once, and later caption changes are not re-measured.
+        ' this grows it once; the caption is measured on every paint.
         If Style = eStyle.Round Then
+            If AuxText <> "" Then AuxTextHeight = CInt(e.Graphics.MeasureString(AuxText, AuxFont).Height)
             If AuxText <> "" And Height = Width Then
-                AuxTextHeight = CInt(e.Graphics.MeasureString(AuxText, AuxFont).Height)
                 Height += AuxTextHeight + TextSpaceUnderButton
             End If
             ButtonArea = AdjustRect(New RectangleF(0, 0, Me.Size.Width, Me.Size.Height), Me.Padding)

@@ -182,6 +182,24 @@ Public Class UpdatesManagerTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A round button made already taller than wide, as the designer makes one again, shows its
+    ''' caption as one that grew from a square does.
+    ''' </summary>
+    <Fact>
+    Public Sub IndentedRoundButton_ShowsTheCaptionOfAButtonAlreadyTallerThanWide()
+        Dim look = Function(button As but_IndentedRound)
+                       Using shot As New Drawing.Bitmap(button.Width, button.Height)
+                           button.DrawToBitmap(shot, New Drawing.Rectangle(0, 0, button.Width, button.Height))
+                           Return Enumerable.Range(0, shot.Width * shot.Height).Select(Function(i) shot.GetPixel(i Mod shot.Width, i \ shot.Width)).ToArray()
+                       End Using
+                   End Function
+        Dim grown As New but_IndentedRound With {.Style = but_IndentedRound.eStyle.Round, .Size = New Drawing.Size(60, 60), .AuxText = "Exit"}
+        look(grown)
+
+        Assert.Equal(look(grown), look(New but_IndentedRound With {.Style = but_IndentedRound.eStyle.Round, .Size = grown.Size, .AuxText = "Exit"}))
+    End Sub
+
     <Fact>
     Public Sub IndentedRoundButton_PaintsItsGradientAgainOnceEnabledAfterBeingDisabled()
         Dim button As New but_IndentedRound With {.FillType = but_IndentedRound.eFillType.GradientLinear}
