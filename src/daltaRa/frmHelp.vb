@@ -179,6 +179,7 @@ Public Class frmHelp
         End If
 
         CurrentHelpName = helpName
+        filePath = GetHelpFilePath(helpName)
 
         ActiveHelpFile = filePath
         If historyForward Then SetHistoryForward(helpName)

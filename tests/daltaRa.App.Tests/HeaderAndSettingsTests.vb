@@ -164,6 +164,29 @@ Public Class HeaderAndSettingsTests
     End Sub
 
     ''' <summary>
+    ''' A help page read from its file, as the workflow editor's task list opens the next task's
+    ''' help, after a page from the help database that has no file: the page's own file is read.
+    ''' </summary>
+    <Fact>
+    Public Sub AHelpPageFromItsFileFollowsAPageFromTheDatabase()
+        Dim pageFile As String = Path.Combine(daltaRaSpecialFolders.HelpFolder, "File Page.rtf")
+        File.WriteAllText(pageFile, "{\rtf1\ansi\deff0{\fonttbl{\f0\fswiss Arial;}}\pard\f0\fs20 The page of its file\par }")
+        HelpData.UofW.Help.Add(New DbHelp With {.HelpKey = "Stored Page", .HelpData = System.Text.Encoding.ASCII.GetBytes("{\rtf1\ansi\deff0{\fonttbl{\f0\fswiss Arial;}}\pard\f0\fs20 A stored page\par }")})
+        HelpData.UofW.Help.SaveChanges()
+        Try
+            Using help As New daltaRa.frmHelp()
+                help.LoadForm("Stored Page")
+                help.ShowHelp_FromFile("File Page")
+                Assert.Contains("The page of its file", CType(GetField(help, "mRtfDialog"), RichTextBox).Text)
+            End Using
+        Finally
+            File.Delete(pageFile)
+            HelpData.UofW.Help.Delete("Stored Page")
+            HelpData.UofW.Help.SaveChanges()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' An HTML help page is shown in a web page, not in the RTF page the zoom buttons zoom: they
     ''' can't be pressed on it.
     ''' </summary>
