@@ -188,40 +188,37 @@ Public Class UpdatesManagerTests
     ''' </summary>
     <Fact>
     Public Sub IndentedRoundButton_ShowsTheCaptionOfAButtonAlreadyTallerThanWide()
-        Dim look = Function(button As but_IndentedRound)
-                       Using shot As New Drawing.Bitmap(button.Width, button.Height)
-                           button.DrawToBitmap(shot, New Drawing.Rectangle(0, 0, button.Width, button.Height))
-                           Return Enumerable.Range(0, shot.Width * shot.Height).Select(Function(i) shot.GetPixel(i Mod shot.Width, i \ shot.Width)).ToArray()
-                       End Using
-                   End Function
         Dim grown As New but_IndentedRound With {.Style = but_IndentedRound.eStyle.Round, .Size = New Drawing.Size(60, 60), .AuxText = "Exit"}
-        look(grown)
+        Look(grown)
 
-        Assert.Equal(look(grown), look(New but_IndentedRound With {.Style = but_IndentedRound.eStyle.Round, .Size = grown.Size, .AuxText = "Exit"}))
+        Assert.Equal(Look(grown), Look(New but_IndentedRound With {.Style = but_IndentedRound.eStyle.Round, .Size = grown.Size, .AuxText = "Exit"}))
     End Sub
 
     <Fact>
     Public Sub IndentedRoundButton_PaintsItsGradientAgainOnceEnabledAfterBeingDisabled()
         Dim button As New but_IndentedRound With {.FillType = but_IndentedRound.eFillType.GradientLinear}
-        Dim look = Function()
-                       Using shot As New Drawing.Bitmap(button.Width, button.Height)
-                           button.DrawToBitmap(shot, New Drawing.Rectangle(0, 0, button.Width, button.Height))
-                           Return Enumerable.Range(0, shot.Width * shot.Height).Select(Function(i) shot.GetPixel(i Mod shot.Width, i \ shot.Width)).ToArray()
-                       End Using
-                   End Function
-        Dim enabled = look()
+        Dim enabled = Look(button)
         button.Enabled = False
-        look()
+        Look(button)
         button.Enabled = True
 
-        Assert.Equal(enabled, look())
+        Assert.Equal(enabled, Look(button))
     End Sub
+
+    ''' <summary>The pixels of the button as it paints itself, row by row.</summary>
+    Private Shared Function Look(button As but_IndentedRound) As Drawing.Color()
+        Using shot As New Drawing.Bitmap(button.Width, button.Height)
+            button.DrawToBitmap(shot, New Drawing.Rectangle(0, 0, button.Width, button.Height))
+            Return Enumerable.Range(0, shot.Width * shot.Height).Select(Function(i) shot.GetPixel(i Mod shot.Width, i \ shot.Width)).ToArray()
+        End Using
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StandIns.Finish(server)
         File.Delete(InstalledList)
         File.Delete(Path.Combine(ToolClassesFolder, "Tool-Good.tcls"))
         File.Delete(Path.Combine(ToolClassesFolder, "Tool-Corrupt.tcls"))
+        File.Delete(Path.Combine(UpdatesFolder_Graphics, "Tool-Picture.bmp"))
         If Directory.Exists(ToolClassesFolder) AndAlso Not Directory.EnumerateFileSystemEntries(ToolClassesFolder).Any() Then Directory.Delete(ToolClassesFolder)
         Directory.Delete(site, True)
     End Sub
